@@ -1,0 +1,45 @@
+Imports System.IO
+Imports DALLEDEX.Messages.Miax.SesM.Types
+
+''' <summary>
+''' Header-only packet of type "E", with no body fields.
+''' </summary>
+Public Class MsgMiaxSesMEndOfSession
+    Inherits MsgMiaxSesMBase
+
+#Region "Public Constants"
+
+    Public Const mciMessageVersion As Int16 = 1
+
+#End Region
+
+#Region "Constructors"
+
+    Public Sub New()
+        MyBase.New(MessageType.MiaxSesMEndOfSession, MessageCategory.Misc, mciMessageVersion)
+    End Sub
+
+    ''' <summary>
+    ''' Nothing is read, because this packet has no body.
+    ''' </summary>
+    Public Sub New(Reader As BinaryReader)
+        Me.New()
+    End Sub
+
+    Public Sub New(piMessageVersion As Int16, pbData As Byte())
+        MyBase.New(MessageType.MiaxSesMEndOfSession, MessageCategory.Misc, mciMessageVersion, piMessageVersion, pbData)
+    End Sub
+
+#End Region
+
+#Region "Protected Methods"
+
+    Protected Overrides Sub InitMessageData()
+        MyBase.InitMessageData()
+        PacketType = Miax.SesM.Types.PacketType.EndOfSession
+    End Sub
+
+
+#End Region
+
+End Class

@@ -1,0 +1,23 @@
+Partial Class BetterPanel
+  Inherits System.Windows.Forms.Panel
+
+  'Required by the Component Designer
+  Private components As System.ComponentModel.IContainer
+
+  'NOTE: The following procedure is required by the Component Designer
+  'It can be modified using the Component Designer.  Do not modify it
+  'using the code editor.
+  <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
+    components = New System.ComponentModel.Container
+  End Sub
+
+  Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+    If disposing Then
+      If Not (components Is Nothing) Then
+        components.Dispose()
+      End If
+    End If
+    MyBase.Dispose(disposing)
+  End Sub
+
+End Class

@@ -1,0 +1,6 @@
+''' <summary>
+''' ToolTip subclass with no added members, so it behaves exactly like ToolTip.
+''' </summary>
+Public Class BetterTip
+  Inherits ToolTip
+End Class

@@ -1,0 +1,2 @@
+Imports DALLEDEX.OptionsMath.Util
+Imports System.Web.UI

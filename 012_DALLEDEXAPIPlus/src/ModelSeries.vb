@@ -1,0 +1,3 @@
+Imports DALLEDEX.OptionsMath.Util
+
+Imports T4.Model.Config

@@ -1,0 +1,12 @@
+namespace DALLEDEX.T4Chart
+{
+    /// <summary>
+    /// Visual state of a chart button.
+    /// </summary>
+    enum ButtonMode
+    {
+        None,
+        ButtonHighlight,
+        ButtonDown
+    }
+}

@@ -1,0 +1,11 @@
+namespace DALLEDEX.T4Chart
+{
+    /// <summary>
+    /// Candle body fill style.
+    /// </summary>
+    public enum CandlestickType
+    {
+        Solid,
+        Hollow
+    }
+}

@@ -1,0 +1,17 @@
+using System;
+
+namespace DALLEDEX.T4Chart.Configuration
+{
+    /// <summary>
+    /// Tags a configuration member with a ConfigUserLevel that is set once at construction.
+    /// </summary>
+    internal class UserLevelAttribute : Attribute
+    {
+        public UserLevelAttribute(ConfigUserLevel lvl)
+        {
+            UserLevel = lvl;
+        }
+
+        public ConfigUserLevel UserLevel { get; private set; }
+    }
+}

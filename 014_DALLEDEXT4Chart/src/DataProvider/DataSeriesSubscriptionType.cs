@@ -1,0 +1,7 @@
+namespace DALLEDEX.T4Chart.DataProvider
+{
+    enum DataSeriesSubscriptionType {
+        Subscribed,
+        Unsubscribed
+    }
+}

@@ -1,0 +1,12 @@
+namespace DALLEDEX.T4Chart
+{
+    /// <summary>
+    /// Dash pattern of a line.
+    /// </summary>
+    internal enum LineStyle
+    {
+        Solid,
+        Dash,
+        Dot
+    }
+}

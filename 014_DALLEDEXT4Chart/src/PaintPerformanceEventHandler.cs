@@ -1,0 +1,7 @@
+namespace DALLEDEX.T4Chart
+{
+    /// <summary>
+    /// Reports paint timing.
+    /// </summary>
+    public delegate void PaintPerformanceEventHandler(object sender, PaintPerformanceEventArgs e);
+}

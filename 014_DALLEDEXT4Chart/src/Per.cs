@@ -1,0 +1,9 @@
+/// <summary>
+/// Period a limit applies to.
+/// </summary>
+public enum Per
+{
+  Hour,
+  Day,
+  Ever
+}

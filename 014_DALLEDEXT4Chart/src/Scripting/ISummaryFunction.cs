@@ -1,0 +1,10 @@
+namespace DALLEDEX.T4Chart.Scripting
+{
+    /// <summary>
+    /// Exposes summary configuration for scripted output.
+    /// </summary>
+    interface ISummaryFunction
+    {
+        SummaryConfig SummaryConfig { get; }
+    }
+}

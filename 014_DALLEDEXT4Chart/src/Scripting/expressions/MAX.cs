@@ -1,0 +1,63 @@
+using System;
+using System.Linq;
+
+namespace DALLEDEX.T4Chart.Scripting.expressions
+{
+    [ScriptingFunction]
+    internal sealed class MAX : NumValueRef
+    {
+        NumValueRef[] mVals;
+        public MAX(params NumValueRef[] vals)
+        {
+            mVals = vals;
+        }
+        public override ValueRef[] Children
+        {
+            get
+            {
+                return mVals;
+            }
+        }
+        /// <summary>
+        /// Null as soon as any argument is null at this index, so one missing input hides the
+        /// others. Example: MAX(3, 5) is 5, MAX(3, null) is null.
+        /// </summary>
+        public override double? GetNumValue(int index)
+        {
+            double? retval = null;
+            foreach (NumValueRef val in mVals)
+            {
+                double? valval = val.GetNumValue(index);
+                if(valval.HasValue)
+                {
+                    if(retval.HasValue)
+                    {
+                        retval = Math.Max(valval.Value, retval.Value);
+                    }
+                    else
+                    {
+                        retval = valval.Value;
+                    }
+                }
+                else
+                {
+                    return null;
+                }
+            }
+            return retval;
+        }
+        /// <summary>
+        /// Lookback is the largest of the arguments' lookbacks, since all are read at the same
+        /// index.
+        /// </summary>
+        public override int GetAggregation()
+        {
+            int mx = 0;
+            for(int i=0; i< mVals.Length; ++i)
+            {
+                mx = Math.Max(mVals[i].GetAggregation(), mx);
+            }
+            return mx;
+        }
+    }
+}

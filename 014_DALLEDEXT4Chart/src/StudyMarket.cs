@@ -1,0 +1,11 @@
+namespace DALLEDEX.T4Chart
+{
+    /// <summary>
+    /// Which market a study runs on.
+    /// </summary>
+    public enum StudyMarket
+    {
+        Primary,
+        Secondary
+    }
+}

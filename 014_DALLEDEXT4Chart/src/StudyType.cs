@@ -1,0 +1,11 @@
+namespace DALLEDEX.T4Chart
+{
+    /// <summary>
+    /// The top level grouping used by UserCategory.
+    /// </summary>
+    public enum StudyType
+    {
+        Overlay,
+        Indicator
+    }
+}

@@ -1,0 +1,11 @@
+namespace DALLEDEX.T4Chart
+{
+    /// <summary>
+    /// Number format for summary values.
+    /// </summary>
+    enum SummaryPriceFormat
+    {
+        General,
+        Price
+    }
+}

@@ -1,0 +1,28 @@
+using System;
+
+namespace DALLEDEX.T4Controls.MarketLadder
+{
+    /// <summary>
+    /// This enum is used to signal the need to refresh the DOM display
+    /// </summary>
+    [Flags]
+    public enum DisplayChange
+    {
+        /// <summary>
+        /// No change requested
+        /// </summary>
+        None = 0x0000,
+        /// <summary>
+        /// Column header needs to be updated
+        /// </summary>
+        ColumnHeader = 0x0001,
+        /// <summary>
+        /// DOM prices have changed
+        /// </summary>
+        Depth = 0x0002,
+        /// <summary>
+        /// Total update
+        /// </summary>
+        All = -1
+    }
+}

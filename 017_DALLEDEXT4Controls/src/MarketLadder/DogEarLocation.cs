@@ -1,0 +1,25 @@
+namespace DALLEDEX.T4Controls.MarketLadder
+{
+    /// <summary>
+    /// Location of the DogEar
+    /// </summary>
+    public enum DogEarLocation
+    {
+        /// <summary>
+        /// DogEar located top left
+        /// </summary>
+        TopLeft,
+        /// <summary>
+        /// DogEar located top right
+        /// </summary>
+        TopRight,
+        /// <summary>
+        /// DogEar located bottom left
+        /// </summary>
+        BottomLeft,
+        /// <summary>
+        /// DogEar located bottom right
+        /// </summary>
+        BottomRight
+    }
+}

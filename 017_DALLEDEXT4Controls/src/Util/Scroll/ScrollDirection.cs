@@ -1,0 +1,11 @@
+namespace DALLEDEX.T4Controls.Util.Scroll
+{
+    /// <summary>
+    /// Direction of a scroll step.
+    /// </summary>
+    enum ScrollDirection
+    {
+        Forward,
+        Reverse,
+    }
+}

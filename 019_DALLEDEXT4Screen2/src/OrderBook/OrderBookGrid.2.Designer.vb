@@ -1,0 +1,7 @@
+Namespace OrderBook
+Partial Public Class OrderBookGrid
+    Inherits ctlCoreBase
+    Implements DALLEDEX.APIPlus.ISettings
+
+End Class
+End Namespace

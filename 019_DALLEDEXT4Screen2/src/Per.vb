@@ -1,0 +1,8 @@
+''' <summary>
+''' Used by the TraceOnce methods. Hour and Day expire; Ever never lets a key log again.
+''' </summary>
+Public Enum Per
+    Hour
+    Day
+    Ever
+End Enum

@@ -1,0 +1,6 @@
+''' <summary>
+''' Test window with no code; its controls come from the designer file.
+''' </summary>
+Public Class frmTest
+
+End Class
