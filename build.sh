@@ -1,0 +1,24 @@
+#!/usr/bin/env bash
+# ./build.sh        builds the whole solution
+# ./build.sh test   builds it and runs every test project under Mono (windows under Xvfb)
+set -euo pipefail
+cd "$(dirname "$0")"
+export MONO_IOMAP=all
+dotnet build DALLEDEX.sln -nologo -v q -clp:NoSummary
+[ "${1:-}" = test ] || exit 0
+runner=$(ls -d "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
+xvfb=()
+if [ -z "${DISPLAY:-}" ]; then xvfb=(xvfb-run -a -s "-screen 0 1280x1024x24"); fi
+status=0
+for t in tests/VBTests/bin/Debug/VBTests.dll tests/CSTests/bin/Debug/CSTests.dll; do
+  "${xvfb[@]}" mono "$runner" "$t" -parallel none -noshadow -xml "$t.xml" || status=1
+done
+python3 - tests/*/bin/Debug/*Tests.dll.xml <<'PY'
+import sys, xml.etree.ElementTree as ET
+p = f = s = 0
+for x in sys.argv[1:]:
+    for a in ET.parse(x).getroot().iter('assembly'):
+        p += int(a.get('passed', 0)); f += int(a.get('failed', 0)) + int(a.get('errors', 0)); s += int(a.get('skipped', 0))
+print(f'{p} passed, {f} failed, {s} skipped')
+PY
+exit $status
