@@ -120,7 +120,7 @@ namespace T4Proto.V1.Account {
 
     /// <summary>Field number for the "status" field.</summary>
     public const int StatusFieldNumber = 4;
-    private global::T4Proto.V1.Common.AccountStatus status_ = global::T4Proto.V1.Common.AccountStatus.None;
+    private global::T4Proto.V1.Common.AccountStatus status_ = global::T4Proto.V1.Common.AccountStatus.Unknown;
     /// <summary>
     /// The status for the account in relation to the system based on what
     /// the account connectors tell us
@@ -204,7 +204,7 @@ namespace T4Proto.V1.Account {
       if (AccountId.Length != 0) hash ^= AccountId.GetHashCode();
       if (LastUpdateRequested != 0L) hash ^= LastUpdateRequested.GetHashCode();
       if (LastUpdateSupplied != 0L) hash ^= LastUpdateSupplied.GetHashCode();
-      if (Status != global::T4Proto.V1.Common.AccountStatus.None) hash ^= Status.GetHashCode();
+      if (Status != global::T4Proto.V1.Common.AccountStatus.Unknown) hash ^= Status.GetHashCode();
       if (DueToConnection != false) hash ^= DueToConnection.GetHashCode();
       hash ^= messages_.GetHashCode();
       if (_unknownFields != null) {
@@ -245,7 +245,7 @@ namespace T4Proto.V1.Account {
         output.WriteRawTag(24);
         output.WriteInt64(LastUpdateSupplied);
       }
-      if (Status != global::T4Proto.V1.Common.AccountStatus.None) {
+      if (Status != global::T4Proto.V1.Common.AccountStatus.Unknown) {
         output.WriteRawTag(32);
         output.WriteEnum((int) Status);
       }
@@ -279,7 +279,7 @@ namespace T4Proto.V1.Account {
       if (LastUpdateSupplied != 0L) {
         size += 1 + pb::CodedOutputStream.ComputeInt64Size(LastUpdateSupplied);
       }
-      if (Status != global::T4Proto.V1.Common.AccountStatus.None) {
+      if (Status != global::T4Proto.V1.Common.AccountStatus.Unknown) {
         size += 1 + pb::CodedOutputStream.ComputeEnumSize((int) Status);
       }
       if (DueToConnection != false) {
@@ -309,7 +309,7 @@ namespace T4Proto.V1.Account {
       if (other.LastUpdateSupplied != 0L) {
         LastUpdateSupplied = other.LastUpdateSupplied;
       }
-      if (other.Status != global::T4Proto.V1.Common.AccountStatus.None) {
+      if (other.Status != global::T4Proto.V1.Common.AccountStatus.Unknown) {
         Status = other.Status;
       }
       if (other.DueToConnection != false) {

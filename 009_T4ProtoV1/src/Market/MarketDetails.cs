@@ -352,7 +352,7 @@ namespace T4Proto.V1.Market {
 
     /// <summary>Field number for the "strategy_type" field.</summary>
     public const int StrategyTypeFieldNumber = 19;
-    private global::T4Proto.V1.Common.StrategyType strategyType_ = global::T4Proto.V1.Common.StrategyType.NotAStrategy;
+    private global::T4Proto.V1.Common.StrategyType strategyType_ = global::T4Proto.V1.Common.StrategyType.None;
     [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
     [global::System.Runtime.CompilerServices.CompilerGeneratedAttribute]
     [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
@@ -630,7 +630,7 @@ namespace T4Proto.V1.Market {
       // The leg list is hashed even when empty, and its hash depends on the order of elements.
       hash ^= legs_.GetHashCode();
       if (Details.Length != 0) hash ^= Details.GetHashCode();
-      if (StrategyType != global::T4Proto.V1.Common.StrategyType.NotAStrategy) hash ^= StrategyType.GetHashCode();
+      if (StrategyType != global::T4Proto.V1.Common.StrategyType.None) hash ^= StrategyType.GetHashCode();
       if (PriceCode.Length != 0) hash ^= PriceCode.GetHashCode();
       if (RealDecimals != 0) hash ^= RealDecimals.GetHashCode();
       if (DisplayDecimals != 0) hash ^= DisplayDecimals.GetHashCode();
@@ -745,7 +745,7 @@ namespace T4Proto.V1.Market {
         output.WriteRawTag(146, 1);
         output.WriteString(Details);
       }
-      if (StrategyType != global::T4Proto.V1.Common.StrategyType.NotAStrategy) {
+      if (StrategyType != global::T4Proto.V1.Common.StrategyType.None) {
         output.WriteRawTag(152, 1);
         output.WriteEnum((int) StrategyType);
       }
@@ -875,7 +875,7 @@ namespace T4Proto.V1.Market {
       if (Details.Length != 0) {
         size += 2 + pb::CodedOutputStream.ComputeStringSize(Details);
       }
-      if (StrategyType != global::T4Proto.V1.Common.StrategyType.NotAStrategy) {
+      if (StrategyType != global::T4Proto.V1.Common.StrategyType.None) {
         size += 2 + pb::CodedOutputStream.ComputeEnumSize((int) StrategyType);
       }
       if (PriceCode.Length != 0) {
@@ -1009,7 +1009,7 @@ namespace T4Proto.V1.Market {
       if (other.Details.Length != 0) {
         Details = other.Details;
       }
-      if (other.StrategyType != global::T4Proto.V1.Common.StrategyType.NotAStrategy) {
+      if (other.StrategyType != global::T4Proto.V1.Common.StrategyType.None) {
         StrategyType = other.StrategyType;
       }
       if (other.PriceCode.Length != 0) {
