@@ -18,8 +18,11 @@ tools = os.path.join(os.path.expanduser("~"), ".nuget", "packages", "google.prot
 protoc = os.path.join(tools, system + "_" + arch, "protoc" + (".exe" if system == "windows" else ""))
 
 protos = sorted(os.path.relpath(p, here) for p in glob.glob(os.path.join(here, "t4", "**", "*.proto"), recursive=True))
-generated = sorted(glob.glob(os.path.join(src, "**", "*.g.cs"), recursive=True))
-for f in generated:
+def generated():
+    return sorted(f for f in glob.glob(os.path.join(src, "**", "*.g.cs"), recursive=True)
+                  if os.sep + "obj" + os.sep not in f and os.sep + "bin" + os.sep not in f)
+
+for f in generated():
     os.remove(f)
 subprocess.check_call([protoc, "-I" + tools, "-I" + here, "--csharp_out=" + src,
                        "--csharp_opt=base_namespace=T4Proto.V1,file_extension=.g.cs"] + protos, cwd=here)
@@ -32,7 +35,7 @@ for f in glob.glob(os.path.join(src, "**", "*.cs"), recursive=True):
     kept.update(re.findall(r"^\s*public (?:static |sealed )*(?:partial )?(?:class|enum) (\w+)", open(f, encoding="utf-8-sig").read(), re.M))
 
 decl = re.compile(r"^  public (?:static |sealed )*(?:partial )?(?:class|enum) (\w+)")
-for f in sorted(glob.glob(os.path.join(src, "**", "*.g.cs"), recursive=True)):
+for f in generated():
     lines = open(f, encoding="utf-8").read().split("\n")
     out, i = [], 0
     while i < len(lines):
