@@ -120,6 +120,7 @@ Public Class T4TraceListener
         Dim moPathAndFile As (path As String, file As String) = BuildPath(psInitData, moConfig)
         msPath = moPathAndFile.path
         msFile = moPathAndFile.file
+        mbTiming = moConfig.Timing
 
         If moConfig.Streaming = True Then
             moTraceConnection = New TraceConnection(moConfig.Path, moConfig.Instance, moConfig)
@@ -131,7 +132,7 @@ Public Class T4TraceListener
         moTimer = New Threading.Timer(AddressOf OnTimer, Nothing, 100, 100)
 
         ' Old log files matching the base name are purged at startup and again on each rollover.
-        FileUtil.DeleteOldFiles(msPath, msFile & "*.T4Trace*Log*", 0, 7, 2000000000D)
+        FileUtil.DeleteOldFiles(msPath, msFile & "*.T4Trace*Log*", 0, moConfig.KeepDays, 2000000000D)
 
     End Sub
 
@@ -539,7 +540,7 @@ Public Class T4TraceListener
             poFile.Dispose()
             poFile = Nothing
 
-            FileUtil.DeleteOldFiles(msPath, msFile & "*.T4Trace*Log*", 0, 7, 2000000000D)
+            FileUtil.DeleteOldFiles(msPath, msFile & "*.T4Trace*Log*", 0, moConfig.KeepDays, 2000000000D)
 
         End If
 
@@ -770,7 +771,7 @@ Public Class T4TraceListener
 
         If poFile Is Nothing Then
 
-            poFile = New TimingFile(msPath & msFile, moConfig.Instance)
+            poFile = New TimingFile(Path.Combine(msPath, msFile), moConfig.Instance)
 
         End If
 
@@ -968,7 +969,9 @@ Public Class T4TraceListener
 
         ' use the current thread to flush the final messages - either we wait for the thread or the thread synchronises with this after we exit
 
-        OnTimer(Nothing)
+        SyncLock moTimerSyncRoot
+            OnTimer(Nothing)
+        End SyncLock
 
     End Sub
     ''' <summary>
