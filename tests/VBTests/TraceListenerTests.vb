@@ -1,5 +1,7 @@
 Imports System.IO
 Imports System.IO.Compression
+Imports System.Net
+Imports System.Net.Sockets
 Imports System.Threading
 Imports DALLEDEX.TraceListener
 Imports DALLEDEX.TraceListener.Logging
@@ -192,6 +194,83 @@ Public Class TraceListenerTests
     End Sub
 
     <Fact>
+    Public Sub StreamingSendsErrorsAndCloudCategoriesToBroker()
+        Dim lsDir = NewDir()
+        Dim loBroker As New TcpListener(IPAddress.Loopback, 0)
+        loBroker.Start()
+        Dim liPort As Integer = CType(loBroker.LocalEndpoint, IPEndPoint).Port
+
+        ' the T4TraceListener section is read from the application's config file: give it its own
+        Dim lsConfig = Path.Combine(lsDir, "streaming.config")
+        File.WriteAllText(lsConfig,
+            <configuration>
+                <configSections>
+                    <section name="T4TraceListener" type="DALLEDEX.TraceListener.TraceConfigurationSectionHandler, DALLEDEXTraceListener"/>
+                </configSections>
+                <T4TraceListener Saving="False" Streaming="True" HostAddress=<%= "127.0.0.1:" & liPort %> Timer="1000"
+                    CloudLoggingCategories="orders" Path=<%= Path.Combine(lsDir, "stream") %>/>
+            </configuration>.ToString())
+        Dim loSetup As New AppDomainSetup With {
+            .ApplicationBase = Path.GetDirectoryName(New Uri(GetType(TraceListenerTests).Assembly.CodeBase).LocalPath),
+            .ConfigurationFile = lsConfig}
+        Dim loDomain = AppDomain.CreateDomain("streaming", Nothing, loSetup)
+        Try
+            Dim loHost = CType(loDomain.CreateInstanceAndUnwrap(GetType(StreamingListenerHost).Assembly.FullName, GetType(StreamingListenerHost).FullName), StreamingListenerHost)
+            loHost.Start()
+            loHost.Write("disk full", "ERROR")
+            loHost.Write("placed order", "Orders")
+            loHost.Write("noise", "Data")
+
+            Dim loAccept = loBroker.AcceptTcpClientAsync()
+            Assert.True(loAccept.Wait(10000))
+            Using loClient = loAccept.Result
+                loClient.ReceiveTimeout = 10000
+                Dim loReader As New BinaryReader(loClient.GetStream(), Text.Encoding.UTF8)
+                Dim loReceived As New List(Of (Category As String, Message As String, Cloud As Boolean, File As String))
+                Dim llSeq As Long = 0
+                While loReceived.Count < 2
+                    Assert.Equal("8=DALLEDEX|", Text.Encoding.ASCII.GetString(loReader.ReadBytes(11)))
+                    Assert.Equal(llSeq, loReader.ReadInt64())
+                    llSeq += 1
+                    Dim liType = loReader.ReadInt16()
+                    loReader.ReadInt16()
+                    Dim lbPayload = loReader.ReadBytes(loReader.ReadInt32())
+                    Dim lbXor As Byte = 0
+                    For i As Integer = 0 To lbPayload.Length - 2
+                        lbXor = lbXor Xor lbPayload(i)
+                    Next
+                    Assert.Equal(CInt(lbXor), loReader.ReadInt32())
+                    If liType <> 50 Then Continue While
+
+                    Dim loItems As New BinaryReader(New MemoryStream(lbPayload), Text.Encoding.UTF8)
+                    For liItem As Integer = 1 To loItems.ReadInt16()
+                        Assert.Equal(71S, loItems.ReadInt16())
+                        loItems.ReadInt16()
+                        loItems.ReadInt32()
+                        loItems.ReadString() : loItems.ReadString()
+                        Dim lsFile = loItems.ReadString()
+                        loItems.ReadInt64() : loItems.ReadString()
+                        Dim lsMessage = loItems.ReadString()
+                        Dim lsCategory = loItems.ReadString()
+                        Dim lbCloud = loItems.ReadBoolean()
+                        loItems.ReadString()
+                        loReceived.Add((lsCategory, lsMessage, lbCloud, lsFile))
+                    Next
+                End While
+
+                ' errors always, other categories only when named in CloudLoggingCategories
+                Assert.Equal({("ERROR", "disk full", False), ("Orders", "placed order", True)},
+                             loReceived.Select(Function(m) (m.Category, m.Message, m.Cloud)))
+                Assert.Equal(Path.Combine(lsDir, "stream") & "_" & loHost.ProcessId, loReceived(0).File)
+            End Using
+            loHost.Stop()
+        Finally
+            AppDomain.Unload(loDomain)
+            loBroker.Stop()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub LoggerProviderWritesThroughListener()
         Dim lsDir = NewDir()
         Dim loProvider As New T4LoggerProvider(Path.Combine(lsDir, "bridge") & ",5")
@@ -218,6 +297,34 @@ Public Class TraceListenerTests
         ' disposing the provider takes its listener out and closes (zips) its logs
         Assert.DoesNotContain(Trace.Listeners.OfType(Of T4TraceListener)(), Function(l) l.Config.Path.StartsWith(lsDir))
         Assert.Single(Directory.GetFiles(lsDir, "bridge_*.T4TraceLog.t4zip"))
+    End Sub
+
+End Class
+
+''' <summary>Runs a T4TraceListener in its own application domain, which has its own config file.</summary>
+Public Class StreamingListenerHost
+    Inherits MarshalByRefObject
+
+    Private moListener As T4TraceListener
+
+    Public Sub Start()
+        moListener = New T4TraceListener()
+        Trace.Listeners.Add(moListener)
+    End Sub
+
+    Public Sub Write(psMessage As String, psCategory As String)
+        Trace.WriteLine(psMessage, psCategory)
+    End Sub
+
+    Public ReadOnly Property ProcessId As Integer
+        Get
+            Return Process.GetCurrentProcess().Id
+        End Get
+    End Property
+
+    Public Sub [Stop]()
+        Trace.Listeners.Remove(moListener)
+        moListener.Close()
     End Sub
 
 End Class
