@@ -380,6 +380,30 @@ Namespace Util
 		<Description("Difference in value between BS Approx and Black-Scholes Merton value")> BSDiff = 56
 		<Description("Risk free rate converted to a continuous compounding rate")> ccRate = 57
 		<Description("Cost of carry rate converted to a continuous compounding rate")> ccCarry = 58
+
+		' The names 012 and 019 use for the outputs above.
+		<Description("Option Value")> Theo = 1
+		<Description("Option Value")> TheoreticalPrice = 1
+		<Description("Option Value")> Price = 1
+		<Description("Option Value")> Premium = 1
+		<Description("Option Value")> Value = 1
+		<Description("Option Value")> CashValue = 1
+		<Description("Option Value")> DUTE = 1
+		<Description("Option Value")> SOM = 1
+		<Description("Delta")>
+		<GreekSymbolAttribute(GreekUnicodeChar.Delta)> Delta = 2
+		<Description("Gamma")>
+		<GreekSymbolAttribute(GreekUnicodeChar.Gamma)> Gamma = 10
+		<Description("Vega")>
+		<GreekSymbolAttribute(GreekUnicodeChar.Vega)> Vega = 18
+		<Description("Vega")>
+		<GreekSymbolAttribute(GreekUnicodeChar.Vega)> EV = 18
+		<Description("Vega")>
+		<GreekSymbolAttribute(GreekUnicodeChar.Vega)> VegaDollars = 18
+		<Description("Theta")>
+		<GreekSymbolAttribute(GreekUnicodeChar.Theta)> Theta = 29
+		<Description("Theta")>
+		<GreekSymbolAttribute(GreekUnicodeChar.Theta)> ThetaDollars = 29
 	End Enum
 
 	''' <summary>
