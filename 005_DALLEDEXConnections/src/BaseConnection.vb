@@ -11,7 +11,7 @@ Imports DALLEDEX.Connections.ConnectionSvrConfiguration
 Imports DALLEDEX.Messages
 
 Public MustInherit Class BaseConnection
-    Inherits DALLEDEX.Connection
+    Inherits DALLEDEX.Connections.Connection
 
     Private moConfig As ConnectionServer
     Private Const mcsUninitialisedIP As String = "<uninitialised>"
@@ -269,7 +269,7 @@ Public MustInherit Class BaseConnection
                             LogSend(loMsg)
                         End If
 
-                    Case BatchSetting.AnyNoCompression
+                    Case BatchSetting.AnyNoCompression, BatchSetting.DelayedAndBatched
                         ' A single message is sent as it is rather than wrapped in an array.
                         ' Only the first non-null message is sent, because of the Exit For.
                         If poMsgs.Count > 1 Then
@@ -333,6 +333,17 @@ Public MustInherit Class BaseConnection
 
         Return lbRes
     End Function
+
+    Protected Sub SendComplete()
+        SendComplete(True)
+    End Sub
+
+    ''' <summary>
+    ''' Thread pool form of SendComplete().
+    ''' </summary>
+    Protected Sub SendComplete(ByVal state As Object)
+        SendComplete(True)
+    End Sub
 
     Protected Sub SendComplete(ByVal pbContinue As Boolean)
         If goSwitchTrace.TraceVerbose Then Trace.WriteLine("Connection::SendComplete Continue: " & pbContinue.ToString & ", " & GetDescription(), "T4Connection")

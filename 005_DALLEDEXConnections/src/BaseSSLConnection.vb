@@ -13,7 +13,7 @@ Imports System.Configuration
 Imports System.Net.NetworkInformation
 Imports System.Xml
 Imports System.Threading.ThreadPool
-Imports T4.T4NameResolver
+Imports DALLEDEX.T4NameResolver
 
 Public MustInherit Class BaseSSLConnection
     Inherits BaseConnection
@@ -622,7 +622,7 @@ Public MustInherit Class BaseSSLConnection
 
     Protected Function ProcessMessage(ByVal piMsgType As Int16, ByVal piMsgVer As Int16, ByVal pbData() As Byte) As Boolean
         Try
-            Dim loMsg As Message = Message.GetMessageFromMessageType(piMsgType, piMsgVer, pbData)
+            Dim loMsg As Message = DALLEDEX.Messages.Message.GetMessageFromMessageType(piMsgType, piMsgVer, pbData)
             If loMsg IsNot Nothing Then
                 ' Set before ReceiveMessage, so an exception inside ReceiveMessage still
                 ' returns True and parsing goes on.

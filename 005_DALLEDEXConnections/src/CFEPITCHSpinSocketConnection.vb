@@ -26,4 +26,18 @@ Public Class CFEPITCHSpinSocketConnection
 			StandardDisconnectOnError("CFEPITCHSpinSocketConnection.OnSendMessage()", "Error", ex)
 		End Try
 	End Function
+    ''' <summary>
+    ''' No framing: whatever bytes are buffered become one MsgRawData, as in SocketConnectionRaw.
+    ''' </summary>
+    Protected Overrides Function ProcessBufferImp() As Boolean
+        Try
+            Dim loMsg As New DALLEDEX.Messages.MsgRawData(Me.moReadStream.ToArray)
+            Me.moReadStream.Seek(0, System.IO.SeekOrigin.End)
+            ReceiveMessage(loMsg, loMsg.Bytes)
+            Return True
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
+
 End Class

@@ -113,6 +113,11 @@ Public MustInherit Class Connection : Implements IDisposable
         ''' compared numeric value.
         ''' </summary>
         AnyNoCompression = 3
+        ''' <summary>
+        ''' Messages wait in the send queue while a send is in flight and then go out together
+        ''' as one MessageArray, as AnyNoCompression does.
+        ''' </summary>
+        DelayedAndBatched = 2
     End Enum
 
     ''' <summary>
@@ -169,6 +174,19 @@ Public MustInherit Class Connection : Implements IDisposable
         ' The dictionary is wrapped as a single server, so this goes straight to the per-server
         ' overload with no random pick.
         Return CreateConnection(New ConnectionSvrConfiguration.ConnectionServer(poConfig, Application.Unknown))
+    End Function
+
+    ''' <summary>
+    ''' As CreateConnection(IDictionary), with the BypassSendQueue setting given: True sends on the
+    ''' caller's thread without the send queue and its limits.
+    ''' </summary>
+    Public Shared Function CreateConnection(ByVal poConfig As IDictionary, ByVal pbBypassSendQueue As Boolean) As Connection
+        Return CreateConnection(New ConnectionSvrConfiguration.ConnectionServer(poConfig, Application.Unknown), pbBypassSendQueue)
+    End Function
+
+    Public Shared Function CreateConnection(ByVal poConfig As ConnectionSvrConfiguration.ConnectionServer, ByVal pbBypassSendQueue As Boolean) As Connection
+        If poConfig IsNot Nothing Then poConfig.Add("BypassSendQueue", pbBypassSendQueue.ToString)
+        Return CreateConnection(poConfig)
     End Function
 
     Public Shared Function CreateConnection(ByVal poConfig As ConnectionSvrConfiguration) As Connection

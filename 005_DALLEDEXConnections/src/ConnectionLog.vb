@@ -355,6 +355,8 @@ Partial Public Class ConnectionLog
             Else
 				msPath = psLogPath
 			End If
+			' NewStream and RenameImp join msPath and the file name directly.
+			If Not msPath.EndsWith("/") Then msPath &= "/"
 
 			Try
 				If (Directory.Exists(msPath) = False) Then
@@ -463,9 +465,13 @@ Partial Public Class ConnectionLog
             If (loItem.Type = LogMessageType.Rename) Then
                 If mbFileLogging Then
                     RenameImp(loItem)
+                    WriteItem(loItem)
                 End If
             ElseIf ((loItem.Type = LogMessageType.PeerIdentity) OrElse (loItem.Type = LogMessageType.Identity)) Then
                 ApplyIdentity(loItem)
+                If mbFileLogging Then
+                    WriteItem(loItem)
+                End If
             Else
                 ' Rename and identity entries have no Message, so they must be routed before this
                 ' call.

@@ -53,4 +53,31 @@ Public Class EurexETISSLConnection
 	End Function
 
 
+	''' <summary>
+	''' Reads one ETI frame, the inverse of OnSendMessage: the UInt32 length counts the 8-byte
+	''' (version 1) or 16-byte header, and the template ID gives the message type.
+	''' </summary>
+	Protected Overrides Function ProcessBufferImp() As Boolean
+		Try
+			Dim liHeader As Integer = If(ETIVersion = 1, 8, 16)
+			If Me.moReadStream.Position + liHeader > Me.moReadStream.Length Then Return False
+			Dim loReader As New System.IO.BinaryReader(Me.moReadStream)
+			Dim llLength As Long = loReader.ReadUInt32()
+			Dim liTemplateId As Integer = loReader.ReadUInt16()
+			If ETIVersion <> 1 Then loReader.ReadUInt64()
+			loReader.ReadUInt16() 'Flags
+			If llLength < liHeader Then
+				RaiseDisconnected("ProcessBufferImp: ETI length [" & llLength & "] shorter than its header")
+				Return False
+			End If
+			If Me.moReadStream.Position + llLength - liHeader > Me.moReadStream.Length Then Return False
+			Dim lbBody() As Byte = loReader.ReadBytes(CInt(llLength - liHeader))
+			Dim lenType As MessageType? = ExchangeFraming.FindMessageType(Function(t) Convert.ToInt32(DALLEDEX.Messages.EurexETI.GetTemplateForMessageType(t)) = liTemplateId)
+			ProcessMessage(If(lenType.HasValue, CShort(lenType.Value), CShort(-1)), ETIVersion, lbBody)
+			Return True
+		Catch ex As Exception
+			Return False
+		End Try
+	End Function
+
 End Class

@@ -134,4 +134,20 @@ Public Class FIXSSLConnection2
 		Return (-1)
 	End Function
 
+	''' <summary>
+	''' Notes the begin string (tag 8) of the first frame, the FIX version the peer speaks, then
+	''' reads frames as FIXSSLConnection does.
+	''' </summary>
+	Protected Overrides Function ProcessBufferImp() As Boolean
+		If msConnectionFixBeginString Is Nothing AndAlso moReadStream.Length > moReadStream.Position Then
+			Dim lbData() As Byte = moReadStream.ToArray
+			Dim liStart As Integer = CInt(moReadStream.Position)
+			Dim liEnd As Integer
+			If ParseTagFromArray(lbData, liStart, liEnd) = 8 Then
+				msConnectionFixBeginString = ParseStringMessageValue(lbData, liStart, liEnd)
+			End If
+		End If
+		Return MyBase.ProcessBufferImp()
+	End Function
+
 End Class

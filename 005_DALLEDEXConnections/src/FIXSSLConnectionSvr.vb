@@ -52,9 +52,10 @@ Public Class FIXSSLConnectionSvr
 				Tracing.EmailTrace("FIXSSLConnectionSvr.OnListen(), No SSL certificate found")
 			End If
 
-			' Binds all IPv4 interfaces on the port.
-			Dim loEndPoint As New IPEndPoint(IPAddress.Any, liPort)
-			Me.moSocket = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
+			' Binds the given host's address, or all interfaces when the host is empty.
+			Dim loAddress As IPAddress = If(lsIPAddress = "", IPAddress.Any, DALLEDEX.T4NameResolver.NameResolver.GetHostIPAddress(lsIPAddress))
+			Dim loEndPoint As New IPEndPoint(loAddress, liPort)
+			Me.moSocket = New Socket(loAddress.AddressFamily, SocketType.Stream, ProtocolType.Tcp)
 			Me.moSocket.Bind(loEndPoint)
 			Me.moSocket.Listen(1000)
 			' Socket_Accept starts the next accept itself, so only one accept is pending at a

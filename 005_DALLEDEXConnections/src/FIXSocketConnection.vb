@@ -83,4 +83,31 @@ Public Class FIXSocketConnection
 
 	End Function
 
+	''' <summary>
+	''' Reads one FIX frame, the inverse of OnSendMessage: the 35 tag gives the message type,
+	''' and the payload after it becomes the message body.
+	''' </summary>
+	Protected Overrides Function ProcessBufferImp() As Boolean
+		Try
+			Dim lsFixType As String = Nothing
+			Dim lbBody() As Byte = Nothing
+			Dim lsError As String = Nothing
+			Select Case ExchangeFraming.ReadFIXFrame(Me.moReadStream, lsFixType, lbBody, lsError)
+				Case 0
+					Return False
+				Case -1
+					Trace.WriteLine("FIXSocketConnection::ProcessBufferImp " & GetDescription() & " " & lsError, "Error")
+					RaiseDisconnected("ProcessBufferImp: " & lsError)
+					Return False
+			End Select
+			If goSwitchTrace.TraceVerbose Then Trace.WriteLine("FIXSocketConnection::ProcessBufferImp " & GetDescription() & " 35=" & lsFixType, "T4Connection")
+			Dim lenType As MessageType? = ExchangeFraming.FindMessageType(Function(t) FIXUtil.MsgTypeToFIX(t) = lsFixType)
+			' An unknown FIX type goes on as type -1, which ProcessMessage reports as unrecognised.
+			ProcessMessage(If(lenType.HasValue, CShort(lenType.Value), CShort(-1)), CShort(Me.menFixMessageVersion), lbBody)
+			Return True
+		Catch ex As Exception
+			Return False
+		End Try
+	End Function
+
 End Class

@@ -60,4 +60,24 @@ Public Class ICEImpactSocketConnection
 
 	End Function
 
+	''' <summary>
+	''' Reads one iMpact frame, the inverse of OnSendMessage: a one-byte type code, the body
+	''' length as a big-endian Int16, then the body.
+	''' </summary>
+	Protected Overrides Function ProcessBufferImp() As Boolean
+		Try
+			If Me.moReadStream.Position + 3 > Me.moReadStream.Length Then Return False
+			Dim loReader As New System.IO.BinaryReader(Me.moReadStream, System.Text.Encoding.ASCII)
+			Dim lsCode As String = Convert.ToChar(loReader.ReadByte())
+			Dim liLength As Integer = IPAddress.NetworkToHostOrder(loReader.ReadInt16()) And &HFFFF
+			If Me.moReadStream.Position + liLength > Me.moReadStream.Length Then Return False
+			Dim lbBody() As Byte = loReader.ReadBytes(liLength)
+			Dim lenType As MessageType? = ExchangeFraming.FindMessageType(Function(t) Messages.ICEImpact.GetICEMessageTypeCodeFromMessageType(t, Me.menICEMessageVersion) = lsCode)
+			ProcessMessage(If(lenType.HasValue, CShort(lenType.Value), CShort(-1)), CShort(Me.menICEMessageVersion), lbBody)
+			Return True
+		Catch ex As Exception
+			Return False
+		End Try
+	End Function
+
 End Class

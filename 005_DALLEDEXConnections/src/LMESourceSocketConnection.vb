@@ -113,4 +113,40 @@ Public Class LMESourceSocketConnection
     End Function
 
 
+    ''' <summary>
+    ''' Reads one LME Source frame, the inverse of OnSendMessage: UInt16 size, type (0 heartbeat,
+    ''' 1 message), flags, UInt32 sequence, UInt64 time; a message adds UInt16 size and UInt16
+    ''' type before its body.
+    ''' </summary>
+    Protected Overrides Function ProcessBufferImp() As Boolean
+        Try
+            If Me.moReadStream.Position + 16 > Me.moReadStream.Length Then Return False
+            Dim llStart As Long = Me.moReadStream.Position
+            Dim loReader As New IO.BinaryReader(Me.moReadStream)
+            Dim liSize As Integer = loReader.ReadUInt16()
+            If liSize < 16 Then
+                RaiseDisconnected("ProcessBufferImp: LME Source size [" & liSize & "] shorter than its header")
+                Return False
+            End If
+            If llStart + liSize > Me.moReadStream.Length Then Return False
+            Dim liType As Byte = loReader.ReadByte()
+            loReader.ReadByte() 'Flags
+            miLastRecvSeqNum = loReader.ReadUInt32()
+            loReader.ReadUInt64() 'Engine time
+            If liType = 0 Then
+                ProcessMessage(CShort(MessageType.LMESourceHeartbeat), 0, New Byte() {})
+            Else
+                loReader.ReadUInt16() 'LME Message Size
+                Dim liLMEType As Integer = loReader.ReadUInt16()
+                Dim lbBody() As Byte = loReader.ReadBytes(CInt(llStart + liSize - Me.moReadStream.Position))
+                Dim lenType As MessageType? = ExchangeFraming.FindMessageType(Function(t) Convert.ToInt32(Messages.LMESource.GetLMESourceMessageTypeCodeFromMessageType(t)) = liLMEType)
+                ProcessMessage(If(lenType.HasValue, CShort(lenType.Value), CShort(-1)), 0, lbBody)
+            End If
+            Me.moReadStream.Position = llStart + liSize
+            Return True
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
+
 End Class

@@ -233,4 +233,58 @@ Public Class NtKNConnection2
     End Function
 #End Region
 
+    ''' <summary>
+    ''' Reads one frame, the inverse of OnSendMessage: six length digits, then
+    ''' {"msg_type":"X","sequence_number":N,"values":...}. The values text becomes the body of the
+    ''' message of type X; sequence numbers must follow on from the last one.
+    ''' </summary>
+    Protected Overrides Function ProcessBufferImp() As Boolean
+        Try
+            If Me.moReadStream.Position + 6 > Me.moReadStream.Length Then Return False
+            Dim loReader As New System.IO.BinaryReader(Me.moReadStream, System.Text.Encoding.UTF8)
+            Dim lsLength As String = System.Text.Encoding.ASCII.GetString(loReader.ReadBytes(6))
+            Dim liLength As Integer
+            If Not Integer.TryParse(lsLength, liLength) Then
+                Trace.WriteLine("NtKNConnection2::ProcessBufferImp " & Me.GetDescription & " Length expected, but [" & lsLength & "] received", "Error")
+                RaiseDisconnected("ProcessBufferImp: Length expected, but [" & lsLength & "] received")
+                Return False
+            End If
+            If Me.moReadStream.Position + liLength > Me.moReadStream.Length Then Return False
+            Dim lsData As String = System.Text.Encoding.UTF8.GetString(loReader.ReadBytes(liLength))
+            If goSwitchTrace.TraceInfo Then Trace.WriteLine("NtKNConnection2::ProcessBufferImp " & Me.GetDescription & " " & lsData, "T4Connection")
+
+            Dim loMsg As System.Xml.XmlNode = GetMsgXML(lsData).FirstChild
+            Dim lsType As String = ""
+            Dim llSequence As Long = 0
+            For Each loItem As System.Xml.XmlNode In loMsg.ChildNodes
+                Select Case XMLUtil.GetAttribute(loItem, "Key", "")
+                    Case "msg_type" : lsType = XMLUtil.GetAttribute(loItem, "Value", "")
+                    Case "sequence_number" : llSequence = CLng(XMLUtil.GetAttribute(loItem, "Value", "0"))
+                End Select
+            Next
+            Dim liValues As Integer = lsData.IndexOf("""values"":")
+            Dim lsValues As String = If(liValues < 0, "", lsData.Substring(liValues + 9, lsData.LastIndexOf("}"c) - liValues - 9))
+
+            If llSequence = Me.mlSeqRec + 1 Then
+                Me.mlSeqRec = llSequence
+                ProcessMessage(CShort(NtKNToMsgType(lsType)), 0, System.Text.Encoding.UTF8.GetBytes(lsValues))
+            ElseIf llSequence > Me.mlSeqRec Then
+                Trace.WriteLine("NtKNConnection2::ProcessBufferImp " & Me.GetDescription & " Sequence number [" & (mlSeqRec + 1) & "] expected, but [" & llSequence & "] received", "Error")
+                RaiseDisconnected("ProcessBufferImp: Sequence number [" & (mlSeqRec + 1) & "] expected, but [" & llSequence & "] received")
+                Return False
+            Else
+                Trace.WriteLine("NtKNConnection2::ProcessBufferImp " & Me.GetDescription & " Sequence number [" & (mlSeqRec + 1) & "] expected, but old [" & llSequence & "] received", "Warning")
+            End If
+            Return True
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
+
+    Protected Overrides Sub StartSocketImp()
+        ' Both directions count from 1 again on each new socket.
+        mlSeqSend = 0
+        mlSeqRec = 0
+    End Sub
+
 End Class

@@ -35,6 +35,29 @@ Public Class SSLConnection
         Next
         Return liHash
     End Function
+    ''' <summary>
+    ''' Writes one frame, the inverse of ProcessBufferImp: sequence, type, version, body length,
+    ''' body and checksum.
+    ''' </summary>
+    Protected Overrides Function OnSendMessage(ByVal poMessage As DALLEDEX.Messages.Message) As Boolean
+        If Not Me.ReadyForMessages Then Return False
+        Try
+            Dim lbMsgBody() As Byte = poMessage.Bytes
+            Dim loStream As New System.IO.MemoryStream(lbMsgBody.Length + 16)
+            Dim loWriter As New System.IO.BinaryWriter(loStream)
+            loWriter.Write(Me.miSeqSend)
+            loWriter.Write(CShort(poMessage.MessageType))
+            loWriter.Write(CShort(poMessage.MessageVersion))
+            loWriter.Write(lbMsgBody.Length)
+            loWriter.Write(lbMsgBody)
+            loWriter.Write(CalcChecksum(lbMsgBody))
+            Me.miSeqSend += 1
+            Return OnSendMessageImp(loStream.ToArray)
+        Catch ex As Exception
+            StandardDisconnectOnError("SSLConnection::OnSendMessage", "Error", ex)
+        End Try
+    End Function
+
     ''' <summary>Process the next buffer of data from the stream</summary>
     Protected Overrides Function ProcessBufferImp() As Boolean
         Try

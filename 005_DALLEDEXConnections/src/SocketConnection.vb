@@ -39,6 +39,30 @@ Public Class SocketConnection
         Next
         Return System.Convert.ToInt32(lbHash)
     End Function
+    ''' <summary>
+    ''' Writes one frame, the inverse of ProcessBufferImp: marker, sequence, type, version, body
+    ''' length, body and checksum.
+    ''' </summary>
+    Protected Overrides Function OnSendMessage(ByVal poMessage As DALLEDEX.Messages.Message) As Boolean
+        If Not Me.ReadyForMessages Then Return False
+        Try
+            Dim lbMsgBody() As Byte = poMessage.Bytes
+            Dim loStream As New System.IO.MemoryStream(lbMsgBody.Length + Me.mbBeginString.Length + 20)
+            Dim loWriter As New System.IO.BinaryWriter(loStream)
+            loWriter.Write(Me.mbBeginString)
+            loWriter.Write(Me.mlSeqSend)
+            loWriter.Write(CShort(poMessage.MessageType))
+            loWriter.Write(CShort(poMessage.MessageVersion))
+            loWriter.Write(lbMsgBody.Length)
+            loWriter.Write(lbMsgBody)
+            loWriter.Write(CalcChecksum(lbMsgBody))
+            Me.mlSeqSend += 1
+            Return OnSendMessageImp(loStream.ToArray)
+        Catch ex As Exception
+            StandardDisconnectOnError("SocketConnection::OnSendMessage", "Error", ex)
+        End Try
+    End Function
+
     ''' <summary>Process the next buffer of data from the stream</summary>
     Protected Overrides Function ProcessBufferImp() As Boolean
         Try
@@ -174,8 +198,8 @@ Public Class SocketConnectionRawSvr
 
     ''' <summary>Override to Handle Listen on Socket</summary>
     Protected Overrides Function OnListen() As Boolean
-        ' Expects "host:port". Only the port is used, and the socket binds to every IPv4
-        ' interface, so "host:9000" listens on port 9000. A value with no colon throws, and
+        ' Expects "host:port". The socket binds to that host's address only, and to every
+        ' interface when the host is empty (":9000"). A value with no colon throws, and
         ' OnListen returns False.
         Dim lsHostAddress As String = Config.Item("HostAddress")
         Try
@@ -183,9 +207,10 @@ Public Class SocketConnectionRawSvr
             Dim lasHostDesc() As String = Split(lsHostAddress, ":")
             Dim lsHost As String = lasHostDesc(0)
             Dim liPort As Integer = Convert.ToInt32(lasHostDesc(1))
-            Dim loEndpoint As New System.Net.IPEndPoint(System.Net.IPAddress.Any, liPort)
+            Dim loAddress As System.Net.IPAddress = If(lsHost = "", System.Net.IPAddress.Any, DALLEDEX.T4NameResolver.NameResolver.GetHostIPAddress(lsHost))
+            Dim loEndpoint As New System.Net.IPEndPoint(loAddress, liPort)
 
-            Me.moSocket = New System.Net.Sockets.Socket(System.Net.Sockets.AddressFamily.InterNetwork, System.Net.Sockets.SocketType.Stream, System.Net.Sockets.ProtocolType.Tcp)
+            Me.moSocket = New System.Net.Sockets.Socket(loAddress.AddressFamily, System.Net.Sockets.SocketType.Stream, System.Net.Sockets.ProtocolType.Tcp)
             Me.moSocket.Bind(loEndpoint)
             Me.moSocket.Listen(1000)
             ' Only one accept is pending at a time. Socket_Accept arms the next one.
@@ -283,9 +308,10 @@ Public Class SocketConnectionSvr
             Dim lasHostDesc() As String = Split(lsHostAddress, ":")
             Dim lsHost As String = lasHostDesc(0)
             Dim liPort As Integer = Convert.ToInt32(lasHostDesc(1))
-            Dim loEndpoint As New System.Net.IPEndPoint(System.Net.IPAddress.Any, liPort)
+            Dim loAddress As System.Net.IPAddress = If(lsHost = "", System.Net.IPAddress.Any, DALLEDEX.T4NameResolver.NameResolver.GetHostIPAddress(lsHost))
+            Dim loEndpoint As New System.Net.IPEndPoint(loAddress, liPort)
 
-            Me.moSocket = New System.Net.Sockets.Socket(System.Net.Sockets.AddressFamily.InterNetwork, System.Net.Sockets.SocketType.Stream, System.Net.Sockets.ProtocolType.Tcp)
+            Me.moSocket = New System.Net.Sockets.Socket(loAddress.AddressFamily, System.Net.Sockets.SocketType.Stream, System.Net.Sockets.ProtocolType.Tcp)
             Me.moSocket.Bind(loEndpoint)
             Me.moSocket.Listen(1000)
             Me.moSocket.BeginAccept(AddressOf Socket_Accept, Nothing)
