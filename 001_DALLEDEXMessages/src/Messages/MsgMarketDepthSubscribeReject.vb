@@ -1,0 +1,69 @@
+Imports System.IO
+Imports System.Text
+Imports System.Xml
+
+Public Class MsgMarketDepthSubscribeReject
+  Inherits MsgMarketBase
+
+  Private Const mciMessageVersion As Short = 1
+
+  Public Time As Date
+  Public Reason As String
+
+  Public Sub New()
+    MyBase.New(MessageType.MarketDepthSubscribeReject, MessageCategory.Depth, mciMessageVersion)
+  End Sub
+
+  Public Sub New(ByVal piMessageVersion As Short, ByVal pbData() As Byte)
+    MyBase.New(MessageType.MarketDepthSubscribeReject, MessageCategory.Depth, piMessageVersion, mciMessageVersion, pbData)
+  End Sub
+
+  Protected Overrides Sub InitMessageData()
+    MarketID = ""
+    MarketIdent = 0
+    Time = Date.MinValue
+    Reason = ""
+  End Sub
+
+  Protected Overridable Sub WriteFields(ByVal w As BinaryWriter)
+    WriteShortString(w, MarketID)
+    Write7BitInt(w, MarketIdent)
+    Write7BitDatetime(w, Time)
+    WriteShortString(w, Reason)
+  End Sub
+
+  Protected Overridable Sub ReadFields(ByVal r As BinaryReader)
+    MarketID = ReadShortString(r)
+    MarketIdent = Read7BitInt(r)
+    Time = Read7BitDatetime(r)
+    Reason = ReadShortString(r)
+  End Sub
+
+  Protected Overridable Sub SaveXMLFields(ByVal node As XmlNode)
+    SaveAttribute(node, "MarketID", MarketID)
+    SaveAttribute(node, "MarketIdent", MarketIdent)
+    SaveAttribute(node, "Time", Time)
+    SaveAttribute(node, "Reason", Reason)
+  End Sub
+
+  Protected Overrides Function BuildMessageBytes() As Byte()
+    Dim loStream As New MemoryStream
+    Dim w As New BinaryWriter(loStream, Encoding.UTF8)
+    WriteFields(w)
+    Return loStream.ToArray
+  End Function
+
+  Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+    Dim r As New BinaryReader(New MemoryStream(pbData), Encoding.UTF8)
+    ReadFields(r)
+  End Sub
+
+  Protected Overrides Function BuildMessageXML() As String
+    Dim xml As New XmlDocument
+    Dim node As XmlNode = xml.CreateNode(XmlNodeType.Element, Me.MessageType.ToString, "")
+    xml.AppendChild(node)
+    SaveXMLFields(node)
+    Return node.OuterXml
+  End Function
+
+End Class
