@@ -49,10 +49,13 @@ Namespace Functions
 
         ' ----------------------------  Barone-Adesi and Whaley  ----------------------------
 
+        ' Both approximations floor volatility at 0.0001, as the trees do: below it their exponents
+        ' overflow.
+
         Friend Function BAWAmericanApprox(ByVal callput As CallPutType, ByVal S As Double, ByVal X As Double,
                                           ByVal T As Double, ByVal r As Double, ByVal b As Double, ByVal v As Double) As Double
             T = Math.Max(T, 0.000000001)
-            v = Math.Max(v, 0.0000001)
+            v = Math.Max(v, 0.0001)
 
             If callput = CallPutType.Call Then
                 ' Without a reason to exercise early (b >= r) the American call is the European.
@@ -144,7 +147,7 @@ Namespace Functions
         Friend Function BSAmericanApprox(ByVal callput As CallPutType, ByVal S As Double, ByVal X As Double,
                                          ByVal T As Double, ByVal r As Double, ByVal b As Double, ByVal v As Double) As Double
             T = Math.Max(T, 0.000000001)
-            v = Math.Max(v, 0.0000001)
+            v = Math.Max(v, 0.0001)
 
             If callput = CallPutType.Call Then
                 Return BSAmericanCall(S, X, T, r, b, v)
