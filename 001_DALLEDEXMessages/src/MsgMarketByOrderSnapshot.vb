@@ -93,7 +93,7 @@ Public Class MsgMarketByOrderSnapshot
     For liOrderIndex As Integer = 0 To Message.Read7BitInt(loMessageReader) - 1
       Dim loOrder As New Order
       loOrder.OrderID = Message.Read7BitULong(loMessageReader)
-      loOrder.BidOffer = CType(Message.Read7BitInt(loMessageReader), DALLEDEX.Messages.BidOffer)
+      loOrder.BidOffer = CType(Message.Read7BitInt(loMessageReader), BidOffer)
       loOrder.Price = Message.Read7BitPrice(loMessageReader)
       loOrder.Volume = Message.Read7BitInt(loMessageReader)
       loOrder.Priority = Message.Read7BitULong(loMessageReader)

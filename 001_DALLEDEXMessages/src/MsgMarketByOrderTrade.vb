@@ -86,7 +86,7 @@ Public Class MsgMarketByOrderTrade
     Time = Message.Read7BitDatetime(loMessageReader)
     TradePrice = Message.Read7BitPrice(loMessageReader)
     TradeVolume = Message.Read7BitInt(loMessageReader)
-    AtBidOrOffer = CType(Message.Read7BitInt(loMessageReader), DALLEDEX.Messages.BidOffer)
+    AtBidOrOffer = CType(Message.Read7BitInt(loMessageReader), BidOffer)
     Sequence = Message.Read7BitULong(loMessageReader)
 
     Orders = New List(Of OrderDetail)
@@ -96,7 +96,7 @@ Public Class MsgMarketByOrderTrade
       Dim loOrder As New OrderDetail
       loOrder.OrderID = Message.Read7BitULong(loMessageReader)
       loOrder.Volume = Message.Read7BitInt(loMessageReader)
-      loOrder.BidOffer = CType(Message.Read7BitInt(loMessageReader), DALLEDEX.Messages.BidOffer)
+      loOrder.BidOffer = CType(Message.Read7BitInt(loMessageReader), BidOffer)
       Orders.Add(loOrder)
     Next
   End Sub

@@ -101,7 +101,7 @@ Public Class MsgMarketByOrderUpdate
         Case UpdateType.Clear
         Case Else
           loUpdate.OrderID = Message.Read7BitULong(loMessageReader)
-          loUpdate.BidOffer = CType(Message.Read7BitInt(loMessageReader), DALLEDEX.Messages.BidOffer)
+          loUpdate.BidOffer = CType(Message.Read7BitInt(loMessageReader), BidOffer)
           loUpdate.Price = Message.Read7BitPrice(loMessageReader)
           loUpdate.Volume = Message.Read7BitInt(loMessageReader)
           loUpdate.Priority = Message.Read7BitULong(loMessageReader)

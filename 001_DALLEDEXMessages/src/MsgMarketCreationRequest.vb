@@ -106,8 +106,8 @@ Public Class MsgMarketCreationRequest
       MarketID = .ReadString
       ExpiryDate = .ReadInt32
       LastTradingDate = New Date(.ReadInt64)
-      ContractType = CType(.ReadInt32, DALLEDEX.Messages.ContractType)
-      StrategyType = CType(.ReadInt32, DALLEDEX.Messages.StrategyType)
+      ContractType = CType(.ReadInt32, ContractType)
+      StrategyType = CType(.ReadInt32, StrategyType)
       CreationTime = New Date(.ReadInt64)
       moLegs = New LegList
       ' A VB For evaluates its upper bound once, so the leg count is read before the first leg.

@@ -76,7 +76,7 @@ Public Class MsgMiaxMachBase
         Dim oXMLNode As XmlNode = oXMLDoc.CreateNode(XmlNodeType.Element, MessageType.ToString, "")
         oXMLDoc.AppendChild(oXMLNode)
         Call WriteXML(oXMLNode)
-        Return FormatXML(oXMLDoc)
+        Return FormatXML(oXMLDoc.OuterXml)
     End Function
 
     Protected Overridable Sub WriteXML(ByRef Root As XmlNode)

@@ -75,7 +75,7 @@ Public MustInherit Class MsgMiaxSesMBase
 
         WriteXML(Root)
 
-        Return XMLUtil.FormatXML(xml)
+        Return XMLUtil.FormatXML(xml.OuterXml)
     End Function
 
     Protected Overridable Sub WriteXML(ByRef Root As XmlNode)
