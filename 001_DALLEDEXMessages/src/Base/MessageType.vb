@@ -334,4 +334,11 @@ Public Enum MessageType As Short
   TwoFactorAuthentication = 4063
   MarketDepthSubscribe = 4064
   MarketFilterRequest = 4065
+  OrderAddPitTrade = 4066
+  OrderHistoryItem2 = 4067
+  OrderHistoryRequest = 4068
+  OrderRevision2 = 4069
+  OrderStatusRequest = 4070
+  OrderSubmission2 = 4071
+  OrderTag = 4072
 End Enum

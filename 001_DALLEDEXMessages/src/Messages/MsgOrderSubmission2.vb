@@ -1,0 +1,363 @@
+Imports System.IO
+Imports System.Text
+Imports System.Xml
+
+''' <summary>
+''' Submits new orders in one account and market.
+''' </summary>
+Public Class MsgOrderSubmission2
+  Inherits Message
+
+  Private Const mciMessageVersion As Short = 1
+
+  Public AccountID As String
+  Public ExchangeID As String
+  Public MarketID As String
+  Public Time As Date
+  Public UserID As String
+  Public UserName As String
+  Public UserAddress As String
+  Public SessionID As String
+  Public AppID As String
+  Public AppName As String
+  Public AppType As ApplicationType
+  Public ExchangeLoginID As String
+  Public ExecutingLoginID As String
+  Public ExchangeLocation As String
+  Public RoutingUserID As String
+  Public RoutingUserName As String
+  Public PrimaryUser As PrimaryUserType
+  Public ATSRegulatoryID As String
+  Public HasDecimalPrices As Boolean
+  Public AccountNumber As String
+  Public AccountCode As AccountCode
+  Public BillingFee As BillingFee
+  Public CTI As CTI
+  Public Origin As Origin
+  Public CustOrderHandlingInst As CustOrderHandlingInstType
+  Public AvgPriceIndicator As AvgPriceIndicatorType
+  Public AvgPriceGroupID As String
+  Public ClearingTradePriceType As ClearingTradePriceType
+  Public CustomerReference As String
+  Public MemberAllocation As String
+  Public TraderAllocation As String
+  Public OmnibusAccount As String
+  Public InstructionExtra As Dictionary(Of String, String)
+  Public OrderLink As OrderLink
+  Public OrdersLinked As String
+  Public OrderSource As OrderSource
+  Public OrderSourceMethod As OrderSourceMethod
+  Public Orders As List(Of MsgOrderSubmission2.Order)
+
+  Public Sub New()
+    MyBase.New(MessageType.OrderSubmission2, MessageCategory.Order, mciMessageVersion)
+  End Sub
+
+  Public Sub New(ByVal piMessageVersion As Short, ByVal pbData() As Byte)
+    MyBase.New(MessageType.OrderSubmission2, MessageCategory.Order, piMessageVersion, mciMessageVersion, pbData)
+  End Sub
+
+  Public Class Order
+    Public UniqueID As String = ""
+    Public BuySell As BuySell = CType(0, BuySell)
+    Public PriceType As PriceType = CType(0, PriceType)
+    Public TimeType As TimeType = CType(0, TimeType)
+    Public OpenClose As OpenClose = CType(0, OpenClose)
+    Public Volume As Integer = 0
+    Public MaxVolume As Integer = 0
+    Public MaxShow As Integer = 0
+    Public LimitPrice As Price? = Nothing
+    Public StopPrice As Price? = Nothing
+    Public TrailPrice As Price? = Nothing
+    Public TrailRevisionChange As Integer = 0
+    Public TrailRevisionInterval As Integer = 0
+    Public ActivationType As ActivationType = CType(0, ActivationType)
+    Public ActivationDetails As String = ""
+    Public ExchangeOrderID As String = ""
+    Public Tag As String = ""
+    Public TagRelationID As String = ""
+
+    Public Overridable Sub Write(ByVal w As BinaryWriter)
+      WriteShortString(w, UniqueID)
+      Write7BitInt(w, CInt(BuySell))
+      Write7BitInt(w, CInt(PriceType))
+      Write7BitInt(w, CInt(TimeType))
+      Write7BitInt(w, CInt(OpenClose))
+      Write7BitInt(w, Volume)
+      Write7BitInt(w, MaxVolume)
+      Write7BitInt(w, MaxShow)
+      WritePrice(w, LimitPrice)
+      WritePrice(w, StopPrice)
+      WritePrice(w, TrailPrice)
+      Write7BitInt(w, TrailRevisionChange)
+      Write7BitInt(w, TrailRevisionInterval)
+      Write7BitInt(w, CInt(ActivationType))
+      WriteShortString(w, ActivationDetails)
+      WriteShortString(w, ExchangeOrderID)
+      WriteShortString(w, Tag)
+      WriteShortString(w, TagRelationID)
+    End Sub
+
+    Public Overridable Sub Read(ByVal r As BinaryReader, ByVal piVersion As Short)
+      UniqueID = ReadShortString(r)
+      BuySell = CType(Read7BitInt(r), BuySell)
+      PriceType = CType(Read7BitInt(r), PriceType)
+      TimeType = CType(Read7BitInt(r), TimeType)
+      OpenClose = CType(Read7BitInt(r), OpenClose)
+      Volume = Read7BitInt(r)
+      MaxVolume = Read7BitInt(r)
+      MaxShow = Read7BitInt(r)
+      LimitPrice = ReadPrice(r)
+      StopPrice = ReadPrice(r)
+      TrailPrice = ReadPrice(r)
+      TrailRevisionChange = Read7BitInt(r)
+      TrailRevisionInterval = Read7BitInt(r)
+      ActivationType = CType(Read7BitInt(r), ActivationType)
+      ActivationDetails = ReadShortString(r)
+      ExchangeOrderID = ReadShortString(r)
+      Tag = ReadShortString(r)
+      TagRelationID = ReadShortString(r)
+    End Sub
+
+    Public Overridable Sub SaveXML(ByVal poParent As XmlNode, ByVal psName As String)
+      Dim node As XmlNode = poParent.OwnerDocument.CreateElement(psName)
+      poParent.AppendChild(node)
+      SaveAttribute(node, "UniqueID", UniqueID)
+      SaveAttribute(node, "BuySell", BuySell.ToString)
+      SaveAttribute(node, "PriceType", PriceType.ToString)
+      SaveAttribute(node, "TimeType", TimeType.ToString)
+      SaveAttribute(node, "OpenClose", OpenClose.ToString)
+      SaveAttribute(node, "Volume", Volume)
+      SaveAttribute(node, "MaxVolume", MaxVolume)
+      SaveAttribute(node, "MaxShow", MaxShow)
+      If LimitPrice IsNot Nothing Then SaveAttribute(node, "LimitPrice", LimitPrice.ToString)
+      If StopPrice IsNot Nothing Then SaveAttribute(node, "StopPrice", StopPrice.ToString)
+      If TrailPrice IsNot Nothing Then SaveAttribute(node, "TrailPrice", TrailPrice.ToString)
+      SaveAttribute(node, "TrailRevisionChange", TrailRevisionChange)
+      SaveAttribute(node, "TrailRevisionInterval", TrailRevisionInterval)
+      SaveAttribute(node, "ActivationType", ActivationType.ToString)
+      SaveAttribute(node, "ActivationDetails", ActivationDetails)
+      SaveAttribute(node, "ExchangeOrderID", ExchangeOrderID)
+      SaveAttribute(node, "Tag", Tag)
+      SaveAttribute(node, "TagRelationID", TagRelationID)
+    End Sub
+  End Class
+
+    Public Function Add() As Order
+      Dim loOrder As New Order
+      Orders.Add(loOrder)
+      Unprepared()
+      Return loOrder
+    End Function
+  
+    Default Public ReadOnly Property Item(ByVal index As Integer) As Order
+      Get
+        Return Orders(index)
+      End Get
+    End Property
+  
+    Public ReadOnly Property Count As Integer
+      Get
+        Return Orders.Count
+      End Get
+    End Property
+  
+    Public Function GetEnumerator() As IEnumerator
+      Return Orders.GetEnumerator
+    End Function
+  
+  Protected Overrides Sub InitMessageData()
+    AccountID = ""
+    ExchangeID = ""
+    MarketID = ""
+    Time = Date.MinValue
+    UserID = ""
+    UserName = ""
+    UserAddress = ""
+    SessionID = ""
+    AppID = ""
+    AppName = ""
+    AppType = CType(0, ApplicationType)
+    ExchangeLoginID = ""
+    ExecutingLoginID = ""
+    ExchangeLocation = ""
+    RoutingUserID = ""
+    RoutingUserName = ""
+    PrimaryUser = CType(0, PrimaryUserType)
+    ATSRegulatoryID = ""
+    HasDecimalPrices = False
+    AccountNumber = ""
+    AccountCode = CType(0, AccountCode)
+    BillingFee = CType(0, BillingFee)
+    CTI = CType(0, CTI)
+    Origin = CType(0, Origin)
+    CustOrderHandlingInst = CType(0, CustOrderHandlingInstType)
+    AvgPriceIndicator = CType(0, AvgPriceIndicatorType)
+    AvgPriceGroupID = ""
+    ClearingTradePriceType = CType(0, ClearingTradePriceType)
+    CustomerReference = ""
+    MemberAllocation = ""
+    TraderAllocation = ""
+    OmnibusAccount = ""
+    InstructionExtra = New Dictionary(Of String, String)
+    OrderLink = CType(0, OrderLink)
+    OrdersLinked = ""
+    OrderSource = CType(0, OrderSource)
+    OrderSourceMethod = CType(0, OrderSourceMethod)
+    Orders = New List(Of MsgOrderSubmission2.Order)
+  End Sub
+
+  Protected Overridable Sub WriteFields(ByVal w As BinaryWriter)
+    WriteShortString(w, AccountID)
+    WriteShortString(w, ExchangeID)
+    WriteShortString(w, MarketID)
+    Write7BitDatetime(w, Time)
+    WriteShortString(w, UserID)
+    WriteShortString(w, UserName)
+    WriteShortString(w, UserAddress)
+    WriteShortString(w, SessionID)
+    WriteShortString(w, AppID)
+    WriteShortString(w, AppName)
+    Write7BitInt(w, CInt(AppType))
+    WriteShortString(w, ExchangeLoginID)
+    WriteShortString(w, ExecutingLoginID)
+    WriteShortString(w, ExchangeLocation)
+    WriteShortString(w, RoutingUserID)
+    WriteShortString(w, RoutingUserName)
+    Write7BitInt(w, CInt(PrimaryUser))
+    WriteShortString(w, ATSRegulatoryID)
+    WriteBoolean(w, HasDecimalPrices)
+    WriteShortString(w, AccountNumber)
+    Write7BitInt(w, CInt(AccountCode))
+    Write7BitInt(w, CInt(BillingFee))
+    Write7BitInt(w, CInt(CTI))
+    Write7BitInt(w, CInt(Origin))
+    Write7BitInt(w, CInt(CustOrderHandlingInst))
+    Write7BitInt(w, CInt(AvgPriceIndicator))
+    WriteShortString(w, AvgPriceGroupID)
+    Write7BitInt(w, CInt(ClearingTradePriceType))
+    WriteShortString(w, CustomerReference)
+    WriteShortString(w, MemberAllocation)
+    WriteShortString(w, TraderAllocation)
+    WriteShortString(w, OmnibusAccount)
+    WriteStringDictionary(w, InstructionExtra)
+    Write7BitInt(w, CInt(OrderLink))
+    WriteShortString(w, OrdersLinked)
+    Write7BitInt(w, CInt(OrderSource))
+    Write7BitInt(w, CInt(OrderSourceMethod))
+    Write7BitInt(w, Orders.Count)
+    For Each loItem As MsgOrderSubmission2.Order In Orders
+      loItem.Write(w)
+    Next
+  End Sub
+
+  Protected Overridable Sub ReadFields(ByVal r As BinaryReader)
+    AccountID = ReadShortString(r)
+    ExchangeID = ReadShortString(r)
+    MarketID = ReadShortString(r)
+    Time = Read7BitDatetime(r)
+    UserID = ReadShortString(r)
+    UserName = ReadShortString(r)
+    UserAddress = ReadShortString(r)
+    SessionID = ReadShortString(r)
+    AppID = ReadShortString(r)
+    AppName = ReadShortString(r)
+    AppType = CType(Read7BitInt(r), ApplicationType)
+    ExchangeLoginID = ReadShortString(r)
+    ExecutingLoginID = ReadShortString(r)
+    ExchangeLocation = ReadShortString(r)
+    RoutingUserID = ReadShortString(r)
+    RoutingUserName = ReadShortString(r)
+    PrimaryUser = CType(Read7BitInt(r), PrimaryUserType)
+    ATSRegulatoryID = ReadShortString(r)
+    HasDecimalPrices = ReadBoolean(r)
+    AccountNumber = ReadShortString(r)
+    AccountCode = CType(Read7BitInt(r), AccountCode)
+    BillingFee = CType(Read7BitInt(r), BillingFee)
+    CTI = CType(Read7BitInt(r), CTI)
+    Origin = CType(Read7BitInt(r), Origin)
+    CustOrderHandlingInst = CType(Read7BitInt(r), CustOrderHandlingInstType)
+    AvgPriceIndicator = CType(Read7BitInt(r), AvgPriceIndicatorType)
+    AvgPriceGroupID = ReadShortString(r)
+    ClearingTradePriceType = CType(Read7BitInt(r), ClearingTradePriceType)
+    CustomerReference = ReadShortString(r)
+    MemberAllocation = ReadShortString(r)
+    TraderAllocation = ReadShortString(r)
+    OmnibusAccount = ReadShortString(r)
+    InstructionExtra = ReadStringDictionary(r)
+    OrderLink = CType(Read7BitInt(r), OrderLink)
+    OrdersLinked = ReadShortString(r)
+    OrderSource = CType(Read7BitInt(r), OrderSource)
+    OrderSourceMethod = CType(Read7BitInt(r), OrderSourceMethod)
+    Orders = New List(Of MsgOrderSubmission2.Order)
+    For i As Integer = 1 To Read7BitInt(r)
+      Dim loItem As New MsgOrderSubmission2.Order
+      loItem.Read(r, MessageVersion)
+      Orders.Add(loItem)
+    Next
+  End Sub
+
+  Protected Overridable Sub SaveXMLFields(ByVal node As XmlNode)
+    SaveAttribute(node, "AccountID", AccountID)
+    SaveAttribute(node, "ExchangeID", ExchangeID)
+    SaveAttribute(node, "MarketID", MarketID)
+    SaveAttribute(node, "Time", Time)
+    SaveAttribute(node, "UserID", UserID)
+    SaveAttribute(node, "UserName", UserName)
+    SaveAttribute(node, "UserAddress", UserAddress)
+    SaveAttribute(node, "SessionID", SessionID)
+    SaveAttribute(node, "AppID", AppID)
+    SaveAttribute(node, "AppName", AppName)
+    SaveAttribute(node, "AppType", AppType.ToString)
+    SaveAttribute(node, "ExchangeLoginID", ExchangeLoginID)
+    SaveAttribute(node, "ExecutingLoginID", ExecutingLoginID)
+    SaveAttribute(node, "ExchangeLocation", ExchangeLocation)
+    SaveAttribute(node, "RoutingUserID", RoutingUserID)
+    SaveAttribute(node, "RoutingUserName", RoutingUserName)
+    SaveAttribute(node, "PrimaryUser", PrimaryUser.ToString)
+    SaveAttribute(node, "ATSRegulatoryID", ATSRegulatoryID)
+    SaveAttribute(node, "HasDecimalPrices", HasDecimalPrices)
+    SaveAttribute(node, "AccountNumber", AccountNumber)
+    SaveAttribute(node, "AccountCode", AccountCode.ToString)
+    SaveAttribute(node, "BillingFee", BillingFee.ToString)
+    SaveAttribute(node, "CTI", CTI.ToString)
+    SaveAttribute(node, "Origin", Origin.ToString)
+    SaveAttribute(node, "CustOrderHandlingInst", CustOrderHandlingInst.ToString)
+    SaveAttribute(node, "AvgPriceIndicator", AvgPriceIndicator.ToString)
+    SaveAttribute(node, "AvgPriceGroupID", AvgPriceGroupID)
+    SaveAttribute(node, "ClearingTradePriceType", ClearingTradePriceType.ToString)
+    SaveAttribute(node, "CustomerReference", CustomerReference)
+    SaveAttribute(node, "MemberAllocation", MemberAllocation)
+    SaveAttribute(node, "TraderAllocation", TraderAllocation)
+    SaveAttribute(node, "OmnibusAccount", OmnibusAccount)
+    For Each kvp As KeyValuePair(Of String, String) In InstructionExtra : SaveAttribute(node, "InstructionExtra." & kvp.Key, kvp.Value) : Next
+    SaveAttribute(node, "OrderLink", OrderLink.ToString)
+    SaveAttribute(node, "OrdersLinked", OrdersLinked)
+    SaveAttribute(node, "OrderSource", OrderSource.ToString)
+    SaveAttribute(node, "OrderSourceMethod", OrderSourceMethod.ToString)
+    For Each loItem As MsgOrderSubmission2.Order In Orders
+      loItem.SaveXML(node, "Order")
+    Next
+  End Sub
+
+  Protected Overrides Function BuildMessageBytes() As Byte()
+    Dim loStream As New MemoryStream
+    Dim w As New BinaryWriter(loStream, Encoding.UTF8)
+    WriteFields(w)
+    Return loStream.ToArray
+  End Function
+
+  Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+    Dim r As New BinaryReader(New MemoryStream(pbData), Encoding.UTF8)
+    ReadFields(r)
+  End Sub
+
+  Protected Overrides Function BuildMessageXML() As String
+    Dim xml As New XmlDocument
+    Dim node As XmlNode = xml.CreateNode(XmlNodeType.Element, Me.MessageType.ToString, "")
+    xml.AppendChild(node)
+    SaveXMLFields(node)
+    Return node.OuterXml
+  End Function
+
+End Class

@@ -1,0 +1,79 @@
+Imports System.IO
+Imports System.Text
+Imports System.Xml
+
+''' <summary>
+''' Changes the tag of an order.
+''' </summary>
+Public Class MsgOrderTag
+  Inherits Message
+
+  Private Const mciMessageVersion As Short = 1
+
+  Public AccountID As String
+  Public ExchangeID As String
+  Public MarketID As String
+  Public UniqueID As String
+  Public Tag As String
+
+  Public Sub New()
+    MyBase.New(MessageType.OrderTag, MessageCategory.Order, mciMessageVersion)
+  End Sub
+
+  Public Sub New(ByVal piMessageVersion As Short, ByVal pbData() As Byte)
+    MyBase.New(MessageType.OrderTag, MessageCategory.Order, piMessageVersion, mciMessageVersion, pbData)
+  End Sub
+
+  Protected Overrides Sub InitMessageData()
+    AccountID = ""
+    ExchangeID = ""
+    MarketID = ""
+    UniqueID = ""
+    Tag = ""
+  End Sub
+
+  Protected Overridable Sub WriteFields(ByVal w As BinaryWriter)
+    WriteShortString(w, AccountID)
+    WriteShortString(w, ExchangeID)
+    WriteShortString(w, MarketID)
+    WriteShortString(w, UniqueID)
+    WriteShortString(w, Tag)
+  End Sub
+
+  Protected Overridable Sub ReadFields(ByVal r As BinaryReader)
+    AccountID = ReadShortString(r)
+    ExchangeID = ReadShortString(r)
+    MarketID = ReadShortString(r)
+    UniqueID = ReadShortString(r)
+    Tag = ReadShortString(r)
+  End Sub
+
+  Protected Overridable Sub SaveXMLFields(ByVal node As XmlNode)
+    SaveAttribute(node, "AccountID", AccountID)
+    SaveAttribute(node, "ExchangeID", ExchangeID)
+    SaveAttribute(node, "MarketID", MarketID)
+    SaveAttribute(node, "UniqueID", UniqueID)
+    SaveAttribute(node, "Tag", Tag)
+  End Sub
+
+  Protected Overrides Function BuildMessageBytes() As Byte()
+    Dim loStream As New MemoryStream
+    Dim w As New BinaryWriter(loStream, Encoding.UTF8)
+    WriteFields(w)
+    Return loStream.ToArray
+  End Function
+
+  Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+    Dim r As New BinaryReader(New MemoryStream(pbData), Encoding.UTF8)
+    ReadFields(r)
+  End Sub
+
+  Protected Overrides Function BuildMessageXML() As String
+    Dim xml As New XmlDocument
+    Dim node As XmlNode = xml.CreateNode(XmlNodeType.Element, Me.MessageType.ToString, "")
+    xml.AppendChild(node)
+    SaveXMLFields(node)
+    Return node.OuterXml
+  End Function
+
+End Class
