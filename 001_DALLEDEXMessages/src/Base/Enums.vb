@@ -197,3 +197,26 @@ Public Enum CreateMarketResult
   Success = 0
   Failed = 1
 End Enum
+
+''' <summary>
+''' Which parts of a market a contract snapshot or quote carries (sent as Int32).
+''' </summary>
+<Flags()>
+Public Enum SnapshotInclude
+  None = 0
+  Trades = 1
+  Bids = 2
+  Asks = 4
+  BidOffer = Bids Or Asks
+  Implieds = 8
+  Implied = Implieds
+  Settlement = 16
+  OpenInterest = 32
+  HighLow = 64
+  Volume = 128
+  Cleared = 256
+  Depth = 512
+  DepthMode = 1024
+  Mode = DepthMode
+  LastTrade = 2048
+End Enum

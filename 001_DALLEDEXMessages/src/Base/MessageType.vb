@@ -341,4 +341,8 @@ Public Enum MessageType As Short
   OrderStatusRequest = 4070
   OrderSubmission2 = 4071
   OrderTag = 4072
+  ContractQuoteSubscribe = 4073
+  ContractSkewSubscribe = 4074
+  ContractSnapshotRequest = 4075
+  ContractTradeSubscribe = 4076
 End Enum

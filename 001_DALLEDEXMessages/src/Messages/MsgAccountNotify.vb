@@ -1,0 +1,69 @@
+Imports System.IO
+Imports System.Text
+Imports System.Xml
+
+''' <summary>
+''' A text notice about an account.
+''' </summary>
+Public Class MsgAccountNotify
+  Inherits Message
+
+  Private Const mciMessageVersion As Short = 1
+
+  Public AccountID As String
+  Public Text As String
+  Public Important As Boolean
+
+  Public Sub New()
+    MyBase.New(MessageType.AccountNotify, MessageCategory.Account, mciMessageVersion)
+  End Sub
+
+  Public Sub New(ByVal piMessageVersion As Short, ByVal pbData() As Byte)
+    MyBase.New(MessageType.AccountNotify, MessageCategory.Account, piMessageVersion, mciMessageVersion, pbData)
+  End Sub
+
+  Protected Overrides Sub InitMessageData()
+    AccountID = ""
+    Text = ""
+    Important = False
+  End Sub
+
+  Protected Overridable Sub WriteFields(ByVal w As BinaryWriter)
+    WriteShortString(w, AccountID)
+    WriteShortString(w, Text)
+    WriteBoolean(w, Important)
+  End Sub
+
+  Protected Overridable Sub ReadFields(ByVal r As BinaryReader)
+    AccountID = ReadShortString(r)
+    Text = ReadShortString(r)
+    Important = ReadBoolean(r)
+  End Sub
+
+  Protected Overridable Sub SaveXMLFields(ByVal node As XmlNode)
+    SaveAttribute(node, "AccountID", AccountID)
+    SaveAttribute(node, "Text", Text)
+    SaveAttribute(node, "Important", Important)
+  End Sub
+
+  Protected Overrides Function BuildMessageBytes() As Byte()
+    Dim loStream As New MemoryStream
+    Dim w As New BinaryWriter(loStream, Encoding.UTF8)
+    WriteFields(w)
+    Return loStream.ToArray
+  End Function
+
+  Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+    Dim r As New BinaryReader(New MemoryStream(pbData), Encoding.UTF8)
+    ReadFields(r)
+  End Sub
+
+  Protected Overrides Function BuildMessageXML() As String
+    Dim xml As New XmlDocument
+    Dim node As XmlNode = xml.CreateNode(XmlNodeType.Element, Me.MessageType.ToString, "")
+    xml.AppendChild(node)
+    SaveXMLFields(node)
+    Return node.OuterXml
+  End Function
+
+End Class

@@ -1,0 +1,340 @@
+Imports System.IO
+Imports System.Text
+Imports System.Xml
+
+''' <summary>
+''' A snapshot of the markets of a contract: quotes, trades, settlement and statistics per market.
+''' </summary>
+Public Class MsgContractSnapshotResponseD
+  Inherits Message
+
+  Private Const mciMessageVersion As Short = 1
+
+  Public ExchangeID As String
+  Public ContractID As String
+  Public RequestID As String
+  Public Group As String
+  Public ExpiryDate As Integer
+  Public StrategyType As StrategyType
+  Public Include As SnapshotInclude
+  Public Mode As MarketMode
+  Public Delayed As Boolean
+  Public Sequence As Integer
+  Public Result As Integer
+  Public Time As Date
+  Public Markets As MsgContractSnapshotResponseD.MarketDictionary
+
+  Public Sub New()
+    MyBase.New(MessageType.ContractSnapshotResponseD, MessageCategory.Depth, mciMessageVersion)
+  End Sub
+
+  Public Sub New(ByVal piMessageVersion As Short, ByVal pbData() As Byte)
+    MyBase.New(MessageType.ContractSnapshotResponseD, MessageCategory.Depth, piMessageVersion, mciMessageVersion, pbData)
+  End Sub
+
+  Public Class Market
+    Public Type As Integer = 0
+    Public MarketID As String = ""
+    Public Time As Date = Date.MinValue
+    Public Mode As MarketMode = CType(0, MarketMode)
+    Public Flags As Integer = 0
+    Public BidPrice As Price? = Nothing
+    Public BidVolume As Integer = 0
+    Public BidRealPrice As Price? = Nothing
+    Public BidRealVolume As Integer = 0
+    Public OfferPrice As Price? = Nothing
+    Public OfferVolume As Integer = 0
+    Public OfferRealPrice As Price? = Nothing
+    Public OfferRealVolume As Integer = 0
+    Public BestBidPrice As Price? = Nothing
+    Public BestBidVolume As Integer = 0
+    Public BestOfferPrice As Price? = Nothing
+    Public BestOfferVolume As Integer = 0
+    Public LastTradeTime As Date = Date.MinValue
+    Public HighLowTime As Date = Date.MinValue
+    Public SettlementTime As Date = Date.MinValue
+    Public OpenInterestTime As Date = Date.MinValue
+    Public PrevOpenInterestTime As Date = Date.MinValue
+    Public ClearedVolumeTime As Date = Date.MinValue
+    Public LastTradePrice As Price? = Nothing
+    Public LastTradeVolume As Integer = 0
+    Public LastTradeSpdPrice As Price? = Nothing
+    Public LastTradeSpdVolume As Integer = 0
+    Public TotalTradedVolume As Integer = 0
+    Public TotalTradeCount As Integer = 0
+    Public OpenPrice As Price? = Nothing
+    Public HighPrice As Price? = Nothing
+    Public LowPrice As Price? = Nothing
+    Public HighLowTradeDate As Date = Date.MinValue
+    Public SettlementPrice As Price? = Nothing
+    Public SettlementTradeDate As Date = Date.MinValue
+    Public SettlementHeldPrice As Price? = Nothing
+    Public SettlementHeldTime As Date = Date.MinValue
+    Public SettlementHeldTradeDate As Date = Date.MinValue
+    Public OpenInterest As Integer = 0
+    Public OpenInterestTradeDate As Date = Date.MinValue
+    Public PrevOpenInterest As Integer = 0
+    Public PrevOpenInterestTradeDate As Date = Date.MinValue
+    Public ClearedVolume As Integer = 0
+    Public ClearedVolumeTradeDate As Date = Date.MinValue
+
+    Public Overridable Sub Write(ByVal w As BinaryWriter)
+      Write7BitInt(w, Type)
+      WriteShortString(w, MarketID)
+      Write7BitDatetime(w, Time)
+      Write7BitInt(w, CInt(Mode))
+      Write7BitInt(w, Flags)
+      WritePrice(w, BidPrice)
+      Write7BitInt(w, BidVolume)
+      WritePrice(w, BidRealPrice)
+      Write7BitInt(w, BidRealVolume)
+      WritePrice(w, OfferPrice)
+      Write7BitInt(w, OfferVolume)
+      WritePrice(w, OfferRealPrice)
+      Write7BitInt(w, OfferRealVolume)
+      WritePrice(w, BestBidPrice)
+      Write7BitInt(w, BestBidVolume)
+      WritePrice(w, BestOfferPrice)
+      Write7BitInt(w, BestOfferVolume)
+      Write7BitDatetime(w, LastTradeTime)
+      Write7BitDatetime(w, HighLowTime)
+      Write7BitDatetime(w, SettlementTime)
+      Write7BitDatetime(w, OpenInterestTime)
+      Write7BitDatetime(w, PrevOpenInterestTime)
+      Write7BitDatetime(w, ClearedVolumeTime)
+      WritePrice(w, LastTradePrice)
+      Write7BitInt(w, LastTradeVolume)
+      WritePrice(w, LastTradeSpdPrice)
+      Write7BitInt(w, LastTradeSpdVolume)
+      Write7BitInt(w, TotalTradedVolume)
+      Write7BitInt(w, TotalTradeCount)
+      WritePrice(w, OpenPrice)
+      WritePrice(w, HighPrice)
+      WritePrice(w, LowPrice)
+      Write7BitDatetime(w, HighLowTradeDate)
+      WritePrice(w, SettlementPrice)
+      Write7BitDatetime(w, SettlementTradeDate)
+      WritePrice(w, SettlementHeldPrice)
+      Write7BitDatetime(w, SettlementHeldTime)
+      Write7BitDatetime(w, SettlementHeldTradeDate)
+      Write7BitInt(w, OpenInterest)
+      Write7BitDatetime(w, OpenInterestTradeDate)
+      Write7BitInt(w, PrevOpenInterest)
+      Write7BitDatetime(w, PrevOpenInterestTradeDate)
+      Write7BitInt(w, ClearedVolume)
+      Write7BitDatetime(w, ClearedVolumeTradeDate)
+    End Sub
+
+    Public Overridable Sub Read(ByVal r As BinaryReader, ByVal piVersion As Short)
+      Type = Read7BitInt(r)
+      MarketID = ReadShortString(r)
+      Time = Read7BitDatetime(r)
+      Mode = CType(Read7BitInt(r), MarketMode)
+      Flags = Read7BitInt(r)
+      BidPrice = ReadPrice(r)
+      BidVolume = Read7BitInt(r)
+      BidRealPrice = ReadPrice(r)
+      BidRealVolume = Read7BitInt(r)
+      OfferPrice = ReadPrice(r)
+      OfferVolume = Read7BitInt(r)
+      OfferRealPrice = ReadPrice(r)
+      OfferRealVolume = Read7BitInt(r)
+      BestBidPrice = ReadPrice(r)
+      BestBidVolume = Read7BitInt(r)
+      BestOfferPrice = ReadPrice(r)
+      BestOfferVolume = Read7BitInt(r)
+      LastTradeTime = Read7BitDatetime(r)
+      HighLowTime = Read7BitDatetime(r)
+      SettlementTime = Read7BitDatetime(r)
+      OpenInterestTime = Read7BitDatetime(r)
+      PrevOpenInterestTime = Read7BitDatetime(r)
+      ClearedVolumeTime = Read7BitDatetime(r)
+      LastTradePrice = ReadPrice(r)
+      LastTradeVolume = Read7BitInt(r)
+      LastTradeSpdPrice = ReadPrice(r)
+      LastTradeSpdVolume = Read7BitInt(r)
+      TotalTradedVolume = Read7BitInt(r)
+      TotalTradeCount = Read7BitInt(r)
+      OpenPrice = ReadPrice(r)
+      HighPrice = ReadPrice(r)
+      LowPrice = ReadPrice(r)
+      HighLowTradeDate = Read7BitDatetime(r)
+      SettlementPrice = ReadPrice(r)
+      SettlementTradeDate = Read7BitDatetime(r)
+      SettlementHeldPrice = ReadPrice(r)
+      SettlementHeldTime = Read7BitDatetime(r)
+      SettlementHeldTradeDate = Read7BitDatetime(r)
+      OpenInterest = Read7BitInt(r)
+      OpenInterestTradeDate = Read7BitDatetime(r)
+      PrevOpenInterest = Read7BitInt(r)
+      PrevOpenInterestTradeDate = Read7BitDatetime(r)
+      ClearedVolume = Read7BitInt(r)
+      ClearedVolumeTradeDate = Read7BitDatetime(r)
+    End Sub
+
+    Public Overridable Sub SaveXML(ByVal poParent As XmlNode, ByVal psName As String)
+      Dim node As XmlNode = poParent.OwnerDocument.CreateElement(psName)
+      poParent.AppendChild(node)
+      SaveAttribute(node, "Type", Type)
+      SaveAttribute(node, "MarketID", MarketID)
+      SaveAttribute(node, "Time", Time)
+      SaveAttribute(node, "Mode", Mode.ToString)
+      SaveAttribute(node, "Flags", Flags)
+      If BidPrice IsNot Nothing Then SaveAttribute(node, "BidPrice", BidPrice.ToString)
+      SaveAttribute(node, "BidVolume", BidVolume)
+      If BidRealPrice IsNot Nothing Then SaveAttribute(node, "BidRealPrice", BidRealPrice.ToString)
+      SaveAttribute(node, "BidRealVolume", BidRealVolume)
+      If OfferPrice IsNot Nothing Then SaveAttribute(node, "OfferPrice", OfferPrice.ToString)
+      SaveAttribute(node, "OfferVolume", OfferVolume)
+      If OfferRealPrice IsNot Nothing Then SaveAttribute(node, "OfferRealPrice", OfferRealPrice.ToString)
+      SaveAttribute(node, "OfferRealVolume", OfferRealVolume)
+      If BestBidPrice IsNot Nothing Then SaveAttribute(node, "BestBidPrice", BestBidPrice.ToString)
+      SaveAttribute(node, "BestBidVolume", BestBidVolume)
+      If BestOfferPrice IsNot Nothing Then SaveAttribute(node, "BestOfferPrice", BestOfferPrice.ToString)
+      SaveAttribute(node, "BestOfferVolume", BestOfferVolume)
+      SaveAttribute(node, "LastTradeTime", LastTradeTime)
+      SaveAttribute(node, "HighLowTime", HighLowTime)
+      SaveAttribute(node, "SettlementTime", SettlementTime)
+      SaveAttribute(node, "OpenInterestTime", OpenInterestTime)
+      SaveAttribute(node, "PrevOpenInterestTime", PrevOpenInterestTime)
+      SaveAttribute(node, "ClearedVolumeTime", ClearedVolumeTime)
+      If LastTradePrice IsNot Nothing Then SaveAttribute(node, "LastTradePrice", LastTradePrice.ToString)
+      SaveAttribute(node, "LastTradeVolume", LastTradeVolume)
+      If LastTradeSpdPrice IsNot Nothing Then SaveAttribute(node, "LastTradeSpdPrice", LastTradeSpdPrice.ToString)
+      SaveAttribute(node, "LastTradeSpdVolume", LastTradeSpdVolume)
+      SaveAttribute(node, "TotalTradedVolume", TotalTradedVolume)
+      SaveAttribute(node, "TotalTradeCount", TotalTradeCount)
+      If OpenPrice IsNot Nothing Then SaveAttribute(node, "OpenPrice", OpenPrice.ToString)
+      If HighPrice IsNot Nothing Then SaveAttribute(node, "HighPrice", HighPrice.ToString)
+      If LowPrice IsNot Nothing Then SaveAttribute(node, "LowPrice", LowPrice.ToString)
+      SaveAttribute(node, "HighLowTradeDate", HighLowTradeDate)
+      If SettlementPrice IsNot Nothing Then SaveAttribute(node, "SettlementPrice", SettlementPrice.ToString)
+      SaveAttribute(node, "SettlementTradeDate", SettlementTradeDate)
+      If SettlementHeldPrice IsNot Nothing Then SaveAttribute(node, "SettlementHeldPrice", SettlementHeldPrice.ToString)
+      SaveAttribute(node, "SettlementHeldTime", SettlementHeldTime)
+      SaveAttribute(node, "SettlementHeldTradeDate", SettlementHeldTradeDate)
+      SaveAttribute(node, "OpenInterest", OpenInterest)
+      SaveAttribute(node, "OpenInterestTradeDate", OpenInterestTradeDate)
+      SaveAttribute(node, "PrevOpenInterest", PrevOpenInterest)
+      SaveAttribute(node, "PrevOpenInterestTradeDate", PrevOpenInterestTradeDate)
+      SaveAttribute(node, "ClearedVolume", ClearedVolume)
+      SaveAttribute(node, "ClearedVolumeTradeDate", ClearedVolumeTradeDate)
+    End Sub
+  End Class
+
+    ''' <summary>
+    ''' The markets of the snapshot by market ID.
+    ''' </summary>
+    Public Class MarketDictionary
+      Inherits Dictionary(Of String, Market)
+  
+      Public Sub Write(ByVal w As BinaryWriter)
+        Write7BitInt(w, Count)
+        For Each loItem As Market In Values
+          loItem.Write(w)
+        Next
+      End Sub
+  
+      Public Sub Read(ByVal r As BinaryReader, ByVal piVersion As Short)
+        Clear()
+        Dim liCount As Integer = Read7BitInt(r)
+        For i As Integer = 1 To liCount
+          Dim loItem As New Market
+          loItem.Read(r, piVersion)
+          Me(loItem.MarketID) = loItem
+        Next
+      End Sub
+  
+      Public Sub SaveXML(ByVal poParent As XmlNode, ByVal psName As String)
+        For Each loItem As Market In Values
+          loItem.SaveXML(poParent, "Market")
+        Next
+      End Sub
+    End Class
+  
+  Protected Overrides Sub InitMessageData()
+    ExchangeID = ""
+    ContractID = ""
+    RequestID = ""
+    Group = ""
+    ExpiryDate = 0
+    StrategyType = CType(0, StrategyType)
+    Include = CType(0, SnapshotInclude)
+    Mode = CType(0, MarketMode)
+    Delayed = False
+    Sequence = 0
+    Result = 0
+    Time = Date.MinValue
+    Markets = New MsgContractSnapshotResponseD.MarketDictionary
+  End Sub
+
+  Protected Overridable Sub WriteFields(ByVal w As BinaryWriter)
+    WriteShortString(w, ExchangeID)
+    WriteShortString(w, ContractID)
+    WriteShortString(w, RequestID)
+    WriteShortString(w, Group)
+    Write7BitInt(w, ExpiryDate)
+    Write7BitInt(w, CInt(StrategyType))
+    Write7BitInt(w, CInt(Include))
+    Write7BitInt(w, CInt(Mode))
+    WriteBoolean(w, Delayed)
+    Write7BitInt(w, Sequence)
+    Write7BitInt(w, Result)
+    Write7BitDatetime(w, Time)
+    Markets.Write(w)
+  End Sub
+
+  Protected Overridable Sub ReadFields(ByVal r As BinaryReader)
+    ExchangeID = ReadShortString(r)
+    ContractID = ReadShortString(r)
+    RequestID = ReadShortString(r)
+    Group = ReadShortString(r)
+    ExpiryDate = Read7BitInt(r)
+    StrategyType = CType(Read7BitInt(r), StrategyType)
+    Include = CType(Read7BitInt(r), SnapshotInclude)
+    Mode = CType(Read7BitInt(r), MarketMode)
+    Delayed = ReadBoolean(r)
+    Sequence = Read7BitInt(r)
+    Result = Read7BitInt(r)
+    Time = Read7BitDatetime(r)
+    Markets = New MsgContractSnapshotResponseD.MarketDictionary
+    Markets.Read(r, MessageVersion)
+  End Sub
+
+  Protected Overridable Sub SaveXMLFields(ByVal node As XmlNode)
+    SaveAttribute(node, "ExchangeID", ExchangeID)
+    SaveAttribute(node, "ContractID", ContractID)
+    SaveAttribute(node, "RequestID", RequestID)
+    SaveAttribute(node, "Group", Group)
+    SaveAttribute(node, "ExpiryDate", ExpiryDate)
+    SaveAttribute(node, "StrategyType", StrategyType.ToString)
+    SaveAttribute(node, "Include", Include.ToString)
+    SaveAttribute(node, "Mode", Mode.ToString)
+    SaveAttribute(node, "Delayed", Delayed)
+    SaveAttribute(node, "Sequence", Sequence)
+    SaveAttribute(node, "Result", Result)
+    SaveAttribute(node, "Time", Time)
+    Markets.SaveXML(node, "Markets")
+  End Sub
+
+  Protected Overrides Function BuildMessageBytes() As Byte()
+    Dim loStream As New MemoryStream
+    Dim w As New BinaryWriter(loStream, Encoding.UTF8)
+    WriteFields(w)
+    Return loStream.ToArray
+  End Function
+
+  Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+    Dim r As New BinaryReader(New MemoryStream(pbData), Encoding.UTF8)
+    ReadFields(r)
+  End Sub
+
+  Protected Overrides Function BuildMessageXML() As String
+    Dim xml As New XmlDocument
+    Dim node As XmlNode = xml.CreateNode(XmlNodeType.Element, Me.MessageType.ToString, "")
+    xml.AppendChild(node)
+    SaveXMLFields(node)
+    Return node.OuterXml
+  End Function
+
+End Class
