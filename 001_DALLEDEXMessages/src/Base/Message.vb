@@ -144,9 +144,9 @@ Partial Public MustInherit Class Message
   ''' <summary>
   ''' Milliseconds since this message was received (or created).
   ''' </summary>
-  Public ReadOnly Property TagAge As Double
+  Public ReadOnly Property TagAge As Decimal
     Get
-      Return (Stopwatch.GetTimestamp - mlReceivedTicks) * 1000.0R / Stopwatch.Frequency
+      Return CDec((Stopwatch.GetTimestamp - mlReceivedTicks) * 1000.0R / Stopwatch.Frequency)
     End Get
   End Property
 

@@ -345,4 +345,7 @@ Public Enum MessageType As Short
   ContractSkewSubscribe = 4074
   ContractSnapshotRequest = 4075
   ContractTradeSubscribe = 4076
+  RTDContractListRequest = 4077
+  RTDExchangeListRequest = 4078
+  RTDMarketListRequest = 4079
 End Enum

@@ -15,16 +15,22 @@ Public MustInherit Class MsgRTDAccountBase
     MyBase.New(penType, penCategory, piReadMessageVersion, piLatestMessageVersion, pbData, pbParse, pbKeepBinary)
   End Sub
 
-  Public ReadOnly Property AccountID As String
+  Public Property AccountID As String
     Get
       Return msAccountID
     End Get
+    Set(ByVal value As String)
+      msAccountID = If(value, "")
+    End Set
   End Property
 
-  Public ReadOnly Property AccountNumber As String
+  Public Property AccountNumber As String
     Get
       Return msAccountNumber
     End Get
+    Set(ByVal value As String)
+      msAccountNumber = If(value, "")
+    End Set
   End Property
 
   Protected Sub SetIDandNumber(ByVal psAccountID As String, ByVal psAccountNumber As String)
