@@ -272,4 +272,48 @@ Public Class CoreTests
 
 #End Region
 
+#Region " Chart data "
+
+    <Theory>
+    <InlineData(ChartDataFormat.Text)>
+    <InlineData(ChartDataFormat.Bin)>
+    Public Sub ChartData_WrittenTradesReadBackAsOneMinuteBars(format As ChartDataFormat)
+        Dim ldDate As New Date(2026, 12, 14)
+        Dim loStream As New IO.MemoryStream
+        Using loWriter = ChartDataWriter.CreateChartDataWriter(loStream, ldDate, "XCME_ES|Z26", format, ChartDataType.Trade, ChartFormat.Options.All)
+            loWriter.SaveMarketMode("XCME_ES|Z26", ldDate.AddHours(8).Ticks, MarketMode.Open)
+            For Each t In {(0, 4500.25D, 2, BidOffer.Bid), (20, 4501D, 3, BidOffer.Offer), (50, 4499.75D, 1, BidOffer.Bid), (70, 4500D, 5, BidOffer.Offer)}
+                loWriter.SaveTrade("XCME_ES|Z26", ldDate.AddHours(9).AddSeconds(t.Item1).Ticks, t.Item3, P(t.Item2), 0, P(0.25D), 2, "", 12.5D, "", Nothing, False, t.Item4)
+            Next
+        End Using
+
+        Dim loReader = ChartDataReader.GetChartDataReader(loStream.ToArray(), ldDate, "", format, ChartDataType.Trade)
+        Dim loBars = loReader.GetConvertedReader(ChartDataType.OneMinuteBar, ChartDataFormat.Bin, ChartFormat.Options.All, Nothing)
+        Dim loSeen As New List(Of String)
+        While loBars.Read()
+            Select Case loBars.Change
+                Case ChartDataChange.TradeBar
+                    loSeen.Add(String.Format("{0:HH:mm} {1}/{2}/{3}/{4} v{5} b{6} o{7} n{8}", loBars.BarStartTime, loBars.BarOpenPrice, loBars.BarHighPrice,
+                                             loBars.BarLowPrice, loBars.BarClosePrice, loBars.BarVolume, loBars.BarBidVolume, loBars.BarOfferVolume, loBars.BarTradeCount))
+                Case ChartDataChange.Mode
+                    loSeen.Add("Mode " & loBars.Mode.ToString())
+            End Select
+        End While
+
+        Assert.Equal("XCME_ES|Z26", loBars.MarketID)
+        Assert.Equal(P(0.25D), loBars.MinPriceIncrement)
+        Assert.Equal(New String() {"Mode Open", "09:00 4500.25/4501/4499.75/4499.75 v6 b3 o3 n3", "09:01 4500/4500/4500/4500 v5 b0 o5 n1"}, loSeen)
+    End Sub
+
+    <Fact>
+    Public Sub ChartFormat_SafeIdsKeepFileNameSeparatorsOut()
+        Dim lsSafe As String = ChartFormat.MarketIDToSafe("XCME_C ES-(Z26)")
+
+        Assert.DoesNotContain("-", lsSafe)
+        Assert.DoesNotContain(" ", lsSafe)
+        Assert.Equal("XCME_C ES-(Z26)", ChartFormat.SafeToMarketID(lsSafe))
+    End Sub
+
+#End Region
+
 End Class
