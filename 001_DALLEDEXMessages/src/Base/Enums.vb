@@ -220,3 +220,38 @@ Public Enum SnapshotInclude
   Mode = DepthMode
   LastTrade = 2048
 End Enum
+
+''' <summary>
+''' What an automation task update reports (sent as Int32).
+''' </summary>
+Public Enum AutomationChange
+  None = 0
+  Submitted = 1
+  Started = 2
+  Triggered = 3
+  Paused = 4
+  Stopped = 5
+  Finished = 6
+  Failed = 7
+End Enum
+
+''' <summary>
+''' What a user asks of a running automation task (sent as Int32).
+''' </summary>
+Public Enum AutomationControl
+  None = 0
+  Run = 1
+  Pause = 2
+  [Stop] = 3
+  Dismiss = 4
+End Enum
+
+''' <summary>
+''' The state of a server link reported in a port status trace (sent as Int32).
+''' </summary>
+Public Enum PortStatus
+  Unknown = 0
+  Up = 1
+  Down = 2
+  Degraded = 3
+End Enum

@@ -11,6 +11,8 @@ Public Enum MessageType As Short
   MessageArray = 50
   Array = MessageArray
   MsgBatch = MessageArray
+  TraceSubscribe = 70
+  TraceMessage = 71
   Account = 100
   AccountBalance = 101
   AccountBalance2 = 102
@@ -306,9 +308,9 @@ Public Enum MessageType As Short
   SysstatCache = 361
   SysstatDetail = 362
   Timeandsalesresponse = 363
-  TraceMessageMulti = 364
+  TraceMessageMulti = TraceMessage
   TracePerformanceMulti = 365
-  TracePortStatusMulti = 366
+  TracePortStatusMulti = TracePortStatus
   Trade = 367
   Trade_QD = 368
   Trade_QD_heartbeat = 369
@@ -348,4 +350,17 @@ Public Enum MessageType As Short
   RTDContractListRequest = 4077
   RTDExchangeListRequest = 4078
   RTDMarketListRequest = 4079
+  AutomationControl = 4080
+  AutomationSubmission = 4081
+  ChartCacheGeneration = 4082
+  ChartCacheGenerationRequest = 4083
+  ChartConsolidatedData = 4084
+  ChartConsolidatedDataRequest = 4085
+  ChartDataBatch = 4086
+  ChartDataBatchRequest = 4087
+  NewsSubscribe = 4088
+  TracePerformance = 4089
+  TracePortStatus = 4090
+  UserContractDataHistoryRequest = 4091
+  UserContractDataRequest = 4092
 End Enum

@@ -1,0 +1,74 @@
+Imports System.IO
+Imports System.Text
+Imports System.Xml
+
+''' <summary>
+''' Submits an automation task (its definition as JSON) to the server.
+''' </summary>
+Public Class MsgAutomationSubmission
+  Inherits Message
+
+  Private Const mciMessageVersion As Short = 1
+
+  Public UserID As String
+  Public AutomationID As String
+  Public Time As Date
+  Public AutomationTaskJSON As String
+
+  Public Sub New()
+    MyBase.New(MessageType.AutomationSubmission, MessageCategory.Misc, mciMessageVersion)
+  End Sub
+
+  Public Sub New(ByVal piMessageVersion As Short, ByVal pbData() As Byte)
+    MyBase.New(MessageType.AutomationSubmission, MessageCategory.Misc, piMessageVersion, mciMessageVersion, pbData)
+  End Sub
+
+  Protected Overrides Sub InitMessageData()
+    UserID = ""
+    AutomationID = ""
+    Time = Date.MinValue
+    AutomationTaskJSON = ""
+  End Sub
+
+  Protected Overridable Sub WriteFields(ByVal w As BinaryWriter)
+    WriteShortString(w, UserID)
+    WriteShortString(w, AutomationID)
+    Write7BitDatetime(w, Time)
+    WriteShortString(w, AutomationTaskJSON)
+  End Sub
+
+  Protected Overridable Sub ReadFields(ByVal r As BinaryReader)
+    UserID = ReadShortString(r)
+    AutomationID = ReadShortString(r)
+    Time = Read7BitDatetime(r)
+    AutomationTaskJSON = ReadShortString(r)
+  End Sub
+
+  Protected Overridable Sub SaveXMLFields(ByVal node As XmlNode)
+    SaveAttribute(node, "UserID", UserID)
+    SaveAttribute(node, "AutomationID", AutomationID)
+    SaveAttribute(node, "Time", Time)
+    SaveAttribute(node, "AutomationTaskJSON", AutomationTaskJSON)
+  End Sub
+
+  Protected Overrides Function BuildMessageBytes() As Byte()
+    Dim loStream As New MemoryStream
+    Dim w As New BinaryWriter(loStream, Encoding.UTF8)
+    WriteFields(w)
+    Return loStream.ToArray
+  End Function
+
+  Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+    Dim r As New BinaryReader(New MemoryStream(pbData), Encoding.UTF8)
+    ReadFields(r)
+  End Sub
+
+  Protected Overrides Function BuildMessageXML() As String
+    Dim xml As New XmlDocument
+    Dim node As XmlNode = xml.CreateNode(XmlNodeType.Element, Me.MessageType.ToString, "")
+    xml.AppendChild(node)
+    SaveXMLFields(node)
+    Return node.OuterXml
+  End Function
+
+End Class

@@ -1,0 +1,56 @@
+Imports System.IO
+Imports System.Text
+Imports System.Xml
+
+Public Class MsgNewsCategoryList
+  Inherits Message
+
+  Private Const mciMessageVersion As Short = 1
+
+  Public Categories As List(Of String)
+
+  Public Sub New()
+    MyBase.New(MessageType.eMsgNewsCategoryList, MessageCategory.Misc, mciMessageVersion)
+  End Sub
+
+  Public Sub New(ByVal piMessageVersion As Short, ByVal pbData() As Byte)
+    MyBase.New(MessageType.eMsgNewsCategoryList, MessageCategory.Misc, piMessageVersion, mciMessageVersion, pbData)
+  End Sub
+
+  Protected Overrides Sub InitMessageData()
+    Categories = New List(Of String)
+  End Sub
+
+  Protected Overridable Sub WriteFields(ByVal w As BinaryWriter)
+    WriteStringList(w, Categories)
+  End Sub
+
+  Protected Overridable Sub ReadFields(ByVal r As BinaryReader)
+    Categories = ReadStringList(r)
+  End Sub
+
+  Protected Overridable Sub SaveXMLFields(ByVal node As XmlNode)
+    SaveAttribute(node, "Categories", String.Join(",", Categories))
+  End Sub
+
+  Protected Overrides Function BuildMessageBytes() As Byte()
+    Dim loStream As New MemoryStream
+    Dim w As New BinaryWriter(loStream, Encoding.UTF8)
+    WriteFields(w)
+    Return loStream.ToArray
+  End Function
+
+  Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+    Dim r As New BinaryReader(New MemoryStream(pbData), Encoding.UTF8)
+    ReadFields(r)
+  End Sub
+
+  Protected Overrides Function BuildMessageXML() As String
+    Dim xml As New XmlDocument
+    Dim node As XmlNode = xml.CreateNode(XmlNodeType.Element, Me.MessageType.ToString, "")
+    xml.AppendChild(node)
+    SaveXMLFields(node)
+    Return node.OuterXml
+  End Function
+
+End Class
