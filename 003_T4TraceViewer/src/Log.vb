@@ -16,6 +16,9 @@ Public Class Log
       T4C
       CSV
       T4Bin
+      IncomingOrders
+      OutgoingOrders
+      AccountStatistics
    End Enum
 
    ''' <summary>

@@ -328,12 +328,12 @@ Public Class frmMain
                 ' Execute UI update
                 ' Prior go 5.1.0 we would update every 100 items during intital file load, 
                 ' but now the InvokeBlocked is taking a long time to execute and should be scanned and async processeed.
-                If piItems Mod 1000 = 0 OrElse mdLastUpdate.AddMilliseconds(100) < DALLEDEX.HighResolutionDateTime.Now Then
+                If piItems Mod 1000 = 0 OrElse mdLastUpdate.AddMilliseconds(100) < DALLEDEX.TraceListener.HighResolutionDateTime.Now Then
                     ' Reached on every 1000th item, or once 100 ms have passed since the last
                     ' refresh, and only while plBytesRead is non-negative. This keeps a fast load
                     ' from queuing a status call per item.
                     BeginInvoke(New UpdateStatusDelegate(AddressOf UpdateStatus), plBytesRead, piItems)
-                    mdLastUpdate = DALLEDEX.HighResolutionDateTime.Now
+                    mdLastUpdate = DALLEDEX.TraceListener.HighResolutionDateTime.Now
                 End If
 
             End If
