@@ -83,17 +83,17 @@ End Enum
 
 Public Enum ContractType
     Undefined = 0
-    [Call] = 3
-    Put = 4
-    [Option] = 2
+    [Call] = 2
+    Put = 3
+    [Option] = 4
     Future = 1
-    OOF = 5
-    Synthetic = 6
-    Index = 7
-    Spread = 8
-    FutureOptions = 9
-    WeeklyOptions = 10
-    Spreadsheet = 11
+    OOF = 11
+    Synthetic = 5
+    Index = 6
+    Spread = 7
+    FutureOptions = 8
+    WeeklyOptions = 9
+    Spreadsheet = 10
     InterCommodityEFP = 12
     VanillaOption = 13
     AmericanOption = 14
@@ -239,6 +239,8 @@ Public Enum DepthBuffer
     Buffer5Ms = 42
     Buffer50Ms = 43
     Five = 44
+    FastTrade = 45
+    SlowTrade = 46
 End Enum
 
 Public Enum DepthLevels
