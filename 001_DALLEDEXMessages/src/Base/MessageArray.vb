@@ -12,7 +12,7 @@ Public Class MessageArray
 
   Private Const mciMessageVersion As Short = 1
 
-  Private moCol As New List(Of Message)
+  Private moCol As List(Of Message)
 
   Public Sub New()
     MyBase.New(MessageType.MessageArray, MessageCategory.Misc, mciMessageVersion)

@@ -4,8 +4,8 @@
 Public MustInherit Class MsgRTDAccountBase
   Inherits Message
 
-  Private msAccountID As String = ""
-  Private msAccountNumber As String = ""
+  Private msAccountID As String
+  Private msAccountNumber As String
 
   Protected Sub New(ByVal penType As MessageType, ByVal penCategory As MessageCategory, ByVal piMessageVersion As Short)
     MyBase.New(penType, penCategory, piMessageVersion)
@@ -17,7 +17,7 @@ Public MustInherit Class MsgRTDAccountBase
 
   Public Property AccountID As String
     Get
-      Return msAccountID
+      Return If(msAccountID, "")
     End Get
     Set(ByVal value As String)
       msAccountID = If(value, "")
@@ -26,7 +26,7 @@ Public MustInherit Class MsgRTDAccountBase
 
   Public Property AccountNumber As String
     Get
-      Return msAccountNumber
+      Return If(msAccountNumber, "")
     End Get
     Set(ByVal value As String)
       msAccountNumber = If(value, "")
