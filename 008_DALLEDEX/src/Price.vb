@@ -113,6 +113,10 @@ Public Structure Price
         Return New Price(a * b.mValue)
     End Operator
 
+    Public Shared Operator *(a As Price, b As Double) As Price
+        Return New Price(a.mValue * CDec(b))
+    End Operator
+
     Public Shared Operator /(a As Price, b As Decimal) As Price
         Return New Price(a.mValue / b)
     End Operator
