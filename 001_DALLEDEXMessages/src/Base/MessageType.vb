@@ -363,4 +363,6 @@ Public Enum MessageType As Short
   TracePortStatus = 4090
   UserContractDataHistoryRequest = 4091
   UserContractDataRequest = 4092
+  OrderTradeHistoryRequest = 4093
+  Partitioned = 4094
 End Enum
