@@ -6,7 +6,7 @@ using System.Windows.Forms;
 using DALLEDEX.T4Grid.Scroll;
 using DALLEDEX.T4Grid.Util;
 
-namespace DALLEDEX.T4Grid
+namespace DALLEDEX.T4Grid.TextRendering
 {
     /// <summary>
     /// A label control that shows HTML

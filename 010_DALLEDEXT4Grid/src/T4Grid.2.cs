@@ -10,12 +10,9 @@ using DALLEDEX.T4Grid.Util;
 using DALLEDEX.T4Grid.GridData;
 using DALLEDEX.T4Grid.UserEdit;
 using DALLEDEX.T4Grid.Types;
-using DALLEDEX.T4Grid.Graphics;
-using DALLEDEX.T4Grid.Exceptions;
 using Range = DALLEDEX.T4Grid.Types.Range;
 
 using DALLEDEX.T4Grid.Scroll;
-using static DefaultGridStyles.GridStyleSystem;
 
 namespace DALLEDEX.T4Grid
 {
@@ -130,7 +127,7 @@ namespace DALLEDEX.T4Grid
 
             foreach (int rowIdx in rowIndices)
             {
-                var dataRow = ((SortedCollection.TreeSet)mDataMgr.GridRows)[rowIdx];
+                var dataRow = ((GridData.SortedCollection.TreeSet)mDataMgr.GridRows)[rowIdx];
 
                 if (mRowBuffers.Contains(dataRow))
                 {
@@ -649,7 +646,7 @@ namespace DALLEDEX.T4Grid
 
                 // Where columns overlap (a frozen column over scrolled cells), a frozen column
                 // wins over a non-frozen one found earlier. Otherwise the first match is kept.
-                if (rcol == null || displaycolumns[i].Column.FixedLocation != FixedLocation.None)
+                if (rcol == null || displaycolumns[i].Column.FixedLocation != ColumnFixedLocation.None)
                 {
                     rcol = displaycolumns[i];
                 }
@@ -1049,7 +1046,7 @@ namespace DALLEDEX.T4Grid
                 // so it is the target's left edge in scrollable space.
                 foreach (var ocol in mColumns)
                 {
-                    if (ocol.Visible && ocol.FixedLocation == FixedLocation.None)
+                    if (ocol.Visible && ocol.FixedLocation == ColumnFixedLocation.None)
                     {
                         if (ocol == col)
                         {
@@ -1069,7 +1066,7 @@ namespace DALLEDEX.T4Grid
                 int xpos = 0;
                 foreach (var ocol in mColumns)
                 {
-                    if (ocol.Visible && ocol.FixedLocation == FixedLocation.None)
+                    if (ocol.Visible && ocol.FixedLocation == ColumnFixedLocation.None)
                     {
                         if (ocol == col)
                         {
@@ -1098,7 +1095,7 @@ namespace DALLEDEX.T4Grid
                 int xpos = 0;
                 foreach (var ocol in mColumns)
                 {
-                    if (ocol.Visible && ocol.FixedLocation == FixedLocation.None)
+                    if (ocol.Visible && ocol.FixedLocation == ColumnFixedLocation.None)
                     {
                         // The width is added before the match check, so xpos is the target's right
                         // edge; scrolling to xpos - r.Width aligns it to the right side.

@@ -6,14 +6,13 @@ using System.Windows.Forms;
 using System.Security;
 
 using DALLEDEX.T4Grid.WinAPI;
-using DALLEDEX.T4Grid.Tools;
 using DALLEDEX.T4Grid.GridData;
 using DALLEDEX.T4Grid.Scroll;
 using DALLEDEX.T4Grid.Controllers;
 
 using Rectangle = System.Drawing.Rectangle;
 using Point = System.Drawing.Point;
-using DefaultGridStyles;
+using static DALLEDEX.T4Grid.DefaultGridStyles;
 
 namespace DALLEDEX.T4Grid
 {
@@ -22,25 +21,6 @@ namespace DALLEDEX.T4Grid
     /// </summary>
     public partial class T4Grid : ThemeScrollControl, IStyleableGrid
     {
-        public delegate void PanicEventHandler(object sender, PanicEventArgs e);
-        public delegate void AsyncCompletionEventHandler(object sender, AsyncCompletionEventArgs e);
-        public delegate void CustomRowStyleEventHandler(object sender, CustomRowStyleEventArgs e);
-        public delegate void CustomCellStyleEventHandler(object sender, CustomCellStyleEventArgs e);
-        public delegate void CustomFormatTextEventHandler(object sender, CustomFormatTextEventArgs e);
-        public delegate void CustomDrawGroupRowEventHandler(object sender, CustomDrawGroupRowEventArgs e);
-        public delegate void CustomFormatGroupRowTextEventHandler(object sender, CustomFormatGroupRowTextEventArgs e);
-        public delegate void CustomGroupRowStyleEventHandler(object sender, CustomGroupRowStyleEventArgs e);
-        public delegate void GroupRowCollapsibleEventHandler(object sender, GroupRowCollapsibleEventArgs e);
-        public delegate void CustomDrawGridCellEventHandler(object sender, CustomDrawGridCellEventArgs e);
-        public delegate void CustomFilterEventHandler(object sender, CustomFilterEventArgs e);
-        public delegate void CustomSortEventHandler(object sender, CustomSortEventArgs e);
-        public delegate void RowCountChangedEventHandler(object sender, RowCountChangedEventArgs e);
-        public delegate void CustomGridCellEditorEventHandler(object sender, CustomGridCellEditorEventArgs e);
-        public delegate void EditValueChangedEventHandler(object sender, GridEditorEventArgs e);
-        public delegate void EditValueCommittedEventHandler(object sender, GridEditorEventArgs e);
-        public delegate void ColumnChangedEventHandler(object sender, ColumnChangedEventArgs e);
-        public delegate void ScrollPositionChangedEventHandler(object sender, ScrollPositionChangedEventArgs e);
-        public delegate void DataFlushCompleteEventHandler(object sender, DataFlushCompleteEventArgs e);
 
         #region Internal Event Callers
 
@@ -1018,7 +998,7 @@ namespace DALLEDEX.T4Grid
             // by the horizontal scroll to get client coordinates, while fixed columns are not
             // shifted. For example, a position of 300 with a scroll of 100 is drawn at x = 100...
             // rather, at 200 for a scrollable column and at 300 for a fixed one.
-            int x1 = mDragSizeCurrPosition - (mDragSizeColumn.FixedLocation == FixedLocation.None ? HorizontalScrollPosition : 0);
+            int x1 = mDragSizeCurrPosition - (mDragSizeColumn.FixedLocation == ColumnFixedLocation.None ? HorizontalScrollPosition : 0);
             Point pos = new Point(x1, ClientRectangle.Top);
             // The previous marker is drawn again with the same mix mode before the new one is
             // drawn. The code relies on this repeat to remove the old marker without a full
@@ -1038,14 +1018,14 @@ namespace DALLEDEX.T4Grid
 
             if (x >= 0)
             {
-                x1 = mDragSizeCurrPosition - (mDragSizeColumn.FixedLocation == FixedLocation.None ? HorizontalScrollPosition : 0);
-                int x2 = mDragSizeColumnEdge - (mDragSizeColumn.FixedLocation == FixedLocation.None ? HorizontalScrollPosition : 0);
+                x1 = mDragSizeCurrPosition - (mDragSizeColumn.FixedLocation == ColumnFixedLocation.None ? HorizontalScrollPosition : 0);
+                int x2 = mDragSizeColumnEdge - (mDragSizeColumn.FixedLocation == ColumnFixedLocation.None ? HorizontalScrollPosition : 0);
 
                 // The line is clamped so it never goes left of the column's start edge. This keeps
                 // the width from going below the minimum set on release.
                 if (x < x2)
                     x = x2;
-                mDragSizeCurrPosition = x + (mDragSizeColumn.FixedLocation == FixedLocation.None ? HorizontalScrollPosition : 0);
+                mDragSizeCurrPosition = x + (mDragSizeColumn.FixedLocation == ColumnFixedLocation.None ? HorizontalScrollPosition : 0);
                 pos = new Point(x, ClientRectangle.Top);
                 pos.Offset(-1, 0);
                 Rectangle rc = new Rectangle(pos, new Size(2, ClientRectangle.Height));

@@ -771,7 +771,7 @@ namespace DALLEDEX.T4Grid
                 {
                     for (int i = 0; i < columns.Length; i++)
                     {
-                        position += (columns[i].FixedLocation == FixedLocation.None) ? columns[i].Width : 0;
+                        position += (columns[i].FixedLocation == ColumnFixedLocation.None) ? columns[i].Width : 0;
                         if (mFocusedColumn == columns[i])
                         {
                             if (i + 1 < columns.Length)
@@ -851,7 +851,7 @@ namespace DALLEDEX.T4Grid
                                 }
                             }
                         }
-                        position += (columns[i].FixedLocation == FixedLocation.None) ? columns[i].Width : 0;
+                        position += (columns[i].FixedLocation == ColumnFixedLocation.None) ? columns[i].Width : 0;
                     }
                 }
 
@@ -887,7 +887,7 @@ namespace DALLEDEX.T4Grid
             foreach (GridColumn col in mColumns)
             {
                 if (!col.Visible) continue;
-                if (col.FixedLocation != FixedLocation.None) continue;
+                if (col.FixedLocation != ColumnFixedLocation.None) continue;
                 if (col.Width <= 0) continue;
                 logcolumns.Add(col);
             }

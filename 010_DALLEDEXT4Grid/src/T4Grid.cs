@@ -307,7 +307,7 @@ public partial class T4Grid : ThemeScrollControl, DefaultGridStyles.IStyleableGr
                         mTextRenderer = new PerfectMeasureGDIPlusTextRenderer();
                         break;
                 }
-                DoRefresh(clearRowBuffer: false);
+                DoRefresh(true);
             }
         }
     }
@@ -1007,7 +1007,7 @@ public partial class T4Grid : ThemeScrollControl, DefaultGridStyles.IStyleableGr
         // and registers the column with the grid's grouping.
         if (column.IsGrouped)
         {
-            column.SetIsGrouped(grouped: false);
+            column.SetIsGrouped(false);
             column.IsGrouped = true;
         }
         // Self-assignment runs the FixedLocation setter under the new owner, so a frozen column is
@@ -1094,9 +1094,8 @@ public partial class T4Grid : ThemeScrollControl, DefaultGridStyles.IStyleableGr
         }
         finally
         {
-            // Passing false skips the re-sort and refresh, since column widths do not change row
-            // order.
-            EndUpdate(reSortAndRefresh: false);
+            // Row buffers are kept: column widths do not change row order.
+            EndUpdate(true);
         }
     }
 
@@ -1164,7 +1163,7 @@ public partial class T4Grid : ThemeScrollControl, DefaultGridStyles.IStyleableGr
         }
         finally
         {
-            EndUpdate(reSortAndRefresh: false);
+            EndUpdate(true);
         }
     }
 
@@ -1191,7 +1190,7 @@ public partial class T4Grid : ThemeScrollControl, DefaultGridStyles.IStyleableGr
         }
         // The column is unsorted and the rows re-sorted before it leaves the collection, so the
         // data manager never keeps a sort on a column the grid no longer has.
-        SortColumn(col, SortDirection.None, reSort: true);
+        SortColumn(col, SortDirection.None, true);
         mColumns.Remove(col);
         mColumnHeaderHeight = BestFitColumnHeaderHeight();
         DoRefresh(false);

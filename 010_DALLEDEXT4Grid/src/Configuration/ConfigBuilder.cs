@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Reflection;
 
 using DALLEDEX.T4Grid.Util;
+using DALLEDEX.T4Grid.Types.Extensions;
 
 namespace DALLEDEX.T4Grid.Configuration
 {

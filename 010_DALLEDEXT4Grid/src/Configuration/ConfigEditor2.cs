@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.ComponentModel;
 using System.Drawing;
 using System.Windows.Forms;
+using DALLEDEX.T4Grid.TextRendering;
 
 namespace DALLEDEX.T4Grid.Configuration
 {

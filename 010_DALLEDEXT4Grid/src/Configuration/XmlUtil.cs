@@ -1,5 +1,4 @@
 using System.Xml;
-using DALLEDEX.T4Grid.Configuration.Util;
 using System.Globalization;
 using System.Drawing;
 using DALLEDEX.T4Grid.Types;

@@ -98,7 +98,7 @@ namespace DALLEDEX.T4Grid.GridData {
 		/// Returns an IEnumerable collection of rows containing all the data rows
 		/// regardless of whether the row has been filtered out.
 		/// </summary>
-		public System.Collections.IEnumerable GridRows {
+		public IDisplayRowCollection GridRows {
 			get { return mGridRows; }
 		}
 
@@ -106,7 +106,7 @@ namespace DALLEDEX.T4Grid.GridData {
 		/// <summary>
 		/// Returns an IEnumerable collection of rows containing the visible rows.
 		/// </summary>
-		public System.Collections.IEnumerable DisplayRows {
+		public IDisplayRowCollection DisplayRows {
 			get { return mDisplayRows; }
 		}
 

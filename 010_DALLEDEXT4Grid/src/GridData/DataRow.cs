@@ -1,5 +1,6 @@
 using System;
 using System.Text;
+using DALLEDEX.T4Grid.GridData.SortedCollection;
 
 namespace DALLEDEX.T4Grid.GridData
 {

@@ -218,11 +218,11 @@ namespace DALLEDEX.T4Grid.GridData
 			}
 		}
 
-		public IEnumerable<IDataRow> GetGroupRows(GroupId grpid)
+		public IDataRow[] GetGroupRows(GroupId grpid)
 		{
 			if (mRowGroups.ContainsKey(grpid))
 			{
-				return mRowGroups[grpid].Rows;
+				return new List<IDataRow>(mRowGroups[grpid].Rows).ToArray();
 			}
 			return new IDataRow[0];
 		}

@@ -22,7 +22,7 @@ namespace DALLEDEX.T4Grid.GridData
 	/// Lock-free linked queue that many threads may enqueue and dequeue at once, each step done by
 	/// compare-and-swap.
 	/// </summary>
-	sealed class LockFreeQueue
+	public sealed class LockFreeQueue
 	{
 		object mHead;
 		object mTail;
@@ -190,7 +190,7 @@ namespace DALLEDEX.T4Grid.GridData
 	/// <summary>
 	/// Typed form of the same queue with the same rules.
 	/// </summary>
-	sealed class LockFreeQueue<T>
+	public sealed class LockFreeQueue<T>
 	{
 		sealed class Node
 		{

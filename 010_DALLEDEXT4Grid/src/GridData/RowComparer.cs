@@ -1,3 +1,4 @@
+using System;
 using System.Collections.Generic;
 using System.Collections;
 
@@ -13,7 +14,7 @@ internal sealed class RowComparer : IComparer
     {
     }
 
-    public RowComparer(RowSort[] sorts, CustomCompareRowsHandler customcomparer)
+    public RowComparer(RowSort[] sorts, T4Grid.CustomCompareRowsHandler customcomparer)
     {
         // Columns whose direction is None are dropped, so the two arrays stay parallel and hold
         // only active sorts.
@@ -137,7 +138,7 @@ internal sealed class RowComparer : IComparer
     
 
     #region Data Members
-    private CustomCompareRowsHandler? mCustomComparer;
+    private T4Grid.CustomCompareRowsHandler? mCustomComparer;
     private int[] mColumnIndicies = new int[0];
     private SortDirection[] mSortDirections = new SortDirection[0];
     #endregion

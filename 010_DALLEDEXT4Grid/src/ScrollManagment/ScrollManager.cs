@@ -415,13 +415,13 @@ namespace DALLEDEX.T4Grid.ScrollManagment
                     {
                         // Low word holds the key-state flags: 0x08 is Control and 0x04 is Shift in
                         // the wheel message.
-                        bool control = ((Util.LoWord(lWord) & 0x008) != 0);
+                        bool control = ((WinAPI.Util.LoWord(lWord) & 0x008) != 0);
 
-                        bool shift = ((Util.LoWord(lWord) & 0x004) != 0);
+                        bool shift = ((WinAPI.Util.LoWord(lWord) & 0x004) != 0);
 
                         // High word is the wheel delta; positive means rolled away from the user,
                         // mapped to Reverse (up/left). Zero goes to the Forward branch.
-                        if (Util.HiWord(lWord) > 0)
+                        if (WinAPI.Util.HiWord(lWord) > 0)
                         {
                             // Control turns the wheel into horizontal scrolling; Shift makes each
                             // notch move a page instead of a line.

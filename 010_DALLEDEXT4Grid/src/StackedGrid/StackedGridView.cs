@@ -19,7 +19,6 @@ using DALLEDEX.T4Grid.TextRendering;
 using DALLEDEX.T4Grid.Scroll;
 
 using DALLEDEX.T4Grid.StackedGrid.DataModel;
-using DALLEDEX.T4Grid.Tools;
 
 namespace DALLEDEX.T4Grid.StackedGrid
 {
@@ -2619,7 +2618,7 @@ namespace DALLEDEX.T4Grid.StackedGrid
             return new GridColumn[0];
         }
 
-        private void IPopupEditor_ShowPopup(object sender, PopupEventArgs e)
+        private void IPopupEditor_ShowPopup(object sender, UserEdit.PopupEventArgs e)
         {
             //  Deregister the editor now; otherwise it would close the pop up.
             //
@@ -3654,7 +3653,7 @@ namespace DALLEDEX.T4Grid.StackedGrid
                         glyphpath.AddLine(width, dim, 0, dim);
                         glyphpath.AddLine(0, dim, dim, 0);
                         glyphpath.AddLine(dim, 0, width, dim);
-                        Matrix mat = new Matrix();
+                        System.Drawing.Drawing2D.Matrix mat = new System.Drawing.Drawing2D.Matrix();
 
                         if (col.SortDirection == SortDirection.Descending)
                         {

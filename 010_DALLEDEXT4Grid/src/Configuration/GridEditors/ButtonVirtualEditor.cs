@@ -5,10 +5,8 @@ using System.Drawing.Design;
 using System.Drawing.Imaging;
 using System.Windows.Forms;
 using System.Windows.Forms.Design;
-using DALLEDEX.T4Grid.Configuration.UserEdit.Scroller;
 using DALLEDEX.T4Grid.UserEdit;
 using DALLEDEX.T4Grid.Util;
-using DALLEDEX.T4Grid.Configuration.Util;
 
 namespace DALLEDEX.T4Grid.Configuration.GridEditors
 {

@@ -1,5 +1,4 @@
 using DALLEDEX.T4Grid.UserEdit;
-using DALLEDEX.Util.Controls;
 using DALLEDEX.T4Grid.UserEdit.Editors;
 
 namespace DALLEDEX.T4Grid.Configuration.GridEditors

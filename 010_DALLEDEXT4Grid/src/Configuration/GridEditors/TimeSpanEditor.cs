@@ -18,7 +18,7 @@ namespace DALLEDEX.T4Grid.Configuration.GridEditors
         public event EventHandler EditorValueChanged;
         public event EventHandler CommitEditor;
         public event EventHandler CancelEditor;
-        public event PopupEventHandler ShowPopup;
+        public event UserEdit.PopupEventHandler ShowPopup;
         public event EventHandler PopupClosed;
 
         private TimeSpanValue mOrigValue;
@@ -200,7 +200,7 @@ namespace DALLEDEX.T4Grid.Configuration.GridEditors
             // Raised before the form is stored or shown, so listeners receive the form while it is
             // still unshown.
             if (ShowPopup != null)
-                ShowPopup(this, new PopupEventArgs(form));
+                ShowPopup(this, new UserEdit.PopupEventArgs(form));
 
             mPopupForm = form;
             

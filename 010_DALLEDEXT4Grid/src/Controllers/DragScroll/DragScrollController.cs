@@ -3,6 +3,7 @@ using System.Windows.Forms;
 using System.Drawing;
 using DALLEDEX.T4Grid;
 using DALLEDEX.T4Grid.Controllers;
+using DALLEDEX.T4Grid.Scroll;
 using DALLEDEX.T4Grid.Types.Extensions;
 
 namespace DALLEDEX.T4Grid.Controllers.DragScroll

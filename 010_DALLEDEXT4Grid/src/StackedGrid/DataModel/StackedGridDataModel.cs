@@ -346,7 +346,7 @@ namespace DALLEDEX.T4Grid.StackedGrid.DataModel
         List<int>                                           mColumnIndicies;
         List<SortDirection>                                 mSortDirections;
 
-        CustomCompareRowsHandler                            mCustomComparer;
+        T4Grid.CustomCompareRowsHandler                            mCustomComparer;
 
         public StackedRowComparer()
         {
@@ -354,7 +354,7 @@ namespace DALLEDEX.T4Grid.StackedGrid.DataModel
             mSortDirections = new List<SortDirection>();
         }
 
-        public StackedRowComparer(List<DALLEDEX.T4Grid.GridData.RowSort> sorts, CustomCompareRowsHandler customcomparer)
+        public StackedRowComparer(List<DALLEDEX.T4Grid.GridData.RowSort> sorts, T4Grid.CustomCompareRowsHandler customcomparer)
         {
             var columns = new List<int>();
             var directions = new List<SortDirection>();

@@ -1,3 +1,4 @@
+using static DALLEDEX.T4Grid.T4Grid;
 using DALLEDEX.T4Grid.Util;
 using System;
 using System.Drawing;

@@ -1,4 +1,5 @@
 #nullable disable
+using static DALLEDEX.T4Grid.T4Grid;
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;

@@ -1,3 +1,4 @@
+using static DALLEDEX.T4Grid.T4Grid;
 using System;
 using System.ComponentModel;
 using System.Drawing;

@@ -1,3 +1,6 @@
+using System;
+using System.Drawing;
+using System.Windows.Forms;
 namespace DALLEDEX.T4Grid.UserEdit.Editors {
 	/// <summary>
 	/// Cell editor for a folder path. Clicking the text or the button opens a folder browser, and

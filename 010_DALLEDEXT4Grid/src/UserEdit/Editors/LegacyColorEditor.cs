@@ -4,7 +4,6 @@ using System.Drawing;
 using System.Windows.Forms;
 
 using DALLEDEX.T4Grid.Util;
-using DALLEDEX.T4Grid.UserEdit.Formatted;
 
 namespace DALLEDEX.T4Grid.UserEdit.Editors
 {

@@ -2,13 +2,14 @@ namespace DALLEDEX.T4Grid.UserEdit.Editors
 {
     using DALLEDEX.T4Grid.Configuration;
     using DALLEDEX.T4Grid.Configuration.GridEditors;
+    using DALLEDEX.T4Grid.Controls;
     using System;
     using System.Windows.Forms;
 
     public class NullableNumericSpinEditor : UserControl, IGridEditor, IGridEditorEvents, INumericEditor, IInitializable
     {
-        private T4Grid.Controls.NullNumericTextBox textBox1;
-        private T4Grid.Controls.SpinButton button1;
+        private global::DALLEDEX.T4Grid.Controls.NullNumericTextBox textBox1;
+        private global::DALLEDEX.T4Grid.Controls.SpinButton button1;
         private System.ComponentModel.Container components = null;
 
         public NullableNumericSpinEditor()
@@ -51,8 +52,8 @@ namespace DALLEDEX.T4Grid.UserEdit.Editors
 
         private void InitializeComponent()
         {
-            this.textBox1 = new T4Grid.Controls.NullNumericTextBox();
-            this.button1 = new T4Grid.Controls.SpinButton();
+            this.textBox1 = new global::DALLEDEX.T4Grid.Controls.NullNumericTextBox();
+            this.button1 = new global::DALLEDEX.T4Grid.Controls.SpinButton();
             base.SuspendLayout();
             this.textBox1.Anchor = AnchorStyles.Top | AnchorStyles.Bottom | AnchorStyles.Left | AnchorStyles.Right;
             this.textBox1.AutoSize = false;

@@ -1,16 +1,18 @@
+using static DALLEDEX.T4Grid.T4Grid;
 using System;
 using System.ComponentModel;
 using System.Drawing;
 using System.Windows.Forms;
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Grid.Configuration.GridEditors;
+using DALLEDEX.T4Grid.Controls;
 
 namespace DALLEDEX.T4Grid.UserEdit.Editors
 {
     public class NumericSpinEditor : System.Windows.Forms.UserControl, IGridEditor, IGridEditorEvents, INumericEditor, IInitializable
     {
-        private T4Grid.Controls.NumericTextBox textBox1;
-        private T4Grid.Controls.SpinButton button1;
+        private global::DALLEDEX.T4Grid.Controls.NumericTextBox textBox1;
+        private global::DALLEDEX.T4Grid.Controls.SpinButton button1;
         private System.ComponentModel.Container components = null;
 
         public NumericSpinEditor()
@@ -63,8 +65,8 @@ namespace DALLEDEX.T4Grid.UserEdit.Editors
         /// </summary>
         private void InitializeComponent()
         {
-            this.textBox1 = new T4Grid.Controls.NumericTextBox();
-            this.button1 = new T4Grid.Controls.SpinButton();
+            this.textBox1 = new global::DALLEDEX.T4Grid.Controls.NumericTextBox();
+            this.button1 = new global::DALLEDEX.T4Grid.Controls.SpinButton();
             this.SuspendLayout();
             // 
             // textBox1
@@ -237,7 +239,7 @@ namespace DALLEDEX.T4Grid.UserEdit.Editors
             // never passed to the base class.
             if (m.Msg == 0x20a)
             {
-                if (T4Grid.WinAPI.Util.HiWord(unchecked((int)m.WParam.ToInt64())) <= 0)
+                if (global::DALLEDEX.T4Grid.WinAPI.Util.HiWord(unchecked((int)m.WParam.ToInt64())) <= 0)
                     textBox1.DecrementValue();
                 else
                     textBox1.IncrementValue();

@@ -1,3 +1,4 @@
+using static DALLEDEX.T4Grid.T4Grid;
 using System;
 using System.Windows.Forms;
 using System.Drawing;
@@ -299,7 +300,7 @@ namespace DALLEDEX.T4Grid.UserEdit.Editors
                     pf.ValueUpdated -= new EventHandler(pf_ValueUpdated);
 
                     // Take the edited value
-                    if (pf.PopupResult == PopupEditorFormDialogResult.OK)
+                    if (pf.PopupResult == PopupResult.Accepted)
                         mEditorValue = pf.GetValue();
                     else
                         mEditorValue = mOrigValue;
@@ -338,7 +339,7 @@ namespace DALLEDEX.T4Grid.UserEdit.Editors
                     pf.ValueUpdated -= new EventHandler(pf_ValueUpdated);
 
                     // Take the edited value
-                    if (pf.PopupResult == PopupEditorFormDialogResult.OK)
+                    if (pf.PopupResult == PopupResult.Accepted)
                         mEditorValue = pf.GetValue();
                     else
                         mEditorValue = mOrigValue;

@@ -259,7 +259,7 @@ namespace DALLEDEX.T4Grid.UserEdit.Editors
                     pf.ValueUpdated -= new EventHandler(pf_ValueUpdated);
 
                     // Take the edited value
-                    if (pf.PopupResult == PopupEditorFormDialogResult.OK)
+                    if (pf.PopupResult == PopupResult.Accepted)
                         mEditorValue = pf.GetValue();
                     else
                         mEditorValue = mOrigValue;
@@ -298,7 +298,7 @@ namespace DALLEDEX.T4Grid.UserEdit.Editors
                     pf.ValueUpdated -= new EventHandler(pf_ValueUpdated);
 
                     // Take the edited value
-                    if (pf.PopupResult == PopupEditorFormDialogResult.OK)
+                    if (pf.PopupResult == PopupResult.Accepted)
                         mEditorValue = pf.GetValue();
                     else
                         mEditorValue = mOrigValue;

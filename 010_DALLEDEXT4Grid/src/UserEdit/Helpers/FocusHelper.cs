@@ -1,6 +1,11 @@
+using System;
+using System.Drawing;
+using System.Windows.Forms;
 using System.Collections;
 using System.Runtime.InteropServices;
 using DALLEDEX.T4Grid.UserEdit.Editors;
+using DALLEDEX.T4Grid.UserEdit;
+using DALLEDEX.T4Grid.Util;
 
 namespace DALLEDEX.T4Grid.UserEdit.Helpers {
 	/// <summary>
@@ -146,11 +151,14 @@ namespace DALLEDEX.T4Grid.UserEdit.Helpers {
 		}
 	}
 
+}
+
+namespace DALLEDEX.T4Grid.Util {
 	/// <summary>
 	/// Shows forms as non-modal popups that close on a click outside them or when the application
 	/// loses activation. Open popups from all helpers form one static stack.
 	/// </summary>
-	public class PopupHelper : NativeWindow {
+	public partial class PopupHelper : NativeWindow {
 		public class PopupClosedEventArgs : EventArgs {
 			private Form popup;
 			public Form? Popup { 
