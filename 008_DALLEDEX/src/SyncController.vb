@@ -1,22 +1,15 @@
 Imports System.Threading
 
 ''' <summary>
-''' A named, re-entrant lock. EnterLock is a monitor (so Wait and Pulse work while holding it);
-''' EnterReadLock and EnterWriteLock use a reader/writer lock. ExitLock releases the lock this
-''' thread took last, whichever kind it is. The tags name the caller for tracing.
+''' A named, re-entrant lock. EnterLock, EnterReadLock and EnterWriteLock all take the same
+''' monitor, so a thread may nest them in any order (a read lock taken inside a write lock, or the
+''' other way round, never deadlocks or throws), and ExitLock releases whichever the thread took
+''' last. Wait and Pulse work while holding it. The tags name the caller in timeout errors.
 ''' </summary>
 Public Class SyncController
 
-    Private Enum LockKind
-        Monitor
-        Read
-        Write
-    End Enum
-
     Public ReadOnly Name As String
     Private ReadOnly moLock As New Object
-    Private ReadOnly moRWLock As New ReaderWriterLockSlim(LockRecursionPolicy.SupportsRecursion)
-    Private ReadOnly moHeld As New ThreadLocal(Of Stack(Of LockKind))(Function() New Stack(Of LockKind))
 
     Public Sub New(psName As String)
         Name = psName
@@ -24,45 +17,31 @@ Public Class SyncController
 
     Public Sub EnterLock(psTag As String)
         Monitor.Enter(moLock)
-        moHeld.Value.Push(LockKind.Monitor)
     End Sub
 
     Public Function TryEnterLock(psTag As String) As Boolean
-        If Not Monitor.TryEnter(moLock) Then Return False
-        moHeld.Value.Push(LockKind.Monitor)
-        Return True
+        Return Monitor.TryEnter(moLock)
     End Function
 
-    Public Sub EnterReadLock(psTag As String, Optional piTimeout As Integer = -1)
-        If Not moRWLock.TryEnterReadLock(piTimeout) Then
-            Throw New TimeoutException(String.Format("{0}: read lock not taken in {1} ms [{2}]", Name, piTimeout, psTag))
-        End If
-        moHeld.Value.Push(LockKind.Read)
+    Public Sub EnterReadLock(psTag As String, Optional piTimeout As Integer = Timeout.Infinite)
+        EnterWithTimeout(psTag, piTimeout)
     End Sub
 
-    Public Sub EnterWriteLock(psTag As String, Optional piTimeout As Integer = -1)
-        If Not moRWLock.TryEnterWriteLock(piTimeout) Then
-            Throw New TimeoutException(String.Format("{0}: write lock not taken in {1} ms [{2}]", Name, piTimeout, psTag))
+    Public Sub EnterWriteLock(psTag As String, Optional piTimeout As Integer = Timeout.Infinite)
+        EnterWithTimeout(psTag, piTimeout)
+    End Sub
+
+    Private Sub EnterWithTimeout(psTag As String, piTimeout As Integer)
+        If Not Monitor.TryEnter(moLock, piTimeout) Then
+            Throw New TimeoutException(String.Format("{0}: lock not taken in {1} ms [{2}]", Name, piTimeout, psTag))
         End If
-        moHeld.Value.Push(LockKind.Write)
     End Sub
 
     Public Sub ExitLock(psTag As String)
-        Dim loHeld As Stack(Of LockKind) = moHeld.Value
-        If loHeld.Count = 0 Then
-            Throw New SynchronizationLockException(String.Format("{0}: ExitLock without a lock held [{1}]", Name, psTag))
-        End If
-        Select Case loHeld.Pop()
-            Case LockKind.Read
-                moRWLock.ExitReadLock()
-            Case LockKind.Write
-                moRWLock.ExitWriteLock()
-            Case Else
-                Monitor.Exit(moLock)
-        End Select
+        Monitor.Exit(moLock)
     End Sub
 
-    ''' <summary>Releases the monitor until pulsed (the caller holds EnterLock).</summary>
+    ''' <summary>Releases the lock until pulsed (the caller holds it).</summary>
     Public Function Wait(Optional piTimeout As Integer = Timeout.Infinite) As Boolean
         Return Monitor.Wait(moLock, piTimeout)
     End Function
