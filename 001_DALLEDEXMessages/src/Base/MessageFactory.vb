@@ -120,7 +120,6 @@ Partial Public MustInherit Class Message
       Case MessageType.MiaxSesMLogoutRequest : Return New MsgMiaxSesMLogoutRequest(piMsgVer, pbData)
       Case MessageType.MiaxSesMToMMarketEndOfRefresh : Return New MsgMiaxSesMMarketEndOfRefresh(piMsgVer, pbData)
       Case MessageType.MiaxSesMToMMarketRefreshRequest : Return New MsgMiaxSesMMarketRefreshRequest(piMsgVer, pbData)
-      Case MessageType.MiaxSesMToMMarketRefreshResponse : Return New MsgMiaxSesMMarketRefreshResponse(piMsgVer, pbData)
       Case MessageType.MiaxSesMRetransmissionRequest : Return New MsgMiaxSesMRetransmissionRequest(piMsgVer, pbData)
       Case MessageType.MiaxSesMServerHeartbeat : Return New MsgMiaxSesMServerHeartbeat(piMsgVer, pbData)
       Case MessageType.MiaxSesMSynchronizationComplete : Return New MsgMiaxSesMSynchronizationComplete(piMsgVer, pbData)
