@@ -63,8 +63,9 @@ Public Structure Price
         Return mValue
     End Function
 
+    ''' <summary>Invariant text without trailing zeros, so one price always gives one text (a key).</summary>
     Public Overrides Function ToString() As String
-        Return mValue.ToString(CultureInfo.InvariantCulture)
+        Return mValue.ToString("0.############################", CultureInfo.InvariantCulture)
     End Function
 
     Public Overrides Function GetHashCode() As Integer
@@ -208,7 +209,7 @@ Public Structure Price
 
     Public Shared Function ToInvariant(p As Price?) As String
         If Not p.HasValue Then Return ""
-        Return p.Value.mValue.ToString(CultureInfo.InvariantCulture)
+        Return p.Value.ToString()
     End Function
 
     ''' <summary>10 ^ decimals: 2 decimals give a denominator of 100.</summary>

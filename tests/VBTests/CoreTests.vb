@@ -216,6 +216,7 @@ Public Class CoreTests
         Assert.Null(Price.Midpoint(a, Nothing))
         Assert.Equal(P(-3D), Price.FromInvariant("-3"))
         Assert.Null(Price.FromInvariant("3,5x"))
+        Assert.Equal(P(1.5D).ToString(), (P(0.75D) * 2).ToString())
     End Sub
 
     <Fact>
