@@ -286,4 +286,61 @@ Public Class MessagesTests
         Assert.Equal("a<b", loXml.DocumentElement.Attributes("Tag").Value)
     End Sub
 
+    <Fact>
+    Public Sub ExchangeGateways_FIXAndEurexETI_RoundTrip()
+        ' FIX: text fields after the MsgType, the dialect as version, repeating groups.
+        Dim loSettlement As New MsgFIXMarketSettlement With {.MessageVersion = FIXUtil.FixMessageVersion.Kalshi, .Symbol = "KXBTC", .SettlementPrice = "0.55", .SenderCompID = "T4"}
+        loSettlement.Parties.Add(New FIXParty With {.PartyID = "P1", .PartyRole = "24"})
+        loSettlement.Parties.Add(New FIXParty With {.PartyID = "P2", .PartyRole = "24", .LongQty = "3"})
+        Dim lsText As String = Text.Encoding.ASCII.GetString(loSettlement.Bytes)
+        Assert.StartsWith("49=T4" & ChrW(1), lsText)
+        Assert.Contains(ChrW(1) & "20108=2" & ChrW(1) & "20109=P1" & ChrW(1), lsText)
+        Dim loCopy As MsgFIXMarketSettlement = RoundTrip(loSettlement)
+        Assert.Equal("KXBTC", loCopy.Symbol)
+        Assert.Equal(2, loCopy.Parties.Count)
+        Assert.Equal("P2", loCopy.Parties(1).PartyID)
+        Assert.Equal("3", loCopy.Parties(1).LongQty)
+        Assert.Equal("", loCopy.Parties(0).LongQty)
+        Assert.Equal("D", FIXUtil.MsgTypeToFIX(MessageType.FIXNewOrder))
+        Assert.Equal("031", FIXUtil.CalcChecksum("8=FIX.4.2" & ChrW(1)))
+
+        ' The connection log gets a login's bytes with the secrets hidden.
+        Dim loLogin As New MsgFIXLogin With {.Username = "u", .Password = "pw", .HeartBtInt = "30"}
+        Dim lbScrubbed() As Byte = loLogin.GetScrubbedBytes(loLogin.Bytes)
+        Assert.NotSame(loLogin.Bytes, lbScrubbed)
+        Dim loScrubbed As New MsgFIXLogin(loLogin.MessageVersion, lbScrubbed)
+        Assert.Equal("***", loScrubbed.Password)
+        Assert.Equal("30", loScrubbed.HeartBtInt)
+        Dim loPlain As New MsgFIXLogin With {.Username = "u"}
+        Assert.Same(loPlain.Bytes, loPlain.GetScrubbedBytes(loPlain.Bytes))
+
+        ' ETI: fixed-width little-endian fields; Nothing travels as the type's no-value.
+        Dim loLogon As New MsgEurexETISessionLogon With {.MsgSeqNum = 7UI, .HeartBtInt = 30000UI, .Password = "secret", .ApplUsageOrders = "A"c}
+        Dim loLogonCopy As MsgEurexETISessionLogon = RoundTrip(loLogon)
+        Assert.Equal(7UI, loLogonCopy.MsgSeqNum.Value)
+        Assert.Equal(30000UI, loLogonCopy.HeartBtInt.Value)
+        Assert.False(loLogonCopy.PartyIDSessionID.HasValue)
+        Assert.False(loLogonCopy.SenderSubID.HasValue)
+        Assert.Equal("secret", loLogonCopy.Password)
+        Assert.Equal("A"c, loLogonCopy.ApplUsageOrders.Value)
+        Assert.False(loLogonCopy.OrderRoutingIndicator.HasValue)
+        Assert.Equal(10000, EurexETI.GetTemplateForMessageType(MessageType.EurexETISessionLogon))
+    End Sub
+
+    <Fact>
+    Public Sub FIXTagValue_TranslatesWithTheDictionary()
+        Dim loTranslator As New FIXTagValue
+        loTranslator.LoadDictionary("<fix><fields><field number=""35"" name=""MsgType"" type=""STRING""><value enum=""A"" description=""LOGON""/></field><field number=""34"" name=""MsgSeqNum"" type=""SEQNUM""/></fields></fix>", True)
+        Assert.True(loTranslator.isDictionaryAvailable)
+        Dim lsText As String = loTranslator.Translate("35=A|34=12|9999=x", True)
+        Assert.Contains("[MsgType] 35 = A (LOGON)", lsText)
+        Assert.Contains("[MsgSeqNum] 34 = 12", lsText)
+        Assert.Equal("12", loTranslator.FIXTagValue(34))
+        loTranslator.FIXTagValue(34) = "13"
+        Assert.Contains("[MsgSeqNum] 34 = 13", loTranslator.Translate())
+        ' A file that is not a dictionary leaves the dictionary loaded before.
+        loTranslator.LoadDictionary("<notfix/>", False)
+        Assert.True(loTranslator.isDictionaryAvailable)
+    End Sub
+
 End Class
