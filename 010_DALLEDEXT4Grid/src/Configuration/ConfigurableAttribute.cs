@@ -37,12 +37,37 @@ namespace DALLEDEX.T4Grid.Configuration
         /// <summary>
         /// constructor
         /// </summary>
-        /// <param name="desc">description</param>
-        /// <param name="summary">summary</param>
-        public ConfigurableAttribute (string desc, string summary)
+        /// <param name="name">description</param>
+        /// <param name="description">summary</param>
+        public ConfigurableAttribute (string name, string description)
         {
-            mDescription = desc;
-            mSummary = summary;
+            mDescription = name;
+            mSummary = description;
+        }
+
+        /// <summary>
+        /// For the named form: [Configurable(ConfigName = ..., ConfigDescription = ...)].
+        /// </summary>
+        public ConfigurableAttribute ()
+        {
+        }
+
+        /// <summary>
+        /// Same as Description (the name shown for the object).
+        /// </summary>
+        public string ConfigName
+        {
+            get { return mDescription; }
+            set { mDescription = value; }
+        }
+
+        /// <summary>
+        /// Same as Summary.
+        /// </summary>
+        public string ConfigDescription
+        {
+            get { return mSummary; }
+            set { mSummary = value; }
         }
         
         /// <summary>

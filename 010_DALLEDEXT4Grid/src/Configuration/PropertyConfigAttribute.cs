@@ -49,12 +49,37 @@ namespace DALLEDEX.T4Grid.Configuration
     /// </summary>
     /// <param name="name">The name.</param>
     /// <param name="description">The description.</param>
-    /// <param name="ordinal">The ordinal.</param>
-    public PropertyConfigAttribute( string name, string description, int ordinal )
+    /// <param name="order">The ordinal.</param>
+    public PropertyConfigAttribute( string name, string description, int order )
 		{
 			mDisplayName = name;
 			mDescription = description;
-			mOrdinal = ordinal;
+			mOrdinal = order;
+		}
+
+		/// <summary>
+		/// For the named form: [PropertyConfig(ConfigName = ..., ConfigDescription = ...)].
+		/// </summary>
+		public PropertyConfigAttribute()
+		{
+		}
+
+		/// <summary>
+		/// Same as DisplayName.
+		/// </summary>
+		public string ConfigName
+		{
+			get { return mDisplayName; }
+			set { mDisplayName = value; }
+		}
+
+		/// <summary>
+		/// Same as Description.
+		/// </summary>
+		public string ConfigDescription
+		{
+			get { return mDescription; }
+			set { mDescription = value; }
 		}
 
 		/// <summary>
