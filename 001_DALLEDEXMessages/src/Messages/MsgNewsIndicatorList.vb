@@ -41,7 +41,7 @@ Public Class MsgNewsIndicatorList
     Public PriorYear As Decimal? = Nothing
     Public Projected As Decimal? = Nothing
     Public Revised As Decimal? = Nothing
-    Public Divisor As Decimal = 0D
+    Public Divisor As Decimal? = Nothing
     Public DisplayDecimals As Integer = 0
     Public DisplayFormatFlags As Integer = 0
     Public DisplayLevelFlags As Integer = 0
@@ -62,7 +62,7 @@ Public Class MsgNewsIndicatorList
       Write7BitDecimalN(w, PriorYear)
       Write7BitDecimalN(w, Projected)
       Write7BitDecimalN(w, Revised)
-      Write7BitDecimal(w, Divisor)
+      Write7BitDecimalN(w, Divisor)
       Write7BitInt(w, DisplayDecimals)
       Write7BitInt(w, DisplayFormatFlags)
       Write7BitInt(w, DisplayLevelFlags)
@@ -84,7 +84,7 @@ Public Class MsgNewsIndicatorList
       PriorYear = Read7BitDecimalN(r)
       Projected = Read7BitDecimalN(r)
       Revised = Read7BitDecimalN(r)
-      Divisor = Read7BitDecimal(r)
+      Divisor = Read7BitDecimalN(r)
       DisplayDecimals = Read7BitInt(r)
       DisplayFormatFlags = Read7BitInt(r)
       DisplayLevelFlags = Read7BitInt(r)
@@ -108,7 +108,7 @@ Public Class MsgNewsIndicatorList
       If PriorYear IsNot Nothing Then SaveAttribute(node, "PriorYear", PriorYear.ToString)
       If Projected IsNot Nothing Then SaveAttribute(node, "Projected", Projected.ToString)
       If Revised IsNot Nothing Then SaveAttribute(node, "Revised", Revised.ToString)
-      SaveAttribute(node, "Divisor", Divisor)
+      If Divisor IsNot Nothing Then SaveAttribute(node, "Divisor", Divisor.ToString)
       SaveAttribute(node, "DisplayDecimals", DisplayDecimals)
       SaveAttribute(node, "DisplayFormatFlags", DisplayFormatFlags)
       SaveAttribute(node, "DisplayLevelFlags", DisplayLevelFlags)
