@@ -1,0 +1,380 @@
+' Stand-in trading server (stands in for the trading server these machines lack): contracts,
+' accounts, positions and orders of one client connection.
+
+Partial Public Class ClientSession
+
+    Friend Function FollowsAccount(psAccountID As String) As Boolean
+        Return mbLoggedIn AndAlso moUser.AccountIDs.Contains(psAccountID)
+    End Function
+
+    Private Sub ProcessOrderMessage(poMessage As Message)
+        Select Case poMessage.MessageType
+            Case MessageType.OrderSubmission2
+                ProcessSubmission(CType(poMessage, MsgOrderSubmission2))
+            Case MessageType.OrderRevision2
+                ProcessRevision(CType(poMessage, MsgOrderRevision2))
+            Case MessageType.OrderPull2
+                ProcessPull(CType(poMessage, MsgOrderPull2))
+            Case MessageType.OrderStatusRequest
+                ProcessStatusRequest(CType(poMessage, MsgOrderStatusRequest))
+            Case Else
+                Trace.WriteLine("ClientSession: " & poMessage.MessageType.ToString & " not handled", "TradingServer")
+        End Select
+    End Sub
+
+#Region " Contracts "
+
+    ''' <summary>Every contract of the data file, pushed after the login answer (the client never asks).</summary>
+    Private Sub SendContracts()
+        For Each oContract In moServer.Data.Contracts
+            Send(New MsgContractDetails2 With {
+                .ExchangeID = oContract.ExchangeID,
+                .ContractID = oContract.ContractID,
+                .ContractType = oContract.ContractType,
+                .Description = oContract.Description,
+                .Currency = oContract.Currency,
+                .ClearingCode = oContract.ContractID,
+                .FloorCode = oContract.ContractID,
+                .ClearingExchange = oContract.ExchangeID,
+                .MarketDataType = MarketDataType.Simulated})
+        Next
+    End Sub
+
+#End Region
+
+#Region " Accounts "
+
+    ''' <summary>The user's account list, then each account's details and snapshot (balance, positions, working orders).</summary>
+    Private Sub SendAccounts()
+        Send(New MsgUserAccounts With {.UserID = moUser.UserID, .Username = moUser.Username, .Accounts = New List(Of String)(moUser.AccountIDs)})
+        For Each sAccountID In moUser.AccountIDs
+            Dim oAccount As AccountState = Nothing
+            If Not moServer.Accounts.TryGetValue(sAccountID, oAccount) Then Continue For
+            Send(New MsgAccountDetails With {
+                .AccountID = oAccount.Data.AccountID,
+                .Account = oAccount.Data.AccountNumber,
+                .AccountName = oAccount.Data.Description,
+                .DisplayName = oAccount.Data.Description,
+                .Enabled = AccountEnabled.Enabled,
+                .FirmID = moServer.Data.FirmID,
+                .Firm = moServer.Data.Firm,
+                .ParentFirmID = moServer.Data.ParentFirmID,
+                .Mode = AccountMode.Test,
+                .OrderRouting = True})
+            Dim oSnapshot As New MsgAccountSnapshot With {.AccountID = sAccountID}
+            oSnapshot.Add(AccountUpdate(oAccount))
+            For Each oPosition In oAccount.Positions.Values
+                oSnapshot.Add(PositionUpdate(oAccount, oPosition))
+            Next
+            For Each oGroup In oAccount.Orders.Values.Where(Function(o) o.WorkingVolume > 0).GroupBy(Function(o) o.Market.MarketID)
+                Dim oMulti As New MsgOrderUpdateMultiD With {.AccountID = sAccountID, .MarketID = oGroup.Key}
+                For Each oOrder In oGroup
+                    oMulti.Add(OrderUpdate(oOrder, OrderChange.SubmitSuccess, ""))
+                Next
+                oSnapshot.Add(oMulti)
+            Next
+            Send(oSnapshot)
+        Next
+    End Sub
+
+    Private Function AccountUpdate(poAccount As AccountState) As MsgAccountUpdate2
+        Return New MsgAccountUpdate2 With {
+            .AccountID = poAccount.Data.AccountID,
+            .Status = AccountStatus.Unrestricted,
+            .Balance = poAccount.Balance,
+            .Margin = poAccount.Margin,
+            .MarginTime = Date.UtcNow,
+            .RPL = poAccount.RealisedPL}
+    End Function
+
+    Private Function PositionUpdate(poAccount As AccountState, poPosition As PositionState) As MsgAccountPosition2
+        Dim oMarket = poPosition.Market
+        Dim oMsg As New MsgAccountPosition2 With {
+            .AccountID = poAccount.Data.AccountID,
+            .ExchangeID = oMarket.Contract.ExchangeID,
+            .ContractID = oMarket.Contract.ContractID,
+            .MarketID = oMarket.MarketID}
+        oMsg.Buys = poPosition.Buys
+        oMsg.Sells = poPosition.Sells
+        oMsg.DayBuys = poPosition.Buys
+        oMsg.DaySells = poPosition.Sells
+        oMsg.WorkingBuys = poAccount.WorkingVolume(oMarket.MarketID, BuySell.Buy)
+        oMsg.WorkingSells = poAccount.WorkingVolume(oMarket.MarketID, BuySell.Sell)
+        oMsg.RPL = CDbl(poPosition.RealisedPL)
+        oMsg.Margin = CDbl(poPosition.Margin)
+        oMsg.TradeDate = Date.UtcNow.Date
+        oMsg.TotalOpenVolume = Math.Abs(poPosition.Net)
+        oMsg.AverageOpenPrice(Nothing) = New Price(poPosition.AverageOpenPrice)
+        oMsg.TotalOpenPrice(Nothing) = New Price(poPosition.AverageOpenPrice * Math.Abs(poPosition.Net))
+        oMsg.TotalBuyFillPrice(Nothing) = New Price(poPosition.BuyValue)
+        oMsg.TotalSellFillPrice(Nothing) = New Price(poPosition.SellValue)
+        oMsg.DayTotalBuyFillPrice(Nothing) = New Price(poPosition.BuyValue)
+        oMsg.DayTotalSellFillPrice(Nothing) = New Price(poPosition.SellValue)
+        Return oMsg
+    End Function
+
+#End Region
+
+#Region " Orders "
+
+    Private Function OwnAccount(psAccountID As String) As AccountState
+        Dim oAccount As AccountState = Nothing
+        If moUser.AccountIDs.Contains(psAccountID) AndAlso moServer.Accounts.TryGetValue(psAccountID, oAccount) Then Return oAccount
+        Return Nothing
+    End Function
+
+    ''' <summary>Why an order cannot be taken, or "" when it can.</summary>
+    Private Function CheckOrder(poAccount As AccountState, poBook As MarketBook, poOrder As MsgOrderSubmission2.Order) As String
+        If poAccount Is Nothing Then Return "Unknown account"
+        If poBook Is Nothing Then Return "Unknown market"
+        If Not moUser.Roles.Contains("|Trading|") Then Return "User may not trade"
+        If poOrder.Volume <= 0 Then Return "Volume must be positive"
+        If poOrder.BuySell <> BuySell.Buy AndAlso poOrder.BuySell <> BuySell.Sell Then Return "Buy or sell?"
+        If poAccount.Orders.ContainsKey(poOrder.UniqueID) Then Return "Duplicate order ID"
+        Select Case poOrder.PriceType
+            Case PriceType.Market
+            Case PriceType.Limit
+                If Not poOrder.LimitPrice.HasValue Then Return "Limit price missing"
+            Case PriceType.StopMarket
+                If Not poOrder.StopPrice.HasValue Then Return "Stop price missing"
+            Case PriceType.StopLimit
+                If Not poOrder.LimitPrice.HasValue OrElse Not poOrder.StopPrice.HasValue Then Return "Stop or limit price missing"
+            Case Else
+                Return "Price type " & poOrder.PriceType.ToString & " not supported"
+        End Select
+        For Each oPrice In {poOrder.LimitPrice, poOrder.StopPrice}
+            If oPrice.HasValue AndAlso Not OnTick(poBook, oPrice.Value.Value) Then Return "Price " & oPrice.Value.Value & " is not on a tick"
+        Next
+        Return ""
+    End Function
+
+    Private Shared Function OnTick(poBook As MarketBook, pdPrice As Decimal) As Boolean
+        Return poBook.StepPrice(poBook.StepPrice(pdPrice, 1), -1) = pdPrice AndAlso
+            (poBook.Market.Contract.VTT <> "" OrElse pdPrice Mod poBook.Market.Contract.MinPriceIncrement = 0)
+    End Function
+
+    ''' <summary>
+    ''' Each order is acknowledged (or rejected) with a full order update, then matched against the
+    ''' book: what it fills is sent as trades with the new position and account balance.
+    ''' </summary>
+    Private Sub ProcessSubmission(poMsg As MsgOrderSubmission2)
+        Dim oAccount = OwnAccount(poMsg.AccountID)
+        Dim oBook As MarketBook = Nothing
+        moServer.Books.TryGetValue(poMsg.MarketID, oBook)
+        For Each oItem As MsgOrderSubmission2.Order In poMsg.Orders
+            Dim oOrder As New ServerOrder With {
+                .UniqueID = oItem.UniqueID,
+                .ExchangeOrderID = moServer.NextExchangeOrderID,
+                .AccountID = poMsg.AccountID,
+                .Market = If(oBook Is Nothing, Nothing, oBook.Market),
+                .BuySell = oItem.BuySell,
+                .PriceType = oItem.PriceType,
+                .TimeType = oItem.TimeType,
+                .OpenClose = oItem.OpenClose,
+                .Volume = oItem.Volume,
+                .MaxShow = oItem.MaxShow,
+                .LimitPrice = If(oItem.LimitPrice.HasValue, oItem.LimitPrice.Value.Value, CType(Nothing, Decimal?)),
+                .StopPrice = If(oItem.StopPrice.HasValue, oItem.StopPrice.Value.Value, CType(Nothing, Decimal?)),
+                .Tag = oItem.Tag,
+                .Username = moUser.Username,
+                .Triggered = Not (oItem.PriceType = PriceType.StopMarket OrElse oItem.PriceType = PriceType.StopLimit)}
+            Dim sReject As String = CheckOrder(oAccount, oBook, oItem)
+            If sReject <> "" Then
+                oOrder.Status = OrderStatus.Rejected
+                Dim oMulti As New MsgOrderUpdateMultiD With {.AccountID = poMsg.AccountID, .MarketID = poMsg.MarketID}
+                oMulti.Add(OrderUpdate(oOrder, OrderChange.SubmitReject, sReject, poMsg.MarketID))
+                Send(oMulti)
+                Continue For
+            End If
+            oAccount.Orders(oOrder.UniqueID) = oOrder
+            SendOrderUpdate(oAccount, OrderUpdate(oOrder, OrderChange.SubmitSuccess, ""))
+            Dim oTrades = oBook.Submit(oOrder)
+            moServer.PublishMarket(oBook, oTrades)
+            If oOrder.CancelledByServer Then
+                SendOrderUpdate(oAccount, OrderUpdate(oOrder, OrderChange.Cancelled, "Remainder of an immediate order cancelled"))
+            End If
+        Next
+    End Sub
+
+    ''' <summary>A working order takes a new volume, limit, stop or show volume; a finished one cannot be revised.</summary>
+    Private Sub ProcessRevision(poMsg As MsgOrderRevision2)
+        Dim oAccount = OwnAccount(poMsg.AccountID)
+        For Each oItem As MsgOrderRevision2.Order In poMsg.Orders
+            Dim oOrder As ServerOrder = Nothing
+            Dim sFail As String = ""
+            If oAccount Is Nothing OrElse Not oAccount.Orders.TryGetValue(oItem.UniqueID, oOrder) Then
+                sFail = "Unknown order"
+            ElseIf oOrder.WorkingVolume = 0 Then
+                sFail = "Order is not working"
+            ElseIf oItem.Volume <= oOrder.FilledVolume Then
+                sFail = "Volume must exceed the filled volume"
+            ElseIf oItem.LimitPrice.HasValue AndAlso Not OnTick(moServer.Books(oOrder.Market.MarketID), oItem.LimitPrice.Value.Value) Then
+                sFail = "Price is not on a tick"
+            End If
+            If sFail <> "" Then
+                SendFailed(poMsg.AccountID, poMsg.MarketID, oItem.UniqueID, OrderChange.ReviseFailed, sFail)
+                Continue For
+            End If
+            oOrder.Volume = oItem.Volume
+            oOrder.MaxShow = oItem.MaxShow
+            If oItem.LimitPrice.HasValue Then oOrder.LimitPrice = oItem.LimitPrice.Value.Value
+            If oItem.StopPrice.HasValue Then oOrder.StopPrice = oItem.StopPrice.Value.Value
+            oOrder.Revision += 1
+            oOrder.ChangeTime = Date.UtcNow
+            SendOrderUpdate(oAccount, OrderUpdate(oOrder, OrderChange.RevisionSuccess, ""))
+            Dim oBook = moServer.Books(oOrder.Market.MarketID)
+            moServer.PublishMarket(oBook, oBook.Revised(oOrder))
+        Next
+    End Sub
+
+    ''' <summary>A working order is taken out of the book; pulling a finished or unknown one fails.</summary>
+    Private Sub ProcessPull(poMsg As MsgOrderPull2)
+        Dim oAccount = OwnAccount(poMsg.AccountID)
+        For i As Integer = 0 To poMsg.Count - 1
+            Dim oItem As MsgOrderPull2.Order = poMsg.Item(i)
+            Dim oOrder As ServerOrder = Nothing
+            If oAccount Is Nothing OrElse Not oAccount.Orders.TryGetValue(oItem.UniqueID, oOrder) OrElse oOrder.WorkingVolume = 0 Then
+                SendFailed(poMsg.AccountID, poMsg.MarketID, oItem.UniqueID, OrderChange.DeleteFailed, "Order is not working")
+                Continue For
+            End If
+            oOrder.Status = OrderStatus.Finished
+            oOrder.ChangeTime = Date.UtcNow
+            Dim oBook = moServer.Books(oOrder.Market.MarketID)
+            oBook.Remove(oOrder)
+            SendOrderUpdate(oAccount, OrderUpdate(oOrder, OrderChange.DeleteSuccess, ""))
+            moServer.PublishMarket(oBook, New List(Of BookTrade))
+        Next
+    End Sub
+
+    Private Sub ProcessStatusRequest(poMsg As MsgOrderStatusRequest)
+        Dim oAccount = OwnAccount(poMsg.AccountID)
+        For Each oItem As MsgOrderStatusRequest.Order In poMsg.Orders
+            Dim oOrder As ServerOrder = Nothing
+            If oAccount Is Nothing OrElse Not oAccount.Orders.TryGetValue(oItem.UniqueID, oOrder) Then
+                SendFailed(poMsg.AccountID, poMsg.MarketID, oItem.UniqueID, OrderChange.Failed, "Unknown order")
+                Continue For
+            End If
+            Dim oStatus As New MsgOrderUpdateStatusD With {
+                .UniqueID = oOrder.UniqueID, .AccountID = oOrder.AccountID, .MarketID = oOrder.Market.MarketID,
+                .Change = OrderChange.NewStatus, .Status = oOrder.Status, .ResponsePending = ResponsePending.None,
+                .Time = oOrder.ChangeTime, .ExchangeTime = oOrder.ChangeTime,
+                .CurrentVolume = oOrder.Volume, .NewVolume = oOrder.Volume, .WorkingVolume = oOrder.WorkingVolume,
+                .CurrentMaxShow = oOrder.MaxShow, .NewMaxShow = oOrder.MaxShow,
+                .CurrentLimitPrice = ToPrice(oOrder.LimitPrice), .NewLimitPrice = ToPrice(oOrder.LimitPrice),
+                .CurrentStopPrice = ToPrice(oOrder.StopPrice), .NewStopPrice = ToPrice(oOrder.StopPrice),
+                .PriceType = oOrder.PriceType, .TimeType = oOrder.TimeType,
+                .ExchangeOrderID = oOrder.ExchangeOrderID, .UserID = moUser.UserID, .UserName = oOrder.Username,
+                .Tag = oOrder.Tag, .SequenceOrder = oOrder.Revision}
+            SendOrderUpdate(oAccount, oStatus)
+        Next
+    End Sub
+
+    Private Sub SendFailed(psAccountID As String, psMarketID As String, psUniqueID As String, penChange As OrderChange, psReason As String)
+        Dim oMulti As New MsgOrderUpdateMultiD With {.AccountID = psAccountID, .MarketID = psMarketID}
+        oMulti.Add(New MsgOrderUpdateFailedD With {
+            .UniqueID = psUniqueID, .AccountID = psAccountID, .MarketID = psMarketID,
+            .Change = penChange, .StatusDetail = psReason, .ResponsePending = ResponsePending.None,
+            .Time = Date.UtcNow, .ExchangeTime = Date.UtcNow})
+        Send(oMulti)
+    End Sub
+
+    ''' <summary>Sends one order's update to every session that follows the account.</summary>
+    Private Sub SendOrderUpdate(poAccount As AccountState, poUpdate As MsgOrderUpdateBaseD)
+        For Each oSession In moServer.Sessions
+            If oSession.FollowsAccount(poAccount.Data.AccountID) Then
+                Dim oMulti As New MsgOrderUpdateMultiD With {.AccountID = poUpdate.AccountID, .MarketID = poUpdate.MarketID}
+                oMulti.Add(poUpdate)
+                oSession.Send(oMulti)
+                ' The working volume on the order's side of the position has changed.
+                If poAccount.Positions.ContainsKey(poUpdate.MarketID) OrElse poAccount.WorkingVolume(poUpdate.MarketID, BuySell.Buy) + poAccount.WorkingVolume(poUpdate.MarketID, BuySell.Sell) > 0 Then
+                    oSession.Send(PositionUpdate(poAccount, poAccount.GetPosition(moServer.Data.Markets(poUpdate.MarketID))))
+                End If
+            End If
+        Next
+    End Sub
+
+    Private Shared Function ToPrice(pdValue As Decimal?) As Price?
+        If pdValue.HasValue Then Return New Price(pdValue.Value)
+        Return Nothing
+    End Function
+
+    ''' <summary>The full state of an order, with all its fills.</summary>
+    Private Function OrderUpdate(poOrder As ServerOrder, penChange As OrderChange, psDetail As String, Optional psMarketID As String = Nothing) As MsgOrderUpdateD
+        Dim sMarketID As String = If(poOrder.Market Is Nothing, psMarketID, poOrder.Market.MarketID)
+        Dim oMsg As New MsgOrderUpdateD With {
+            .UniqueID = poOrder.UniqueID,
+            .AccountID = poOrder.AccountID,
+            .MarketID = sMarketID,
+            .ExchangeID = If(poOrder.Market Is Nothing, "", poOrder.Market.Contract.ExchangeID),
+            .BuySell = poOrder.BuySell,
+            .PriceType = poOrder.PriceType,
+            .TimeType = poOrder.TimeType,
+            .OpenClose = poOrder.OpenClose,
+            .Change = penChange,
+            .Status = If(poOrder.Status = OrderStatus.Rejected, OrderStatus.Finished, poOrder.Status),
+            .StatusDetail = psDetail,
+            .ResponsePending = ResponsePending.None,
+            .Time = poOrder.ChangeTime,
+            .SubmitTime = poOrder.SubmitTime,
+            .ExchangeTime = poOrder.ChangeTime,
+            .TradeDate = Date.UtcNow.Date,
+            .CurrentVolume = poOrder.Volume,
+            .NewVolume = poOrder.Volume,
+            .WorkingVolume = poOrder.WorkingVolume,
+            .TotalFillVolume = poOrder.FilledVolume,
+            .CurrentMaxShow = poOrder.MaxShow,
+            .NewMaxShow = poOrder.MaxShow,
+            .CurrentLimitPrice = ToPrice(poOrder.LimitPrice),
+            .NewLimitPrice = ToPrice(poOrder.LimitPrice),
+            .CurrentStopPrice = ToPrice(poOrder.StopPrice),
+            .NewStopPrice = ToPrice(poOrder.StopPrice),
+            .ExchangeOrderID = poOrder.ExchangeOrderID,
+            .UserID = moUser.UserID,
+            .UserName = poOrder.Username,
+            .Tag = poOrder.Tag,
+            .SequenceOrder = poOrder.Revision}
+        Dim iSeq As Integer = 0
+        Dim iFilled As Integer = 0
+        For Each oFill In poOrder.Fills
+            iSeq += 1
+            iFilled += oFill.Volume
+            oMsg.Trades.Add(iSeq, oFill.Volume, New Price(oFill.Price), poOrder.Volume - iFilled, oFill.Time, oFill.TradeID, oFill.Time, "", "", oFill.Time.Date)
+        Next
+        Return oMsg
+    End Function
+
+    ''' <summary>
+    ''' An account's fills in one market: a trade update per fill, then the position and the account
+    ''' balance they changed. Called under the server's lock.
+    ''' </summary>
+    Friend Sub SendFills(poAccount As AccountState, poBook As MarketBook, poOrders As List(Of ServerOrder), poTrades As List(Of BookTrade))
+        Dim oMulti As New MsgOrderUpdateMultiD With {.AccountID = poAccount.Data.AccountID, .MarketID = poBook.Market.MarketID}
+        For Each oTrade In poTrades
+            Dim oOrder = oTrade.Order
+            Dim iFilledUpTo As Integer = oOrder.Fills.TakeWhile(Function(f) f IsNot oTrade).Sum(Function(f) f.Volume) + oTrade.Volume
+            oMulti.Add(New MsgOrderUpdateTradeD With {
+                .UniqueID = oOrder.UniqueID,
+                .AccountID = oOrder.AccountID,
+                .MarketID = poBook.Market.MarketID,
+                .Change = If(iFilledUpTo = oOrder.Volume, OrderChange.Filled, OrderChange.PartialFill),
+                .Status = If(iFilledUpTo = oOrder.Volume OrElse oOrder.Status = OrderStatus.Finished, OrderStatus.Finished, OrderStatus.Working),
+                .ResponsePending = ResponsePending.None,
+                .Time = oTrade.Time,
+                .ExchangeTime = oTrade.Time,
+                .TradeDate = oTrade.Time.Date,
+                .Volume = oTrade.Volume,
+                .Price = New Price(oTrade.Price),
+                .ResidualVolume = oOrder.Volume - iFilledUpTo,
+                .TotalFillVolume = iFilledUpTo,
+                .WorkingVolume = If(oOrder.Status = OrderStatus.Finished AndAlso iFilledUpTo = oOrder.FilledVolume, 0, oOrder.Volume - iFilledUpTo),
+                .ExchangeTradeID = oTrade.TradeID,
+                .SequenceOrder = oOrder.Fills.IndexOf(oTrade) + 1})
+        Next
+        Send(oMulti)
+        Send(PositionUpdate(poAccount, poAccount.GetPosition(poBook.Market)))
+        Send(AccountUpdate(poAccount))
+    End Sub
+
+#End Region
+
+End Class

@@ -1,0 +1,353 @@
+' Stand-in trading server (stands in for the trading server these machines lack): one client
+' connection. Login (password, two-factor), user settings, reference data and market data here;
+' accounts and orders in ClientSession.Orders.vb.
+
+Partial Public Class ClientSession
+
+    ' Msg2FactorAuthentication carries 012's TwoFactorTokenRequestType and
+    ' TwoFactorAuthTokenDeliveryMethod as integers (012 Gaps/Enums.vb, in declaration order).
+    Public Const TwoFactorRequestSetUp As Integer = 0
+    Public Const TwoFactorRequestToken As Integer = 1
+    Public Const TwoFactorTokenInvalid As Integer = 2
+    Public Const TwoFactorDeliverySMS As Integer = 0
+    Public Const TwoFactorDeliveryEmail As Integer = 1
+
+    Private ReadOnly moServer As Server
+    Private WithEvents moConnection As DALLEDEX.Connections.Connection
+    Private moUser As DataUser
+    Private moLogin As MsgLogin
+    Private mbLoggedIn As Boolean
+    Private mbAwaitingTwoFactor As Boolean
+
+    Private Class Subscription
+        Public Buffer As DepthBuffer
+        Public Levels As DepthLevels
+        Public SentChange As Integer = -1
+    End Class
+    ''' <summary>Depth subscriptions by market ID.</summary>
+    Private ReadOnly moDepth As New Dictionary(Of String, Subscription)
+
+    Public Sub New(poServer As Server, poConnection As DALLEDEX.Connections.Connection)
+        moServer = poServer
+        moConnection = poConnection
+    End Sub
+
+    Public ReadOnly Property IsLoggedIn As Boolean
+        Get
+            Return mbLoggedIn
+        End Get
+    End Property
+
+    Public ReadOnly Property User As DataUser
+        Get
+            Return moUser
+        End Get
+    End Property
+
+    Public Sub Close()
+        Try
+            moConnection.Disconnect()
+            moConnection.Dispose()
+        Catch
+        End Try
+    End Sub
+
+    Friend Sub Send(poMessage As Message)
+        moConnection.SendMessage(poMessage)
+    End Sub
+
+    Private Sub moConnection_Disconnected(poConnection As DALLEDEX.Connections.Connection, psReason As String, ByRef pbRetry As Boolean) Handles moConnection.Disconnected
+        pbRetry = False
+        moServer.RemoveSession(Me)
+    End Sub
+
+    Private Sub moConnection_Message(poConnection As DALLEDEX.Connections.Connection, poMessage As Message) Handles moConnection.Message
+        Try
+            SyncLock moServer.SyncRoot
+                Select Case poMessage.MessageType
+                    Case MessageType.Login
+                        ProcessLogin(CType(poMessage, MsgLogin))
+                    Case MessageType.TwoFactorAuthentication
+                        ProcessTwoFactor(CType(poMessage, Msg2FactorAuthentication))
+                    Case Else
+                        If mbLoggedIn Then
+                            ProcessMessage(poMessage)
+                        Else
+                            Trace.WriteLine("ClientSession: " & poMessage.MessageType.ToString & " before login, ignored", "TradingServer")
+                        End If
+                End Select
+            End SyncLock
+        Catch ex As Exception
+            Trace.WriteLine("ClientSession::Message " & poMessage.MessageType.ToString & " Error: " & ex.ToString, "Error")
+        End Try
+    End Sub
+
+    Private Sub ProcessMessage(poMessage As Message)
+        Select Case poMessage.MessageType
+            Case MessageType.UserSettings
+                ProcessUserSettings(CType(poMessage, MsgUserSettings))
+            Case MessageType.MarketFilterRequest
+                ProcessMarketFilter(CType(poMessage, MsgMarketFilterRequest))
+            Case MessageType.MarketDepthSubscribe
+                ProcessDepthSubscribe(CType(poMessage, MsgMarketDepthSubscribe))
+            Case Else
+                ProcessOrderMessage(poMessage)
+        End Select
+    End Sub
+
+#Region " Login "
+
+    ''' <summary>
+    ''' Checks the firm, user and password. A wrong one is answered with a failed login response; a
+    ''' user the data file marks for two-factor is asked for the code first.
+    ''' </summary>
+    Private Sub ProcessLogin(poMsg As MsgLogin)
+        moLogin = poMsg
+        Dim oUser As DataUser = Nothing
+        Dim enResult As LoginResult = LoginResult.Success
+        If poMsg.Firm <> "" AndAlso Not String.Equals(poMsg.Firm, moServer.Data.Firm, StringComparison.OrdinalIgnoreCase) Then
+            enResult = LoginResult.FirmNotConfigured
+        ElseIf Not moServer.Data.Users.TryGetValue(poMsg.Username, oUser) OrElse oUser.Password <> poMsg.Password Then
+            enResult = LoginResult.BadLogin
+        ElseIf poMsg.NewPassword <> "" Then
+            If poMsg.NewPassword = oUser.Password Then
+                enResult = LoginResult.UnacceptablePwdMatchOldPwd
+            Else
+                oUser.Password = poMsg.NewPassword
+            End If
+        End If
+        If enResult <> LoginResult.Success Then
+            Send(New MsgLoginResponse2 With {.Result = enResult, .Username = poMsg.Username})
+            Return
+        End If
+        moUser = oUser
+        If oUser.TwoFactor <> "" Then
+            mbAwaitingTwoFactor = True
+            Send(New Msg2FactorAuthentication With {
+                .Username = oUser.Username,
+                .RequestType = TwoFactorRequestToken,
+                .DeliveryMethod = If(oUser.TwoFactor.ToUpper = "SMS", TwoFactorDeliverySMS, TwoFactorDeliveryEmail)})
+        Else
+            CompleteLogin()
+        End If
+    End Sub
+
+    Private Sub ProcessTwoFactor(poMsg As Msg2FactorAuthentication)
+        If Not mbAwaitingTwoFactor Then Return
+        If poMsg.AuthorizationToken = moUser.TwoFactorCode Then
+            mbAwaitingTwoFactor = False
+            CompleteLogin()
+        Else
+            Send(New Msg2FactorAuthentication With {
+                .Username = moUser.Username,
+                .RequestType = TwoFactorTokenInvalid,
+                .DeliveryMethod = poMsg.DeliveryMethod})
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' The login answer with the user's firm, roles and exchanges, then the contracts, the user's
+    ''' settings and accounts, and each account's details and snapshot.
+    ''' </summary>
+    Private Sub CompleteLogin()
+        Dim oData = moServer.Data
+        Dim oResponse As New MsgLoginResponse2 With {
+            .Result = LoginResult.Success,
+            .UserID = moUser.UserID,
+            .Username = moLogin.Username,
+            .Roles = moUser.Roles,
+            .Firm = oData.Firm,
+            .FirmID = oData.FirmID,
+            .ParentFirm = oData.ParentFirm,
+            .ParentFirmID = oData.ParentFirmID,
+            .PwdExpiresAt = Date.UtcNow.Date.AddDays(90),
+            .AutoPull = If(moUser.AutoPull, 1, 0),
+            .BrandName = oData.BrandName,
+            .ServerName = oData.ServerName,
+            .ServerVersion = oData.ServerVersion,
+            .PwdComplexity = False,
+            .PwdExpireDays = 90,
+            .PwdHistoryDays = 0}
+        For Each oExchange In oData.Exchanges
+            oResponse.Exchanges.Add(New MsgLoginResponse2.Exchange With {
+                .ExchangeID = oExchange.ExchangeID,
+                .Description = oExchange.Description,
+                .ContractType = oExchange.ContractType,
+                .MarketDataType = MarketDataType.Simulated})
+        Next
+        mbLoggedIn = True
+        Send(oResponse)
+        SendContracts()
+        SendUserSettings(moUser.Username, If(moLogin.UserSettingsFile = "", ".ZIP", moLogin.UserSettingsFile))
+        SendAccounts()
+    End Sub
+
+#End Region
+
+#Region " User settings "
+
+    ''' <summary>Settings with content are stored for this user; an empty one asks for the stored file.</summary>
+    Private Sub ProcessUserSettings(poMsg As MsgUserSettings)
+        If poMsg.Settings <> "" OrElse poMsg.FileData.Length > 0 Then
+            Dim oFiles As Dictionary(Of String, MsgUserSettings) = Nothing
+            If Not moServer.UserSettings.TryGetValue(moUser.Username, oFiles) Then
+                oFiles = New Dictionary(Of String, MsgUserSettings)(StringComparer.OrdinalIgnoreCase)
+                moServer.UserSettings(moUser.Username) = oFiles
+            End If
+            oFiles(poMsg.Filename) = poMsg
+        Else
+            SendUserSettings(If(poMsg.Username = "", moUser.Username, poMsg.Username), poMsg.Filename)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' One stored file, or for a name ending in ".ZIP" all of the user's stored files as a zip of
+    ''' XML entries (empty when nothing is stored yet).
+    ''' </summary>
+    Private Sub SendUserSettings(psUsername As String, psFilename As String)
+        Dim oFiles As Dictionary(Of String, MsgUserSettings) = Nothing
+        moServer.UserSettings.TryGetValue(psUsername, oFiles)
+        Dim oAnswer As New MsgUserSettings With {.Username = psUsername, .Filename = psFilename}
+        If psFilename.ToUpper.EndsWith(".ZIP") Then
+            If oFiles IsNot Nothing AndAlso oFiles.Count > 0 Then
+                Using oStream As New MemoryStream
+                    Using oZip As New IO.Compression.ZipArchive(oStream, IO.Compression.ZipArchiveMode.Create, True)
+                        For Each oFile In oFiles.Values
+                            If oFile.Settings = "" Then Continue For
+                            Dim sName As String = If(Path.HasExtension(oFile.Filename), oFile.Filename, oFile.Filename & ".xml")
+                            Using oWriter As New StreamWriter(oZip.CreateEntry(sName).Open, Text.Encoding.UTF8)
+                                oWriter.Write(oFile.Settings)
+                            End Using
+                        Next
+                    End Using
+                    oAnswer.FileData = oStream.ToArray
+                End Using
+            End If
+        ElseIf oFiles IsNot Nothing AndAlso oFiles.ContainsKey(psFilename) Then
+            oAnswer.Settings = oFiles(psFilename).Settings
+            oAnswer.FileData = oFiles(psFilename).FileData
+        End If
+        Send(oAnswer)
+    End Sub
+
+#End Region
+
+#Region " Markets "
+
+    Private Function MarketIdent(psMarketID As String) As Integer
+        Return moServer.Data.Markets.Keys.ToList.IndexOf(psMarketID) + 1
+    End Function
+
+    ''' <summary>The markets of one contract that pass the filter, in one MsgMarketDetailsMulti.</summary>
+    Private Sub ProcessMarketFilter(poMsg As MsgMarketFilterRequest)
+        Dim oAnswer As New MsgMarketDetailsMulti With {.ExchangeID = poMsg.ExchangeID, .ContractID = poMsg.ContractID, .FilterID = poMsg.FilterID, .Expired = poMsg.IncludeExpired}
+        Dim oContract = moServer.Data.GetContract(poMsg.ExchangeID, poMsg.ContractID)
+        If oContract IsNot Nothing AndAlso (poMsg.StrategyType = StrategyType.None OrElse poMsg.StrategyType = StrategyType.Outright) Then
+            For Each oMarket In oContract.Markets
+                If poMsg.ExpiryDate <> 0 AndAlso oMarket.ExpiryDate <> poMsg.ExpiryDate Then Continue For
+                If Not poMsg.IncludeExpired AndAlso oMarket.LastTradingDate < Date.UtcNow.Date Then Continue For
+                oAnswer.Add(MarketDetails(oMarket))
+            Next
+        End If
+        Send(oAnswer)
+    End Sub
+
+    Private Function MarketDetails(poMarket As DataMarket) As MsgMarketDetails
+        Dim oCon = poMarket.Contract
+        Dim oMsg As New MsgMarketDetails With {
+            .MarketID = poMarket.MarketID,
+            .MarketIdent = MarketIdent(poMarket.MarketID),
+            .ExchangeID = oCon.ExchangeID,
+            .ContractID = oCon.ContractID,
+            .ContractType = If(poMarket.CallPut = "", oCon.ContractType, CType([Enum].Parse(GetType(ContractType), poMarket.CallPut), ContractType)),
+            .StrategyType = StrategyType.None,
+            .Description = poMarket.Description,
+            .ExpiryDate = poMarket.ExpiryDate,
+            .LastTradingDate = poMarket.LastTradingDate,
+            .ActivationDate = Date.UtcNow.Date.AddYears(-1),
+            .DelistDate = poMarket.LastTradingDate.AddDays(1),
+            .ExchangeDelistDate = poMarket.LastTradingDate.AddDays(1),
+            .Decimals = oCon.Decimals,
+            .ClearingDecimals = oCon.Decimals,
+            .RealDecimals = oCon.Decimals,
+            .DisplayDecimals = oCon.Decimals,
+            .PriceCode = "",
+            .ClearingPriceCode = "",
+            .MinPriceIncrement = New Price(oCon.MinPriceIncrement),
+            .TickValue = oCon.TickValue,
+            .ClearingTickValue = oCon.TickValue,
+            .PointValue = oCon.PointValue,
+            .UnderlyingMarketID = oCon.Underlying,
+            .VolumeIncrement = 1,
+            .StrategyRatio = 1,
+            .MaintMargin = oCon.Margin,
+            .VTT = oCon.VTT}
+        If poMarket.Strike <> 0 Then oMsg.StrikePrice = New Price(poMarket.Strike)
+        Return oMsg
+    End Function
+
+    ''' <summary>Subscribes (snapshot at once, then updates as the book moves) or unsubscribes.</summary>
+    Private Sub ProcessDepthSubscribe(poMsg As MsgMarketDepthSubscribe)
+        Dim oBook As MarketBook = Nothing
+        If Not moServer.Books.TryGetValue(poMsg.MarketID, oBook) Then
+            Send(New MsgMarketDepthSubscribeReject With {.MarketID = poMsg.MarketID, .Time = Date.UtcNow, .Reason = "Unknown market"})
+            Return
+        End If
+        If Not poMsg.Subscribe OrElse poMsg.DepthBuffer = DepthBuffer.None Then
+            moDepth.Remove(poMsg.MarketID)
+            Return
+        End If
+        Dim oSub As New Subscription With {.Buffer = poMsg.DepthBuffer, .Levels = poMsg.DepthLevels}
+        moDepth(poMsg.MarketID) = oSub
+        SendDepth(oBook, oSub)
+    End Sub
+
+    Private Sub SendDepth(poBook As MarketBook, poSub As Subscription)
+        Dim iLevels As Integer = If(poSub.Levels = DepthLevels.Level1, 1, 10)
+        Dim oDepth As New MsgMarketDepthD.DepthData
+        For Each oLevel In poBook.GetDepth(BuySell.Buy, iLevels)
+            oDepth.Bids.Add(New MsgMarketDepthD.DepthLine(New Price(oLevel.Key), oLevel.Value, 1))
+        Next
+        For Each oLevel In poBook.GetDepth(BuySell.Sell, iLevels)
+            oDepth.Offers.Add(New MsgMarketDepthD.DepthLine(New Price(oLevel.Key), oLevel.Value, 1))
+        Next
+        Dim oMsg As New MsgMarketDepthD With {
+            .MarketID = poBook.Market.MarketID,
+            .MarketIdent = MarketIdent(poBook.Market.MarketID),
+            .Time = Date.UtcNow,
+            .TradeDate = Date.UtcNow.Date}
+        oMsg.SetDepth(oDepth)
+        oMsg.SetMode(New MsgMarketDepthD.ModeData With {.Mode = poBook.Mode})
+        oMsg.SetTrade(New MsgMarketDepthD.TradeData With {
+            .LastTradePrice = If(poBook.LastTradePrice.HasValue, New Price(poBook.LastTradePrice.Value), CType(Nothing, Price?)),
+            .LastTradeVolume = poBook.LastTradeVolume,
+            .LastTradeTotalVolume = poBook.LastTradeVolume,
+            .TotalTradedVolume = poBook.TotalTradedVolume,
+            .Time = Date.UtcNow})
+        oMsg.SetChangeBuffer(poSub.Buffer)
+        oMsg.SetChangeLevel(poSub.Levels)
+        poSub.SentChange = poBook.ChangeCount
+        Send(oMsg)
+    End Sub
+
+    ''' <summary>The trades, then the new depth, of a subscribed market. Called under the server's lock.</summary>
+    Friend Sub SendMarketUpdate(poBook As MarketBook, poTrades As List(Of BookTrade))
+        Dim oSub As Subscription = Nothing
+        If Not mbLoggedIn OrElse Not moDepth.TryGetValue(poBook.Market.MarketID, oSub) Then Return
+        For Each oTrade In poTrades.Where(Function(t) t.IsMarketTrade)
+            Send(New MsgMarketDepthTradeD With {
+                .MarketID = poBook.Market.MarketID,
+                .MarketIdent = MarketIdent(poBook.Market.MarketID),
+                .Time = oTrade.Time,
+                .TradeDate = oTrade.Time.Date,
+                .LastTradePrice = New Price(oTrade.Price),
+                .LastTradeVolume = oTrade.Volume,
+                .TotalTradedVolume = poBook.TotalTradedVolume,
+                .AtBidOrOffer = If(oTrade.Aggressor = BuySell.Buy, BidOffer.Offer, BidOffer.Bid)})
+        Next
+        If oSub.SentChange <> poBook.ChangeCount Then SendDepth(poBook, oSub)
+    End Sub
+
+#End Region
+
+End Class

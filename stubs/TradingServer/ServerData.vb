@@ -1,0 +1,170 @@
+' Stand-in trading server (stands in for the trading server these machines lack): the data file
+' TradingServerData.xml read into users, the firm, accounts, exchanges, contracts and markets.
+
+Public Class DataUser
+    Public Username As String
+    Public Password As String
+    Public UserID As String
+    Public Roles As String
+    Public AccountIDs As New List(Of String)
+    Public AutoPull As Boolean
+    ''' <summary>"" when the user logs in with the password alone, else "Email" or "SMS".</summary>
+    Public TwoFactor As String = ""
+    Public TwoFactorCode As String = ""
+End Class
+
+Public Class DataAccount
+    Public AccountID As String
+    Public AccountNumber As String
+    Public Description As String
+    Public Currency As String
+    Public Balance As Decimal
+End Class
+
+Public Class DataExchange
+    Public ExchangeID As String
+    Public Description As String
+    Public ContractType As ContractType
+End Class
+
+Public Class DataContract
+    Public ExchangeID As String
+    Public ContractID As String
+    Public Description As String
+    Public ContractType As ContractType
+    Public Currency As String
+    Public MinPriceIncrement As Decimal
+    Public TickValue As Decimal
+    Public Decimals As Integer
+    Public Margin As Decimal
+    Public VTT As String = ""
+    Public Underlying As String = ""
+    Public Markets As New List(Of DataMarket)
+
+    ''' <summary>Cash value of a price move of 1.</summary>
+    Public ReadOnly Property PointValue As Decimal
+        Get
+            Return TickValue / MinPriceIncrement
+        End Get
+    End Property
+End Class
+
+Public Class DataMarket
+    Public Contract As DataContract
+    Public MarketID As String
+    Public ExpiryDate As Integer
+    Public Description As String
+    Public LastTradingDate As Date
+    Public Strike As Decimal
+    Public CallPut As String = ""
+    Public StartPrice As Decimal
+End Class
+
+Public Class ServerData
+    Public ServerName As String = "StandIn"
+    Public ServerVersion As String = "1.0.0"
+    Public BrandName As String = ""
+    Public TickMilliseconds As Integer = 500
+    Public FirmID As String
+    Public Firm As String
+    Public ParentFirmID As String
+    Public ParentFirm As String
+    Public ReadOnly Users As New Dictionary(Of String, DataUser)(StringComparer.OrdinalIgnoreCase)
+    Public ReadOnly Accounts As New Dictionary(Of String, DataAccount)
+    Public ReadOnly Exchanges As New List(Of DataExchange)
+    Public ReadOnly Contracts As New List(Of DataContract)
+    Public ReadOnly Markets As New Dictionary(Of String, DataMarket)
+
+    Public Shared Function Load(psPath As String) As ServerData
+        Dim oDoc As New XmlDocument
+        oDoc.Load(psPath)
+        Return Load(oDoc)
+    End Function
+
+    Public Shared Function Load(poDoc As XmlDocument) As ServerData
+        Dim oInv = Globalization.CultureInfo.InvariantCulture
+        Dim oData As New ServerData
+        Dim oRoot As XmlElement = poDoc.DocumentElement
+        oData.ServerName = Attr(oRoot, "ServerName", oData.ServerName)
+        oData.ServerVersion = Attr(oRoot, "ServerVersion", oData.ServerVersion)
+        oData.BrandName = Attr(oRoot, "BrandName", "")
+        oData.TickMilliseconds = CInt(Attr(oRoot, "TickMilliseconds", "500"))
+
+        Dim oFirm = CType(oRoot.SelectSingleNode("Firm"), XmlElement)
+        oData.FirmID = Attr(oFirm, "FirmID", "")
+        oData.Firm = Attr(oFirm, "Firm", "")
+        oData.ParentFirmID = Attr(oFirm, "ParentFirmID", "")
+        oData.ParentFirm = Attr(oFirm, "ParentFirm", "")
+
+        For Each oNode As XmlElement In oRoot.SelectNodes("Users/User")
+            Dim oUser As New DataUser With {
+                .Username = Attr(oNode, "Username", ""),
+                .Password = Attr(oNode, "Password", ""),
+                .UserID = Attr(oNode, "UserID", ""),
+                .Roles = Attr(oNode, "Roles", "||"),
+                .AutoPull = Boolean.Parse(Attr(oNode, "AutoPull", "False")),
+                .TwoFactor = Attr(oNode, "TwoFactor", ""),
+                .TwoFactorCode = Attr(oNode, "TwoFactorCode", "")}
+            For Each sID As String In Attr(oNode, "Accounts", "").Split(","c)
+                If sID.Trim <> "" Then oUser.AccountIDs.Add(sID.Trim)
+            Next
+            oData.Users(oUser.Username) = oUser
+        Next
+
+        For Each oNode As XmlElement In oRoot.SelectNodes("Accounts/Account")
+            Dim oAcc As New DataAccount With {
+                .AccountID = Attr(oNode, "AccountID", ""),
+                .AccountNumber = Attr(oNode, "AccountNumber", ""),
+                .Description = Attr(oNode, "Description", ""),
+                .Currency = Attr(oNode, "Currency", "USD"),
+                .Balance = Decimal.Parse(Attr(oNode, "Balance", "0"), oInv)}
+            oData.Accounts(oAcc.AccountID) = oAcc
+        Next
+
+        For Each oNode As XmlElement In oRoot.SelectNodes("Exchanges/Exchange")
+            oData.Exchanges.Add(New DataExchange With {
+                .ExchangeID = Attr(oNode, "ExchangeID", ""),
+                .Description = Attr(oNode, "Description", ""),
+                .ContractType = CType([Enum].Parse(GetType(ContractType), Attr(oNode, "ContractType", "Future")), ContractType)})
+        Next
+
+        For Each oNode As XmlElement In oRoot.SelectNodes("Contracts/Contract")
+            Dim oCon As New DataContract With {
+                .ExchangeID = Attr(oNode, "ExchangeID", ""),
+                .ContractID = Attr(oNode, "ContractID", ""),
+                .Description = Attr(oNode, "Description", ""),
+                .ContractType = CType([Enum].Parse(GetType(ContractType), Attr(oNode, "ContractType", "Future")), ContractType),
+                .Currency = Attr(oNode, "Currency", "USD"),
+                .MinPriceIncrement = Decimal.Parse(Attr(oNode, "MinPriceIncrement", "1"), oInv),
+                .TickValue = Decimal.Parse(Attr(oNode, "TickValue", "1"), oInv),
+                .Decimals = CInt(Attr(oNode, "Decimals", "2")),
+                .Margin = Decimal.Parse(Attr(oNode, "Margin", "0"), oInv),
+                .VTT = Attr(oNode, "VTT", ""),
+                .Underlying = Attr(oNode, "Underlying", "")}
+            For Each oMkt As XmlElement In oNode.SelectNodes("Market")
+                Dim oMarket As New DataMarket With {
+                    .Contract = oCon,
+                    .MarketID = Attr(oMkt, "MarketID", ""),
+                    .ExpiryDate = CInt(Attr(oMkt, "ExpiryDate", "0")),
+                    .Description = Attr(oMkt, "Description", ""),
+                    .LastTradingDate = Date.Parse(Attr(oMkt, "LastTradingDate", "2099-12-31"), oInv),
+                    .Strike = Decimal.Parse(Attr(oMkt, "Strike", "0"), oInv),
+                    .CallPut = Attr(oMkt, "CallPut", ""),
+                    .StartPrice = Decimal.Parse(Attr(oMkt, "Price", "0"), oInv)}
+                oCon.Markets.Add(oMarket)
+                oData.Markets(oMarket.MarketID) = oMarket
+            Next
+            oData.Contracts.Add(oCon)
+        Next
+        Return oData
+    End Function
+
+    Public Function GetContract(psExchangeID As String, psContractID As String) As DataContract
+        Return Contracts.FirstOrDefault(Function(c) c.ExchangeID = psExchangeID AndAlso c.ContractID = psContractID)
+    End Function
+
+    Private Shared Function Attr(poNode As XmlElement, psName As String, psDefault As String) As String
+        If poNode Is Nothing OrElse Not poNode.HasAttribute(psName) Then Return psDefault
+        Return poNode.GetAttribute(psName)
+    End Function
+End Class

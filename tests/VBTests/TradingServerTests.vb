@@ -1,0 +1,383 @@
+Imports System.Collections.Concurrent
+Imports System.IO
+Imports System.Net
+Imports System.Threading
+Imports DALLEDEX
+Imports DALLEDEX.Connections
+Imports DALLEDEX.Messages
+Imports Xunit
+
+''' <summary>
+''' The stand-in trading server (stubs/TradingServer), started in-process on free loopback ports and
+''' driven the way the client drives it: the server list over HTTP, then a SocketConnection client
+''' carrying the project's messages. The server's assembly is loaded from its build output
+''' (stubs/TradingServer/bin/Debug/TradingServer.exe); its data file is the one in stubs/TradingServer.
+''' </summary>
+Public Class TradingServerTests
+    Implements IDisposable
+
+    Private Const ES As String = "XCME_Eq ES (M27)"
+
+    Private ReadOnly moAssembly As Reflection.Assembly
+    Private ReadOnly moData As Object
+    Private ReadOnly moServer As Object
+    Private ReadOnly moClients As New List(Of Client)
+
+    ''' <summary>A client link and every message it received (multi-messages as they came).</summary>
+    Private Class Client
+        Public Connection As Connection
+        Public ReadOnly Received As New ConcurrentQueue(Of Message)
+        Public Connected As Boolean
+
+        Public Function [Get](Of T As Message)(Optional poCheck As Func(Of T, Boolean) = Nothing, Optional piMilliseconds As Integer = 10000) As T
+            Dim oFound As T = Nothing
+            Assert.True(WaitFor(Function()
+                                    oFound = Received.OfType(Of T).FirstOrDefault(Function(m) poCheck Is Nothing OrElse poCheck(m))
+                                    Return oFound IsNot Nothing
+                                End Function, piMilliseconds), "no " & GetType(T).Name & " arrived")
+            Return oFound
+        End Function
+
+        ''' <summary>The order updates of one kind for one order, from every MsgOrderUpdateMultiD so far.</summary>
+        Public Function Updates(Of T As MsgOrderUpdateBaseD)(psUniqueID As String) As List(Of T)
+            Return Received.OfType(Of MsgOrderUpdateMultiD).SelectMany(Function(m) m.List.OfType(Of T)).Where(Function(u) u.UniqueID = psUniqueID).ToList
+        End Function
+
+        Public Function WaitUpdate(Of T As MsgOrderUpdateBaseD)(psUniqueID As String, Optional poCheck As Func(Of T, Boolean) = Nothing) As T
+            Dim oFound As T = Nothing
+            Assert.True(WaitFor(Function()
+                                    oFound = Updates(Of T)(psUniqueID).FirstOrDefault(Function(u) poCheck Is Nothing OrElse poCheck(u))
+                                    Return oFound IsNot Nothing
+                                End Function), "no " & GetType(T).Name & " for " & psUniqueID)
+            Return oFound
+        End Function
+    End Class
+
+    Public Sub New()
+        Dim sRoot As String = RepositoryRoot()
+        moAssembly = Reflection.Assembly.LoadFrom(Path.Combine(sRoot, "stubs", "TradingServer", "bin", "Debug", "TradingServer.exe"))
+        moData = moAssembly.GetType("TradingServer.ServerData").GetMethod("Load", {GetType(String)}).Invoke(Nothing, {Path.Combine(sRoot, "stubs", "TradingServer", "TradingServerData.xml")})
+        ' The books stand still (one move an hour), so every price below follows from the orders alone.
+        moData.TickMilliseconds = 3600000
+        moServer = Activator.CreateInstance(moAssembly.GetType("TradingServer.Server"), moData)
+        moServer.Start(0, 0)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each oClient In moClients
+            Try
+                oClient.Connection.Dispose()
+            Catch
+            End Try
+        Next
+        moServer.Stop()
+    End Sub
+
+    Private Shared Function RepositoryRoot() As String
+        Dim sDir As String = Path.GetDirectoryName(New Uri(GetType(TradingServerTests).Assembly.CodeBase).LocalPath)
+        Do Until Directory.Exists(Path.Combine(sDir, "stubs", "TradingServer"))
+            sDir = Path.GetDirectoryName(sDir)
+        Loop
+        Return sDir
+    End Function
+
+    Private Shared Function WaitFor(poCheck As Func(Of Boolean), Optional piMilliseconds As Integer = 10000) As Boolean
+        Dim dEnd As Date = Date.UtcNow.AddMilliseconds(piMilliseconds)
+        Do Until poCheck()
+            If Date.UtcNow > dEnd Then Return False
+            Thread.Sleep(20)
+        Loop
+        Return True
+    End Function
+
+    ''' <summary>The server list as the client fetches it at login.</summary>
+    Private Function GetServerList() As Xml.XmlDocument
+        Using oWeb As New WebClient
+            Dim oDoc As New Xml.XmlDocument
+            oDoc.LoadXml(oWeb.DownloadString(CStr(moServer.BaseUrl) & "/Servers/GetServers.aspx?firm=STANDIN&user=trader&app=Test&sys=0"))
+            Return oDoc
+        End Using
+    End Function
+
+    ''' <summary>Connects a client to the connection the server list names.</summary>
+    Private Function Connect() As Client
+        Dim oMain = CType(GetServerList().SelectSingleNode("/T4API/Connections/*"), Xml.XmlElement)
+        Dim oClient As New Client
+        oClient.Connection = Connection.CreateConnection(New Hashtable From {
+            {"Type", oMain.GetAttribute("Type")}, {"HostAddress", oMain.GetAttribute("HostAddress")}, {"Timer", "30000"}, {"MaxPendingHeartbeats", "3"}})
+        AddHandler oClient.Connection.Message, Sub(c, m) oClient.Received.Enqueue(m)
+        AddHandler oClient.Connection.Connected, Sub(c) oClient.Connected = True
+        moClients.Add(oClient)
+        oClient.Connection.ReadyForMessages = True
+        oClient.Connection.Connect()
+        Assert.True(WaitFor(Function() oClient.Connected), "no connection")
+        Return oClient
+    End Function
+
+    Private Function Login(psUser As String, psPassword As String) As Client
+        Dim oClient = Connect()
+        oClient.Connection.SendMessage(New MsgLogin With {.Firm = "STANDIN", .AppName = "Test", .Username = psUser, .Password = psPassword, .AutoAccountSubscribe = True, .UserSettingsFile = ".ZIP", .APISystem = APISystem.T4Plus})
+        Return oClient
+    End Function
+
+    Private Function LoggedIn() As Client
+        Dim oClient = Login("trader", "trade123")
+        Assert.Equal(LoginResult.Success, oClient.Get(Of MsgLoginResponse2)().Result)
+        Return oClient
+    End Function
+
+    Private Shared Function Depth(poClient As Client, psMarketID As String) As MsgMarketDepthD
+        poClient.Connection.SendMessage(New MsgMarketDepthSubscribe With {.ExchangeID = "CME_Eq", .ContractID = "ES", .MarketID = psMarketID, .Subscribe = True, .DepthBuffer = DepthBuffer.Smart, .DepthLevels = DepthLevels.All})
+        Return poClient.Get(Of MsgMarketDepthD)(Function(m) m.MarketID = psMarketID)
+    End Function
+
+    Private Shared Function Submit(poClient As Client, psUniqueID As String, penSide As BuySell, piVolume As Integer, penType As PriceType, Optional pdLimit As Decimal? = Nothing, Optional penTime As TimeType = TimeType.Day, Optional psAccountID As String = "A1001") As String
+        Dim oMsg As New MsgOrderSubmission2 With {.AccountID = psAccountID, .ExchangeID = "CME_Eq", .MarketID = ES}
+        oMsg.Orders.Add(New MsgOrderSubmission2.Order With {.UniqueID = psUniqueID, .BuySell = penSide, .Volume = piVolume, .PriceType = penType, .TimeType = penTime,
+            .LimitPrice = If(pdLimit.HasValue, New Price(pdLimit.Value), CType(Nothing, Price?))})
+        poClient.Connection.SendMessage(oMsg)
+        Return psUniqueID
+    End Function
+
+    <Fact>
+    Public Sub ClientLogsInSeesMarketsAndDepthAndTradesAgainstTheBook()
+        Dim oList = GetServerList()
+        Assert.NotNull(oList.SelectSingleNode("/T4API/NewVersion[@MinVersion]"))
+        Dim oMain = CType(oList.SelectSingleNode("/T4API/Connections/*"), Xml.XmlElement)
+        Assert.Equal("SocketConnection", oMain.GetAttribute("Type"))
+        Assert.Equal("127.0.0.1:" & CStr(moServer.TcpPort), oMain.GetAttribute("HostAddress"))
+
+        Dim oClient = Login("trader", "trade123")
+        Dim oLogin = oClient.Get(Of MsgLoginResponse2)()
+        Assert.Equal(LoginResult.Success, oLogin.Result)
+        Assert.Equal("trader", oLogin.Username)
+        Assert.Equal("STANDIN", oLogin.Firm)
+        Assert.Contains(oLogin.Exchanges, Function(e) e.ExchangeID = "CME_Eq")
+        Assert.Equal(ContractType.Option, oClient.Get(Of MsgContractDetails2)(Function(c) c.ExchangeID = "CME_EqOp").ContractType)
+        Assert.Equal({"A1001", "A1002"}, oClient.Get(Of MsgUserAccounts)().Accounts.ToArray)
+        Assert.Equal(250000D, oClient.Get(Of MsgAccountSnapshot)(Function(m) m.AccountID = "A1001").List.OfType(Of MsgAccountUpdate2).Single.Balance)
+
+        oClient.Connection.SendMessage(New MsgMarketFilterRequest With {.ExchangeID = "CME_Eq", .ContractID = "ES"})
+        Dim oMarkets = oClient.Get(Of MsgMarketDetailsMulti)()
+        Dim oDetails = oMarkets.List.OfType(Of MsgMarketDetails).ToList
+        Assert.Equal({"XCME_Eq ES (M27)", "XCME_Eq ES (U27)"}, oDetails.Select(Function(d) d.MarketID).ToArray)
+        Assert.Equal(0.25D, oDetails(0).MinPriceIncrement.Value)
+
+        Dim oDepth = Depth(oClient, ES).GetDepth
+        Dim dBestOffer As Decimal = oDepth.Offers(0).Price.Value
+        Assert.True(oDepth.Bids(0).Price.Value < dBestOffer)
+
+        ' A buy limited at the best offer is marketable: it fills at the book's price.
+        Submit(oClient, "ORD-1", BuySell.Buy, 1, PriceType.Limit, dBestOffer + 1D)
+        Dim oAck = oClient.WaitUpdate(Of MsgOrderUpdateD)("ORD-1")
+        Assert.Equal(OrderChange.SubmitSuccess, oAck.Change)
+        Dim oFill = oClient.WaitUpdate(Of MsgOrderUpdateTradeD)("ORD-1")
+        Assert.Equal(1, oFill.Volume)
+        Assert.True(oFill.Price.Value <= dBestOffer + 1D)
+        Assert.Equal(OrderStatus.Finished, oFill.Status)
+        Dim oPosition = oClient.Get(Of MsgAccountPosition2)(Function(p) p.MarketID = ES AndAlso p.Buys = 1)
+        Assert.Equal(0, oPosition.Sells)
+        Assert.Equal(oFill.Price.Value, oPosition.AverageOpenPrice(Nothing).Value)
+    End Sub
+
+    Private Shared Function Position(poClient As Client, psAccountID As String, poCheck As Func(Of MsgAccountPosition2, Boolean)) As MsgAccountPosition2
+        Return poClient.Get(Of MsgAccountPosition2)(Function(p) p.AccountID = psAccountID AndAlso p.MarketID = ES AndAlso poCheck(p))
+    End Function
+
+    <Fact>
+    Public Sub LoginIsRefusedForAWrongPasswordOrAnotherFirm()
+        Dim oWrong = Login("trader", "wrong")
+        Assert.Equal(LoginResult.BadLogin, oWrong.Get(Of MsgLoginResponse2)().Result)
+        Dim oUnknown = Login("nobody", "trade123")
+        Assert.Equal(LoginResult.BadLogin, oUnknown.Get(Of MsgLoginResponse2)().Result)
+
+        Dim oFirm = Connect()
+        oFirm.Connection.SendMessage(New MsgLogin With {.Firm = "OTHER", .Username = "trader", .Password = "trade123"})
+        Assert.Equal(LoginResult.FirmNotConfigured, oFirm.Get(Of MsgLoginResponse2)().Result)
+
+        ' Nothing but a login is answered before one succeeds.
+        oWrong.Connection.SendMessage(New MsgMarketFilterRequest With {.ExchangeID = "CME_Eq", .ContractID = "ES"})
+        Thread.Sleep(500)
+        Assert.Empty(oWrong.Received.OfType(Of MsgMarketDetailsMulti))
+    End Sub
+
+    <Fact>
+    Public Sub TwoFactorLoginWaitsForTheRightCode()
+        Dim oClient = Login("secure", "secure123")
+        Dim oAsk = oClient.Get(Of Msg2FactorAuthentication)()
+        Assert.Empty(oClient.Received.OfType(Of MsgLoginResponse2))
+
+        oClient.Connection.SendMessage(New Msg2FactorAuthentication With {.Username = "secure", .RequestType = oAsk.RequestType, .DeliveryMethod = oAsk.DeliveryMethod, .AuthorizationToken = "000000"})
+        Assert.True(WaitFor(Function() oClient.Received.OfType(Of Msg2FactorAuthentication).Count = 2))
+        Assert.NotEqual(oAsk.RequestType, oClient.Received.OfType(Of Msg2FactorAuthentication).Last.RequestType)
+        Assert.Empty(oClient.Received.OfType(Of MsgLoginResponse2))
+
+        oClient.Connection.SendMessage(New Msg2FactorAuthentication With {.Username = "secure", .RequestType = oAsk.RequestType, .DeliveryMethod = oAsk.DeliveryMethod, .AuthorizationToken = "246810"})
+        Dim oLogin = oClient.Get(Of MsgLoginResponse2)()
+        Assert.Equal(LoginResult.Success, oLogin.Result)
+        Assert.Equal({"A1003"}, oClient.Get(Of MsgUserAccounts)().Accounts.ToArray)
+    End Sub
+
+    <Fact>
+    Public Sub UserSettingsAreStoredAndReturned()
+        Dim oClient = LoggedIn()
+        Assert.Empty(oClient.Get(Of MsgUserSettings)(Function(m) m.Filename = ".ZIP").FileData)
+        oClient.Connection.SendMessage(New MsgUserSettings With {.Filename = "Workspace.xml", .Settings = "<Workspace Windows=""3"" />"})
+        oClient.Connection.SendMessage(New MsgUserSettings With {.Filename = "Workspace.xml", .Settings = ""})
+        Assert.Equal("<Workspace Windows=""3"" />", oClient.Get(Of MsgUserSettings)(Function(m) m.Filename = "Workspace.xml").Settings)
+
+        ' The next login gets every stored file in the zip.
+        Dim oAgain = LoggedIn()
+        Dim oZip = oAgain.Get(Of MsgUserSettings)(Function(m) m.Filename = ".ZIP")
+        Using oArchive As New IO.Compression.ZipArchive(New MemoryStream(oZip.FileData))
+            Dim oEntry = Assert.Single(oArchive.Entries)
+            Assert.Equal("Workspace.xml", oEntry.Name)
+            Assert.Equal("<Workspace Windows=""3"" />", New StreamReader(oEntry.Open).ReadToEnd)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RestingOrderWorksUntilPulledOrRevisedIntoTheBook()
+        Dim oClient = LoggedIn()
+        Dim oDepth = Depth(oClient, ES).GetDepth
+        Dim dBid As Decimal = oDepth.Bids(0).Price.Value
+        Dim dOffer As Decimal = oDepth.Offers(0).Price.Value
+        Dim iOthers As Integer = oDepth.Bids.Where(Function(b) b.Price.Value = dBid - 1D).Sum(Function(b) b.Volume)
+
+        Submit(oClient, "REST-1", BuySell.Buy, 2, PriceType.Limit, dBid - 1D)
+        Dim oAck = oClient.WaitUpdate(Of MsgOrderUpdateD)("REST-1")
+        Assert.Equal(OrderStatus.Working, oAck.Status)
+        Assert.Equal(2, oAck.WorkingVolume)
+        ' Its volume shows in the depth at its price, and the position counts it as working.
+        Assert.True(WaitFor(Function() oClient.Received.OfType(Of MsgMarketDepthD).Any(Function(d) d.GetDepth.Bids.Any(Function(b) b.Price.Value = dBid - 1D AndAlso b.Volume = iOthers + 2))))
+        Position(oClient, "A1001", Function(p) p.WorkingBuys = 2)
+
+        Dim oPull As New MsgOrderPull2 With {.AccountID = "A1001", .MarketID = ES}
+        oPull.Add().UniqueID = "REST-1"
+        oClient.Connection.SendMessage(oPull)
+        Dim oPulled = oClient.WaitUpdate(Of MsgOrderUpdateD)("REST-1", Function(u) u.Change = OrderChange.DeleteSuccess)
+        Assert.Equal(OrderStatus.Finished, oPulled.Status)
+        Assert.Equal(0, oPulled.WorkingVolume)
+        oClient.Connection.SendMessage(oPull)
+        Assert.Equal(OrderChange.DeleteFailed, oClient.WaitUpdate(Of MsgOrderUpdateFailedD)("REST-1").Change)
+        Assert.Empty(oClient.Updates(Of MsgOrderUpdateTradeD)("REST-1"))
+
+        ' Revised up to the offer, a resting order becomes marketable and fills.
+        Submit(oClient, "REST-2", BuySell.Buy, 1, PriceType.Limit, dBid - 1D)
+        oClient.WaitUpdate(Of MsgOrderUpdateD)("REST-2")
+        Dim oRevise As New MsgOrderRevision2 With {.AccountID = "A1001", .MarketID = ES}
+        oRevise.Orders.Add(New MsgOrderRevision2.Order With {.UniqueID = "REST-2", .Volume = 1, .LimitPrice = New Price(dOffer)})
+        oClient.Connection.SendMessage(oRevise)
+        Assert.Equal(New Price(dOffer), oClient.WaitUpdate(Of MsgOrderUpdateD)("REST-2", Function(u) u.Change = OrderChange.RevisionSuccess).CurrentLimitPrice.Value)
+        Assert.Equal(dOffer, oClient.WaitUpdate(Of MsgOrderUpdateTradeD)("REST-2").Price.Value)
+        ' A finished order cannot be revised.
+        oClient.Connection.SendMessage(oRevise)
+        Assert.Equal(OrderChange.ReviseFailed, oClient.WaitUpdate(Of MsgOrderUpdateFailedD)("REST-2").Change)
+    End Sub
+
+    <Fact>
+    Public Sub OrdersTheServerCannotTakeAreRejected()
+        Dim oClient = LoggedIn()
+        Dim dBid As Decimal = Depth(oClient, ES).GetDepth.Bids(0).Price.Value
+        Submit(oClient, "BAD-TICK", BuySell.Buy, 1, PriceType.Limit, dBid - 0.1D)
+        Submit(oClient, "NO-PRICE", BuySell.Buy, 1, PriceType.Limit)
+        Submit(oClient, "NO-VOLUME", BuySell.Sell, 0, PriceType.Market)
+        Submit(oClient, "NOT-MINE", BuySell.Buy, 1, PriceType.Market, psAccountID:="A1003")
+        For Each sID In {"BAD-TICK", "NO-PRICE", "NO-VOLUME", "NOT-MINE"}
+            Dim oReject = oClient.WaitUpdate(Of MsgOrderUpdateD)(sID)
+            Assert.Equal(OrderChange.SubmitReject, oReject.Change)
+            Assert.Equal(OrderStatus.Finished, oReject.Status)
+            Assert.NotEqual("", oReject.StatusDetail)
+        Next
+        Thread.Sleep(300)
+        Assert.Empty(oClient.Received.OfType(Of MsgOrderUpdateMultiD).SelectMany(Function(m) m.List.OfType(Of MsgOrderUpdateTradeD)))
+    End Sub
+
+    <Fact>
+    Public Sub ImmediateOrderFillsWhatTheBookHoldsAndCancelsTheRest()
+        Dim oClient = LoggedIn()
+        Dim oOffer = Depth(oClient, ES).GetDepth.Offers(0)
+        Submit(oClient, "IOC-1", BuySell.Buy, oOffer.Volume + 3, PriceType.Limit, oOffer.Price.Value, TimeType.ImmediateAndCancel)
+        Dim oFill = oClient.WaitUpdate(Of MsgOrderUpdateTradeD)("IOC-1")
+        Assert.Equal(oOffer.Volume, oFill.Volume)
+        Assert.Equal(oOffer.Price, oFill.Price)
+        Dim oCancel = oClient.WaitUpdate(Of MsgOrderUpdateD)("IOC-1", Function(u) u.Change = OrderChange.Cancelled)
+        Assert.Equal(OrderStatus.Finished, oCancel.Status)
+        Assert.Equal(0, oCancel.WorkingVolume)
+        Assert.Equal(oOffer.Volume, oCancel.TotalFillVolume)
+    End Sub
+
+    <Fact>
+    Public Sub ClientOrdersMatchEachOtherAtTheRestingPrice()
+        Dim oClient = LoggedIn()
+        Dim dBid As Decimal = Depth(oClient, ES).GetDepth.Bids(0).Price.Value
+        Submit(oClient, "PASSIVE", BuySell.Buy, 2, PriceType.Limit, dBid)
+        oClient.WaitUpdate(Of MsgOrderUpdateD)("PASSIVE")
+        Submit(oClient, "AGGRESSOR", BuySell.Sell, 1, PriceType.Market, psAccountID:="A1002")
+        Assert.Equal(dBid, oClient.WaitUpdate(Of MsgOrderUpdateTradeD)("AGGRESSOR").Price.Value)
+        Dim oPassive = oClient.WaitUpdate(Of MsgOrderUpdateTradeD)("PASSIVE")
+        Assert.Equal(dBid, oPassive.Price.Value)
+        Assert.Equal(1, oPassive.WorkingVolume)
+        Position(oClient, "A1001", Function(p) p.Buys = 1 AndAlso p.WorkingBuys = 1)
+        Position(oClient, "A1002", Function(p) p.Sells = 1)
+        ' One trade in the market, not one for each side.
+        Assert.True(WaitFor(Function() oClient.Received.OfType(Of MsgMarketDepthTradeD).Any))
+        Thread.Sleep(200)
+        Assert.Single(oClient.Received.OfType(Of MsgMarketDepthTradeD))
+    End Sub
+
+    <Fact>
+    Public Sub ClosingFillsRealiseProfitAndLossIntoTheBalance()
+        Dim oClient = LoggedIn()
+        Depth(oClient, ES)
+        Submit(oClient, "OPEN", BuySell.Buy, 2, PriceType.Market)
+        Dim dBuy As Decimal = oClient.WaitUpdate(Of MsgOrderUpdateTradeD)("OPEN").Price.Value
+        Position(oClient, "A1001", Function(p) p.Buys = 2)
+        Submit(oClient, "CLOSE", BuySell.Sell, 3, PriceType.Market)
+        Dim dSell As Decimal = oClient.WaitUpdate(Of MsgOrderUpdateTradeD)("CLOSE").Price.Value
+        Dim oPosition = Position(oClient, "A1001", Function(p) p.Sells = 3)
+        ' ES: 12.50 a 0.25 tick, 50 a point. Two lots closed; the third sell opens a short at its price.
+        Dim dRealised As Decimal = 2 * (dSell - dBuy) * 50D
+        Assert.Equal(CDbl(dRealised), oPosition.RPL)
+        Assert.Equal(1, oPosition.TotalOpenVolume)
+        Assert.Equal(dSell, oPosition.AverageOpenPrice(Nothing).Value)
+        Assert.True(WaitFor(Function() oClient.Received.OfType(Of MsgAccountUpdate2).Any(Function(a) a.AccountID = "A1001" AndAlso a.RPL = dRealised AndAlso a.Balance = 250000D + dRealised)))
+    End Sub
+
+    <Fact>
+    Public Sub BookMovesOverTimeAndFillsARestingOrderWhenItCrosses()
+        Dim oMarket = moData.Markets(ES)
+        Dim oBook = Activator.CreateInstance(moAssembly.GetType("TradingServer.MarketBook"), oMarket, 7)
+        Dim dBid As Decimal = oBook.BestBid
+        Dim oOrder = Activator.CreateInstance(moAssembly.GetType("TradingServer.ServerOrder"))
+        oOrder.UniqueID = "CROSS"
+        oOrder.AccountID = "A1001"
+        oOrder.Market = oMarket
+        oOrder.BuySell = BuySell.Buy
+        oOrder.PriceType = PriceType.Limit
+        oOrder.Volume = 3
+        oOrder.LimitPrice = dBid
+        Assert.Empty(CType(oBook.Submit(oOrder), IEnumerable))
+        Dim iTrades As Integer = 0
+        Dim oPrices As New HashSet(Of Decimal) From {CDec(oBook.BestOffer)}
+        For i As Integer = 1 To 500
+            For Each oTrade In CType(oBook.Move(), IEnumerable)
+                If oTrade.Order Is Nothing Then
+                    iTrades += 1
+                Else
+                    ' The fill comes only once the offers reach the order's limit, at the limit.
+                    Assert.Same(oOrder, oTrade.Order)
+                    Assert.Equal(dBid, CDec(oTrade.Price))
+                    Assert.True(CDec(oBook.BestOffer) <= dBid, "filled before the book crossed")
+                End If
+            Next
+            oPrices.Add(CDec(oBook.BestOffer))
+            If oOrder.FilledVolume = 3 Then Exit For
+        Next
+        Assert.Equal(3, CInt(oOrder.FilledVolume))
+        Assert.Equal(OrderStatus.Finished, CType(oOrder.Status, OrderStatus))
+        Assert.True(iTrades > 0, "no trades of other traders")
+        Assert.True(oPrices.Count > 1, "the book did not move")
+    End Sub
+
+End Class
