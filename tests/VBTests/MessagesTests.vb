@@ -275,6 +275,17 @@ Public Class MessagesTests
         Dim loCopy As MsgConnectionSettings = RoundTrip(loMsg)
         Assert.Equal("S2", loCopy.SessionID)
         Assert.Equal(Application.T4APIPlus, loCopy.Application)
+
+        ' A message received at an older version and changed goes out at the latest version.
+        Dim loPull As New MsgOrderPull2 With {.AccountID = "A1", .RoutingOrder = True}
+        Dim loOld As New MsgOrderPull2(3, loPull.Bytes)
+        loOld.RoutingOrder = True
+        loOld.Unprepared()
+        Dim loClone As MsgBinaryClone = loOld.CreateBinaryClone()
+        Assert.Equal(CShort(5), loClone.MessageVersion)
+        Dim loResent As MsgOrderPull2 = DirectCast(Message.GetMessageFromMessageType(loClone.MessageType, loClone.MessageVersion, loClone.Bytes), MsgOrderPull2)
+        Assert.True(loResent.RoutingOrder)
+        Assert.Equal("A1", loResent.AccountID)
     End Sub
 
     <Fact>

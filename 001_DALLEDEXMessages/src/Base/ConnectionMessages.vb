@@ -240,7 +240,12 @@ Public Class MsgBinaryClone
   Inherits Message
 
   Public Sub New(ByVal poMessage As Message)
-    MyBase.New(poMessage.MessageType, poMessage.MessageCategory, poMessage.MessageVersion, poMessage.MessageVersion, poMessage.Bytes, False, True)
+    ' The bytes are taken first: building them sets the version they were built with.
+    Me.New(poMessage, poMessage.Bytes)
+  End Sub
+
+  Private Sub New(ByVal poMessage As Message, ByVal pbData() As Byte)
+    MyBase.New(poMessage.MessageType, poMessage.MessageCategory, poMessage.MessageVersion, poMessage.MessageVersion, pbData, False, True)
     Original = poMessage
   End Sub
 
