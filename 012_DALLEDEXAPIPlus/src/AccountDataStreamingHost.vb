@@ -46,7 +46,7 @@ Public Class AccountDataStreamingHost : Implements IDisposable
         Try
             Disconnect()
         Catch ex As Exception
-            Trace($"AccountDataStreamingHost.Dispose(), Error on Dispose: {ex}")
+            Tracing.Trace($"AccountDataStreamingHost.Dispose(), Error on Dispose: {ex}")
         End Try
         Try
             If moConnectionLog IsNot Nothing Then
@@ -65,7 +65,7 @@ Public Class AccountDataStreamingHost : Implements IDisposable
                 moReceiveQueue = Nothing
             End If
         Catch ex As Exception
-            Trace($"AccountDataStreamingHost.Dispose(), Error disposing receive queue: {ex}")
+            Tracing.Trace($"AccountDataStreamingHost.Dispose(), Error disposing receive queue: {ex}")
         End Try
     End Sub
 
@@ -94,12 +94,12 @@ Public Class AccountDataStreamingHost : Implements IDisposable
                 RemoveHandler moHubConnection.Closed, AddressOf OnConnectionClosed
                 moHubConnection.Remove("receiveMessage")
             Catch ex As Exception
-                Trace($"Error disposing connection: {ex.Message}")
+                Tracing.Trace($"Error disposing connection: {ex.Message}")
             End Try
             Try
                 moHubConnection.DisposeAsync.AsTask.Wait()
             Catch ex As Exception
-                Trace($"Error disposing connection: {ex.Message}")
+                Tracing.Trace($"Error disposing connection: {ex.Message}")
             Finally
                 moHubConnection = Nothing
             End Try

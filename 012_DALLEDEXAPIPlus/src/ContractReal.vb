@@ -156,7 +156,7 @@ Public Class ContractReal
         End Get
     End Property ' Currency
 
-    Public Overrides Function GetCurrency() As DALLEDEX.Currency
+    Public Overrides Function GetCurrency() As Currency
         Return Host.CurrencyData.GetCurrency(Currency)
     End Function 'GetCurrency
 

@@ -484,7 +484,7 @@ Public Class Host
     Private Sub moConMain_Message(poCon As HostConnection, poMessage As Message) Handles moConMain.Message
         poMessage.TagData.Tag("HostConnection") = poCon
         If moReceiveQueue Is Nothing Then
-            Tracing.TraceVerbose(String.Format("Host::moConMain_Message No QueueId|Type:{0}", poMessage.MessageType.ToString()), "Host")
+            If Tracing.TraceVerbose Then Trace.WriteLine(String.Format("Host::moConMain_Message No QueueId|Type:{0}", poMessage.MessageType.ToString()), "Host")
             OnReceiveQueue(New Message() {poMessage})
         Else
             moReceiveQueue.Enqueue(poMessage)
@@ -547,29 +547,32 @@ Public Class Host
                         Case MessageType.Authenticationtokenresponse
                             ProcessAuthenticationTokenMessage(DirectCast(poMessage, MsgAuthenticationTokenResponse))
 
-                        Case MessageType.Fa2logon
+                        Case MessageType.Fa2logon, MessageType.TwoFactorAuthentication
                             Process2FactorAuthenticationMessage(DirectCast(poMessage, Msg2FactorAuthentication))
 
                         Case MessageType.LoginResponse
                             UserData.ProcessLoginResponse(poMessage)
 
-                        Case MessageType.changePassword
+                        Case MessageType.changePassword, MessageType.ChangePasswordResponse
                             UserData.ProcessChangePasswordResponse(poMessage)
 
                         Case MessageType.Notification
                             ProcessNotification(poMessage)
 
-                        Case MessageType.ClientEnterpriseResponse
+                        Case MessageType.ClientEnterpriseResponse, MessageType.FirmDetails
                             ProcessFirmDetails(poMessage)
 
-                        Case MessageType.UserPermission, MessageType.Userload_QD
+                        Case MessageType.UserPermission, MessageType.Userload_QD, MessageType.UserSettings, MessageType.UserAccounts
                             UserData.Message(poMessage)
 
-                        Case MessageType.Account, MessageType.LoadAcct, MessageType.Accountinfo, MessageType.Mtm, MessageType.MtmByMarketPos, MessageType.MtmByMarketCash, MessageType.BuyingPower, MessageType.LoadAcctD_QD
+                        Case MessageType.Account, MessageType.LoadAcct, MessageType.Accountinfo, MessageType.Mtm, MessageType.MtmByMarketPos, MessageType.MtmByMarketCash, MessageType.BuyingPower, MessageType.LoadAcctD_QD,
+                             MessageType.AccountSnapshot, MessageType.AccountGroupSnapshot, MessageType.AccountDetails, MessageType.AccountDetails2,
+                             MessageType.AccountUpdate2, MessageType.AccountPosition2, MessageType.AccountDayChange, MessageType.AccountNotify
                             AccountData.Message(poMessage)
                             Performance.IncrementAccountUpdates()
 
-                        Case MessageType.AddOrder, MessageType.DeleteOrder, MessageType.OrderHistList
+                        Case MessageType.AddOrder, MessageType.DeleteOrder, MessageType.OrderHistList,
+                             MessageType.OrderUpdateMultiD, MessageType.OrderHistory2, MessageType.OrderPerformance3
                             AccountData.Message(poMessage)
                             Performance.IncrementOrderUpdates()
 
@@ -582,7 +585,11 @@ Public Class Host
                             MarketData.Message(poMessage)
                             Performance.IncrementMarketUpdates()
 
-                        Case MessageType.MarketStatistics, MessageType.Bookupdate
+                        Case MessageType.MarketStatistics, MessageType.Bookupdate,
+                             MessageType.MarketDepth, MessageType.MarketDepthTrade, MessageType.MarketSettlement, MessageType.MarketHighLow,
+                             MessageType.MarketPriceLimits, MessageType.MarketTradeVolume, MessageType.MarketTradeHistory, MessageType.MarketSnapshot,
+                             MessageType.MarketByOrderSnapshot, MessageType.MarketByOrderUpdate, MessageType.MarketByOrderReject,
+                             MessageType.MarketDepthSubscribeReject, MessageType.MarketDetailsReport
                             MarketData.Message(poMessage)
                             Performance.IncrementMarketUpdates()
 
@@ -600,10 +607,17 @@ Public Class Host
                         Case MessageType.Snapshot
                             MarketData.Message(poMessage)
 
-                        Case MessageType.Sysstat, MessageType.SysstatDetail, MessageType.SysstatCache
+                        Case MessageType.ContractDetails2, MessageType.ContractDetailsD, MessageType.ContractDetailsMulti, MessageType.ContractDetailsMultiD,
+                             MessageType.ContractQuoteD, MessageType.ContractTradeD2, MessageType.ContractSkew2, MessageType.ContractStrategySkew2,
+                             MessageType.ContractSnapshotResponseD, MessageType.ChartContractData
+                            MarketData.Exchanges.Message(poMessage)
+
+                        Case MessageType.Sysstat, MessageType.SysstatDetail, MessageType.SysstatCache,
+                             MessageType.TraceMessageMulti, MessageType.TracePerformanceMulti, MessageType.TracePortStatusMulti
                             PerformanceMonitor.Message(poMessage)
 
-                        Case MessageType.Managedelivery, MessageType.Newsstory, MessageType.Fullnewsstory, MessageType.Removenewsstory, MessageType.Newsdirectory
+                        Case MessageType.Managedelivery, MessageType.Newsstory, MessageType.Fullnewsstory, MessageType.Removenewsstory, MessageType.Newsdirectory,
+                             MessageType.eMsgNewsCategoryList, MessageType.eMsgNewsStory, MessageType.eMsgNewsIndicator, MessageType.eMsgNewsComplete, MessageType.eMsgNewsIndicatorList
                             NewsData.Message(poMessage)
 
                         Case MessageType.Ordertradehistoryresponse
@@ -666,7 +680,9 @@ Public Class Host
         End If
 
         Select Case poMessage.MessageType
-            Case MessageType.addmarket, MessageType.removemarket, MessageType.confnewsdir, MessageType.getnews, MessageType.Refresh_QD
+            Case MessageType.addmarket, MessageType.removemarket, MessageType.confnewsdir, MessageType.getnews, MessageType.Refresh_QD,
+                 MessageType.MarketDepthSubscribe, MessageType.MarketByOrderSubscribe, MessageType.ContractQuoteSubscribe,
+                 MessageType.ContractTradeSubscribe, MessageType.ContractSkewSubscribe, MessageType.ContractSnapshotRequest
                 ' For users in the quote streaming role, subscription, news and refresh requests
                 ' go to the streaming host, not the main connection.
                 If UseMarketDataStreaming Then
@@ -779,7 +795,11 @@ Public Class Host
             loMsg.List.Add(loOrder.MsgOrderUpdate)
         Next
 
-        moReceiveQueue.Enqueue(loMsg)
+        If moReceiveQueue Is Nothing Then
+            OnReceiveQueue(New Message() {loMsg})
+        Else
+            moReceiveQueue.Enqueue(loMsg)
+        End If
     End Sub
 
     ''' <summary>
@@ -789,7 +809,11 @@ Public Class Host
     Public Sub AddNewAutomationTask(poUserTask As DALLEDEX.APIPlus.Automation.IAutomationTask)
         Dim loMsg As MsgAutomationUpdate = poUserTask.UpdateMessage
         loMsg.TagData.Tag("IAutomationTask") = poUserTask
-        moReceiveQueue.Enqueue(loMsg)
+        If moReceiveQueue Is Nothing Then
+            OnReceiveQueue(New Message() {loMsg})
+        Else
+            moReceiveQueue.Enqueue(loMsg)
+        End If
     End Sub
 
     Private Sub moMarketDataStreamingHost_Message(poMessages As Message) Handles moMarketDataStreamingHost.Messages

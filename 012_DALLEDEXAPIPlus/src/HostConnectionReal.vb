@@ -304,7 +304,7 @@ Friend Class HostConnectionReal
 
         ' Until login succeeds, only login-related and Connection messages may pass. This lets
         ' the login exchange and the logout notice in Disconnect go through.
-        If mbLoggedIn = True OrElse (poMessage.MessageType = MessageType.Login OrElse poMessage.MessageType = MessageType.LoginMaster OrElse poMessage.MessageType = MessageType.LoginResponse2) OrElse poMessage.MessageType = MessageType.Connection Then
+        If mbLoggedIn = True OrElse (poMessage.MessageType = MessageType.Login OrElse poMessage.MessageType = MessageType.LoginMaster OrElse poMessage.MessageType = MessageType.LoginResponse2) OrElse poMessage.MessageType = MessageType.Connection OrElse poMessage.MessageType = MessageType.Fa2logon OrElse poMessage.MessageType = MessageType.TwoFactorAuthentication Then
             Return moConnection.SendMessage(poMessage)
         Else
             Trace.WriteLine(String.Format("HostConnectionReal::SendMessage [{0}] {1} Not logged in so cannot send message: {2}", moConnection.HostAddress, menMode.ToString(), poMessage.MessageType.ToString()), "T4APIPlus")

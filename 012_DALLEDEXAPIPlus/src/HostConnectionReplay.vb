@@ -78,10 +78,10 @@ Friend Class HostConnectionReplay
 
     Public Function SendMessage(poMessage As DALLEDEX.Messages.Message) As Boolean
       Select Case poMessage.MessageType
-        Case MessageType.ReplayCommand
+        Case MessageType.ReplayCommand, MessageType.Login
           ' The replay thread is created in Connect but only started here, when a ReplayCommand
-          ' arrives, so playback waits until the client asks for it.
-          moThread.Start()
+          ' or the client's login arrives, so playback waits until the client asks for it.
+          If (moThread.ThreadState And ThreadState.Unstarted) <> 0 Then moThread.Start()
       End Select
     End Function
 
@@ -160,7 +160,7 @@ Friend Class HostConnectionReplay
   End Sub
   Private Sub moConnection_Message(poMessage As DALLEDEX.Messages.Message) Handles moConnection.Message
     Select Case poMessage.MessageType
-      Case MessageType.Login
+      Case MessageType.LoginMasterResponse
         ProcessLoginResponse(poMessage)
       Case MessageType.Heartbeat
         ProcessHeartbeatResponse(poMessage)
@@ -197,7 +197,7 @@ Friend Class HostConnectionReplay
     End If
   End Function
 
-  Public Overrides Sub Disconnect(Optional ByVal penLoginResult As LoginResult = LoginResult.Offline)
+  Public Overrides Sub Disconnect(Optional ByVal penLoginResult As LoginResult = LoginResult.ConnectFail)
     mbDisconnecting = True
     moHost.EnterWriteLock("HostConnectionReplay::Disconnect", -1)
     Try

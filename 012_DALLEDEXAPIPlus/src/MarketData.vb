@@ -298,7 +298,11 @@ Public Class MarketData
                     MessageType.BOChange,
                     MessageType.HistoricData,
                     MessageType.ImpliedRelated,
-                    MessageType.ImpliedRemove
+                    MessageType.ImpliedRemove,
+                    MessageType.MarketDepth, MessageType.MarketDepthTrade, MessageType.MarketSettlement, MessageType.MarketHighLow,
+                    MessageType.MarketPriceLimits, MessageType.MarketTradeVolume, MessageType.MarketTradeHistory, MessageType.MarketSnapshot,
+                    MessageType.MarketByOrderSnapshot, MessageType.MarketByOrderUpdate, MessageType.MarketByOrderReject,
+                    MessageType.MarketDepthSubscribeReject, MessageType.MarketDetailsReport
                     moMarkets.Message(poMessage)
 
                 Case MessageType.MarketAdd,

@@ -13,7 +13,7 @@ Public Class MarketLeg
     ''' Values are stored exactly as received. Delta may be Nothing and Price may have no value when
     ''' the feed did not supply them.
     ''' </summary>
-    Friend Sub New(ByVal poLegMarket As APIPlus.Market, ByVal piVolume As Integer, ByVal psDelta As String, ByVal poPrice As APIPlus.Price?, ByVal piGroup As Integer)
+    Friend Sub New(ByVal poLegMarket As APIPlus.Market, ByVal piVolume As Integer, ByVal psDelta As String, ByVal poPrice As Price?, ByVal piGroup As Integer)
         moMarket = poLegMarket
         miVolume = piVolume
         msDelta = psDelta
@@ -55,7 +55,7 @@ Public Class MarketLeg
     ''' If supplied, the traded price for the leg. For example this can be used to distinguish different legs
     ''' within a covered spread.
     ''' </summary>
-    Public ReadOnly Property Price As APIPlus.Price?
+    Public ReadOnly Property Price As Price?
         Get
             Return moPrice
         End Get
@@ -72,7 +72,7 @@ Public Class MarketLeg
     ''' These fields are set only in the constructor, so a leg does not change after it is created.
     ''' </summary>
     Private msDelta As String
-    Private moPrice As APIPlus.Price?
+    Private moPrice As Price?
     Private miGroup As Integer
 
 End Class

@@ -176,7 +176,7 @@ Public ReadOnly Property DueToSpread As Boolean
     Return moTrade.DueToSpread
   End Get
 End Property
-Public ReadOnly Property AtBidOrOffer As DALLEDEX.Messages.BidOffer
+Public ReadOnly Property AtBidOrOffer As BidOffer
   Get
     Return CType(moTrade.AtBidOrOffer, DALLEDEX.Messages.BidOffer)
   End Get

@@ -126,7 +126,7 @@ Public Class OrderHistoryReal
     End Get
   End Property
 
-  Public Overrides ReadOnly Property ResponsePending() As DALLEDEX.ResponsePending
+  Public Overrides ReadOnly Property ResponsePending() As ResponsePending
     Get
       Return moHistory.ResponsePending
     End Get

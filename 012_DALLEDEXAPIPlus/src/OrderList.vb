@@ -169,7 +169,7 @@ Public Class OrderList
 
 #Region " IEnumerable Interface Implementation "
 
-  Public Function GetEnumerator() As System.Collections.IEnumerator
+  Public Function GetEnumerator() As System.Collections.IEnumerator Implements System.Collections.IEnumerable.GetEnumerator
     ' The order of enumeration is not defined. Adding or removing an order while enumerating makes
     ' the dictionary enumerator throw.
     Return moHash.Values.GetEnumerator

@@ -121,7 +121,7 @@ Public Class OrderReviseAction
         End Get
     End Property
 
-    Public Overrides ReadOnly Property OrderLink As APIPlus.OrderLink
+    Public Overrides ReadOnly Property OrderLink As OrderLink
         Get
             Return Order.OrderLink
         End Get

@@ -86,7 +86,7 @@ Public Class PositionWorkingOrders
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Private Sub moPosition_OrderUpdate(ByVal sender As Object, ByVal e As DALLEDEX.OrderUpdateEventArgs) Handles moPosition.OrderUpdate
+    Private Sub moPosition_OrderUpdate(ByVal sender As Object, ByVal e As OrderUpdateEventArgs) Handles moPosition.OrderUpdate
         Dim loPriceUpdates As New PriceUpdates()
         For Each loOrder As Order In e.UpdateList
             ' Any status other than Working or Held, such as filled or cancelled, takes the order
@@ -140,8 +140,8 @@ Public Class PositionWorkingOrders
     ''' level that order currently sits in. Every order in moOrders must point at a level that is in
     ''' moHA.
     ''' </summary>
-    Private moHA As New Collections.HashArrayList
-    Private moOrders As New Collections.HashArrayList
+    Private moHA As New HashArrayList
+    Private moOrders As New HashArrayList
 
     ''' <summary>
     ''' Working orders for a price
@@ -728,7 +728,7 @@ Public Class PositionWorkingOrders
     ''' </summary>
     ''' <remarks></remarks>
     Public Class PriceUpdates
-        Private moHA As New Collections.HashArrayList
+        Private moHA As New HashArrayList
 
         Friend Sub New()
 

@@ -1,5 +1,4 @@
 Imports DALLEDEX.T4Grid
-Imports DALLEDEX.T4Grid.IGridDataObject
 
 Imports System.Windows.Forms
 ''' <summary>

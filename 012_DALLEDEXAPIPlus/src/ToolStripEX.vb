@@ -45,7 +45,7 @@ Public Class ToolStripEX
 #End Region
 
 #Region "Methods"
-    Protected Overrides Sub WndProc(ByRef m As Message)
+    Protected Overrides Sub WndProc(ByRef m As System.Windows.Forms.Message)
 
         ' Base behavior
         MyBase.WndProc(m)

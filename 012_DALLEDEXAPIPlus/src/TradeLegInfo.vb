@@ -1,5 +1,5 @@
 Public Class TradeLegInfo
-    Public BuySell As Connection.BuySell
+    Public BuySell As BuySell
     Public ExchangeTime As DateTime
     Public TradeID As String
     Public Price As Decimal

@@ -15,9 +15,9 @@ Public Class TradeLegInfoList
     ''' Fills that are neither Buy nor Sell are dropped without error.
     ''' </summary>
     Public Sub Add(tradeLegInfo As TradeLegInfo)
-        If tradeLegInfo.BuySell = Connection.BuySell.Buy Then
+        If tradeLegInfo.BuySell = BuySell.Buy Then
             BuyInfoList.Add(tradeLegInfo)
-        ElseIf tradeLegInfo.BuySell = Connection.BuySell.Sell Then
+        ElseIf tradeLegInfo.BuySell = BuySell.Sell Then
             SellInfolist.Add(tradeLegInfo)
         End If
     End Sub
@@ -25,17 +25,17 @@ Public Class TradeLegInfoList
     ''' For any side other than Buy or Sell the function ends without a Return, so the result is
     ''' Nothing.
     ''' </summary>
-    Public Function GetOpenInfo(buySell As Connection.BuySell) As List(Of TradeLegInfo)
-        If buySell = Connection.BuySell.Buy Then
+    Public Function GetOpenInfo(buySell As BuySell) As List(Of TradeLegInfo)
+        If buySell = BuySell.Buy Then
             Return GetOpenBuys()
-        ElseIf buySell = Connection.BuySell.Sell Then
+        ElseIf buySell = BuySell.Sell Then
             Return GetOpenSells()
         End If
     End Function
-    Public Function GetOpenInfo(buySell As Connection.BuySell, net As Integer) As List(Of TradeLegInfo)
-        If buySell = Connection.BuySell.Buy Then
+    Public Function GetOpenInfo(buySell As BuySell, net As Integer) As List(Of TradeLegInfo)
+        If buySell = BuySell.Buy Then
             Return GetOpenBuys(net)
-        ElseIf buySell = Connection.BuySell.Sell Then
+        ElseIf buySell = BuySell.Sell Then
             Return GetOpenSells(net)
         End If
     End Function

@@ -419,8 +419,8 @@ Friend Class frmContractPicker2
 		Hide()
 	End Sub
 	
-	Public Delegate Sub MarketListCompleteDelegate(ByVal poMarketList As DALLEDEX.MarketList)
-    Private Sub MarketListComplete(ByVal poMarketList As DALLEDEX.MarketList)
+	Public Delegate Sub MarketListCompleteDelegate(ByVal poMarketList As MarketList)
+    Private Sub MarketListComplete(ByVal poMarketList As MarketList)
         ' Loader callbacks can arrive off the UI thread. BeginInvoke queues the work to the UI
         ' thread and returns immediately.
         If Me.InvokeRequired Then
@@ -439,7 +439,7 @@ Friend Class frmContractPicker2
             lblLoading.Visible = False
         End If
     End Sub
-    Private Sub MarketListCompleteInt(ByVal poMarketList As DALLEDEX.MarketList)
+    Private Sub MarketListCompleteInt(ByVal poMarketList As MarketList)
         Dim oMarkets As New List(Of Market)
         Try
             ' Markets are copied under the host read lock, and the lock is always released in
@@ -542,8 +542,8 @@ Friend Class frmContractPicker2
         ' leaves it disabled.
         cmdOK.Enabled = bOK
     End Sub
-    Public Delegate Sub SelectedMarketListCompleteDelegate(ByVal poMarketList As DALLEDEX.MarketList, ByVal blnClose As Boolean)
-    Private Sub SelectContractMarketListComplete(ByVal poMarketList As DALLEDEX.MarketList)
+    Public Delegate Sub SelectedMarketListCompleteDelegate(ByVal poMarketList As MarketList, ByVal blnClose As Boolean)
+    Private Sub SelectContractMarketListComplete(ByVal poMarketList As MarketList)
         If Me.InvokeRequired Then
             Me.BeginInvoke(New MarketListCompleteDelegate(AddressOf SelectContractMarketListComplete), New Object() {poMarketList})
         Else
@@ -583,7 +583,7 @@ Friend Class frmContractPicker2
 				Dim bOK As Boolean = oContract.Enabled
 				' On eSignal exchanges, only E-mini contracts are loaded. Other contracts are
 				' skipped.
-				If oContract.Exchange.MarketDataType = MarketDataType.eSignal AndAlso Not DALLEDEX.MarketUtil.IsEMiniContract(oContract.InternalDescription) Then bOK = False
+				If oContract.Exchange.MarketDataType = MarketDataType.eSignal AndAlso Not MarketUtil.IsEMiniContract(oContract.InternalDescription) Then bOK = False
 				If bOK Then
 					' One loader starts per contract, and each completion adds its own markets.
 					' The wait cursor is cleared by whichever load completes first.

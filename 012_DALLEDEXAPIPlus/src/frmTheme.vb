@@ -230,7 +230,7 @@ Partial Public Class frmTheme
 ByVal wIDNewItem As Long, ByVal lpNewItem As String) As Boolean
     End Function
 
-    Protected Overrides Sub WndProc(ByRef m As Message)
+    Protected Overrides Sub WndProc(ByRef m As System.Windows.Forms.Message)
 
         If mblnDisposed Then
             MyBase.WndProc(m)

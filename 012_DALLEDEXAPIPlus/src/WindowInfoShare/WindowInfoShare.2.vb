@@ -175,13 +175,13 @@ Namespace WindowInfoShare
             End Get
         End Property
 
-        Public ReadOnly Property ObjectName As String Implements IDynamicConfiguration.ObjectName
+        Public ReadOnly Property ObjectName As String Implements IConfigurable.ObjectName
             Get
                 Return "WindowInfoConfig"
             End Get
         End Property
 
-        Public ReadOnly Property ObjectId As String Implements IDynamicConfiguration.ObjectId
+        Public ReadOnly Property ObjectId As String Implements IConfigurable.ObjectId
             Get
                 Return mConfigId.ToString
             End Get

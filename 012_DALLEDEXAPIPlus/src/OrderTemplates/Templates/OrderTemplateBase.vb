@@ -219,11 +219,11 @@ Namespace OrderTemplates.Templates
             End Get
         End Property
         
-        Public Overridable Function FilterProperty(ByVal propertyname As String) As Boolean
+        Public Overridable Function FilterProperty(ByVal propertyname As String) As Boolean Implements IConfigurable.FilterProperty
             Return True
         End Function
         
-        Public Overridable Function IsEnabled(ByVal propertyname As String) As Boolean
+        Public Overridable Function IsEnabled(ByVal propertyname As String) As Boolean Implements IConfigurable.IsEnabled
             Return False
         End Function
 

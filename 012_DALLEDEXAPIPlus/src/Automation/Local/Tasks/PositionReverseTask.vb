@@ -16,7 +16,7 @@ Namespace Automation.Local.Tasks
 ''' </summary>
 Public Class PositionReverseTask
     Inherits TaskBase
-    Private moPosition As Management.Position
+    Private moPosition As Position
     Private moTemplate As ReversePositionTemplate
     Private moConfigs As New PositionFlattenReverseConfigs
 

@@ -1,0 +1,389 @@
+' Enums of DALLEDEX.APIPlus that the files use and no file declares.
+
+Public Enum OrderTemplateType
+    [Batch]
+    [ReversePosition]
+    [FlattenAccountNode]
+    [FlattenPositionNode]
+    [Slicer]
+    [ReverseAccount]
+    [Spark2]
+    [AutoOCOm]
+    [FlattenPosition]
+    [AutoOCOmOrder]
+    [Spark2Order]
+    [BatchOrder]
+    [SlicerOrder]
+    [AutoOCO]
+    [Spark]
+    [AutomaticOCO]
+    [SINGLE]
+    [BATCH_MULTI_ITEM]
+    [PRODUCT]
+    [Slice]
+End Enum
+
+Public Enum ChartRequestStatus
+    [NoPermission]
+    [Failed]
+    [CacheMissLimitExceeded]
+    [Success]
+    [Complete]
+    [RequestFailed]
+End Enum
+
+Public Enum MarketDataStorageType
+    [None]
+    [Firm]
+    [User]
+    [SQLite]
+    [UserDB]
+    [FirmDB]
+    [Cbs]
+End Enum
+
+Public Enum TradeConfirm
+    [None]
+    [One]
+    [ConfirmPanelOnly]
+    [Everybody]
+    [All]
+    [Default]
+    [Immediate]
+    [Order]
+    [OrderTicket]
+    [PricePrompt]
+    [PricePromptOutside]
+    [ConfirmationOrder]
+    [ConfirmationOrder_AutoHide]
+    [Action_Only]
+    [Top]
+    [Pull]
+    [Roll]
+    [Revise]
+    [Undefined]
+    [Multi]
+End Enum
+
+Public Enum TaskType
+    [AccountFlatten]
+    [AccountReverse]
+    [PositionFlatten]
+    [ReversePosition]
+End Enum
+
+Public Enum ProfileUseType
+    [Trade]
+    [Analyzer]
+    [AnalyzerNextDate]
+    [ModelBuilder]
+    [Undefined]
+    [NotProfile]
+    [First]
+    [Live]
+    [OptionValuation]
+End Enum
+
+Public Enum KnotCreateMethodType
+    [None]
+    [Force12]
+    [ForceAbsolute]
+    [StandardDeviationDTE]
+    [Slope]
+    [Anchor]
+    [Manual]
+    [GioByUnderlyingMonth]
+    [Standard]
+    [Delta]
+    [StdDevDTE]
+    [Crux]
+    [StandardDev]
+    [Strike]
+    [Force34]
+End Enum
+
+Public Enum KnotInterpolationMethodType
+    [None]
+    [Smooth_PolyOrder_Config_MaxCurves]
+    [Polynomial]
+    [Smooth2]
+    [Linear]
+    [lagrange]
+    [polyfit_order_2]
+    [polyfit_order_3]
+    [polyfit_order_4]
+    [FixedStrike]
+    [HeightenedStrike]
+    [SkewedStrike]
+    [UndefinedKnotInterpolationMethod]
+    [Cubic]
+    [QuarticCubic]
+    [OvernightCurveUserBase]
+    [CatmullRom]
+    [CubicSpline]
+    [Monotone]
+    [Curves]
+End Enum
+
+Public Enum DaysToExpiryCalculationType
+    [Default]
+    [Business]
+    [Calendar]
+    [Bus252]
+    [CalendarDays]
+End Enum
+
+Public Enum FuturesPriceCalculationScopeType
+    [Expiry]
+    [SimulatedFutPrice]
+    [FutureMonth]
+    [FuturePrice]
+    [ContractMonth]
+    [UseStrategyUnderlyingPrice]
+    [FuturesAndOptions]
+    [StaticPrice]
+    [Auto]
+    [RelativeToSelectedDate]
+    [Expire]
+    [PriceCalculationScope_LeadingAndCurrent]
+    [ActualFutPrice]
+    [BasedOnSideOfStrategy]
+    [Day_EndOfDay]
+    [LinkedMonth]
+End Enum
+
+Public Enum FuturesPriceCalculationType
+    [Strategy]
+    [BestChange]
+    [LastTrade]
+    [MatrixCurveChange]
+    [MidPrice]
+    [BidPrice]
+    [AskPrice]
+    [SettlementPrice]
+    [LastTradedPrice]
+    [MarketPrice]
+    [Settlement]
+    [FuturesLastTradePrice]
+    [FuturesBestBidBestOfferMid]
+    [FuturesPrevSettlementPrice]
+    [AutomaticStraddle]
+    [LastTradevsBestOffer]
+    [MidBidAsk]
+    [MidPointBid]
+    [MidPointAsk]
+    [Settle]
+    [LastUpBidAsk]
+End Enum
+
+Public Enum HedgeDeltaType
+    [Hedge_Delta]
+    [Iterative_Delta]
+    [IterativeDelta]
+    [BlackScholes_Delta]
+    [Float]
+    [Delta]
+    [Iterative]
+End Enum
+
+Public Enum SkewExpiryType
+    [CurrentTradeDate]
+    [PriorTradeDate]
+End Enum
+
+Public Enum SlideIntervalType
+    [Percent]
+    [Dollar]
+    [Ticks]
+    [Tick]
+    [Percentage]
+    [Number]
+    [Dollars]
+    [Price]
+End Enum
+
+Public Enum OptionPayoutType
+    [Binary]
+    [BullSpread]
+End Enum
+
+Public Enum ContractDisplayMode
+    [NoPrefix_AllZeros]
+    [NoPrefix_NoZeros]
+    [Short]
+    [Description]
+    [DescriptionAndContractID]
+    [Root]
+End Enum
+
+Public Enum ExpiryDisplayMode
+    [Code]
+    [Date_Format]
+End Enum
+
+Public Enum StopLimitDisplayType
+    [StopLimit]
+    [Both]
+End Enum
+
+Public Enum UseReferencePrice
+    [Disabled]
+    [Always]
+    [DateOrPriorSettlement]
+End Enum
+
+Public Enum PriceFormatType
+    [PriceFormat0P]
+    [Decimal]
+    [PriceFormat2]
+    [TickSize1]
+End Enum
+
+Public Enum WindowLinkInfoShareDirection
+    [Both]
+    [Recieve]
+    [Send]
+End Enum
+
+Public Enum OCORole
+    [Stop]
+    [Normal]
+End Enum
+
+Public Enum PeriodCode
+    [None]
+End Enum
+
+Public Enum SpecialButtonType
+    [None]
+    [DropDown]
+    [Down]
+    [Close]
+    [Standard]
+    [UP_TRIANGLE]
+    [DOWN_TRIANGLE]
+    [CHECK_UP]
+    [CHECK_OVERLAY]
+    [CLEAR_FILTER]
+    [ArrowDown]
+    [FormMinimize]
+    [FormMaximize]
+    [ButtonGreen]
+    [Minimize]
+    [Maximize]
+    [THIN_UP_TRIANGLE]
+    [THIN_DOWN_TRIANGLE]
+    [DOWN_CARAT]
+    [UP_CARAT]
+    [RIGHT_TRIANGLE]
+    [LEFT_CARAT]
+    [BOX]
+    [BOX_OUTLINE]
+    [CIRCLE_FILL]
+    [CIRCLE_OUTLINE]
+    [TRIANGLE_FILL]
+    [TRIANGLE_OUTLINE]
+    [Arrow]
+    [FormUnmaximize]
+    [FormClose]
+    [ArrowDownYellow]
+    [ArrowRightYellow]
+    [ButtonRed]
+    [ArrowUpGreen]
+    [ArrowLeftRed]
+    [Restore]
+End Enum
+
+Public Enum ButtonState
+    [None]
+    [Normal]
+    [Over]
+    [Pushed]
+    [Down]
+    [MouseOver]
+    [All]
+    [Pressed]
+    [highlighted]
+    [Inactive]
+    [Hover]
+End Enum
+
+Public Enum SnapshotResult
+    [None]
+    [ImpliedEmpty]
+    [Success]
+End Enum
+
+Public Enum TwoFactorAuthTokenDeliveryMethod
+    [SMS]
+    [Email]
+End Enum
+
+Public Enum TwoFactorAuthorizationType
+    [Email]
+End Enum
+
+Public Enum TwoFactorTokenRequestType
+    [SetUp]
+    [UserProvidedATokenAndAuthorizationType]
+    [TokenIsInvalid]
+    [TokenIsExpired]
+End Enum
+
+Public Enum DynamicImageMode
+    [None]
+    [StretchFit]
+    [DoubleFrameCheckedImportant]
+    [ForecolorCheckBorder]
+    [Full]
+    [Checked]
+    [ForeColorThemeOverrideTargetReplaceColor]
+    [ImageViaBackcolor]
+    [ImageChecked]
+    [Disabled]
+    [DoubleFrame]
+    [SingleFrameCheckedImportant]
+    [IconColor]
+    [ForeColorThemeOverride]
+    [GreenArrowUnder]
+    [FocusAndHover]
+    [Brightness]
+    [ArrowSign]
+    [Colour]
+    [Forecolor]
+    [SingleFrameChecked]
+    [DynamicAll]
+    [MouseoverAndCheckected]
+    [BlackToFore]
+    [Lighten]
+    [False]
+    [Auto]
+    [TintImage]
+    [ExpressionPath_FileName]
+    [DynamicForeColor]
+    [DropDown]
+    [Search]
+    [Style]
+    [ChangeDefault]
+    [Enabled]
+End Enum
+
+Public Enum ImageScaleMode
+    [None]
+    [Fit]
+    [Reduce]
+    [Default]
+    [PrimaryScale]
+    [NearestNeighbor]
+    [Undefined]
+    [CenterImage]
+    [PadToFit]
+    [AlwaysNoChange]
+    [Stretch]
+    [FitOnMove]
+    [FitInside]
+    [FitToItemBounds]
+    [FitToHeight]
+    [ScaleSmooth]
+    [FontScale]
+End Enum
