@@ -34,6 +34,11 @@ Public Class MessagesTests
         Assert.Equal(APISystem.T4Plus, loLoginCopy.APISystem)
         Assert.Equal(42, loLoginCopy.InternetProviders.Level3)
         Assert.Equal("", loLoginCopy.NewPassword)
+        ' The connection log gets the login without its password.
+        Dim loLogged As New MsgLogin(loLogin.MessageVersion, loLogin.GetScrubbedBytes(loLogin.Bytes))
+        Assert.Equal("***", loLogged.Password)
+        Assert.Equal("trader1", loLogged.Username)
+        Assert.Equal("secret", loLogin.Password)
 
         Dim loResponse As New MsgLoginResponse2 With {.Result = LoginResult.Success, .UserID = "U1", .Username = "trader1",
                                                       .Roles = "|Trading|", .PwdExpiresAt = New Date(2027, 1, 2, 3, 4, 5), .ServerVersion = "4.7.1"}

@@ -23,6 +23,18 @@ Public Class MsgChangePassword
     MyBase.New(MessageType.changePassword, MessageCategory.Misc, piMessageVersion, mciMessageVersion, pbData)
   End Sub
 
+    ''' <summary>
+    ''' The bytes with the passwords hidden, for the connection log.
+    ''' </summary>
+    Public Overrides Function GetScrubbedBytes(ByVal pbData() As Byte) As Byte()
+      Dim loCopy As New MsgChangePassword(MessageVersion, pbData)
+      If loCopy.Password = "" AndAlso loCopy.NewPassword = "" Then Return pbData
+      If loCopy.Password <> "" Then loCopy.Password = "***"
+      If loCopy.NewPassword <> "" Then loCopy.NewPassword = "***"
+      loCopy.Unprepared()
+      Return loCopy.Bytes
+    End Function
+  
   Protected Overrides Sub InitMessageData()
     UserID = ""
     Username = ""
