@@ -2,7 +2,14 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Windows.Forms;
+using System.Drawing;
+using System.Drawing.Printing;
+using System.Xml;
 using DALLEDEX.T4Grid;
+using DALLEDEX.T4Grid.Configuration;
+using DALLEDEX.T4Grid.Configuration.GridEditors;
+using DALLEDEX.T4Grid.StackedGrid;
+using DALLEDEX.T4Grid.UserEdit.Editors;
 using Xunit;
 
 public class GridTests
@@ -67,6 +74,197 @@ public class GridTests
             grid.SetRowFilter(new PriceAbove(3000m));
             Assert.Equal(new[] { "NQZ6", "ESZ6", "GCG7" }, Shown(grid));
             Assert.Equal(4, grid.RowCount);
+        }
+        finally
+        {
+            form.Close();
+        }
+    }
+
+    private sealed class EnterTextEditor : TextEditor
+    {
+        public void PressEnter() { OnKeyDown(new KeyEventArgs(Keys.Return)); }
+    }
+
+    [Fact]
+    public void CellEditCommitsThroughItsEditor()
+    {
+        var grid = NewGridOnForm(out Form form);
+        try
+        {
+            grid.AsyncMode = AsyncMode.Syncronous;
+            grid.EditMode = EditMode.EditOnFocus;
+            var price = grid.Columns["Price"];
+            price.Editable = true;
+            var editor = new EnterTextEditor();
+            grid.AddEditor(price, editor);
+            GridRow row = grid.AddRow(new object[] { "ESZ6", 4500.25m, "CME" });
+            GridEditorEventArgs committed = null;
+            grid.EditValueCommitted += (s, e) => committed = e;
+
+            grid.FocusCell(row, price);
+            Assert.True(editor.Visible);
+            Assert.Equal("4500.25", editor.Text);
+
+            editor.Text = "4501.75";
+            editor.PressEnter();
+            Pump(() => committed != null);
+
+            Assert.Equal(4501.75m, row[1]);
+            Assert.False(editor.Visible);
+            Assert.NotNull(committed);
+            Assert.Equal(4500.25m, committed.OldValue);
+        }
+        finally
+        {
+            form.Close();
+        }
+    }
+
+    [Configurable("Quote Board", "Settings of a quote board.")]
+    public sealed class BoardSettings : IConfigurable
+    {
+        [PropertyConfig("Rows", "Rows shown.")]
+        public int RowLimit { get; set; } = 20;
+
+        [PropertyConfig("Back Color", "Background colour.")]
+        public Color BackColor { get; set; } = Color.White;
+
+        [PropertyConfig("Sort", "Sort direction.")]
+        public SortDirection Sort { get; set; } = SortDirection.Ascending;
+
+        [PropertyConfig("Title", "Title text.")]
+        public string Title { get; set; } = "Quotes";
+
+        [PropertyConfig("Refresh", "Refresh interval.")]
+        public TimeSpanValue Refresh { get; set; } = new TimeSpanValue(0, 0, 5);
+
+        public string ObjectName => "Quote Board";
+        public string ObjectId => "QB";
+        public string Category => "Board";
+        public bool FilterProperty(string propertyname) => false;
+        public bool IsEnabled(string propertyname) => true;
+    }
+
+    [Fact]
+    public void SettingsWrittenToXmlLoadBack()
+    {
+        var context = new ConfigContext();
+        context.RegisterXMLEncoder<TimeSpanValue>(v => v.Encode(), s => new TimeSpanValue(s));
+        var saved = new BoardSettings
+        {
+            RowLimit = 75,
+            BackColor = Color.FromArgb(255, 10, 20, 30),
+            Sort = SortDirection.Descending,
+            Title = "Energy <&> Metals",
+            Refresh = new TimeSpanValue(1, 2, 3),
+        };
+        var doc = new XmlDocument();
+        XmlElement root = doc.CreateElement("Window");
+        doc.AppendChild(root);
+        ConfigUtil.SaveConfigSettings(saved, root, false, true, context);
+
+        var reread = new XmlDocument();
+        reread.LoadXml(doc.OuterXml);
+        var loaded = new BoardSettings();
+        ConfigUtil.RestoreConfigSettings(loaded, reread.DocumentElement, true, context);
+
+        Assert.Equal(75, loaded.RowLimit);
+        Assert.Equal(saved.BackColor.ToArgb(), loaded.BackColor.ToArgb());
+        Assert.Equal(SortDirection.Descending, loaded.Sort);
+        Assert.Equal("Energy <&> Metals", loaded.Title);
+        Assert.Equal(saved.Refresh, loaded.Refresh);
+    }
+
+    [Fact]
+    public void GridPrintsToPrintDocument()
+    {
+        var grid = NewGridOnForm(out Form form);
+        try
+        {
+            grid.AsyncMode = AsyncMode.Syncronous;
+            for (int i = 0; i < 120; i++)
+            {
+                grid.AddRow(new object[] { "C" + i, 100m + i, i % 2 == 0 ? "CME" : "ICE" });
+            }
+            PrintDocument doc = grid.GetPrintDocument(PrintDocRows.VisibleRows, PrintDocStyles.UseGridStyles, PrintDocFitting.Truncate, "Quotes");
+            // No printer is installed here, so the pages are drawn the way a print controller
+            // drives the document: BeginPrint, then PrintPage until HasMorePages is false.
+            int pages = 0;
+            var flags = System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic;
+            var type = typeof(PrintDocument);
+            type.GetMethod("OnBeginPrint", flags).Invoke(doc, new object[] { new PrintEventArgs() });
+            var pixels = new Bitmap(850, 1100);
+            PrintPageEventArgs page;
+            do
+            {
+                using (Graphics g = Graphics.FromImage(pixels))
+                {
+                    g.Clear(Color.White);
+                    page = new PrintPageEventArgs(g, new Rectangle(50, 50, 750, 1000), new Rectangle(0, 0, 850, 1100), doc.DefaultPageSettings);
+                    type.GetMethod("OnPrintPage", flags).Invoke(doc, new object[] { page });
+                }
+                pages++;
+            } while (page.HasMorePages && pages < 50);
+            type.GetMethod("OnEndPrint", flags).Invoke(doc, new object[] { new PrintEventArgs() });
+
+            Assert.True(pages > 1 && pages < 50, "120 rows take a few pages");
+            Assert.NotEqual(Color.White.ToArgb(), pixels.GetPixel(60, 60).ToArgb());
+        }
+        finally
+        {
+            form.Close();
+        }
+    }
+
+    private sealed class AccountAdapter : StackedGridDataAdapter
+    {
+        private readonly string[] mAccounts = { "ACC1", "ACC2" };
+        private readonly string[][] mPositions = { new[] { "ESZ6", "NQZ6", "CLF7" }, new[] { "GCG7" } };
+
+        public override int GetLevelCount() => 2;
+        public override int GetRecordCount(int level) => level == 0 ? 2 : 4;
+        public override int GetRowUpdateCounterIndex(int level) => -1;
+        public override int GetRowUpdateCounter(RowAddress rowAddress) => 0;
+        public override int GetRowCount(RowAddress parentAddress)
+        {
+            if (parentAddress.IsEmpty) return mAccounts.Length;
+            if (parentAddress.Length == 1) return mPositions[parentAddress[0]].Length;
+            return 0;
+        }
+        public override object GetRowID(RowAddress rowAddress)
+        {
+            return rowAddress.Length == 1 ? mAccounts[rowAddress[0]] : mPositions[rowAddress[0]][rowAddress[1]];
+        }
+        public override void UpdateRowData(RowAddress rowAddress, object[] data)
+        {
+            data[0] = GetRowID(rowAddress);
+            data[1] = rowAddress.Length == 1 ? mPositions[rowAddress[0]].Length : 1;
+        }
+    }
+
+    [Fact]
+    public void StackedGridViewShowsItsAdaptersLevels()
+    {
+        var form = new Form { Width = 500, Height = 300 };
+        var view = new StackedGridView { Dock = DockStyle.Fill };
+        form.Controls.Add(view);
+        form.Show();
+        try
+        {
+            view.SetColumns(0, new[] { new StackedGridColumn("Account", "Account", 0), new StackedGridColumn("Positions", "Positions", 1) }, ColumnHeaderOptions.None);
+            view.SetColumns(1, new[] { new StackedGridColumn("Contract", "Contract", 0), new StackedGridColumn("Net", "Net", 1) }, ColumnHeaderOptions.None);
+            view.SetDataAdapter(new AccountAdapter());
+            Pump(() => view.GetDisplayedRows().Count(r => !r.IsEmpty) == 2);
+            Assert.Equal(new object[] { "ACC1", "ACC2" }, view.GetDisplayedRows().Where(r => !r.IsEmpty).Select(r => r.RowID).ToArray());
+
+            view.ExpandAll();
+            Pump(() => view.GetDisplayedRows().All(r => r.IsEmpty || r.IsExpanded));
+            var accounts = view.GetDisplayedRows().Where(r => !r.IsEmpty).ToList();
+            Assert.Equal(new object[] { "ESZ6", "NQZ6", "CLF7" }, accounts[0].ChildRows.Where(r => !r.IsEmpty).Select(r => r.RowID).ToArray());
+            Assert.Equal(new object[] { "GCG7" }, accounts[1].ChildRows.Where(r => !r.IsEmpty).Select(r => r.RowID).ToArray());
+            Assert.Equal(1, accounts[0].ChildRows[0].RowAddress.Level);
+            Assert.Equal("3", accounts[0].GetFormattedCellText(view.GetColumns(0).First(c => c.Name == "Positions")));
         }
         finally
         {
