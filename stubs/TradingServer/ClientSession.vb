@@ -23,6 +23,8 @@ Partial Public Class ClientSession
         Public Buffer As DepthBuffer
         Public Levels As DepthLevels
         Public SentChange As Integer = -1
+        Public SentHigh As Decimal?
+        Public SentLow As Decimal?
     End Class
     ''' <summary>Depth subscriptions by market ID.</summary>
     Private ReadOnly moDepth As New Dictionary(Of String, Subscription)
@@ -90,6 +92,10 @@ Partial Public Class ClientSession
                 ProcessMarketFilter(CType(poMessage, MsgMarketFilterRequest))
             Case MessageType.MarketDepthSubscribe
                 ProcessDepthSubscribe(CType(poMessage, MsgMarketDepthSubscribe))
+            Case MessageType.changePassword
+                ProcessChangePassword(CType(poMessage, MsgChangePassword))
+            Case MessageType.OrderTradeHistoryRequest
+                ProcessTradeHistory(CType(poMessage, MsgOrderTradeHistoryRequest))
             Case Else
                 ProcessOrderMessage(poMessage)
         End Select
@@ -232,6 +238,60 @@ Partial Public Class ClientSession
 
 #End Region
 
+#Region " Password and trade history "
+
+    ''' <summary>The old password must match and the new one differ from it.</summary>
+    Private Sub ProcessChangePassword(poMsg As MsgChangePassword)
+        Dim enResult As LoginResult = LoginResult.Success
+        If poMsg.Password <> moUser.Password Then
+            enResult = LoginResult.BadLogin
+        ElseIf poMsg.NewPassword = "" OrElse poMsg.NewPassword = moUser.Password Then
+            enResult = LoginResult.UnacceptablePwdMatchOldPwd
+        Else
+            moUser.Password = poMsg.NewPassword
+        End If
+        Send(New MsgChangePasswordResponse With {.Result = enResult, .UserID = moUser.UserID, .Username = moUser.Username})
+    End Sub
+
+    ''' <summary>The fills of the trade date in the account asked for (all of the user's accounts when none is named).</summary>
+    Private Sub ProcessTradeHistory(poMsg As MsgOrderTradeHistoryRequest)
+        Dim oAnswer As New MsgOrderTradeHistoryResponse With {.AccountID = poMsg.AccountID, .TradeDate = poMsg.TradeDate}
+        oAnswer.Users.Add(New MsgOrderTradeHistoryResponse.User With {.UserID = moUser.UserID, .Username = moUser.Username})
+        Dim oMarkets As New HashSet(Of DataMarket)
+        For Each sAccountID In moUser.AccountIDs
+            If poMsg.AccountID <> "" AndAlso poMsg.AccountID <> sAccountID Then Continue For
+            Dim oAccount As AccountState = Nothing
+            If Not moServer.Accounts.TryGetValue(sAccountID, oAccount) Then Continue For
+            For Each oOrder In oAccount.Orders.Values
+                For Each oFill In oOrder.Fills
+                    If oFill.Time.Date <> poMsg.TradeDate.Date Then Continue For
+                    oMarkets.Add(oOrder.Market)
+                    oAnswer.Trades.Add(New MsgOrderTradeHistoryResponse.Trade With {
+                        .UniqueID = oOrder.UniqueID, .AccountID = sAccountID, .MarketID = oOrder.Market.MarketID, .UserID = moUser.UserID,
+                        .BuySell = oOrder.BuySell, .Volume = oFill.Volume, .Price = New Price(oFill.Price), .SequenceOrder = oOrder.Fills.IndexOf(oFill) + 1,
+                        .Time = oFill.Time, .SubmitTime = oOrder.SubmitTime, .PriceType = oOrder.PriceType})
+                Next
+            Next
+        Next
+        For Each oMarket In oMarkets
+            oAnswer.Markets.Add(New MsgOrderTradeHistoryResponse.Market With {
+                .MarketID = oMarket.MarketID, .ExchangeID = oMarket.Contract.ExchangeID, .ContractID = oMarket.Contract.ContractID,
+                .Description = oMarket.Description, .ExpiryDate = oMarket.ExpiryDate, .ContractType = oMarket.Contract.ContractType,
+                .TickValue = oMarket.Contract.TickValue})
+        Next
+        For Each oContract In oMarkets.Select(Function(m) m.Contract).Distinct
+            oAnswer.Contracts.Add(New MsgOrderTradeHistoryResponse.Contract With {
+                .ExchangeID = oContract.ExchangeID, .ContractID = oContract.ContractID, .Description = oContract.Description, .Currency = oContract.Currency, .CurrencyRate = 1D})
+        Next
+        For Each sExchangeID In oMarkets.Select(Function(m) m.Contract.ExchangeID).Distinct
+            oAnswer.Exchanges.Add(New MsgOrderTradeHistoryResponse.Exchange With {
+                .ExchangeID = sExchangeID, .Description = moServer.Data.Exchanges.First(Function(e) e.ExchangeID = sExchangeID).Description})
+        Next
+        Send(oAnswer)
+    End Sub
+
+#End Region
+
 #Region " Markets "
 
     Private Function MarketIdent(psMarketID As String) As Integer
@@ -300,6 +360,23 @@ Partial Public Class ClientSession
         Dim oSub As New Subscription With {.Buffer = poMsg.DepthBuffer, .Levels = poMsg.DepthLevels}
         moDepth(poMsg.MarketID) = oSub
         SendDepth(oBook, oSub)
+        Send(New MsgMarketSettlementD With {
+            .MarketID = oBook.Market.MarketID, .MarketIdent = MarketIdent(oBook.Market.MarketID), .ExchangeID = oBook.Market.Contract.ExchangeID,
+            .Time = Date.UtcNow, .TradeDate = Date.UtcNow.Date,
+            .SettlementPrice = New Price(oBook.Settlement), .SettlementTime = Date.UtcNow.Date, .SettlementTradeDate = Date.UtcNow.Date.AddDays(-1)})
+        SendHighLow(oBook, oSub)
+    End Sub
+
+    ''' <summary>The day's open, high and low, sent when they change.</summary>
+    Private Sub SendHighLow(poBook As MarketBook, poSub As Subscription)
+        If Not poBook.High.HasValue Then Return
+        If poSub.SentHigh = poBook.High AndAlso poSub.SentLow = poBook.Low Then Return
+        poSub.SentHigh = poBook.High
+        poSub.SentLow = poBook.Low
+        Send(New MsgMarketHighLowD With {
+            .MarketID = poBook.Market.MarketID, .MarketIdent = MarketIdent(poBook.Market.MarketID),
+            .Time = Date.UtcNow, .TradeDate = Date.UtcNow.Date,
+            .OpenPrice = ToPrice(poBook.Open), .HighPrice = ToPrice(poBook.High), .LowPrice = ToPrice(poBook.Low)})
     End Sub
 
     Private Sub SendDepth(poBook As MarketBook, poSub As Subscription)
@@ -346,6 +423,7 @@ Partial Public Class ClientSession
                 .AtBidOrOffer = If(oTrade.Aggressor = BuySell.Buy, BidOffer.Offer, BidOffer.Bid)})
         Next
         If oSub.SentChange <> poBook.ChangeCount Then SendDepth(poBook, oSub)
+        SendHighLow(poBook, oSub)
     End Sub
 
 #End Region

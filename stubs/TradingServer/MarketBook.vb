@@ -27,6 +27,7 @@ Public Class MarketBook
     Public LastTradePrice As Decimal?
     Public LastTradeVolume As Integer
     Public TotalTradedVolume As Integer
+    Public Open As Decimal?
     Public High As Decimal?
     Public Low As Decimal?
     Public ReadOnly Settlement As Decimal
@@ -210,6 +211,7 @@ Public Class MarketBook
         LastTradePrice = pdPrice
         LastTradeVolume = piVolume
         TotalTradedVolume += piVolume
+        If Not Open.HasValue Then Open = pdPrice
         If Not High.HasValue OrElse pdPrice > High Then High = pdPrice
         If Not Low.HasValue OrElse pdPrice < Low Then Low = pdPrice
         ChangeCount += 1

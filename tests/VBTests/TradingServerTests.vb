@@ -178,6 +178,9 @@ Public Class TradingServerTests
         Dim oPosition = oClient.Get(Of MsgAccountPosition2)(Function(p) p.MarketID = ES AndAlso p.Buys = 1)
         Assert.Equal(0, oPosition.Sells)
         Assert.Equal(oFill.Price.Value, oPosition.AverageOpenPrice(Nothing).Value)
+        ' The trade shows in the market's trades and in its high and low.
+        Assert.Equal(oFill.Price, oClient.Get(Of MsgMarketDepthTradeD)().LastTradePrice)
+        Assert.Equal(oFill.Price, oClient.Get(Of MsgMarketHighLowD)().HighPrice)
     End Sub
 
     Private Shared Function Position(poClient As Client, psAccountID As String, poCheck As Func(Of MsgAccountPosition2, Boolean)) As MsgAccountPosition2
@@ -216,6 +219,19 @@ Public Class TradingServerTests
         Dim oLogin = oClient.Get(Of MsgLoginResponse2)()
         Assert.Equal(LoginResult.Success, oLogin.Result)
         Assert.Equal({"A1003"}, oClient.Get(Of MsgUserAccounts)().Accounts.ToArray)
+    End Sub
+
+    <Fact>
+    Public Sub PasswordChangeNeedsTheOldPasswordAndHoldsForTheNextLogin()
+        Dim oClient = LoggedIn()
+        oClient.Connection.SendMessage(New MsgChangePassword With {.Password = "wrong", .NewPassword = "fresh456"})
+        Assert.Equal(LoginResult.BadLogin, oClient.Get(Of MsgChangePasswordResponse)().Result)
+        oClient.Connection.SendMessage(New MsgChangePassword With {.Password = "trade123", .NewPassword = "fresh456"})
+        Assert.True(WaitFor(Function() oClient.Received.OfType(Of MsgChangePasswordResponse).Count = 2))
+        Assert.Equal(LoginResult.Success, oClient.Received.OfType(Of MsgChangePasswordResponse).Last.Result)
+
+        Assert.Equal(LoginResult.BadLogin, Login("trader", "trade123").Get(Of MsgLoginResponse2)().Result)
+        Assert.Equal(LoginResult.Success, Login("trader", "fresh456").Get(Of MsgLoginResponse2)().Result)
     End Sub
 
     <Fact>
@@ -342,6 +358,11 @@ Public Class TradingServerTests
         Assert.Equal(1, oPosition.TotalOpenVolume)
         Assert.Equal(dSell, oPosition.AverageOpenPrice(Nothing).Value)
         Assert.True(WaitFor(Function() oClient.Received.OfType(Of MsgAccountUpdate2).Any(Function(a) a.AccountID = "A1001" AndAlso a.RPL = dRealised AndAlso a.Balance = 250000D + dRealised)))
+
+        oClient.Connection.SendMessage(New MsgOrderTradeHistoryRequest With {.AccountID = "", .TradeDate = Date.UtcNow.Date})
+        Dim oHistory = oClient.Get(Of MsgOrderTradeHistoryResponse)()
+        Assert.Equal(5, oHistory.Trades.Sum(Function(t) t.Volume))
+        Assert.Equal(ES, Assert.Single(oHistory.Markets).MarketID)
     End Sub
 
     <Fact>
