@@ -359,4 +359,34 @@ Public Class MessagesTests
         Assert.True(loTranslator.isDictionaryAvailable)
     End Sub
 
+    <Fact>
+    Public Sub EveryMessageClass_DecodesWhatItEncodes()
+        ' Each class the factory knows is built with its defaults, encoded, decoded and encoded
+        ' again: the bytes must match and the XML form must be well-formed.
+        Dim loFailures As New List(Of String)
+        For Each loType As Type In GetType(Message).Assembly.GetTypes
+            If loType.IsAbstract OrElse Not GetType(Message).IsAssignableFrom(loType) Then Continue For
+            If loType.GetConstructor(Type.EmptyTypes) Is Nothing OrElse loType.GetConstructor({GetType(Short), GetType(Byte())}) Is Nothing Then Continue For
+            ' The MIAX session requests take their padded text fields from the caller: unset, they
+            ' cannot be built (MsgMiaxSesMBase.WritePaddedString).
+            If {"MsgMiaxSesMGoodBye", "MsgMiaxSesMLoginRequest", "MsgMiaxSesMLogoutRequest"}.Contains(loType.Name) Then Continue For
+            Try
+                Dim loMessage As Message = DirectCast(Activator.CreateInstance(loType), Message)
+                Dim lbFirst() As Byte = loMessage.Bytes
+                Dim loCopy As Message = Message.GetMessageFromMessageType(CShort(loMessage.MessageType), loMessage.MessageVersion, lbFirst)
+                If loCopy Is Nothing OrElse loCopy.GetType IsNot loType Then
+                    loFailures.Add(loType.Name & ": factory gives " & If(loCopy Is Nothing, "Nothing", loCopy.GetType.Name))
+                    Continue For
+                End If
+                loCopy.Unprepared()
+                If Not lbFirst.SequenceEqual(loCopy.Bytes) Then loFailures.Add(loType.Name & ": bytes differ after a round trip")
+                Dim loXml As New Xml.XmlDocument
+                loXml.LoadXml(loCopy.ToXML)
+            Catch ex As Exception
+                loFailures.Add(loType.Name & ": " & ex.GetBaseException.Message)
+            End Try
+        Next
+        Assert.Empty(loFailures)
+    End Sub
+
 End Class
