@@ -1,13 +1,14 @@
 ' Stand-in trading server (stands in for the trading server these machines lack): a plain console
 ' program. Start: mono TradingServer.exe [--http PORT] [--tcp PORT] [--data FILE]; the defaults come
-' from App.config (HttpPort 18080, TcpPort 18081, DataFile TradingServerData.xml beside the exe).
-' Point the client's server-list URL at http://127.0.0.1:HTTPPORT.
+' from App.config: HttpPort 8088 (where 008's BestInternetProvider looks when the client sets no
+' ServerListURL), TcpPort 18081, DataFile TradingServerData.xml beside the exe. With another HTTP
+' port, set the client's appSettings ServerListURL to http://127.0.0.1:PORT.
 
 Public Module Program
 
     Public Function Main(args As String()) As Integer
         Dim oSettings = Configuration.ConfigurationManager.AppSettings
-        Dim iHttpPort As Integer = CInt(If(oSettings("HttpPort"), "18080"))
+        Dim iHttpPort As Integer = CInt(If(oSettings("HttpPort"), "8088"))
         Dim iTcpPort As Integer = CInt(If(oSettings("TcpPort"), "18081"))
         Dim sDataFile As String = If(oSettings("DataFile"), "TradingServerData.xml")
         For i As Integer = 0 To args.Length - 2
