@@ -1,5 +1,4 @@
 using System;
-using DALLEDEX.Plugin.Connections;
 
 namespace DALLEDEX.Plugin
 {

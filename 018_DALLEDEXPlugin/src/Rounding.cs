@@ -20,5 +20,15 @@ namespace DALLEDEX.Plugin
       /// </summary>
       Nearest,
 
+      /// <summary>
+      /// Same as Up (the host's name for it).
+      /// </summary>
+      Ceiling = Up,
+
+      /// <summary>
+      /// Same as Down (the host's name for it).
+      /// </summary>
+      Floor = Down,
+
     }
 }

@@ -2,6 +2,7 @@ using System;
 using System.Collections;
 using System.Collections.Generic;
 using DALLEDEX.Plugin.Chart.DataProvider;
+using DALLEDEX.T4Grid;
 using DALLEDEX.T4Grid.Types;
 
 namespace DALLEDEX.Plugin.Chart
@@ -9,7 +10,7 @@ namespace DALLEDEX.Plugin.Chart
     // DataSeries is the primary storage mechanism used by studies and plugins to hold
     // time series data for computations. At the heart of the structure is a tree data structure
     // and provides time indexed retrieval.
-    public class DataSeries : IDataSource
+    public class DataSeries : IDataSource, IEnumerable<IDataPoint>
     {
         // The underlying storage, where the items are maintained as snap shots:
         // Adding or removing items results in new data sets to be created
@@ -180,12 +181,28 @@ namespace DALLEDEX.Plugin.Chart
         }
 
         // internal use, by study implementations
+        /// <summary>
+        /// The index of the point at dt, or -1 with the indexes of the points on either side
+        /// (the same index twice past either end). The tree's IndexOfOrNearest gives the exact
+        /// match or else the nearest earlier point (-1 when there is none).
+        /// </summary>
+        private int IndexOfOrNearest(DateTime dt, out Range<int> neighborIndex)
+        {
+            int found = mData.IndexOfOrNearest<IDataPoint, DateTime>(dt, out neighborIndex);
+            if (found >= 0 && mData[found].Time != dt)
+            {
+                neighborIndex = new Range<int>(found, Math.Min(found + 1, mData.Count - 1));
+                found = -1;
+            }
+            return found;
+        }
+
         public IDataPoint GetNearestItem(DateTime dt)
         {
             Range<int> neighborIndex = Range<int>.Empty;
             // A negative result means there is no exact match. In that case neighborIndex holds
             // the indices on either side of dt, or both are the same index at the ends.
-            int found = mData.IndexOfOrNearest<IDataPoint, DateTime>(dt, out neighborIndex);
+            int found = IndexOfOrNearest(dt, out neighborIndex);
 
             if (found >= 0)
             {
@@ -209,7 +226,7 @@ namespace DALLEDEX.Plugin.Chart
         public IDataPoint GetClosestGreaterItem(DateTime dt)
         {
             Range<int> neighborIndex = Range<int>.Empty;
-            int found = mData.IndexOfOrNearest<IDataPoint, DateTime>(dt, out neighborIndex);
+            int found = IndexOfOrNearest(dt, out neighborIndex);
 
             if (found >= 0)
             {
@@ -225,7 +242,7 @@ namespace DALLEDEX.Plugin.Chart
         public IDataPoint GetClosestSmallerItem(DateTime dt)
         {
             Range<int> neighborIndex = Range<int>.Empty;
-            int found = mData.IndexOfOrNearest<IDataPoint, DateTime>(dt, out neighborIndex);
+            int found = IndexOfOrNearest(dt, out neighborIndex);
 
             if (found >= 0)
             {

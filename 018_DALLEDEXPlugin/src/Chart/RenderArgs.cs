@@ -1,6 +1,7 @@
 using System;
 using System.Drawing;
 using DALLEDEX.T4Grid.Util;
+using DALLEDEX.T4Grid;
 using DALLEDEX.T4Grid.Types;
 
 namespace DALLEDEX.Plugin.Chart

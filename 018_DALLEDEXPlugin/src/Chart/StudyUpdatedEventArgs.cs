@@ -17,7 +17,10 @@ namespace DALLEDEX.Plugin.Chart
       /// Only a repaint is needed; the computed values are still valid.
       /// </summary>
       Refresh,
-      Recompute
+      Recompute,
+      // the host's names for the two
+      RefreshPanel = Refresh,
+      RecomputeStudy = Recompute
     }
 
     public UpdateType Update { get; }

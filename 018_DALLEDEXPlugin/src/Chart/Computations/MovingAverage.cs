@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.Collections;
 using DALLEDEX.Plugin.Chart.DataProvider;
 
-public enum Per {
+internal enum Per {
     Hour, Day, Ever
 };
 
