@@ -13,6 +13,13 @@ namespace DALLEDEX.T4Grid.Scroll
 	/// </summary>
 	public abstract class ThemeScrollControl : Control, IScrollable
 	{
+		// Mono's Windows Forms has no Control.LogicalToDeviceUnits (.NET 4.7); it draws at 96 dpi,
+		// where one logical unit is one device pixel.
+		private new int LogicalToDeviceUnits(int value)
+		{
+			return value;
+		}
+
 		#region Windows API
 		private const int WM_LBUTTONUP = 0x202;
 		private const int WM_MOUSEMOVE = 0x0200;
