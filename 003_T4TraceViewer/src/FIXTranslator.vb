@@ -659,7 +659,7 @@ Public Class FixTranslator
 					Dim loLogItem As LogItem = CType(larrLogs(liCnt)(5), LogItem)
 					Select Case loLogItem.Message.MessageType
 						Case DALLEDEX.Messages.MessageType.FIXMarketDataSnapshotFullRefresh
-							Dim larrTranslatedTagValue As String() = loLogItem.FIX.Split(ChrW(1))
+							Dim larrTranslatedTagValue As String() = loLogItem.FIX.Split("^"c)
 							Dim lsKey As String = Me.GetTagName(larrTranslatedTagValue, "48")
 							If String.IsNullOrWhiteSpace(lsKey) Then lsKey = Me.GetTagName(larrTranslatedTagValue, "262")
 							' A full refresh replaces the book only when it carries entry type 0
@@ -718,7 +718,7 @@ Public Class FixTranslator
 								psProgressText = String.Format("{0:#,###,##0} Lines", liCnt + 1) & " of " & larrProgressText(0)
 							End If
 						Case DALLEDEX.Messages.MessageType.FIXMarketDataIncrementalRefresh
-							Dim larrTranslatedTagValue As String() = loLogItem.FIX.Split(ChrW(1))
+							Dim larrTranslatedTagValue As String() = loLogItem.FIX.Split("^"c)
 							Dim lsBookLevel As String = Nothing
 							Dim lsBookPrice As String = Nothing
 							Dim lsBookScope As String = Nothing

@@ -1,5 +1,6 @@
 Imports System.Threading
 Imports DALLEDEX.Connections
+Imports DALLEDEX.Messages
 
 ''' <summary>
 ''' Reading and writing of the binary logs. A connection log is a run of the records Connections

@@ -973,7 +973,7 @@ Public Class frmMain
     ''' later. Returns "" at either end, or when the current path is not matched exactly.
     ''' </summary>
     Private Function GetNextFile(piIndex As Integer) As String
-        Dim lasFilenameParts() As String = moLog.PathFile.Split(CChar("\"))
+        Dim lasFilenameParts() As String = moLog.PathFile.Split("\"c, IO.Path.DirectorySeparatorChar)
         Dim lsFilename As String = lasFilenameParts(lasFilenameParts.GetUpperBound(0))
         Dim lsFilePath As String = moLog.PathFile.Replace(lsFilename, "")
 
