@@ -18,6 +18,7 @@ Public Class ServerOrder
     Public OpenClose As OpenClose
     Public Tag As String = ""
     Public Username As String = ""
+    Public UserID As String = ""
     Public Status As OrderStatus = OrderStatus.Working
     ''' <summary>Set by the server when it cancels what an immediate or market order could not fill.</summary>
     Public CancelledByServer As Boolean
@@ -26,6 +27,8 @@ Public Class ServerOrder
     Public SubmitTime As Date = Date.UtcNow
     Public ChangeTime As Date = Date.UtcNow
     Public ReadOnly Fills As New List(Of BookTrade)
+    ''' <summary>Every change of the order, as sent in an order history.</summary>
+    Public ReadOnly History As New List(Of MsgOrderHistoryItem2)
     Public Revision As Integer
 
     Public ReadOnly Property WorkingVolume As Integer

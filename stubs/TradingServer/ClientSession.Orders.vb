@@ -17,6 +17,10 @@ Partial Public Class ClientSession
                 ProcessPull(CType(poMessage, MsgOrderPull2))
             Case MessageType.OrderStatusRequest
                 ProcessStatusRequest(CType(poMessage, MsgOrderStatusRequest))
+            Case MessageType.OrderHistoryRequest
+                ProcessOrderHistory(CType(poMessage, MsgOrderHistoryRequest))
+            Case MessageType.OrderTag
+                ProcessOrderTag(CType(poMessage, MsgOrderTag))
             Case Else
                 Trace.WriteLine("ClientSession: " & poMessage.MessageType.ToString & " not handled", "TradingServer")
         End Select
@@ -177,6 +181,7 @@ Partial Public Class ClientSession
                 .StopPrice = If(oItem.StopPrice.HasValue, oItem.StopPrice.Value.Value, CType(Nothing, Decimal?)),
                 .Tag = oItem.Tag,
                 .Username = moUser.Username,
+                .UserID = moUser.UserID,
                 .Triggered = Not (oItem.PriceType = PriceType.StopMarket OrElse oItem.PriceType = PriceType.StopLimit)}
             Dim sReject As String = CheckOrder(oAccount, oBook, oItem)
             If sReject <> "" Then
@@ -187,10 +192,12 @@ Partial Public Class ClientSession
                 Continue For
             End If
             oAccount.Orders(oOrder.UniqueID) = oOrder
+            RecordHistory(oOrder, OrderChange.SubmitSuccess, "")
             SendOrderUpdate(oAccount, OrderUpdate(oOrder, OrderChange.SubmitSuccess, ""))
             Dim oTrades = oBook.Submit(oOrder)
             moServer.PublishMarket(oBook, oTrades)
             If oOrder.CancelledByServer Then
+                RecordHistory(oOrder, OrderChange.Cancelled, "Remainder of an immediate order cancelled")
                 SendOrderUpdate(oAccount, OrderUpdate(oOrder, OrderChange.Cancelled, "Remainder of an immediate order cancelled"))
             End If
         Next
@@ -221,6 +228,7 @@ Partial Public Class ClientSession
             If oItem.StopPrice.HasValue Then oOrder.StopPrice = oItem.StopPrice.Value.Value
             oOrder.Revision += 1
             oOrder.ChangeTime = Date.UtcNow
+            RecordHistory(oOrder, OrderChange.RevisionSuccess, "")
             SendOrderUpdate(oAccount, OrderUpdate(oOrder, OrderChange.RevisionSuccess, ""))
             Dim oBook = moServer.Books(oOrder.Market.MarketID)
             moServer.PublishMarket(oBook, oBook.Revised(oOrder))
@@ -241,6 +249,7 @@ Partial Public Class ClientSession
             oOrder.ChangeTime = Date.UtcNow
             Dim oBook = moServer.Books(oOrder.Market.MarketID)
             oBook.Remove(oOrder)
+            RecordHistory(oOrder, OrderChange.DeleteSuccess, "")
             SendOrderUpdate(oAccount, OrderUpdate(oOrder, OrderChange.DeleteSuccess, ""))
             moServer.PublishMarket(oBook, New List(Of BookTrade))
         Next
@@ -267,6 +276,64 @@ Partial Public Class ClientSession
                 .Tag = oOrder.Tag, .SequenceOrder = oOrder.Revision}
             SendOrderUpdate(oAccount, oStatus)
         Next
+    End Sub
+
+    ''' <summary>Notes an order's change in its history (the answer to an order history request).</summary>
+    Friend Shared Sub RecordHistory(poOrder As ServerOrder, penChange As OrderChange, psDetail As String, Optional poTrade As BookTrade = Nothing)
+        poOrder.History.Add(New MsgOrderHistoryItem2 With {
+            .UniqueID = poOrder.UniqueID,
+            .ExchangeID = If(poOrder.Market Is Nothing, "", poOrder.Market.Contract.ExchangeID),
+            .BuySell = poOrder.BuySell,
+            .PriceType = poOrder.PriceType,
+            .TimeType = poOrder.TimeType,
+            .OpenClose = poOrder.OpenClose,
+            .Change = penChange,
+            .Status = If(poOrder.Status = OrderStatus.Rejected, OrderStatus.Finished, poOrder.Status),
+            .StatusDetail = psDetail,
+            .Time = If(poTrade Is Nothing, Date.UtcNow, poTrade.Time),
+            .SubmitTime = poOrder.SubmitTime,
+            .ExchangeTime = If(poTrade Is Nothing, Date.UtcNow, poTrade.Time),
+            .TradeDate = poOrder.SubmitTime.Date,
+            .CurrentVolume = poOrder.Volume,
+            .NewVolume = poOrder.Volume,
+            .WorkingVolume = poOrder.WorkingVolume,
+            .TotalFillVolume = poOrder.FilledVolume,
+            .CurrentMaxShow = poOrder.MaxShow,
+            .NewMaxShow = poOrder.MaxShow,
+            .CurrentLimitPrice = ToPrice(poOrder.LimitPrice),
+            .NewLimitPrice = ToPrice(poOrder.LimitPrice),
+            .CurrentStopPrice = ToPrice(poOrder.StopPrice),
+            .NewStopPrice = ToPrice(poOrder.StopPrice),
+            .ExchangeOrderID = poOrder.ExchangeOrderID,
+            .UserID = poOrder.UserID,
+            .Username = poOrder.Username})
+    End Sub
+
+    ''' <summary>The recorded changes of one of the user's orders.</summary>
+    Private Sub ProcessOrderHistory(poMsg As MsgOrderHistoryRequest)
+        For Each sAccountID In moUser.AccountIDs
+            Dim oOrder As ServerOrder = Nothing
+            If moServer.Accounts(sAccountID).Orders.TryGetValue(poMsg.UniqueID, oOrder) Then
+                Dim oAnswer As New MsgOrderHistory2 With {.AccountID = sAccountID, .MarketID = oOrder.Market.MarketID, .UniqueID = oOrder.UniqueID}
+                oAnswer.AddRange(oOrder.History)
+                Send(oAnswer)
+                Return
+            End If
+        Next
+        Send(New MsgOrderHistory2 With {.AccountID = poMsg.AccountID, .MarketID = poMsg.MarketID, .UniqueID = poMsg.UniqueID})
+    End Sub
+
+    ''' <summary>A working order takes a new tag.</summary>
+    Private Sub ProcessOrderTag(poMsg As MsgOrderTag)
+        Dim oAccount = OwnAccount(poMsg.AccountID)
+        Dim oOrder As ServerOrder = Nothing
+        If oAccount Is Nothing OrElse Not oAccount.Orders.TryGetValue(poMsg.UniqueID, oOrder) Then
+            SendFailed(poMsg.AccountID, poMsg.MarketID, poMsg.UniqueID, OrderChange.ChangeFailed, "Unknown order")
+            Return
+        End If
+        oOrder.Tag = poMsg.Tag
+        RecordHistory(oOrder, OrderChange.Changed, "Tag")
+        SendOrderUpdate(oAccount, OrderUpdate(oOrder, OrderChange.Changed, ""))
     End Sub
 
     Private Sub SendFailed(psAccountID As String, psMarketID As String, psUniqueID As String, penChange As OrderChange, psReason As String)

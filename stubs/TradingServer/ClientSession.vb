@@ -28,6 +28,8 @@ Partial Public Class ClientSession
     End Class
     ''' <summary>Depth subscriptions by market ID.</summary>
     Private ReadOnly moDepth As New Dictionary(Of String, Subscription)
+    ''' <summary>Order-by-order subscriptions: market ID → the book's change count last sent.</summary>
+    Private ReadOnly moMBO As New Dictionary(Of String, Integer)
 
     Public Sub New(poServer As Server, poConnection As DALLEDEX.Connections.Connection)
         moServer = poServer
@@ -92,6 +94,8 @@ Partial Public Class ClientSession
                 ProcessMarketFilter(CType(poMessage, MsgMarketFilterRequest))
             Case MessageType.MarketDepthSubscribe
                 ProcessDepthSubscribe(CType(poMessage, MsgMarketDepthSubscribe))
+            Case MessageType.MarketByOrderSubscribe
+                ProcessMBOSubscribe(CType(poMessage, MsgMarketByOrderSubscribe))
             Case MessageType.changePassword
                 ProcessChangePassword(CType(poMessage, MsgChangePassword))
             Case MessageType.OrderTradeHistoryRequest
@@ -367,6 +371,44 @@ Partial Public Class ClientSession
         SendHighLow(oBook, oSub)
     End Sub
 
+    ''' <summary>Subscribes to (a snapshot at once, then one whenever the book changes) or leaves a market's order-by-order book.</summary>
+    Private Sub ProcessMBOSubscribe(poMsg As MsgMarketByOrderSubscribe)
+        Dim oBook As MarketBook = Nothing
+        If Not moServer.Books.TryGetValue(poMsg.MarketID, oBook) Then
+            Send(New MsgMarketByOrderReject With {.MarketID = poMsg.MarketID, .Time = Date.UtcNow, .Mode = MarketMode.Rejected})
+            Return
+        End If
+        If Not poMsg.Subscribe Then
+            moMBO.Remove(poMsg.MarketID)
+            Return
+        End If
+        moMBO(poMsg.MarketID) = -1
+        SendMBO(oBook)
+    End Sub
+
+    ''' <summary>
+    ''' The book order by order: each of the other traders' price levels as one order, each client
+    ''' order as its own (first in priority at its price, as the matching takes them).
+    ''' </summary>
+    Private Sub SendMBO(poBook As MarketBook)
+        Dim oMsg As New MsgMarketByOrderSnapshot With {
+            .MarketID = poBook.Market.MarketID, .Time = Date.UtcNow, .Mode = poBook.Mode, .LastSequence = CULng(poBook.ChangeCount)}
+        For Each oSide In {New With {.Levels = poBook.Bids, .Side = BidOffer.Bid, .Base = 1UL << 40}, New With {.Levels = poBook.Offers, .Side = BidOffer.Offer, .Base = 2UL << 40}}
+            For Each oLevel In oSide.Levels
+                oMsg.Orders.Add(New MsgMarketByOrderSnapshot.Order With {
+                    .OrderID = oSide.Base + CULng(Math.Round(oLevel.Key * 10000D)), .BidOffer = oSide.Side, .Price = New Price(oLevel.Key), .Volume = oLevel.Value, .Priority = 1})
+            Next
+        Next
+        For Each oOrder In poBook.Orders.Where(Function(o) o.IsLimitWorking)
+            oMsg.Orders.Add(New MsgMarketByOrderSnapshot.Order With {
+                .OrderID = CULng(oOrder.ExchangeOrderID.Substring(2)), .BidOffer = If(oOrder.BuySell = BuySell.Buy, BidOffer.Bid, BidOffer.Offer),
+                .Price = New Price(oOrder.LimitPrice.Value), .Volume = oOrder.WorkingVolume, .Priority = 0})
+        Next
+        oMsg.Orders.Sort()
+        moMBO(poBook.Market.MarketID) = poBook.ChangeCount
+        Send(oMsg)
+    End Sub
+
     ''' <summary>The day's open, high and low, sent when they change.</summary>
     Private Sub SendHighLow(poBook As MarketBook, poSub As Subscription)
         If Not poBook.High.HasValue Then Return
@@ -409,6 +451,8 @@ Partial Public Class ClientSession
 
     ''' <summary>The trades, then the new depth, of a subscribed market. Called under the server's lock.</summary>
     Friend Sub SendMarketUpdate(poBook As MarketBook, poTrades As List(Of BookTrade))
+        Dim iMBOSent As Integer
+        If mbLoggedIn AndAlso moMBO.TryGetValue(poBook.Market.MarketID, iMBOSent) AndAlso iMBOSent <> poBook.ChangeCount Then SendMBO(poBook)
         Dim oSub As Subscription = Nothing
         If Not mbLoggedIn OrElse Not moDepth.TryGetValue(poBook.Market.MarketID, oSub) Then Return
         For Each oTrade In poTrades.Where(Function(t) t.IsMarketTrade)

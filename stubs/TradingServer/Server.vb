@@ -129,6 +129,7 @@ Public Class Server
             Dim oAccount = Accounts(oGroup.Key)
             For Each oTrade In oGroup
                 oAccount.GetPosition(poBook.Market).ApplyFill(oTrade.Order.BuySell, oTrade.Price, oTrade.Volume)
+                ClientSession.RecordHistory(oTrade.Order, If(oTrade.Order.Fills.TakeWhile(Function(f) f IsNot oTrade).Sum(Function(f) f.Volume) + oTrade.Volume = oTrade.Order.Volume, OrderChange.Filled, OrderChange.PartialFill), "", oTrade)
             Next
             Dim oOrders = oGroup.Select(Function(t) t.Order).Distinct.ToList
             For Each oSession In moSessions

@@ -277,6 +277,9 @@ Public Class TradingServerTests
         oClient.Connection.SendMessage(oPull)
         Assert.Equal(OrderChange.DeleteFailed, oClient.WaitUpdate(Of MsgOrderUpdateFailedD)("REST-1").Change)
         Assert.Empty(oClient.Updates(Of MsgOrderUpdateTradeD)("REST-1"))
+        oClient.Connection.SendMessage(New MsgOrderHistoryRequest With {.UniqueID = "REST-1", .TradeDate = Date.UtcNow.Date})
+        Dim oHistory = oClient.Get(Of MsgOrderHistory2)(Function(h) h.UniqueID = "REST-1")
+        Assert.Equal({OrderChange.SubmitSuccess, OrderChange.DeleteSuccess}, oHistory.List.OfType(Of MsgOrderHistoryItem2).Select(Function(i) i.Change).ToArray)
 
         ' Revised up to the offer, a resting order becomes marketable and fills.
         Submit(oClient, "REST-2", BuySell.Buy, 1, PriceType.Limit, dBid - 1D)
@@ -289,6 +292,21 @@ Public Class TradingServerTests
         ' A finished order cannot be revised.
         oClient.Connection.SendMessage(oRevise)
         Assert.Equal(OrderChange.ReviseFailed, oClient.WaitUpdate(Of MsgOrderUpdateFailedD)("REST-2").Change)
+    End Sub
+
+    <Fact>
+    Public Sub OrderByOrderBookShowsClientOrdersFirstAtTheirPrice()
+        Dim oClient = LoggedIn()
+        Dim dBid As Decimal = Depth(oClient, ES).GetDepth.Bids(0).Price.Value
+        oClient.Connection.SendMessage(New MsgMarketByOrderSubscribe With {.MarketID = ES, .ExchangeID = "CME_Eq", .ContractID = "ES", .Subscribe = True})
+        Dim oFirst = oClient.Get(Of MsgMarketByOrderSnapshot)()
+        Assert.All(oFirst.Orders, Sub(o) Assert.Equal(1UL, o.Priority))
+        Submit(oClient, "MBO-1", BuySell.Buy, 2, PriceType.Limit, dBid)
+        Dim oNext = oClient.Get(Of MsgMarketByOrderSnapshot)(Function(m) m.LastSequence > oFirst.LastSequence)
+        Dim oAtBid = oNext.Orders.Where(Function(o) o.BidOffer = BidOffer.Bid AndAlso o.Price.Value = dBid).ToList
+        Assert.Equal(2, oAtBid.Count)
+        Assert.Equal(2, oAtBid(0).Volume)
+        Assert.Equal(0UL, oAtBid(0).Priority)
     End Sub
 
     <Fact>
