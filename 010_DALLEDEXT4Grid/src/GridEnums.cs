@@ -8,9 +8,7 @@ namespace DALLEDEX.T4Grid
     {
         Syncronous = 0,
         Asynchronous = 1,
-        // 003 adds rows from its loader thread under None and shows them with CommitChanges, so
-        // None queues the changes as Asynchronous does.
-        None = Asynchronous,
+        None = Syncronous,
         Off = Syncronous,
         Disabled = Syncronous,
         Synchronous = Syncronous,
@@ -344,8 +342,6 @@ namespace DALLEDEX.T4Grid
         AllwaysAtTop = Top,
         SetTopRow = Top,
         TopOrBottom = Smart,
-        // 003 keeps the selection in view after a filter or sort with Default.
-        Default = Smart,
     }
 
     public enum SelectionMode

@@ -27,31 +27,37 @@ namespace DALLEDEX.T4Grid
         ExplorerMode = 13,
     }
 
+    /// <summary>
+    /// How group collapse state is kept: GroupCollapsed tracks the collapsed groups (groups start
+    /// expanded, hence DefaultExpanded); GroupExpanded tracks the expanded ones (groups start
+    /// collapsed).
+    /// </summary>
     public enum GroupCollapseMode
     {
-        DefaultExpanded = 0,
-        GroupCollapsed = 1,
-        None = DefaultExpanded,
+        GroupCollapsed = 0,
+        GroupExpanded = 1,
+        DefaultExpanded = GroupCollapsed,
+        None = GroupCollapsed,
         Both = 2,
-        Default = DefaultExpanded,
+        Default = GroupCollapsed,
         SingleGroup = 3,
         MultipleGroups = 4,
         UseParentTrigger = 5,
-        Expanded = DefaultExpanded,
+        Expanded = GroupCollapsed,
         PlusMinus = 6,
         KeyCode = 7,
-        Off = DefaultExpanded,
+        Off = GroupCollapsed,
         Auto = 8,
         Procedural = 9,
         Toggle = 10,
         Mouse_And_Keys = 11,
         UserCollapse = GroupCollapsed,
-        Collapse = GroupCollapsed,
-        ExpandAll = DefaultExpanded,
+        Collapse = GroupExpanded,
+        ExpandAll = GroupCollapsed,
         Contents = 12,
         Click = 13,
         Partial = 14,
-        Disabled = DefaultExpanded,
+        Disabled = GroupCollapsed,
         Independent = 15,
         TopLevelOnly = 16,
         RowAndColumn = 17,

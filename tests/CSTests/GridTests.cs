@@ -271,4 +271,33 @@ public class GridTests
             form.Close();
         }
     }
+
+    [Fact]
+    public void GridPaintsHeaderRowsAndGroupRows()
+    {
+        var grid = NewGridOnForm(out Form form);
+        try
+        {
+            grid.AsyncMode = AsyncMode.Syncronous;
+            grid.GetStyle("ColumnHeader").BackColor = Color.FromArgb(255, 0, 0, 200);
+            grid.GetStyle("GroupRow").BackColor = Color.FromArgb(255, 0, 200, 0);
+            grid.AddRow(new object[] { "ESZ6", 4500.25m, "CME" });
+            grid.AddRow(new object[] { "CLF7", 70.10m, "NYMEX" });
+            grid.GroupMode = GroupMode.RowGrouping;
+            grid.Columns["Exchange"].IsGrouped = true;
+
+            var bmp = new Bitmap(grid.Width, grid.Height);
+            grid.DrawToBitmap(bmp, new Rectangle(0, 0, grid.Width, grid.Height));
+
+            Rectangle header = grid.GetCellRect(grid.Rows.VisibleRows[0], grid.Columns["Contract"]);
+            Assert.Equal(Color.FromArgb(255, 0, 0, 200).ToArgb(), bmp.GetPixel(header.Left + 30, 3).ToArgb());
+            Rectangle group = grid.GetGroupHeaderBounds(grid.Rows.VisibleRows[0]);
+            Assert.Equal(Color.FromArgb(255, 0, 200, 0).ToArgb(), bmp.GetPixel(group.Right - 5, group.Top + 3).ToArgb());
+            Assert.Equal(Color.White.ToArgb(), bmp.GetPixel(header.Right - 3, header.Bottom - 3).ToArgb());
+        }
+        finally
+        {
+            form.Close();
+        }
+    }
 }
