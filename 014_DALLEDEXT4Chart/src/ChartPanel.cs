@@ -16,10 +16,8 @@ using DALLEDEX.T4Chart.Studies;
 using DALLEDEX.T4Chart.UserObjects;
 using DALLEDEX.T4Chart.Util;
 using DALLEDEX.T4Grid.Configuration;
-using DALLEDEX.T4Grid.Renderable;
 using DALLEDEX.T4Grid.Types;
 using DALLEDEX.T4Grid.Util;
-using T4.T4Plugin;
 
 namespace DALLEDEX.T4Chart
 {
@@ -118,7 +116,7 @@ namespace DALLEDEX.T4Chart
             set { mDisplaySummaries = value; }
         }
 
-        [PropertyConfig.Recurse(true)]
+        [PropertyConfigAttribute.Recurse(true)]
         public IValueScale ValueScale
         {
             get { return mValueScale1; }

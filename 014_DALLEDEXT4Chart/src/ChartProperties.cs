@@ -6,7 +6,6 @@ using System.ComponentModel;
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Grid.Types;
 using DALLEDEX.T4Chart.Configuration;
-using DALLEDEX.T4Chart.Objects;
 using Newtonsoft.Json;
 
 namespace DALLEDEX.T4Chart

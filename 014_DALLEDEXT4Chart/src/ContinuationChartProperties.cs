@@ -2,7 +2,6 @@ using System;
 using System.Text;
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Chart.MarketData;
-using T4.T4Definitions.MarketData;
 using DALLEDEX.T4Chart.Configuration;
 
 namespace DALLEDEX.T4Chart

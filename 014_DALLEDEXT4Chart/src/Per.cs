@@ -1,7 +1,7 @@
 /// <summary>
 /// Period a limit applies to.
 /// </summary>
-public enum Per
+internal enum Per
 {
   Hour,
   Day,

@@ -2,9 +2,7 @@ using System;
 using System.Windows.Forms;
 using System.Text;
 
-using DALLEDEX.T4Plugin;
 using Newtonsoft.Json;
-using DALLEDEX.T4Chart.Util.Converters;
 
 namespace DALLEDEX.T4Chart
 {

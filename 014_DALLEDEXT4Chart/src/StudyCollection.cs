@@ -2,7 +2,6 @@ using System;
 using System.Collections;
 using System.Collections.Generic;
 using DALLEDEX.T4Chart.Studies;
-using DALLEDEX.T4Chart.Studies.SDK;
 
 namespace DALLEDEX.T4Chart
 {

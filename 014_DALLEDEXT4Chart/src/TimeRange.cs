@@ -1,7 +1,6 @@
 using System;
 using System.Windows.Forms;
 
-using DALLEDEX.T4Plugin;
 using DALLEDEX.T4Grid.Types;
 
 namespace DALLEDEX.T4Chart

@@ -5,18 +5,14 @@ using System.Drawing.Drawing2D;
 using System.Linq;
 using Newtonsoft.Json;
 
-using DALLEDEX.T4Plugin;
 using DALLEDEX.T4Grid;
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Grid.Performance;
-using DALLEDEX.T4Grid.Behaviors;
 using DALLEDEX.T4Grid.Drawing;
 using DALLEDEX.T4Grid.Types;
-using DALLEDEX.T4Grid.Services;
 using DALLEDEX.T4Chart.Configuration;
 using DALLEDEX.T4Chart.Scales;
 using DALLEDEX.T4Chart.Studies;
-using DALLEDEX.T4Chart.Objects;
 
 namespace DALLEDEX.T4Chart
 {

@@ -7,6 +7,7 @@ namespace DALLEDEX.T4Chart
     {
         Basic,
         Standard,
+        PowerUser,
         NotAllowed
     }
 }

@@ -1,6 +1,5 @@
 using System;
 
-using DALLEDEX.T4Chart.Chart;
 using DALLEDEX.T4Chart.DataProvider;
 using DALLEDEX.T4Chart.MarketData;
 

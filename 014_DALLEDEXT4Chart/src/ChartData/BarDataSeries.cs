@@ -5,6 +5,7 @@ using System.Linq;
 using System.Windows.Forms;
 using DALLEDEX;
 using DALLEDEX.T4Grid.Types;
+using DALLEDEX.T4Chart.ChartData.Collections;
 
 namespace DALLEDEX.T4Chart.ChartData
 {

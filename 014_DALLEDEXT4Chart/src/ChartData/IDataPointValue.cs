@@ -3,7 +3,7 @@ namespace DALLEDEX.T4Chart.ChartData
     /// <summary>
     /// A data point that holds a single value.
     /// </summary>
-    internal interface IDataPointValue : IDataPoint
+    internal interface IDataPointValue : IDataPoint, DataProvider.IDataSourceValue
     {
         double Value { get; }
     }

@@ -1,5 +1,4 @@
 using DALLEDEX.T4Grid.Configuration;
-using DALLEDEX.T4Grid.DataProvider;
 
 namespace DALLEDEX.T4Chart.ChartDataProvider
 {

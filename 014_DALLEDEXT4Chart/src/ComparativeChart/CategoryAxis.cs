@@ -7,12 +7,9 @@ using System.Windows.Forms;
 using System.ComponentModel;
 
 using DALLEDEX.T4Grid.Configuration;
-using DALLEDEX.T4Grid.GridAddin;
 using DALLEDEX.T4Grid.Types;
 
-using DALLEDEX.T4Chart.Configuration.Serialization;
 using DALLEDEX.T4Chart.Util;
-using DALLEDEX.T4Chart.Base;
 
 namespace DALLEDEX.T4Chart.ComparativeChart
 {
@@ -272,7 +269,7 @@ namespace DALLEDEX.T4Chart.ComparativeChart
 
             [PropertyConfig("Scroll Mode", "")]
             [DefaultValue(AxisScrollMode.Stretch)]
-            [DALLEDEX.T4Chart.Configuration.UserLevel(ConfigUserLevel.Developer)]
+            [DALLEDEX.T4Chart.UserLevel(ConfigUserLevel.Developer)]
             public AxisScrollMode ScrollMode
             {
                 get { return mScrollMode; }
@@ -281,7 +278,7 @@ namespace DALLEDEX.T4Chart.ComparativeChart
 
             [PropertyConfig("Bar Width", "")]
             [DefaultValue(0.50f)]
-            [DALLEDEX.T4Chart.Configuration.UserLevel(ConfigUserLevel.Developer)]
+            [DALLEDEX.T4Chart.UserLevel(ConfigUserLevel.Developer)]
             public float BarWidthPct
             {
                 get { return mBarWidthPct; }
@@ -290,7 +287,7 @@ namespace DALLEDEX.T4Chart.ComparativeChart
 
             [PropertyConfig("ang", "")]
             [DefaultValue(5f)]
-            [DALLEDEX.T4Chart.Configuration.UserLevel(ConfigUserLevel.Developer)]
+            [DALLEDEX.T4Chart.UserLevel(ConfigUserLevel.Developer)]
             public float BAng
             {
                 get { return brushang; }

@@ -9,14 +9,6 @@ using DALLEDEX.T4Grid.Configuration;
 
 namespace DALLEDEX.T4Chart.ComparativeChart
 {
-    public enum ComparisonType
-    {
-        Current,
-        HistBars,
-        HistLine,
-        HistAreaLine,
-    }
-
     /// <summary>
     /// Chart-wide settings. Changing ComparisonType, HistoryDepth or MaxMarkets calls the owning
     /// chart back, so the chart passed in must not be null.

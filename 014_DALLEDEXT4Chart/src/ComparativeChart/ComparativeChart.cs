@@ -9,10 +9,8 @@ using System.ComponentModel;
 using DALLEDEX.T4Chart.MarketData;
 using DALLEDEX.T4Chart.DataProvider;
 using DALLEDEX.T4Chart.ComparativeChart.Studies;
-using DALLEDEX.T4Chart.ComparativeChart.ChartMarket;
 using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Chart.ComparativeChart.Chart;
-using DALLEDEX.T4Chart.WinAPI;
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Grid.Types;
 

@@ -14,6 +14,8 @@ namespace DALLEDEX.T4Chart.ComparativeChart {
         [Description("Historical Lines")]
         HistLine = 1,
         [Description("Historical Bars")]
-        HistBars = 2
+        HistBars = 2,
+        [Description("Historical Area Lines")]
+        HistAreaLine = 3
     }
 }

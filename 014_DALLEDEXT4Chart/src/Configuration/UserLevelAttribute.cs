@@ -1,6 +1,6 @@
 using System;
 
-namespace DALLEDEX.T4Chart.Configuration
+namespace DALLEDEX.T4Chart
 {
     /// <summary>
     /// Tags a configuration member with a ConfigUserLevel that is set once at construction.

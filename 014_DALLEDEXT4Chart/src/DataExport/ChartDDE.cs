@@ -4,13 +4,10 @@ using System.Linq;
 using System.Text;
 using System.Windows.Forms;
 
-using DALLEDEX.T4Chart.Properties;
 using DALLEDEX.T4Chart;
 using DALLEDEX.T4Chart.DataProvider;
 using DALLEDEX.T4Chart.Studies;
 
-using Tracing = global::Tracing;
-using DALLEDEX.T4Chart.Utils;
 using DALLEDEX.T4Chart.MarketData;
 
 namespace DALLEDEX.T4Chart.DataExport

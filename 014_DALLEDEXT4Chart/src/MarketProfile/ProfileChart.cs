@@ -13,7 +13,6 @@ using System.Xml;
 using System.Reflection;
 
 using DALLEDEX.T4Chart.Configuration;
-using DALLEDEX.T4Chart.Configuration.Editors;
 using DALLEDEX.T4Chart.MarketData;
 using DALLEDEX.T4Chart.MarketData.Dummy;
 using DALLEDEX.T4Chart.MarketProfile.ChartData;
@@ -23,7 +22,6 @@ using DALLEDEX.T4Chart.MarketProfile.Settings;
 using DALLEDEX.T4Chart.Printing;
 using DALLEDEX.T4Chart.Util;
 using DALLEDEX.T4Chart.UserObjects;
-using DALLEDEX.T4Chart.WinAPI;
 using DALLEDEX.T4Grid;
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Grid.Configuration.GridEditors;

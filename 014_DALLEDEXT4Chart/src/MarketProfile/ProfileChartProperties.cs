@@ -5,7 +5,6 @@ using System.Windows.Forms;
 
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Chart.Configuration;
-using Basics;
 
 namespace DALLEDEX.T4Chart.MarketProfile
 {

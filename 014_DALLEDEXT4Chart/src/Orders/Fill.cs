@@ -9,6 +9,7 @@ namespace DALLEDEX.T4Chart.Orders
     /// </summary>
     class Fill : IDataPointValue, IDataPoint
     {
+        object DALLEDEX.T4Chart.DataProvider.IDataSourceValue.Value { get { return this; } }
         private readonly OrderFillEventArgs e;
         private bool mIsBusted;
 

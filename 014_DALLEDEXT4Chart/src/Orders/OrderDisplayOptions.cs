@@ -3,7 +3,6 @@ using System.ComponentModel;
 
 using DALLEDEX.T4Chart.Util;
 using DALLEDEX.T4Grid.Configuration;
-using DALLEDEX.T4Grid.Serialization;
 
 namespace DALLEDEX.T4Chart.Orders
 {

@@ -1,7 +1,6 @@
 using System;
 
 using DALLEDEX.T4Chart.Orders;
-using DALLEDEX.T4Chart.DrawingObjects;
 using DALLEDEX.T4Chart.ChartData;
 
 namespace DALLEDEX.T4Chart.Orders

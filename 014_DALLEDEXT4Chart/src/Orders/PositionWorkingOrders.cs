@@ -6,11 +6,8 @@ using System.Linq;
 using System.Windows.Forms;
 using DALLEDEX;
 using DALLEDEX.T4Chart.Controls;
-using DALLEDEX.T4Chart.Instruments;
 using DALLEDEX.T4Chart.Util;
-using DALLEDEX.T4Grid.NET;
 using DALLEDEX.T4Grid.Types;
-using Type = T4.T4Definitions.Type;
 
 namespace DALLEDEX.T4Chart.Orders
 {

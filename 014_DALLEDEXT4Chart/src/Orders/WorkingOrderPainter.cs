@@ -6,7 +6,6 @@ using DALLEDEX;
 using DALLEDEX.T4Chart.Orders;
 using DALLEDEX.T4Chart.Util;
 using DALLEDEX.T4Grid.Types;
-using Type = T4.T4Definitions.Type;
 
 namespace DALLEDEX.T4Chart.Orders
 {

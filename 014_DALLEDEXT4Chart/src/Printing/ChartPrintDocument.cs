@@ -6,11 +6,7 @@ using System.Drawing.Printing;
 using System.Windows.Forms;
 
 using DALLEDEX.T4Chart.MarketProfile;
-using DALLEDEX.T4Chart.DrawingObjects;
 using DALLEDEX.T4Chart.Util;
-using DALLEDEX.T4Chart.Files;
-using DALLEDEX.T4Chart.ForeignExchange;
-using DALLEDEX.T4Chart.HistoricalCharter;
 
 namespace DALLEDEX.T4Chart.Printing
 {

@@ -7,7 +7,6 @@ using System.Drawing;
 
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Grid.Types;
-using DALLEDEX.T4Chart.Drawing;
 using DALLEDEX.T4Chart.Util;
 using System.Drawing.Drawing2D;
 using DALLEDEX.T4Chart.Format;

@@ -1,4 +1,3 @@
-using DALLEDEX.Scripting;
 
 namespace DALLEDEX.T4Chart.Scripting
 {
@@ -30,7 +29,7 @@ namespace DALLEDEX.T4Chart.Scripting
 			mValue = val;
 		}
 
-		public override DALLEDEX.Scripting.ValueRef[] Children
+		public override ValueRef[] Children
 		{
 			get { return new ValueRef[0]; }
 		}

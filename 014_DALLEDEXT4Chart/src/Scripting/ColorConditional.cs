@@ -1,5 +1,4 @@
 using System.Drawing;
-using DALLEDEX.Scripting;
 
 namespace DALLEDEX.T4Chart.Scripting
 {

@@ -1,6 +1,5 @@
 using System;
 using System.Drawing;
-using DALLEDEX.Scripting;
 using DALLEDEX.T4Grid.Configuration;
 
 namespace DALLEDEX.T4Chart.Scripting

@@ -1,6 +1,5 @@
 using System.Drawing;
 using System.Linq;
-using DALLEDEX.Scripting;
 
 namespace DALLEDEX.T4Chart.Scripting
 {

@@ -1,6 +1,5 @@
 using System;
 using System.Drawing;
-using DALLEDEX.Scripting;
 
 namespace DALLEDEX.T4Chart.Scripting
 {

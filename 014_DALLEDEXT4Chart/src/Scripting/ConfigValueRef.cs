@@ -1,5 +1,4 @@
 using System;
-using DALLEDEX.Scripting;
 using DALLEDEX.T4Grid.Configuration;
 
 namespace DALLEDEX.T4Chart.Scripting

@@ -1,7 +1,5 @@
 namespace DALLEDEX.T4Chart.Scripting
 {
-    using DALLEDEX.T4Chart.Scripting.Plot;
-    using DALLEDEX.T4Chart.Scripting.Scales;
     using DALLEDEX.T4Grid.Configuration;
 
     /// <summary>

@@ -2,7 +2,6 @@ namespace DALLEDEX.T4Chart.Scripting
 {
     using DALLEDEX.T4Chart.Studies;
     using DALLEDEX.T4Chart.DataProvider;
-    using DALLEDEX.T4Chart.Scripting.Plot;
 
     /// <summary>
     /// Links a plot configuration to the value references it draws.

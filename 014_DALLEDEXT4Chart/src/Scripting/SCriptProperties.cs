@@ -2,12 +2,10 @@ namespace DALLEDEX.T4Chart.Scripting {
     using System;
     using System.ComponentModel.Composition;
     using System.ComponentModel.Composition.Hosting;
-    using DALLEDEX.T4Grid.Extensions;
     using DALLEDEX.T4Chart.DataProvider;
     using DALLEDEX.T4Chart.Studies;
     using DALLEDEX.T4Chart.UserObjects;
     using DALLEDEX.T4Chart.ComparativeChart.Chart;
-    using DALLEDEX.T4Chart.Studies.StudyDefinitions;
 
         
     /// <summary>

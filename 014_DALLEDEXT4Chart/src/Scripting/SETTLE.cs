@@ -1,6 +1,5 @@
 using System;
 using DALLEDEX.T4Chart.ChartData;
-using T4.T4Scripting;
 
 namespace DALLEDEX.T4Chart.Scripting
 {

@@ -1,7 +1,6 @@
 using System;
 using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Chart.MarketData;
-using T4.T4Scripting;
 
 namespace DALLEDEX.T4Chart.Scripting
 {

@@ -1,5 +1,4 @@
 using DALLEDEX.T4Chart.ChartData;
-using T4.T4Scripting;
 
 namespace DALLEDEX.T4Chart.Scripting
 {

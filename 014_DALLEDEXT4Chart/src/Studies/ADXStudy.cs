@@ -16,7 +16,7 @@ using DALLEDEX.T4Grid.Types;
 
 namespace DALLEDEX.T4Chart.Studies
 {
-    [Study("ADX", "Average Directional Index", DALLEDEX.T4Chart.Studies.StudyType.Indicator, StudyCategory.Oscillator,
+    [Study("ADX", "Average Directional Index", DALLEDEX.T4Chart.StudyType.Indicator, StudyCategory.Oscillator,
         Description = "Shows whether a market is trending or oscillating.", Enabled = true)]
     [Configurable("ADX", "Average Directional Index", UserDefaults = true)]
     [SupportsPiggyback("PiggybackMA")]

@@ -7,12 +7,12 @@ using DALLEDEX;
 using DALLEDEX.T4Chart.Scales;
 using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Chart.DataProvider;
-using DALLEDEX.T4Chart.Studies.Drawing;
 using DALLEDEX.T4Chart.Studies.Computations;
 
 using DALLEDEX.T4Grid;
 using DALLEDEX.T4Grid.Types;
 using DALLEDEX.T4Grid.Configuration;
+using DALLEDEX.T4Chart.Configuration;
 
 namespace DALLEDEX.T4Chart.Studies
 {

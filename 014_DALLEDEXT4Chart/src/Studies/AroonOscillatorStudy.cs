@@ -30,6 +30,7 @@ namespace DALLEDEX.T4Chart.Studies
         /// </summary>
         public class AroonValue : IDataPointValue, IDataPoint
         {
+            object DALLEDEX.T4Chart.DataProvider.IDataSourceValue.Value { get { return this; } }
             readonly DateTime mTime;
             public readonly int DataIndex;
             public readonly double 

@@ -24,6 +24,7 @@ namespace DALLEDEX.T4Chart.Studies
 		/// </summary>
 		public class AroonValue : DALLEDEX.T4Chart.ChartData.IDataPointValue
 		{
+		    object DALLEDEX.T4Chart.DataProvider.IDataSourceValue.Value { get { return this; } }
 			private readonly DateTime mTime;
 			public readonly int DataIndex;
 

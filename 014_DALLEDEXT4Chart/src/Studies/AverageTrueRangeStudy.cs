@@ -14,7 +14,6 @@ using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Chart;
 using DALLEDEX.T4Chart.Studies;
 using DALLEDEX.T4Chart.Scales;
-using DALLEDEX.T4Chart.Runtime;
 using DALLEDEX.T4Chart.MarketData;
 using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Chart.Configuration;

@@ -4,18 +4,13 @@ using System.ComponentModel;
 using System.Diagnostics;
 using System.Drawing;
 using System.Drawing.Drawing2D;
-using DALLEDEX.T4Chart.Charts;
 using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Chart.Configuration;
 using DALLEDEX.T4Chart.DataProvider;
 using DALLEDEX.T4Chart.MarketData;
-using DALLEDEX.T4Chart.Questions;
 using DALLEDEX.T4Chart.Scales;
 using DALLEDEX.T4Chart.Util;
 using DALLEDEX.T4Grid.Configuration;
-using DALLEDEX.T4Grid.Diagnostics;
-using DALLEDEX.T4Grid.Formatters;
-using DALLEDEX.T4Grid.Styles;
 using DALLEDEX.T4Grid.Types;
 
 namespace DALLEDEX.T4Chart.Studies

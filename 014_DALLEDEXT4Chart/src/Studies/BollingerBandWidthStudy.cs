@@ -617,6 +617,7 @@ namespace DALLEDEX.T4Chart.Studies
         /// </summary>
         public class BBValue : IDataPointValue
         {
+            object DALLEDEX.T4Chart.DataProvider.IDataSourceValue.Value { get { return this; } }
             private readonly DateTime mTime;
             public readonly double SMA;
             public readonly double StdDev;

@@ -9,7 +9,6 @@ using DALLEDEX.T4Chart.DataProvider;
 using DALLEDEX.T4Chart.MarketData;
 using DALLEDEX.T4Chart.Scales;
 using DALLEDEX.T4Chart.Studies.Computations;
-using DALLEDEX.T4Grid.CalcTypes;
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Grid.Types;
 

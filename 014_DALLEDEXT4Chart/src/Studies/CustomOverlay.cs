@@ -5,13 +5,11 @@ using System.Drawing.Drawing2D;
 using DALLEDEX;
 using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Chart.DataProvider;
-using DALLEDEX.T4Chart.FormulaParsing;
 using DALLEDEX.T4Chart.MarketData;
 using DALLEDEX.T4Chart.Scales;
 using DALLEDEX.T4Chart.Scripting;
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Grid.Types;
-using Tracing = global::Tracing;
 
 namespace DALLEDEX.T4Chart.Studies
 {    

@@ -12,7 +12,6 @@ using DALLEDEX.T4Chart.Scripting;
 using DALLEDEX.T4Chart.Studies.Computations;
 using DALLEDEX.T4Chart.Studies.Definitions;
 using DALLEDEX.T4Chart.Util;
-using DALLEDEX.T4Chart.Util.Geom;
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Grid.Types;
 

@@ -9,7 +9,6 @@ using DALLEDEX.T4Chart.Scales;
 using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Chart.DataProvider;
 using DALLEDEX.T4Chart.MarketData;
-using DALLEDEX.T4Chart.Summaries;
 using DALLEDEX.T4Chart.Configuration;
 using DALLEDEX.T4Chart.Studies.Computations;
 

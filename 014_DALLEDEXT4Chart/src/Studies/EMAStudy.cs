@@ -9,7 +9,6 @@ namespace DALLEDEX.T4Chart.Studies
 	using DALLEDEX.T4Grid.Configuration;
 	                                         
 	using DALLEDEX.T4Chart.DataProvider;
-	using DALLEDEX.T4Chart.Reports;
 	using DALLEDEX.T4Chart.Scales;
 
 	using DALLEDEX.T4Chart.ChartData;
@@ -18,7 +17,6 @@ namespace DALLEDEX.T4Chart.Studies
 	using DALLEDEX.T4Chart.Configuration;
 	using DALLEDEX.T4Grid.Types;
 
-	using DALLEDEX.T4Chart.Exceptions;
 
 	/// <summary>
 	/// Class for Exponential Moving Average study.

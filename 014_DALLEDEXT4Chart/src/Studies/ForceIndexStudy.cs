@@ -13,7 +13,6 @@ using DALLEDEX.T4Chart.MarketData;
 using DALLEDEX.T4Chart.Scales;
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Grid.Types;
-using Tracing = global::Tracing;
 
 
 namespace DALLEDEX.T4Chart.Studies

@@ -216,7 +216,7 @@ namespace DALLEDEX.T4Chart.Studies
 			}
 			else if ( mData.Count == 0 )
 			{
-				return new Summary( Studies.SummaryIcon.Line, this.StudyName, this.LineColor );
+				return new Summary( SummaryIcon.Line, this.StudyName, this.LineColor );
 			}
 
 			// The summary value is read from mMA.Data, not mData; DateTime.MaxValue means the
@@ -235,11 +235,11 @@ namespace DALLEDEX.T4Chart.Studies
             if( this.DisplayMASummary )
 			{
 				string price = this.GetFormattedPrice( value.MA );
-				return new Summary( Studies.SummaryIcon.Line, string.Format( "{0}  {1}", StudyName, price ), LineColor );
+				return new Summary( SummaryIcon.Line, string.Format( "{0}  {1}", StudyName, price ), LineColor );
 			}
 			else
 			{
-				return new Summary( Studies.SummaryIcon.Line, string.Format( "{0}", StudyName ), LineColor );
+				return new Summary( SummaryIcon.Line, string.Format( "{0}", StudyName ), LineColor );
 			}
 		}
 

@@ -8,7 +8,6 @@ namespace DALLEDEX.T4Chart.Studies {
     using DALLEDEX.T4Chart.ChartData;
     using DALLEDEX.T4Chart.DataProvider;
     using DALLEDEX.T4Chart.Scales;
-    using DALLEDEX.T4Chart.Studies.StudyDefinitions;
     using DALLEDEX.T4Chart.UserObjects;
     using DALLEDEX.T4Chart.Util;
     using DALLEDEX.T4Grid.Types;

@@ -5,7 +5,6 @@ namespace DALLEDEX.T4Chart.Studies
 	using System.Drawing;
 	using System.Drawing.Drawing2D;
 	using Util;
-	using Util.Geom;
 	using ChartData;
 	using DataProvider;
 	using T4Grid.Util;

@@ -3,7 +3,6 @@ using System.Drawing;
 using System.ComponentModel;
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Grid.Types;
-using DALLEDEX.T4Grid.Types.Conversion;
 using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Chart.Configuration;
 using DALLEDEX.T4Chart.DataProvider;

@@ -10,7 +10,6 @@ using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Chart.DataProvider;
 using DALLEDEX.T4Chart.DataProvider.Specialized;
 using DALLEDEX.T4Chart.MarketData;
-using DALLEDEX.T4Chart.Plots;
 using DALLEDEX.T4Chart.Scales;
 using DALLEDEX.T4Chart.Studies.Computations;
 using DALLEDEX.T4Chart.Util;

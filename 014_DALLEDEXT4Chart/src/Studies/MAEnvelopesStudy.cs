@@ -14,9 +14,6 @@ using DALLEDEX.T4Chart.DataProvider.Specialized;
 using DALLEDEX.T4Grid.Types;
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Chart.Studies.Computations;
-using T4.T4Definitions;
-using Tracing = global::Tracing;
-using DALLEDEX.T4Chart.TradeStrategy.Indicators;
 
 namespace DALLEDEX.T4Chart.Studies
 {

@@ -6,11 +6,9 @@ namespace DALLEDEX.T4Chart.Studies
     using System.Drawing.Drawing2D;
 
     using DALLEDEX.T4Grid.Configuration;
-    using DALLEDEX.T4Grid.Resources;
 
     using DALLEDEX.T4Chart.DataProvider;
     using DALLEDEX.T4Chart.Scales;
-    using DALLEDEX.T4Chart.Serialization;
     using DALLEDEX.T4Chart.ChartData;
     using DALLEDEX.T4Chart.MarketData;
     using DALLEDEX.T4Chart.Configuration;

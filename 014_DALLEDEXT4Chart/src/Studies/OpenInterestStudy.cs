@@ -3,7 +3,6 @@ using System.Drawing;
 using System.Drawing.Drawing2D;
 using System.ComponentModel;
 
-using T4.T4License;
 using DALLEDEX.T4Chart;
 using DALLEDEX.T4Chart.Scales;
 using DALLEDEX.T4Chart.ChartData;

@@ -11,7 +11,6 @@ namespace DALLEDEX.T4Chart.Studies
     using DALLEDEX.T4Chart.DataProvider;
     using DALLEDEX.T4Chart.MarketData;
     using DALLEDEX.T4Chart.Scales;
-    using DALLEDEX.T4Chart.Serialization;
     using DALLEDEX.T4Chart.Configuration;
     using DALLEDEX.T4Chart.Studies.Computations;
 

@@ -2,7 +2,6 @@ using System.Drawing;
 
 using DALLEDEX.T4Chart.Scales;
 using DALLEDEX.T4Chart.ChartData;
-using DALLEDEX.T4Chart.Annotations;
 using DALLEDEX.T4Chart.Util;
 using DALLEDEX.T4Chart.Configuration;
 using DALLEDEX.T4Grid.Configuration;
@@ -46,6 +45,7 @@ namespace DALLEDEX.T4Chart.Studies
 
 		public class PBValue : IDataPointValue
 		{
+		    object DALLEDEX.T4Chart.DataProvider.IDataSourceValue.Value { get { return this; } }
 			public readonly double SMA;			// simple moving average of whatever price base selected (typical, weighted, etc)
 			public readonly double StdDev;		// standard deviation of the moving average
 			public readonly double Accum;		// total accumulation of price base used for the SMA

@@ -11,6 +11,7 @@ using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Chart.MarketData;
 using DALLEDEX.T4Chart.Studies.Computations;
 using DALLEDEX.T4Chart.Util;
+using DALLEDEX.T4Grid.Configuration;
 
 // Default
 // 12 Periods (x) - 26 Periods (x)  =  Percentage Price Oscillator. Plotted as a bar

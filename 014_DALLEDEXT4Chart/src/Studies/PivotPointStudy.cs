@@ -10,7 +10,6 @@ using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Chart.DataProvider;
 using DALLEDEX.T4Chart.MarketData;
 using DALLEDEX.T4Chart.Scales;
-using DALLEDEX.T4Chart.Serialization;
 using DALLEDEX.T4Chart.Util;
 using DALLEDEX.T4Grid;
 using DALLEDEX.T4Grid.Types;

@@ -11,7 +11,6 @@ using DALLEDEX.T4Chart.MarketData;
 using DALLEDEX.T4Chart.Scales;
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Chart.Util;
-using T4.Types;
 using DALLEDEX.T4Grid.Types;
 
 namespace DALLEDEX.T4Chart.Studies

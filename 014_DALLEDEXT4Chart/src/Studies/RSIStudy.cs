@@ -3,9 +3,6 @@ using System.Drawing;
 using System.Drawing.Drawing2D;
 using System.ComponentModel;
 
-using Tracing = global::Tracing;
-using DALLEDEX.T4Chart.Common;
-using DALLEDEX.T4Chart.ChartPanels;
 using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Chart.Configuration;
 using DALLEDEX.T4Chart.DataProvider;
@@ -20,7 +17,7 @@ namespace DALLEDEX.T4Chart.Studies
 	/// <summary>
 	/// This plot illustrates how strongly a future price is moving in its current direction, and which direction that might be.
 	/// </summary>
-	[Study("RSI", "Relative Strength Index (RSI)", Common.StudyType.Indicator, StudyCategory.Oscillator, Enabled=true,
+	[Study("RSI", "Relative Strength Index (RSI)", StudyType.Indicator, StudyCategory.Oscillator, Enabled=true,
 		Description="Shows how strongly a future price is moving in its current direction.")]      
 	[Configurable("RSI", "Relative Strength Index (RSI).", UserDefaults=true)]
 	[ChartTypeSupported(ChartType.Renko, true)]

@@ -3,9 +3,6 @@ using System.Drawing;
 using System.Drawing.Drawing2D;
 using System.ComponentModel;
 
-using Tracing = global::Tracing;
-using DALLEDEX.T4Chart.Common;
-using DALLEDEX.T4Chart.ChartPanels;
 using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Chart.DataProvider;
 using DALLEDEX.T4Chart.MarketData;
@@ -18,7 +15,7 @@ namespace DALLEDEX.T4Chart.Studies
 	/// <summary>
 	/// Draw markers where there are reversal bars.
 	/// </summary>
-	[Study(DefaultLabel, "Reversal Bar (REV)", Common.StudyType.Overlay, Common.StudyCategory.Overlay, Enabled=true,
+	[Study(DefaultLabel, "Reversal Bar (REV)", StudyType.Overlay, StudyCategory.Overlay, Enabled=true,
 		Description="Plot that highlights reversal bar signals.")]
 	[Configurable("Reversal Bar", "Highlights reversal bar signals.", UserDefaults=true)]
 	internal class ReversalSignalStudy : Study, IConfigurable2, IConfigurable, IDataProvider

@@ -7,9 +7,7 @@ using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Chart.Configuration;
 using DALLEDEX.T4Chart.DataProvider;
 using DALLEDEX.T4Chart.Scales;
-using DALLEDEX.T4Chart.Serialization;
 using DALLEDEX.T4Chart.Studies.Computations;
-using DALLEDEX.T4Chart.Utilities;
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Grid.Types;
 

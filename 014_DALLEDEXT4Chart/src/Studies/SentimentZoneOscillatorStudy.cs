@@ -3,17 +3,13 @@ using System.Drawing;
 
 using DALLEDEX;
 using DALLEDEX.T4Grid;
-using DALLEDEX.T4Grid.Configuration.Properties;
 using DALLEDEX.T4Grid.Configuration;
 
 using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Chart.DataProvider;
-using DALLEDEX.T4Chart.DataProvider.Fields;
-using DALLEDEX.T4Chart.Graphics;
 using DALLEDEX.T4Chart.MarketData;
 using DALLEDEX.T4Chart.Scales;
 using DALLEDEX.T4Chart.Studies.Computations;
-using DALLEDEX.T4Chart.Studies.Contracts;
 
 namespace DALLEDEX.T4Chart.Studies
 {
@@ -234,7 +230,7 @@ namespace DALLEDEX.T4Chart.Studies
             return scale;
         }
 
-        public override Types.Range<double> GetScaleValueRange(TimeRange range)
+        public override DALLEDEX.T4Grid.Types.Range<double> GetScaleValueRange(TimeRange range)
         {
             // The value range covers the whole series and ignores the requested time range.
             return mData.SeriesValueRange;

@@ -13,7 +13,6 @@ using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Chart.MarketData;
 using DALLEDEX.T4Chart.Configuration;
 using DALLEDEX.T4Chart.DataProvider;
-using DALLEDEX.T4Chart.Graphics;
 
 namespace DALLEDEX.T4Chart.Studies
 {

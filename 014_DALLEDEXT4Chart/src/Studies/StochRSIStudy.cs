@@ -12,10 +12,8 @@ using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Chart.Configuration;
 using DALLEDEX.T4Chart.DataProvider;
 using DALLEDEX.T4Chart.MarketData;
-using DALLEDEX.T4Chart.CommonClasses;
 using DALLEDEX.T4Chart.Scales;
 using DALLEDEX.T4Chart.Studies.Computations;
-using DALLEDEX.T4Chart.PaintObjects;
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Grid.Types;
 

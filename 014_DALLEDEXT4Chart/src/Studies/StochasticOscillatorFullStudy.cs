@@ -11,7 +11,6 @@ namespace DALLEDEX.T4Chart.Studies {
 	using DALLEDEX.T4Chart.ChartData;
 	using DALLEDEX.T4Chart.DataProvider;
 	using DALLEDEX.T4Chart.MarketData;
-	using DALLEDEX.T4Chart.Plots;
 	using DALLEDEX.T4Grid.Configuration;
 	using DALLEDEX.T4Chart.Util;
 

@@ -9,7 +9,6 @@ using DALLEDEX.T4Chart.Configuration;
 using DALLEDEX.T4Chart.Scales;
 using DALLEDEX.T4Chart.Util;
 using DALLEDEX.T4Grid.Configuration;
-using DALLEDEX.T4Grid.Paint;
 using DALLEDEX.T4Grid.Types;
 
 using DALLEDEX.T4Chart.ChartData;

@@ -2,7 +2,6 @@ using System;
 using DALLEDEX.T4Chart.Scales;
 using DALLEDEX.T4Chart.Util;
 using DALLEDEX.T4Grid.Configuration;
-using DALLEDEX.T4Grid.Paint;
 
 namespace DALLEDEX.T4Chart.Studies
 {

@@ -7,12 +7,8 @@ namespace DALLEDEX.T4Chart.Studies {
     using System.Windows.Forms;
     using System.Xml.Serialization;
     using DALLEDEX.T4Chart.DataProvider;
-    using DALLEDEX.T4Chart.DataProvider.BarDataSources;
-    using DALLEDEX.T4Chart.DataProvider.Charting;
     using DALLEDEX.T4Chart.Scales;
     using DALLEDEX.T4Grid.Configuration;
-    using DALLEDEX.Types;
-    using DALLEDEX.T4Chart.Serializing;
     using DALLEDEX.T4Chart.UserObjects;
 
     enum IndicatorPlotType {

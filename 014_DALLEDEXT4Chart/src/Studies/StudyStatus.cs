@@ -7,7 +7,6 @@ namespace DALLEDEX.T4Chart.Studies {
     using T4Chart.UserObjects;
     using T4Chart.DataProvider;
     using T4Chart.ChartData;
-    using T4Chart.Serializing;
 
     /// <summary>
     /// Lifecycle state, moving from Uninitialized through Calculating to Ready.

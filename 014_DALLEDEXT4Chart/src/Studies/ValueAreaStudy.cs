@@ -9,7 +9,6 @@ using DALLEDEX.T4Grid.Types;
 using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Chart.DataProvider;
 using DALLEDEX.T4Chart.MarketProfile.ChartData;
-using DALLEDEX.T4Chart.Toolbars;
 using DALLEDEX.T4Chart.Scales;
 
 namespace DALLEDEX.T4Chart.Studies

@@ -9,15 +9,11 @@ using System.Drawing.Drawing2D;
 using System.Windows.Forms;
 
 using DALLEDEX;
-using DALLEDEX.Util;
-using DALLEDEX.Serialization;
-using DALLEDEX.Properties;
 using DALLEDEX.T4Grid;
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Grid.Types;
 using DALLEDEX.T4Chart;
 using DALLEDEX.T4Chart.Util;
-using DALLEDEX.T4Chart.Graphics;
 using DALLEDEX.T4Chart.MarketData;
 using DALLEDEX.T4Chart.MarketProfile;
 using DALLEDEX.T4Chart.MarketProfile.ChartData;

@@ -7,8 +7,6 @@ namespace DALLEDEX.T4Chart.Studies
     using DALLEDEX.T4Chart.ChartData;
     using DALLEDEX.T4Chart.Configuration;
     using DALLEDEX.T4Chart.DataProvider;
-    using DALLEDEX.T4Chart.Drawing;
-    using DALLEDEX.T4Chart.Graphical;
     using DALLEDEX.T4Chart.MarketData;
     using DALLEDEX.T4Chart.Scales;
     using DALLEDEX.T4Grid.Configuration;

@@ -8,9 +8,7 @@ using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Chart.Configuration;
 using DALLEDEX.T4Chart.DataProvider;
 using DALLEDEX.T4Chart.MarketData;
-using DALLEDEX.T4Chart.Properties;
 using DALLEDEX.T4Chart.Scales;
-using DALLEDEX.T4Chart.Selection;
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Grid.Types;
 

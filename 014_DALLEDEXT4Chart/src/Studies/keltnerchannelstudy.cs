@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.ComponentModel;
 using System.Drawing;
 using System.Drawing.Drawing2D;
-using DALLEDEX.Language;
 using DALLEDEX.T4Chart;
 using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Chart.Configuration;
@@ -63,6 +62,7 @@ namespace DALLEDEX.T4Chart.Studies
 
         public class ATRValue : IDataPointValue
         {
+            object DALLEDEX.T4Chart.DataProvider.IDataSourceValue.Value { get { return this; } }
             readonly DateTime mTime;
             public readonly double ATR;
             public readonly int DataIndex;
@@ -87,6 +87,7 @@ namespace DALLEDEX.T4Chart.Studies
 
         class EMAValue : IDataPointValue
         {
+            object DALLEDEX.T4Chart.DataProvider.IDataSourceValue.Value { get { return this; } }
             readonly DateTime mTime;
             public readonly double EMA;
             public readonly double PrevEMA;

@@ -3,7 +3,6 @@ namespace DALLEDEX.T4Chart.TextRendering {
     using System.Windows.Forms;
     using System.Xml.Serialization;
     using DALLEDEX.T4Grid.Configuration;
-    using DALLEDEX.T4Chart.Serializing;
 
     /// <summary>
     /// Each member ORs one horizontal flag (1, 2, 4 or 8) with one vertical flag (16, 32 or 64).

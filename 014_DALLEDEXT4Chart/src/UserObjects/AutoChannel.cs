@@ -7,7 +7,6 @@ using System.ComponentModel;
 
 using DALLEDEX.T4Grid.Types;
 using DALLEDEX.T4Grid.Configuration;
-using DALLEDEX.T4Grid.Properties;
 using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Chart.Util;
 

@@ -7,7 +7,6 @@ using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Grid.Types;
 using DALLEDEX.T4Chart.Studies;
 using DALLEDEX.T4Chart.Util;
-using DALLEDEX.T4Chart.Properties;
 
 namespace DALLEDEX.T4Chart.UserObjects
 {

@@ -5,8 +5,6 @@ using System.Drawing;
 using System.Drawing.Drawing2D;
 using System.Linq;
 using DALLEDEX.T4Chart.ChartData;
-using DALLEDEX.T4Chart.Renderer.Interaction;
-using DALLEDEX.T4Chart.Renderer.Panels;
 using DALLEDEX.T4Chart.UserObjects;
 using DALLEDEX.T4Chart.Util;
 using DALLEDEX.T4Grid;

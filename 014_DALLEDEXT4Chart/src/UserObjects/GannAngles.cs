@@ -355,7 +355,7 @@ namespace DALLEDEX.T4Chart.UserObjects
         /// Visible only at developer configuration level.
         /// </summary>
         [PropertyConfig("Extend 1x1 Line", "Extend the 1x1 line.")]
-        [Configuration.UserLevel(ConfigUserLevel.Developer)]
+        [UserLevel(ConfigUserLevel.Developer)]
         [DefaultValue(true)]
         [DefaultOverridable(true)]
         public bool ExtendLine1

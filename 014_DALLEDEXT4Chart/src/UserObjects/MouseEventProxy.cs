@@ -1,6 +1,5 @@
 using System;
 using System.Windows.Forms;
-using DALLEDEX.T4Chart.Commands;
 
 
 namespace DALLEDEX.T4Chart.UserObjects

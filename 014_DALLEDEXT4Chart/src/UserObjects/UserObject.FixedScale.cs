@@ -4,7 +4,6 @@ using System.ComponentModel;
 using System.Drawing;
 using System.Windows.Forms;
 using DALLEDEX.T4Chart.Util;
-using DALLEDEX.T4Definitions.Data;
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Grid.Types;
 using DrawingUtil = DALLEDEX.T4Chart.Util.DrawingUtil;
@@ -223,7 +222,7 @@ namespace DALLEDEX.T4Chart.UserObjects
         /// <summary>
         /// Gets or sets the default line color.  (0, 32, 96)
         /// </summary>
-        [DefaultOverridable]
+        [DefaultOverridable(true)]
         [PropertyConfig( "Line Color",
             "The color to draw the lines.", 0 )]
         public Color LineColor
@@ -235,7 +234,7 @@ namespace DALLEDEX.T4Chart.UserObjects
 		/// <summary>
 		/// Gets or sets the default line thickness.  (1)
 		/// </summary>
-		[DefaultValue( 1 ), DefaultOverridable]
+		[DefaultValue( 1 ), DefaultOverridable(true)]
 		[PropertyConfig( "Thickness",
 			"The thickness of the line.", 1, MinValue = 0, MaxValue = 7 )]
 		public int Thickness
@@ -247,7 +246,7 @@ namespace DALLEDEX.T4Chart.UserObjects
 		/// <summary>
 		/// Gets or sets where to display the scale labels.  (Both)
 		/// </summary>
-        [DefaultValue( DrawingUtil.PriceLabelPosition.Both ), DefaultOverridable]
+        [DefaultValue( DrawingUtil.PriceLabelPosition.Both ), DefaultOverridable(true)]
 		[PropertyConfig( "Label Position",
 			"Where to display the scale labels.", 1 )]
         public DrawingUtil.PriceLabelPosition ShowLabels
@@ -259,7 +258,7 @@ namespace DALLEDEX.T4Chart.UserObjects
 		/// <summary>
 		/// Gets or sets the desired custom divisions to show on the fixed scale.
 		/// </summary>
-		[DefaultValue( "38.2, 50, 61.8" ), DefaultOverridable]
+		[DefaultValue( "38.2, 50, 61.8" ), DefaultOverridable(true)]
 		[PropertyConfig( "Custom Divisions",
 			"Comma-separated list of custom divisions to render the scale.", 0 )]
 		public string CustomDivisions

@@ -9,7 +9,6 @@ using System.Windows.Forms;
 using DALLEDEX;
 using DALLEDEX.T4Chart;
 using DALLEDEX.T4Chart.Util;
-using DALLEDEX.T4Chart.WinAPI;
 
 namespace DALLEDEX.T4Chart.UserObjects
 {

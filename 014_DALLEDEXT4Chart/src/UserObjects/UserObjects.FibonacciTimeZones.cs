@@ -4,7 +4,6 @@ using System.Drawing;
 using System.Drawing.Drawing2D;
 using System.Windows.Forms;
 using DALLEDEX.T4Chart.Scales;
-using DALLEDEX.T4Definitions.Data;
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Grid.Types;
 using Point = System.Drawing.Point;
@@ -216,7 +215,7 @@ namespace DALLEDEX.T4Chart.UserObjects
         /// <summary>
         /// Gets or sets the default line color.
         /// </summary>
-        [DefaultValue( typeof( Color ), "SeaGreen" ), DefaultOverridable]
+        [DefaultValue( typeof( Color ), "SeaGreen" ), DefaultOverridable(true)]
         [PropertyConfig( "Line Color",
             "The color to draw the time zone lines.", 0 )]
         public Color LineColor
@@ -228,7 +227,7 @@ namespace DALLEDEX.T4Chart.UserObjects
 		/// <summary>
 		/// Gets or sets the opacity of the drawn lines.
 		/// </summary>
-		[DefaultValue( 40 ), DefaultOverridable]
+		[DefaultValue( 40 ), DefaultOverridable(true)]
 		[PropertyConfig( "Line Opacity", 
 			"The opacity of the time zone lines.", 
 			0, MinValue = 0, MaxValue = 100, ValueIncrement = 10 )]
@@ -241,7 +240,7 @@ namespace DALLEDEX.T4Chart.UserObjects
         /// <summary>
         /// Gets or sets the default line thickness.
         /// </summary>
-        [DefaultValue( 1 ), DefaultOverridable]
+        [DefaultValue( 1 ), DefaultOverridable(true)]
         [PropertyConfig( "Thickness",
             "The thickness of the lines.", 0, MinValue = 0, MaxValue = 7 )]
         public int Thickness
@@ -253,7 +252,7 @@ namespace DALLEDEX.T4Chart.UserObjects
         /// <summary>
         /// Gets or sets whether to display the labels or not.
         /// </summary>
-        [DefaultValue( true ), DefaultOverridable]
+        [DefaultValue( true ), DefaultOverridable(true)]
         [PropertyConfig( "Display Labels",
             "Whether to display labels on the lines or not.", 0 )]
         public bool DisplayLabels

@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.ComponentModel;
 using System.Drawing;
 using System.Drawing.Drawing2D;
-using DALLEDEX.Extensions;
 using DALLEDEX.T4Grid.Types.Extensions;
 
 namespace DALLEDEX.T4Chart.Util

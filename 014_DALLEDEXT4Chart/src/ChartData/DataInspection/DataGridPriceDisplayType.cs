@@ -4,9 +4,6 @@ namespace DALLEDEX.T4Chart.ChartData.DataInspection {
     using ChartData;
     using Collections.ServerData;
     using MarketData;
-    using DALLEDEX.T4Grid.DataDefinitions;
-    using Properties;
-    using T4Grid.Bindings;
     using Util;
 
     /// <summary>

@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Drawing;
 using System.Drawing.Drawing2D;
-using DALLEDEX.T4Chart.Properties;
 using DALLEDEX.T4Chart.Util;
 
 namespace DALLEDEX.T4Chart.ComparativeChart.Chart

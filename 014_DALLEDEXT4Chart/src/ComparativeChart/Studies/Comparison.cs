@@ -9,6 +9,7 @@ using DALLEDEX.T4Chart.MarketData;
 using DALLEDEX.T4Chart.DataProvider;
 using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Grid.Configuration;
+using DataPoint = DALLEDEX.T4Chart.ComparativeChart.Chart.Data.DataPoint;
 
 namespace DALLEDEX.T4Chart.ComparativeChart.Studies {
    // Abstract base class for comparisons.

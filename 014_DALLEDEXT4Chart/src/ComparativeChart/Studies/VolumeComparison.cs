@@ -3,10 +3,7 @@ using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Chart.ComparativeChart.Chart;
 using DALLEDEX.T4Chart.ComparativeChart.Chart.Data;
-using DALLEDEX.T4Chart.ComparativeChart.Chart.Plugins;
 using DALLEDEX.T4Chart.MarketData;
-using DALLEDEX.T4Chart.Modules;
-using DALLEDEX.T4Chart.Properties;
 
 namespace DALLEDEX.T4Chart.ComparativeChart.Studies
 {

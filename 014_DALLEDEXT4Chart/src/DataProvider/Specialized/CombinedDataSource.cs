@@ -4,7 +4,6 @@ using System.Collections.Generic;
 
 using DALLEDEX.T4Chart;
 using DALLEDEX.T4Chart.ChartData;
-using DALLEDEX.T4Chart.Serializer;
 using DALLEDEX.T4Grid.Types;
 
 

@@ -5,7 +5,6 @@ using System.Diagnostics;
 
 using DALLEDEX;
 using DALLEDEX.T4Grid.Types;
-using DALLEDEX.T4Chart.File;
 using DALLEDEX.T4Chart.MarketProfile;
 using DALLEDEX.T4Chart.MarketData;
 using DALLEDEX.T4Chart.ChartData;

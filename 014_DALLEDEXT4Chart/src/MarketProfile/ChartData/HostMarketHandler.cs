@@ -4,7 +4,6 @@ using System.Threading;
 
 using DALLEDEX.T4Chart.MarketData;
 using DALLEDEX.T4Chart.MarketProfile;
-using DALLEDEX.T4Chart.MarketPriceDepth;
 using DALLEDEX.T4Chart.ChartData;
 
 namespace DALLEDEX.T4Chart.MarketProfile.ChartData

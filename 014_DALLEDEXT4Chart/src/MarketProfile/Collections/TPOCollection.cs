@@ -1,7 +1,6 @@
 using System;
 using System.Collections;
 
-using FS.CE.CMELib;
 
 namespace DALLEDEX.T4Chart.MarketProfile.Collections
 {

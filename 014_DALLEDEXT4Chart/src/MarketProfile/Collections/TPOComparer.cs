@@ -1,8 +1,6 @@
 using System;
 using System.Collections;
-using FS.CE.CMELib;
 using DALLEDEX.T4Chart.MarketProfile;
-using DALLEDEX.T4Chart.MarketProfile.MYAPI;
 using DALLEDEX.T4Chart.MarketProfile.Scales;
 
 

@@ -6,10 +6,8 @@ using System.ComponentModel;
 using System.Drawing.Design;
 using System.Drawing.Drawing2D;
 using System.Windows.Forms;
-using DALLEDEX.T4Chart.View;
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Grid.Types;
-using DALLEDEX.T4Chart.Utils;
 
 namespace DALLEDEX.T4Chart.MarketProfile.Scales
 {

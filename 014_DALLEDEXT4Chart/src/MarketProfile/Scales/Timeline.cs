@@ -1,8 +1,6 @@
 using System.Drawing;
 using System.Drawing.Drawing2D;
 using System.Windows.Forms;
-using DALLEDEX.T4Chart.Utils;
-using DALLEDEX.T4Chart.View;
 
 
 namespace DALLEDEX.T4Chart.MarketProfile.Scales

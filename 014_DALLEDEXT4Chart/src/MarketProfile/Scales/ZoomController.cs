@@ -1,11 +1,8 @@
 using System;
 using System.Windows.Forms;
 
-using T4.Controls;
 using DALLEDEX.T4Grid;
-using T4.Configuration;
 
-using DALLEDEX.T4Chart.MarketProfile.TimeRanges;
 
 namespace DALLEDEX.T4Chart.MarketProfile.Scales
 {

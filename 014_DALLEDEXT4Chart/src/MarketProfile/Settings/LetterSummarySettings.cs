@@ -17,7 +17,7 @@ namespace DALLEDEX.T4Chart.MarketProfile.Settings
       /// ShowSymbol carries the NonUser level, unlike the other options here.
       /// </summary>
       [PropertyConfig("Symbol (SYM)", "Whether to display the symbol or not.")]
-      [T4Chart.Configuration.UserLevel(ConfigUserLevel.NonUser)]
+      [T4Chart.UserLevel(ConfigUserLevel.NonUser)]
       [DefaultValue(true)]
       public bool ShowSymbol
       {

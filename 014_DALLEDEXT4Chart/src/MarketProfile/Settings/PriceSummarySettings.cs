@@ -17,7 +17,7 @@ namespace DALLEDEX.T4Chart.MarketProfile.Settings
       /// ShowCurrentPrice carries the NonUser level, unlike the other options here.
       /// </summary>
       [PropertyConfig("Price (PRC)", "Whether to display the current price or not.")]
-      [T4Chart.Configuration.UserLevel(ConfigUserLevel.NonUser)]
+      [T4Chart.UserLevel(ConfigUserLevel.NonUser)]
       [DefaultValue(true)]
       public bool ShowCurrentPrice
       {

@@ -15,7 +15,7 @@ namespace DALLEDEX.T4Chart.MarketProfile.Settings
       private Guid mId = Guid.NewGuid();
       
       [PropertyConfig("TPO (SYM)", "Whether to display the TPO or not.")]
-      [T4Chart.Configuration.UserLevel(ConfigUserLevel.NonUser)]
+      [T4Chart.UserLevel(ConfigUserLevel.NonUser)]
       [DefaultValue(true)]
       public bool ShowTPO
       {

@@ -1,6 +1,5 @@
 using System.Collections.Generic;
 using DALLEDEX.T4Chart.Orders;
-using Type = T4.T4Definitions.Type;
 
 namespace DALLEDEX.T4Chart.Orders.ProfitLoss
 {

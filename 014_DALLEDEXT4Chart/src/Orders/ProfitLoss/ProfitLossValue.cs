@@ -8,6 +8,7 @@ namespace DALLEDEX.T4Chart.Orders.ProfitLoss
 	/// </summary>
 	class ProfitLossValue : IDataPointValue, IDataPoint
 	{
+	    object DALLEDEX.T4Chart.DataProvider.IDataSourceValue.Value { get { return this; } }
 		private readonly DateTime mTime;
 		private readonly double mProfitLoss;
 

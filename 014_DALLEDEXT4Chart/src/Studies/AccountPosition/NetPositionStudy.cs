@@ -7,7 +7,6 @@ using DALLEDEX.T4Chart.MarketData;
 using DALLEDEX.T4Chart.Orders;
 using DALLEDEX.T4Chart.Scales;
 using DALLEDEX.T4Chart.Studies.Computations;
-using DALLEDEX.T4Chart.Tools;
 
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Grid.Types;

@@ -8,7 +8,6 @@ using DALLEDEX.T4Chart.Scales;
 using DALLEDEX.T4Chart.MarketData;
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Grid.Types;
-using DALLEDEX.T4Grid.Utility;
 using System.Drawing;
 using System.Drawing.Drawing2D;
 using System.Collections.Generic;

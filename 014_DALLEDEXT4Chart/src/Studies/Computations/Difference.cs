@@ -9,7 +9,6 @@ using System.Collections.Generic;
 using DALLEDEX.T4Grid;
 using DALLEDEX.T4Grid.Types;
 using DALLEDEX.T4Chart;
-using DALLEDEX.T4Chart.Graphs;
 using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Chart.DataProvider;
 

@@ -2,8 +2,6 @@ using System;
 using System.Collections.Generic;
 using DALLEDEX.T4Chart.DataProvider;
 using DALLEDEX.T4Chart.ChartData;
-using DALLEDEX.T4Chart.ChartAppearance;
-using DALLEDEX.T4Chart.Utility;
 
 namespace DALLEDEX.T4Chart.Studies.Computations
 {

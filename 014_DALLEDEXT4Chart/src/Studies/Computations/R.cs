@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Linq;
 using DALLEDEX.T4Chart.DataProvider;
 using DALLEDEX.T4Chart.ChartData;
-using DALLEDEX.T4Chart.Utility;
 
 namespace DALLEDEX.T4Chart.Studies.Computations
 {

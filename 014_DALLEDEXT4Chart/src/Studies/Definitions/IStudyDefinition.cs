@@ -13,6 +13,6 @@ namespace DALLEDEX.T4Chart.Studies.Definitions
         /// Distinguishes built-in studies from user-defined ones, with the user role attached.
         /// </summary>
         bool BuiltIn { get; }
-        DALLEDEX.UserRole UserRole { get; }
+        UserRole UserRole { get; }
     }
 }

@@ -12,6 +12,9 @@ using DALLEDEX.T4Chart.Util;
 
 using DALLEDEX.T4Grid;
 using DALLEDEX.T4Grid.Types;
+using DataPoint = DALLEDEX.Plugin.Chart.DataPoint;
+using DataSeries = DALLEDEX.Plugin.Chart.DataSeries;
+using ITradeDate = DALLEDEX.Plugin.Chart.ITradeDate;
 
 namespace DALLEDEX.T4Chart.Studies.Plugin
 {

@@ -23,11 +23,11 @@ namespace DALLEDEX.T4Chart.Studies.Plugin
 			get { return mModeChange.Time; }
 		}
 
-		public MarketState State
+		public DALLEDEX.Plugin.MarketState State
 		{
 			// Mode values above 11 are reported as NA, so a plug-in never receives a state beyond
 			// that range.
-			get { return ((int) mModeChange.Mode > 11 ? MarketState.NA : mModeChange.Mode); }
+			get { return ((int) mModeChange.Mode > 11 ? DALLEDEX.Plugin.MarketState.Undefined : (DALLEDEX.Plugin.MarketState)(int) mModeChange.Mode); }
 		}
 	}
 }

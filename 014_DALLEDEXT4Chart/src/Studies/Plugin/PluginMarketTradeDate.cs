@@ -7,7 +7,7 @@ namespace DALLEDEX.T4Chart.Studies.Plugin
 	/// <summary>
 	/// Read-only view of a trade date and the session time span it covers.
 	/// </summary>
-	internal class PluginMarketTradeDate : ITradeDate
+	internal class PluginMarketTradeDate : DALLEDEX.Plugin.Chart.ITradeDate
     {
         private TradeDateDataPoint mTradeDate;
 

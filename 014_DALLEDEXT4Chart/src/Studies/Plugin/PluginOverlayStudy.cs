@@ -1,14 +1,12 @@
 using DALLEDEX.Plugin.Chart;
-using DALLEDEX.Plugin.Configuration;
-using DALLEDEX.T4Chart.Console;
 using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Chart.DataProvider;
-using DALLEDEX.T4Chart.Loader;
 using DALLEDEX.T4Chart.MarketData;
 using DALLEDEX.T4Chart.Scales;
 using DALLEDEX.T4Chart.Util;
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Grid.Types;
+using DataPoint = DALLEDEX.Plugin.Chart.DataPoint;
 using System;
 using System.Drawing.Drawing2D;
 

@@ -7,7 +7,7 @@ namespace DALLEDEX.T4Chart.Studies.Plugin
     /// <summary>
     /// Passes the chart's display colours and font to plug-ins, both for rendering and for theming.
     /// </summary>
-    class PluginRenderStyles : IRenderStyles, IThemeStyles
+    class PluginRenderStyles : IRenderStyles, DALLEDEX.Plugin.IThemeStyles
     {
         private readonly DisplayProperties mDisplayProperties;
 

@@ -4,10 +4,7 @@ using System.Drawing;
 using System.Drawing.Drawing2D;
 using System.Reflection;
 using DALLEDEX.Plugin.Chart;
-using DALLEDEX.Plugin.Configuration;
-using DALLEDEX.T4Chart.Console;
 using DALLEDEX.T4Chart.DataProvider;
-using DALLEDEX.T4Chart.Loader;
 using DALLEDEX.T4Chart.MarketData;
 using DALLEDEX.T4Chart.Scales;
 using DALLEDEX.T4Chart.Util;
@@ -15,6 +12,7 @@ using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Grid.Types;
 using DALLEDEX.T4Grid.Types.Extensions;
 using DALLEDEX.T4Chart.ChartData;
+using DataPoint = DALLEDEX.Plugin.Chart.DataPoint;
 
 namespace DALLEDEX.T4Chart.Studies.Plugin
 {
@@ -360,6 +358,22 @@ namespace DALLEDEX.T4Chart.Studies.Plugin
         protected override void OnResetStudy()
         {
             PluginData.Clear();
+        }
+
+        /// <summary>
+        /// Updates the study from its last point on: the plug-in gets that point as StartPt.
+        /// </summary>
+        protected override void OnUpdateStudy()
+        {
+            try
+            {
+                var args = new PluginUpdateArgs(BarData.Market, BarData, Plugin.Data.GetLastItem());
+                Plugin.ComputeStudy(args);
+            }
+            catch (Exception ex)
+            {
+                Tracing.ErrorTrace("PluginStudy.OnUpdateStudy(), [{0}], Error: {1}", StudyName, ex);
+            }
         }
 
         #region IPlotRenderer Members

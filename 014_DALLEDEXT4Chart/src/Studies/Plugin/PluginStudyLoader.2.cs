@@ -11,7 +11,6 @@ using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Chart.MarketData;
 using DALLEDEX.T4Chart.Studies.Definitions;
 using IMarket = DALLEDEX.T4Chart.MarketData.IMarket;
-using Tracing = global::Tracing;
 
 namespace DALLEDEX.T4Chart.Studies.Plugin
 {
