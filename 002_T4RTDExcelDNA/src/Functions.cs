@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Linq;
 using ExcelDna.Integration;
 using DALLEDEX;
-using T4.Accounts;
 
 namespace T4RTDExcelDNA
 {

@@ -67,7 +67,7 @@ namespace T4RTDExcelDNA
 
         public MarketFlags2 Flags
         {
-            get { return moDepth.GetMode().Flags; }
+            get { return (MarketFlags2)moDepth.GetMode().Flags; }
         }
 
         /// <summary>
