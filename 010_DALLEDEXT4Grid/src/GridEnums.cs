@@ -8,7 +8,7 @@ namespace DALLEDEX.T4Grid
     {
         Syncronous = 0,
         Asynchronous = 1,
-        None = Syncronous,
+        None = Asynchronous,
         Off = Syncronous,
         Disabled = Syncronous,
         Synchronous = Syncronous,
@@ -342,6 +342,7 @@ namespace DALLEDEX.T4Grid
         AllwaysAtTop = Top,
         SetTopRow = Top,
         TopOrBottom = Smart,
+        Default = Smart,
     }
 
     public enum SelectionMode
