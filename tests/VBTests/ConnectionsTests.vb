@@ -1,0 +1,210 @@
+Imports System.Collections.Concurrent
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Threading
+Imports DALLEDEX.Connections
+Imports DALLEDEX.Messages
+Imports Xunit
+
+''' <summary>
+''' Connections (005 + 015): a SocketConnection client and a SocketConnectionSvr listener on
+''' 127.0.0.1 with the plain-socket framing, heartbeats, disconnects and the connection log.
+''' </summary>
+Public Class ConnectionsTests
+    Implements IDisposable
+
+    ''' <summary>One side of a link and what it saw.</summary>
+    Private Class Side
+        Public Connection As Connection
+        Public ReadOnly Received As New ConcurrentQueue(Of Message)
+        Public Disconnects As Integer
+        Public DisconnectReason As String
+        Public Connected As Boolean
+
+        Public Sub Attach(ByVal poConnection As Connection)
+            Connection = poConnection
+            AddHandler poConnection.Message, Sub(c, m) Received.Enqueue(m)
+            AddHandler poConnection.Connected, Sub(c) Connected = True
+            AddHandler poConnection.Disconnected, Sub(c As Connection, r As String, ByRef retry As Boolean)
+                                                      DisconnectReason = r
+                                                      retry = False
+                                                      Interlocked.Increment(Disconnects)
+                                                  End Sub
+            AddHandler poConnection.ConnectFailed, Sub(c As Connection, r As String, ByRef retry As Boolean)
+                                                       DisconnectReason = r
+                                                   End Sub
+        End Sub
+
+        Public Function SettingsReceived() As List(Of MsgConnectionSettings)
+            Return Received.OfType(Of MsgConnectionSettings).ToList
+        End Function
+    End Class
+
+    Private ReadOnly moDisposables As New List(Of IDisposable)
+    Private msDir As String
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each loItem In Enumerable.Reverse(moDisposables)
+            Try
+                loItem.Dispose()
+            Catch
+            End Try
+        Next
+        ConnectionLogging.FileLoggingEnabled = False
+        If msDir IsNot Nothing Then Directory.Delete(msDir, True)
+    End Sub
+
+    Private Shared Function FreePort() As Integer
+        Dim loListener As New TcpListener(IPAddress.Loopback, 0)
+        loListener.Start()
+        Dim liPort As Integer = CType(loListener.LocalEndpoint, IPEndPoint).Port
+        loListener.Stop()
+        Return liPort
+    End Function
+
+    Private Shared Function WaitFor(ByVal poCheck As Func(Of Boolean), Optional ByVal piMilliseconds As Integer = 10000) As Boolean
+        Dim ldEnd As Date = Date.UtcNow.AddMilliseconds(piMilliseconds)
+        Do Until poCheck()
+            If Date.UtcNow > ldEnd Then Return False
+            Thread.Sleep(20)
+        Loop
+        Return True
+    End Function
+
+    Private Shared Function Settings(ByVal psServerName As String) As MsgConnectionSettings
+        Return New MsgConnectionSettings With {.ServerName = psServerName, .ProcessID = "42", .Application = Application.Unknown}
+    End Function
+
+    ''' <summary>
+    ''' Starts a SocketConnectionSvr on 127.0.0.1 and connects a SocketConnection client to it;
+    ''' returns once both ends are connected.
+    ''' </summary>
+    Private Function StartLink(ByVal poServer As Side, ByVal poClient As Side, Optional ByVal poExtra As Hashtable = Nothing) As ConnectionSvr
+        Dim liPort As Integer = FreePort()
+        Dim loSvr As ConnectionSvr = ConnectionSvr.CreateConnectionSvr(New ConnectionSvrConfiguration.ConnectionServer(New Hashtable From {{"Type", "SocketConnectionSvr"}, {"HostAddress", "127.0.0.1:" & liPort}, {"Timer", "1000"}, {"MaxPendingHeartbeats", "2"}}))
+        moDisposables.Add(loSvr)
+        AddHandler loSvr.Connection, Sub(s, c)
+                                         moDisposables.Add(c)
+                                         poServer.Attach(c)
+                                         c.ReadyForMessages = True
+                                     End Sub
+        Assert.True(loSvr.StartListening())
+        Assert.True(loSvr.IsListening)
+
+        Dim loConfig As New Hashtable From {{"Type", "SocketConnection"}, {"HostAddress", "127.0.0.1:" & liPort}, {"Timer", "1000"}, {"MaxPendingHeartbeats", "2"}}
+        If poExtra IsNot Nothing Then
+            For Each loEntry As DictionaryEntry In poExtra
+                loConfig(loEntry.Key) = loEntry.Value
+            Next
+        End If
+        Dim loClient As Connection = Connection.CreateConnection(loConfig)
+        Assert.IsType(Of SocketConnection)(loClient)
+        moDisposables.Add(loClient)
+        poClient.Attach(loClient)
+        loClient.ReadyForMessages = True
+        loClient.Connect()
+        Assert.True(WaitFor(Function() poClient.Connected AndAlso poServer.Connected), "link did not come up")
+        Return loSvr
+    End Function
+
+    <Fact>
+    Public Sub ClientAndListenerExchangeMessagesBothWays()
+        Dim loServer As New Side, loClient As New Side
+        StartLink(loServer, loClient)
+
+        Assert.True(loClient.Connection.SendMessage(New ArrayList From {Settings("client-1"), Settings("client-2")}))
+        Assert.True(loClient.Connection.SendMessage(Settings("client-3")))
+        Assert.True(WaitFor(Function() loServer.SettingsReceived.Count = 3))
+        Assert.Equal({"client-1", "client-2", "client-3"}, loServer.SettingsReceived.Select(Function(m) m.ServerName).ToArray)
+        ' SendMessage stamps the sender's SessionID on a ConnectionSettings sent on its own; it
+        ' becomes the peer's RemoteSessionID.
+        Assert.Equal(loClient.Connection.SessionID, loServer.Connection.RemoteSessionID)
+        Assert.Equal("client-3", loServer.Connection.RemoteServerName)
+
+        Assert.True(loServer.Connection.SendMessage(Settings("server")))
+        Assert.True(WaitFor(Function() loClient.SettingsReceived.Count = 1))
+        Assert.Equal("server", loClient.Connection.RemoteServerName)
+        Assert.Equal(loServer.Connection.SessionID, loClient.Connection.RemoteSessionID)
+    End Sub
+
+    <Fact>
+    Public Sub ListenerGivenAHostBindsThatAddressOnly()
+        Dim loServer As New Side, loClient As New Side
+        StartLink(loServer, loClient)
+        Dim liPort As Integer = CInt(Split(loClient.Connection.HostAddress, ":")(1))
+        ' 127.0.0.2 is loopback too, but the listener is bound to 127.0.0.1 only.
+        Using loOther As New TcpClient
+            Assert.ThrowsAny(Of SocketException)(Sub() loOther.Connect(IPAddress.Parse("127.0.0.2"), liPort))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub HeartbeatsKeepAnIdleLinkUp()
+        Dim loServer As New Side, loClient As New Side
+        StartLink(loServer, loClient)
+        ' Timer 1000 and MaxPendingHeartbeats 2: silence past 3 s would drop the link.
+        Thread.Sleep(6000)
+        Assert.Equal(0, loClient.Disconnects)
+        Assert.Equal(0, loServer.Disconnects)
+        Assert.True(loClient.Connection.IsConnected)
+        Assert.True(loServer.Connection.IsConnected)
+        ' Heartbeats are consumed by the link and never raised as messages.
+        Assert.Empty(loClient.Received)
+    End Sub
+
+    <Fact>
+    Public Sub SilentPeerIsDisconnectedAfterMaxPendingHeartbeats()
+        Dim loServer As New Side, loClient As New Side
+        StartLink(loServer, loClient)
+        ' The server claims to send its heartbeats but sends nothing.
+        AddHandler loServer.Connection.HeartbeatSendNeeded, Sub(c As Connection, m As Message, ByRef handled As Boolean) handled = True
+        Assert.True(WaitFor(Function() loClient.Disconnects > 0, 8000))
+        Assert.Contains("Too long since last data received", loClient.DisconnectReason)
+    End Sub
+
+    <Fact>
+    Public Sub ClosedServerMakesTheClientReportTheDisconnect()
+        Dim loServer As New Side, loClient As New Side
+        Dim loSvr As ConnectionSvr = StartLink(loServer, loClient)
+        loSvr.StopListening()
+        loServer.Connection.Dispose()
+        Assert.True(WaitFor(Function() loClient.Disconnects = 1, 5000))
+        Assert.False(loClient.Connection.IsConnected)
+        Assert.False(String.IsNullOrEmpty(loClient.DisconnectReason))
+    End Sub
+
+    <Fact>
+    Public Sub ConnectionLogWrittenDuringTheExchangeReadsBack()
+        msDir = Path.Combine(Path.GetTempPath(), "t4connlog_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(msDir)
+        ConnectionLogging.FileLoggingEnabled = True
+        Dim loServer As New Side, loClient As New Side
+        StartLink(loServer, loClient, New Hashtable From {{"Log", "True"}, {"LogPath", msDir}, {"LogMisc", "True"}})
+
+        loClient.Connection.SendMessage(Settings("out-1"))
+        loClient.Connection.SendMessage(Settings("out-2"))
+        Assert.True(WaitFor(Function() loServer.SettingsReceived.Count = 2))
+        loServer.Connection.SendMessage(Settings("in-1"))
+        Assert.True(WaitFor(Function() loClient.SettingsReceived.Count = 1))
+        Dim lsSessionID As String = loClient.Connection.SessionID
+        ' Disposing the connection closes its log, which zips the file.
+        loClient.Connection.Dispose()
+
+        Dim lsFiles() As String = Directory.GetFiles(msDir, "*_Client_*.T4ConnectionLog.t4zip")
+        Assert.Single(lsFiles)
+        Dim loRecords As List(Of ConnectionLogRecord) = ConnectionLogRecord.ReadFile(lsFiles(0))
+
+        Assert.True(loRecords(0).IsHeader)
+        Assert.Equal(lsSessionID, loRecords(0).SessionID)
+        Dim loSettings = loRecords.Where(Function(r) r.MessageType = CShort(MessageType.ConnectionSettings)).ToList
+        Assert.Equal({LogMessageType.Send, LogMessageType.Send, LogMessageType.Receive}, loSettings.Select(Function(r) r.Type).ToArray)
+        Assert.Equal({"out-1", "out-2", "in-1"}, loSettings.Select(Function(r) CType(r.GetMessage(), MsgConnectionSettings).ServerName).ToArray)
+        ' The peer's settings are also logged as its identity.
+        Dim loPeer As ConnectionLogRecord = loRecords.Single(Function(r) r.Type = LogMessageType.PeerIdentity)
+        Assert.Equal(loServer.Connection.SessionID, loPeer.RemoteSessionID)
+        Assert.Equal("in-1", loPeer.PeerHostName)
+        Assert.True(loRecords.Skip(1).All(Function(r) r.Time.Ticks > 0))
+    End Sub
+
+End Class
