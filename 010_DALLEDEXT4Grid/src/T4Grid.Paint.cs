@@ -260,10 +260,7 @@ namespace DALLEDEX.T4Grid
 
             if (hit.OnGroupCollapseButton)
             {
-                if (IsGroupHeaderCollapsed(hit.Row, hit.GroupHeaderLevel))
-                    ExpandGroup(hit.Row, hit.GroupHeaderLevel);
-                else
-                    CollapseGroup(hit.Row, hit.GroupHeaderLevel);
+                CollapseGroup(hit.Row.DataRow, hit.GroupHeaderLevel);
                 return;
             }
 

@@ -300,4 +300,57 @@ public class GridTests
             form.Close();
         }
     }
+
+    private sealed class ClickGrid : T4Grid
+    {
+        public void Click(Point p)
+        {
+            OnMouseDown(new MouseEventArgs(MouseButtons.Left, 1, p.X, p.Y, 0));
+            OnMouseUp(new MouseEventArgs(MouseButtons.Left, 1, p.X, p.Y, 0));
+        }
+    }
+
+    [Fact]
+    public void ClicksSortByHeaderToggleGroupsAndSelectRows()
+    {
+        var form = new Form { Width = 500, Height = 300 };
+        var grid = new ClickGrid { Dock = DockStyle.Fill, AsyncMode = AsyncMode.Syncronous };
+        form.Controls.Add(grid);
+        grid.AddColumn(new GridColumn("Contract", "Contract", 0, FormatType.None, "", true, 100));
+        grid.AddColumn(new GridColumn("Price", "Price", 1, FormatType.Numeric, "{0:0.00}", true, 80));
+        grid.AddColumn(new GridColumn("Exchange", "Exchange", 2, FormatType.None, "", true, 80));
+        form.Show();
+        try
+        {
+            grid.AddRow(new object[] { "ESZ6", 4500.25m, "CME" });
+            grid.AddRow(new object[] { "NQZ6", 15800.5m, "CME" });
+            grid.AddRow(new object[] { "CLF7", 70.10m, "NYMEX" });
+
+            Rectangle price = grid.GetCellRect(grid.Rows.VisibleRows[0], grid.Columns["Price"]);
+            var header = new Point(price.Left + price.Width / 2, 5);
+            grid.Click(header);
+            Assert.Equal(new[] { "CLF7", "ESZ6", "NQZ6" }, Shown(grid));
+            grid.Click(header);
+            Assert.Equal(new[] { "NQZ6", "ESZ6", "CLF7" }, Shown(grid));
+
+            GridRow second = grid.Rows.VisibleRows[1];
+            Rectangle cell = grid.GetCellRect(second, grid.Columns["Contract"]);
+            grid.Click(new Point(cell.Left + 5, cell.Top + 5));
+            Assert.Equal(new[] { "ESZ6" }, grid.SelectedRows().Select(r => (string)r[0]).ToArray());
+
+            grid.GroupMode = GroupMode.RowGrouping;
+            grid.Columns["Exchange"].IsGrouped = true;
+            GridRow first = grid.Rows.VisibleRows[0];
+            Rectangle group = grid.GetGroupHeaderBounds(first);
+            var toggles = new List<bool>();
+            grid.GroupRowCollapseToggle += (s, e) => toggles.Add(e.GroupCollapsed);
+            grid.Click(new Point(group.Left + 3, group.Top + 3));
+            grid.Click(new Point(group.Left + 3, group.Top + 3));
+            Assert.Equal(new[] { true, false }, toggles.ToArray());
+        }
+        finally
+        {
+            form.Close();
+        }
+    }
 }
