@@ -63,6 +63,8 @@ Partial Public Class ClientSession
     Private Sub moConnection_Disconnected(poConnection As DALLEDEX.Connections.Connection, psReason As String, ByRef pbRetry As Boolean) Handles moConnection.Disconnected
         pbRetry = False
         moServer.RemoveSession(Me)
+        ' Disposed off the connection's own thread, which is raising this event.
+        Threading.ThreadPool.QueueUserWorkItem(Sub(state) poConnection.Dispose())
     End Sub
 
     Private Sub moConnection_Message(poConnection As DALLEDEX.Connections.Connection, poMessage As Message) Handles moConnection.Message

@@ -310,6 +310,27 @@ Public Class TradingServerTests
     End Sub
 
     <Fact>
+    Public Sub StopOrderWaitsUntilTheMarketReachesItsStop()
+        Dim oClient = LoggedIn()
+        Dim oOffer = Depth(oClient, ES).GetDepth.Offers(0)
+        Dim oMsg As New MsgOrderSubmission2 With {.AccountID = "A1001", .ExchangeID = "CME_Eq", .MarketID = ES}
+        oMsg.Orders.Add(New MsgOrderSubmission2.Order With {.UniqueID = "STOP-ABOVE", .BuySell = BuySell.Buy, .Volume = 1, .PriceType = PriceType.StopMarket, .StopPrice = New Price(oOffer.Price.Value + 0.5D)})
+        oMsg.Orders.Add(New MsgOrderSubmission2.Order With {.UniqueID = "STOP-AT", .BuySell = BuySell.Buy, .Volume = 1, .PriceType = PriceType.StopMarket, .StopPrice = oOffer.Price})
+        oClient.Connection.SendMessage(oMsg)
+        ' A stop the market has reached triggers at once and fills at the market.
+        Assert.Equal(oOffer.Price, oClient.WaitUpdate(Of MsgOrderUpdateTradeD)("STOP-AT").Price)
+        Dim oAbove = oClient.WaitUpdate(Of MsgOrderUpdateD)("STOP-ABOVE")
+        Assert.Equal(OrderStatus.Working, oAbove.Status)
+        Thread.Sleep(300)
+        Assert.Empty(oClient.Updates(Of MsgOrderUpdateTradeD)("STOP-ABOVE"))
+        ' Revised down to the offer, it triggers.
+        Dim oRevise As New MsgOrderRevision2 With {.AccountID = "A1001", .MarketID = ES}
+        oRevise.Orders.Add(New MsgOrderRevision2.Order With {.UniqueID = "STOP-ABOVE", .Volume = 1, .StopPrice = oOffer.Price})
+        oClient.Connection.SendMessage(oRevise)
+        oClient.WaitUpdate(Of MsgOrderUpdateTradeD)("STOP-ABOVE")
+    End Sub
+
+    <Fact>
     Public Sub OrdersTheServerCannotTakeAreRejected()
         Dim oClient = LoggedIn()
         Dim dBid As Decimal = Depth(oClient, ES).GetDepth.Bids(0).Price.Value
