@@ -207,4 +207,73 @@ Public Class ConnectionsTests
         Assert.True(loRecords.Skip(1).All(Function(r) r.Time.Ticks > 0))
     End Sub
 
+    ''' <summary>A plain-socket frame as SocketConnection writes it, with the parts a test may spoil.</summary>
+    Private Shared Function Frame(ByVal plSequence As Long, ByVal poMessage As Message, Optional ByVal psMarker As String = "8=T4|", Optional ByVal piChecksumDelta As Integer = 0) As Byte()
+        Dim lbBody() As Byte = poMessage.Bytes
+        Dim liChecksum As Integer = 0
+        For i As Integer = 0 To lbBody.Length - 2
+            liChecksum = liChecksum Xor lbBody(i)
+        Next
+        Dim loStream As New MemoryStream
+        Dim loWriter As New BinaryWriter(loStream)
+        loWriter.Write(System.Text.Encoding.ASCII.GetBytes(psMarker))
+        loWriter.Write(plSequence)
+        loWriter.Write(CShort(poMessage.MessageType))
+        loWriter.Write(poMessage.MessageVersion)
+        loWriter.Write(lbBody.Length)
+        loWriter.Write(lbBody)
+        loWriter.Write(liChecksum + piChecksumDelta)
+        Return loStream.ToArray
+    End Function
+
+    ''' <summary>
+    ''' Frames written straight to a listener's socket: a frame with the expected sequence is
+    ''' raised, a repeated (old) sequence is dropped without a disconnect, and a wrong marker, a
+    ''' wrong checksum or a sequence gap drops the link.
+    ''' </summary>
+    <Theory>
+    <InlineData("ok", False)>
+    <InlineData("old", False)>
+    <InlineData("marker", True)>
+    <InlineData("checksum", True)>
+    <InlineData("gap", True)>
+    Public Sub ListenerChecksEachFrame(ByVal psCase As String, ByVal pbDisconnects As Boolean)
+        Dim loServer As New Side
+        Dim liPort As Integer = FreePort()
+        Dim loSvr As ConnectionSvr = ConnectionSvr.CreateConnectionSvr(New ConnectionSvrConfiguration.ConnectionServer(New Hashtable From {{"Type", "SocketConnectionSvr"}, {"HostAddress", "127.0.0.1:" & liPort}}))
+        moDisposables.Add(loSvr)
+        AddHandler loSvr.Connection, Sub(s, c)
+                                         moDisposables.Add(c)
+                                         loServer.Attach(c)
+                                         c.ReadyForMessages = True
+                                     End Sub
+        Assert.True(loSvr.StartListening())
+
+        Using loClient As New TcpClient
+            loClient.Connect(IPAddress.Loopback, liPort)
+            Assert.True(WaitFor(Function() loServer.Connected))
+            Dim loStream As NetworkStream = loClient.GetStream()
+            Dim lbFrames As New List(Of Byte)
+            Select Case psCase
+                Case "ok" : lbFrames.AddRange(Frame(0, Settings("first")))
+                Case "old" : lbFrames.AddRange(Frame(0, Settings("first"))) : lbFrames.AddRange(Frame(0, Settings("again")))
+                Case "marker" : lbFrames.AddRange(Frame(0, Settings("first"), psMarker:="8=T5|"))
+                Case "checksum" : lbFrames.AddRange(Frame(0, Settings("first"), piChecksumDelta:=1))
+                Case "gap" : lbFrames.AddRange(Frame(1, Settings("first")))
+            End Select
+            ' A last good frame shows whether the link still reads after the frames under test.
+            lbFrames.AddRange(Frame(If(psCase = "ok" OrElse psCase = "old", 1, 0), Settings("last")))
+            loStream.Write(lbFrames.ToArray, 0, lbFrames.Count)
+
+            If pbDisconnects Then
+                Assert.True(WaitFor(Function() loServer.Disconnects = 1, 5000))
+                Assert.Empty(loServer.SettingsReceived)
+            Else
+                Assert.True(WaitFor(Function() loServer.SettingsReceived.Count = 2, 5000))
+                Assert.Equal({"first", "last"}, loServer.SettingsReceived.Select(Function(m) m.ServerName).ToArray)
+                Assert.Equal(0, loServer.Disconnects)
+            End If
+        End Using
+    End Sub
+
 End Class
