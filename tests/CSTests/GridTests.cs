@@ -353,4 +353,49 @@ public class GridTests
             form.Close();
         }
     }
+
+    private sealed class BoardHost : IConfigHost
+    {
+        public readonly BoardSettings Settings = new BoardSettings { RowLimit = 75 };
+        public readonly List<PostConfigArgs> Posted = new List<PostConfigArgs>();
+        public ConfigContext ConfigContext { get; } = new ConfigContext();
+        public event EventHandler<ConfigChangedEventArgs> ConfigurationChanged;
+        public IEnumerable<ConfigParameter> GetConfigurationParameters()
+        {
+            var builder = new ConfigBuilder(this, ConfigContext);
+            builder.AddComponent(Settings);
+            return builder;
+        }
+        public void PostConfig(PostConfigArgs e) { Posted.Add(e); }
+        public void RaiseConfigChanged() { ConfigurationChanged?.Invoke(this, ConfigChangedEventArgs.Empty); }
+    }
+
+    [Fact]
+    public void ConfigEditorShowsAndSetsAnObjectsProperties()
+    {
+        var form = new Form { Width = 500, Height = 400 };
+        var editor = new ConfigEditor2 { Dock = DockStyle.Fill };
+        form.Controls.Add(editor);
+        var host = new BoardHost();
+        host.ConfigContext.RegisterXMLEncoder<TimeSpanValue>(v => v.Encode(), t => new TimeSpanValue(t));
+        editor.InitEditor("", "", host);
+        form.Show();
+        try
+        {
+            T4Grid grid = editor.GridControl;
+            Pump(() => grid.DisplayRowCount >= 5);
+            var shown = grid.Rows.VisibleRows.Select(r => r.GetCellDisplayValue("Parameter") + "=" + r.GetCellDisplayValue("Value")).ToList();
+            Assert.Contains(shown, t => t.StartsWith("Rows=75"));
+            Assert.Contains(shown, t => t.StartsWith("Title=Quotes"));
+
+            ConfigParameter rows = host.GetConfigurationParameters().First(p => p.ParamName == "Rows");
+            rows.UpdateValue(40);
+            Assert.Equal(40, host.Settings.RowLimit);
+            Assert.Equal(75, host.Posted.Single().OldValue);
+        }
+        finally
+        {
+            form.Close();
+        }
+    }
 }
