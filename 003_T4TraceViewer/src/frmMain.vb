@@ -26,6 +26,11 @@ Public Class frmMain
 
     Public Sub New()
         InitializeComponent() 'This call is required by the Windows Form Designer.
+        ' Mono sizes a tool strip text box to its text, so an empty one would get no width: the
+        ' widths the designer gives them are kept as their minimum.
+        txtThread.TextBox.MinimumSize = New Size(70, 0)
+        txtSearch2.TextBox.MinimumSize = New Size(420, 0)
+        SearchTextBox.TextBox.MinimumSize = New Size(280, 0)
     End Sub
 
     ''' <summary>
