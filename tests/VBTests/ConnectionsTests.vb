@@ -276,4 +276,38 @@ Public Class ConnectionsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A FIX link reads back what it writes: the frames a FIXSocketConnection sends are echoed
+    ''' unchanged by a raw listener, and arrive as the same FIX message type with the same fields.
+    ''' </summary>
+    <Fact>
+    Public Sub FIXLinkReadsTheFramesItWrites()
+        Dim loServer As New Side, loClient As New Side
+        Dim liPort As Integer = FreePort()
+        Dim loSvr As ConnectionSvr = ConnectionSvr.CreateConnectionSvr(New ConnectionSvrConfiguration.ConnectionServer(New Hashtable From {{"Type", "SocketConnectionRawSvr"}, {"HostAddress", "127.0.0.1:" & liPort}}))
+        moDisposables.Add(loSvr)
+        AddHandler loSvr.Connection, Sub(s, c)
+                                         moDisposables.Add(c)
+                                         loServer.Attach(c)
+                                         AddHandler c.Message, Sub(conn, m) conn.SendMessage(m)
+                                         c.ReadyForMessages = True
+                                     End Sub
+        Assert.True(loSvr.StartListening())
+        Dim loConnection As Connection = Connection.CreateConnection(New Hashtable From {{"Type", "FIXSocketConnection"}, {"HostAddress", "127.0.0.1:" & liPort}, {"MaxPendingHeartbeats", "0"}})
+        moDisposables.Add(loConnection)
+        loClient.Attach(loConnection)
+        loConnection.ReadyForMessages = True
+        loConnection.Connect()
+        Assert.True(WaitFor(Function() loClient.Connected AndAlso loServer.Connected))
+
+        Assert.True(loConnection.SendMessage(New MsgFIXLogin With {.Username = "trader", .HeartBtInt = "30"}))
+        Assert.True(WaitFor(Function() loClient.Received.Count = 1, 5000))
+        Dim loRaw As String = System.Text.Encoding.ASCII.GetString(loServer.Received.OfType(Of MsgRawData).First.Data)
+        Assert.StartsWith("8=FIX.4.2" & ChrW(1) & "9=", loRaw)
+        Dim loLogin As MsgFIXLogin = Assert.IsType(Of MsgFIXLogin)(loClient.Received.Single)
+        Assert.Equal("trader", loLogin.Username)
+        Assert.Equal("30", loLogin.HeartBtInt)
+        Assert.Equal(0, loClient.Disconnects)
+    End Sub
+
 End Class
