@@ -398,4 +398,32 @@ public class GridTests
             form.Close();
         }
     }
+
+    [Fact]
+    public void MarkupPainterWrapsTextAndFindsAnchors()
+    {
+        var painter = new DALLEDEX.T4Grid.TextRendering.MarkupPainter(
+            "<body bgcolor=\"#FFFFE0\"><b>Order filled</b> at 4500.25.<br/>See <a href=\"fills\">the fill book</a> for details.</body>",
+            new Font("Arial", 10f), Color.White, Color.Black, Color.Blue, Color.Yellow);
+        using (var bmp = new Bitmap(400, 200))
+        using (Graphics g = Graphics.FromImage(bmp))
+        {
+            Size wide = painter.Meaure(g, new Rectangle(0, 0, 400, 200), out int minwidth);
+            Size narrow = painter.Meaure(g, new Rectangle(0, 0, 90, 200), out minwidth);
+            Assert.True(narrow.Height > wide.Height, "wrapping to a narrow width adds lines");
+            Assert.True(minwidth > 0 && minwidth <= 90);
+
+            painter.Paint(g, new Rectangle(0, 0, 400, 200), Point.Empty);
+            var hrefs = new List<string>();
+            for (int y = 0; y < wide.Height; y += 2)
+                for (int x = 0; x < wide.Width; x += 4)
+                {
+                    var anchor = painter.AnchorAt(new Point(x, y));
+                    if (!anchor.IsEmpty && !hrefs.Contains(anchor.HRef)) hrefs.Add(anchor.HRef);
+                }
+            Assert.Equal(new[] { "fills" }, hrefs.ToArray());
+            Assert.Equal(Color.FromArgb(255, 255, 255, 224), painter.BodyBgColor);
+            Assert.True(painter.AnchorAt(new Point(2, 2)).IsEmpty);
+        }
+    }
 }

@@ -25,6 +25,12 @@ namespace DALLEDEX.T4Grid.TextRendering
 			if(word.Measured)
 				return;
 
+			if(!User32.IsWindows)
+			{
+				ManagedText.MeasureWord(p, word);
+				return;
+			}
+
 			if(word.IsPre)
 			{
 				MeasurePreWord(p, word);

@@ -107,10 +107,21 @@ namespace DALLEDEX.T4Grid.TextRendering
         {
             mGraphics = g;
             BaseFont = basefont;
-            mHdc = g.GetHdc();
+            if (User32.IsWindows)
+            {
+                mHdc = g.GetHdc();
+            }
         }
 
         public Font BaseFont { get; }
+
+        /// <summary>
+        /// The Graphics drawn on; used directly (instead of the device context) where there is no gdi32.
+        /// </summary>
+        public Graphics Graphics
+        {
+            get { return mGraphics; }
+        }
 
         public IntPtr Hdc
         {

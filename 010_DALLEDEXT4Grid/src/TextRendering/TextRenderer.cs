@@ -201,6 +201,12 @@ namespace DALLEDEX.T4Grid.TextRendering
             Point texpos = pos;
             texpos.Offset(0, baseline - mMetrics.Ascent);
 
+            if (!User32.IsWindows)
+            {
+                ManagedText.PaintWord(p, this, texpos);
+                return;
+            }
+
 
             using (DisposableCollection disp = new DisposableCollection())
             {
