@@ -53,6 +53,7 @@ namespace T4RTDExcelDNA
 			if (moTopicsByID.TryGetValue(topicid, out Topic? topic))
 			{
 				moTopicsByID.Remove(topicid);
+				removed = true;
 				// The ID is offered to every account, because this map does not record which
 				// account owns the topic.
 				foreach (Account x in moAccounts.Values)

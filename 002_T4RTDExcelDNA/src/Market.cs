@@ -316,7 +316,8 @@ namespace T4RTDExcelDNA
         }
 
         /// <summary>
-        /// This message stores no fields. It only makes topics re-read the details already held.
+        /// This message stores no fields. It makes topics re-read the details already held; while
+        /// there are none (a market the front-end does not find), the cells show its text.
         /// </summary>
         private void ProcessMarketDetailsResponse(Message poMessage)
         {
@@ -327,7 +328,10 @@ namespace T4RTDExcelDNA
             }
             foreach (TopicMarket loTopic in moTopicList.Values)
             {
-                loTopic.TryRaiseNewValue(this);
+                if (!loTopic.TryRaiseNewValue(this) && !mblnProcessedDetails)
+                {
+                    loTopic.RaiseNewValue(new UpdateData(loTopic.TopicID, string.Format("Exchange={0} Contract={1} Market={2} {3}", loDetails.ExchangeID, loDetails.ContractID, loDetails.MarketID, loDetails.Text)));
+                }
             }
         }
 

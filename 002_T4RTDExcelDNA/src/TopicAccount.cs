@@ -47,6 +47,7 @@ namespace T4RTDExcelDNA
                         //This describes an instance of an Account
                         strAccountType = Strings.GetValue(1).ToString();
                         strFieldType   = Strings.GetValue(2).ToString();
+                        mbSubscribed   = true;
                         if (string.IsNullOrWhiteSpace(strAccountType) ||
                             string.IsNullOrWhiteSpace(strFieldType))
                         {

@@ -47,9 +47,11 @@ namespace ExcelDna.Integration
                 {
                     loTopic = new ExcelRtdServer.Topic(loServer, ++miNextTopicId, topics ?? new string[0]);
                     moTopics[lsKey] = loTopic;
+                    // As in Excel, the value ConnectData returns shows first; a value the server
+                    // gave the topic meanwhile (UpdateValue) follows it.
                     bool lbNewValues = true;
                     object loValue = loServer.ConnectDataCall(loTopic, loTopic.Strings, ref lbNewValues);
-                    if (lbNewValues) loTopic.UpdateValue(loValue);
+                    if (lbNewValues && !loTopic.Updated) loTopic.UpdateValue(loValue);
                 }
                 return loTopic.Value;
             }
@@ -159,7 +161,10 @@ namespace ExcelDna.Integration.Rtd
             public void UpdateValue(object value)
             {
                 moValue = value;
+                Updated = true;
             }
+
+            internal volatile bool Updated;
 
             internal object Value { get { return moValue; } }
         }
