@@ -28,8 +28,11 @@ Partial Public Class ClientSession
 
 #Region " Contracts "
 
-    ''' <summary>Every contract of the data file, pushed after the login answer (the client never asks).</summary>
+    ''' <summary>Every contract of the data file, pushed after the login answer (the client never asks), and their currencies (all at rate 1).</summary>
     Private Sub SendContracts()
+        For Each sCurrency In moServer.Data.Contracts.Select(Function(c) c.Currency).Union(moServer.Data.Accounts.Values.Select(Function(a) a.Currency)).Distinct
+            Send(New MsgAccountCurrency With {.Currency = sCurrency, .Rate = 1D, .ImportFactor = 1D})
+        Next
         For Each oContract In moServer.Data.Contracts
             Send(New MsgContractDetails2 With {
                 .ExchangeID = oContract.ExchangeID,
@@ -419,12 +422,14 @@ Partial Public Class ClientSession
         For Each oTrade In poTrades
             Dim oOrder = oTrade.Order
             Dim iFilledUpTo As Integer = oOrder.Fills.TakeWhile(Function(f) f IsNot oTrade).Sum(Function(f) f.Volume) + oTrade.Volume
+            ' The order's last fill so far carries its current state (finished, or a remainder cancelled).
+            Dim bLast As Boolean = iFilledUpTo = oOrder.FilledVolume
             oMulti.Add(New MsgOrderUpdateTradeD With {
                 .UniqueID = oOrder.UniqueID,
                 .AccountID = oOrder.AccountID,
                 .MarketID = poBook.Market.MarketID,
                 .Change = If(iFilledUpTo = oOrder.Volume, OrderChange.Filled, OrderChange.PartialFill),
-                .Status = If(iFilledUpTo = oOrder.Volume OrElse oOrder.Status = OrderStatus.Finished, OrderStatus.Finished, OrderStatus.Working),
+                .Status = If(bLast AndAlso oOrder.Status = OrderStatus.Finished, OrderStatus.Finished, OrderStatus.Working),
                 .ResponsePending = ResponsePending.None,
                 .Time = oTrade.Time,
                 .ExchangeTime = oTrade.Time,
@@ -433,7 +438,7 @@ Partial Public Class ClientSession
                 .Price = New Price(oTrade.Price),
                 .ResidualVolume = oOrder.Volume - iFilledUpTo,
                 .TotalFillVolume = iFilledUpTo,
-                .WorkingVolume = If(oOrder.Status = OrderStatus.Finished AndAlso iFilledUpTo = oOrder.FilledVolume, 0, oOrder.Volume - iFilledUpTo),
+                .WorkingVolume = If(bLast AndAlso oOrder.Status = OrderStatus.Finished, 0, oOrder.Volume - iFilledUpTo),
                 .ExchangeTradeID = oTrade.TradeID,
                 .SequenceOrder = oOrder.Fills.IndexOf(oTrade) + 1})
         Next
