@@ -426,4 +426,46 @@ public class GridTests
             Assert.True(painter.AnchorAt(new Point(2, 2)).IsEmpty);
         }
     }
+
+    private sealed class Tick
+    {
+        public readonly DateTime Time;
+        public Tick(int minute) { Time = new DateTime(2026, 12, 14, 9, minute, 0); }
+    }
+
+    private sealed class TickComparer : IComparer<Tick>, System.Collections.IComparer
+    {
+        public int Compare(Tick x, Tick y) => x.Time.CompareTo(y.Time);
+        public int Compare(object x, object y) => TimeOf(x).CompareTo(TimeOf(y));
+        private static DateTime TimeOf(object o) => o is DateTime d ? d : ((Tick)o).Time;
+    }
+
+    [Fact]
+    public void TreeSetSnapshotKeysRangesAndNeighbours()
+    {
+        var tree = new DALLEDEX.T4Grid.Types.TreeSetSNP<Tick>(new TickComparer());
+        foreach (int m in new[] { 30, 10, 50, 20, 40 }) tree.Add(new Tick(m));
+        DateTime at(int minute) => new DateTime(2026, 12, 14, 9, minute, 0);
+
+        Assert.Equal(new[] { 10, 20, 30, 40, 50 }, tree.Select(t => t.Time.Minute).ToArray());
+        Assert.Equal(30, tree[2].Time.Minute);
+        Assert.Equal(new[] { 20, 30, 40 }, tree.FindRange(at(20), at(40), DALLEDEX.T4Grid.Types.RangeType.IncludeStartEnd).Select(t => t.Time.Minute).ToArray());
+        Assert.Equal(new[] { 30, 40 }, tree.FindRange(at(20), at(40), DALLEDEX.T4Grid.Types.RangeType.ExcludeStart).Select(t => t.Time.Minute).ToArray());
+        Assert.Equal(40, tree.FindNextItem(at(30)).Time.Minute);
+        Assert.Equal(20, tree.FindPreviousItem(at(30)).Time.Minute);
+
+        int found = DALLEDEX.T4Grid.Types.TreeSetSNP.IndexOfOrNearest<Tick, DateTime>(tree, at(35), out var near);
+        Assert.Equal(2, found);
+        Assert.Equal(3, near.Start);
+        Assert.Equal(3, near.End);
+        Assert.Equal(3, DALLEDEX.T4Grid.Types.TreeSetSNP.IndexOfOrNearest<Tick, DateTime>(tree, at(40), out near));
+        Assert.True(near.IsEmpty);
+
+        var snapshot = tree.GetSnapshot();
+        tree.Remove(tree[0]);
+        tree.Add(new Tick(5));
+        Assert.Equal(new[] { 10, 20, 30, 40, 50 }, snapshot.Select(t => t.Time.Minute).ToArray());
+        Assert.Equal(new[] { 5, 20, 30, 40, 50 }, tree.Select(t => t.Time.Minute).ToArray());
+        Assert.True(snapshot.ValidateTree() && tree.ValidateTree());
+    }
 }
