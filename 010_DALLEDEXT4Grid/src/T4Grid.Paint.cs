@@ -17,6 +17,7 @@ namespace DALLEDEX.T4Grid
     public partial class T4Grid
     {
         private GridColumn mHeaderDownColumn;
+        private int mHeaderDownX;
 
         protected override void OnPaint(PaintEventArgs e)
         {
@@ -249,6 +250,7 @@ namespace DALLEDEX.T4Grid
                 else
                 {
                     mHeaderDownColumn = hit.Column;
+                    mHeaderDownX = e.X;
                 }
                 return;
             }
@@ -287,6 +289,20 @@ namespace DALLEDEX.T4Grid
                 return;
             }
 
+            if (mMouseState == MouseState.MovingColumn)
+            {
+                UpdateColumnDragMove(e.X);
+                return;
+            }
+
+            // A header pressed and dragged a few pixels starts moving the column.
+            if (mHeaderDownColumn != null && mColumnDragEnabled && e.Button == MouseButtons.Left && Math.Abs(e.X - mHeaderDownX) > 4)
+            {
+                mHeaderDownColumn = null;
+                BeginColumnDragMove(mHeaderDownX);
+                return;
+            }
+
             HitInfo hit = ComputeHitInfo(e.Location);
             if (mMouseState == MouseState.SelectingRows && e.Button == MouseButtons.Left)
             {
@@ -311,6 +327,12 @@ namespace DALLEDEX.T4Grid
             if (mMouseState == MouseState.SizingColumn)
             {
                 EndColumnDragSize(e.X);
+                return;
+            }
+
+            if (mMouseState == MouseState.MovingColumn)
+            {
+                EndColumnDragMove(e.X);
                 return;
             }
 

@@ -308,10 +308,18 @@ public class GridTests
             OnMouseDown(new MouseEventArgs(MouseButtons.Left, 1, p.X, p.Y, 0));
             OnMouseUp(new MouseEventArgs(MouseButtons.Left, 1, p.X, p.Y, 0));
         }
+
+        public void Drag(Point from, Point to)
+        {
+            OnMouseDown(new MouseEventArgs(MouseButtons.Left, 1, from.X, from.Y, 0));
+            OnMouseMove(new MouseEventArgs(MouseButtons.Left, 0, to.X, to.Y, 0));
+            OnMouseMove(new MouseEventArgs(MouseButtons.Left, 0, to.X, to.Y, 0));
+            OnMouseUp(new MouseEventArgs(MouseButtons.Left, 1, to.X, to.Y, 0));
+        }
     }
 
     [Fact]
-    public void ClicksSortByHeaderToggleGroupsAndSelectRows()
+    public void MouseSortsSizesAndMovesColumnsSelectsRowsTogglesGroups()
     {
         var form = new Form { Width = 500, Height = 300 };
         var grid = new ClickGrid { Dock = DockStyle.Fill, AsyncMode = AsyncMode.Syncronous };
@@ -337,6 +345,13 @@ public class GridTests
             Rectangle cell = grid.GetCellRect(second, grid.Columns["Contract"]);
             grid.Click(new Point(cell.Left + 5, cell.Top + 5));
             Assert.Equal(new[] { "ESZ6" }, grid.SelectedRows().Select(r => (string)r[0]).ToArray());
+
+            Rectangle contract = grid.GetCellRect(second, grid.Columns["Contract"]);
+            grid.Drag(new Point(contract.Right - 1, 5), new Point(contract.Right + 39, 5));
+            Assert.Equal(140, grid.Columns["Contract"].Width);
+            Rectangle exchange = grid.GetCellRect(second, grid.Columns["Exchange"]);
+            grid.Drag(new Point(exchange.Left + 20, 5), new Point(contract.Left + 10, 5));
+            Assert.Equal("Exchange", grid.Columns[0].Name);
 
             grid.GroupMode = GroupMode.RowGrouping;
             grid.Columns["Exchange"].IsGrouped = true;
