@@ -394,5 +394,25 @@ namespace DALLEDEX.T4Grid
             }
             e.Handled = true;
         }
+
+        /// <summary>
+        /// In EditOnInput mode a typed character opens the focused cell's editor; a text editor
+        /// starts with that character.
+        /// </summary>
+        protected override void OnKeyPress(KeyPressEventArgs e)
+        {
+            base.OnKeyPress(e);
+            if (e.Handled || IsEditing || mEditMode != EditMode.EditOnInput || char.IsControl(e.KeyChar))
+            {
+                return;
+            }
+            BeginEditCell();
+            if (mActiveEditor != null && mActiveEditor.Editor.Control is TextBoxBase box)
+            {
+                box.Text = e.KeyChar.ToString();
+                box.SelectionStart = box.Text.Length;
+            }
+            e.Handled = true;
+        }
     }
 }
