@@ -72,7 +72,8 @@ Public Class EurexETISSLConnection
 			End If
 			If Me.moReadStream.Position + llLength - liHeader > Me.moReadStream.Length Then Return False
 			Dim lbBody() As Byte = loReader.ReadBytes(CInt(llLength - liHeader))
-			Dim lenType As MessageType? = ExchangeFraming.FindMessageType(Function(t) Convert.ToInt32(DALLEDEX.Messages.EurexETI.GetTemplateForMessageType(t)) = liTemplateId)
+			' Template 0 stands for "no ETI form", so it matches no type.
+			Dim lenType As MessageType? = If(liTemplateId = 0, Nothing, ExchangeFraming.FindMessageType(Function(t) Convert.ToInt32(DALLEDEX.Messages.EurexETI.GetTemplateForMessageType(t)) = liTemplateId))
 			ProcessMessage(If(lenType.HasValue, CShort(lenType.Value), CShort(-1)), ETIVersion, lbBody)
 			Return True
 		Catch ex As Exception

@@ -139,7 +139,8 @@ Public Class LMESourceSocketConnection
                 loReader.ReadUInt16() 'LME Message Size
                 Dim liLMEType As Integer = loReader.ReadUInt16()
                 Dim lbBody() As Byte = loReader.ReadBytes(CInt(llStart + liSize - Me.moReadStream.Position))
-                Dim lenType As MessageType? = ExchangeFraming.FindMessageType(Function(t) Convert.ToInt32(Messages.LMESource.GetLMESourceMessageTypeCodeFromMessageType(t)) = liLMEType)
+                ' Code 0 stands for "no LME Source form", so it matches no type.
+                Dim lenType As MessageType? = If(liLMEType = 0, Nothing, ExchangeFraming.FindMessageType(Function(t) Convert.ToInt32(Messages.LMESource.GetLMESourceMessageTypeCodeFromMessageType(t)) = liLMEType))
                 ProcessMessage(If(lenType.HasValue, CShort(lenType.Value), CShort(-1)), 0, lbBody)
             End If
             Me.moReadStream.Position = llStart + liSize

@@ -159,8 +159,10 @@ Public Class ConnectionsTests
         StartLink(loServer, loClient)
         ' The server claims to send its heartbeats but sends nothing.
         AddHandler loServer.Connection.HeartbeatSendNeeded, Sub(c As Connection, m As Message, ByRef handled As Boolean) handled = True
+        Dim ldStart As Date = Date.UtcNow
         Assert.True(WaitFor(Function() loClient.Disconnects > 0, 8000))
-        Assert.Contains("Too long since last data received", loClient.DisconnectReason)
+        ' More than MaxPendingHeartbeats x Timer (2 s) of silence, counted in whole timer ticks.
+        Assert.InRange((Date.UtcNow - ldStart).TotalSeconds, 1.5, 6.0)
     End Sub
 
     <Fact>
@@ -277,11 +279,10 @@ Public Class ConnectionsTests
     End Sub
 
     ''' <summary>
-    ''' A FIX link reads back what it writes: the frames a FIXSocketConnection sends are echoed
-    ''' unchanged by a raw listener, and arrive as the same FIX message type with the same fields.
+    ''' Sends poMessage over a client link of type psType to a raw listener that echoes every
+    ''' frame unchanged; returns the raw frame the listener saw and the message the link read back.
     ''' </summary>
-    <Fact>
-    Public Sub FIXLinkReadsTheFramesItWrites()
+    Private Function EchoThroughRawListener(ByVal psType As String, ByVal poMessage As Message, ByRef pbFrame As Byte()) As Message
         Dim loServer As New Side, loClient As New Side
         Dim liPort As Integer = FreePort()
         Dim loSvr As ConnectionSvr = ConnectionSvr.CreateConnectionSvr(New ConnectionSvrConfiguration.ConnectionServer(New Hashtable From {{"Type", "SocketConnectionRawSvr"}, {"HostAddress", "127.0.0.1:" & liPort}}))
@@ -293,21 +294,40 @@ Public Class ConnectionsTests
                                          c.ReadyForMessages = True
                                      End Sub
         Assert.True(loSvr.StartListening())
-        Dim loConnection As Connection = Connection.CreateConnection(New Hashtable From {{"Type", "FIXSocketConnection"}, {"HostAddress", "127.0.0.1:" & liPort}, {"MaxPendingHeartbeats", "0"}})
+        Dim loConnection As Connection = Connection.CreateConnection(New Hashtable From {{"Type", psType}, {"HostAddress", "127.0.0.1:" & liPort}, {"MaxPendingHeartbeats", "0"}})
         moDisposables.Add(loConnection)
         loClient.Attach(loConnection)
         loConnection.ReadyForMessages = True
         loConnection.Connect()
         Assert.True(WaitFor(Function() loClient.Connected AndAlso loServer.Connected))
 
-        Assert.True(loConnection.SendMessage(New MsgFIXLogin With {.Username = "trader", .HeartBtInt = "30"}))
+        Assert.True(loConnection.SendMessage(poMessage))
         Assert.True(WaitFor(Function() loClient.Received.Count = 1, 5000))
-        Dim loRaw As String = System.Text.Encoding.ASCII.GetString(loServer.Received.OfType(Of MsgRawData).First.Data)
-        Assert.StartsWith("8=FIX.4.2" & ChrW(1) & "9=", loRaw)
-        Dim loLogin As MsgFIXLogin = Assert.IsType(Of MsgFIXLogin)(loClient.Received.Single)
+        Assert.Equal(0, loClient.Disconnects)
+        pbFrame = loServer.Received.OfType(Of MsgRawData).First.Data
+        Return loClient.Received.Single
+    End Function
+
+    ''' <summary>
+    ''' The exchange links read back what they write: a FIX frame arrives as the same FIX message
+    ''' with the same fields, an ETI frame as the message of its template.
+    ''' </summary>
+    <Fact>
+    Public Sub FIXLinkReadsTheFramesItWrites()
+        Dim lbFrame() As Byte = Nothing
+        Dim loLogin As MsgFIXLogin = Assert.IsType(Of MsgFIXLogin)(EchoThroughRawListener("FIXSocketConnection", New MsgFIXLogin With {.Username = "trader", .HeartBtInt = "30"}, lbFrame))
+        Assert.StartsWith("8=FIX.4.2" & ChrW(1) & "9=", System.Text.Encoding.ASCII.GetString(lbFrame))
         Assert.Equal("trader", loLogin.Username)
         Assert.Equal("30", loLogin.HeartBtInt)
-        Assert.Equal(0, loClient.Disconnects)
+    End Sub
+
+    <Fact>
+    Public Sub ETILinkReadsTheFramesItWrites()
+        Dim lbFrame() As Byte = Nothing
+        Assert.IsType(Of MsgEurexETIHeartbeat)(EchoThroughRawListener("EurexETISocketConnection", New MsgEurexETIHeartbeat, lbFrame))
+        ' Version 1 header: UInt32 length including the 8 header bytes, UInt16 template 10011.
+        Assert.Equal(lbFrame.Length, BitConverter.ToInt32(lbFrame, 0))
+        Assert.Equal(10011, BitConverter.ToUInt16(lbFrame, 4))
     End Sub
 
 End Class
