@@ -352,14 +352,15 @@ Partial Public Class ClientSession
         Return oMsg
     End Function
 
-    ''' <summary>Subscribes (snapshot at once, then updates as the book moves) or unsubscribes.</summary>
+    ''' <summary>Subscribes (snapshot at once, then updates as the book moves) or, with no depth buffer, unsubscribes.</summary>
     Private Sub ProcessDepthSubscribe(poMsg As MsgMarketDepthSubscribe)
         Dim oBook As MarketBook = Nothing
         If Not moServer.Books.TryGetValue(poMsg.MarketID, oBook) Then
             Send(New MsgMarketDepthSubscribeReject With {.MarketID = poMsg.MarketID, .Time = Date.UtcNow, .Reason = "Unknown market"})
             Return
         End If
-        If Not poMsg.Subscribe OrElse poMsg.DepthBuffer = DepthBuffer.None Then
+        ' The client sets only the buffer: None ends the subscription.
+        If poMsg.DepthBuffer = DepthBuffer.None Then
             moDepth.Remove(poMsg.MarketID)
             Return
         End If

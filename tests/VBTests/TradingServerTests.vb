@@ -25,7 +25,7 @@ Public Class TradingServerTests
 
     ''' <summary>A client link and every message it received (multi-messages as they came).</summary>
     Private Class Client
-        Public Connection As Connection
+        Public Connection As DALLEDEX.Connections.Connection
         Public ReadOnly Received As New ConcurrentQueue(Of Message)
         Public Connected As Boolean
 
@@ -103,7 +103,7 @@ Public Class TradingServerTests
     Private Function Connect() As Client
         Dim oMain = CType(GetServerList().SelectSingleNode("/T4API/Connections/*"), Xml.XmlElement)
         Dim oClient As New Client
-        oClient.Connection = Connection.CreateConnection(New Hashtable From {
+        oClient.Connection = DALLEDEX.Connections.Connection.CreateConnection(New Hashtable From {
             {"Type", oMain.GetAttribute("Type")}, {"HostAddress", oMain.GetAttribute("HostAddress")}, {"Timer", "30000"}, {"MaxPendingHeartbeats", "3"}})
         AddHandler oClient.Connection.Message, Sub(c, m) oClient.Received.Enqueue(m)
         AddHandler oClient.Connection.Connected, Sub(c) oClient.Connected = True
@@ -127,7 +127,8 @@ Public Class TradingServerTests
     End Function
 
     Private Shared Function Depth(poClient As Client, psMarketID As String) As MsgMarketDepthD
-        poClient.Connection.SendMessage(New MsgMarketDepthSubscribe With {.ExchangeID = "CME_Eq", .ContractID = "ES", .MarketID = psMarketID, .Subscribe = True, .DepthBuffer = DepthBuffer.Smart, .DepthLevels = DepthLevels.All})
+        ' As the client sends it: the buffer and levels, no Subscribe flag.
+        poClient.Connection.SendMessage(New MsgMarketDepthSubscribe With {.ExchangeID = "CME_Eq", .ContractID = "ES", .MarketID = psMarketID, .DepthBuffer = DepthBuffer.Smart, .DepthLevels = DepthLevels.All})
         Return poClient.Get(Of MsgMarketDepthD)(Function(m) m.MarketID = psMarketID)
     End Function
 
