@@ -284,6 +284,18 @@ Public Class RTDHost
 
                     ProcessConnection(poMessage)
 
+                Case MessageType.RTDExchangeListRequest
+
+                    ProcessExchangeListRequest(poMessage)
+
+                Case MessageType.RTDContractListRequest
+
+                    ProcessContractListRequest(poMessage)
+
+                Case MessageType.RTDMarketListRequest
+
+                    ProcessMarketListRequest(poMessage)
+
 
             End Select
 
@@ -298,6 +310,91 @@ Public Class RTDHost
             End Select
 
         End If
+
+    End Sub
+
+
+    Private Sub ProcessExchangeListRequest(ByVal poMessage As Message)
+
+        Try
+
+            Dim lmsgExchangeList As New MsgRTDExchangeList
+            For Each loExchange As Exchange In moHost.MarketData.Exchanges.GetSortedList()
+                lmsgExchangeList.Items.Add(New MsgRTDExchangeList.Item With {.ExchangeID = loExchange.ExchangeID, .Description = loExchange.Description})
+            Next
+            SendMessage(lmsgExchangeList)
+
+        Catch ex As Exception
+            TraceException(TraceLevel.Error, ex)
+        End Try
+
+    End Sub
+
+    ''' <summary>
+    ''' One list a exchange; ExchangeID "%" asks for every exchange. An unknown exchange gets an
+    ''' empty list.
+    ''' </summary>
+    Private Sub ProcessContractListRequest(ByVal poMessage As Message)
+
+        Try
+
+            Dim lmsgRequest As MsgRTDContractListRequest = TryCast(poMessage, MsgRTDContractListRequest)
+            If lmsgRequest Is Nothing Then Exit Sub
+
+            Dim lblnFound As Boolean = False
+            For Each loExchange As Exchange In moHost.MarketData.Exchanges.GetSortedList()
+                If lmsgRequest.ExchangeID = "%" OrElse loExchange.ExchangeID = lmsgRequest.ExchangeID Then
+                    lblnFound = True
+                    Dim lmsgContractList As New MsgRTDContractList With {.ExchangeID = loExchange.ExchangeID}
+                    For Each loContract As Contract In loExchange.Contracts.GetSortedList()
+                        lmsgContractList.Items.Add(New MsgRTDContractList.Item With {.ContractID = loContract.ContractID, .Description = loContract.Display.Description(True)})
+                    Next
+                    SendMessage(lmsgContractList)
+                End If
+            Next
+
+            If Not lblnFound AndAlso lmsgRequest.ExchangeID <> "%" Then
+                SendMessage(New MsgRTDContractList With {.ExchangeID = lmsgRequest.ExchangeID})
+            End If
+
+        Catch ex As Exception
+            TraceException(TraceLevel.Error, ex)
+        End Try
+
+    End Sub
+
+    ''' <summary>
+    ''' The contract's markets of the strategy type asked for, sent once they are loaded. The
+    ''' answer carries the IDs of the request, which the client files it under.
+    ''' </summary>
+    Private Sub ProcessMarketListRequest(ByVal poMessage As Message)
+
+        Try
+
+            Dim lmsgRequest As MsgRTDMarketListRequest = TryCast(poMessage, MsgRTDMarketListRequest)
+            If lmsgRequest Is Nothing Then Exit Sub
+
+            Dim loContract As Contract = moHost.MarketData.GetContract(lmsgRequest.ExchangeID, lmsgRequest.ContractID)
+            If loContract Is Nothing Then
+                SendMessage(New MsgRTDMarketList With {.ExchangeID = lmsgRequest.ExchangeID, .ContractID = lmsgRequest.ContractID, .StrategyType = lmsgRequest.StrategyType})
+                Exit Sub
+            End If
+
+            Dim loLoader As New ContractMarketsLoader(loContract,
+                Sub(c As Contract)
+                    Dim lmsgMarketList As New MsgRTDMarketList With {.ExchangeID = lmsgRequest.ExchangeID, .ContractID = lmsgRequest.ContractID, .StrategyType = lmsgRequest.StrategyType}
+                    For Each loMarket As Market In c.Markets
+                        If loMarket.StrategyType = lmsgRequest.StrategyType Then
+                            lmsgMarketList.Items.Add(New MsgRTDMarketList.Item With {.MarketID = loMarket.MarketID, .Description = loMarket.Display.Description(True)})
+                        End If
+                    Next
+                    SendMessage(lmsgMarketList)
+                End Sub)
+            loLoader.Load()
+
+        Catch ex As Exception
+            TraceException(TraceLevel.Error, ex)
+        End Try
 
     End Sub
 
@@ -1197,20 +1294,23 @@ Public Class RTDHost
                             MessageType.Connection,
                             messagetype.CurrencyInternalsDetailsResponse,
                             messagetype.CurrencyInternalsSubscriptionResponse,
-                            MessageType.MarketDetailsResponse,
-                            MessageType.MarketDetails,
-                            MessageType.MarketIdent,
-                            MessageType.MarketDepth,
-                            MessageType.MarketSettlement,
-                            MessageType.MarketHighLow,
+                            MessageType.RTDMarketDetailsResponse,
+                            MessageType.RTDMarketDetails,
+                            MessageType.RTDMarketIdent,
+                            MessageType.RTDMarketDepth,
+                            MessageType.RTDMarketSettlement,
+                            MessageType.RTDMarketHighLow,
                             MessageType.MarketSubscriptionResponse,
-                            MessageType.AccountDetailsResponse,
-                            MessageType.AccountDetails,
-                            MessageType.AccountUpdate,
-                            MessageType.PositionUpdate,
+                            MessageType.RTDAccountDetailsResponse,
+                            MessageType.RTDAccountDetails,
+                            MessageType.RTDAccountUpdate,
+                            MessageType.RTDPositionUpdate,
                             MessageType.AccountSubscriptionResponse,
-                            MessageType.Notification,
-                            messagetype.AccountNotify
+                            MessageType.RTDNotification,
+                            messagetype.RTDAccountNotify,
+                            MessageType.RTDExchangeList,
+                            MessageType.RTDContractList,
+                            MessageType.RTDMarketList
 
 
                             Return moConnection.SendMessage(poMessage)
