@@ -190,10 +190,12 @@ Public Class ConnectionsTests
         loServer.Connection.SendMessage(Settings("in-1"))
         Assert.True(WaitFor(Function() loClient.SettingsReceived.Count = 1))
         Dim lsSessionID As String = loClient.Connection.SessionID
+        ' Renaming the connection renames its open log file.
+        loClient.Connection.Name = "Renamed"
         ' Disposing the connection closes its log, which zips the file.
         loClient.Connection.Dispose()
 
-        Dim lsFiles() As String = Directory.GetFiles(msDir, "*_Client_*.T4ConnectionLog.t4zip")
+        Dim lsFiles() As String = Directory.GetFiles(msDir, "Renamed_Client_*_" & lsSessionID & ".T4ConnectionLog.t4zip")
         Assert.Single(lsFiles)
         Dim loRecords As List(Of ConnectionLogRecord) = ConnectionLogRecord.ReadFile(lsFiles(0))
 
@@ -206,6 +208,7 @@ Public Class ConnectionsTests
         Dim loPeer As ConnectionLogRecord = loRecords.Single(Function(r) r.Type = LogMessageType.PeerIdentity)
         Assert.Equal(loServer.Connection.SessionID, loPeer.RemoteSessionID)
         Assert.Equal("in-1", loPeer.PeerHostName)
+        Assert.Equal("Renamed", loRecords.Last(Function(r) r.Type = LogMessageType.Rename).Name)
         Assert.True(loRecords.Skip(1).All(Function(r) r.Time.Ticks > 0))
     End Sub
 
