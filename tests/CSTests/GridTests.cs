@@ -483,4 +483,31 @@ public class GridTests
         Assert.Equal(new[] { 5, 20, 30, 40, 50 }, tree.Select(t => t.Time.Minute).ToArray());
         Assert.True(snapshot.ValidateTree() && tree.ValidateTree());
     }
+
+    [Fact]
+    public void GridScrollsToARowOutOfView()
+    {
+        var grid = NewGridOnForm(out Form form);
+        try
+        {
+            grid.AsyncMode = AsyncMode.Syncronous;
+            var rows = new List<GridRow>();
+            for (int i = 0; i < 200; i++)
+            {
+                rows.Add(grid.AddRow(new object[] { "C" + i, 100m + i, "CME" }));
+            }
+            var bmp = new Bitmap(grid.Width, grid.Height);
+            grid.DrawToBitmap(bmp, new Rectangle(0, 0, grid.Width, grid.Height));
+            Assert.Equal("C0", (string)grid.GetTopViewportRow()[0]);
+
+            grid.ScrollToRow(rows[150], ScrollToRowMethod.Top);
+            Assert.Equal("C150", (string)grid.GetTopViewportRow()[0]);
+            Assert.Contains(grid.GetDisplayedRows(), r => (string)r[0] == "C151");
+            grid.DrawToBitmap(bmp, new Rectangle(0, 0, grid.Width, grid.Height));
+        }
+        finally
+        {
+            form.Close();
+        }
+    }
 }
