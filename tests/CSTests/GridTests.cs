@@ -510,4 +510,35 @@ public class GridTests
             form.Close();
         }
     }
+
+    [Fact]
+    public void MatrixBuilderFillsAGridWithBorderedCells()
+    {
+        var grid = NewGridOnForm(out Form form);
+        try
+        {
+            grid.AsyncMode = AsyncMode.Syncronous;
+            var matrix = new DALLEDEX.T4Grid.Matrix.MatrixBuilder();
+            matrix.SetColumnIDs(new[] { "Strike", "Call", "Put" });
+            matrix.SetCellValue(new DALLEDEX.T4Grid.Matrix.CellTextItem("4500", 0, 0));
+            matrix.SetCellValue(new DALLEDEX.T4Grid.Matrix.CellTextItem("12.25", 0, 1));
+            matrix.SetCellValue(new DALLEDEX.T4Grid.Matrix.CellTextItem("9.50", 1, 2));
+            matrix.SetBoxBorders(DALLEDEX.T4Grid.Matrix.BorderStyle.Thick, 0, 0, 1, 2);
+            matrix.UpdateGrid(grid);
+
+            Assert.Equal(2, grid.RowCount);
+            Assert.Equal(new[] { "Strike", "Call", "Put" }, grid.Columns.Cast<GridColumn>().Select(c => c.Name).ToArray());
+            var top = (DALLEDEX.T4Grid.Matrix.CellItem)grid.Rows[0][0];
+            var bottomright = (DALLEDEX.T4Grid.Matrix.CellItem)grid.Rows[1][2];
+            Assert.Equal("4500", top.Text);
+            Assert.Same(DALLEDEX.T4Grid.Matrix.BorderStyle.Thick, top.Borders.Top);
+            Assert.Same(DALLEDEX.T4Grid.Matrix.BorderStyle.Thick, top.Borders.Left);
+            Assert.Same(DALLEDEX.T4Grid.Matrix.BorderStyle.Thick, bottomright.Borders.Bottom);
+            Assert.Same(DALLEDEX.T4Grid.Matrix.BorderStyle.Thick, bottomright.Borders.Right);
+        }
+        finally
+        {
+            form.Close();
+        }
+    }
 }
