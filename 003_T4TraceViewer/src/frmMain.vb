@@ -65,6 +65,8 @@ Public Class frmMain
         T4Grid1.DefaultRowHeight = CInt(T4Grid1.Font.Height + 6)
         T4Grid1.DefaultGridStyles.Row.BackColor = Color.White
         T4Grid1.Rows.Clear()
+        ' A file opened with Prev or Next builds the columns again.
+        T4Grid1.ClearColumns()
         T4Grid1.SelectionMode = SelectionMode.SingleRow
         T4Grid1.FocusMode = FocusMode.Row
         T4Grid1.AllowUserSorting = False
@@ -466,6 +468,8 @@ Public Class frmMain
         ' Implement ctrl-F
         If e.Control AndAlso e.KeyCode = Keys.F Then
             ToolStrip2.Visible = Not ToolStrip2.Visible
+            ' Mono does not lay the container out again when its bottom panel grows or shrinks.
+            ToolStripContainer1.PerformLayout()
             If ToolStrip2.Visible Then SearchTextBox.Focus()
         End If
 
