@@ -20,6 +20,7 @@ public enum RTDServerType
     Paper = 6,
     ApiTest = 7,
     ApiSimulation = 8,
+    Hub = 9,
 }
 
 /// <summary>
@@ -32,7 +33,7 @@ internal class RTDConnection : IDisposable
     public static RTDServerType[] ServerTypes =
     {
         RTDServerType.Live, RTDServerType.Simulator, RTDServerType.Test, RTDServerType.Mirror,
-        RTDServerType.LiveSim, RTDServerType.Paper, RTDServerType.ApiTest, RTDServerType.ApiSimulation,
+        RTDServerType.LiveSim, RTDServerType.Paper, RTDServerType.ApiTest, RTDServerType.ApiSimulation, RTDServerType.Hub,
     };
 
     public static string HostName = "127.0.0.1";
