@@ -333,4 +333,36 @@ Public Class ConnectionsTests
         Assert.Equal(10011, BitConverter.ToUInt16(lbFrame, 4))
     End Sub
 
+    ''' <summary>
+    ''' The default link type is TLS: against a plain-socket listener its handshake fails, and the
+    ''' client reports a failed connect (not a disconnect) and is never connected.
+    ''' </summary>
+    <Fact>
+    Public Sub TLSClientReportsAFailedConnectAgainstAPlainListener()
+        Dim liPort As Integer = FreePort()
+        Dim loSvr As ConnectionSvr = ConnectionSvr.CreateConnectionSvr(New ConnectionSvrConfiguration.ConnectionServer(New Hashtable From {{"Type", "SocketConnectionSvr"}, {"HostAddress", "127.0.0.1:" & liPort}}))
+        moDisposables.Add(loSvr)
+        AddHandler loSvr.Connection, Sub(s, c)
+                                         moDisposables.Add(c)
+                                         c.ReadyForMessages = True
+                                     End Sub
+        Assert.True(loSvr.StartListening())
+
+        Dim loConnection As Connection = Connection.CreateConnection(New Hashtable From {{"HostAddress", "localhost:" & liPort}})
+        Assert.IsType(Of SSLConnection)(loConnection)
+        moDisposables.Add(loConnection)
+        Dim liFailed As Integer = 0
+        Dim lsReason As String = Nothing
+        AddHandler loConnection.ConnectFailed, Sub(c As Connection, r As String, ByRef retry As Boolean)
+                                                   lsReason = r
+                                                   retry = False
+                                                   Interlocked.Increment(liFailed)
+                                               End Sub
+        loConnection.ReadyForMessages = True
+        loConnection.Connect()
+        Assert.True(WaitFor(Function() liFailed > 0, 10000))
+        Assert.False(loConnection.IsConnected)
+        Assert.False(String.IsNullOrEmpty(lsReason))
+    End Sub
+
 End Class
