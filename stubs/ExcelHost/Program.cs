@@ -64,11 +64,15 @@ namespace ExcelHost
             return lbDone ? 0 : 1;
         }
 
-        /// <summary>A cell is ready once it shows more than the placeholder or the link's progress.</summary>
+        /// <summary>
+        /// A cell is ready once it shows more than the placeholder, the link's progress or the
+        /// answer a market field gets before the market's details are in.
+        /// </summary>
         private static bool Ready(object value)
         {
             string lsText = value as string;
-            return value != null && lsText != "--" && lsText != "" && (lsText == null || !lsText.StartsWith("RTD Connect") || lsText.Contains("Accepted"));
+            return value != null && lsText != "--" && lsText != "" &&
+                (lsText == null || ((!lsText.StartsWith("RTD Connect") || lsText.Contains("Accepted")) && !lsText.StartsWith("Invalid Field")));
         }
     }
 }
