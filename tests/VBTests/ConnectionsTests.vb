@@ -365,4 +365,27 @@ Public Class ConnectionsTests
         Assert.False(String.IsNullOrEmpty(lsReason))
     End Sub
 
+    ''' <summary>
+    ''' The web listeners answer each HTTP request themselves: the test listener with 200 OK, the
+    ''' redirect listener with a permanent redirect to the same host and path over https.
+    ''' </summary>
+    <Theory>
+    <InlineData("WebTestConnectionSvr", "HTTP/1.0 200 OK", Nothing)>
+    <InlineData("WebRedirectConnectionSvr", "HTTP/1.0 301 Moved Permanently", "Location: https://example.test/login?x=1")>
+    Public Sub WebListenerAnswersHTTP(ByVal psType As String, ByVal psStatus As String, ByVal psLocation As String)
+        Dim liPort As Integer = FreePort()
+        Dim loSvr As ConnectionSvr = ConnectionSvr.CreateConnectionSvr(New ConnectionSvrConfiguration.ConnectionServer(New Hashtable From {{"Type", psType}, {"HostAddress", "127.0.0.1:" & liPort}}))
+        moDisposables.Add(loSvr)
+        Assert.True(loSvr.StartListening())
+        Using loClient As New TcpClient
+            loClient.Connect(IPAddress.Loopback, liPort)
+            Dim loStream As NetworkStream = loClient.GetStream()
+            Dim lbRequest() As Byte = System.Text.Encoding.ASCII.GetBytes("GET /login?x=1 HTTP/1.1" & vbCrLf & "Host: example.test:8080" & vbCrLf & vbCrLf)
+            loStream.Write(lbRequest, 0, lbRequest.Length)
+            Dim lsResponse As String = New StreamReader(loStream, System.Text.Encoding.ASCII).ReadToEnd()
+            Assert.StartsWith(psStatus & vbCrLf, lsResponse)
+            If psLocation IsNot Nothing Then Assert.Contains(psLocation & vbCrLf, lsResponse)
+        End Using
+    End Sub
+
 End Class
