@@ -466,7 +466,7 @@ Public Class Forms
                         End If
                     Case T4ClientWindow.ContractMatrix
                         newForm = New ContractWindow.frmContractMatrix(poParams)
-                    Case T4ClientWindow.Charts
+                    Case T4ClientWindow.Chart
                         newForm = New frmChart(poParams)
                     Case T4ClientWindow.AccountBoard
                         newForm = New AccountBoard.frmAccountBoard2(poParams)

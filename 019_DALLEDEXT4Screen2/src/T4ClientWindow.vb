@@ -41,6 +41,23 @@ Public Enum T4ClientWindow As Long
     NewsIndicatorCalendar = 1L << 34
     OptionStrategySolver2 = 1L << 35
     ''' <summary>
+    ''' Menu flags of ContractTab.ShowWindowMenus and WindowSplitButton2.ShowWindowMenus, beside
+    ''' the window kinds above.
+    ''' </summary>
+    Minichart = 1L << 36
+    keyCompCar = 1L << 37
+    keyiTrade = 1L << 38
+    keyNews = 1L << 39
+    PrintChart = 1L << 40
+    CopyChart = 1L << 41
+    Properties = 1L << 42
+    [Exit] = 1L << 43
+    Tools = 1L << 44
+    ''' <summary>The trading windows the option sheet's "New" button offers.</summary>
+    StartPageSheetTradingWindows = Contract Or Chart Or MarketProfile Or MarketHistory Or QuoteBoard Or OptionBoard Or AdvOptionBoard Or OptionHistory Or OptionStrategySolver
+    ''' <summary>No window: a request for it opens nothing.</summary>
+    None = Undefined
+    ''' <summary>
     ''' -1 sets all 64 bits, so All matches every window flag, including ones added later.
     ''' </summary>
     All = -1

@@ -7,7 +7,7 @@ Namespace Settings
 Public Class Settings
     Implements IDisposable
 
-    Public Event SettingsChanged(ByVal SettingType As OptionSheet.DefaultSettings.SettingType)
+    Public Event SettingsChanged(ByVal SettingType As DefaultSettings.SettingType)
 
     Public Event NumPadSettingsChanged()
 
@@ -48,11 +48,11 @@ Public Class Settings
     Private Sub OnSharedSettingsChanged(sender As Object, e As OptionSheet.EventArgs.SharedSettingsChangedEventArgs)
         ' Only theme changes are forwarded, and they are reported as Display changes.
         If e.Category = SharedSettingsChangedCategory.Theme Then
-            RaiseSettingsChanged(OptionSheet.DefaultSettings.SettingType.Display)
+            RaiseSettingsChanged(DefaultSettings.SettingType.Display)
         End If
     End Sub
 
-    Public Sub RaiseSettingsChanged(ByVal SettingType As OptionSheet.DefaultSettings.SettingType)
+    Public Sub RaiseSettingsChanged(ByVal SettingType As DefaultSettings.SettingType)
         ' Once disposed, no SettingsChanged event is raised, including the ones forwarded from the
         ' shared host.
         If Not mbDisposed Then
@@ -197,7 +197,7 @@ Public Class Settings
                         Select Case loNode.Name
                             ' Element names come from the SettingType enum names, so renaming a
                             ' member stops existing files from loading that section.
-                            Case OptionSheet.DefaultSettings.SettingType.Global.ToString
+                            Case DefaultSettings.SettingType.Global.ToString
                                 moGlobalSettings.LoadSettings(loNode)
                                 ' Five objects read from the same Global element, and SaveSettings
                                 ' writes all five into one element, so their attribute names must
@@ -217,31 +217,31 @@ Public Class Settings
                                         loDisplaySettings.LoadObsoleteSettings(loNode, oNewDisplaySettings.Styles)
                                     End If
                                 End If
-                            Case OptionSheet.DefaultSettings.SettingType.NumPicker.ToString
+                            Case DefaultSettings.SettingType.NumPicker.ToString
                                 moNumPickerSettings.LoadSettings(loNode)
-                            Case OptionSheet.DefaultSettings.SettingType.Account_Global.ToString
+                            Case DefaultSettings.SettingType.Account_Global.ToString
                                 moAccountBoardSettings.LoadSettings(loNode)
-                            Case OptionSheet.DefaultSettings.SettingType.Contract_Global.ToString
+                            Case DefaultSettings.SettingType.Contract_Global.ToString
                                 moContractSettings.LoadSettings(loNode)
-                            Case OptionSheet.DefaultSettings.SettingType.Chart_Window_Global.ToString
+                            Case DefaultSettings.SettingType.Chart_Window_Global.ToString
                                 moChartWindowSettings.LoadSettings(loNode)
-                            Case OptionSheet.DefaultSettings.SettingType.Orderbook_Global.ToString
+                            Case DefaultSettings.SettingType.Orderbook_Global.ToString
                                 moOrderbookSettings.LoadSettings(loNode)
-                            Case OptionSheet.DefaultSettings.SettingType.Fills_Global.ToString
+                            Case DefaultSettings.SettingType.Fills_Global.ToString
                                 moFillsSettings.LoadSettings(loNode)
-                            Case OptionSheet.DefaultSettings.SettingType.AccountActivity_Global.ToString
+                            Case DefaultSettings.SettingType.AccountActivity_Global.ToString
                                 moAccountActivitySettings.LoadSettings(loNode)
-                            Case OptionSheet.DefaultSettings.SettingType.Chart_Global.ToString
+                            Case DefaultSettings.SettingType.Chart_Global.ToString
                                 ' Global chart settings are held by T4Chart.ChartSettings itself,
                                 ' not by a field here.
                                 T4Chart.ChartSettings.LoadGlobalSettings(loNode)
-                            Case OptionSheet.DefaultSettings.SettingType.SavedWindows.ToString
+                            Case DefaultSettings.SettingType.SavedWindows.ToString
                                 moSavedWindows.LoadSettings(loNode)
-                            Case OptionSheet.DefaultSettings.SettingType.QuoteBoard_Global.ToString
+                            Case DefaultSettings.SettingType.QuoteBoard_Global.ToString
                                 ConfigUtil.RestoreConfigSettings(moQuoteBoardSettings, loNode)
-                            Case OptionSheet.DefaultSettings.SettingType.OrderEntry_Global.ToString
+                            Case DefaultSettings.SettingType.OrderEntry_Global.ToString
                                 ConfigUtil.RestoreConfigSettings(moOrderEntrySettings, loNode)
-                            Case OptionSheet.DefaultSettings.SettingType.Alerts_Global.ToString
+                            Case DefaultSettings.SettingType.Alerts_Global.ToString
                                 ConfigUtil.RestoreConfigSettings(moAlertSettings, loNode)
                         End Select
                     End If
@@ -264,7 +264,7 @@ Public Class Settings
 
                 ' OwnerDocument is Nothing for an XmlDocument, so poNode must be a node inside a
                 ' document; otherwise the exception is caught and nothing is saved.
-                Dim loDataNode As XmlNode = poNode.OwnerDocument.CreateNode(XmlNodeType.Element, OptionSheet.DefaultSettings.SettingType.Global.ToString, "")
+                Dim loDataNode As XmlNode = poNode.OwnerDocument.CreateNode(XmlNodeType.Element, DefaultSettings.SettingType.Global.ToString, "")
                 moGlobalSettings.SaveSettings(loDataNode)
                 moOrderTicketSettings.SaveSettings(loDataNode)
                 moDDESettings.SaveSettings(loDataNode)
@@ -287,52 +287,52 @@ Public Class Settings
                     If loDataNode.Attributes.Count > 0 Then poNode.AppendChild(loDataNode)
                 End If
 
-                loDataNode = poNode.OwnerDocument.CreateNode(XmlNodeType.Element, OptionSheet.DefaultSettings.SettingType.NumPicker.ToString, "")
+                loDataNode = poNode.OwnerDocument.CreateNode(XmlNodeType.Element, DefaultSettings.SettingType.NumPicker.ToString, "")
                 moNumPickerSettings.SaveSettings(loDataNode)
                 If loDataNode.Attributes.Count > 0 Then poNode.AppendChild(loDataNode)
 
-                loDataNode = poNode.OwnerDocument.CreateNode(XmlNodeType.Element, OptionSheet.DefaultSettings.SettingType.Account_Global.ToString, "")
+                loDataNode = poNode.OwnerDocument.CreateNode(XmlNodeType.Element, DefaultSettings.SettingType.Account_Global.ToString, "")
                 moAccountBoardSettings.SaveSettings(loDataNode)
                 If loDataNode.Attributes.Count > 0 Then poNode.AppendChild(loDataNode)
 
-                loDataNode = poNode.OwnerDocument.CreateNode(XmlNodeType.Element, OptionSheet.DefaultSettings.SettingType.Contract_Global.ToString, "")
+                loDataNode = poNode.OwnerDocument.CreateNode(XmlNodeType.Element, DefaultSettings.SettingType.Contract_Global.ToString, "")
                 moContractSettings.SaveSettings(loDataNode)
                 If loDataNode.Attributes.Count > 0 Then poNode.AppendChild(loDataNode)
 
-                loDataNode = poNode.OwnerDocument.CreateNode(XmlNodeType.Element, OptionSheet.DefaultSettings.SettingType.Chart_Window_Global.ToString, "")
+                loDataNode = poNode.OwnerDocument.CreateNode(XmlNodeType.Element, DefaultSettings.SettingType.Chart_Window_Global.ToString, "")
                 moChartWindowSettings.SaveSettings(loDataNode)
                 If Not modGlobal.IsEmptyXMLElement(loDataNode) Then poNode.AppendChild(loDataNode)
 
-                loDataNode = poNode.OwnerDocument.CreateNode(XmlNodeType.Element, OptionSheet.DefaultSettings.SettingType.Orderbook_Global.ToString, "")
+                loDataNode = poNode.OwnerDocument.CreateNode(XmlNodeType.Element, DefaultSettings.SettingType.Orderbook_Global.ToString, "")
                 moOrderbookSettings.SaveSettings(loDataNode)
                 If loDataNode.Attributes.Count > 0 Then poNode.AppendChild(loDataNode)
 
-                loDataNode = poNode.OwnerDocument.CreateNode(XmlNodeType.Element, OptionSheet.DefaultSettings.SettingType.Fills_Global.ToString, "")
+                loDataNode = poNode.OwnerDocument.CreateNode(XmlNodeType.Element, DefaultSettings.SettingType.Fills_Global.ToString, "")
                 moFillsSettings.SaveSettings(loDataNode)
                 If loDataNode.Attributes.Count > 0 Then poNode.AppendChild(loDataNode)
 
-                loDataNode = poNode.OwnerDocument.CreateNode(XmlNodeType.Element, OptionSheet.DefaultSettings.SettingType.QuoteBoard_Global.ToString, "")
+                loDataNode = poNode.OwnerDocument.CreateNode(XmlNodeType.Element, DefaultSettings.SettingType.QuoteBoard_Global.ToString, "")
                 ConfigUtil.SaveConfigSettings(moQuoteBoardSettings, loDataNode)
                 If loDataNode.Attributes.Count > 0 Then poNode.AppendChild(loDataNode)
 
-                loDataNode = poNode.OwnerDocument.CreateNode(XmlNodeType.Element, OptionSheet.DefaultSettings.SettingType.OrderEntry_Global.ToString, "")
+                loDataNode = poNode.OwnerDocument.CreateNode(XmlNodeType.Element, DefaultSettings.SettingType.OrderEntry_Global.ToString, "")
                 ConfigUtil.SaveConfigSettings(moOrderEntrySettings, loDataNode)
                 If loDataNode.Attributes.Count > 0 Then poNode.AppendChild(loDataNode)
 
-                loDataNode = poNode.OwnerDocument.CreateNode(XmlNodeType.Element, OptionSheet.DefaultSettings.SettingType.AccountActivity_Global.ToString, "")
+                loDataNode = poNode.OwnerDocument.CreateNode(XmlNodeType.Element, DefaultSettings.SettingType.AccountActivity_Global.ToString, "")
                 moAccountActivitySettings.SaveSettings(loDataNode)
                 If loDataNode.Attributes.Count > 0 Then poNode.AppendChild(loDataNode)
 
-                loDataNode = poNode.OwnerDocument.CreateNode(XmlNodeType.Element, OptionSheet.DefaultSettings.SettingType.Chart_Global.ToString, "")
+                loDataNode = poNode.OwnerDocument.CreateNode(XmlNodeType.Element, DefaultSettings.SettingType.Chart_Global.ToString, "")
                 T4Chart.ChartSettings.SaveGlobalSettings(loDataNode)
                 If Not modGlobal.IsEmptyXMLElement(loDataNode) Then poNode.AppendChild(loDataNode)
 
-                loDataNode = poNode.OwnerDocument.CreateNode(XmlNodeType.Element, OptionSheet.DefaultSettings.SettingType.SavedWindows.ToString, "")
+                loDataNode = poNode.OwnerDocument.CreateNode(XmlNodeType.Element, DefaultSettings.SettingType.SavedWindows.ToString, "")
                 moSavedWindows.SaveSettings(loDataNode)
 
                 If Not modGlobal.IsEmptyXMLElement(loDataNode) Then poNode.AppendChild(loDataNode)
 
-                loDataNode = poNode.OwnerDocument.CreateNode(XmlNodeType.Element, OptionSheet.DefaultSettings.SettingType.Alerts_Global.ToString, "")
+                loDataNode = poNode.OwnerDocument.CreateNode(XmlNodeType.Element, DefaultSettings.SettingType.Alerts_Global.ToString, "")
                 ConfigUtil.SaveConfigSettings(moAlertSettings, loDataNode)
                 If Not modGlobal.IsEmptyXMLElement(loDataNode) Then poNode.AppendChild(loDataNode)
 

@@ -1,0 +1,88 @@
+Imports System.ComponentModel
+Imports System.Reflection
+Imports System.Xml
+
+''' <summary>
+''' Helpers the front-end's files call unqualified or as modGlobal.X: running a call on a control's
+''' GUI thread, blank user settings documents, enum descriptions and the XML attribute helpers.
+''' </summary>
+Public Module modGlobal
+
+    ''' <summary>
+    ''' Runs the method on the control's GUI thread: at once when already on it, otherwise through
+    ''' Invoke (pbWait True, the caller waits) or BeginInvoke. A disposed control is skipped.
+    ''' </summary>
+    Public Sub GUIInvoke(ByVal poControl As Control, ByVal poMethod As [Delegate], ByVal poArgs() As Object, ByVal pbWait As Boolean)
+        If poControl Is Nothing OrElse poMethod Is Nothing Then Exit Sub
+        Try
+            If poControl.IsDisposed OrElse poControl.Disposing Then Exit Sub
+            If poControl.InvokeRequired Then
+                If pbWait Then
+                    poControl.Invoke(poMethod, poArgs)
+                Else
+                    poControl.BeginInvoke(poMethod, poArgs)
+                End If
+            Else
+                poMethod.DynamicInvoke(poArgs)
+            End If
+        Catch ex As ObjectDisposedException
+            ' The control went away between the check and the call.
+        Catch ex As Exception
+            TraceException(TraceLevel.Error, ex)
+        End Try
+    End Sub
+
+    Public Sub GUIInvoke(ByVal poControl As Control, ByVal poMethod As MethodInvoker, ByVal poArgs() As Object, ByVal pbWait As Boolean)
+        GUIInvoke(poControl, CType(poMethod, [Delegate]), poArgs, pbWait)
+    End Sub
+
+    ''' <summary>An empty user settings document (root element "UserSettings").</summary>
+    Public Function CreateBlankUserSettingsDoc() As XmlDocument
+        Dim loDoc As New XmlDocument
+        loDoc.AppendChild(loDoc.CreateXmlDeclaration("1.0", "utf-8", Nothing))
+        loDoc.AppendChild(loDoc.CreateElement(Core.cstrUSERSETTINGS))
+        Return loDoc
+    End Function
+
+    ''' <summary>The root element of a new empty user settings document.</summary>
+    Public Function CreateBlankUserSettingsNode() As XmlNode
+        Return CreateBlankUserSettingsDoc().DocumentElement
+    End Function
+
+    ''' <summary>True when the element has neither attributes nor child nodes.</summary>
+    Public Function IsEmptyXMLElement(ByVal poNode As XmlNode) As Boolean
+        If poNode Is Nothing Then Return True
+        Return (poNode.Attributes Is Nothing OrElse poNode.Attributes.Count = 0) AndAlso Not poNode.HasChildNodes
+    End Function
+
+    ''' <summary>
+    ''' The Description attribute of the named member of T4ClientWindow (or of the enum given),
+    ''' else the name split at its capitals: "OrderBook" gives "Order Book".
+    ''' </summary>
+    Public Function GetEnumDescription(ByVal psName As String, Optional ByVal poEnumType As Type = Nothing) As String
+        If poEnumType Is Nothing Then poEnumType = GetType(T4ClientWindow)
+        Try
+            Dim loField As FieldInfo = poEnumType.GetField(psName)
+            If loField IsNot Nothing Then
+                Dim loAttr As DescriptionAttribute = CType(Attribute.GetCustomAttribute(loField, GetType(DescriptionAttribute)), DescriptionAttribute)
+                If loAttr IsNot Nothing Then Return loAttr.Description
+            End If
+        Catch ex As Exception
+            TraceException(TraceLevel.Error, ex)
+        End Try
+        Return Text.RegularExpressions.Regex.Replace(psName, "(?<=[a-z])(?=[A-Z])", " ")
+    End Function
+
+    Public Function GetEnumDescription(ByVal poValue As [Enum]) As String
+        Return GetEnumDescription(poValue.ToString, poValue.GetType)
+    End Function
+
+    Public Function GetAttribute(ByVal poNode As XmlNode, ByVal psName As String, ByVal psDefault As String) As String
+        Return XMLUtil.GetAttribute(poNode, psName, psDefault)
+    End Function
+
+    Public Sub SaveAttribute(ByVal poNode As XmlNode, ByVal psName As String, ByVal poValue As Object, Optional ByVal pbAlwaysAdd As Boolean = True)
+        XMLUtil.SaveAttribute(poNode, psName, poValue, pbAlwaysAdd)
+    End Sub
+
+End Module
