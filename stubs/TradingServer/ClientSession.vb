@@ -466,7 +466,7 @@ Partial Public Class ClientSession
                 .TradeDate = oTrade.Time.Date,
                 .LastTradePrice = New Price(oTrade.Price),
                 .LastTradeVolume = oTrade.Volume,
-                .TotalTradedVolume = poBook.TotalTradedVolume,
+                .TotalTradedVolume = oTrade.TotalTradedVolume,
                 .AtBidOrOffer = If(oTrade.Aggressor = BuySell.Buy, BidOffer.Offer, BidOffer.Bid)})
         Next
         If oSub.SentChange <> poBook.ChangeCount Then SendDepth(poBook, oSub)

@@ -11,6 +11,8 @@ Public Class BookTrade
     Public Aggressor As BuySell
     Public Time As Date
     Public TradeID As String
+    ''' <summary>The market's total traded volume after this trade.</summary>
+    Public TotalTradedVolume As Integer
     ''' <summary>False for the resting side of a match between two client orders (one market trade, two fills).</summary>
     Public IsMarketTrade As Boolean = True
 End Class
@@ -215,7 +217,7 @@ Public Class MarketBook
         If Not High.HasValue OrElse pdPrice > High Then High = pdPrice
         If Not Low.HasValue OrElse pdPrice < Low Then Low = pdPrice
         ChangeCount += 1
-        Return New BookTrade With {.Price = pdPrice, .Volume = piVolume, .Aggressor = penAggressor, .Time = Date.UtcNow,
+        Return New BookTrade With {.Price = pdPrice, .Volume = piVolume, .Aggressor = penAggressor, .Time = Date.UtcNow, .TotalTradedVolume = TotalTradedVolume,
             .TradeID = Market.MarketID & ":" & miTradeID}
     End Function
 

@@ -99,12 +99,12 @@ Public Class TradingServerTests
         End Using
     End Function
 
-    ''' <summary>Connects a client to the connection the server list names.</summary>
-    Private Function Connect() As Client
-        Dim oMain = CType(GetServerList().SelectSingleNode("/T4API/Connections/*"), Xml.XmlElement)
+    ''' <summary>Connects a client to the connection the server list names (or to the address given).</summary>
+    Private Function Connect(Optional psHostAddress As String = Nothing) As Client
+        If psHostAddress Is Nothing Then psHostAddress = CType(GetServerList().SelectSingleNode("/T4API/Connections/*"), Xml.XmlElement).GetAttribute("HostAddress")
         Dim oClient As New Client
         oClient.Connection = DALLEDEX.Connections.Connection.CreateConnection(New Hashtable From {
-            {"Type", oMain.GetAttribute("Type")}, {"HostAddress", oMain.GetAttribute("HostAddress")}, {"Timer", "30000"}, {"MaxPendingHeartbeats", "3"}})
+            {"Type", "SocketConnection"}, {"HostAddress", psHostAddress}, {"Timer", "30000"}, {"MaxPendingHeartbeats", "3"}})
         AddHandler oClient.Connection.Message, Sub(c, m) oClient.Received.Enqueue(m)
         AddHandler oClient.Connection.Connected, Sub(c) oClient.Connected = True
         moClients.Add(oClient)
@@ -403,6 +403,36 @@ Public Class TradingServerTests
         Dim oHistory = oClient.Get(Of MsgOrderTradeHistoryResponse)()
         Assert.Equal(5, oHistory.Trades.Sum(Function(t) t.Volume))
         Assert.Equal(ES, Assert.Single(oHistory.Markets).MarketID)
+    End Sub
+
+    <Fact>
+    Public Sub SubscribersGetTheBookAndTradesAsTheMarketMoves()
+        ' A second server whose books move every 50 ms.
+        Dim oData = moAssembly.GetType("TradingServer.ServerData").GetMethod("Load", {GetType(String)}).Invoke(Nothing, {Path.Combine(RepositoryRoot(), "stubs", "TradingServer", "TradingServerData.xml")})
+        oData.TickMilliseconds = 50
+        Dim oFast = Activator.CreateInstance(moAssembly.GetType("TradingServer.Server"), oData)
+        oFast.Start(0, 0)
+        Try
+            Dim oClient = Connect("127.0.0.1:" & CStr(oFast.TcpPort))
+            oClient.Connection.SendMessage(New MsgLogin With {.Firm = "STANDIN", .Username = "trader", .Password = "trade123"})
+            Assert.Equal(LoginResult.Success, oClient.Get(Of MsgLoginResponse2)().Result)
+            Depth(oClient, ES)
+            Assert.True(WaitFor(Function() oClient.Received.OfType(Of MsgMarketDepthTradeD).Count >= 3 AndAlso
+                                           oClient.Received.OfType(Of MsgMarketDepthD).Select(Function(d) d.GetDepth.Bids(0).Price.Value).Distinct.Count >= 2), "the book did not move")
+            ' Every book sent is a proper one: bids below offers, each side in price order.
+            For Each oDepth In oClient.Received.OfType(Of MsgMarketDepthD).Select(Function(d) d.GetDepth)
+                Assert.True(oDepth.Bids(0).Price.Value < oDepth.Offers(0).Price.Value)
+                Assert.Equal(oDepth.Bids.Select(Function(b) b.Price.Value).OrderByDescending(Function(p) p), oDepth.Bids.Select(Function(b) b.Price.Value))
+                Assert.Equal(oDepth.Offers.Select(Function(b) b.Price.Value).OrderBy(Function(p) p), oDepth.Offers.Select(Function(b) b.Price.Value))
+            Next
+            ' Trades happen at the book's prices: the total traded volume adds up.
+            Dim oTrades = oClient.Received.OfType(Of MsgMarketDepthTradeD).ToList
+            For i As Integer = 1 To oTrades.Count - 1
+                Assert.Equal(oTrades(i - 1).TotalTradedVolume + oTrades(i).LastTradeVolume, oTrades(i).TotalTradedVolume)
+            Next
+        Finally
+            oFast.Stop()
+        End Try
     End Sub
 
     <Fact>
