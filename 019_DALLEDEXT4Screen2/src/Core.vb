@@ -184,7 +184,7 @@ Partial Public Class Core
       ' Initialize Print Screen Facility
       InitPrintScreen()
 
-      InitOCOOrderTicket(OrderTicketGrid.OrderTicketMode.NewOrders, OrderLink.Undefined, False, loAlertOCOOrderTicketNode)
+      InitOCOOrderTicket(OrderTicketMode.NewOrders, OrderLink.Undefined, False, loAlertOCOOrderTicketNode)
 
       InitOptionStrategySolver(False, loAlertOptionStrategySolverNode)
 
