@@ -130,6 +130,28 @@ Public Class TraceViewerTests
     End Sub
 
     <Fact>
+    Public Sub UnknownMessageTypeIsShownAndCutRecordEndsTheLoadWithAnError()
+        Dim lsFile As String = Path.Combine(msDir, "odd.T4ConnectionLog")
+        Using loWriter As New BinaryWriter(File.Create(lsFile))
+            Dim loRecord As New ConnectionLogRecord With {.Time = New Date(2024, 5, 1, 10, 0, 0, DateTimeKind.Utc), .Type = LogMessageType.Receive,
+                .MessageType = 9999, .MessageVersion = 1, .Data = New Byte() {1, 2}}
+            loRecord.Write(loWriter)
+            loRecord.Write(loWriter)
+        End Using
+        ' The second record loses its last byte.
+        Using loStream As New FileStream(lsFile, FileMode.Open)
+            loStream.SetLength(loStream.Length - 1)
+        End Using
+
+        Dim loLog As Log = Nothing
+        Dim loItems As List(Of LogItem) = LoadItems(lsFile, loLog)
+
+        Assert.Equal({"9999 v1", "<Log Error>"}, loItems.Select(Function(i) i.TypeCategory).ToArray)
+        Assert.Equal("Unknown message: 01-02", loItems(0).XML)
+        Assert.True(loLog.Failed)
+    End Sub
+
+    <Fact>
     Public Sub CommandLineReadsFileFindAndSelect()
         Dim loArgs As New CommandLineArgs({"viewer.exe", "a.T4TraceLog", "-find", "order", "-x", "-select", "42"})
         Assert.Equal("a.T4TraceLog", loArgs.FilePath)
