@@ -374,7 +374,7 @@ Public MustInherit Class Account
     Public Overrides Function ToString() As String
         'T4-2209  Fix auto completion behavior in watch lists grid of ITCH stream (Trader)
         'For the account display name field replace display name by AccountNumber – AccountDisplayName
-        Return $"{AccountNumber} - {Display(False)}"
+        Return $"{AccountNumber} - {Display.Name(False)}"
     End Function
 
     ' orders

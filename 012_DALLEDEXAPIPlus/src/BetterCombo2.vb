@@ -107,7 +107,7 @@ Public Class BetterCombo2
                 MyBase.WndProc(m)
             End If
         Catch exThis As Exception
-            TraceException(Common.TraceLevel.Error, exThis, "", "")
+            TraceException(TraceLevel.Error, exThis, "", "")
         End Try
     End Sub
     ''' <summary>

@@ -147,7 +147,7 @@ Public Class BetterLabel2
             End Using
         Catch exThis As Exception
             ' On failure the error is logged and the standard Label painting is used instead.
-            TraceException(Common.TraceLevel.Error, exThis, "", "")
+            TraceException(TraceLevel.Error, exThis, "", "")
             MyBase.OnPaint(pevent)
         Finally
             ' This always runs, so any change to the Graphics state is undone even after an
@@ -168,7 +168,7 @@ Public Class BetterLabel2
                 oReturnVal = New Size(oSize.Width, oSize.Height)
             End Using
         Catch exThis As Exception
-            TraceException(Common.TraceLevel.Error, exThis, "", "")
+            TraceException(TraceLevel.Error, exThis, "", "")
         End Try
         Return oReturnVal
     End Function

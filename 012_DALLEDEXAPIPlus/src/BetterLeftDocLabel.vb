@@ -132,7 +132,7 @@ Public Class BetterLeftDocLabel
                 End Using
             End Using
         Catch exThis As Exception
-            TraceException(Common.TraceLevel.Error, exThis, "", "")
+            TraceException(TraceLevel.Error, exThis, "", "")
             MyBase.OnPaint(pevent)
         Finally
             pevent.Graphics.Restore(oGraphicsState)
@@ -204,7 +204,7 @@ Public Class BetterLeftDocLabel
                 End If
             End Using
         Catch exThis As Exception
-            TraceException(Common.TraceLevel.Error, exThis, "", "")
+            TraceException(TraceLevel.Error, exThis, "", "")
         End Try
     End Sub
 

@@ -38,6 +38,13 @@ Friend Class ContractRowData
         MarketStrategyType = 11
         ExpiryDisplay = 12
         MarketStrategyGroupDisplay = 13
+        ' Names the contract picker uses for the same columns.
+        ContractName = ContractDescription
+        Exchange = ExchangeDescription
+        StrategyType = MarketStrategyType
+        StrategyGroup = MarketStrategyGroup
+        ExpiryDate = ExpiryDisplay
+        MarketKey = MarketID
     End Enum
     Public ReadOnly ContractSort As ContractSortItem
     Public ReadOnly Contract As Contract

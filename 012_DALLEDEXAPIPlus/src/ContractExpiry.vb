@@ -12,7 +12,7 @@ Public Class ContractExpiry
     ''' Strikes are ordered and found by StrikeCash. Markets whose strikes convert to the same
     ''' cash value share one ContractExpiryStrike, which is how a call and its put are paired.
     ''' </summary>
-    Private moStrikes As New SortedSet(Of ContractExpiryStrike)(New ContractExpiryStrike.Comparer)
+    Private moStrikes As New TreeSet(Of ContractExpiryStrike)(New ContractExpiryStrike.Comparer)
     Public ReadOnly UnderlyingMarket As Market
     Public ReadOnly CallOrPutMarket As Market
     Public ReadOnly ContractExpiryID As String

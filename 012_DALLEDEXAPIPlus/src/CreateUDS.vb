@@ -23,7 +23,7 @@ Public Class CreateUDS
             ' Only markets whose Type is 0 are accepted. Volume 0 passes, since only negatives are
             ' rejected.
             If poMarket.Type <> 0 Then Throw New Exception("Leg market must be a real exchange market")
-            If penBuySell = APIPlus.BuySell.Undefined Then Throw New Exception("BuySell cannot be Undefined")
+            If penBuySell = BuySell.Undefined Then Throw New Exception("BuySell cannot be Undefined")
             If piVolume < 0 Then Throw New Exception("Volume must be positive")
             Market = poMarket
             BuySell = penBuySell

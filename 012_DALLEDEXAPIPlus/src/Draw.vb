@@ -97,7 +97,7 @@ Public Class Draw
     ''' constrained side. The result is left-aligned 2 px in or centred. An empty bounds or fit
     ''' returns Rectangle.Empty, and so does an exception.
     ''' </summary>
-    Public Shared Function GetProportionalRect(ByVal bounds As Rectangle, ByVal fit As Size, ByVal imageleft As Boolean, ByVal scalemode As ImageScaleMode, ByVal padding As Integer) As Rectangle
+    Public Shared Function GetProportionalRect(ByVal bounds As Rectangle, ByVal fit As Size, ByVal imageleft As Boolean, Optional ByVal scalemode As ImageScaleMode = ImageScaleMode.None, Optional ByVal padding As Integer = 0) As Rectangle
         Dim lo As Rectangle = Rectangle.Empty
         Try
             Dim loSource As Rectangle = bounds

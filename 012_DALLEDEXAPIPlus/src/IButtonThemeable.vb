@@ -61,4 +61,8 @@ Public Interface IButtonThemeable
 
     Property TargetReplaceColor() As Boolean
 
+    ReadOnly Property Checked() As Boolean
+
+    Property CheckedBackColor() As Color
+
 End Interface

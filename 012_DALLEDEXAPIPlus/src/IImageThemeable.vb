@@ -22,4 +22,6 @@ Public Interface IImageThemeable
 
     Property ScaleMode() As ImageScaleMode
 
+    ReadOnly Property Checked() As Boolean
+
 End Interface

@@ -228,7 +228,7 @@ Public MustInherit Class Market
       Return moDetails.OrderTypes
     End Get
   End Property
-  Public Function IsOrderTypeSupported(penOrderType As Order.OrderType) As Boolean
+  Public Function IsOrderTypeSupported(penOrderType As OrderType) As Boolean
     ' Every bit of the requested type must be set in the mask. Example: mask 6 with flag 2 is
     ' True, with flag 1 is False. A zero flag is always True.
     Return (OrderTypes And penOrderType) = penOrderType
@@ -933,8 +933,8 @@ Public MustInherit Class Market
 
       moLegs = New MarketLegListReal(Host, Me, moDetails.Legs)
 
-      moFutureOption = Modeling.GetFutureOption(moDetails.ContractType)
-      moCallPut = Modeling.GetCallPut(moDetails.ContractType)
+      moFutureOption = OptionsMath.Util.Modeling.GetFutureOption(moDetails.ContractType)
+      moCallPut = OptionsMath.Util.Modeling.GetCallPut(moDetails.ContractType)
 
       If goSwitchTrace.TraceVerbose = True Then Trace.WriteLine("Market::ProcessDetails Market: " & moDetails.Description & ", [" & moDetails.MarketID & "]", "T4APIPlus")
       OnProcessDetails()

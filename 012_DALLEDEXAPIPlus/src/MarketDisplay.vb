@@ -82,7 +82,7 @@ Public Class MarketDisplay
         End If
         ' The delayed marker is added only on request and only when the exchange's data is
         ' delayed. The cached text never contains it.
-        If pbIncludeDelayedIndicator AndAlso Exchange.MarketDataType = APIPlus.MarketDataType.delayed Then
+        If pbIncludeDelayedIndicator AndAlso Exchange.MarketDataType = MarketDataType.delayed Then
             Return Chr(171) & msShortDescription
         Else
             Return msShortDescription
@@ -253,27 +253,27 @@ Public Class MarketDisplay
         ' The expiry is built for every market type before the product check, so ExpiryDate is set
         ' even for products.
         msExpiryDate = MarketUtil.GetExpiryDate(moMarket.ExpiryDate, Settings.ExpiryDisplay)
-        If (moMarket.Type = APIPlus.MarketType.Product) Then
+        If (moMarket.Type = MarketType.Product) Then
             ' Products use InternalDescription as it is, without the empty-description fallback
             ' below.
             msShortDescription = moMarket.InternalDescription
         Else
             Select Case moMarket.StrategyType
-                Case APIPlus.StrategyType.Outright, APIPlus.StrategyType.OutrightCombination
+                Case StrategyType.Outright, StrategyType.OutrightCombination
                     msShortDescription = GetOutrightDescription()
-                Case APIPlus.StrategyType.Strip, APIPlus.StrategyType.Pleiades, APIPlus.StrategyType.MiniStrip, APIPlus.StrategyType.MidcurveRecurringStrip
+                Case StrategyType.Strip, StrategyType.Pleiades, StrategyType.MiniStrip, StrategyType.MidcurveRecurringStrip
                     msShortDescription = GetStripDescription()
-                Case APIPlus.StrategyType.StripCombination
+                Case StrategyType.StripCombination
                     msShortDescription = GetStripSpreadDescription()
-                Case APIPlus.StrategyType.Month_vs_Pack
+                Case StrategyType.Month_vs_Pack
                     msShortDescription = GetMonthVsPackDescription()
-                Case APIPlus.StrategyType.Pack, APIPlus.StrategyType.Bundle, APIPlus.StrategyType.MidcurveBundle
+                Case StrategyType.Pack, StrategyType.Bundle, StrategyType.MidcurveBundle
                     msShortDescription = GetPackDescription()
-                Case APIPlus.StrategyType.PackCombination, APIPlus.StrategyType.BundleCombination
+                Case StrategyType.PackCombination, StrategyType.BundleCombination
                     msShortDescription = GetPackSpreadDescription()
-                Case APIPlus.StrategyType.PackButterfly
+                Case StrategyType.PackButterfly
                     msShortDescription = GetPackButterflyDescription()
-                Case APIPlus.StrategyType.Crush
+                Case StrategyType.Crush
                     msShortDescription = GetCrushDescription()
                 Case Else
                     ' assume everything a spread whether its calendar spread, covered spread etc.

@@ -178,7 +178,7 @@ Public ReadOnly Property DueToSpread As Boolean
 End Property
 Public ReadOnly Property AtBidOrOffer As BidOffer
   Get
-    Return CType(moTrade.AtBidOrOffer, DALLEDEX.Messages.BidOffer)
+    Return CType(moTrade.AtBidOrOffer, BidOffer)
   End Get
 End Property
 
@@ -354,7 +354,7 @@ End Property
 
 Public ReadOnly Property DisplayLastTradePriceString As String
   Get
-    Return DALLEDEX.Messages.Price.ToDisplay(Me.Market, DisplayLastTradePrice)
+    Return Price.ToDisplay(Me.Market, DisplayLastTradePrice)
   End Get
 End Property
 Public ReadOnly Property DisplayLastTradePrice As Price?
@@ -366,7 +366,7 @@ End Property
 
 Public ReadOnly Property DisplayNetChange As String
   Get
-    Return DALLEDEX.Messages.Price.ToDisplay(Me.Market, Me.NetChange, DALLEDEX.Messages.PriceDisplayOption.WithPlusMinus)
+    Return Price.ToDisplay(Me.Market, Me.NetChange, PriceDisplayOption.WithPlusMinus)
   End Get
 End Property
 Public ReadOnly Property DisplayNetChangePercent As String

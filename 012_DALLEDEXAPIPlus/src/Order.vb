@@ -500,15 +500,15 @@ Public MustInherit Class Order
 
         Select Case penPriceType
             Case PriceType.StopLimit
-                If Not (poMarket.IsOrderTypeSupported(DALLEDEX.OrderType.StopLimit) = True) Then
+                If Not (poMarket.IsOrderTypeSupported(DALLEDEX.APIPlus.OrderType.StopLimit) = True) Then
                     Return ResourceManager.GetResourceString(GetType(Order), "Server")
                 End If
             Case PriceType.StopSyntheticLimit
-                If Not (poMarket.IsOrderTypeSupported(DALLEDEX.OrderType.SyntheticStopLimit) = True) Then
+                If Not (poMarket.IsOrderTypeSupported(DALLEDEX.APIPlus.OrderType.SyntheticStopLimit) = True) Then
                     Return ResourceManager.GetResourceString(GetType(Order), "Server")
                 End If
             Case PriceType.Stop
-                If Not (poMarket.IsOrderTypeSupported(DALLEDEX.OrderType.StopMarket) = True) Then
+                If Not (poMarket.IsOrderTypeSupported(DALLEDEX.APIPlus.OrderType.StopMarket) = True) Then
                     Return ResourceManager.GetResourceString(GetType(Order), "Server")
                 End If
             Case PriceType.MarketIfTouched, PriceType.Join, PriceType.Hit, PriceType.Flatten

@@ -215,20 +215,20 @@ Public Class OrderReviseAction
         ' the base or this method.
         MyBase.Validate(orderlink)
         If Me.ReviseToMarket Then
-            If Me.PriceType <> APIPlus.PriceType.Limit Then
-                Me.ValidationMessages.Add(ValidationMessage.ValidationType.ReviseToMarketNotLimit, GetResourceString("Order must be a limit order to be revised to the market"), ValidationMessage.ValidationLevelType.Exception)
+            If Me.PriceType <> PriceType.Limit Then
+                Me.ValidationMessages.Add(ValidationMessage.ValidationType.ReviseToMarketNotLimit, GetResourceString(Me.GetType, "Order must be a limit order to be revised to the market"), ValidationMessage.ValidationLevelType.Exception)
             End If
             Dim blnMarketExists As Boolean = False
             Dim oDepth As MarketDepth = Me.Market.GetDepth
             If Me.BuySell = BuySell.Buy Then
                 If oDepth.BestOfferWithImplied.IsEmpty OrElse Not oDepth.BestOfferWithImplied.Price.HasValue Then
-                    Me.ValidationMessages.Add(ValidationMessage.ValidationType.ReviseToMarketNoMarket, GetResourceString("No offers exist in the current market"), ValidationMessage.ValidationLevelType.Exception)
+                    Me.ValidationMessages.Add(ValidationMessage.ValidationType.ReviseToMarketNoMarket, GetResourceString(Me.GetType, "No offers exist in the current market"), ValidationMessage.ValidationLevelType.Exception)
                 Else
                     blnMarketExists = True
                 End If
             ElseIf Me.BuySell = BuySell.Sell Then
                 If oDepth.BestBidWithImplied.IsEmpty OrElse Not oDepth.BestBidWithImplied.Price.HasValue Then
-                    Me.ValidationMessages.Add(ValidationMessage.ValidationType.ReviseToMarketNoMarket, GetResourceString("No bids exist in the current market"), ValidationMessage.ValidationLevelType.Exception)
+                    Me.ValidationMessages.Add(ValidationMessage.ValidationType.ReviseToMarketNoMarket, GetResourceString(Me.GetType, "No bids exist in the current market"), ValidationMessage.ValidationLevelType.Exception)
                 Else
                     blnMarketExists = True
                 End If

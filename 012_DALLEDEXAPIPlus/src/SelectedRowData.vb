@@ -70,6 +70,7 @@ Friend Class SelectedRowData
 		Market
 		MarketDescription
 		MarketSort
+		SortKey = MarketSort
 	End Enum
 
 	Public Sub UpdateData(ByVal dataobject As IGridDataObject) Implements IGridDataObject.UpdateData

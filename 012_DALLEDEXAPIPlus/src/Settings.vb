@@ -631,7 +631,7 @@ Public Class Settings
         mlServerVersion = GetVersion(poMessage.ServerVersion)
 
         Dim oMessage As New DALLEDEX.Messages.MsgConnectionSettings
-        oMessage.Application = Application.T4APIPlus
+        oMessage.Application = Messages.Application.T4APIPlus
         moHost.SendMessage(oMessage, False)
 
     End Sub

@@ -249,7 +249,7 @@ Public Class Theme
             Using sb As New SolidBrush(loForeColor)
                 Using lf As New Font(e.Style.FontFamily, lnFontSize, loFontStyle)
                     nsf.Trimming = StringTrimming.None
-                    nsf.HotkeyPrefix = Drawing.Text.HotkeyPrefix.None
+                    nsf.HotkeyPrefix = System.Drawing.Text.HotkeyPrefix.None
                     nsf.LineAlignment = loVerticalAlign
                     nsf.Alignment = loHorizontalAlign
                     e.Graphics.DrawString(lsDisplayText, lf, sb, loRect, nsf)

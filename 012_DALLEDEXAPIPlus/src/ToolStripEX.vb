@@ -36,6 +36,7 @@ Public Class ToolStripEX
 #Region "Constructors"
 
     Public Sub New()
+        MyBase.New()
         Me.moToolTip.InitialDelay = 500
         Me.moToolTip.ReshowDelay = 4000
         Me.moToolTip.AutoPopDelay = 2000

@@ -204,7 +204,7 @@ Public Class TradeAggregate
         meBuySell = peBuySell
         miAvgPricePrecision = piAveragePricePrecision
         moUnique = (moAccount, moMarket, moPrice, meBuySell)
-        mstrPriceDisplay = Me.Price.ToDisplay(Me.Market, miAvgPricePrecision)
+        mstrPriceDisplay = DALLEDEX.Price.ToDisplay(Me.Market, Me.Price, miAvgPricePrecision)
     End Sub
     ''' <summary>
     ''' Merges another aggregate's trades and legs one at a time. Each must still match this

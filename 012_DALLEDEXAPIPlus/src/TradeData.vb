@@ -96,7 +96,7 @@ Public Class TradeData
   ''' at the end. Readers therefore see either the old set or the new one, never a half-built one.
   ''' </summary>
   Public Sub Update()
-    Dim oTotal As Price = 0
+    Dim oTotal As Price = Price.Zero
     Dim oSum As Int32 = 0
     Dim oSymbol As String = ""
     Dim oAggs As New SortedList(Of Price, TradeAggregate)

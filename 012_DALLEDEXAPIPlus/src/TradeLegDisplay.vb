@@ -35,23 +35,23 @@ Public Class TradeLegDisplay
   ''' </summary>
   Public ReadOnly Property BuySellValue() As BuySell
     Get
-      If moTradeLeg.Order.BuySell = DALLEDEX.Connection.BuySell.Buy Then
+      If moTradeLeg.Order.BuySell = DALLEDEX.BuySell.Buy Then
         ' When the order is BUY:
         ' Assumes positive leg = BUY
         ' Assumes negative leg = SELL
         If moTradeLeg.Leg.Volume > 0 Then
-          Return DALLEDEX.Connection.BuySell.Buy
+          Return DALLEDEX.BuySell.Buy
         Else
-          Return DALLEDEX.Connection.BuySell.Sell
+          Return DALLEDEX.BuySell.Sell
         End If
       Else
         ' When the order is SELL:
         ' Assumes positive leg = SELL
         ' Assumes negative leg = BUY
         If moTradeLeg.Leg.Volume > 0 Then
-          Return DALLEDEX.Connection.BuySell.Sell
+          Return DALLEDEX.BuySell.Sell
         Else
-          Return DALLEDEX.Connection.BuySell.Buy
+          Return DALLEDEX.BuySell.Buy
         End If
       End If
     End Get

@@ -39,7 +39,7 @@ Public MustInherit Class VolatilityProfileBase
         End Get
     End Property
 
-    Public Overridable Property Deleted As Deleted = DALLEDEX.Deleted.None
+    Public Overridable Property Deleted As Deleted = Messages.Deleted.None
 
     ''' <summary>
     ''' Returns False when the series contract had no expiry for this date at construction, and
@@ -186,7 +186,7 @@ Public MustInherit Class VolatilityProfileBase
     ''' cash. With no contract expiry, both strike values stay Nothing. The snapshot is replaced
     ''' whole, never changed in place.
     ''' </summary>
-    Public Sub SetATMSnapshot(underlyingelectroniccash As Double?, underlyingsettlementcash As Double?, timeinyears As Double?, electronic As IEnumerable(Of VolatilityItem), settlement As IEnumerable(Of VolatilityItem), electronicwithmintick As IEnumerable(Of VolatilityItem), settlementwithmintick As IEnumerable(Of VolatilityItem))
+    Public Sub SetATMSnapshot(underlyingelectroniccash As Double?, underlyingsettlementcash As Double?, timeinyears As Double?, Optional electronic As IEnumerable(Of VolatilityItem) = Nothing, Optional settlement As IEnumerable(Of VolatilityItem) = Nothing, Optional electronicwithmintick As IEnumerable(Of VolatilityItem) = Nothing, Optional settlementwithmintick As IEnumerable(Of VolatilityItem) = Nothing)
         Dim exp As ContractExpiry = Nothing
         Dim underlyingstrikecash As Double? = Nothing
         Dim closeststrikecash As Double? = Nothing
@@ -286,7 +286,7 @@ Public Class VolatilityProfileEmpty
     ''' </summary>
     Public Overrides Property Deleted As Deleted
         Get
-            Return DALLEDEX.Deleted.None
+            Return Messages.Deleted.None
         End Get
         Set(value As Deleted)
         End Set

@@ -364,7 +364,7 @@ Public Class VolatilityProfileAuto
     ''' </summary>
     Public Overrides Property Deleted As Deleted
         Get
-            Return Definitions.Deleted.Not_Deleted
+            Return Messages.Deleted.Not_Deleted
         End Get
         Set(value As Deleted)
 

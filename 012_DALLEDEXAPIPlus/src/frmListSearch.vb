@@ -152,7 +152,7 @@ Public Class frmListSearch
             End If
 
         Catch ex As Exception
-            TraceException(Logging.TraceLevel.Error, ex, "", "")
+            TraceException(TraceLevel.Error, ex, "", "")
         End Try
     End Sub
 
@@ -189,7 +189,7 @@ Public Class frmListSearch
                 End If
             End If
         Catch ex As Exception
-            TraceException(Logging.TraceLevel.Error, ex, "", "")
+            TraceException(TraceLevel.Error, ex, "", "")
         End Try
     End Sub
 
@@ -275,7 +275,7 @@ Public Class frmListSearch
                 .Refresh()
             End With
         Catch ex As Exception
-            TraceException(Logging.TraceLevel.Error, ex, "", "")
+            TraceException(TraceLevel.Error, ex, "", "")
         End Try
     End Sub
 
@@ -315,7 +315,7 @@ Public Class frmListSearch
             Me.grdAccounts.SortColumn(gcGroup, T4Grid.SortDirection.Descending, False)
             Me.grdAccounts.SortColumn(gcAccount, T4Grid.SortDirection.Ascending, True)
         Catch ex As Exception
-            TraceException(Logging.TraceLevel.Error, ex, "", "")
+            TraceException(TraceLevel.Error, ex, "", "")
         End Try
     End Sub
 
@@ -470,7 +470,7 @@ Public Class frmListSearch
             End If
             grdAccounts.SetRowFilter(New ListItemFilter(GROUPDATAINDEX, RECENTGROUPDISPLAY, ITEMDATAINDEX, txtSearch.Text, ExcludeRecentsGroup, Me.bcbFavorites.Checked, Me.bcbEndsWith.Checked))
         Catch ex As Exception
-            TraceException(Logging.TraceLevel.Error, ex, "", "")
+            TraceException(TraceLevel.Error, ex, "", "")
         Finally
             Me.grdAccounts.EndUpdate()
         End Try

@@ -139,8 +139,8 @@ Partial Public Class frmTheme
             If OverrideGlobalFlatStyle = False Then
                 ' Theme colours are applied again on every layout unless the form overrides
                 ' them.
-                Me.ForeColor = DALLEDEX.Theme.Instance.Styles.FlatStyleDisplay.FontColor
-                Me.BackColor = DALLEDEX.Theme.Instance.Styles.FormDisplay.BackColor
+                Me.ForeColor = Theme.Instance.Styles.FlatStyleDisplay.FontColor
+                Me.BackColor = Theme.Instance.Styles.FormDisplay.BackColor
             End If
         End If
     End Sub
@@ -152,7 +152,7 @@ Partial Public Class frmTheme
     Public Overrides Property ForeColor As Color
         Get
             If OverrideGlobalFlatStyle = False Then
-                Return DALLEDEX.Theme.Instance.Styles.FlatStyleDisplay.FontColor
+                Return Theme.Instance.Styles.FlatStyleDisplay.FontColor
             Else
                 Return MyBase.ForeColor
             End If
@@ -170,7 +170,7 @@ Partial Public Class frmTheme
     Public Overrides Property BackColor As Color
         Get
             If OverrideGlobalFlatStyle = False Then
-                Return DALLEDEX.Theme.Instance.Styles.FormDisplay.BackColor
+                Return Theme.Instance.Styles.FormDisplay.BackColor
             Else
                 Return MyBase.BackColor
             End If
@@ -385,8 +385,8 @@ ByVal wIDNewItem As Long, ByVal lpNewItem As String) As Boolean
             Try
                 Me.UpdateTitleBar()
                 If OverrideGlobalFlatStyle = False Then
-                    Me.ForeColor = DALLEDEX.Theme.Instance.Styles.FlatStyleDisplay.FontColor
-                    Me.BackColor = DALLEDEX.Theme.Instance.Styles.FormDisplay.BackColor
+                    Me.ForeColor = Theme.Instance.Styles.FlatStyleDisplay.FontColor
+                    Me.BackColor = Theme.Instance.Styles.FormDisplay.BackColor
                 End If
                 Me.Invalidate(True)
             Catch ex As Exception

@@ -23,16 +23,20 @@ Public Module MarketUtil
     End Function
 
     ''' <summary>
-    ''' The expiry as shown: Code gives the futures month code and two-digit year ("Z24");
-    ''' Date_Format gives "MMM yy" ("Dec 24").
+    ''' The expiry (yyyymmdd, day 00 for a month) as shown: Code gives the futures month code and
+    ''' two-digit year ("Z24"); Date_Format gives "MMM yy" ("Dec 24"). 0 gives "".
     ''' </summary>
-    Public Function GetExpiryDate(ByVal pdExpiry As Date, ByVal penMode As ExpiryDisplayMode) As String
-        If pdExpiry = Date.MinValue Then Return ""
+    Public Function GetExpiryDate(ByVal piExpiry As Integer, ByVal penMode As ExpiryDisplayMode) As String
+        If piExpiry <= 0 Then Return ""
+        Dim liYear As Integer = piExpiry \ 10000
+        Dim liMonth As Integer = (piExpiry \ 100) Mod 100
+        If liMonth < 1 OrElse liMonth > 12 Then Return piExpiry.ToString(CultureInfo.InvariantCulture)
+        Dim ldExpiry As New Date(liYear, liMonth, 1)
         Select Case penMode
             Case ExpiryDisplayMode.Code
-                Return mcsMonthCodes(pdExpiry.Month - 1) & pdExpiry.ToString("yy", CultureInfo.InvariantCulture)
+                Return mcsMonthCodes(liMonth - 1) & ldExpiry.ToString("yy", CultureInfo.InvariantCulture)
             Case Else
-                Return pdExpiry.ToString("MMM yy", CultureInfo.CurrentCulture)
+                Return ldExpiry.ToString("MMM yy", CultureInfo.CurrentCulture)
         End Select
     End Function
 

@@ -66,3 +66,45 @@ Public Enum PerformanceCtrType
     Rate = 1
     Count = 2
 End Enum
+
+''' <summary>
+''' The order types a market accepts, as bits of its OrderTypes mask (Market.IsOrderTypeSupported).
+''' Names that mean one type share its bit. Not Order.OrderType, which tells real orders from
+''' synthetic ones.
+''' </summary>
+<Flags>
+Public Enum OrderType
+    Normal = 0
+    [Default] = Normal
+    Limit = 1
+    Market = 2
+    StopMarket = 4
+    StopLimit = 8
+    SyntheticStopLimit = 16
+    MarketOnOpen = 32
+    MarketOnClose = 64
+    ImmediateAndCancel = 128
+    CompleteVolume = 256
+    GoodTillCancelled = 512
+    GoodTillCanceled = GoodTillCancelled
+    GTC = GoodTillCancelled
+    MaxShow = 1024
+    MaximumShow = MaxShow
+    Implied = 2048
+    ImpliedLimit = Implied
+    OrderTypeImplied = Implied
+    ImpliedLevel2 = 4096
+    MatchingImplied = 8192
+    MultiLegLimit = 16384
+    SimulateFromBookSpreadBuy = 32768
+    Day = 65536
+    DayOnly = Day
+    RFQ = 131072
+    Indicative = 262144
+    MinExe = 524288
+    PriceThreshold = 1048576
+    HonorAfterClose = 2097152
+    ActivateAtMarketMode = 4194304
+    Combination = 8388608
+    LimitWithImplied = 16777216
+End Enum

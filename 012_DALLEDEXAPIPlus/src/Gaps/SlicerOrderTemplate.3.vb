@@ -1,9 +1,12 @@
 Namespace OrderTemplates.Templates
+    ' The part of the slicer template that stands only in the older SlicerOrderTemplate.vb (kept
+    ' out, as its properties are repeated in SlicerOrderTemplate.2.vb): its two enums and the
+    ' fields behind the .2 properties, and the most slices one template makes.
     Partial Public Class SlicerOrderTemplate
+
         ''' <summary>The most slices one template makes (the Slices editor's MaxValue).</summary>
         Public Const MAXBATCHSIZE As Integer = 32
 
-        ' The two enums below stand only in the older SlicerOrderTemplate.vb, which is kept out.
         Public Enum SlicerPriceType As Integer
             Limit
             Join
@@ -15,5 +18,16 @@ Namespace OrderTemplates.Templates
             QtyAndNoSlices
             QtyAndAvgQtyPerSlice
         End Enum
+
+        Private meSlicerPriceType As SlicerPriceType = SlicerPriceType.Limit
+        Private meSlicerSliceType As SlicerSliceType = SlicerSliceType.QtyAndNoSlices
+        Private miQuantity As Integer = 0
+        Private miSlices As Integer = 2
+        Private miAvgSliceSize As Integer = 1
+        Private mblnGTC As Boolean
+        Private miVolumeDeviationPercent As Integer = 0
+        Private miTimeDeviationPercent As Integer = 0
+        Private miMaxShowPercent As Integer = 0
+
     End Class
 End Namespace

@@ -52,9 +52,9 @@ Public MustInherit Class VolCalculatorBase
         If atmcash IsNot Nothing AndAlso ProfileConfig.ReferenceCash IsNot Nothing AndAlso ProfileConfig.FloatRate IsNot Nothing Then
             basecash = Vol.GetBaseCash(xcash, ProfileConfig.ReferenceCash, Convert.ToDouble(ProfileConfig.FloatRate.Value), atmcash)
         End If
-        Dim vol As Double? = OnGetVolatility(basecash, atmcash)
-        If vol Is Nothing OrElse Double.IsNaN(vol.Value) Then Return Nothing
-        Return Math.Min(VolatilityItem.MaxVolatility, Math.Max(VolatilityItem.MinVolatility, vol.Value))
+        Dim dblVol As Double? = OnGetVolatility(basecash, atmcash)
+        If dblVol Is Nothing OrElse Double.IsNaN(dblVol.Value) Then Return Nothing
+        Return Math.Min(VolatilityItem.MaxVolatility, Math.Max(VolatilityItem.MinVolatility, dblVol.Value))
     End Function
 
     ''' <summary>The volatility at the crux (the pivot of the smile, else the reference cash).</summary>

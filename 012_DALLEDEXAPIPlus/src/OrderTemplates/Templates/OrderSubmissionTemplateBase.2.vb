@@ -64,7 +64,7 @@ Namespace OrderTemplates.Templates
                         ' More than 16 legs fails before any other check.
                         Case moLegs.Count > 16
                             firstreason = GetResourceString(Me.GetType(), "Batch orders must contain 16 or fewer legs.")
-                        Case moRefLeg Is Nothing OrElse moRefLeg.BuySell = Trading.BuySell.NotSpecified OrElse moRefLeg.Volume = 0
+                        Case moRefLeg Is Nothing OrElse moRefLeg.BuySell = BuySell.NotSpecified OrElse moRefLeg.Volume = 0
                             firstreason = GetResourceString(Me.GetType(), "A template must have a buy or sell quantity at the zero price level.")
                         ' A template with exactly one leg fails even when that leg is a valid
                         ' reference leg.

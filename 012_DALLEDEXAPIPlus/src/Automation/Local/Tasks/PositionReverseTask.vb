@@ -81,7 +81,7 @@ Public Class PositionReverseTask
                 configs.Position IsNot Nothing AndAlso
                 configs.Position.Net <> 0) Then
 
-                If (configs.Position.Account.Type = Management.Account.AccountType.Group) Then
+                If (configs.Position.Account.Type = Account.AccountType.Group) Then
                     ' Not Supported
                 Else
                     Dim bsReversePos As BuySell = BuySell.Undefined
@@ -185,7 +185,7 @@ Public Class PositionReverseTask
                             ResourceManager.GetResourceString(GetType(TaskBase), "Only one reverse per position allowed at a time."), _
                             ResourceManager.GetResourceString(GetType(TaskBase), "Position Reverse Error!"), _
                             True, False, True, False, -1, Nothing)
-            ElseIf (moConfigs.Position.Account.Type = Management.Account.AccountType.Group) Then
+            ElseIf (moConfigs.Position.Account.Type = Account.AccountType.Group) Then
                 Dialogs.Confirm( _
                             moConfigs.PromptOwner, _
                             moConfigs.PromptLocation, _
@@ -219,7 +219,7 @@ Public Class PositionReverseTask
         Dim oOrderSubmit As OrderSubmit = Nothing
         Dim blnDoPrompt As Boolean = False
         Dim blnDo As Boolean = True
-        If (moConfigs.TradeConfirmations <> Automation.OrderTask.TradeConfirmationStyle.No_Confirmation) Then
+        If (moConfigs.TradeConfirmations <> TradeConfirm.None) Then
             ' With TradeConfirmThenPull, the user confirms before orders are pulled. Otherwise the
             ' prompt comes after the pull and after the actions are built.
             If moConfigs.TradeConfirmThenPull Then
