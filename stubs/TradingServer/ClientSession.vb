@@ -30,6 +30,8 @@ Partial Public Class ClientSession
     Private ReadOnly moDepth As New Dictionary(Of String, Subscription)
     ''' <summary>Order-by-order subscriptions: market ID → the book's change count last sent.</summary>
     Private ReadOnly moMBO As New Dictionary(Of String, Integer)
+    ''' <summary>Markets of the contracts whose quotes are followed: market ID → the book's change count last sent.</summary>
+    Private ReadOnly moQuotes As New Dictionary(Of String, Integer)
 
     Public Sub New(poServer As Server, poConnection As DALLEDEX.Connections.Connection)
         moServer = poServer
@@ -98,6 +100,8 @@ Partial Public Class ClientSession
                 ProcessDepthSubscribe(CType(poMessage, MsgMarketDepthSubscribe))
             Case MessageType.MarketByOrderSubscribe
                 ProcessMBOSubscribe(CType(poMessage, MsgMarketByOrderSubscribe))
+            Case MessageType.ContractQuoteSubscribe
+                ProcessContractQuoteSubscribe(CType(poMessage, MsgContractQuoteSubscribe))
             Case MessageType.changePassword
                 ProcessChangePassword(CType(poMessage, MsgChangePassword))
             Case MessageType.OrderTradeHistoryRequest
@@ -412,6 +416,43 @@ Partial Public Class ClientSession
         Send(oMsg)
     End Sub
 
+    ''' <summary>Subscribes to (every market's best bid and offer at once, then each market as it changes) or leaves a contract's quotes.</summary>
+    Private Sub ProcessContractQuoteSubscribe(poMsg As MsgContractQuoteSubscribe)
+        Dim oContract = moServer.Data.GetContract(poMsg.ExchangeID, poMsg.ContractID)
+        If oContract Is Nothing Then Return
+        If Not poMsg.Subscribe Then
+            For Each oMarket In oContract.Markets
+                moQuotes.Remove(oMarket.MarketID)
+            Next
+            Return
+        End If
+        Dim oMsg As New MsgContractQuoteD With {.ExchangeID = oContract.ExchangeID, .ContractID = oContract.ContractID, .Group = poMsg.Group, .Mode = MarketMode.Open}
+        For Each oMarket In oContract.Markets
+            Dim oBook = moServer.Books(oMarket.MarketID)
+            oMsg.Quotes.Add(Quote(oBook))
+            moQuotes(oMarket.MarketID) = oBook.ChangeCount
+        Next
+        Send(oMsg)
+    End Sub
+
+    Private Shared Function Quote(poBook As MarketBook) As MsgContractQuoteD.Quote
+        Dim oBid = poBook.GetDepth(BuySell.Buy, 1).FirstOrDefault
+        Dim oOffer = poBook.GetDepth(BuySell.Sell, 1).FirstOrDefault
+        Dim oQuote As New MsgContractQuoteD.Quote With {.MarketID = poBook.Market.MarketID, .Time = Date.UtcNow, .Mode = poBook.Mode}
+        If oBid.Value > 0 Then
+            oQuote.BidPrice = New Price(oBid.Key) : oQuote.BidVolume = oBid.Value
+            oQuote.BidRealPrice = oQuote.BidPrice : oQuote.BidRealVolume = oBid.Value
+            oQuote.BestBidPrice = oQuote.BidPrice : oQuote.BestBidVolume = oBid.Value
+        End If
+        If oOffer.Value > 0 Then
+            oQuote.OfferPrice = New Price(oOffer.Key) : oQuote.OfferVolume = oOffer.Value
+            oQuote.OfferRealPrice = oQuote.OfferPrice : oQuote.OfferRealVolume = oOffer.Value
+            oQuote.BestOfferPrice = oQuote.OfferPrice : oQuote.BestOfferVolume = oOffer.Value
+        End If
+        If poBook.LastTradePrice.HasValue Then oQuote.LastTradeTime = Date.UtcNow
+        Return oQuote
+    End Function
+
     ''' <summary>The day's open, high and low, sent when they change.</summary>
     Private Sub SendHighLow(poBook As MarketBook, poSub As Subscription)
         If Not poBook.High.HasValue Then Return
@@ -456,6 +497,13 @@ Partial Public Class ClientSession
     Friend Sub SendMarketUpdate(poBook As MarketBook, poTrades As List(Of BookTrade))
         Dim iMBOSent As Integer
         If mbLoggedIn AndAlso moMBO.TryGetValue(poBook.Market.MarketID, iMBOSent) AndAlso iMBOSent <> poBook.ChangeCount Then SendMBO(poBook)
+        Dim iQuoteSent As Integer
+        If mbLoggedIn AndAlso moQuotes.TryGetValue(poBook.Market.MarketID, iQuoteSent) AndAlso iQuoteSent <> poBook.ChangeCount Then
+            Dim oQuote As New MsgContractQuoteD With {.ExchangeID = poBook.Market.Contract.ExchangeID, .ContractID = poBook.Market.Contract.ContractID, .Mode = MarketMode.Open}
+            oQuote.Quotes.Add(Quote(poBook))
+            moQuotes(poBook.Market.MarketID) = poBook.ChangeCount
+            Send(oQuote)
+        End If
         Dim oSub As Subscription = Nothing
         If Not mbLoggedIn OrElse Not moDepth.TryGetValue(poBook.Market.MarketID, oSub) Then Return
         For Each oTrade In poTrades.Where(Function(t) t.IsMarketTrade)

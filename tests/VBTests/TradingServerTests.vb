@@ -296,6 +296,20 @@ Public Class TradingServerTests
     End Sub
 
     <Fact>
+    Public Sub ContractQuotesFollowEachMarketsBestBidAndOffer()
+        Dim oClient = LoggedIn()
+        oClient.Connection.SendMessage(New MsgContractQuoteSubscribe With {.ExchangeID = "CME_Eq", .ContractID = "ES", .Subscribe = True})
+        Dim oFirst = oClient.Get(Of MsgContractQuoteD)()
+        Assert.Equal({"XCME_Eq ES (M27)", "XCME_Eq ES (U27)"}, oFirst.Quotes.Select(Function(q) q.MarketID).ToArray)
+        Dim oES = oFirst.Quotes(0)
+        Assert.True(oES.BidPrice.Value < oES.OfferPrice.Value)
+        Submit(oClient, "QUOTE-1", BuySell.Buy, 2, PriceType.Limit, oES.BidPrice.Value.Value)
+        Dim oNext = oClient.Get(Of MsgContractQuoteD)(Function(m) m IsNot oFirst)
+        Assert.Equal(ES, Assert.Single(oNext.Quotes).MarketID)
+        Assert.Equal(oES.BidVolume + 2, oNext.Quotes(0).BidVolume)
+    End Sub
+
+    <Fact>
     Public Sub OrderByOrderBookShowsClientOrdersFirstAtTheirPrice()
         Dim oClient = LoggedIn()
         Dim dBid As Decimal = Depth(oClient, ES).GetDepth.Bids(0).Price.Value
