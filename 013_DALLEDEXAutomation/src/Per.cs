@@ -1,7 +1,7 @@
 /// <summary>
 /// Order rate unit.
 /// </summary>
-public enum Per
+internal enum Per
 {
 	/// <summary>
 	/// No explicit values, so member order sets the underlying numbers 0, 1 and 2.
