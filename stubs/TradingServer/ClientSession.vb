@@ -6,7 +6,6 @@ Partial Public Class ClientSession
 
     ' Msg2FactorAuthentication carries 012's TwoFactorTokenRequestType and
     ' TwoFactorAuthTokenDeliveryMethod as integers (012 Gaps/Enums.vb, in declaration order).
-    Public Const TwoFactorRequestSetUp As Integer = 0
     Public Const TwoFactorRequestToken As Integer = 1
     Public Const TwoFactorTokenInvalid As Integer = 2
     Public Const TwoFactorDeliverySMS As Integer = 0
@@ -37,18 +36,6 @@ Partial Public Class ClientSession
         moServer = poServer
         moConnection = poConnection
     End Sub
-
-    Public ReadOnly Property IsLoggedIn As Boolean
-        Get
-            Return mbLoggedIn
-        End Get
-    End Property
-
-    Public ReadOnly Property User As DataUser
-        Get
-            Return moUser
-        End Get
-    End Property
 
     Public Sub Close()
         Try
