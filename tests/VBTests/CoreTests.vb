@@ -41,7 +41,7 @@ Public Class CoreTests
         Dim loReceived As New List(Of Integer)
         Dim loThreads As New HashSet(Of Integer)
         Dim loDone As New ManualResetEventSlim(False)
-        Dim loQueue As New EventQueueThread(Of Integer)("CoreTests",
+        Dim loQueue As New DALLEDEX.EventQueueThread(Of Integer)("CoreTests",
             Sub(items)
                 SyncLock loReceived
                     loReceived.AddRange(items)
