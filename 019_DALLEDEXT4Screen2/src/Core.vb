@@ -57,7 +57,7 @@ Partial Public Class Core
         moSettings.LoadSettings(poUserSettings)
         ' Grid layout is applied once, after the settings load and before any grid window is
         ' created.
-        moSettings_SettingsChanged(Settings.DefaultSettings.SettingType.GridLayout)
+        moSettings_SettingsChanged(T4Screen2.Settings.DefaultSettings.SettingType.GridLayout)
         Dim loMainSettingsNode As XmlNode = poUserSettings.SelectSingleNode("descendant-or-self::Main")
         ' The main window is created only if none exists yet; a Main node later loads its settings
         ' into that same window.
@@ -268,12 +268,12 @@ Partial Public Class Core
 	''' groups.
 	''' </summary>
 	Private Sub moSettings_SettingsChanged(ByVal SettingType As Settings.DefaultSettings.SettingType)
-    If (SettingType And Settings.DefaultSettings.SettingType.SoundAlerts) = Settings.DefaultSettings.SettingType.SoundAlerts Then
+    If (SettingType And T4Screen2.Settings.DefaultSettings.SettingType.SoundAlerts) = T4Screen2.Settings.DefaultSettings.SettingType.SoundAlerts Then
       If Not moAlerts Is Nothing Then
         moAlerts.Init()
       End If
     End If
-    If (SettingType And Settings.DefaultSettings.SettingType.Global) = Settings.DefaultSettings.SettingType.Global Then
+    If (SettingType And T4Screen2.Settings.DefaultSettings.SettingType.Global) = T4Screen2.Settings.DefaultSettings.SettingType.Global Then
       ' Depth is refreshed only when the implied price setting actually changes and RTD is
       ' connected.
       If moHost.Settings.ImpliedPriceDisplay <> moSettings.GlobalSettings.ImpliedPriceDisplay Then
@@ -292,7 +292,7 @@ Partial Public Class Core
         moHost.Settings.UPLCalculation = APIPlus.Settings.UPLCalculationType.LastTrade
       End If
     End If
-    If (SettingType And Settings.DefaultSettings.SettingType.Contract_Global) = Settings.DefaultSettings.SettingType.Contract_Global Then
+    If (SettingType And T4Screen2.Settings.DefaultSettings.SettingType.Contract_Global) = T4Screen2.Settings.DefaultSettings.SettingType.Contract_Global Then
       moHost.Settings.LastTradeTotalVolume = moSettings.ContractSettings.LastTradeTotalVolume
     End If
 	End Sub

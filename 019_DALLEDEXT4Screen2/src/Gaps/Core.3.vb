@@ -148,7 +148,7 @@ Partial Public Class Core
         End If
         Dim lsLicense As String = Trim(ConfigurationManager.AppSettings("AppLicense"))
 
-        moHost = Host.Login(leServer, mcsAppName, lsLicense)
+        moHost = APIPlus.Host.Login(leServer, mcsAppName, lsLicense)
         If moHost Is Nothing Then Return False
 
         moMarketData = moHost.MarketData
@@ -467,7 +467,7 @@ Partial Public Class Core
 
             If penType <> UserSettingsType.Undefined Then
                 If loDoc Is Nothing Then
-                    Dialogs.Tip(poOwner, GetResourceString(GetType(Core), "No user settings were found."), GetResourceString(GetType(Core), "Load User Settings"))
+                    MsgBox(GetResourceString(GetType(Core), "No user settings were found."), MsgBoxStyle.Information, GetResourceString(GetType(Core), "Load User Settings"))
                     Exit Sub
                 End If
                 meUserSettingsMode = penType
@@ -574,7 +574,7 @@ Partial Public Class Core
         Dim loDoc As XmlDocument = ReadXmlFile(GetAutoSaveFile(cstrSHAREDSETTINGS))
         If loDoc Is Nothing Then loDoc = GetServerSettings(cstrSHAREDSETTINGS)
         Dim loNode As XmlNode = If(loDoc IsNot Nothing, loDoc.DocumentElement, Nothing)
-        Settings.SharedSettingsHost.Instance.LoadSettings(loNode)
+        T4Screen2.Settings.SharedSettingsHost.Instance.LoadSettings(loNode)
         If loNode IsNot Nothing Then
             Dim loGroups As XmlNode = loNode.SelectSingleNode("AGL")
             If loGroups IsNot Nothing Then moAccounts.GroupsFromXML(loGroups)
@@ -629,7 +629,7 @@ Partial Public Class Core
         Dim loDoc As XmlDocument = CreateBlankUserSettingsDoc()
         Dim loRoot As XmlNode = loDoc.CreateElement(cstrSHAREDSETTINGS)
         loDoc.ReplaceChild(loRoot, loDoc.DocumentElement)
-        Settings.SharedSettingsHost.Instance.SaveSettings(loRoot)
+        T4Screen2.Settings.SharedSettingsHost.Instance.SaveSettings(loRoot)
         moAccounts.SaveSettings(loRoot)
         Return loDoc
     End Function
@@ -1063,7 +1063,7 @@ Partial Public Class Core
     ''' <summary>Sends the orders (after asking when pbConfirm); a failure is told in a notification.</summary>
     Private Function SubmitOrderImp(ByVal poOwner As Form, ByVal poSubmit As OrderSubmit, ByVal pbConfirm As Boolean) As OrderSendResult
         If poSubmit Is Nothing OrElse poSubmit.Count = 0 Then Return OrderSendResult.NoChanges
-        If pbConfirm AndAlso Not Dialogs.Confirm(poOwner, Cursor.Position, GetResourceString(GetType(Core), "Submit the order?"), GetResourceString(GetType(Core), "Submit")) Then
+        If pbConfirm AndAlso Not APIPlus.Dialogs.Confirm(poOwner, Cursor.Position, GetResourceString(GetType(Core), "Submit the order?"), GetResourceString(GetType(Core), "Submit")) Then
             Return OrderSendResult.NotSent
         End If
         Dim leResult As OrderSendResult = poSubmit.Submit()

@@ -24,7 +24,7 @@ Namespace Settings
         ''' <summary>
         ''' Bit flags where each value is a distinct power of two, so they combine with Or; for
         ''' example, Display Or NumPicker = 3. All = -1 has every bit set. The next free value is
-        ''' 65536. There is no Flags attribute, so ToString of a combination gives the number.
+        ''' 131072. There is no Flags attribute, so ToString of a combination gives the number.
         ''' </summary>
         Public Enum SettingType
             None = 0
@@ -44,6 +44,8 @@ Namespace Settings
             Fills_Global = 8192
             Chart_Window_Global = 16384
             Alerts_Global = 32768
+            ''' <summary>The grid layouts were (re)loaded with the workspace.</summary>
+            GridLayout = 65536
             All = -1
         End Enum
 
