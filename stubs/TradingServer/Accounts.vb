@@ -57,13 +57,6 @@ Public Class ServerOrder
         End Get
     End Property
 
-    Public ReadOnly Property AverageFillPrice As Decimal?
-        Get
-            If FilledVolume = 0 Then Return Nothing
-            Return FillValue / FilledVolume
-        End Get
-    End Property
-
     Public Sub AddFill(poTrade As BookTrade)
         FilledVolume += poTrade.Volume
         FillValue += poTrade.Price * poTrade.Volume
@@ -123,11 +116,6 @@ Public Class PositionState
         End If
     End Sub
 
-    ''' <summary>Unrealised profit or loss in cash at the given mark price.</summary>
-    Public Function UnrealisedPL(pdMark As Decimal) As Decimal
-        Return Net * (pdMark - AverageOpenPrice) * Market.Contract.PointValue
-    End Function
-
     Public ReadOnly Property Margin As Decimal
         Get
             Return Math.Abs(Net) * Market.Contract.Margin
@@ -159,10 +147,6 @@ Public Class AccountState
             Return Positions.Values.Sum(Function(p) p.RealisedPL)
         End Get
     End Property
-
-    Public Function UnrealisedPL(poBooks As IDictionary(Of String, MarketBook)) As Decimal
-        Return Positions.Values.Sum(Function(p) p.UnrealisedPL(poBooks(p.Market.MarketID).MarkPrice))
-    End Function
 
     Public ReadOnly Property Margin As Decimal
         Get

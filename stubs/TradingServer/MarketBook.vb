@@ -77,14 +77,6 @@ Public Class MarketBook
         End Get
     End Property
 
-    ''' <summary>The price positions are marked at: the last trade, else the mid of the book.</summary>
-    Public ReadOnly Property MarkPrice As Decimal
-        Get
-            If LastTradePrice.HasValue Then Return LastTradePrice.Value
-            Return (Bids.Keys.Last + Offers.Keys.First) / 2
-        End Get
-    End Property
-
     ''' <summary>Bid or offer lines, best first, other traders' and clients' volume together.</summary>
     Public Function GetDepth(penSide As BuySell, piMaxLevels As Integer) As List(Of KeyValuePair(Of Decimal, Integer))
         Dim oLevels As New Dictionary(Of Decimal, Integer)

@@ -34,12 +34,6 @@ Public Class Server
         Next
     End Sub
 
-    Public ReadOnly Property HttpPort As Integer
-        Get
-            Return miHttpPort
-        End Get
-    End Property
-
     Public ReadOnly Property TcpPort As Integer
         Get
             Return miTcpPort
