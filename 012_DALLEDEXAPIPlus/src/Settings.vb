@@ -39,6 +39,12 @@ Public Class Settings
         <ComponentModel.Description("All Trades")> Total
         <ComponentModel.Description("Open Trades Until Closed")> OpenUntilClosed
         <ComponentModel.Description("Current Day Trades")> Day
+        ' Names the front-end and the spreader use for the same calculations.
+        FifoMatch = Open
+        TickSpruch = Open
+        Average = Total
+        DayAverage = Day
+        LastTradeUntilMatch = OpenUntilClosed
     End Enum
     Public AvgPriceCalculation As AvgPriceCalculationType = AvgPriceCalculationType.Open
     Public UseHeldSettlement As Boolean = False

@@ -10,8 +10,9 @@ Public Class APIPlusTests
     <Fact>
     Public Sub GetExpiryDate_CodeFormGivesMonthCodeAndYear()
         Assert.Equal("Z24", MarketUtil.GetExpiryDate(20241220, ExpiryDisplayMode.Code))
-        ' A month contract (day 00) and a January expiry.
+        ' A month contract (day 00 or yyyymm) and a January expiry.
         Assert.Equal("F25", MarketUtil.GetExpiryDate(20250100, ExpiryDisplayMode.Code))
+        Assert.Equal("M27", MarketUtil.GetExpiryDate(202706, ExpiryDisplayMode.Code))
         Assert.Equal("", MarketUtil.GetExpiryDate(0, ExpiryDisplayMode.Code))
     End Sub
 

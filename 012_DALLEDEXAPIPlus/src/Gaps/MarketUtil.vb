@@ -23,13 +23,15 @@ Public Module MarketUtil
     End Function
 
     ''' <summary>
-    ''' The expiry (yyyymmdd, day 00 for a month) as shown: Code gives the futures month code and
+    ''' The expiry (yyyymmdd, day 00 for a month, or yyyymm) as shown: Code gives the futures month code and
     ''' two-digit year ("Z24"); Date_Format gives "MMM yy" ("Dec 24"). 0 gives "".
     ''' </summary>
     Public Function GetExpiryDate(ByVal piExpiry As Integer, ByVal penMode As ExpiryDisplayMode) As String
         If piExpiry <= 0 Then Return ""
-        Dim liYear As Integer = piExpiry \ 10000
-        Dim liMonth As Integer = (piExpiry \ 100) Mod 100
+        ' yyyymmdd, or yyyymm for a month.
+        Dim liYearMonth As Integer = If(piExpiry >= 10000000, piExpiry \ 100, piExpiry)
+        Dim liYear As Integer = liYearMonth \ 100
+        Dim liMonth As Integer = liYearMonth Mod 100
         If liMonth < 1 OrElse liMonth > 12 Then Return piExpiry.ToString(CultureInfo.InvariantCulture)
         Dim ldExpiry As New Date(liYear, liMonth, 1)
         Select Case penMode
