@@ -6,6 +6,10 @@ namespace DALLEDEX.T4Chart
     public enum CandlestickType
     {
         Solid,
-        Hollow
-    }
+        Hollow,
+        Rising,
+        Falling,
+        Line,
+        None
+}
 }

@@ -18,6 +18,7 @@ using DALLEDEX.T4Chart.Util;
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Grid.Types;
 using DALLEDEX.T4Grid.Util;
+using DrawingUtil = DALLEDEX.T4Chart.Util.DrawingUtil;
 
 namespace DALLEDEX.T4Chart
 {
@@ -272,8 +273,8 @@ namespace DALLEDEX.T4Chart
         /// <param name="countDown"></param>
         public void SetMarketModeCountdown(MarketMode currentMode, MarketMode newMdoe, string countDown)
         {            
-            mMarketModeSummary = new Summary(SummaryIcon.MarketStateIndicator, countDown, ButtonColors.GetMarketModeColor(newMdoe), Summary.TextAlignment.Left);
-            mMarketModeSummary.IconColor = ButtonColors.GetMarketModeColor(currentMode);
+            mMarketModeSummary = new Summary(SummaryIcon.MarketStateIndicator, countDown, mChart.DisplayProperties.GetMarketModeColor(newMdoe), Summary.TextAlignment.Left);
+            mMarketModeSummary.IconColor = mChart.DisplayProperties.GetMarketModeColor(currentMode);
         }
 
         /// <summary>

@@ -22,6 +22,9 @@ namespace DALLEDEX.T4Chart
         [Description("Point and Figure")] [RequiresRole(UserRole.Standard)]
         PointAndFigure,
 
+        // the name the study factory uses for the plain bar chart
+        BarChart = Bar,
+
         #endregion
     }
 }

@@ -13,8 +13,11 @@ namespace DALLEDEX.T4Chart
         ScaleLogarithmic = 2,
         ScaleReversed = 4,
         ScaleSymmetric = 8,
-        ScaleCrossesZero = 16
-    }
+        ScaleCrossesZero = 16,
+        PlotToBaseline = 32,
+        AutoScale = 64,
+        CropAtZero = 128
+}
 
     /// <summary>
     /// Scale options offered in the UI; these can also be combined.

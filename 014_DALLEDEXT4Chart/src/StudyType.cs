@@ -6,6 +6,7 @@ namespace DALLEDEX.T4Chart
     public enum StudyType
     {
         Overlay,
-        Indicator
-    }
+        Indicator,
+        Window
+}
 }

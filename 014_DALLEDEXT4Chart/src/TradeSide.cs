@@ -7,6 +7,14 @@ namespace DALLEDEX.T4Chart
     {
         None,
         Bid,
-        Offer
-    }
+        Offer,
+        // the names other parts of the chart use for the same sides
+        Buy = Offer,
+        Sell = Bid,
+        Ask = Offer,
+        Aggressor = Offer,
+        Auction = Bid,
+        Undefined = None,
+        Unknown = None
+}
 }

@@ -34,7 +34,7 @@ namespace DALLEDEX.T4Chart.ChartData
          BarInterval baseInterval = mArgs.GetExConfig("BaseInterval") as BarInterval;
          if (baseInterval != null && (baseInterval.Period != 1 || (baseInterval.Interval != ChartInterval.Tick && baseInterval.Interval != ChartInterval.Second && baseInterval.Interval != ChartInterval.Minute && baseInterval.Interval != ChartInterval.Hour && baseInterval.Interval != ChartInterval.Day)))
          {
-            DataLoadArgs basedla = args.With(BarInterval: baseInterval);
+            DataLoadArgs basedla = args.With(barInterval: baseInterval);
 
             mBaseConverter = new BarConverter(market, basedla, source);
          }
@@ -177,7 +177,7 @@ namespace DALLEDEX.T4Chart.ChartData
 
                if (baseinterval != null && (baseinterval.Interval != ChartInterval.Tick || baseinterval.Period != 1))
                {
-                  DataLoadArgs basedla = mArgs.With(BarInterval: baseinterval);
+                  DataLoadArgs basedla = mArgs.With(barInterval: baseinterval);
                   
                   mBaseConverter = new BarConverter(mMarket, basedla, mDataSource);
                }

@@ -27,7 +27,7 @@ namespace DALLEDEX.T4Chart.DataProvider
                 // to a concrete type.
                 if (typeof(V) == typeof(Price))
                 {
-                    return ((Price)(object) retval).ToDouble(CultureInfo.CurrentCulture);
+                    return ((Price)(object) retval).ToDouble();
                 }
                 else if (typeof(V) == typeof(int))
                 {

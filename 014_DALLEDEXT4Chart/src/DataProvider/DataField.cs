@@ -188,7 +188,7 @@ namespace DALLEDEX.T4Chart.DataProvider
             else if (returnvalue is Price)
             {
                 // Price values are turned into a double using the current culture.
-                return ((Price)returnvalue).ToDouble(CultureInfo.CurrentCulture);
+                return ((Price)returnvalue).ToDouble();
             }
             else
                 return returnvalue;

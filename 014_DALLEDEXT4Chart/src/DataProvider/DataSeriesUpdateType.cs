@@ -8,7 +8,9 @@ namespace DALLEDEX.T4Chart.DataProvider {
         NewLiveTrades,
         NewHistory,
         Cleared,
-        Recompute
-    }
+        Recompute,
+        Live = NewLiveTrades,
+        Historical = NewHistory
+}
 
 }

@@ -41,7 +41,7 @@ namespace DALLEDEX.T4Chart.MarketData
       public string Display { get { return mMarket.PriceToDisplay(mPrice); } }
       public int Increments
       {
-         get { return (int)new Price(mPrice).ToIncrements(mMarket); }
+         get { return (int)new Price((decimal)mPrice).ToIncrements(mMarket); }
       }
 
       public IMarketPrice AddPrice(double price)

@@ -40,7 +40,7 @@ namespace DALLEDEX.T4Chart.MarketData
       {
          // Rounds to the nearest valid increment before formatting, so off-tick prices display as
          // the closest tradable price.
-         return Price.ToDisplay(this, new Price(price).RoundToNearest(this));
+         return Price.ToDisplay(this, new Price((decimal)price).RoundToNearest(this));
       }
       public double DisplayToPrice(string display)
       {

@@ -10,6 +10,7 @@ using DALLEDEX.T4Grid.Util;
 using System.Windows.Forms;
 using DALLEDEX.T4Chart.Util;
 using System.Drawing.Drawing2D;
+using DALLEDEX.T4Grid.Types.Extensions;
 
 namespace DALLEDEX.T4Chart.MarketProfile
 {
@@ -536,7 +537,7 @@ namespace DALLEDEX.T4Chart.MarketProfile
                                 // shade is added twice, as in the colour scheme branch, so two
                                 // periods in a row share one shade.
                                 double b = (1 - ((double)i / (double)nIntervals)) * 6.0 / 10.0 + 3.0 / 10.0;
-                                Color c = ColorRGB.SetBrightness(dprops.SymbolColor, b);
+                                Color c = dprops.SymbolColor.SetBrightness(b);
                                 Brush bs = new SolidBrush(c);
                                 ds.Add(bs);
                                 symbolbrushes.Add(bs);
@@ -1137,7 +1138,7 @@ namespace DALLEDEX.T4Chart.MarketProfile
                                     // TPO with zero volume gets 0.9. This uses the same 0.3 to 0.9
                                     // band as the session gradient.
                                     double brightness = (1 - ((double)tpo.Volume / (double)maxvol)) * 6.0 / 10.0 + 3.0 / 10.0;
-                                    Color c = ColorRGB.SetBrightness(dprops.SymbolColor, brightness);
+                                    Color c = dprops.SymbolColor.SetBrightness(brightness);
                                     symbolbrush = new SolidBrush(c);
                                 }
 
@@ -1336,7 +1337,7 @@ namespace DALLEDEX.T4Chart.MarketProfile
                     if (dprops.SymbolColorShading && dprops.ShadeOnVolume && dprops.SymbolColor != Color.Transparent)
                     {
                         double brightness = (1 - ((double)top.Volume / (double)maxvol)) * 6.0 / 10.0 + 3.0 / 10.0;
-                        Color c = ColorRGB.SetBrightness(dprops.SymbolColor, brightness);
+                        Color c = dprops.SymbolColor.SetBrightness(brightness);
                         // Volume shading here works as in the unsplit display: brightness runs
                         // from 0.3 at the largest TPO volume to 0.9 at zero volume.
                         symbolbrush = new SolidBrush(c);

@@ -28,6 +28,7 @@ using DALLEDEX.T4Grid.Configuration.GridEditors;
 using DALLEDEX.T4Grid.Types;
 using DALLEDEX.T4Grid.UserEdit;
 using DALLEDEX.T4Grid.UserEdit.Editors;
+using DALLEDEX.T4Grid.WinAPI;
 
 namespace DALLEDEX.T4Chart.MarketProfile
 {
@@ -3120,8 +3121,8 @@ namespace DALLEDEX.T4Chart.MarketProfile
             {
                 // WM_CONTEXTMENU gives screen coordinates in LParam. Keyboard-invoked menus send
                 // -1,-1, which falls outside the plot and is suppressed.
-                int mouseX = WinAPI.Util.GET_X_LPARAM(m.LParam);
-                int mouseY = WinAPI.Util.GET_Y_LPARAM(m.LParam);
+                int mouseX = DALLEDEX.T4Grid.WinAPI.Util.GET_X_LPARAM(m.LParam);
+                int mouseY = DALLEDEX.T4Grid.WinAPI.Util.GET_Y_LPARAM(m.LParam);
                 Point mouseLocation = new Point(mouseX, mouseY);
                 mouseLocation = PointToClient(mouseLocation);
 

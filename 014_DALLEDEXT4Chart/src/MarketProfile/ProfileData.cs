@@ -66,7 +66,7 @@ namespace DALLEDEX.T4Chart.MarketProfile
             mSymbolPriceIncrements  = symbolPriceIncrements;
             // Row height in price, e.g. a minimum increment of 0.25 and 2 symbol increments give
             // 0.5. Prices are floored to this before they are stored.
-            PriceInterval           = market.MinPriceIncrement * mSymbolPriceIncrements;
+            PriceInterval           = market.MinPriceIncrement * (decimal)mSymbolPriceIncrements;
             // Marked created at once, so AddTrade and ComputeProfile never try to rebuild from
             // HostData, which is null on this path.
             mIsCreated              = true;
@@ -89,7 +89,7 @@ namespace DALLEDEX.T4Chart.MarketProfile
             mProfileSessions        = psessions;
             mMarket                 = market;
             mSymbolPriceIncrements  = symbolPriceIncrements;
-            PriceInterval           = market.MinPriceIncrement * mSymbolPriceIncrements;
+            PriceInterval           = market.MinPriceIncrement * (decimal)mSymbolPriceIncrements;
             // If HostData is null or has not loaded these dates, mIsCreated stays false, and
             // AddTrade and ComputeProfile retry the rebuild later.
             UpdateToBase();
@@ -601,7 +601,7 @@ namespace DALLEDEX.T4Chart.MarketProfile
                     ProfileData pdata   = HostData.GetProfileData(date);
                     if(pdata != null)
                     {
-                        foreach(var tpo in pdata)
+                        foreach(TPO tpo in pdata)
                         {
                             // Each host TPO goes through AddTPO, so it is re-rounded and re-merged
                             // at this profile's interval and sessions.
@@ -905,10 +905,10 @@ namespace DALLEDEX.T4Chart.MarketProfile
                     // The extension is truncated to a whole row interval, e.g. 5.30 with a 0.50
                     // interval becomes 5.00.
                     delta                       = delta - (delta % PriceInterval.DecimalValue);
-                    mIBx1                       = new Range<Price>(mIB.Start - delta, mIB.End + delta);
+                    mIBx1                       = new Range<Price>(mIB.Start - (Price)delta, mIB.End + (Price)delta);
                     delta                       = (decimal)((mIB.End - mIB.Start) * ((p.IBx2Percent - 100) / 100));
                     delta                       = delta - (delta % PriceInterval.DecimalValue);
-                    mIBx2                       = new Range<Price>(mIB.Start - delta, mIB.End + delta);
+                    mIBx2                       = new Range<Price>(mIB.Start - (Price)delta, mIB.End + (Price)delta);
                 }
                 else
                 {

@@ -4,5 +4,6 @@ namespace DALLEDEX.T4Chart.Orders {
     /// <summary>
     /// Undefined is used when the side is not known.
     /// </summary>
-    enum Side { Buy, Sell, Undefined }
+    enum Side { Buy, Sell, Undefined, Unknown
+}
 }

@@ -153,7 +153,7 @@ namespace DALLEDEX.T4Chart.Orders
 									// giving a larger target at the box's right edge.
 									Rectangle cancelz = new Rectangle(black.Right - cancelButtonSize - 4, black.Top, cancelButtonSize + 4, black.Height);
 									if (highlight == OrderHandle.HandleType.PullHandle)
-										p.Graphics.FillRectangle(p.GC.GetBrush(ButtonColors.Properties.BackColorOver), cancelz);
+										p.Graphics.FillRectangle(p.GC.GetBrush(DALLEDEX.T4Grid.ButtonColors.Properties.BackColorOver), cancelz);
 
 									Point cancelOrderButtonStart = new Point(black.Right - cancelButtonSize - 2, black.Top + 3);
 									Point cancelOrderButtonEnd = Point.Add(cancelOrderButtonStart, new Size(cancelButtonSize, cancelButtonSize));

@@ -12,6 +12,7 @@ using DALLEDEX.T4Chart.Util;
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Grid.Util;
 using DALLEDEX.T4Grid.Types;
+using DrawingUtil = DALLEDEX.T4Chart.Util.DrawingUtil;
 
 namespace DALLEDEX.T4Chart.Scales
 {
@@ -1266,7 +1267,7 @@ namespace DALLEDEX.T4Chart.Scales
 
           //
           // Find the appropriate offset to make sure that the tick marks at start date of the day get the labels
-          int offset = args.IntervalsBetween(BarInterval.BaseTime, BarInterval.BaseTime, mTimePoints.GetLastItem().Date, mTimePoints.GetLastItem()) % slf.LabelInterval;
+          int offset = args.IntervalsBetween(args.BarInterval.BaseTime, args.BarInterval.BaseTime, mTimePoints.GetLastItem().Date, mTimePoints.GetLastItem()) % slf.LabelInterval;
 
           //
           // hour ticks
@@ -1512,8 +1513,8 @@ namespace DALLEDEX.T4Chart.Scales
       int idxa = (int)Math.Ceiling(GetTimeIndex(new DateTime(plotrange.StartTime.Year, plotrange.StartTime.Month, 1, 0, 0, 0)));
       int idxe = (int)Math.Floor(GetTimeIndex(new DateTime(plotrange.EndTime.Year, plotrange.EndTime.Month, 1, 0, 0, 0)));
 
-      DateTime startdate = DateTimeDisplay.Create(plotrange.StartTime.Year, plotrange.StartTime.Month, 1, 0, 0, 0).LocalDate;
-      DateTime enddate = DateTimeDisplay.Create(plotrange.EndTime.Year, plotrange.EndTime.Month, 1, 0, 0, 0).LocalDate;
+      DateTime startdate = DateTimeDisplay.Create(new DateTime(plotrange.StartTime.Year, plotrange.StartTime.Month, 1, 0, 0, 0)).LocalDate;
+      DateTime enddate = DateTimeDisplay.Create(new DateTime(plotrange.EndTime.Year, plotrange.EndTime.Month, 1, 0, 0, 0)).LocalDate;
 
 
       using (DisposableCollection objs = new DisposableCollection())

@@ -254,7 +254,7 @@ namespace DALLEDEX.T4Chart.Scripting
 			Assembly thisExe = System.Reflection.Assembly.GetExecutingAssembly();
 			// The lookup ignores case and adds the T4.T4Chart prefix, so name must be given
 			// relative to that namespace.
-			Type t = thisExe.GetType("T4.T4Chart." + name, false, true);
+			Type t = thisExe.GetType("DALLEDEX.T4Chart." + name, false, true);
 			if (t != null)
 			{
 				return t;

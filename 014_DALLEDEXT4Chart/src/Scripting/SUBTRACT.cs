@@ -27,8 +27,8 @@ namespace DALLEDEX.T4Chart.Scripting
                     // On a bad argument both sides are replaced with the empty numeric value, so
                     // evaluation still runs and, through the null checks, yields no value instead
                     // of failing.
-                    mRVal = expressions.NumValue.Empty;
-                    mLVal = expressions.NumValue.Empty;
+                    mRVal = NumValue.Empty;
+                    mLVal = NumValue.Empty;
                 }
             }
 

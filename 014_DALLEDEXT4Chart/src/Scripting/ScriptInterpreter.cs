@@ -1283,7 +1283,7 @@ namespace DALLEDEX.T4Chart.Scripting
                 return NumValue.Empty;
             }
 
-            ValueRef fref = FunctionStore.Instance.CreateField(id, mBarSeries, (NumValueRef)offset);
+            ValueRef fref = FunctionStore.Instance.CreateField(id, new object[] { mBarSeries, (NumValueRef)offset });
 
             if (fref == null)
             {
@@ -1313,7 +1313,7 @@ namespace DALLEDEX.T4Chart.Scripting
                 return NumValue.Empty;
             }
 
-            ValueRef fref = FunctionStore.Instance.CreateField(id, mBarSeries, (NumValueRef)offset);
+            ValueRef fref = FunctionStore.Instance.CreateField(id, new object[] { mBarSeries, (NumValueRef)offset });
 
             if (fref == null)
             {

@@ -5,6 +5,7 @@ using DALLEDEX.T4Chart.Studies.Definitions;
 using System.Xml;
 using System.Windows.Forms;
 using DALLEDEX.T4Chart.Util;
+using DALLEDEX.T4Grid.Configuration;
 
 namespace DALLEDEX.T4Chart.Scripting
 {

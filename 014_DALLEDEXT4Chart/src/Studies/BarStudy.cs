@@ -31,7 +31,7 @@ namespace DALLEDEX.T4Chart.Studies
 		private bool mAlignToSession = true;
 
 		private ChartType mChartType = ChartType.Bar;
-		private BarType mBarType = BarType.OHLCBar;
+		private BarType mBarType = DALLEDEX.T4Chart.BarType.OHLCBar;
 		private bool mCloseWithSettlement = false;
 		private bool mBreakOnTradingDay = false;
 		/// <summary>
@@ -165,13 +165,13 @@ namespace DALLEDEX.T4Chart.Studies
 				{
 					switch( mBarType )
 					{
-						case BarType.CandleStick:
+						case DALLEDEX.T4Chart.BarType.CandleStick:
 							return BarChartType.CandleStick;
-						case BarType.HLCBar:
+						case DALLEDEX.T4Chart.BarType.HLCBar:
 							return BarChartType.HLCBar;
-						case BarType.Line:
+						case DALLEDEX.T4Chart.BarType.Line:
 							return BarChartType.Line;
-						case BarType.OHLCBar:
+						case DALLEDEX.T4Chart.BarType.OHLCBar:
 							return BarChartType.OHLCBar;
 						default:
 							Tracing.ErrorTrace( "BarStudy.BarType_get(), BarType [{0}] is not handled.", mBarType );
@@ -225,7 +225,7 @@ namespace DALLEDEX.T4Chart.Studies
 				{
 					Tracing.InfoTrace( "BarStudy.BarType_set(), Changing to default chart due to user role.", value, mBarType );
 					mChartType = ChartType.Bar;
-					mBarType = BarType.OHLCBar;
+					mBarType = DALLEDEX.T4Chart.BarType.OHLCBar;
 					BarInterval = new BarInterval( mChartType, ChartInterval.Minute, 15, 0 );
 				}
 				else
@@ -237,19 +237,19 @@ namespace DALLEDEX.T4Chart.Studies
 						switch( value )
 						{
 							case BarChartType.CandleStick:
-								mBarType = BarType.CandleStick;
+								mBarType = DALLEDEX.T4Chart.BarType.CandleStick;
 								break;
 
 							case BarChartType.HLCBar:
-								mBarType = BarType.HLCBar;
+								mBarType = DALLEDEX.T4Chart.BarType.HLCBar;
 								break;
 
 							case BarChartType.Line:
-								mBarType = BarType.Line;
+								mBarType = DALLEDEX.T4Chart.BarType.Line;
 								break;
 
 							case BarChartType.OHLCBar:
-								mBarType = BarType.OHLCBar;
+								mBarType = DALLEDEX.T4Chart.BarType.OHLCBar;
 								break;
 						}
 
@@ -260,7 +260,7 @@ namespace DALLEDEX.T4Chart.Studies
 					else if( value == BarChartType.HeikenAshi )
 					{
 						mChartType = ChartType.HeikenAshi;
-						mBarType = BarType.CandleStick;
+						mBarType = DALLEDEX.T4Chart.BarType.CandleStick;
 
 						BarInterval = new BarInterval( mChartType, oldinterval.Interval, oldinterval.Period, 0 );
 					}
@@ -798,7 +798,7 @@ namespace DALLEDEX.T4Chart.Studies
 			else
 			{
 				var noPriceSummary = new Summary( SummaryIcon.MarketStateIndicator, defaultLabel );
-				noPriceSummary.IconColor = ButtonColors.GetMarketModeColor( Market.MarketMode );
+				noPriceSummary.IconColor = Chart.DisplayProperties.GetMarketModeColor( Market.MarketMode );
 				summaries.Add( noPriceSummary );
 				return summaries;
 			}
@@ -819,7 +819,7 @@ namespace DALLEDEX.T4Chart.Studies
 						{
 							// add the market ID first
 							Summary summary = new Summary( SummaryIcon.MarketStateIndicator, defaultLabel );
-							summary.IconColor = ButtonColors.GetMarketModeColor( Market.MarketMode );
+							summary.IconColor = Chart.DisplayProperties.GetMarketModeColor( Market.MarketMode );
 							summaries.Add( summary );
 
 							if( mDisplayHighSummary && mDisplaySummaries )
@@ -869,7 +869,7 @@ namespace DALLEDEX.T4Chart.Studies
 
 							var line = String.Join( " ", labels.ToArray() );
 							var lineSummary = new Summary( SummaryIcon.MarketStateIndicator, line );
-							lineSummary.IconColor = ButtonColors.GetMarketModeColor( Market.MarketMode );
+							lineSummary.IconColor = Chart.DisplayProperties.GetMarketModeColor( Market.MarketMode );
 							summaries.Add( lineSummary );
 							return summaries;
 						}
@@ -881,7 +881,7 @@ namespace DALLEDEX.T4Chart.Studies
 					{
 						// add the market ID first
 						Summary summary = new Summary( SummaryIcon.MarketStateIndicator, defaultLabel );
-						summary.IconColor = ButtonColors.GetMarketModeColor( Market.MarketMode );
+						summary.IconColor = Chart.DisplayProperties.GetMarketModeColor( Market.MarketMode );
 						summaries.Add( summary );
 
 						if( mDisplayOpenSummary && mDisplaySummaries )
@@ -957,7 +957,7 @@ namespace DALLEDEX.T4Chart.Studies
 
 						var line = String.Join( " ", labels.ToArray() );
 						var lineSummary = new Summary( SummaryIcon.MarketStateIndicator, line );
-						lineSummary.IconColor = ButtonColors.GetMarketModeColor( Market.MarketMode );
+						lineSummary.IconColor = Chart.DisplayProperties.GetMarketModeColor( Market.MarketMode );
 						summaries.Add( lineSummary );
 						return summaries;
 					}
@@ -1020,7 +1020,7 @@ namespace DALLEDEX.T4Chart.Studies
 			{
 				case ChartType.Bar: // intentional fall through
 				case ChartType.HeikenAshi:
-					if( mBarType == BarType.Line )
+					if( mBarType == DALLEDEX.T4Chart.BarType.Line )
 					{
 						// draw a line chart
 						DrawLineChartPlot( p );
@@ -1081,7 +1081,7 @@ namespace DALLEDEX.T4Chart.Studies
 				// Fix for #2361, HA bars are always treated as candle sticks for drawing purposes.
 				var lastpoint = data.GetLastBar();
 				// Heikin-Ashi bars are always drawn as candlesticks, whatever mBarType holds.
-				var bartype = (mChartType == ChartType.HeikenAshi ? BarType.CandleStick : mBarType);
+				var bartype = (mChartType == ChartType.HeikenAshi ? DALLEDEX.T4Chart.BarType.CandleStick : mBarType);
 
 				if( p.IsBuffered )
 				{
@@ -1102,7 +1102,7 @@ namespace DALLEDEX.T4Chart.Studies
 						var barcolor = (intcolor < 0 ? mColorDown : mColorUp);
 						// With outlining on, a candlestick's wick and border use the outline
 						// colour, and only the fill keeps the rising or falling colour.
-						var barpen = (bartype == BarType.CandleStick && mOutlineCandleSticks) ? p.GC.GetPen( mCandlestickOutlineColor, mLineThickness ) : p.GC.GetPen( barcolor, mLineThickness );
+						var barpen = (bartype == DALLEDEX.T4Chart.BarType.CandleStick && mOutlineCandleSticks) ? p.GC.GetPen( mCandlestickOutlineColor, mLineThickness ) : p.GC.GetPen( barcolor, mLineThickness );
 						var barbrush = p.GC.GetBrush( barcolor );
 						// A candle reported as Hollow uses the rising fill style; every other
 						// result uses the falling fill style.
@@ -1128,7 +1128,7 @@ namespace DALLEDEX.T4Chart.Studies
 					{
 						var intcolor = GetRisingOrFallingColor( mChartType, mColorBasis, lastpoint );
 						var barcolor = (intcolor < 0 ? mColorDown : mColorUp);
-						var barpen = (bartype == BarType.CandleStick && mOutlineCandleSticks) ? p.GC.GetPen( mCandlestickOutlineColor, mLineThickness ) : p.GC.GetPen( barcolor, mLineThickness );
+						var barpen = (bartype == DALLEDEX.T4Chart.BarType.CandleStick && mOutlineCandleSticks) ? p.GC.GetPen( mCandlestickOutlineColor, mLineThickness ) : p.GC.GetPen( barcolor, mLineThickness );
 						var barbrush = p.GC.GetBrush( barcolor );
 						var candlestickType = (GetRisingOrFallingCandle( mChartType, mFillBasis, lastpoint ) == CandlestickType.Hollow ? mFillUp : mFillDown);
 
@@ -1451,7 +1451,7 @@ namespace DALLEDEX.T4Chart.Studies
 
 		private void RenderBar( Graphics g, Pen pen, Brush barbrush, BarType bartype, CandlestickType candlesticktype, float intervalwidth, float halfwidth, int tpos, int highpos, int lowpos, int openpos, int closepos )
 		{
-			if( bartype == BarType.CandleStick )
+			if( bartype == DALLEDEX.T4Chart.BarType.CandleStick )
 			{
 				// #4919: not using numeric comparisons.
 				if( candlesticktype == CandlestickType.None || Math.Abs( openpos - closepos ) < 1 )
@@ -1512,7 +1512,7 @@ namespace DALLEDEX.T4Chart.Studies
 					}
 				}
 			}
-			else if( bartype == BarType.OHLCBar )
+			else if( bartype == DALLEDEX.T4Chart.BarType.OHLCBar )
 			{
 				g.DrawLine( pen, tpos, highpos, tpos, lowpos );
 
@@ -1537,7 +1537,7 @@ namespace DALLEDEX.T4Chart.Studies
 
 				RegisterObjectRegion( new LineRegion( tpos, highpos, tpos, lowpos ) );
 			}
-			else if( bartype == BarType.HLCBar )
+			else if( bartype == DALLEDEX.T4Chart.BarType.HLCBar )
 			{
 				// An HLC bar has no open tick. The close tick spans both sides of the bar.
 				g.DrawLine( pen, tpos, highpos, tpos, lowpos );
@@ -1760,7 +1760,7 @@ namespace DALLEDEX.T4Chart.Studies
 					return true;
 
 				// Fill settings apply to candlestick bars, Heikin-Ashi and Renko only.
-				if( mChartType == ChartType.Bar && mBarType != BarType.CandleStick )
+				if( mChartType == ChartType.Bar && mBarType != DALLEDEX.T4Chart.BarType.CandleStick )
 					return true;
 			}
 

@@ -8,6 +8,7 @@ namespace DALLEDEX.T4Chart.Studies
 	using ChartData;
 	using DataProvider;
 	using T4Grid.Util;
+	using DALLEDEX.T4Grid.Types.Extensions;
 
 	/// <summary>
 	/// Provides the estenstion methods for Studies
@@ -464,7 +465,7 @@ namespace DALLEDEX.T4Chart.Studies
 
 							path2.Transform(ma);
 							var bgcolor = borderpen.Color;
-							var lum = ColorRGB.GetBrightness(bgcolor);
+							var lum = bgcolor.GetBrightness();
 							// The outline is set apart from the border color: pure black becomes
 							// dark gray, and any other color moves 0.35 in brightness toward the
 							// middle.

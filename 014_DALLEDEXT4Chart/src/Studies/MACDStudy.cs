@@ -16,6 +16,7 @@ using DALLEDEX.T4Chart.Util;
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Grid.Types;
 using DALLEDEX.T4Grid.Util;
+using DrawingUtil = DALLEDEX.T4Chart.Util.DrawingUtil;
 
 namespace DALLEDEX.T4Chart.Studies
 {

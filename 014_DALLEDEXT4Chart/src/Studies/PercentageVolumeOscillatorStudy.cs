@@ -15,6 +15,7 @@ using DALLEDEX.T4Chart.Util;
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Grid.Types;
 using DALLEDEX.T4Grid.Util;
+using DALLEDEX.T4Grid.Types.Extensions;
 using PVO = DALLEDEX.T4Chart.Studies.Computations.Difference;
 
 namespace DALLEDEX.T4Chart.Studies

@@ -511,7 +511,7 @@ namespace DALLEDEX.T4Chart.Studies
                 }
                 else if (!mInterval.Equals ( args.BarInterval ))
                 {
-                    return args.With(BarInterval: mInterval);
+                    return args.With(barInterval: mInterval);
                 }
                 else return args;
             }

@@ -4,6 +4,7 @@ using System.Drawing.Drawing2D;
 using DALLEDEX.T4Grid;
 using DALLEDEX.T4Chart.TextRendering;
 using DALLEDEX.T4Chart.Util;
+using DALLEDEX.T4Grid.TextRendering;
 
 namespace DALLEDEX.T4Chart.Studies {
 	/// <summary>

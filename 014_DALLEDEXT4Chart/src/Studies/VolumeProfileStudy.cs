@@ -19,6 +19,8 @@ using DALLEDEX.T4Chart.MarketProfile;
 using DALLEDEX.T4Chart.MarketProfile.ChartData;
 using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Chart.Scales;
+using DALLEDEX.T4Grid.Types.Extensions;
+using DALLEDEX.T4Grid.Util;
 
 #endregion Using Directives
 
@@ -612,7 +614,7 @@ namespace DALLEDEX.T4Chart.Studies
                                 // the custom scheme fades as a row nears the POC volume. The
                                 // arithmetic is (1 - i/10) * 0.6 + 0.3.
                                 double brightness = ( 1 - i / 10.0 ) * 0.6 + 0.3;
-                                pocProfileColors[i] = ColorRGB.SetBrightness( POCProfileColor, brightness );
+                                pocProfileColors[i] = POCProfileColor.SetBrightness(brightness);
                             }
                         }
 

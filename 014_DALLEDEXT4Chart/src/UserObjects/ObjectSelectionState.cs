@@ -4,10 +4,12 @@ namespace DALLEDEX.T4Chart.UserObjects {
     /// <summary>
     /// GroupSelected applies when the object is selected as part of a group.
     /// </summary>
-    enum ObjectState { None, Highlighted, Selected, GroupSelected }
+    enum ObjectState { None, Highlighted, Selected, GroupSelected, Normal = None
+}
     
     [Flags]
-    enum SnapToScale {None = 0, Time = 1, Price = 2, Both = 3}
+    enum SnapToScale {None = 0, Time = 1, Price = 2, Both = 3, Never = None
+}
     
     /// <summary>
     /// Controls snap to bar behavior for drawing objects

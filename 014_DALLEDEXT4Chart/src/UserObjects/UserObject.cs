@@ -9,6 +9,7 @@ using System.Windows.Forms;
 using DALLEDEX;
 using DALLEDEX.T4Chart;
 using DALLEDEX.T4Chart.Util;
+using DALLEDEX.T4Grid.WinAPI;
 
 namespace DALLEDEX.T4Chart.UserObjects
 {
@@ -177,7 +178,7 @@ namespace DALLEDEX.T4Chart.UserObjects
         /// </summary>
         public UserObject(params AnchorPoint[] points)
         {
-            mId = Guid.NewGuid();
+            mId = System.Guid.NewGuid();
 
             mPanel = null;
             mMarket = StudyMarket.Primary;
@@ -188,7 +189,7 @@ namespace DALLEDEX.T4Chart.UserObjects
         // Used for creating static object given a start point and an end point
         public UserObject(ChartPanel panel, StudyMarket market, AnchorPoint startpt, AnchorPoint endpt, IObjectHandle handle)
         {
-            mId = Guid.NewGuid();
+            mId = System.Guid.NewGuid();
 
             mPanel = panel;
             mMarket = market;
@@ -208,7 +209,7 @@ namespace DALLEDEX.T4Chart.UserObjects
         // Used for creating static object given a set of points
         public UserObject(ChartPanel panel, StudyMarket market, AnchorPoint[] points, IObjectHandle handle)
         {
-            mId = Guid.NewGuid();
+            mId = System.Guid.NewGuid();
 
             mPanel = panel;
             mMarket = market;

@@ -6,6 +6,7 @@ using System.Windows.Forms;
 using DALLEDEX.T4Chart.Scales;
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Grid.Types;
+using DALLEDEX.T4Chart.Util;
 using Point = System.Drawing.Point;
 
 namespace DALLEDEX.T4Chart.UserObjects

@@ -166,12 +166,12 @@ namespace DALLEDEX.T4Chart.Util
 
         public static Color SetBrightness(Color c, float b)
         {
-            return ColorRGB.SetBrightness(c, b);
+            return c.SetBrightness(b);
         }
 
         public static float GetBrightness(Color c)
         {
-            return ColorRGB.GetBrightness(c);
+            return c.GetBrightness();
         }
 
         public static Color Darken(Color c, int amt)

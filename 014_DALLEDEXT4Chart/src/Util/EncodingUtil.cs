@@ -148,5 +148,18 @@ namespace DALLEDEX.T4Chart.Util
             while ((b & 0x80) != 0);
             return value;
         }
-    }
+    
+        /// <summary>
+        /// A price as its decimal value.
+        /// </summary>
+        public static void EncodePrice(Price price, BinaryWriter writer)
+        {
+            writer.Write(price.DecimalValue);
+        }
+
+        public static Price DecodePrice(BinaryReader reader)
+        {
+            return new Price(reader.ReadDecimal());
+        }
+}
 }

@@ -16,7 +16,8 @@ namespace DALLEDEX.Plugin.Chart
         Oscillator = 40,
         Volatility = 50,
         Other = 99,
-    }
+        [Description("Pivot Points")] PivotPoints = 60
+}
 
    /// <summary>
    /// Describes study metadata.

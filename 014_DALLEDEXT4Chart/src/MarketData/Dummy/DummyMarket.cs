@@ -192,7 +192,7 @@ namespace DALLEDEX.T4Chart.MarketData.Dummy
          // price.
          switch (i) // move to new price?
          {
-            case 0: mLastTradePrice += mTradeStep; break;
+            case 0: mLastTradePrice += (Price)mTradeStep; break;
             default: break;
          }
          gen.GetBytes(buff);

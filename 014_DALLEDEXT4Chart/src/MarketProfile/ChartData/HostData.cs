@@ -49,7 +49,7 @@ namespace DALLEDEX.T4Chart.MarketProfile.ChartData
 			PriceIncrements = priceIncrements;
 			// Profile price bucket size, e.g. a 0.25 minimum increment with 4 increments gives a
 			// 1.00 interval.
-			PriceInterval = market.MinPriceIncrement * PriceIncrements;
+			PriceInterval = market.MinPriceIncrement * (decimal)PriceIncrements;
 		}
 
 		/// <summary>

@@ -66,7 +66,7 @@ namespace DALLEDEX.T4Chart.Orders.ProfitLoss
 				Tracing.InfoTrace(" cb/totalpos = {0}", costBasis);
 				// The gain is (market minus cost) times quantity and is not negated for a short
 				// position, before conversion through the market's cash value.
-				retval = (double)new Price(totalPosition * (marketprice - costBasis)).ToCash(b.Market);
+				retval = (double)new Price((decimal)(totalPosition * (marketprice - costBasis))).ToCash(b.Market);
 				Tracing.InfoTrace(" upl = (marketprice - cb) * mPointValue = ({0} - {1}) * {2} = {3}", marketprice, costBasis, b.Market.PointValue, retval);
 			}
 			return retval;
@@ -162,7 +162,7 @@ namespace DALLEDEX.T4Chart.Orders.ProfitLoss
 
 				// Each offset adds its own entry, so one fill can produce several entries with the
 				// same time.
-				double plRealized = (double)new Price(offsetPrice * offsetQuantity).ToCash(b.Market);
+				double plRealized = (double)new Price((decimal)(offsetPrice * offsetQuantity)).ToCash(b.Market);
 				mNetProfitLoss += plRealized;
 				
 				// add a new profit loss entry.

@@ -280,7 +280,7 @@ namespace DALLEDEX.T4Chart.Studies.Computations
                     int targetCount = (int)Math.Floor((double)profileTotalCount * 0.70);
                     int totalCount = rowPOC.Count;
 
-                    double inc = Convert.ToDouble(this.mMarket.MinPriceIncrement.DecimalValue);
+                    Price inc = this.mMarket.MinPriceIncrement;
                     // The time-based side steps by market increments from the POC, while the
                     // volume side below adds and subtracts the raw increment as a double. Both
                     // rely on every row key being a whole multiple of the increment, which is why

@@ -11,7 +11,7 @@ namespace DALLEDEX.T4Chart.Studies.Definitions {
         /// Pivot point plug-ins are drawn over the price chart; every other category gets its own
         /// window.
         /// </summary>
-        public StudyType StudyType { get { return Metadata.Category == StudyCategory.PivotPoints ? StudyType.Overlay : StudyType.Window; } }
+        public StudyType StudyType { get { return Metadata.Category == DALLEDEX.Plugin.Chart.StudyCategory.PivotPoints ? StudyType.Overlay : StudyType.Window; } }
         public bool BuiltIn { get { return false; } }
         public UserRole UserRole { get { return UserRole.Standard; } }
         public IChartStudyMetadata Metadata { get; }

@@ -3,6 +3,7 @@ using System.Collections;
 using System.Collections.Generic;
 using System.IO;
 using System.Text;
+using DALLEDEX.T4Chart.Util;
 
 namespace DALLEDEX.T4Chart.ChartData.Collections.ServerData {
 
