@@ -77,6 +77,16 @@ Public Module modGlobal
         Return GetEnumDescription(poValue.ToString, poValue.GetType)
     End Function
 
+    ''' <summary>The folder of the alert sounds shipped with the program, ending in a separator.</summary>
+    Public Function Audio_Path() As String
+        Return IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Audio") & IO.Path.DirectorySeparatorChar
+    End Function
+
+    ''' <summary>The folder of the alarm sounds of the alert manager, ending in a separator.</summary>
+    Public Function Alarm_Audio_Path() As String
+        Return IO.Path.Combine(Audio_Path(), "Alarms") & IO.Path.DirectorySeparatorChar
+    End Function
+
     Public Function GetAttribute(ByVal poNode As XmlNode, ByVal psName As String, ByVal psDefault As String) As String
         Return XMLUtil.GetAttribute(poNode, psName, psDefault)
     End Function
