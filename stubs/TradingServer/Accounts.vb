@@ -126,7 +126,7 @@ End Class
 Public Class AccountState
     Public ReadOnly Data As DataAccount
     Public ReadOnly Positions As New Dictionary(Of String, PositionState)
-    ''' <summary>Every order of the session by its client UniqueID.</summary>
+    ''' <summary>Every order the account has had since the server started, by its client UniqueID.</summary>
     Public ReadOnly Orders As New Dictionary(Of String, ServerOrder)
 
     Public Sub New(poData As DataAccount)

@@ -191,13 +191,8 @@ Partial Public Class ClientSession
 
     ''' <summary>Settings with content are stored for this user; an empty one asks for the stored file.</summary>
     Private Sub ProcessUserSettings(poMsg As MsgUserSettings)
-        If poMsg.Settings <> "" OrElse poMsg.FileData.Length > 0 Then
-            Dim oFiles As Dictionary(Of String, MsgUserSettings) = Nothing
-            If Not moServer.UserSettings.TryGetValue(moUser.Username, oFiles) Then
-                oFiles = New Dictionary(Of String, MsgUserSettings)(StringComparer.OrdinalIgnoreCase)
-                moServer.UserSettings(moUser.Username) = oFiles
-            End If
-            oFiles(poMsg.Filename) = poMsg
+        If poMsg.Settings <> "" Then
+            moServer.SaveUserSettings(moUser.Username, poMsg.Filename, poMsg.Settings)
         Else
             SendUserSettings(If(poMsg.Username = "", moUser.Username, poMsg.Username), poMsg.Filename)
         End If
@@ -208,27 +203,24 @@ Partial Public Class ClientSession
     ''' XML entries (empty when nothing is stored yet).
     ''' </summary>
     Private Sub SendUserSettings(psUsername As String, psFilename As String)
-        Dim oFiles As Dictionary(Of String, MsgUserSettings) = Nothing
-        moServer.UserSettings.TryGetValue(psUsername, oFiles)
+        Dim oFiles = moServer.GetUserSettings(psUsername)
         Dim oAnswer As New MsgUserSettings With {.Username = psUsername, .Filename = psFilename}
         If psFilename.ToUpper.EndsWith(".ZIP") Then
-            If oFiles IsNot Nothing AndAlso oFiles.Count > 0 Then
+            If oFiles.Count > 0 Then
                 Using oStream As New MemoryStream
                     Using oZip As New IO.Compression.ZipArchive(oStream, IO.Compression.ZipArchiveMode.Create, True)
-                        For Each oFile In oFiles.Values
-                            If oFile.Settings = "" Then Continue For
-                            Dim sName As String = If(Path.HasExtension(oFile.Filename), oFile.Filename, oFile.Filename & ".xml")
+                        For Each oFile In oFiles
+                            Dim sName As String = If(Path.HasExtension(oFile.Key), oFile.Key, oFile.Key & ".xml")
                             Using oWriter As New StreamWriter(oZip.CreateEntry(sName).Open, Text.Encoding.UTF8)
-                                oWriter.Write(oFile.Settings)
+                                oWriter.Write(oFile.Value)
                             End Using
                         Next
                     End Using
                     oAnswer.FileData = oStream.ToArray
                 End Using
             End If
-        ElseIf oFiles IsNot Nothing AndAlso oFiles.ContainsKey(psFilename) Then
-            oAnswer.Settings = oFiles(psFilename).Settings
-            oAnswer.FileData = oFiles(psFilename).FileData
+        ElseIf oFiles.ContainsKey(Path.GetFileName(psFilename)) Then
+            oAnswer.Settings = oFiles(Path.GetFileName(psFilename))
         End If
         Send(oAnswer)
     End Sub

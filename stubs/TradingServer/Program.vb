@@ -2,7 +2,8 @@
 ' program. Start: mono TradingServer.exe [--http PORT] [--tcp PORT] [--data FILE]; the defaults come
 ' from App.config: HttpPort 8088 (where 008's BestInternetProvider looks when the client sets no
 ' ServerListURL), TcpPort 18081, DataFile TradingServerData.xml beside the exe. With another HTTP
-' port, set the client's appSettings ServerListURL to http://127.0.0.1:PORT.
+' port, set the client's appSettings ServerListURL to http://127.0.0.1:PORT. Saved user settings
+' are kept in SettingsFolder (UserSettings beside the exe), one folder a user.
 
 Public Module Program
 
@@ -23,7 +24,8 @@ Public Module Program
         End If
 
         Trace.Listeners.Add(New ConsoleTraceListener)
-        Dim oServer As New Server(ServerData.Load(sDataFile))
+        Dim oServer As New Server(ServerData.Load(sDataFile)) With {
+            .SettingsFolder = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, If(oSettings("SettingsFolder"), "UserSettings"))}
         oServer.Start(iHttpPort, iTcpPort)
         Console.WriteLine("Stand-in trading server: server list " & oServer.BaseUrl & "/Servers/GetServers.aspx, trading 127.0.0.1:" & oServer.TcpPort & ". Ctrl+C stops it.")
 

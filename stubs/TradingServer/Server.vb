@@ -9,8 +9,10 @@ Public Class Server
     Public ReadOnly Data As ServerData
     Public ReadOnly Books As New Dictionary(Of String, MarketBook)
     Public ReadOnly Accounts As New Dictionary(Of String, AccountState)
-    ''' <summary>Saved user settings: user name → file name → data.</summary>
-    Public ReadOnly UserSettings As New Dictionary(Of String, Dictionary(Of String, MsgUserSettings))(StringComparer.OrdinalIgnoreCase)
+    ''' <summary>Saved user settings: user name → file name → XML.</summary>
+    Public ReadOnly UserSettings As New Dictionary(Of String, Dictionary(Of String, String))(StringComparer.OrdinalIgnoreCase)
+    ''' <summary>A folder that keeps the saved user settings between runs (one folder a user); Nothing keeps them in memory only.</summary>
+    Public SettingsFolder As String
     ''' <summary>One lock for all of the server's state.</summary>
     Public ReadOnly SyncRoot As New Object
 
@@ -61,6 +63,13 @@ Public Class Server
             {"MaxPendingHeartbeats", "3"}}
         moListener = ConnectionSvr.CreateConnectionSvr(New ConnectionSvrConfiguration.ConnectionServer(oConfig))
         If Not moListener.StartListening() Then Throw New InvalidOperationException("Cannot listen on 127.0.0.1:" & miTcpPort)
+        If SettingsFolder IsNot Nothing AndAlso Directory.Exists(SettingsFolder) Then
+            For Each sUserFolder In Directory.GetDirectories(SettingsFolder)
+                For Each sFile In Directory.GetFiles(sUserFolder)
+                    GetUserSettings(Path.GetFileName(sUserFolder))(Path.GetFileName(sFile)) = File.ReadAllText(sFile)
+                Next
+            Next
+        End If
         moTimer = New Threading.Timer(AddressOf OnTick, Nothing, Data.TickMilliseconds, Data.TickMilliseconds)
         Trace.WriteLine("TradingServer listening: " & BaseUrl & "/Servers/GetServers.aspx, TCP 127.0.0.1:" & miTcpPort, "TradingServer")
     End Sub
@@ -80,6 +89,26 @@ Public Class Server
         End SyncLock
         poConnection.RespondToHeartbeats = True
         poConnection.ReadyForMessages = True
+    End Sub
+
+    ''' <summary>A user's saved settings by file name.</summary>
+    Friend Function GetUserSettings(psUsername As String) As Dictionary(Of String, String)
+        Dim oFiles As Dictionary(Of String, String) = Nothing
+        If Not UserSettings.TryGetValue(psUsername, oFiles) Then
+            oFiles = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+            UserSettings(psUsername) = oFiles
+        End If
+        Return oFiles
+    End Function
+
+    Friend Sub SaveUserSettings(psUsername As String, psFilename As String, psSettings As String)
+        Dim sName As String = Path.GetFileName(psFilename)
+        GetUserSettings(psUsername)(sName) = psSettings
+        If SettingsFolder IsNot Nothing Then
+            Dim sFolder As String = Path.Combine(SettingsFolder, Path.GetFileName(psUsername))
+            Directory.CreateDirectory(sFolder)
+            File.WriteAllText(Path.Combine(sFolder, sName), psSettings)
+        End If
     End Sub
 
     Friend Sub RemoveSession(poSession As ClientSession)

@@ -56,12 +56,20 @@ Public Class TradingServerTests
     Public Sub New()
         Dim sRoot As String = RepositoryRoot()
         moAssembly = Reflection.Assembly.LoadFrom(Path.Combine(sRoot, "stubs", "TradingServer", "bin", "Debug", "TradingServer.exe"))
-        moData = moAssembly.GetType("TradingServer.ServerData").GetMethod("Load", {GetType(String)}).Invoke(Nothing, {Path.Combine(sRoot, "stubs", "TradingServer", "TradingServerData.xml")})
         ' The books stand still (one move an hour), so every price below follows from the orders alone.
-        moData.TickMilliseconds = 3600000
-        moServer = Activator.CreateInstance(moAssembly.GetType("TradingServer.Server"), moData)
-        moServer.Start(0, 0)
+        moServer = StartServer(3600000)
+        moData = moServer.Data
     End Sub
+
+    ''' <summary>A server on free loopback ports over the data file, its books moving every piTickMilliseconds.</summary>
+    Private Function StartServer(piTickMilliseconds As Integer, Optional psSettingsFolder As String = Nothing) As Object
+        Dim oData = moAssembly.GetType("TradingServer.ServerData").GetMethod("Load", {GetType(String)}).Invoke(Nothing, {Path.Combine(RepositoryRoot(), "stubs", "TradingServer", "TradingServerData.xml")})
+        oData.TickMilliseconds = piTickMilliseconds
+        Dim oServer = Activator.CreateInstance(moAssembly.GetType("TradingServer.Server"), oData)
+        oServer.SettingsFolder = psSettingsFolder
+        oServer.Start(0, 0)
+        Return oServer
+    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         For Each oClient In moClients
@@ -254,6 +262,35 @@ Public Class TradingServerTests
     End Sub
 
     <Fact>
+    Public Sub SavedUserSettingsOutliveARestartWhenGivenAFolder()
+        Dim sFolder As String = Path.Combine(Path.GetTempPath(), "TradingServerTests-" & Guid.NewGuid.ToString("N"))
+        Try
+            For Each sRun In {"save", "load"}
+                Dim oRun = StartServer(3600000, sFolder)
+                Try
+                    Dim oClient = Connect("127.0.0.1:" & CStr(oRun.TcpPort))
+                    oClient.Connection.SendMessage(New MsgLogin With {.Firm = "STANDIN", .Username = "trader", .Password = "trade123", .UserSettingsFile = ".ZIP"})
+                    Dim oZip = oClient.Get(Of MsgUserSettings)(Function(m) m.Filename = ".ZIP")
+                    If sRun = "save" Then
+                        Assert.Empty(oZip.FileData)
+                        oClient.Connection.SendMessage(New MsgUserSettings With {.Filename = "Layout.xml", .Settings = "<Layout />"})
+                        oClient.Connection.SendMessage(New MsgUserSettings With {.Filename = "Layout.xml"})
+                        oClient.Get(Of MsgUserSettings)(Function(m) m.Filename = "Layout.xml")
+                    Else
+                        Using oArchive As New IO.Compression.ZipArchive(New MemoryStream(oZip.FileData))
+                            Assert.Equal("<Layout />", New StreamReader(Assert.Single(oArchive.Entries).Open).ReadToEnd)
+                        End Using
+                    End If
+                Finally
+                    oRun.Stop()
+                End Try
+            Next
+        Finally
+            If Directory.Exists(sFolder) Then Directory.Delete(sFolder, True)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub RestingOrderWorksUntilPulledOrRevisedIntoTheBook()
         Dim oClient = LoggedIn()
         Dim oDepth = Depth(oClient, ES).GetDepth
@@ -422,10 +459,7 @@ Public Class TradingServerTests
     <Fact>
     Public Sub SubscribersGetTheBookAndTradesAsTheMarketMoves()
         ' A second server whose books move every 50 ms.
-        Dim oData = moAssembly.GetType("TradingServer.ServerData").GetMethod("Load", {GetType(String)}).Invoke(Nothing, {Path.Combine(RepositoryRoot(), "stubs", "TradingServer", "TradingServerData.xml")})
-        oData.TickMilliseconds = 50
-        Dim oFast = Activator.CreateInstance(moAssembly.GetType("TradingServer.Server"), oData)
-        oFast.Start(0, 0)
+        Dim oFast = StartServer(50)
         Try
             Dim oClient = Connect("127.0.0.1:" & CStr(oFast.TcpPort))
             oClient.Connection.SendMessage(New MsgLogin With {.Firm = "STANDIN", .Username = "trader", .Password = "trade123"})
