@@ -398,17 +398,22 @@ Partial Public Class Core
 #Region " User settings (workspace) "
     ''' <summary>The folder of the named local layouts.</summary>
     Private Function GetCacheFolder() As String
-        Return Path.Combine(moHost.GetDataPath(), "Cache")
+        Return moHost.GetDataPath() & "\Cache"
     End Function
 
     ''' <summary>The folder of the files saved automatically on exit.</summary>
     Private Function GetAutoSaveFolder() As String
-        Return Path.Combine(moHost.GetDataPath(), "UserSettings")
+        Return moHost.GetDataPath() & "\UserSettings"
     End Function
 
     Private Function GetAutoSaveFile(ByVal psName As String) As String
         Dim lsUser As String = If(moHost.UserData IsNot Nothing, moHost.UserData.Username, "")
-        Return Path.Combine(GetAutoSaveFolder(), String.Format("{0}_{1}.xml", lsUser, psName))
+        Return String.Format("{0}\{1}_{2}.xml", GetAutoSaveFolder(), lsUser, psName)
+    End Function
+
+    ''' <summary>The layout name of a local settings file ("...\Cache\Name.xml" gives "Name").</summary>
+    Private Shared Function GetLocalName(ByVal psFileName As String) As String
+        Return Path.GetFileNameWithoutExtension(psFileName.Replace("\"c, Path.DirectorySeparatorChar))
     End Function
 
     Public Sub CheckCacheFolder()
@@ -425,7 +430,7 @@ Partial Public Class Core
         Try
             CheckCacheFolder()
             For Each lsFile As String In Directory.GetFiles(GetCacheFolder(), "*.xml")
-                loNames.Add(Path.GetFileNameWithoutExtension(lsFile))
+                loNames.Add(GetLocalName(lsFile))
             Next
         Catch ex As Exception
             TraceException(TraceLevel.Error, ex)
@@ -694,7 +699,7 @@ Partial Public Class Core
     ''' <summary>Asks where to save (Primary, Secondary, a local file) and saves the workspace there.</summary>
     Public Sub SaveUserSettings(ByVal poOwner As Form)
         Dim lfrm As New frmUserSettings
-        Dim leType As UserSettingsType = lfrm.DisplaySave(poOwner, mstrPrimaryName, mstrSecondaryName, Path.GetFileNameWithoutExtension(mstrLastLocalName))
+        Dim leType As UserSettingsType = lfrm.DisplaySave(poOwner, mstrPrimaryName, mstrSecondaryName, GetLocalName(mstrLastLocalName))
         Select Case leType
             Case UserSettingsType.Primary
                 mstrPrimaryName = If(Trim(lfrm.PrimaryName) = "", mstrPrimaryName, Trim(lfrm.PrimaryName))
@@ -708,7 +713,7 @@ Partial Public Class Core
             Case UserSettingsType.LocalFile
                 If Trim(lfrm.LocalFileName) <> "" Then
                     CheckCacheFolder()
-                    SaveLocalUserSettings(Path.Combine(GetCacheFolder(), Trim(lfrm.LocalFileName) & ".xml"))
+                    SaveLocalUserSettings(GetCacheFolder() & "\" & Trim(lfrm.LocalFileName) & ".xml")
                 End If
         End Select
         lfrm.Dispose()
@@ -717,10 +722,10 @@ Partial Public Class Core
     ''' <summary>Asks which layout to load (Primary, Secondary, a local one) and loads it.</summary>
     Public Sub LoadUserSettings(ByVal poOwner As Form)
         Dim lfrm As New frmUserSettings
-        Dim lsLast As String = Path.GetFileNameWithoutExtension(mstrLastLocalName)
+        Dim lsLast As String = GetLocalName(mstrLastLocalName)
         Dim leType As UserSettingsType = lfrm.DisplayLoad(poOwner, GetResourceString(GetType(Core), "Load User Settings"), lsLast, GetLocalSettingsFileNames())
         Dim lsFile As String = ""
-        If leType = UserSettingsType.LocalFile Then lsFile = Path.Combine(GetCacheFolder(), lfrm.LocalFileName & ".xml")
+        If leType = UserSettingsType.LocalFile Then lsFile = GetCacheFolder() & "\" & lfrm.LocalFileName & ".xml"
         lfrm.Dispose()
         If leType <> UserSettingsType.Undefined Then LoadUserSettings(leType, lsFile, poOwner)
     End Sub
@@ -758,7 +763,7 @@ Partial Public Class Core
         If MsgBox(GetResourceString(GetType(Core), "Delete the cached data, saved settings and logs on this computer?"), MsgBoxStyle.YesNo Or MsgBoxStyle.Question) <> MsgBoxResult.Yes Then Exit Sub
         DeleteFiles(GetCacheFolder(), "*.*", poOwner)
         DeleteFiles(GetAutoSaveFolder(), "*.xml", poOwner)
-        DeleteFiles(Path.Combine(moHost.GetDataPath(), "Support"), "*.zip", poOwner)
+        DeleteFiles(moHost.GetDataPath() & "\Support", "*.zip", poOwner)
     End Sub
 
     Public Sub ShowHelp()
