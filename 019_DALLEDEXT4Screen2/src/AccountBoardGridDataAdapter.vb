@@ -817,7 +817,7 @@ Public Class AccountBoardGridDataAdapter : Inherits StackedGridDataAdapter : Imp
             ' than a number. The test uses the raw Net, while the price shown comes from
             ' Display.
             If poPosition.Net <> 0 Then
-                poPositionData(PositionDataIndex.PositionAvgFillPrice) = APIPlus.Price.ToDisplay(.Market, poPosition.Display.AveragePrice, GlobalCore.Settings.AccountBoardSettings.AveragePricePrecision, True)
+                poPositionData(PositionDataIndex.PositionAvgFillPrice) = Price.ToDisplay(.Market, poPosition.Display.AveragePrice, GlobalCore.Settings.AccountBoardSettings.AveragePricePrecision, True)
             Else
                 poPositionData(PositionDataIndex.PositionAvgFillPrice) = ""
             End If
@@ -831,12 +831,12 @@ Public Class AccountBoardGridDataAdapter : Inherits StackedGridDataAdapter : Imp
             ' The long and short averages, all-time and for the day, follow the same rule:
             ' empty unless there were fills on that side.
             If poPosition.Buys > 0 Then
-                poPositionData(PositionDataIndex.PositionAvgLongFillPrice) = APIPlus.Price.ToDisplay(.Market, poPosition.Display.AllAverageLongPrice, GlobalCore.Settings.AccountBoardSettings.AveragePricePrecision, True)
+                poPositionData(PositionDataIndex.PositionAvgLongFillPrice) = Price.ToDisplay(.Market, poPosition.Display.AllAverageLongPrice, GlobalCore.Settings.AccountBoardSettings.AveragePricePrecision, True)
             Else
                 poPositionData(PositionDataIndex.PositionAvgLongFillPrice) = ""
             End If
             If poPosition.Sells > 0 Then
-                poPositionData(PositionDataIndex.PositionAvgShortFillPrice) = APIPlus.Price.ToDisplay(.Market, poPosition.Display.AllAverageShortPrice, GlobalCore.Settings.AccountBoardSettings.AveragePricePrecision, True)
+                poPositionData(PositionDataIndex.PositionAvgShortFillPrice) = Price.ToDisplay(.Market, poPosition.Display.AllAverageShortPrice, GlobalCore.Settings.AccountBoardSettings.AveragePricePrecision, True)
             Else
                 poPositionData(PositionDataIndex.PositionAvgShortFillPrice) = ""
             End If
@@ -846,12 +846,12 @@ Public Class AccountBoardGridDataAdapter : Inherits StackedGridDataAdapter : Imp
             poPositionData(PositionDataIndex.PositionDayBuys) = .Display.DayBuys
             poPositionData(PositionDataIndex.PositionDaySells) = .Display.DaySells
             If poPosition.DayBuys > 0 Then
-                poPositionData(PositionDataIndex.PositionDayAvgLongFillPrice) = APIPlus.Price.ToDisplay(.Market, poPosition.Display.DayAverageLongPrice, GlobalCore.Settings.AccountBoardSettings.AveragePricePrecision, True)
+                poPositionData(PositionDataIndex.PositionDayAvgLongFillPrice) = Price.ToDisplay(.Market, poPosition.Display.DayAverageLongPrice, GlobalCore.Settings.AccountBoardSettings.AveragePricePrecision, True)
             Else
                 poPositionData(PositionDataIndex.PositionDayAvgLongFillPrice) = ""
             End If
             If poPosition.DaySells > 0 Then
-                poPositionData(PositionDataIndex.PositionDayAvgShortFillPrice) = APIPlus.Price.ToDisplay(.Market, poPosition.Display.DayAverageShortPrice, GlobalCore.Settings.AccountBoardSettings.AveragePricePrecision, True)
+                poPositionData(PositionDataIndex.PositionDayAvgShortFillPrice) = Price.ToDisplay(.Market, poPosition.Display.DayAverageShortPrice, GlobalCore.Settings.AccountBoardSettings.AveragePricePrecision, True)
             Else
                 poPositionData(PositionDataIndex.PositionDayAvgShortFillPrice) = ""
             End If

@@ -1553,7 +1553,7 @@ Public Class DDE
         ''' the requested buffer and levels are raised to at least the DDE settings, so another
         ''' consumer cannot lower them below what DDE needs.
         ''' </summary>
-        Private Sub moMarket_MarketCheckSubscription(ByVal poMarket As APIPlus.Market, ByRef penDepthBuffer As APIPlus.DepthBuffer, ByRef penDepthLevels As APIPlus.DepthLevels) Handles moMarket.MarketCheckSubscription
+        Private Sub moMarket_MarketCheckSubscription(ByVal poMarket As APIPlus.Market, ByRef penDepthBuffer As DepthBuffer, ByRef penDepthLevels As DepthLevels) Handles moMarket.MarketCheckSubscription
             If (mbIsDisposed = False) Then
                 If miSubCount > 0 Then
                     penDepthBuffer = poMarket.DepthSubscribeAtLeast(GlobalCore.Settings.ContractSettings.DDEDepthBuffer, penDepthBuffer)

@@ -167,9 +167,9 @@ Public Class Ticker
     ''' These are localized captions. UpdateMarket overwrites them once the market loads.
     ''' </summary>
     Protected Sub InitializeScreenText()
-        lblNet.Text = T4Screen2.ResourceManager.GetResourceString(Me.GetType, "Net")
-        lblLast.Text = T4Screen2.ResourceManager.GetResourceString(Me.GetType, "Last")
-        lblDescription.Text = T4Screen2.ResourceManager.GetResourceString(Me.GetType, "Description")
+        lblNet.Text = ResourceManager.GetResourceString(Me.GetType, "Net")
+        lblLast.Text = ResourceManager.GetResourceString(Me.GetType, "Last")
+        lblDescription.Text = ResourceManager.GetResourceString(Me.GetType, "Description")
     End Sub
 
     Protected Overrides Sub OnCoreSettingsChanged(ByVal SettingType As Settings.DefaultSettings.SettingType)

@@ -195,7 +195,7 @@ Partial Public Class VolumeButtons
         End If
     End Sub
 
-    Public ReadOnly Property PriceType() As APIPlus.PriceType
+    Public ReadOnly Property PriceType() As PriceType
         Get
             Return mePriceType
         End Get

@@ -58,13 +58,13 @@ Public Class frmPriceConfirm
     End Sub
 
     Private moMarket As APIPlus.Market
-    Private meBuySell As APIPlus.BuySell = 0
+    Private meBuySell As BuySell = 0
     ''' <summary>
     ''' Screen coordinates of the price cell the ladder opens over. After Display it is at least
     ''' 20 px tall, and that height sets each row's height.
     ''' </summary>
     Private moPriceScrRect As Rectangle = Nothing
-    Private moPrice As Nullable(Of APIPlus.Price) = Nothing
+    Private moPrice As Nullable(Of Price) = Nothing
     ''' <summary>
     ''' Number of price rows above and below the centre row.
     ''' </summary>
@@ -118,7 +118,7 @@ Public Class frmPriceConfirm
 
         ' Closing a revision without a Successful result from Revise cancels the pending
         ' revise. This covers the close button, Escape (CancelButton) and invalid revisions.
-        If mblnRevision AndAlso menReturn <> APIPlus.OrderSendResult.Successful AndAlso Not moOrderRevise Is Nothing Then
+        If mblnRevision AndAlso menReturn <> OrderSendResult.Successful AndAlso Not moOrderRevise Is Nothing Then
             moOrderRevise.Cancel()
         End If
 
@@ -142,7 +142,7 @@ Public Class frmPriceConfirm
 
     Public Function Display(ByVal pOwner As System.Windows.Forms.Form, _
                             ByVal poMarket As APIPlus.Market, _
-                         ByVal poPrice As Nullable(Of APIPlus.Price), _
+                         ByVal poPrice As Nullable(Of Price), _
                          ByVal poPriceScrRect As Rectangle, _
                          ByVal poOrderSubmit As APIPlus.OrderSubmit, _
                          Optional ByVal piPriceLevels As Integer = 3, _
@@ -189,7 +189,7 @@ Public Class frmPriceConfirm
                     mblnShiftOutside = pblnShiftOutside
 
                     moPrice = poPrice
-                    mblnIsPitTrade = (aoOrderSubmitActions(0).PriceType = APIPlus.PriceType.PitTrade)
+                    mblnIsPitTrade = (aoOrderSubmitActions(0).PriceType = PriceType.PitTrade)
 
                     'set numPicker volume to first order
                     numVolume.Value = moOrderSubmit(0).Volume
@@ -215,7 +215,7 @@ Public Class frmPriceConfirm
                         End Select
 
                         Select Case .TimeType
-                            Case APIPlus.TimeType.GoodTillCancel
+                            Case TimeType.GoodTillCancel
                                 tscbGTC.Checked = True
                         End Select
 
@@ -244,7 +244,7 @@ Public Class frmPriceConfirm
 
     Public Function Display(ByVal pOwner As System.Windows.Forms.Form, _
                             ByVal poMarket As APIPlus.Market, _
-                            ByVal poPrice As Nullable(Of APIPlus.Price), _
+                            ByVal poPrice As Nullable(Of Price), _
                             ByVal poPriceScrRect As Rectangle, _
                             ByVal poOrderRevise As APIPlus.OrderRevise, _
                             Optional ByVal piPriceLevels As Integer = 3, _
@@ -320,7 +320,7 @@ Public Class frmPriceConfirm
                         End Select
 
                         Select Case .TimeType
-                            Case APIPlus.TimeType.GoodTillCancel
+                            Case TimeType.GoodTillCancel
                                 tscbGTC.Checked = True
                         End Select
 
@@ -381,9 +381,9 @@ Public Class frmPriceConfirm
 
         ' Nothing or an empty array passes as supported.
         If Not poOrderActions Is Nothing AndAlso poOrderActions.Length > 0 Then
-            Dim eBuySell As APIPlus.BuySell = poOrderActions(0).BuySell
+            Dim eBuySell As BuySell = poOrderActions(0).BuySell
             Dim blnIsLimit As Boolean = poOrderActions(0).IsLimit
-            Dim oDisplayPrice As Nullable(Of APIPlus.Price) = GetDisplayPrice(poOrderActions(0))
+            Dim oDisplayPrice As Nullable(Of Price) = GetDisplayPrice(poOrderActions(0))
 
             ' Every order must pass IsOrderSupported and share the first order's side,
             ' limit-ness and display price. One ladder click then moves them all the same way.
@@ -412,17 +412,17 @@ Public Class frmPriceConfirm
             With poOrderAction
 
                 'If the order has any + properties it is not compatible
-                If (.PriceType <> APIPlus.PriceType.Limit AndAlso _
-                    .PriceType <> APIPlus.PriceType.Market AndAlso _
-                    .PriceType <> APIPlus.PriceType.MIT AndAlso _
-                    .PriceType <> APIPlus.PriceType.Stop AndAlso _
-                    .PriceType <> APIPlus.PriceType.StopSameLimit AndAlso _
-                    .PriceType <> APIPlus.PriceType.StopLimit AndAlso _
-                    .PriceType <> APIPlus.PriceType.PitTrade) Then
+                If (.PriceType <> PriceType.Limit AndAlso _
+                    .PriceType <> PriceType.Market AndAlso _
+                    .PriceType <> PriceType.MIT AndAlso _
+                    .PriceType <> PriceType.Stop AndAlso _
+                    .PriceType <> PriceType.StopSameLimit AndAlso _
+                    .PriceType <> PriceType.StopLimit AndAlso _
+                    .PriceType <> PriceType.PitTrade) Then
                     IsOrderSupported = False
                 End If
-                If .TimeType <> APIPlus.TimeType.GoodTillCancel AndAlso _
-                    .TimeType <> APIPlus.TimeType.Day Then
+                If .TimeType <> TimeType.GoodTillCancel AndAlso _
+                    .TimeType <> TimeType.Day Then
                     IsOrderSupported = False
                 End If
                 If .OrderLink <> OrderLinkType.None Then
@@ -473,10 +473,10 @@ Public Class frmPriceConfirm
         Dim oGraphics As Graphics = Me.CreateGraphics
         ' GetValueOrDefault keeps measuring from throwing when moPrice is empty. The widest
         ' text is assumed to be the top row, centre plus miPriceLevels increments.
-        Dim oLargestPrice As Nullable(Of APIPlus.Price) = moPrice.GetValueOrDefault().AddIncrements(moMarket, CDec(miPriceLevels))
+        Dim oLargestPrice As Nullable(Of Price) = moPrice.GetValueOrDefault().AddIncrements(moMarket, CDec(miPriceLevels))
 
         'calculate largest width of price item
-        Dim iPriceWidth As Integer = oGraphics.MeasureString(APIPlus.Price.ToDisplay(moMarket, oLargestPrice), tsPrices.Font).Width + 1
+        Dim iPriceWidth As Integer = oGraphics.MeasureString(Price.ToDisplay(moMarket, oLargestPrice), tsPrices.Font).Width + 1
         oGraphics.Dispose()
 
         'calculate overall height of ladder by multiplying price bar scrrect by number of items
@@ -512,7 +512,7 @@ Public Class frmPriceConfirm
         Dim oItem As ToolStripBetterButton = Nothing
         If moPrice.HasValue() Then
 
-            Dim oItemPrice As Nullable(Of APIPlus.Price) = Nothing
+            Dim oItemPrice As Nullable(Of Price) = Nothing
 
             ' Rows are added from the highest price down, so the top of the strip is the
             ' highest price, and level 0 is the price the ladder was opened on.
@@ -520,7 +520,7 @@ Public Class frmPriceConfirm
 
                 oItemPrice = moPrice.Value.AddIncrements(moMarket, iLevel)
 
-                oItem = New ToolStripBetterButton(APIPlus.Price.ToDisplay(moMarket, oItemPrice), Nothing)
+                oItem = New ToolStripBetterButton(Price.ToDisplay(moMarket, oItemPrice), Nothing)
 
                 tsPrices.Items.Add(oItem)
 
@@ -542,7 +542,7 @@ Public Class frmPriceConfirm
 
                     'Set buy/sell color
                     If APIPlus.Theme.Instance.Styles.TicketsUseBidOffer Then
-                        If meBuySell = APIPlus.BuySell.Buy Then
+                        If meBuySell = BuySell.Buy Then
                             .BackColorDynamic = APIPlus.Theme.Instance.Styles.BuyOrderTicketDisplay.BackColor
                         Else
                             .BackColorDynamic = APIPlus.Theme.Instance.Styles.SellOrderTicketDisplay.BackColor
@@ -564,7 +564,7 @@ Public Class frmPriceConfirm
             mblnPricesOnly = False
             ' For a buy the MKT row goes above the prices; for a sell it goes below. The Y
             ' position and LocateMouse both depend on this order.
-            If meBuySell = APIPlus.BuySell.Buy Then
+            If meBuySell = BuySell.Buy Then
                 oItem = New ToolStripBetterButton(mstrMarketDisplay, Nothing, AddressOf MarketClick)
                 tsPrices.Items.Insert(0, oItem)
             Else
@@ -590,7 +590,7 @@ Public Class frmPriceConfirm
 
                 'Set buy/sell color
                 If APIPlus.Theme.Instance.Styles.TicketsUseBidOffer Then
-                    If meBuySell = APIPlus.BuySell.Buy Then
+                    If meBuySell = BuySell.Buy Then
                         .BackColorDynamic = APIPlus.Theme.Instance.Styles.BuyOrderTicketDisplay.BackColor
                     Else
                         .BackColorDynamic = APIPlus.Theme.Instance.Styles.SellOrderTicketDisplay.BackColor
@@ -606,7 +606,7 @@ Public Class frmPriceConfirm
 
         If mblnShiftOutside Then
             'if shifting outside of PriceScrRect, determine which side to shift to
-            If meBuySell = APIPlus.BuySell.Buy Then
+            If meBuySell = BuySell.Buy Then
                 ' When shifting outside, a buy opens to the left of the price cell and a sell
                 ' opens to the right.
                 iX = moPriceScrRect.X - Me.Width
@@ -620,7 +620,7 @@ Public Class frmPriceConfirm
         End If
 
         'set Y location
-        If Not mblnRevision AndAlso meBuySell = APIPlus.BuySell.Buy AndAlso blnCnlReplace Then
+        If Not mblnRevision AndAlso meBuySell = BuySell.Buy AndAlso blnCnlReplace Then
             ' The Buy side has the MKT row above the prices, so the form is raised one extra
             ' row. Either way, the centre price row lands on moPriceScrRect. With 20 px rows,
             ' 3 levels and tsPrices.Top = 101, a sell gives iY = Y - (101 + 60), and the
@@ -666,7 +666,7 @@ Public Class frmPriceConfirm
             Dim oRenderer As New APIPlus.StandardRenderer
 
             'Setup header
-            If meBuySell <> APIPlus.BuySell.None Then
+            If meBuySell <> BuySell.None Then
 
                 ' The header is left as is when there is no buy or sell side.
                 Dim strBuySell As String = ResourceManager.GetResourceEnumString(meBuySell)
@@ -791,7 +791,7 @@ Public Class frmPriceConfirm
             If mblnPricesOnly Then
                 oPoint = New Point(tsPrices.Left + (tsPrices.Width / 2), tsPrices.Top + (tsPrices.Height / 2))
             Else
-                If meBuySell = APIPlus.BuySell.Buy Then
+                If meBuySell = BuySell.Buy Then
                     ' With MKT on top, the first row is skipped and the cursor is centred in
                     ' the remaining price rows. For 8 rows of 20 px: Top + 20 + 140 / 2 = Top
                     ' + 90, the middle of the centre price row. A sell has MKT at the bottom,
@@ -809,24 +809,24 @@ Public Class frmPriceConfirm
     End Sub
 
     Private Sub UpdateTools(ByVal poMarket As APIPlus.Market, _
-                            ByVal pePriceType As APIPlus.PriceType, _
-                            ByVal peTimeType As APIPlus.TimeType, _
-                            ByVal poTrailPrice As Nullable(Of APIPlus.Price))
+                            ByVal pePriceType As PriceType, _
+                            ByVal peTimeType As TimeType, _
+                            ByVal poTrailPrice As Nullable(Of Price))
 
         If Not poMarket Is Nothing Then
 
             Select Case pePriceType
-                Case APIPlus.PriceType.MIT
+                Case PriceType.MIT
                     tscbMIT.Checked = True
-                Case APIPlus.PriceType.Stop
+                Case PriceType.Stop
                     tscbStop.Checked = True
-                Case APIPlus.PriceType.StopSameLimit
+                Case PriceType.StopSameLimit
                     tscbStopSameLimit.Checked = True
             End Select
 
             ' GTC is offered only where the market reports Day orders as supported.
             If poMarket.IsOrderTypeSupported(APIPlus.OrderType.Day) Then
-                If peTimeType = APIPlus.TimeType.GoodTillCancel Then
+                If peTimeType = TimeType.GoodTillCancel Then
                     tscbGTC.Checked = True
                 End If
             Else
@@ -853,8 +853,8 @@ Public Class frmPriceConfirm
             For Each oAction As APIPlus.OrderAction In moOrderSubmit
                 With oAction
                     .Volume = Int(numVolume.Value)
-                    .TimeType = APIPlus.TimeType.Day
-                    .PriceType = APIPlus.PriceType.Market
+                    .TimeType = TimeType.Day
+                    .PriceType = PriceType.Market
                     .LimitPrice = Nothing
                     .StopPrice = Nothing
                     .TrailPrice = Nothing
@@ -940,7 +940,7 @@ Public Class frmPriceConfirm
             ' dragged to another row places nothing.
             If Not oItem Is Nothing AndAlso moMouseDownItem Is oItem Then
 
-                Dim oTag As Nullable(Of APIPlus.Price) = oItem.Tag
+                Dim oTag As Nullable(Of Price) = oItem.Tag
 
                 If oTag.HasValue Then
 
@@ -957,21 +957,21 @@ Public Class frmPriceConfirm
                                 .Volume = Int(numVolume.Value)
 
                                 If tscbGTC.Checked Then
-                                    .TimeType = APIPlus.TimeType.GoodTillCancel
+                                    .TimeType = TimeType.GoodTillCancel
                                 Else
-                                    .TimeType = APIPlus.TimeType.Day
+                                    .TimeType = TimeType.Day
                                 End If
 
                                 'If there is a price configuration window with * price selected 
                                 If tscbMIT.Checked Then
-                                    .PriceType = APIPlus.PriceType.MIT
+                                    .PriceType = PriceType.MIT
                                     .LimitPrice = oTag
                                     .StopPrice = Nothing
                                 ElseIf tscbStopLimit.Checked Then
-                                    .PriceType = APIPlus.PriceType.StopLimit
+                                    .PriceType = PriceType.StopLimit
                                     .StopPrice = oTag
                                     If Not moPriceConfirmParam Is Nothing Then
-                                        If .BuySell = APIPlus.BuySell.Buy Then
+                                        If .BuySell = BuySell.Buy Then
                                             ' The offset from the param control is added for a
                                             ' buy and subtracted for a sell. A buy stop at
                                             ' 100.50 with a 0.25 offset gets a limit of 100.75;
@@ -987,11 +987,11 @@ Public Class frmPriceConfirm
                                         .LimitPrice = oOriginalAction.StopPrice
                                     End If
                                 ElseIf tscbStop.Checked Then
-                                    .PriceType = APIPlus.PriceType.Stop
+                                    .PriceType = PriceType.Stop
                                     .StopPrice = oTag
                                     .LimitPrice = Nothing
                                 ElseIf tscbStopSameLimit.Checked Then
-                                    .PriceType = APIPlus.PriceType.StopSameLimit
+                                    .PriceType = PriceType.StopSameLimit
                                     .StopPrice = oTag
                                     .LimitPrice = Nothing
                                 Else
@@ -1063,7 +1063,7 @@ Public Class frmPriceConfirm
 
                                     If numVolume.Visible Then .Volume = Int(numVolume.Value)
 
-                                    Dim oDiff As Nullable(Of APIPlus.Price) = Nothing
+                                    Dim oDiff As Nullable(Of Price) = Nothing
 
                                     If .IsLimit Then
                                         .LimitPrice = oTag
@@ -1072,7 +1072,7 @@ Public Class frmPriceConfirm
                                         'keep the stop limit offset when the stop price moves
                                         oDiff = oTag - .StopPrice
                                         .StopPrice = oTag
-                                        If .PriceType = APIPlus.PriceType.StopLimit Then
+                                        If .PriceType = PriceType.StopLimit Then
                                             .LimitPrice = .LimitPrice + oDiff
                                         End If
                                     End If
@@ -1263,13 +1263,13 @@ Public Class frmPriceConfirm
 
                 moSLP.BackColor = Color.Transparent
 
-                If meBuySell = APIPlus.BuySell.Buy Then
+                If meBuySell = BuySell.Buy Then
                     ' The offset is passed as limit minus stop for a buy and stop minus limit
                     ' for a sell, so the offset has the same sign on both sides. A buy with
                     ' stop 100.00 and limit 100.25 passes 0.25.
-                    moSLP.Init(moOrderSubmit(0).Market, moOrderSubmit(0).LimitPrice - moOrderSubmit(0).StopPrice, moOrderSubmit(0).StopPrice, APIPlus.BuySell.Buy)
+                    moSLP.Init(moOrderSubmit(0).Market, moOrderSubmit(0).LimitPrice - moOrderSubmit(0).StopPrice, moOrderSubmit(0).StopPrice, BuySell.Buy)
                 Else
-                    moSLP.Init(moOrderSubmit(0).Market, moOrderSubmit(0).StopPrice - moOrderSubmit(0).LimitPrice, moOrderSubmit(0).StopPrice, APIPlus.BuySell.Sell)
+                    moSLP.Init(moOrderSubmit(0).Market, moOrderSubmit(0).StopPrice - moOrderSubmit(0).LimitPrice, moOrderSubmit(0).StopPrice, BuySell.Sell)
                 End If
 
                 ' Returns True only when the panel height actually changes. Callers use that
@@ -1323,7 +1323,7 @@ Public Class frmPriceConfirm
 
                 ' The ticket uses the price the ladder was opened on, not any row, and applies
                 ' the same option rules as a row click.
-                Dim oTag As Nullable(Of APIPlus.Price) = moPrice
+                Dim oTag As Nullable(Of Price) = moPrice
                 Dim oOriginalAction As APIPlus.OrderAction = moOrderSubmit(0)
 
                 With oOriginalAction
@@ -1331,20 +1331,20 @@ Public Class frmPriceConfirm
                     .Volume = Int(numVolume.Value)
 
                     If tscbGTC.Checked Then
-                        .TimeType = APIPlus.TimeType.GoodTillCancel
+                        .TimeType = TimeType.GoodTillCancel
                     Else
-                        .TimeType = APIPlus.TimeType.Day
+                        .TimeType = TimeType.Day
                     End If
 
                     If tscbMIT.Checked Then
-                        .PriceType = APIPlus.PriceType.MIT
+                        .PriceType = PriceType.MIT
                         .LimitPrice = oTag
                         .StopPrice = Nothing
                     ElseIf tscbStopLimit.Checked Then
-                        .PriceType = APIPlus.PriceType.StopLimit
+                        .PriceType = PriceType.StopLimit
                         .StopPrice = oTag
                         If Not moPriceConfirmParam Is Nothing Then
-                            If .BuySell = APIPlus.BuySell.Buy Then
+                            If .BuySell = BuySell.Buy Then
                                 .LimitPrice = oTag + moPriceConfirmParam.LimitPrice
                             Else
                                 .LimitPrice = oTag - moPriceConfirmParam.LimitPrice
@@ -1353,11 +1353,11 @@ Public Class frmPriceConfirm
                             .LimitPrice = oOriginalAction.StopPrice
                         End If
                     ElseIf tscbStop.Checked Then
-                        .PriceType = APIPlus.PriceType.Stop
+                        .PriceType = PriceType.Stop
                         .StopPrice = oTag
                         .LimitPrice = Nothing
                     ElseIf tscbStopSameLimit.Checked Then
-                        .PriceType = APIPlus.PriceType.StopSameLimit
+                        .PriceType = PriceType.StopSameLimit
                         .StopPrice = oTag
                         .LimitPrice = Nothing
                     Else
@@ -1401,10 +1401,10 @@ Public Class frmPriceConfirm
         For Each oItem As ToolStripBetterButton In tsPrices.Items
             ' Rows without a price, such as MKT, keep their place while the prices move.
             If Not oItem.Tag Is Nothing Then
-                Dim oItemTagOld As Nullable(Of APIPlus.Price) = oItem.Tag
+                Dim oItemTagOld As Nullable(Of Price) = oItem.Tag
                 Dim oItemTagNew = oItemTagOld.Value.AddIncrements(moMarket, CDec(iIncrementIncrement))
                 oItem.Tag = oItemTagNew
-                oItem.Text = APIPlus.Price.ToDisplay(moMarket, oItemTagNew)
+                oItem.Text = Price.ToDisplay(moMarket, oItemTagNew)
             End If
         Next
     End Sub
@@ -1423,10 +1423,10 @@ Public Class frmPriceConfirm
 
         For Each oItem As ToolStripBetterButton In tsPrices.Items
             If Not oItem.Tag Is Nothing Then
-                Dim oItemTagOld As Nullable(Of APIPlus.Price) = oItem.Tag
+                Dim oItemTagOld As Nullable(Of Price) = oItem.Tag
                 Dim oItemTagNew = oItemTagOld.Value.AddIncrements(moMarket, CDec(iIncrementIncrement))
                 oItem.Tag = oItemTagNew
-                oItem.Text = APIPlus.Price.ToDisplay(moMarket, oItemTagNew)
+                oItem.Text = Price.ToDisplay(moMarket, oItemTagNew)
             End If
         Next
     End Sub

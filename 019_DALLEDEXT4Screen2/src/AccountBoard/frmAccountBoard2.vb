@@ -38,7 +38,7 @@ Public Class frmAccountBoard2
         Try
             LoadSettings(StartupParams.Settings)
 
-            If StartupParams.AccountView <> DALLEDEX.Definitions.AccountViewType.Undefined Then
+            If StartupParams.AccountView <> AccountBoard.Definitions.AccountViewType.Undefined Then
                 'account view filtering must be done BEFORE the firm names are set as the firm name selection relies on the
                 'account view.
                 AccountBoardGrid.AccountView = StartupParams.AccountView

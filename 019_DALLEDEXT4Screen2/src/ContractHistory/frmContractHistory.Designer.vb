@@ -22,7 +22,7 @@ Partial Class frmContractHistory
     '
     Me.OH.Dock = System.Windows.Forms.DockStyle.Fill
     Me.OH.Font = New System.Drawing.Font("Microsoft Sans Serif", 9.75!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
-    Me.OH.HighlightFilter = DALLEDEX.APIPlus.CallPutType.None
+    Me.OH.HighlightFilter = DALLEDEX.OptionsMath.CallPutType.None
     Me.OH.HighlightNetEdgeFilter = New Decimal(New Integer() {0, 0, 0, 0})
     Me.OH.Location = New System.Drawing.Point(0, 0)
     Me.OH.Name = "OH"
@@ -35,7 +35,7 @@ Partial Class frmContractHistory
     Me.OH.TradeVolumeSound = DALLEDEX.APIPlus.AlertSoundType.None
     Me.OH.TradeVolumeSoundFileName = "C:\Program Files (x86)\Microsoft Visual Studio 12.0\Common7\IDE\Audio\Alert_OnCont" &
     "ractTrade.wav"
-    Me.OH.VolumeFilter = DALLEDEX.APIPlus.CallPutType.Call_Put
+    Me.OH.VolumeFilter = DALLEDEX.OptionsMath.CallPutType.Call_Put
     '
     'ttTips
     '

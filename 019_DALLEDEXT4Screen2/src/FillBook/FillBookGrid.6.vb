@@ -1,7 +1,7 @@
 Imports System.Xml
 Imports system.drawing
 Imports System.diagnostics
-Imports DALLEDEX.T4Screen2.ResourceManager
+Imports DALLEDEX.ResourceManager
 Imports DALLEDEX.T4Screen2.PerfGrid
 Imports T4.MMF
 Imports DALLEDEX.T4Screen2.Settings

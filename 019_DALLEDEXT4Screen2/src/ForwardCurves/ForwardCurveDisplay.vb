@@ -274,12 +274,12 @@ Public Class ForwardCurveDisplay
                         loCellBounds = New Rectangle(CurveGrid.PointToScreen(loHitInfo.GridCellBounds.Location), loHitInfo.GridCellBounds.Size)
                     End If
 
-                    Dim loStatus As T4Definitions.OrderSendResult = 0
+                    Dim loStatus As OrderSendResult = 0
 
-                    Dim liSide As T4Definitions.BuySell = T4Definitions.BuySell.None
+                    Dim liSide As BuySell = BuySell.None
                     Dim lnPrice As Price? = Nothing
                     Dim loOrder = GlobalCore.Host.AccountData.OrderSubmit _
-                        (T4Definitions.OrderSource.SpreadMatrix, T4Definitions.OrderSourceMethod.None)
+                        (OrderSource.SpreadMatrix, OrderSourceMethod.None)
                     Dim loDepth As MarketDepth = loHitInfo.Market.GetDepth
                     Try
                         ' The side comes from which button was hit, and the price from the best

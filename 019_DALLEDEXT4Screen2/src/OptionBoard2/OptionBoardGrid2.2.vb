@@ -182,8 +182,8 @@ Partial Public Class OptionBoardGrid2
 						' the underlying future. The three handlers are removed first, so nothing
 						' raised by the change reaches the panel.
 						.DepthSubscribe( _
-							DALLEDEX.APIPlus.DepthBuffer.MarketEvents, _
-							DALLEDEX.APIPlus.DepthLevels.None)
+							DALLEDEX.DepthBuffer.MarketEvents, _
+							DALLEDEX.DepthLevels.None)
 					End With
 					' Clearing the reference means a later pass finds nothing to unsubscribe.
 					moUnderlyingFutureMarket = Nothing

@@ -400,19 +400,19 @@ Partial Public Class OptionBoardGrid2
                                                 ' sells into that bid.
                                                 Select Case loHitInfo.Column.Name
                                                     Case OptionGridRow2.ColumnDataIndex.CallBestBidPrice.ToString, OptionGridRow2.ColumnDataIndex.PutBestBidPrice.ToString
-                                                        Side = APIPlus.BuySell.Buy
+                                                        Side = BuySell.Buy
                                                         Price = oDepth.BestBidWithImplied.Price
 
                                                     Case OptionGridRow2.ColumnDataIndex.CallBestBidVolume.ToString, OptionGridRow2.ColumnDataIndex.PutBestBidVolume.ToString
-                                                        Side = APIPlus.BuySell.Sell
+                                                        Side = BuySell.Sell
                                                         Price = oDepth.BestBidWithImplied.Price
 
                                                     Case OptionGridRow2.ColumnDataIndex.CallBestOfferPrice.ToString, OptionGridRow2.ColumnDataIndex.PutBestOfferPrice.ToString
-                                                        Side = APIPlus.BuySell.Sell
+                                                        Side = BuySell.Sell
                                                         Price = oDepth.BestOfferWithImplied.Price
 
                                                     Case OptionGridRow2.ColumnDataIndex.CallBestOfferVolume.ToString, OptionGridRow2.ColumnDataIndex.PutBestOfferVolume.ToString
-                                                        Side = APIPlus.BuySell.Buy
+                                                        Side = BuySell.Buy
                                                         Price = oDepth.BestOfferWithImplied.Price
 
                                                 End Select
@@ -421,7 +421,7 @@ Partial Public Class OptionBoardGrid2
                                                 ' matched no case, and Nothing compares as that
                                                 ' default value.
                                                 If Side <> Nothing Then
-                                                    oOrders.Add(GlobalCore.Account, mk, Side, PriceType.Limit, TimeType.Normal, LeftVolume, Price, Nothing, APIPlus.OpenClose.Unspecified, "", Nothing, Nothing, GlobalCore.IsPrimaryUser, 0, "", 0)
+                                                    oOrders.Add(GlobalCore.Account, mk, Side, PriceType.Limit, TimeType.Normal, LeftVolume, Price, Nothing, OpenClose.Unspecified, "", Nothing, Nothing, GlobalCore.IsPrimaryUser, 0, "", 0)
                                                 End If
 
                                             Catch ex2 As Exception

@@ -50,9 +50,9 @@ Partial Friend Class OptionSheetGrid
                 ' The "No Futures" text stays unless the data handler returns an ATM price.
                 Dim sheetPriceStr = ResourceManager.GetResourceString(Me.GetType(), "No Futures")
                 If moGridController IsNot Nothing AndAlso moGridController.DynamicDataHandler IsNot Nothing Then
-                    Dim lnPrice As APIPlus.Price? = Nothing
+                    Dim lnPrice As Price? = Nothing
                     If moGridController.DynamicDataHandler.TryGetATMPrice(lnPrice) Then
-                        sheetPriceStr = APIPlus.Price.ToDisplay(moGridController.ExpiryGroup.UnderlyingMarket, lnPrice)
+                        sheetPriceStr = Price.ToDisplay(moGridController.ExpiryGroup.UnderlyingMarket, lnPrice)
                     End If
                 End If
 
@@ -264,7 +264,7 @@ Partial Friend Class OptionSheetGrid
     ''' <summary>
     ''' Passing Nothing here has the same effect as SetProfileFuturesToLive.
     ''' </summary>
-    Private Sub SetStaticFuturesPrice(ByVal poPrice As APIPlus.Price?)
+    Private Sub SetStaticFuturesPrice(ByVal poPrice As Price?)
         If moContractExpiry IsNot Nothing AndAlso moContractExpiry.UnderlyingMarket IsNot Nothing Then
             moContractExpiry.UnderlyingMarket.UserStaticPrice = poPrice
         End If

@@ -635,7 +635,7 @@ Namespace OptionStrategies
         Public ReadOnly Property IsTradeable As Boolean
             Get
                 ' Tradeable needs a strategy market whose depth mode is neither Closed nor None.
-                Return (moStrategyMarket IsNot Nothing) AndAlso (moStrategyMarket.GetDepth().Mode <> APIPlus.MarketMode.Closed) AndAlso (moStrategyMarket.GetDepth().Mode <> APIPlus.MarketMode.None)
+                Return (moStrategyMarket IsNot Nothing) AndAlso (moStrategyMarket.GetDepth().Mode <> MarketMode.Closed) AndAlso (moStrategyMarket.GetDepth().Mode <> MarketMode.None)
             End Get
         End Property
 
@@ -1359,13 +1359,13 @@ Namespace OptionStrategies
         ''' <param name="penDepthBuffer">DepthBuffer</param>
         ''' <param name="penDepthLevels">DepthLevels</param>
         ''' <remarks></remarks>
-        Private Sub moStrategyMarket_MarketCheckSubscription(ByVal poMarket As APIPlus.Market, ByRef penDepthBuffer As APIPlus.DepthBuffer, ByRef penDepthLevels As APIPlus.DepthLevels)
+        Private Sub moStrategyMarket_MarketCheckSubscription(ByVal poMarket As APIPlus.Market, ByRef penDepthBuffer As DepthBuffer, ByRef penDepthLevels As DepthLevels)
             If Not Me.mbIsDisposed Then
                 ' When the API rechecks subscriptions, this item's needs (the global depth buffer
                 ' and one level) are merged into the requested values through
                 ' DepthSubscribeAtLeast.
                 penDepthBuffer = poMarket.DepthSubscribeAtLeast(modMain.GlobalCore.Settings.GlobalSettings.DepthBuffer, penDepthBuffer)
-                penDepthLevels = poMarket.DepthSubscribeAtLeast(APIPlus.DepthLevels.One, penDepthLevels)
+                penDepthLevels = poMarket.DepthSubscribeAtLeast(DepthLevels.One, penDepthLevels)
             End If
         End Sub
 
@@ -1391,7 +1391,7 @@ Namespace OptionStrategies
                 If TryGetCMESortedLegs(lstOptionLegs) Then
                     ' First the exact market ID is generated from the sorted legs and looked up.
                     ' The generator takes the exchange and contract of the first sorted leg.
-                    Dim objMarketIDGenerator As New APIPlus.MarketIDGenerator(APIPlus.StrategyType.None, lstOptionLegs.Item(0).Market.Exchange.ExchangeID, lstOptionLegs.Item(0).Market.Contract.ContractID)
+                    Dim objMarketIDGenerator As New APIPlus.MarketIDGenerator(StrategyType.None, lstOptionLegs.Item(0).Market.Exchange.ExchangeID, lstOptionLegs.Item(0).Market.Contract.ContractID)
 
                     For Each leg As StrategyLegBase In lstOptionLegs
                         objMarketIDGenerator.Legs.Add(New APIPlus.MarketIDGenerator.Leg(leg.Market.Exchange.ExchangeID, leg.Market.Contract.ContractID, leg.Market.ExpiryDate, leg.Market.ContractType, leg.Market.Details, leg.BuySell * leg.Ratio, leg.LegDelta, leg.LegPrice))
@@ -1545,19 +1545,19 @@ Namespace OptionStrategies
                                     ' also asks now. Both waiting cases return False, so the
                                     ' caller sends nothing yet, and the handlers later call
                                     ' CreateRFQUDS on this item again.
-                                    If Me.moOptionOnlyStrategyItem.Market IsNot Nothing AndAlso Me.moOptionOnlyStrategyItem.Market.GetDepth.Mode <> APIPlus.MarketMode.Closed Then
+                                    If Me.moOptionOnlyStrategyItem.Market IsNot Nothing AndAlso Me.moOptionOnlyStrategyItem.Market.GetDepth.Mode <> MarketMode.Closed Then
                                         'There is a strategy market
                                         'Add the CoveredFuture if needed
                                         Dim futurelegs As List(Of IStrategyLeg) = lstIStrategyLegs.FindAll(Function(a As IStrategyLeg) a.IsFuture)
                                         lstIStrategyLegs.Clear()
                                         ' The option-only market is bought once at ratio 1, and
                                         ' the futures legs keep their own sizes next to it.
-                                        lstIStrategyLegs.Add(New StrategyOptionLeg(Me.moOptionOnlyStrategyItem.Market, APIPlus.BuySell.Buy, 1, APIPlus.FuturesPriceCalculationScopeType.ActualFutPrice))
+                                        lstIStrategyLegs.Add(New StrategyOptionLeg(Me.moOptionOnlyStrategyItem.Market, BuySell.Buy, 1, APIPlus.FuturesPriceCalculationScopeType.ActualFutPrice))
                                         lstIStrategyLegs.AddRange(futurelegs)
 
                                         sortedlegs = lstIStrategyLegs
                                         Return True
-                                    ElseIf Me.moOptionOnlyStrategyItem.Market IsNot Nothing AndAlso Me.moOptionOnlyStrategyItem.Market.GetDepth.Mode = APIPlus.MarketMode.Closed Then
+                                    ElseIf Me.moOptionOnlyStrategyItem.Market IsNot Nothing AndAlso Me.moOptionOnlyStrategyItem.Market.GetDepth.Mode = MarketMode.Closed Then
                                         'if Strategy Market is None or Closed then 
                                         'Add StrategyMarketDepthUpdate event handler to market to submit UDS after market reopens
                                         AddHandler Me.moOptionOnlyStrategyItem.StrategyMarketDepthUpdate, AddressOf moOptionsOnlyStrategyItem_DepthUpdate
@@ -1616,7 +1616,7 @@ Namespace OptionStrategies
                 ' mode None or Closed. Every other case reaches the RFQ branch, which therefore
                 ' always has a market.
                 If (Me.moStrategyMarket Is Nothing) OrElse _
-                    (Me.moStrategyMarket IsNot Nothing AndAlso Me.moStrategyMarket.StrategyType <> APIPlus.StrategyType.Single AndAlso (forceuds OrElse Me.moStrategyMarket.GetDepth.Mode = APIPlus.MarketMode.None OrElse Me.moStrategyMarket.GetDepth.Mode = APIPlus.MarketMode.Closed) AndAlso Me.moStrategyMarket.Exchange.UDS) Then
+                    (Me.moStrategyMarket IsNot Nothing AndAlso Me.moStrategyMarket.StrategyType <> StrategyType.Single AndAlso (forceuds OrElse Me.moStrategyMarket.GetDepth.Mode = MarketMode.None OrElse Me.moStrategyMarket.GetDepth.Mode = MarketMode.Closed) AndAlso Me.moStrategyMarket.Exchange.UDS) Then
                     'UDs are only to be sent if the strategy market is NONE
                     'or if the strategy market is CLOSED
                     'UDS should also be sent to ICE exchange.  UDS expected to be suppressed by ICE.
@@ -1629,10 +1629,10 @@ Namespace OptionStrategies
                     ' return False. In that case nothing more is sent here.
                     If TryGetCMESortedLegs(lstIStrategyLegs, True) Then
                         'Force UDS only if the market exist and strategy type is not Single
-                        Dim strategyType As APIPlus.StrategyType = APIPlus.StrategyType.UDS
+                        Dim strategyType As StrategyType = StrategyType.UDS
                         ' The strategy type comes from the primary template's name, parsed as an
                         ' enum member.
-                        [Enum].TryParse(Of APIPlus.StrategyType)(moPrimaryTemplate.name, strategyType)
+                        [Enum].TryParse(Of StrategyType)(moPrimaryTemplate.name, strategyType)
                         modMain.GlobalCore.SubmitUDS(strategyType, lstIStrategyLegs)
                     End If
                 Else
@@ -1641,7 +1641,7 @@ Namespace OptionStrategies
                         ' The RFQ is a day order with no side and zero quantity on the strategy
                         ' market. It is sent only if the market supports RFQ.
                         Dim orderSubmit As APIPlus.OrderSubmit = modMain.GlobalCore.Host.AccountData.OrderSubmit()
-                        orderSubmit.Add(modMain.GlobalCore.Account, Me.moStrategyMarket, APIPlus.BuySell.None, APIPlus.PriceType.RFQ, APIPlus.TimeType.Day, 0)
+                        orderSubmit.Add(modMain.GlobalCore.Account, Me.moStrategyMarket, BuySell.None, PriceType.RFQ, TimeType.Day, 0)
                         orderSubmit.Submit()
                     End If
                 End If
@@ -1677,7 +1677,7 @@ Namespace OptionStrategies
             Try
                 ' Closed updates are ignored. The first update in any other mode detaches the
                 ' handler and submits.
-                If (poDepth.Mode <> APIPlus.MarketMode.Closed) Then
+                If (poDepth.Mode <> MarketMode.Closed) Then
                     'Remove the StrategyMarketDepthUpdate event handler once market mode isnt closed
                     'Then submit the UDS
                     RemoveHandler moOptionOnlyStrategyItem.StrategyMarketDepthUpdate, AddressOf moOptionsOnlyStrategyItem_DepthUpdate
@@ -1706,7 +1706,7 @@ Namespace OptionStrategies
                     AddHandler moStrategyMarket.MarketCheckSubscription, AddressOf moStrategyMarket_MarketCheckSubscription
 
                     'VSpread only needs the highest quantities.
-                    moStrategyMarket.DepthSubscribe(modMain.GlobalCore.Settings.GlobalSettings.DepthBuffer, APIPlus.DepthLevels.One)
+                    moStrategyMarket.DepthSubscribe(modMain.GlobalCore.Settings.GlobalSettings.DepthBuffer, DepthLevels.One)
 
                     mbIsSubscribed = True
 
@@ -1731,7 +1731,7 @@ Namespace OptionStrategies
                     RemoveHandler moStrategyMarket.MarketCheckSubscription, AddressOf moStrategyMarket_MarketCheckSubscription
                     ' Depth buffer None drops this item's depth request, but moStrategyMarket
                     ' itself is kept.
-                    moStrategyMarket.DepthSubscribe(APIPlus.DepthBuffer.None, APIPlus.DepthLevels.One)
+                    moStrategyMarket.DepthSubscribe(DepthBuffer.None, DepthLevels.One)
                 End If
                 ' The flag is cleared even with no market, so Subscribe can run again.
                 mbIsSubscribed = False
@@ -1790,10 +1790,10 @@ Namespace OptionStrategies
                 ' A single market becomes a leg only if it is an option. A single futures market
                 ' gives a strategy with no legs. Legs are not initialised here.
                 Select Case poMarket.StrategyType
-                    Case APIPlus.StrategyType.Single
+                    Case StrategyType.Single
                         If DALLEDEX.OptionsMath.Util.Modeling.GetFutureOption(poMarket.ContractType) = OptionsMath.FutureOptionType.Option Then
                             Dim legProtos As New List(Of StrategyLegBase)
-                            legProtos.Add(New StrategyOptionLeg(poMarket, APIPlus.BuySell.Buy, 1, DALLEDEX.APIPlus.FuturesPriceCalculationScopeType.SimulatedFutPrice))
+                            legProtos.Add(New StrategyOptionLeg(poMarket, BuySell.Buy, 1, DALLEDEX.APIPlus.FuturesPriceCalculationScopeType.SimulatedFutPrice))
                             strategy.AddLegs(legProtos)
                         End If
                     Case Else
@@ -1804,11 +1804,11 @@ Namespace OptionStrategies
                                     ' The volume's sign gives the side and its size gives the
                                     ' ratio. Example: volume -2 becomes Sell with ratio 2. Leg
                                     ' types other than option and future are skipped.
-                                    legProtos.Add(New StrategyOptionLeg(poMarket.Legs(i).Market, If(poMarket.Legs(i).Volume > 0, APIPlus.BuySell.Buy, APIPlus.BuySell.Sell), Math.Abs(poMarket.Legs(i).Volume), APIPlus.FuturesPriceCalculationScopeType.SimulatedFutPrice))
+                                    legProtos.Add(New StrategyOptionLeg(poMarket.Legs(i).Market, If(poMarket.Legs(i).Volume > 0, BuySell.Buy, BuySell.Sell), Math.Abs(poMarket.Legs(i).Volume), APIPlus.FuturesPriceCalculationScopeType.SimulatedFutPrice))
                                 Case OptionsMath.FutureOptionType.Future
                                     ' Futures legs also keep the market leg's price and delta,
                                     ' which market matching compares.
-                                    legProtos.Add(New StrategyFutureLeg(poMarket.Legs(i).Market, If(poMarket.Legs(i).Volume > 0, APIPlus.BuySell.Buy, APIPlus.BuySell.Sell), Math.Abs(poMarket.Legs(i).Volume), APIPlus.FuturesPriceCalculationScopeType.SimulatedFutPrice, poMarket.Legs(i).Price, poMarket.Legs(i).Delta))
+                                    legProtos.Add(New StrategyFutureLeg(poMarket.Legs(i).Market, If(poMarket.Legs(i).Volume > 0, BuySell.Buy, BuySell.Sell), Math.Abs(poMarket.Legs(i).Volume), APIPlus.FuturesPriceCalculationScopeType.SimulatedFutPrice, poMarket.Legs(i).Price, poMarket.Legs(i).Delta))
                             End Select
                         Next
                         strategy.AddLegs(legProtos)

@@ -84,7 +84,7 @@ Namespace OptionStrategies
         End Sub
 #End Region
 
-        Public Overrides ReadOnly Property FutureOptionType() As api.FutureOptionType
+        Public Overrides ReadOnly Property FutureOptionType() As OptionsMath.FutureOptionType
             Get
                 Return [api].FutureOptionType.Option
             End Get

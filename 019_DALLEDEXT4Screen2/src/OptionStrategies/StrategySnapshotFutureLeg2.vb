@@ -29,7 +29,7 @@ Namespace OptionStrategies
             End Get
         End Property
 
-        Public Overrides ReadOnly Property FutureOptionType() As api.FutureOptionType
+        Public Overrides ReadOnly Property FutureOptionType() As OptionsMath.FutureOptionType
             Get
                 Return [api].FutureOptionType.Future
             End Get

@@ -26,7 +26,7 @@ Namespace OptionStrategies
 
         Public Overrides ReadOnly Property FutureOptionType As FutureOptionType
             Get
-                Return T4Definitions.FutureOptionType.Option
+                Return OptionsMath.FutureOptionType.Option
             End Get
         End Property
 

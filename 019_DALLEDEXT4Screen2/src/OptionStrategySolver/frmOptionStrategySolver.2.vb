@@ -314,7 +314,7 @@ Partial Public Class frmOptionStrategySolver
                 UpdateApplicableTemplateTabs()
                 ' Futures legs, and the Combo auto-apply setting, skip the default template and
                 ' only recalculate the strategy item.
-                If market.ContractType <> APIPlus.ContractType.Future AndAlso moConfig.AutoApplyTemplateButton <> Enums.TemplateTypeEnum.Combo Then ApplyDefaultTemplate() Else UpdateStrategyItem()
+                If market.ContractType <> ContractType.Future AndAlso moConfig.AutoApplyTemplateButton <> Enums.TemplateTypeEnum.Combo Then ApplyDefaultTemplate() Else UpdateStrategyItem()
             End If
 
         Catch ex As Exception

@@ -1178,7 +1178,7 @@ Namespace OptionStrategySolver2
                         Dim editorCombo As ComboBoxEditor = TryCast(e.Editor, ComboBoxEditor)
                         If editorCombo IsNot Nothing Then
                             editorCombo.Items.Clear()
-                            oStrategyLegRow.GetMarketsByStrike().ForEach(Sub(mkt As Market) editorCombo.Items.Add(APIPlus.Price.ToStrikeDisplay(mkt.GetUnderlyingOrSelf(), mkt.StrikePrice)))
+                            oStrategyLegRow.GetMarketsByStrike().ForEach(Sub(mkt As Market) editorCombo.Items.Add(Price.ToStrikeDisplay(mkt.GetUnderlyingOrSelf(), mkt.StrikePrice)))
                         End If
 
                 End Select

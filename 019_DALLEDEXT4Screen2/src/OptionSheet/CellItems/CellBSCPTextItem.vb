@@ -9,7 +9,7 @@ Namespace OptionSheet.CellItems
         Inherits SheetCellItem
         Implements IDisposable
 
-        Private meCallPut As DALLEDEX.CallPutType
+        Private meCallPut As DALLEDEX.OptionsMath.CallPutType
         Private meBuySell As DALLEDEX.BuySell
         Private msCallPutText As String = ""
 
@@ -29,18 +29,18 @@ Namespace OptionSheet.CellItems
         Private msDescriptions As String()
 
         Private mbIsDisposed As Boolean = False
-        Public Sub New(ByVal grid As T4Grid.T4Grid, ByVal poConfig As Config.SheetConfig, ByVal descriptions As String(), ByVal callput As DALLEDEX.CallPutType, _
+        Public Sub New(ByVal grid As T4Grid.T4Grid, ByVal poConfig As Config.SheetConfig, ByVal descriptions As String(), ByVal callput As DALLEDEX.OptionsMath.CallPutType, _
                         ByVal buysell As DALLEDEX.BuySell, ByVal row As Integer, ByVal col As Integer)
             MyBase.New(grid, row, col)
             Init(poConfig, descriptions, callput, buysell)
         End Sub
-        Public Sub New(ByVal grid As T4Grid.T4Grid, ByVal poConfig As Config.SheetConfig, ByVal descriptions As String(), ByVal callput As DALLEDEX.CallPutType, _
+        Public Sub New(ByVal grid As T4Grid.T4Grid, ByVal poConfig As Config.SheetConfig, ByVal descriptions As String(), ByVal callput As DALLEDEX.OptionsMath.CallPutType, _
                         ByVal buysell As DALLEDEX.BuySell, ByVal row As Integer, ByVal col As Integer, ByVal isseparator As Boolean)
             MyBase.New(grid, row, col)
             Me.mblnIsSeparator = isseparator
             Init(poConfig, descriptions, callput, buysell)
         End Sub
-        Private Sub Init(ByVal poConfig As Config.SheetConfig, ByVal descriptions As String(), ByVal callput As DALLEDEX.CallPutType, _
+        Private Sub Init(ByVal poConfig As Config.SheetConfig, ByVal descriptions As String(), ByVal callput As DALLEDEX.OptionsMath.CallPutType, _
                         ByVal buysell As DALLEDEX.BuySell)
             ' Both checks throw inside this Try, so the exception is only traced and construction
             ' still completes, with the remaining fields left at their defaults.
@@ -68,7 +68,7 @@ Namespace OptionSheet.CellItems
                 ' gets the "P" resource text.
                 If Me.meCallPut = 0 Then
 
-                ElseIf Me.meCallPut = DALLEDEX.CallPutType.Call_ Then
+                ElseIf Me.meCallPut = DALLEDEX.OptionsMath.CallPutType.Call_ Then
                     msCallPutText = ResourceManager.GetResourceString(Me.GetType, "C")
                 Else
                     msCallPutText = ResourceManager.GetResourceString(Me.GetType, "P")
@@ -105,7 +105,7 @@ Namespace OptionSheet.CellItems
                 Return Me.meBuySell
             End Get
         End Property
-        Public ReadOnly Property CallPut() As DALLEDEX.CallPutType
+        Public ReadOnly Property CallPut() As DALLEDEX.OptionsMath.CallPutType
             Get
                 Return Me.meCallPut
             End Get
@@ -164,7 +164,7 @@ Namespace OptionSheet.CellItems
                     ' Room for the label is reserved when either call/put or buy/sell is set. The
                     ' wider and taller of the two labels is used, so the size does not depend on
                     ' which one is shown. Otherwise szCallPut stays 0x0.
-                    If Me.meCallPut <> DALLEDEX.CallPutType.noneselected OrElse Me.meBuySell <> DALLEDEX.BuySell.noneselected Then
+                    If Me.meCallPut <> DALLEDEX.OptionsMath.CallPutType.noneselected OrElse Me.meBuySell <> DALLEDEX.BuySell.noneselected Then
                         Dim txtC As SizeF = g.MeasureString(ResourceManager.GetResourceString(Me.GetType, "C"), moCallPutFont, New Point(0, 0), sf)
                         Dim txtP As SizeF = g.MeasureString(ResourceManager.GetResourceString(Me.GetType, "P"), moCallPutFont, New Point(0, 0), sf)
                         ' Halves round up, e.g. 12.5 becomes 13.
@@ -257,9 +257,9 @@ Namespace OptionSheet.CellItems
 
 
                 ' This colour is used for the bar fill, or for the label text when the bar is off.
-                If Me.meCallPut = DALLEDEX.CallPutType.Call_ Then
+                If Me.meCallPut = DALLEDEX.OptionsMath.CallPutType.Call_ Then
                     CallPutColor = Color.Gainsboro
-                ElseIf Me.meCallPut = DALLEDEX.CallPutType.Put Then
+                ElseIf Me.meCallPut = DALLEDEX.OptionsMath.CallPutType.Put Then
                     CallPutColor = Color.Gray
                 Else
                     CallPutColor = backcolor
@@ -279,7 +279,7 @@ Namespace OptionSheet.CellItems
                                     ' The label strip is as wide as the wider label. It sits at
                                     ' the right when the label follows the description, otherwise
                                     ' at the left.
-                                    If Me.meCallPut <> DALLEDEX.CallPutType.noneselected OrElse Me.meBuySell <> DALLEDEX.BuySell.noneselected Then
+                                    If Me.meCallPut <> DALLEDEX.OptionsMath.CallPutType.noneselected OrElse Me.meBuySell <> DALLEDEX.BuySell.noneselected Then
 
                                         Dim txtC As SizeF = g.MeasureString(ResourceManager.GetResourceString(Me.GetType, "C"), moCallPutFont)
                                         Dim txtP As SizeF = g.MeasureString(ResourceManager.GetResourceString(Me.GetType, "P"), moCallPutFont)
@@ -320,7 +320,7 @@ Namespace OptionSheet.CellItems
                                     ' The label strip is as tall as the taller label. It sits at
                                     ' the bottom when the label follows the description, otherwise
                                     ' at the top.
-                                    If Me.meCallPut <> DALLEDEX.CallPutType.noneselected OrElse Me.meBuySell <> DALLEDEX.BuySell.noneselected Then
+                                    If Me.meCallPut <> DALLEDEX.OptionsMath.CallPutType.noneselected OrElse Me.meBuySell <> DALLEDEX.BuySell.noneselected Then
                                         Dim Callsize As SizeF = g.MeasureString(ResourceManager.GetResourceString(Me.GetType, "C"), moCallPutFont)
                                         Dim putsize As SizeF = g.MeasureString(ResourceManager.GetResourceString(Me.GetType, "P"), moCallPutFont)
                                         Dim llCPHeight As Integer = CInt(Math.Round(Math.Max(Callsize.Height, putsize.Height), 0, MidpointRounding.AwayFromZero))

@@ -52,7 +52,7 @@ Namespace OptionStrategies.Templates
                     ' defined side.
                     Dim bbuysall As Boolean = True
                     For Each leg As IStrategyLeg In poLegs
-                        If leg.BuySell <> Usertype.BuySell.Undefined Then
+                        If leg.BuySell <> BuySell.Undefined Then
                         Else
                             bbuysall = False
                             Exit For
@@ -69,10 +69,10 @@ Namespace OptionStrategies.Templates
                             ' sold.
                             If (bisbuysidebiased = False OrElse buySideBiased) AndAlso (bisbuysidebiased OrElse buySideBiased = False) Then
                             Else
-                                If leg.BuySell = Usertype.BuySell.Buy Then
-                                    leg.BuySell = Usertype.BuySell.Sell
-                                ElseIf leg.BuySell = Usertype.BuySell.Sell Then
-                                    leg.BuySell = Usertype.BuySell.Buy
+                                If leg.BuySell = BuySell.Buy Then
+                                    leg.BuySell = BuySell.Sell
+                                ElseIf leg.BuySell = BuySell.Sell Then
+                                    leg.BuySell = BuySell.Buy
                                 End If
                             End If
                         Next

@@ -35,10 +35,10 @@ Namespace OptionStrategies.Templates
                     If bNeedsTweak Then
                         ' Legs whose side is Undefined are left as they are.
                         For Each leg As IStrategyLeg In legs
-                            If leg.BuySell = Usertype.BuySell.Buy Then
-                                leg.BuySell = Usertype.BuySell.Sell
-                            ElseIf leg.BuySell = Usertype.BuySell.Sell Then
-                                leg.BuySell = Usertype.BuySell.Buy
+                            If leg.BuySell = BuySell.Buy Then
+                                leg.BuySell = BuySell.Sell
+                            ElseIf leg.BuySell = BuySell.Sell Then
+                                leg.BuySell = BuySell.Buy
                             End If
                         Next
                     End If

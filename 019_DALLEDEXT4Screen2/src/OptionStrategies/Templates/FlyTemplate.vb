@@ -65,23 +65,23 @@ Namespace OptionStrategies.Templates
                     ' sold when the wings cost at least as much as the body. Buy bias is defined
                     ' relative to this.
                     If wingsPremiumCheck(poLegs) Then
-                        poLegs(0).BuySell = Usertype.BuySell.Buy
-                        poLegs(1).BuySell = Usertype.BuySell.Sell
-                        poLegs(2).BuySell = Usertype.BuySell.Buy
+                        poLegs(0).BuySell = BuySell.Buy
+                        poLegs(1).BuySell = BuySell.Sell
+                        poLegs(2).BuySell = BuySell.Buy
                     Else
-                        poLegs(0).BuySell = Usertype.BuySell.Sell
-                        poLegs(1).BuySell = Usertype.BuySell.Buy
-                        poLegs(2).BuySell = Usertype.BuySell.Sell
+                        poLegs(0).BuySell = BuySell.Sell
+                        poLegs(1).BuySell = BuySell.Buy
+                        poLegs(2).BuySell = BuySell.Sell
                     End If
 
                     ' Sell bias is the exact mirror of the buy-biased pattern. Every leg has just
                     ' been given a side, so Else only turns Sell into Buy.
                     If Not buysidebiased Then
                         For Each leg As IStrategyLeg In poLegs
-                            If leg.BuySell = Usertype.BuySell.Buy Then
-                                leg.BuySell = Usertype.BuySell.Sell
+                            If leg.BuySell = BuySell.Buy Then
+                                leg.BuySell = BuySell.Sell
                             Else
-                                leg.BuySell = Usertype.BuySell.Buy
+                                leg.BuySell = BuySell.Buy
                             End If
                         Next
                     End If

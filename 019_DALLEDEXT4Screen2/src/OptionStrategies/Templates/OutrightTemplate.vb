@@ -44,7 +44,7 @@ Namespace OptionStrategies.Templates
         End Function
         Public Overrides ReadOnly Property name As String
             Get
-                Return ConfigUtil.GetEnumValueDescription(Usertype.StrategyType.Outright, New ConfigContext With {.Localize = Function(s) ResourceManager.GetResourceString(GetType(StrategyType), s)})
+                Return ConfigUtil.GetEnumValueDescription(StrategyType.Outright, New ConfigContext With {.Localize = Function(s) ResourceManager.GetResourceString(GetType(StrategyType), s)})
             End Get
         End Property
 

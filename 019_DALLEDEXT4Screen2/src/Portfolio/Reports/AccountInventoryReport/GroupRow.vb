@@ -50,7 +50,7 @@ Namespace Portfolio.Reports.AccountInventoryReport
         Public ExchangeID As String
         Public ContractID As String
         Public ContractDescription As String
-        Public FutureOption As APIPlus.FutureOptionType
+        Public FutureOption As OptionsMath.FutureOptionType
         Public ExpiryDate As Integer
         Public LastTradingDate As Date
         Public StrikeDisplay As String
@@ -81,7 +81,7 @@ Namespace Portfolio.Reports.AccountInventoryReport
         End Function
 
         Private Function GetGroupID2() As String
-            If FutureOption = APIPlus.FutureOptionType.FutureType Then
+            If FutureOption = OptionsMath.FutureOptionType.FutureType Then
                 ' The F_ and O_ prefixes keep futures and options keys apart even when they have
                 ' the same exchange and contract.
                 Return $"F_{ExchangeID}_{ContractID}"
@@ -91,7 +91,7 @@ Namespace Portfolio.Reports.AccountInventoryReport
         End Function
 
         Private Function GetUpdateID() As String
-            If FutureOption = APIPlus.FutureOptionType.FutureType Then
+            If FutureOption = OptionsMath.FutureOptionType.FutureType Then
                 ' Futures leave out the strike, so there is one row per contract and expiry.
                 ' Options add the strike, and calls and puts at the same strike share one row.
                 Return $"{ExchangeID}_{ContractID}_{ExpiryDate}"

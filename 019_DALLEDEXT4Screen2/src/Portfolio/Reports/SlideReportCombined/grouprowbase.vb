@@ -40,7 +40,7 @@ Friend Class GroupRowBase
                     End If
             End Select
         Catch ex As Exception
-            TraceException(DALLEDEX.Definitions.TraceLevel.Error, ex, "", "")
+            TraceException(TraceLevel.Error, ex, "", "")
         End Try
         Return result
     End Function
