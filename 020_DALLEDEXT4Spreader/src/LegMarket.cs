@@ -1,5 +1,4 @@
 using DALLEDEX.APIPlus;
-using T4.Grid;
 using DALLEDEX.T4Spreader.Defintion;
 
 namespace DALLEDEX.T4Spreader

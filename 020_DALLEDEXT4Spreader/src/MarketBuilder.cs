@@ -436,7 +436,7 @@ namespace DALLEDEX.T4Spreader {
             market.ContractType  = ContractType.Combination;
             market.MarketRef     = "";
             market.Disabled      = !contract.Enabled;
-            market.OrderTypes    = (int) (OrderTypeOption.Limit | OrderTypeOption.Market);
+            market.OrderTypes    = (int) (OrderType.Limit | OrderType.Market);
             market.StrategyType  = StrategyType.Outright;
             market.Details       = "";
             bool sameexpiry    = true;

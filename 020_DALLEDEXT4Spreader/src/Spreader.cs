@@ -17,7 +17,6 @@ using DALLEDEX.T4Spreader.Execution;
 using DALLEDEX.T4Spreader.Position;
 using DALLEDEX.T4Spreader.Quoting;
 using DALLEDEX.T4Spreader.Configuration.Editors;
-using DALLEDEX.T4Spreader.Util;
 
 namespace DALLEDEX.T4Spreader {
     public static class Spreader {
@@ -1406,10 +1405,10 @@ namespace DALLEDEX.T4Spreader {
             
                 // 46656 is 36^4 and 1679615 is 36^5 - 1, so the base-36 part always has exactly
                 // five characters. The loop draws again until the ID is not already in use.
-                strSpreadId = "S/" + Util.Util.ToBase36((ulong)Util.Util.GetRandomInt(46656, 1679615));
+                strSpreadId = "S/" + Util.ToBase36((ulong)Util.GetRandomInt(46656, 1679615));
 
                 while (_Definitions.ContainsKey(strSpreadId)) {
-                    strSpreadId = "S/" + Util.Util.ToBase36((ulong)Util.Util.GetRandomInt(46656, 1679615));
+                    strSpreadId = "S/" + Util.ToBase36((ulong)Util.GetRandomInt(46656, 1679615));
                 }
 
             } else {
@@ -2724,7 +2723,7 @@ namespace DALLEDEX.T4Spreader {
                         loOrderMessage.NewLimitPrice     = lnPrice;
                         loOrderMessage.CurrentLimitPrice = lnPrice;
                         loOrderMessage.PriceType         = PriceType.Limit;
-                        loOrderMessage.TimeType          = TimeType.DAY;
+                        loOrderMessage.TimeType          = TimeType.Day;
                         loOrderMessage.ActivationType    = ActivationType.AtMarket;
                         // The tag carries the definition ID, which is the key
                         // RestoredWorkingOrders uses to drop orders of deleted strategies.

@@ -58,7 +58,11 @@ namespace DALLEDEX.T4Spreader
         [System.ComponentModel.Description("Nearest Adjacent Expiries")]
         NearestAdjacentExpiries = 2,
         [System.ComponentModel.Description("Sequential Calendar Expiries")]
-        SequentialCalendars = 3
+        SequentialCalendars = 3,
+        [UserLevelAttribute(ConfigUserLevel.NonUser)]
+        AllAdjacentExpiries = AdjacentExpiries,
+        [UserLevelAttribute(ConfigUserLevel.NonUser)]
+        None = AdjacentExpiries
     }
 
     /// <summary>
@@ -74,7 +78,9 @@ namespace DALLEDEX.T4Spreader
         Depth=1, // Book Depth (MBP)
         Filled=2, // Trades
         FilledBackout = 3,
-        Busted = 4
+        Busted = 4,
+        Normal = Filled,
+        InTemporaryBackout = FilledBackout
     }
     /// <summary>
     /// Specifies whether a book is the offer or the bid
@@ -136,7 +142,9 @@ namespace DALLEDEX.T4Spreader
         Price,
         NetChange,
         Ratio,
-        Product
+        Product,
+        [UserLevelAttribute(ConfigUserLevel.NonUser)]
+        SingleNet = Price
     }
     /// <summary>
     /// Specifies the type of price used for the underlying legs. This is available only for the Spread
@@ -204,7 +212,8 @@ namespace DALLEDEX.T4Spreader
         /// <summary> Limit Strategy Order Type </summary>
         Limit,
         /// <summary> Market Strategy Order Type </summary>
-        Market
+        Market,
+        None
     }
 
     public enum TradeMatching
@@ -240,7 +249,7 @@ namespace DALLEDEX.T4Spreader
 /// <summary>
 /// This enum is declared outside any namespace, so it lives in the global namespace.
 /// </summary>
-public enum Per
+internal enum Per
 {
     Hour,
     Day,

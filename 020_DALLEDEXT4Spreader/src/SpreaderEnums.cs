@@ -75,6 +75,7 @@ namespace DALLEDEX.T4Spreader
         None = -1,
         [System.ComponentModel.Description("Success")]
         Success = 0,
+        OK = Success,
         [System.ComponentModel.Description("No legs defined")]
         NoLegs = 1,
         [System.ComponentModel.Description("One or more leg markets not specified")]

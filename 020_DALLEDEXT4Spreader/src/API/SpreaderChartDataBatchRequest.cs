@@ -1,8 +1,8 @@
 using System;
+using DateRange = DALLEDEX.T4Chart.DateRange;
 using System.Collections.Generic;
 using System.Linq;
 using DALLEDEX.Messages;
-using DALLEDEX.Messages.Objects;
 using DALLEDEX.APIPlus;
 using DALLEDEX.T4Spreader.Quoting;
 using System.IO;

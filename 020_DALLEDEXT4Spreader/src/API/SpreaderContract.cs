@@ -10,9 +10,7 @@ using DALLEDEX.Messages;
 using DALLEDEX.T4Spreader;
 
 using DALLEDEX.T4Spreader.API;
-using DALLEDEX.T4Spreader.Control;
 using DALLEDEX.T4Spreader.Defintion;
-using DALLEDEX.T4Spreader.Utils;
 using DALLEDEX.T4Spreader.Position;
 
 namespace DALLEDEX.T4Spreader.API

@@ -2,7 +2,6 @@ using System;
 using System.Xml;
 
 using DALLEDEX.T4Spreader.Defintion;
-using DALLEDEX.T4Grid.UI;
 using DALLEDEX.APIPlus;
 
 namespace DALLEDEX.T4Spreader.API

@@ -7,7 +7,6 @@ using System.Threading;
 using System.Timers;
 using DALLEDEX.APIPlus;
 using DALLEDEX.Messages;
-using T4.Definitions;
 using DALLEDEX.T4Spreader.Defintion;
 using DALLEDEX.T4Spreader.Quoting;
 using DALLEDEX.T4Grid.Types;
@@ -851,7 +850,7 @@ namespace DALLEDEX.T4Spreader.API
                             switch (leg.LegDefinition.OrderType)
                             {
                                 case StrategyOrderType.LimitIC:
-                                    loOrderType = OrderType.IOC;
+                                    loOrderType = OrderType.ImmediateAndCancel;
                                     break;
                                 case StrategyOrderType.Limit:
                                     loOrderType = OrderType.Limit;
@@ -860,7 +859,7 @@ namespace DALLEDEX.T4Spreader.API
                                     loOrderType = OrderType.Market;
                                     break;
                                 default:
-                                    loOrderType = OrderType.IOC;
+                                    loOrderType = OrderType.ImmediateAndCancel;
                                     break;
                             }
 

@@ -2,7 +2,6 @@ using System;
 using System.Text;
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Spreader.Configuration.Editors;
-using DALLEDEX.T4Spreader.Custom;
 
 namespace DALLEDEX.T4Spreader.Defintion
 {

@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Linq;
 using DALLEDEX.APIPlus;
 using DALLEDEX.T4Spreader.Defintion;
-using DALLEDEX.T4Spreader.Util;
 
 namespace DALLEDEX.T4Spreader.Execution
 {

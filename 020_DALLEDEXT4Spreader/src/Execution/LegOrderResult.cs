@@ -9,7 +9,7 @@ namespace DALLEDEX.T4Spreader.Execution
         /// <summary>
         /// The final outcome of a single leg order.
         /// </summary>
-        public enum Result { Rejected, Cancelled, Filled }
+        public enum Result { Rejected, Cancelled, Filled, Submitted }
 
         private DateTime mTime;
         private LegOrderResult.Result mResult;

@@ -8,16 +8,10 @@ namespace DALLEDEX.T4Spreader.Execution
   using DALLEDEX;
   using DALLEDEX.T4Spreader.API;
   using DALLEDEX.T4Spreader.Defintion;
-  using DALLEDEX.T4Spreader.Pricing;
-  using T4.API.Loader;
-  using T4.Definitions;
-  using T4.Fields;
   using DALLEDEX.Messages;
   using DALLEDEX.T4Spreader.Position;
 
-  using MetricsLib;
 
-  using T4Grid.Common;
 
   internal partial class SpreaderWorkingOrder
   {
@@ -58,28 +52,28 @@ namespace DALLEDEX.T4Spreader.Execution
                 // The spread side is mapped onto each leg: a leg defined as BUY trades on the
                 // spread side, a leg defined as SELL trades opposite it. For example, selling a
                 // spread with a BUY leg sells that leg.
-                BuySell enBuySell = BuySell.BUY;
-                if (penBuySell == BuySell.BUY)
+                BuySell enBuySell = BuySell.Buy;
+                if (penBuySell == BuySell.Buy)
                 {
-                  if (mSpreaderMarket.SpreadDefinition.Legs[i].LegSide == BuySell.BUY)
+                  if (mSpreaderMarket.SpreadDefinition.Legs[i].LegSide == BuySell.Buy)
                   {
-                    enBuySell = BuySell.BUY;
+                    enBuySell = BuySell.Buy;
                   }
                   else
                   {
-                    enBuySell = BuySell.SELL;
+                    enBuySell = BuySell.Sell;
                   }
                 }
                 else
                 {
                   // sort of reversed, BUY spread - SELL leg
-                  if (mSpreaderMarket.SpreadDefinition.Legs[i].LegSide == BuySell.BUY)
+                  if (mSpreaderMarket.SpreadDefinition.Legs[i].LegSide == BuySell.Buy)
                   {
-                    enBuySell = BuySell.SELL;
+                    enBuySell = BuySell.Sell;
                   }
                   else
                   {
-                    enBuySell = BuySell.BUY;
+                    enBuySell = BuySell.Buy;
                   }
                 }
 
@@ -88,7 +82,7 @@ namespace DALLEDEX.T4Spreader.Execution
                 int intVolume = mOrder.WorkingVolume * mSpreaderMarket.SpreadDefinition.Legs[i].TradeRatio;
                 DALLEDEX.APIPlus.PriceVolume oLevel = null;
                 DALLEDEX.APIPlus.MarketDepth oDepth = oDepthList[i];
-                if (enBuySell == BuySell.BUY)
+                if (enBuySell == BuySell.Buy)
                 {
                   // Buying takes offers; if the best level (including implied) cannot fill the
                   // whole size, walk deeper levels until the running total covers it.
@@ -190,28 +184,28 @@ namespace DALLEDEX.T4Spreader.Execution
                     int intSmallest = (int)Math.Floor(intLegRatio * dblLegMultiplier);
                     int intQty = intSmallest * mOrder.CurrentVolume - mExecutionFillCalc[i].TotalVolume;
                     // Same spread-to-leg side mapping as above, repeated for the missed-leg quote.
-                    BuySell enBuySell = BuySell.BUY;
-                    if (penBuySell == BuySell.BUY)
+                    BuySell enBuySell = BuySell.Buy;
+                    if (penBuySell == BuySell.Buy)
                     {
-                      if (mSpreaderMarket.SpreadDefinition.Legs[i].LegSide == BuySell.BUY)
+                      if (mSpreaderMarket.SpreadDefinition.Legs[i].LegSide == BuySell.Buy)
                       {
-                        enBuySell = BuySell.BUY;
+                        enBuySell = BuySell.Buy;
                       }
                       else
                       {
-                        enBuySell = BuySell.SELL;
+                        enBuySell = BuySell.Sell;
                       }
                     }
                     else
                     {
                       // sort of reversed, BUY spread - SELL leg
-                      if (mSpreaderMarket.SpreadDefinition.Legs[i].LegSide == BuySell.BUY)
+                      if (mSpreaderMarket.SpreadDefinition.Legs[i].LegSide == BuySell.Buy)
                       {
-                        enBuySell = BuySell.SELL;
+                        enBuySell = BuySell.Sell;
                       }
                       else
                       {
-                        enBuySell = BuySell.BUY;
+                        enBuySell = BuySell.Buy;
                       }
                     }
 
@@ -233,11 +227,11 @@ namespace DALLEDEX.T4Spreader.Execution
                   // traced per leg.
                   foreach (PriceQuote oPriceQuoteT in poExecPlan[i])
                   {
-                    SpreaderExecution.Label(mOrder.UniqueID + " - Leg Price Quote for " + mOrder.PriceType.ToString() + " Order: " + (oPriceQuoteT.Side == BuySell.BUY ? "Buy" : "Sell") + " " + oPriceQuoteT.Volume.ToString() + "@" + oPriceQuoteT.Price.ToString() + " [" + mSpreaderMarket.LegMarkets[i].Market.Display.Description() + "]");
+                    SpreaderExecution.Label(mOrder.UniqueID + " - Leg Price Quote for " + mOrder.PriceType.ToString() + " Order: " + (oPriceQuoteT.Side == BuySell.Buy ? "Buy" : "Sell") + " " + oPriceQuoteT.Volume.ToString() + "@" + oPriceQuoteT.Price.ToString() + " [" + mSpreaderMarket.LegMarkets[i].Market.Display.Description() + "]");
                   }
                   foreach (PriceQuote oPriceQuoteT in oList[i])
                   {
-                    SpreaderExecution.Label(mOrder.UniqueID + " - Adjusted Leg Price Quote for " + mOrder.PriceType.ToString() + " Order: " + (oPriceQuoteT.Side == BuySell.BUY ? "Buy" : "Sell") + " " + oPriceQuoteT.Volume.ToString() + "@" + oPriceQuoteT.Price.ToString() + " [" + mSpreaderMarket.LegMarkets[i].Market.Display.Description() + "] Forced(" + pbForceAdjust.ToString() + ")");
+                    SpreaderExecution.Label(mOrder.UniqueID + " - Adjusted Leg Price Quote for " + mOrder.PriceType.ToString() + " Order: " + (oPriceQuoteT.Side == BuySell.Buy ? "Buy" : "Sell") + " " + oPriceQuoteT.Volume.ToString() + "@" + oPriceQuoteT.Price.ToString() + " [" + mSpreaderMarket.LegMarkets[i].Market.Display.Description() + "] Forced(" + pbForceAdjust.ToString() + ")");
                   }
                 }
 
@@ -356,7 +350,7 @@ namespace DALLEDEX.T4Spreader.Execution
               oMsg.MarketID = kvp.Value.Market.MarketID;
               oMsg.ExchangeID = kvp.Value.Market.Exchange.ExchangeID;
               oMsg.Time = (Spreader.SpreaderHost == null) ? HighResolutionDateTime.Now : Spreader.SpreaderHost.Host().RemoteTime();
-              oMsg.AppType = DALLEDEX.Definitions.ApplicationType.Spreader;
+              oMsg.AppType = ApplicationType.Spreader;
               // Each pull message carries one line for one leg order.
               oMsg.ATSRegulatoryID = Convert.ToInt32(ATSRegulatoryIDType.SA078).ToString();
               // Add new line.
@@ -378,7 +372,7 @@ namespace DALLEDEX.T4Spreader.Execution
               oMsg.MarketID = kvp.Value.Market.MarketID;
               oMsg.ExchangeID = kvp.Value.Market.Exchange.ExchangeID;
               oMsg.Time = (Spreader.SpreaderHost == null) ? HighResolutionDateTime.Now : Spreader.SpreaderHost.Host().RemoteTime();
-              oMsg.AppType = DALLEDEX.Definitions.ApplicationType.Spreader;
+              oMsg.AppType = ApplicationType.Spreader;
               oMsg.ATSRegulatoryID = Convert.ToInt32(ATSRegulatoryIDType.SA078).ToString();
               // Add new line.
               oMsg.Add();
@@ -449,7 +443,7 @@ namespace DALLEDEX.T4Spreader.Execution
           // to the regular order processing.
           FinishOrder(OrderChange.Cancelled, "Cancelled. Included leg orders with non-immediate time type.");
           mPendingAction = PendingOrderAction.None;
-          SpreaderExecution.Label(mOrder.Market.MarketID + " - Order Pulled. Included leg orders with non-immediate time type - OrdId (" + mOrder.UniqueID + ") " + ((mOrder.BuySell == BuySell.BUY) ? "Buy" : "Sell") + " " + mOrder.WorkingVolume.ToString() + "@" + Price.ToDisplay(mOrder.Market, mOrder.WorkingPrice) + " (" + mOrder.WorkingPrice.ToString() + ") Cash (" + mOrder.WorkingPrice.GetValueOrDefault().ToCash(mOrder.Market).ToString() + ")");
+          SpreaderExecution.Label(mOrder.Market.MarketID + " - Order Pulled. Included leg orders with non-immediate time type - OrdId (" + mOrder.UniqueID + ") " + ((mOrder.BuySell == BuySell.Buy) ? "Buy" : "Sell") + " " + mOrder.WorkingVolume.ToString() + "@" + Price.ToDisplay(mOrder.Market, mOrder.WorkingPrice) + " (" + mOrder.WorkingPrice.ToString() + ") Cash (" + mOrder.WorkingPrice.GetValueOrDefault().ToCash(mOrder.Market).ToString() + ")");
           Spreader.SpreaderHost.PostMessage(SpreaderNotification.LabelWithNotification(mOrder.UniqueID + " - Order Pulled. Included leg orders with non-immediate time type. Strategy [" + mSpreaderMarket.SpreadDefinition.Description + "]"));
         }
           
@@ -466,7 +460,7 @@ namespace DALLEDEX.T4Spreader.Execution
               PullLegOrdersEx(true);
               FinishOrder(OrderChange.Cancelled, "Cancelled while backing out.");
               mPendingAction = PendingOrderAction.None;
-              SpreaderExecution.Label(mOrder.Market.MarketID + " - Order Pulled while backout in progress - OrdId (" + mOrder.UniqueID + ") " + ((mOrder.BuySell == BuySell.BUY) ? "Buy" : "Sell") + " " + mOrder.WorkingVolume.ToString() + "@" + Price.ToDisplay(mOrder.Market, mOrder.WorkingPrice) + " (" + mOrder.WorkingPrice.ToString() + ") Cash (" + mOrder.WorkingPrice.GetValueOrDefault().ToCash(mOrder.Market).ToString() + ")");
+              SpreaderExecution.Label(mOrder.Market.MarketID + " - Order Pulled while backout in progress - OrdId (" + mOrder.UniqueID + ") " + ((mOrder.BuySell == BuySell.Buy) ? "Buy" : "Sell") + " " + mOrder.WorkingVolume.ToString() + "@" + Price.ToDisplay(mOrder.Market, mOrder.WorkingPrice) + " (" + mOrder.WorkingPrice.ToString() + ") Cash (" + mOrder.WorkingPrice.GetValueOrDefault().ToCash(mOrder.Market).ToString() + ")");
               Spreader.SpreaderHost.PostMessage(SpreaderNotification.LabelWithNotification(mOrder.UniqueID + " - Order Pulled while backout (reverse strategy) in progress. Strategy [" + mSpreaderMarket.SpreadDefinition.Description + "]"));
             }
             else
@@ -497,7 +491,7 @@ namespace DALLEDEX.T4Spreader.Execution
           FinishOrder(OrderChange.Cancelled);
           mOrder.RaiseOrderUpdate();
           mPendingAction = PendingOrderAction.None;
-          SpreaderExecution.Label(mOrder.Market.MarketID + " - Order Pulled - OrdId (" + mOrder.UniqueID + ") " + ((mOrder.BuySell == BuySell.BUY) ? "Buy" : "Sell") + " " + mOrder.WorkingVolume.ToString() + "@" + Price.ToDisplay(mOrder.Market, mOrder.WorkingPrice) + " (" + mOrder.WorkingPrice.ToString() + ") Cash (" + mOrder.WorkingPrice.GetValueOrDefault().ToCash(mOrder.Market).ToString() + ")");
+          SpreaderExecution.Label(mOrder.Market.MarketID + " - Order Pulled - OrdId (" + mOrder.UniqueID + ") " + ((mOrder.BuySell == BuySell.Buy) ? "Buy" : "Sell") + " " + mOrder.WorkingVolume.ToString() + "@" + Price.ToDisplay(mOrder.Market, mOrder.WorkingPrice) + " (" + mOrder.WorkingPrice.ToString() + ") Cash (" + mOrder.WorkingPrice.GetValueOrDefault().ToCash(mOrder.Market).ToString() + ")");
           Spreader.SpreaderHost.PostMessage(SpreaderNotification.LabelWithNotification(mOrder.UniqueID + " - Order Pulled. Strategy [" + mSpreaderMarket.SpreadDefinition.Description + "]"));
         }
       }
@@ -507,7 +501,7 @@ namespace DALLEDEX.T4Spreader.Execution
         FinishOrder(OrderChange.Cancelled);
         mOrder.RaiseOrderUpdate();
         mPendingAction = PendingOrderAction.None;
-        SpreaderExecution.Label(mOrder.Market.MarketID + " - Order Pulled - OrdId (" + mOrder.UniqueID + ") " + ((mOrder.BuySell == BuySell.BUY) ? "Buy" : "Sell") + " " + mOrder.WorkingVolume.ToString() + "@" + Price.ToDisplay(mOrder.Market, mOrder.WorkingPrice) + " (" + mOrder.WorkingPrice.ToString() + ") Cash (" + mOrder.WorkingPrice.GetValueOrDefault().ToCash(mOrder.Market).ToString() + ")");
+        SpreaderExecution.Label(mOrder.Market.MarketID + " - Order Pulled - OrdId (" + mOrder.UniqueID + ") " + ((mOrder.BuySell == BuySell.Buy) ? "Buy" : "Sell") + " " + mOrder.WorkingVolume.ToString() + "@" + Price.ToDisplay(mOrder.Market, mOrder.WorkingPrice) + " (" + mOrder.WorkingPrice.ToString() + ") Cash (" + mOrder.WorkingPrice.GetValueOrDefault().ToCash(mOrder.Market).ToString() + ")");
         Spreader.SpreaderHost.PostMessage(SpreaderNotification.LabelWithNotification(mOrder.UniqueID + " - Order Pulled. Strategy [" + mSpreaderMarket.SpreadDefinition.Description + "]"));
       }
     }
@@ -554,7 +548,7 @@ namespace DALLEDEX.T4Spreader.Execution
         {
           // yeah, thats it
           string statusDetails = "Revision Attempt Failed. " + validationResult.ToString() + " for the requested size of [" + mOrder.NewVolume.ToString() + "].";
-          SpreaderExecution.Label(mOrder.Market.MarketID + " - Order Revision Attempt - OrdId (" + mOrder.UniqueID + ") " + ((mOrder.BuySell == BuySell.BUY) ? "Buying" : "Selling") + " " + mOrder.WorkingVolume.ToString() + "@" + Price.ToDisplay(mOrder.Market, mOrder.WorkingPrice) + " (" + mOrder.WorkingPrice.ToString() + ") Cash (" + mOrder.WorkingPrice.GetValueOrDefault().ToCash(mOrder.Market).ToString() + ") NewVol (" + Order.Update.NewVolume.ToString() + ") NewLimit (" + Order.Update.NewLimitPrice.ToString() + ")");
+          SpreaderExecution.Label(mOrder.Market.MarketID + " - Order Revision Attempt - OrdId (" + mOrder.UniqueID + ") " + ((mOrder.BuySell == BuySell.Buy) ? "Buying" : "Selling") + " " + mOrder.WorkingVolume.ToString() + "@" + Price.ToDisplay(mOrder.Market, mOrder.WorkingPrice) + " (" + mOrder.WorkingPrice.ToString() + ") Cash (" + mOrder.WorkingPrice.GetValueOrDefault().ToCash(mOrder.Market).ToString() + ") NewVol (" + Order.Update.NewVolume.ToString() + ") NewLimit (" + Order.Update.NewLimitPrice.ToString() + ")");
           SpreaderExecution.Label(mOrder.Market.MarketID + " - OrderId (" + mOrder.UniqueID + ") " + statusDetails);
           SpreaderOrderUpdate orderUpdate = new SpreaderOrderUpdate(mOrder)
           {
@@ -568,7 +562,7 @@ namespace DALLEDEX.T4Spreader.Execution
           };
           mOrder.UpdateOrder(orderUpdate);
           mPendingAction = PendingOrderAction.None;
-          Spreader.SpreaderHost.PostMessage(SpreaderNotification.LabelWithNotification(mOrder.UniqueID + " - " + statusDetails + " " + ((mOrder.BuySell == BuySell.BUY) ? "Buying" : " Selling") + " " + mOrder.WorkingVolume.ToString() + "@" + Price.ToDisplay(mOrder.Market, mOrder.WorkingPrice) + " (" + mOrder.WorkingPrice.ToString() + "), NewVol (" + Order.Update.NewVolume.ToString() + ") NewLimit (" + Order.Update.NewLimitPrice.ToString() + ") Strategy [" + mSpreaderMarket.SpreadDefinition.Description + "]"));
+          Spreader.SpreaderHost.PostMessage(SpreaderNotification.LabelWithNotification(mOrder.UniqueID + " - " + statusDetails + " " + ((mOrder.BuySell == BuySell.Buy) ? "Buying" : " Selling") + " " + mOrder.WorkingVolume.ToString() + "@" + Price.ToDisplay(mOrder.Market, mOrder.WorkingPrice) + " (" + mOrder.WorkingPrice.ToString() + "), NewVol (" + Order.Update.NewVolume.ToString() + ") NewLimit (" + Order.Update.NewLimitPrice.ToString() + ") Strategy [" + mSpreaderMarket.SpreadDefinition.Description + "]"));
         }
         else
         {
@@ -609,8 +603,8 @@ namespace DALLEDEX.T4Spreader.Execution
               CurrentMaxShow = Order.Update.NewMaxShow
             };
             mOrder.UpdateOrder(orderUpdate);
-            SpreaderExecution.Label(mOrder.Market.MarketID + " - Order Revision Attempt - OrdId (" + mOrder.UniqueID + ") " + ((mOrder.BuySell == BuySell.BUY) ? "Buy" : "Sell") + " " + mOrder.WorkingVolume.ToString() + "@" + Price.ToDisplay(mOrder.Market, mOrder.WorkingPrice) + " (" + mOrder.WorkingPrice.ToString() + ") Cash (" + mOrder.WorkingPrice.GetValueOrDefault().ToCash(mOrder.Market).ToString() + ") NewVol (" + Order.Update.NewVolume.ToString() + ") NewLimit (" + Order.Update.NewLimitPrice.ToString() + ") Details (" + strStatusDetails + ")");
-            Spreader.SpreaderHost.PostMessage(SpreaderNotification.LabelWithNotification(mOrder.UniqueID + " - Order Revision. " + ((mOrder.BuySell == BuySell.BUY) ? "Buy" : " Sell") + " " + mOrder.WorkingVolume.ToString() + "@" + Price.ToDisplay(mOrder.Market, mOrder.WorkingPrice) + " (" + mOrder.WorkingPrice.ToString() + "),  Strategy [" + mSpreaderMarket.SpreadDefinition.Description + "]"));
+            SpreaderExecution.Label(mOrder.Market.MarketID + " - Order Revision Attempt - OrdId (" + mOrder.UniqueID + ") " + ((mOrder.BuySell == BuySell.Buy) ? "Buy" : "Sell") + " " + mOrder.WorkingVolume.ToString() + "@" + Price.ToDisplay(mOrder.Market, mOrder.WorkingPrice) + " (" + mOrder.WorkingPrice.ToString() + ") Cash (" + mOrder.WorkingPrice.GetValueOrDefault().ToCash(mOrder.Market).ToString() + ") NewVol (" + Order.Update.NewVolume.ToString() + ") NewLimit (" + Order.Update.NewLimitPrice.ToString() + ") Details (" + strStatusDetails + ")");
+            Spreader.SpreaderHost.PostMessage(SpreaderNotification.LabelWithNotification(mOrder.UniqueID + " - Order Revision. " + ((mOrder.BuySell == BuySell.Buy) ? "Buy" : " Sell") + " " + mOrder.WorkingVolume.ToString() + "@" + Price.ToDisplay(mOrder.Market, mOrder.WorkingPrice) + " (" + mOrder.WorkingPrice.ToString() + "),  Strategy [" + mSpreaderMarket.SpreadDefinition.Description + "]"));
           }
           // The pending action is cleared before submitting, so a request arriving during
           // TrySubmitLegOrders is not rejected as pending.

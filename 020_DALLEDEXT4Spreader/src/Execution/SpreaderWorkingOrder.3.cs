@@ -4,13 +4,9 @@ using System.Threading;
 using System.Collections.Generic;
 
 using DALLEDEX.Messages;
-using T4.Definitions;
 using DALLEDEX.APIPlus;
-using DALLEDEX.T4Spreader.Execution.Spreader;
 using DALLEDEX.T4Spreader.API;
-using DALLEDEX.T4Spreader.BackDoor;
 using DALLEDEX.T4Spreader.Position;
-using DALLEDEX.T4Spreader.Orders;
 
 using DALLEDEX.T4Spreader.Execution.Report;
 
@@ -92,7 +88,7 @@ namespace DALLEDEX.T4Spreader.Execution
                                         // the backout crosses toward the market. With
                                         // SlopTicksBackOut = 2, a buy at average 100 becomes 100
                                         // plus 2 increments, and a sell becomes 100 minus 2.
-                                        int liReverseStrategyTicks = (loReverseExecPlan[liLegMarket][0].Side == BuySell.BUY) ? 1 : -1; // Sweep one leg and let legs reject into the other direction, backout will reverse plan
+                                        int liReverseStrategyTicks = (loReverseExecPlan[liLegMarket][0].Side == BuySell.Buy) ? 1 : -1; // Sweep one leg and let legs reject into the other direction, backout will reverse plan
                                         // A null AveragePrice falls back to the default Price
                                         // before the ticks are added.
                                         loReverseExecPlan[liLegMarket][0].SetPrice(loPriceQuotes.AveragePrice.GetValueOrDefault().AddIncrements(this.mSpreaderMarket, liReverseStrategyTicks * this.mSpreaderMarket.LegMarkets[liLegMarket].LegDefinition.SlopTicksBackOut));
@@ -113,11 +109,11 @@ namespace DALLEDEX.T4Spreader.Execution
                                         // bid, but only when that side is not empty and shows at
                                         // least 1 lot. Otherwise the price carried over from the
                                         // plan is kept.
-                                        if (loReverseExecPlan[liLegMarket][0].Side == BuySell.BUY && !(loMarketDepth.BestOffer.IsEmpty) && loMarketDepth.BestOffer.Volume >= 1)
+                                        if (loReverseExecPlan[liLegMarket][0].Side == BuySell.Buy && !(loMarketDepth.BestOffer.IsEmpty) && loMarketDepth.BestOffer.Volume >= 1)
                                         {
                                             loReverseExecPlan[liLegMarket][0].SetPrice(loMarketDepth.BestOffer.Price.GetValueOrDefault());
                                         }
-                                        else if (loReverseExecPlan[liLegMarket][0].Side == BuySell.SELL && !(loMarketDepth.BestBid.IsEmpty) && loMarketDepth.BestBid.Volume >= 1)
+                                        else if (loReverseExecPlan[liLegMarket][0].Side == BuySell.Sell && !(loMarketDepth.BestBid.IsEmpty) && loMarketDepth.BestBid.Volume >= 1)
                                         {
                                             loReverseExecPlan[liLegMarket][0].SetPrice(loMarketDepth.BestBid.Price.GetValueOrDefault());
                                         }
@@ -161,7 +157,7 @@ namespace DALLEDEX.T4Spreader.Execution
                                         {
                                             // Buy adds ticks and sell subtracts them, matching the
                                             // filled-leg branch.
-                                            int liReverseStrategyTicks = (loReverseExecPlan[liLegMarket][0].Side == BuySell.BUY) ? 1 : -1; // Sweep one leg and let legs reject into the other direction, backout will reverse plan
+                                            int liReverseStrategyTicks = (loReverseExecPlan[liLegMarket][0].Side == BuySell.Buy) ? 1 : -1; // Sweep one leg and let legs reject into the other direction, backout will reverse plan
                                             loReverseExecPlan[liLegMarket][0].SetPrice(loPriceQuotes.AveragePrice.GetValueOrDefault().AddIncrements(this.mSpreaderMarket, liReverseStrategyTicks * this.mSpreaderMarket.LegMarkets[liLegMarket].LegDefinition.SlopTicksBackOut));
                                         }
                                     }
@@ -175,11 +171,11 @@ namespace DALLEDEX.T4Spreader.Execution
                                         if (loLegMarket.Market.MarketID == loPriceQuotes.Market.MarketID)
                                         {
                                             DALLEDEX.APIPlus.MarketDepth loMarketDepth = loLegMarket.Market.GetDepth();
-                                            if (loReverseExecPlan[liLegMarket][0].Side == BuySell.BUY && !(loMarketDepth.BestOffer.IsEmpty) && loMarketDepth.BestOffer.Volume >= 1)
+                                            if (loReverseExecPlan[liLegMarket][0].Side == BuySell.Buy && !(loMarketDepth.BestOffer.IsEmpty) && loMarketDepth.BestOffer.Volume >= 1)
                                             {
                                                 loReverseExecPlan[liLegMarket][0].SetPrice(loMarketDepth.BestOffer.Price.GetValueOrDefault());
                                             }
-                                            else if (loReverseExecPlan[liLegMarket][0].Side == BuySell.SELL && !(loMarketDepth.BestBid.IsEmpty) && loMarketDepth.BestBid.Volume >= 1)
+                                            else if (loReverseExecPlan[liLegMarket][0].Side == BuySell.Sell && !(loMarketDepth.BestBid.IsEmpty) && loMarketDepth.BestBid.Volume >= 1)
                                             {
                                                 loReverseExecPlan[liLegMarket][0].SetPrice(loMarketDepth.BestBid.Price.GetValueOrDefault());
                                             }
@@ -272,16 +268,16 @@ namespace DALLEDEX.T4Spreader.Execution
                                 {
                                     // The closing side is the opposite of the first fill's side.
                                     // Mixed-side fills are all treated as that one side.
-                                    BuySell loSide = (loInputQuotes[0].Side == BuySell.BUY) ? BuySell.SELL : BuySell.BUY;
+                                    BuySell loSide = (loInputQuotes[0].Side == BuySell.Buy) ? BuySell.Sell : BuySell.Buy;
                                     // Starts from the extreme, so the first fill replaces it. A
                                     // buy takes the highest fill and a sell the lowest. Fills at
                                     // 99, 100 and 101 give a buy at 101 or a sell at 99.
-                                    Price loPrice = (loSide == BuySell.BUY) ? Price.MinValue : Price.MaxValue;
+                                    Price loPrice = (loSide == BuySell.Buy) ? Price.MinValue : Price.MaxValue;
                                     int liTotalVolume = 0;
                                     foreach (PriceQuote quote in loInputQuotes)
                                     {
                                         liTotalVolume += quote.Volume;
-                                        if (loSide == BuySell.BUY)
+                                        if (loSide == BuySell.Buy)
                                         {
                                             loPrice = Price.Max(quote.Price.GetValueOrDefault(), loPrice);
                                         }
@@ -298,7 +294,7 @@ namespace DALLEDEX.T4Spreader.Execution
                                             {
                                                 // Buy adds and sell subtracts, as in the other
                                                 // branches.
-                                                int liReverseStrategyTicks = (loSide == BuySell.BUY) ? 1 : -1; // Sweep one leg and let legs reject into the other direction, backout will reverse plan
+                                                int liReverseStrategyTicks = (loSide == BuySell.Buy) ? 1 : -1; // Sweep one leg and let legs reject into the other direction, backout will reverse plan
                                                 loPrice += Convert.ToDouble(liReverseStrategyTicks * this.mSpreaderMarket.LegMarkets[liLegMarket].LegDefinition.SlopTicksBackOut);
                                             }
                                         }
@@ -312,13 +308,13 @@ namespace DALLEDEX.T4Spreader.Execution
                                             if (loLegMarket.Market.MarketID == loPriceQuotes.Market.MarketID)
                                             {
                                                 DALLEDEX.APIPlus.MarketDepth loMarketDepth = loLegMarket.Market.GetDepth();
-                                                if (loSide == BuySell.BUY && !(loMarketDepth.BestOffer.IsEmpty) && loMarketDepth.BestOffer.Volume >= 1)
+                                                if (loSide == BuySell.Buy && !(loMarketDepth.BestOffer.IsEmpty) && loMarketDepth.BestOffer.Volume >= 1)
                                                 {
                                                     // Uses Price.Value directly, unlike the other
                                                     // branches, which use GetValueOrDefault.
                                                     loPrice = loMarketDepth.BestOffer.Price.Value;
                                                 }
-                                                else if (loSide == BuySell.SELL && !(loMarketDepth.BestBid.IsEmpty) && loMarketDepth.BestBid.Volume >= 1)
+                                                else if (loSide == BuySell.Sell && !(loMarketDepth.BestBid.IsEmpty) && loMarketDepth.BestBid.Volume >= 1)
                                                 {
                                                     loPrice = loMarketDepth.BestBid.Price.Value;
                                                 }
@@ -347,19 +343,19 @@ namespace DALLEDEX.T4Spreader.Execution
                     { 
                         // Because the plan entries share references with the reverse plan, these
                         // values already show the edits made above.
-                        SpreaderExecution.Label(this.mOrder.Market.MarketID + " - Current Execution Plan: OrdId (" + this.mOrder.UniqueID + ") " + "Count=" + loPriceQuotes.Count.ToString() + " Ticks(" + loPriceQuotes.AveragePrice.ToString() + ") " + "Side(" + ((loPriceQuotes.Side == BuySell.BUY) ? "Buy" : "Sell") + ") TotVol(" + loPriceQuotes.TotalVolume.ToString() + ")");
+                        SpreaderExecution.Label(this.mOrder.Market.MarketID + " - Current Execution Plan: OrdId (" + this.mOrder.UniqueID + ") " + "Count=" + loPriceQuotes.Count.ToString() + " Ticks(" + loPriceQuotes.AveragePrice.ToString() + ") " + "Side(" + ((loPriceQuotes.Side == BuySell.Buy) ? "Buy" : "Sell") + ") TotVol(" + loPriceQuotes.TotalVolume.ToString() + ")");
                         foreach (PriceQuote loPriceQuote in loPriceQuotes)
                         {
-                            SpreaderExecution.Label(this.mOrder.Market.MarketID + " - Current Execution Plan: Ticks(" + loPriceQuote.Price.ToString() + ") " + "Volume(" + loPriceQuote.Volume.ToString() + ") " + "Side(" + ((loPriceQuote.Side == BuySell.BUY) ? "Buy" : "Sell") + ") Type(" + loPriceQuote.Type.ToString() + ")");
+                            SpreaderExecution.Label(this.mOrder.Market.MarketID + " - Current Execution Plan: Ticks(" + loPriceQuote.Price.ToString() + ") " + "Volume(" + loPriceQuote.Volume.ToString() + ") " + "Side(" + ((loPriceQuote.Side == BuySell.Buy) ? "Buy" : "Sell") + ") Type(" + loPriceQuote.Type.ToString() + ")");
                         }
                     }
                     // logging back out execution plan
                     foreach (PriceQuotes loPriceQuotes in loReverseExecPlan)
                     {
-                        SpreaderExecution.Label(this.mOrder.Market.MarketID + " - Backout Execution Plan: OrdId (" + this.mOrder.UniqueID + ") " + "Count=" + loPriceQuotes.Count.ToString() + " Ticks(" + loPriceQuotes.AveragePrice.ToString() + ") " + "Side(" + ((loPriceQuotes.Side == BuySell.BUY) ? "Buy" : "Sell") + ") TotVol(" + loPriceQuotes.TotalVolume.ToString() + ")");
+                        SpreaderExecution.Label(this.mOrder.Market.MarketID + " - Backout Execution Plan: OrdId (" + this.mOrder.UniqueID + ") " + "Count=" + loPriceQuotes.Count.ToString() + " Ticks(" + loPriceQuotes.AveragePrice.ToString() + ") " + "Side(" + ((loPriceQuotes.Side == BuySell.Buy) ? "Buy" : "Sell") + ") TotVol(" + loPriceQuotes.TotalVolume.ToString() + ")");
                         foreach (PriceQuote loPriceQuote in loPriceQuotes)
                         {
-                            SpreaderExecution.Label(this.mOrder.Market.MarketID + " - Backout Execution Plan: Ticks(" + loPriceQuote.Price.ToString() + ") " + "Volume(" + loPriceQuote.Volume.ToString() + ") " + "Side(" + ((loPriceQuote.Side == BuySell.BUY) ? "Buy" : "Sell") + ") Type(" + loPriceQuote.Type.ToString() + ")");
+                            SpreaderExecution.Label(this.mOrder.Market.MarketID + " - Backout Execution Plan: Ticks(" + loPriceQuote.Price.ToString() + ") " + "Volume(" + loPriceQuote.Volume.ToString() + ") " + "Side(" + ((loPriceQuote.Side == BuySell.Buy) ? "Buy" : "Sell") + ") Type(" + loPriceQuote.Type.ToString() + ")");
                             if (loPriceQuote.Volume != 0)
                             {
                                 // A field, not a local. It is never reset in this method, so

@@ -4,7 +4,6 @@ using System.Linq;
 using DALLEDEX;
 using DALLEDEX.Messages;
 using DALLEDEX.APIPlus;
-using DALLEDEX.T4Spreader.Market;
 using DALLEDEX.T4Spreader.Position;
 using DALLEDEX.T4Spreader.API;
 

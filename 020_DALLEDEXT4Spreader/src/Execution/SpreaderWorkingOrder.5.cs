@@ -1,11 +1,6 @@
 using System.Collections.Generic;
 using System.Windows.Forms;
-using DALLEDEX.Commands;
-using DALLEDEX.Grid;
-using DALLEDEX.Grid.Structure;
 using DALLEDEX.Messages;
-using DALLEDEX.Messages.Execution;
-using DALLEDEX.Messages.MarketData;
 using DALLEDEX.APIPlus;
 using DALLEDEX.T4Spreader.API;
 using DALLEDEX.T4Spreader.Position;

@@ -4,11 +4,8 @@ using System.Linq;
 using DALLEDEX.APIPlus;
 using DALLEDEX.Messages;
 using DALLEDEX.T4Spreader.API;
-using DALLEDEX.T4Spreader.Data;
 using DALLEDEX.T4Spreader.Execution.Report;
 using DALLEDEX.T4Spreader.Position;
-using DALLEDEX.T4Spreader.Spreader;
-using Tracing = DALLEDEX.T4Spreader.Spreader.Tracing;
 
 namespace DALLEDEX.T4Spreader.Execution
 {

@@ -1,6 +1,5 @@
 using System.Collections.Generic;
 using DALLEDEX.APIPlus;
-using DALLEDEX.Grid;
 using DALLEDEX.Messages;
 using DALLEDEX.T4Spreader.API;
 using DALLEDEX.T4Spreader.Execution;

@@ -8,17 +8,12 @@ using System.Windows.Forms;
 using System.Xml.Serialization;
 
 using DALLEDEX.T4Spreader.API;
-using DALLEDEX.T4Spreader.ParameterData;
 using DALLEDEX.T4Spreader.Defintion;
-using DALLEDEX.T4Spreader.Application.Report;
 using DALLEDEX.T4Spreader.Execution.Report;
 using DALLEDEX.T4Spreader.Position;
-using DALLEDEX.T4Spreader.Pricing;
 
-using DALLEDEX.Definitions;
 using DALLEDEX.Messages;
 using DALLEDEX.APIPlus;
-using DALLEDEX.GUIControls;
 
 // -----------------------------------------------------------------------------
 namespace DALLEDEX.T4Spreader.Execution

@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using DALLEDEX.T4Spreader.Position;
-using DALLEDEX.T4Spreader.Utility;
 using DALLEDEX.Messages;
 using System.Diagnostics;
 using DALLEDEX.APIPlus;
@@ -145,7 +144,7 @@ namespace DALLEDEX.T4Spreader.Execution
 				{
 					foreach(PriceQuotes plegquotes in pPriceQuotes)
 					{
-						foreach(DALLEDEX.T4Spreader.Position.PriceQuote pq in plegquotes)
+						foreach(PriceQuote pq in plegquotes)
 							s0 += pq.Price.Value.ToString() + "|";
 					}
 					// Prices from all legs are flattened into one pipe-separated list, e.g. quotes

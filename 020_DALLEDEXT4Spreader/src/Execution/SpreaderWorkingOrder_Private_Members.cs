@@ -2,13 +2,9 @@ using System;
 using System.Threading;
 using System.Timers;
 using System.Collections.Generic;
-using DALLEDEX.API.Enum;
-using DALLEDEX.API.UI.Messages;
 using DALLEDEX.APIPlus;
-using DALLEDEX.Definitions;
 using DALLEDEX.T4Spreader.API;
 using DALLEDEX.T4Spreader.Defintion;
-using DALLEDEX.T4Spreader.Market;
 using DALLEDEX.T4Spreader.Execution.Report;
 
 
@@ -55,7 +51,7 @@ namespace DALLEDEX.T4Spreader.Execution
 		PriceQuotes[] moSubmittedExecPlan = null;
 
 		const DepthBuffer OrderDepthBuffer = DepthBuffer.Five;
-		const DepthLevels OrderDepthLevels = DALLEDEX.Definitions.DepthLevels.B10OL10;
+		const DepthLevels OrderDepthLevels = DepthLevels.B10OL10;
 		/// <summary>
 		/// Ceiling on reverse-strategy runs for one order.
 		/// </summary>

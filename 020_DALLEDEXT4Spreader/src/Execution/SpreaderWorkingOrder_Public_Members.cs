@@ -1,10 +1,6 @@
 using System;
-using DALLEDEX.API.Enum;
-using DALLEDEX.API.UI.Messages;
 using DALLEDEX.T4Spreader.API;
 using DALLEDEX.T4Spreader.Defintion;
-using DALLEDEX.T4Spreader.Market;
-using DALLEDEX.T4Spreader.Helpers;
 using DALLEDEX.T4Spreader.Position;
 using DALLEDEX.T4Spreader.Execution.Report;
 

@@ -1,4 +1,5 @@
 using System;
+using DALLEDEX.Api;
 using System.Collections.Generic;
 using DALLEDEX.APIPlus;
 using DALLEDEX.Messages;

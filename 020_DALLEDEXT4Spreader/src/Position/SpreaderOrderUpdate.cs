@@ -18,7 +18,7 @@ namespace DALLEDEX.T4Spreader.Position
             ExchangeTime = Time;
             Change = Messages.OrderChange.None;
             ResponsePending = Messages.ResponsePending.None;
-            Status = Messages.OrderStatus.None;
+            Status = DALLEDEX.OrderStatus.None;
             // Strings start empty rather than null so callers can read them without null checks.
             StatusDetail = "";
             WorkingVolume = 0;
@@ -77,7 +77,7 @@ namespace DALLEDEX.T4Spreader.Position
 
         #region Status
 
-        public Messages.OrderStatus Status { get; set; }
+        public DALLEDEX.OrderStatus Status { get; set; }
 
         public string StatusDetail { get; set; }
 

@@ -4,13 +4,10 @@ using System.Collections.Generic;
 using System.Linq;
 
 using DALLEDEX.APIPlus;
-using DALLEDEX.APIPlus.Settings;
 using DALLEDEX.Messages;
-using T4.API.Schema;
 
 using DALLEDEX.T4Spreader.Defintion;
 using DALLEDEX.T4Spreader.Execution;
-using DALLEDEX.T4Spreader.Messaging;
 using DALLEDEX.T4Spreader.API;
 
 namespace DALLEDEX.T4Spreader.Position

@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using T4.Definitions;
 using DALLEDEX.APIPlus;
 using DALLEDEX.T4Spreader.Defintion;
 
@@ -101,7 +100,7 @@ namespace DALLEDEX.T4Spreader.Quoting
                 bool PushFrame = (operation.LegIndex == 0);
 
                 // A frame is pushed if its denoted as; [,],
-                if (operation.SpreadLegDefinition.LegBracket == DALLEDEX.Definitions.AssociativeOperator.Open && operation.LegIndex != mLegMarkets.Length - 1)
+                if (operation.SpreadLegDefinition.LegBracket == AssociativeOperator.Open && operation.LegIndex != mLegMarkets.Length - 1)
                 {
                     mStrategyImpliedPriceFrame.Push(new StrategyImpliedPriceFrame(
                                                     StrategyImpliedPrice,
@@ -239,7 +238,7 @@ namespace DALLEDEX.T4Spreader.Quoting
                 }
 
                 // If we're at the end of the explicit operator ']'
-                if (operation.SpreadLegDefinition.LegBracket == DALLEDEX.Definitions.AssociativeOperator.Close && operation.LegIndex != 0)
+                if (operation.SpreadLegDefinition.LegBracket == AssociativeOperator.Close && operation.LegIndex != 0)
                 {
                     if (mStrategyImpliedPriceFrame.Count > 0)
                     {

@@ -5,7 +5,6 @@ using DALLEDEX.APIPlus;
 using DALLEDEX.T4Spreader.API;
 using DALLEDEX.T4Spreader.Quoting;
 using DALLEDEX.T4Spreader.Defintion;
-using DALLEDEX.T4Spreader.Properties;
 
 namespace DALLEDEX.T4Spreader.Quoting
 {

@@ -3,9 +3,7 @@ namespace DALLEDEX.T4Spreader.Quoting
   using System;
   using System.Collections.Generic;
   using System.Linq;
-  using DALLEDEX.T4Spreader.Implied;
   using DALLEDEX.T4Spreader.Defintion;
-  using DALLEDEX.T4Spreader.Implied.Trinomial;
 
   /// <summary>
   /// A snapshot of implied spread quotes and leg quotes. The unique-level and raw-price views are

@@ -1,4 +1,5 @@
 using System;
+using DALLEDEX.T4Grid.GridData;
 using System.Linq;
 using System.Collections.Generic;
 using DALLEDEX.T4Spreader.API;
@@ -632,7 +633,7 @@ namespace DALLEDEX.T4Spreader.Quoting
 				{
 					Tracing.WarnTrace("TradeMatcher.ProcessPricingEvent(), [{0}], Overflow/UnderFlow. Tick Value exceeded int32 conversion limits for rounding: Implied Tick [{1}]. Strategy Definition: <xml>{2}</xml>", poSpreaderMarket.Display.Description(), poPrice.Value.ToString(), poSpreaderMarket.SpreadDefinition.ToXML());
 					// Send message to GUI
-					Spreader.SpreaderHost.PostMessage(new DALLEDEX.Messages.MarketDataEditor("Custom Strategies Notification", "SPREADER:").LabelWithNotification("Pricing Event: Strategy [" + poSpreaderMarket.SpreadDefinition.Description + "] Market [" + poSpreaderMarket.MarketID + "] exceeded pricing boundaries. Legend [" + psLegend + "] Price [" + poPrice.Value.ToString() + "] Code [" + lsHashCode + "] Definition: <xml>" + poSpreaderMarket.SpreadDefinition.ToXML() + "</xml>", "", false, "", "", ""), Messages.MessagePost.Asynchronous);
+					Spreader.SpreaderHost.PostMessage(new DALLEDEX.Messages.MarketDataEditor("Custom Strategies Notification", "SPREADER:").LabelWithNotification("Pricing Event: Strategy [" + poSpreaderMarket.SpreadDefinition.Description + "] Market [" + poSpreaderMarket.MarketID + "] exceeded pricing boundaries. Legend [" + psLegend + "] Price [" + poPrice.Value.ToString() + "] Code [" + lsHashCode + "] Definition: <xml>" + poSpreaderMarket.SpreadDefinition.ToXML() + "</xml>", "", false, "", "", ""), MessagePost.Asynchronous);
 					mdPricingEvent[lsHashCode + psLegend] = true;
 					miPricingEventsCount = 0;
 				}

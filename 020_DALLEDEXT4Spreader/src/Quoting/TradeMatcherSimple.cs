@@ -1,4 +1,5 @@
 using System;
+using DALLEDEX.T4Grid.GridData;
 using System.Collections.Concurrent;
 using System.Collections.Generic;
 using System.Diagnostics;

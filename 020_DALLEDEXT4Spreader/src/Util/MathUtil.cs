@@ -1,8 +1,6 @@
 using DALLEDEX.APIPlus;
-using T4.Message;
-using T4.Definitions;
 
-namespace DALLEDEX.T4Spreader.Util
+namespace DALLEDEX.T4Spreader
 {
     static class MathUtil
     {

@@ -9,9 +9,9 @@ using System.Linq;
 using System.Security.Cryptography;
 
 
-namespace DALLEDEX.T4Spreader.Util
+namespace DALLEDEX.T4Spreader
 {
-    static class Util
+    static partial class Util
     {
         /// <summary>
         /// Getting a secure random number example.

@@ -128,7 +128,7 @@ namespace DALLEDEX.T4Spreader.Configuration.Editors
                 {
                     // The text inside the angle brackets comes from the resource manager, keyed by
                     // this type, so its wording can differ by language.
-                    return "<" + DALLEDEX.T4Spreader.ResourceManager.GetResourceString(GetType(), "No Market") + ">";
+                    return "<" + DALLEDEX.ResourceManager.GetResourceString(GetType(), "No Market") + ">";
                 }
             }
 
