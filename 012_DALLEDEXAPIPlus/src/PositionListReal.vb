@@ -20,7 +20,7 @@ Public Class PositionListReal
       Select Case poMarket.Type
          Case MarketType.Real
             loPosition = New PositionReal(Host, moAccount, poMarket)
-         Case MarketType.Synthetic
+         Case MarketType.Synthetic, MarketType.Spread
             If me.Host.SpreaderHost IsNot Nothing Then
                loPosition = me.Host.SpreaderHost.CreatePosition(Me.Host, moAccount, poMarket)
             Else
