@@ -8,7 +8,7 @@ Public Class MarketReal
     Inherits Market
 
     Friend Sub New(ByVal poHost As Host, ByVal poContract As Contract, ByVal poDetails As Messages.MsgMarketDetails)
-        MyBase.New(poHost, poContract, poDetails, MarketType.t4)
+        MyBase.New(poHost, poContract, poDetails, MarketType.Real)
 
         poHost.Performance.IncrementMarketLoaded()
     End Sub
