@@ -7,7 +7,7 @@ Imports System.Linq
 Imports T4.Common
 
 Partial Public Class OCOTicket
-    Inherits DALLEDEX.APIPlus.ctlCoreBase
+    Inherits ctlCoreBase
     Implements DALLEDEX.APIPlus.ISettings
 
 #Region "Constants and Enumerations"

@@ -33,7 +33,7 @@ Partial Class AccountReportGrid
         Me.tscbTradeReport = New DALLEDEX.APIPlus.ToolStripCheckButton()
         Me.ttTips = New DALLEDEX.APIPlus.BetterTip()
         Me.tmrRefresh = New System.Windows.Forms.Timer(Me.components)
-        Me.pgAccountReport = New DALLEDEX.PerfGrid()
+        Me.pgAccountReport = New DALLEDEX.T4Screen2.PerfGrid()
         Me.mnuContext = New System.Windows.Forms.ContextMenuStrip(Me.components)
         Me.tsTools.SuspendLayout()
         Me.SuspendLayout()
@@ -195,7 +195,7 @@ Partial Class AccountReportGrid
     End Sub
     Friend WithEvents ttTips As DALLEDEX.APIPlus.BetterTip
     Friend WithEvents tmrRefresh As System.Windows.Forms.Timer
-    Friend WithEvents pgAccountReport As DALLEDEX.PerfGrid
+    Friend WithEvents pgAccountReport As DALLEDEX.T4Screen2.PerfGrid
     Friend WithEvents tsTools As DALLEDEX.APIPlus.ToolStripEX
     Friend WithEvents tsbProperties As DALLEDEX.APIPlus.ToolStripBetterButton
     Friend WithEvents tssbTools As DALLEDEX.APIPlus.ToolStripBetterSplitButton

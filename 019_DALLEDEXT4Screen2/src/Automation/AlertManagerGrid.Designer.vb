@@ -56,7 +56,7 @@ Partial Class AlertManagerGrid
         Me.mnuChart = New DALLEDEX.APIPlus.ToolStripBetterMenuItem()
         Me.mnuQuoteBoardFromOrders = New DALLEDEX.APIPlus.ToolStripBetterMenuItem()
         Me.mnuQuoteBoardFromAccount = New DALLEDEX.APIPlus.ToolStripBetterMenuItem()
-        Me.pgTasks = New DALLEDEX.T4Screen2.Automation.PerfGrid()
+        Me.pgTasks = New DALLEDEX.T4Screen2.PerfGrid()
         Me.pnlHeader = New System.Windows.Forms.Panel()
         Me.pnlTabs = New System.Windows.Forms.Panel()
         Me.ddTabs = New DALLEDEX.T4Screen2.DropDownTabStrip2()

@@ -4,7 +4,7 @@ Imports DALLEDEX.Automation.Alerts
 Namespace Automation
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Class frmMarketAlert
-    Inherits Forms.frmCore
+    Inherits frmCore
 
     'Form overrides dispose to clean up the component list.
     <System.Diagnostics.DebuggerNonUserCode()> _

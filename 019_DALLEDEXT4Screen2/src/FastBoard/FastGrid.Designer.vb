@@ -37,7 +37,7 @@ Partial Class FastGrid
     'Do not modify it using the code editor.
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
-        Me.pgRanking = New DALLEDEX.T4Grid.PerfGrid()
+        Me.pgRanking = New DALLEDEX.T4Screen2.PerfGrid()
         Me.tsStrategyRanking = New DALLEDEX.APIPlus.ToolStripEX()
         Me.btnProperties = New DALLEDEX.APIPlus.ToolStripBetterButton()
         Me.btnAddContract = New DALLEDEX.APIPlus.ToolStripBetterButton()

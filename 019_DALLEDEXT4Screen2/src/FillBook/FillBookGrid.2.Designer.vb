@@ -1,6 +1,6 @@
 Imports System.Windows.Forms
 Imports DALLEDEX.T4Grid
-Imports DALLEDEX.T4Screen2.FillBook.PerfGrid
+Imports DALLEDEX.T4Screen2.PerfGrid
 
 Namespace FillBook
     Partial Public Class FillBookGrid
@@ -24,7 +24,7 @@ Namespace FillBook
             Me.mnuSeparator3 = New System.Windows.Forms.ToolStripSeparator()
             Me.mnuSeperator4 = New System.Windows.Forms.ToolStripSeparator()
             Me.mnuSeparator5 = New System.Windows.Forms.ToolStripSeparator()
-            Me.pgFills = New DALLEDEX.T4Screen2.FillBook.PerfGrid()
+            Me.pgFills = New DALLEDEX.T4Screen2.PerfGrid()
             Me.FlowLayoutPanel1 = New System.Windows.Forms.FlowLayoutPanel()
             Me.chkSelectedAccount = New DALLEDEX.APIPlus.BetterCheckboxButton3()
             Me.ddcbDay = New DALLEDEX.T4Screen2.FillBook.DropDownLabelCheckBox()

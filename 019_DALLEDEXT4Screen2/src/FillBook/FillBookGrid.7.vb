@@ -11,7 +11,7 @@ Imports T4.T4OptionsMath
 Namespace FillBook
 
     Partial Public Class FillBookGrid
-        Inherits CustomControls.ctlCoreBase
+        Inherits ctlCoreBase
         Implements DALLEDEX.APIPlus.ISettings
 
 #Region "New Creates"

@@ -10,7 +10,7 @@ Imports DALLEDEX.T4Screen2.Properties.Config
 
 Namespace FillBook
 Partial Public Class FillBookGrid
-    Inherits APIPlus.ctlCoreBase
+    Inherits ctlCoreBase
     Implements APIPlus.ISettings
 
 #Region " Declarations "
@@ -54,7 +54,7 @@ Partial Public Class FillBookGrid
     'Required by the Windows Form Designer
     Private components As System.ComponentModel.IContainer
 
-    Friend WithEvents pgFills As DALLEDEX.T4Screen2.FillBook.PerfGrid
+    Friend WithEvents pgFills As DALLEDEX.T4Screen2.PerfGrid
     Friend WithEvents picFocus As System.Windows.Forms.PictureBox
     Friend WithEvents chkSelectedAccount As DALLEDEX.APIPlus.BetterCheckboxButton3
     Friend WithEvents pnlHeader As System.Windows.Forms.Panel

@@ -1286,7 +1286,7 @@ Partial Public Class FirmBoardGrid2
 #End Region
 
 #Region " Combo Box Code "
-    Private Sub ddcbFirms_CheckedChanged(ByVal poDropDownItem As APIPlus.DropDownItem) Handles ddcbFirms.CheckedChanged
+    Private Sub ddcbFirms_CheckedChanged(ByVal poDropDownItem As DropDownItem) Handles ddcbFirms.CheckedChanged
         ' If Checked is False, the "(All)" entry is active and no firm filter applies.
         If poDropDownItem IsNot Nothing Then
             mblnFilterFirm = ddcbFirms.Checked

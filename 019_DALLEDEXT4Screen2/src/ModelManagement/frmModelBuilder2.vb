@@ -7,7 +7,7 @@ Namespace ModelManagement
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 <Configurable("Model Builder", "User configurable settings.")>
 Partial Friend Class frmModelBuilder2
-    Inherits T4Screen2.UI.frmCore
+    Inherits frmCore
     Implements IConfigurable
 
     'Required by the Windows Form Designer

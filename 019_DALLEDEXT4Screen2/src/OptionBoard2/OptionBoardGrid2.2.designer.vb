@@ -1,6 +1,6 @@
 Namespace OptionBoard2
 Partial Public Class OptionBoardGrid2
-    Inherits DALLEDEX.APIPlus.ctlCoreBase
+    Inherits ctlCoreBase
     Implements DALLEDEX.APIPlus.ISettings
 
     'NOTE: The following procedure is required by Windows Forms Designer

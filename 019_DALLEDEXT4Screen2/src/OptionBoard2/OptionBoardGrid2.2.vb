@@ -16,7 +16,7 @@ Imports System.Drawing
 Namespace OptionBoard2
 
 Partial Public Class OptionBoardGrid2
-	Inherits DALLEDEX.APIPlus.ctlCoreBase
+	Inherits ctlCoreBase
 	Implements DALLEDEX.APIPlus.ISettings
 
 #Region " Variables "

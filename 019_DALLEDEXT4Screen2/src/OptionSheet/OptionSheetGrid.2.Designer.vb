@@ -3,7 +3,7 @@ Imports DALLEDEX.APIPlus
 
 Namespace OptionSheet
     Partial Class OptionSheetGrid
-        Inherits DALLEDEX.APIPlus.ctlCoreBase
+        Inherits ctlCoreBase
         Implements DALLEDEX.APIPlus.ISettings
 
         Friend WithEvents OptionsGrid As DALLEDEX.T4Grid.T4Grid

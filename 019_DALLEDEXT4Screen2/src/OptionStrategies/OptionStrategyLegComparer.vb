@@ -7,7 +7,7 @@ Namespace OptionStrategies
     ''' </summary>
     Friend Class OptionStrategyLegComparer
         Implements IComparer(Of IStrategyLeg)
-        Public Function Compare(ByVal x As IStrategyLeg, ByVal y As IStrategyLeg) As Integer Implements System.Collections.Generic.IComparer(Of Interfaces.IStrategyLeg).Compare
+        Public Function Compare(ByVal x As IStrategyLeg, ByVal y As IStrategyLeg) As Integer Implements System.Collections.Generic.IComparer(Of IStrategyLeg).Compare
             Try
 
                 ' A leg without a Market is ordered by MarketID alone, even against a leg that has

@@ -1430,7 +1430,7 @@ Namespace OptionStrategies
         ''' <summary>
         ''' Match Legs
         ''' </summary>
-        ''' <param name="poLegs">OptionStrategies.IStrategyLeg List</param>
+        ''' <param name="poLegs">IStrategyLeg List</param>
         ''' <param name="oMkt">APIPlus.Market</param>
         ''' <returns></returns>
         ''' <remarks></remarks>
@@ -1511,7 +1511,7 @@ Namespace OptionStrategies
         ''' <summary>
         ''' Try Get CME Sorted Legs
         ''' </summary>
-        ''' <param name="sortedlegs">OptionStrategies.IStrategyLeg List</param>
+        ''' <param name="sortedlegs">IStrategyLeg List</param>
         ''' <param name="blnSortingForUDS">Sorting For UDS</param>
         ''' <returns></returns>
         ''' <remarks></remarks>

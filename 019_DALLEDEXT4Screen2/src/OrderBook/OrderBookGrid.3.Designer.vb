@@ -48,7 +48,7 @@ Namespace OrderBook
             mnuUncheck1All = New DALLEDEX.APIPlus.ToolStripBetterMenuItem()
             mnuCheck2All = New DALLEDEX.APIPlus.ToolStripBetterMenuItem()
             mnuUncheck2All = New DALLEDEX.APIPlus.ToolStripBetterMenuItem()
-            pgOrders = New DALLEDEX.T4Grid.PerfGrid()
+            pgOrders = New DALLEDEX.T4Screen2.PerfGrid()
             picFocus = New System.Windows.Forms.PictureBox()
             pnlFilterBar = New System.Windows.Forms.Panel()
             bbEditContracts = New DALLEDEX.APIPlus.BetterButton2()

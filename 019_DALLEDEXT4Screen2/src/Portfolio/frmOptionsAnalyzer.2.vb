@@ -576,7 +576,7 @@ Partial Public Class frmOptionsAnalyzer
     ''' <summary>
     ''' Switching tabs reruns the report for the newly checked tab.
     ''' </summary>
-    Private Sub ddTabs_CheckedChanged(ByVal sender As System.Object, ByVal poDropDownItem As DALLEDEX.DropDownItem) Handles ddTabs.CheckedChanged
+    Private Sub ddTabs_CheckedChanged(ByVal sender As System.Object, ByVal poDropDownItem As DropDownItem) Handles ddTabs.CheckedChanged
         RunReport()
     End Sub
 

@@ -8,7 +8,7 @@ Namespace OptionStrategies.Comparers
     Friend Class ThreeWayPremiumComparer
         Implements IComparer(Of IStrategyLeg)
 
-        Public Function Compare(ByVal x As IStrategyLeg, ByVal y As IStrategyLeg) As Integer Implements System.Collections.Generic.IComparer(Of Interfaces.IStrategyLeg).Compare
+        Public Function Compare(ByVal x As IStrategyLeg, ByVal y As IStrategyLeg) As Integer Implements System.Collections.Generic.IComparer(Of IStrategyLeg).Compare
             ' Nothing sorts before any leg, and two Nothings are equal.
             If x Is Nothing And y Is Nothing Then
                 Return 0

@@ -14,7 +14,7 @@ Namespace OptionStrategies.Templates
             End Get
         End Property
 
-        Public Overrides Function IsApplicable(poLegs As System.Collections.Generic.List(Of Definitions.IStrategyLeg), Optional CheckBuySell As Boolean = False) As Boolean
+        Public Overrides Function IsApplicable(poLegs As System.Collections.Generic.List(Of IStrategyLeg), Optional CheckBuySell As Boolean = False) As Boolean
             Dim lReturn As Boolean = False
             '1. 2 legs only
             '2. different Call or Put Option Type

@@ -20,7 +20,7 @@ Namespace OptionStrategies.Templates
         ''' True - Option Legs are valid condor strategy.<br></br>
         ''' False - Option Legs are not valid condor strategy.<br></br>
         ''' </returns>
-        Public Overrides Function IsApplicable(poLegs As System.Collections.Generic.List(Of Definitions.IStrategyLeg), Optional CheckBuySell As Boolean = False) As Boolean
+        Public Overrides Function IsApplicable(poLegs As System.Collections.Generic.List(Of IStrategyLeg), Optional CheckBuySell As Boolean = False) As Boolean
             Dim lReturn As Boolean = False
             '1. 4 legs only
             '2. same Option Type

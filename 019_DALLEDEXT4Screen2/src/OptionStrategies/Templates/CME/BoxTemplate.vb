@@ -17,7 +17,7 @@ Namespace OptionStrategies.Templates.CME
         ''' Sorts the caller's list in place, then alternates sides starting from the first leg. A
         ''' list of fewer than four legs is left unchanged, and errors are traced and swallowed.
         ''' </summary>
-        Public Overrides Sub ApplyStrategy(ByRef poLegs As System.Collections.Generic.List(Of Spreader.IStrategyLeg), buySideBiased As Boolean)
+        Public Overrides Sub ApplyStrategy(ByRef poLegs As System.Collections.Generic.List(Of IStrategyLeg), buySideBiased As Boolean)
             Try
                 If poLegs Is Nothing OrElse poLegs.Count < 4 Then
                     Return
@@ -45,7 +45,7 @@ Namespace OptionStrategies.Templates.CME
         ''' Expects the legs already sorted. Either alternating pattern is accepted, so buy-biased
         ''' and sell-biased boxes both pass.
         ''' </summary>
-        Private Function LegBuySellIsApplicable(ByVal poLegs As List(Of Spreader.IStrategyLeg)) As Boolean
+        Private Function LegBuySellIsApplicable(ByVal poLegs As List(Of IStrategyLeg)) As Boolean
             Dim bCorrectBuySellSpecification As Boolean = False
             Try
 
@@ -64,7 +64,7 @@ Namespace OptionStrategies.Templates.CME
         ''' Works on a copy so the caller's leg order is kept. A null list or any other exception is
         ''' traced and reported as not applicable.
         ''' </summary>
-        Public Overrides Function IsApplicable(ByVal poLegs As System.Collections.Generic.List(Of Spreader.IStrategyLeg), Optional CheckBuySell As Boolean = False) As Boolean
+        Public Overrides Function IsApplicable(ByVal poLegs As System.Collections.Generic.List(Of IStrategyLeg), Optional CheckBuySell As Boolean = False) As Boolean
             Dim bApplicable As Boolean = False
 
             Try
@@ -109,7 +109,7 @@ Namespace OptionStrategies.Templates.CME
         ''' <summary>
         ''' Sorts a copy, so the caller's order is kept; any count other than four gives False.
         ''' </summary>
-        Public Overrides Function IsBuySideBiased(legs As System.Collections.Generic.List(Of Spreader.IStrategyLeg)) As Boolean
+        Public Overrides Function IsBuySideBiased(legs As System.Collections.Generic.List(Of IStrategyLeg)) As Boolean
             Dim bBuySideBiased As Boolean = False
             Try
                 Dim sortedlegs As New List(Of IStrategyLeg)
@@ -130,7 +130,7 @@ Namespace OptionStrategies.Templates.CME
         ''' the buy-biased pattern, so a sell-biased box comes back flipped; otherwise the list is
         ''' untouched.
         ''' </summary>
-        Public Overrides Function SortToCMEStandards(ByRef poLegs As System.Collections.Generic.List(Of Spreader.IStrategyLeg)) As Boolean
+        Public Overrides Function SortToCMEStandards(ByRef poLegs As System.Collections.Generic.List(Of IStrategyLeg)) As Boolean
             Dim bSuccess As Boolean = False
             If IsApplicable(poLegs, True) Then
                 ApplyStrategy(poLegs, True)
@@ -144,7 +144,7 @@ Namespace OptionStrategies.Templates.CME
         ''' Only a four-leg list has its last two legs swapped; other lengths keep the comparer's
         ''' order.
         ''' </summary>
-        Private Sub Sort(ByVal poLegs As List(Of Spreader.IStrategyLeg))
+        Private Sub Sort(ByVal poLegs As List(Of IStrategyLeg))
             poLegs.Sort(New OptionStrategies.Comparers.StraddlevsCallComparer)
             If poLegs.Count = 4 Then
                 poLegs.Reverse(2, 2)

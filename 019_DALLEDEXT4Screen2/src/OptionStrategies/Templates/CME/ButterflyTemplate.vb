@@ -17,7 +17,7 @@ Namespace OptionStrategies.Templates.CME
         ''' Sorts the caller's list in place. The two wings get the same side and the body the
         ''' opposite; any count other than three leaves the list unchanged.
         ''' </summary>
-        Public Overrides Sub ApplyStrategy(ByRef poLegs As System.Collections.Generic.List(Of Spreader.IStrategyLeg), buySideBiased As Boolean)
+        Public Overrides Sub ApplyStrategy(ByRef poLegs As System.Collections.Generic.List(Of IStrategyLeg), buySideBiased As Boolean)
             Try
                 If poLegs Is Nothing OrElse poLegs.Count <> 3 Then
                     Return
@@ -40,7 +40,7 @@ Namespace OptionStrategies.Templates.CME
         ''' <summary>
         ''' Expects the legs already sorted and accepts either wing/body pattern.
         ''' </summary>
-        Private Function LegBuySellIsApplicable(ByVal poLegs As List(Of Spreader.IStrategyLeg)) As Boolean
+        Private Function LegBuySellIsApplicable(ByVal poLegs As List(Of IStrategyLeg)) As Boolean
             Dim bCorrectBuySellSpecification As Boolean = False
             Try
 
@@ -55,7 +55,7 @@ Namespace OptionStrategies.Templates.CME
             Return bCorrectBuySellSpecification
         End Function
 
-        Public Overrides Function IsApplicable(ByVal poLegs As System.Collections.Generic.List(Of Spreader.IStrategyLeg), Optional CheckBuySell As Boolean = False) As Boolean
+        Public Overrides Function IsApplicable(ByVal poLegs As System.Collections.Generic.List(Of IStrategyLeg), Optional CheckBuySell As Boolean = False) As Boolean
             Dim bApplicable As Boolean = False
 
             Try
@@ -95,7 +95,7 @@ Namespace OptionStrategies.Templates.CME
         ''' <summary>
         ''' Sorts a copy, so the caller's order is kept; any count other than three gives False.
         ''' </summary>
-        Public Overrides Function IsBuySideBiased(legs As System.Collections.Generic.List(Of Spreader.IStrategyLeg)) As Boolean
+        Public Overrides Function IsBuySideBiased(legs As System.Collections.Generic.List(Of IStrategyLeg)) As Boolean
             Dim bBuySideBiased As Boolean = False
             Try
                 Dim sortedlegs As New List(Of IStrategyLeg)
@@ -114,7 +114,7 @@ Namespace OptionStrategies.Templates.CME
         ''' Only a matching butterfly with valid sides succeeds. Its sides are then reset to
         ''' buy-biased, with the wings bought and the body sold.
         ''' </summary>
-        Public Overrides Function SortToCMEStandards(ByRef poLegs As System.Collections.Generic.List(Of Spreader.IStrategyLeg)) As Boolean
+        Public Overrides Function SortToCMEStandards(ByRef poLegs As System.Collections.Generic.List(Of IStrategyLeg)) As Boolean
             Dim bSuccess As Boolean = False
             If IsApplicable(poLegs, True) Then
                 ApplyStrategy(poLegs, True)

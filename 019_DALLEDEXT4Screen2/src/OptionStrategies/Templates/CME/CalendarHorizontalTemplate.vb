@@ -17,7 +17,7 @@ Namespace OptionStrategies.Templates.CME
         ''' Sorts the caller's list in place by expiry and gives the two legs opposite sides. Any
         ''' count other than two leaves the list unchanged.
         ''' </summary>
-        Public Overrides Sub ApplyStrategy(ByRef poLegs As System.Collections.Generic.List(Of Spreader.IStrategyLeg), buySideBiased As Boolean)
+        Public Overrides Sub ApplyStrategy(ByRef poLegs As System.Collections.Generic.List(Of IStrategyLeg), buySideBiased As Boolean)
             Try
                 If poLegs Is Nothing OrElse poLegs.Count <> 2 Then
                     Return
@@ -38,7 +38,7 @@ Namespace OptionStrategies.Templates.CME
         ''' <summary>
         ''' Accepts either opposite-side pairing; two buys or two sells fail.
         ''' </summary>
-        Private Function LegBuySellIsApplicable(ByVal poLegs As List(Of Spreader.IStrategyLeg)) As Boolean
+        Private Function LegBuySellIsApplicable(ByVal poLegs As List(Of IStrategyLeg)) As Boolean
             Dim bCorrectBuySellSpecification As Boolean = False
             Try
 
@@ -53,7 +53,7 @@ Namespace OptionStrategies.Templates.CME
             Return bCorrectBuySellSpecification
         End Function
 
-        Public Overrides Function IsApplicable(ByVal poLegs As System.Collections.Generic.List(Of Spreader.IStrategyLeg), Optional CheckBuySell As Boolean = False) As Boolean
+        Public Overrides Function IsApplicable(ByVal poLegs As System.Collections.Generic.List(Of IStrategyLeg), Optional CheckBuySell As Boolean = False) As Boolean
             Dim bApplicable As Boolean = False
 
             Try
@@ -78,7 +78,7 @@ Namespace OptionStrategies.Templates.CME
         ''' <summary>
         ''' Sorts a copy by expiry; any count other than two gives False.
         ''' </summary>
-        Public Overrides Function IsBuySideBiased(legs As System.Collections.Generic.List(Of Spreader.IStrategyLeg)) As Boolean
+        Public Overrides Function IsBuySideBiased(legs As System.Collections.Generic.List(Of IStrategyLeg)) As Boolean
             Dim bBuySideBiased As Boolean = False
             Try
                 Dim sortedlegs As New List(Of IStrategyLeg)
@@ -96,7 +96,7 @@ Namespace OptionStrategies.Templates.CME
         ''' <summary>
         ''' On success the sides are reset to buy-biased; a non-matching pair is left untouched.
         ''' </summary>
-        Public Overrides Function SortToCMEStandards(ByRef poLegs As System.Collections.Generic.List(Of Spreader.IStrategyLeg)) As Boolean
+        Public Overrides Function SortToCMEStandards(ByRef poLegs As System.Collections.Generic.List(Of IStrategyLeg)) As Boolean
             Dim bSuccess As Boolean = False
             If IsApplicable(poLegs, True) Then
                 ApplyStrategy(poLegs, True)

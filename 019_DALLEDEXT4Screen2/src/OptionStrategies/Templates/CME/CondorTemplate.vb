@@ -17,7 +17,7 @@ Namespace OptionStrategies.Templates.CME
         ''' Sorts the caller's list in place. The outer legs share one side and the inner legs take
         ''' the opposite; any count other than four leaves the list unchanged.
         ''' </summary>
-        Public Overrides Sub ApplyStrategy(ByRef poLegs As System.Collections.Generic.List(Of Spreader.IStrategyLeg), buySideBiased As Boolean)
+        Public Overrides Sub ApplyStrategy(ByRef poLegs As System.Collections.Generic.List(Of IStrategyLeg), buySideBiased As Boolean)
             Try
                 If poLegs Is Nothing OrElse poLegs.Count <> 4 Then
                     Return
@@ -42,7 +42,7 @@ Namespace OptionStrategies.Templates.CME
         ''' <summary>
         ''' Expects the legs already sorted and accepts either outer/inner pattern.
         ''' </summary>
-        Private Function LegBuySellIsApplicable(ByVal poLegs As List(Of Spreader.IStrategyLeg)) As Boolean
+        Private Function LegBuySellIsApplicable(ByVal poLegs As List(Of IStrategyLeg)) As Boolean
             Dim bCorrectBuySellSpecification As Boolean = False
             Try
                 If poLegs Is Nothing OrElse poLegs.Count <> 4 Then Return False
@@ -56,7 +56,7 @@ Namespace OptionStrategies.Templates.CME
             Return bCorrectBuySellSpecification
         End Function
 
-        Public Overrides Function IsApplicable(ByVal poLegs As System.Collections.Generic.List(Of Spreader.IStrategyLeg), Optional CheckBuySell As Boolean = False) As Boolean
+        Public Overrides Function IsApplicable(ByVal poLegs As System.Collections.Generic.List(Of IStrategyLeg), Optional CheckBuySell As Boolean = False) As Boolean
             Dim bApplicable As Boolean = False
             Try
                 If poLegs.Count <> 4 OrElse Not AllOptionLegs(poLegs) Then
@@ -104,7 +104,7 @@ Namespace OptionStrategies.Templates.CME
         ''' Sorts a copy without the put reversal used in IsApplicable; any count other than four
         ''' gives False.
         ''' </summary>
-        Public Overrides Function IsBuySideBiased(legs As System.Collections.Generic.List(Of Spreader.IStrategyLeg)) As Boolean
+        Public Overrides Function IsBuySideBiased(legs As System.Collections.Generic.List(Of IStrategyLeg)) As Boolean
             Dim bBuySideBiased As Boolean = False
             Try
                 Dim sortedlegs As New List(Of IStrategyLeg)
@@ -123,7 +123,7 @@ Namespace OptionStrategies.Templates.CME
         ''' On success the sides are reset to buy-biased, with the outer legs bought and the inner
         ''' legs sold.
         ''' </summary>
-        Public Overrides Function SortToCMEStandards(ByRef poLegs As System.Collections.Generic.List(Of Spreader.IStrategyLeg)) As Boolean
+        Public Overrides Function SortToCMEStandards(ByRef poLegs As System.Collections.Generic.List(Of IStrategyLeg)) As Boolean
             Dim bSuccess As Boolean = False
             If IsApplicable(poLegs, True) Then
                 ApplyStrategy(poLegs, True)
