@@ -87,6 +87,60 @@ Public Module modGlobal
         Return IO.Path.Combine(Audio_Path(), "Alarms") & IO.Path.DirectorySeparatorChar
     End Function
 
+    ''' <summary>An expiry (yyyymm or yyyymmdd) as the user chose to see expiries (code or date).</summary>
+    Public Function GetExpiryDateDisplay(ByVal piExpiry As Integer) As String
+        Return MarketUtil.GetExpiryDate(piExpiry, APIPlus.Settings.ExpiryDisplay)
+    End Function
+
+    ''' <summary>The coloured circle of a market mode (open, closed, pre-open ...).</summary>
+    Public Function GetMarketModeImage(ByVal peMode As MarketMode) As Image
+        Return APIPlus.Resources.GetImage(Draw.GetMarketModeImageResource(peMode))
+    End Function
+
+    ''' <summary>The text without the characters an XML attribute cannot hold.</summary>
+    Public Function GetSafeXMLAttributeValue(ByVal psValue As String) As String
+        If String.IsNullOrEmpty(psValue) Then Return ""
+        Dim loText As New Text.StringBuilder(psValue.Length)
+        For Each lcChar As Char In psValue
+            If XmlConvert.IsXmlChar(lcChar) Then loText.Append(lcChar)
+        Next
+        Return loText.ToString()
+    End Function
+
+    ''' <summary>
+    ''' The trail distance of a trailing order placed at the price: its distance from the side of
+    ''' the book the order follows (a buy limit or sell stop follows the bid, a sell limit or buy
+    ''' stop the offer; the last trade when that side is empty). Nothing without a price.
+    ''' </summary>
+    Public Function GetTrailingPrice(ByVal poMarket As Market, ByVal peBuySell As BuySell, ByVal pePriceType As PriceType, ByVal poPrice As Price?) As Price?
+        If poMarket Is Nothing OrElse Not poPrice.HasValue Then Return Nothing
+        Dim loDepth As MarketDepth = poMarket.GetDepth()
+        Dim lbFollowsBid As Boolean = (peBuySell = BuySell.Buy) = (pePriceType = PriceType.Limit)
+        Dim loRef As Price? = If(lbFollowsBid, loDepth.BestBid.Price, loDepth.BestOffer.Price)
+        If Not loRef.HasValue Then loRef = poMarket.GetTrade().LastTrade.Price
+        If Not loRef.HasValue Then Return Nothing
+        Return Price.Abs(poPrice.Value - loRef.Value)
+    End Function
+
+    ''' <summary>Splits a tool tip into lines of at most the given length, at spaces.</summary>
+    Public Function SplitToolTip(ByVal psText As String, ByVal piCharactersPerLine As Integer) As String
+        If String.IsNullOrEmpty(psText) OrElse piCharactersPerLine <= 0 Then Return psText
+        Dim loLines As New List(Of String)
+        For Each lsParagraph As String In psText.Replace(vbCrLf, vbLf).Split(ControlChars.Lf)
+            Dim loLine As New Text.StringBuilder
+            For Each lsWord As String In lsParagraph.Split(" "c)
+                If loLine.Length > 0 AndAlso loLine.Length + 1 + lsWord.Length > piCharactersPerLine Then
+                    loLines.Add(loLine.ToString())
+                    loLine.Clear()
+                End If
+                If loLine.Length > 0 Then loLine.Append(" "c)
+                loLine.Append(lsWord)
+            Next
+            loLines.Add(loLine.ToString())
+        Next
+        Return String.Join(vbCrLf, loLines)
+    End Function
+
     Public Function GetAttribute(ByVal poNode As XmlNode, ByVal psName As String, ByVal psDefault As String) As String
         Return XMLUtil.GetAttribute(poNode, psName, psDefault)
     End Function
