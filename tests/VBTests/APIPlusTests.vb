@@ -1,5 +1,6 @@
 Imports DALLEDEX
 Imports DALLEDEX.APIPlus
+Imports DALLEDEX.Messages
 Imports Xunit
 
 ''' <summary>
@@ -34,5 +35,113 @@ Public Class APIPlusTests
         Assert.False(MarketUtil.IsEMiniContract("Crude Oil"))
         Assert.False(MarketUtil.IsEMiniContract(Nothing))
     End Sub
+
+#If APIPLUS_HOST Then
+    ' The login tests need Host, which is built once 012 compiles whole (it waits on the parts
+    ' below it: see the 012 report). Then define APIPLUS_HOST, or drop this #If. Run against a
+    ' build of 012 with those parts' gaps stood in, both pass.
+
+    ''' <summary>The stand-in trading server (stubs/TradingServer), its server list on BestInternetProvider's default address.</summary>
+    Private Shared Function StartStandInServer() As Object
+        Dim sDir As String = IO.Path.GetDirectoryName(New Uri(GetType(APIPlusTests).Assembly.CodeBase).LocalPath)
+        Do Until IO.Directory.Exists(IO.Path.Combine(sDir, "stubs", "TradingServer"))
+            sDir = IO.Path.GetDirectoryName(sDir)
+        Loop
+        Dim oAssembly = Reflection.Assembly.LoadFrom(IO.Path.Combine(sDir, "stubs", "TradingServer", "bin", "Debug", "TradingServer.exe"))
+        Dim oData = oAssembly.GetType("TradingServer.ServerData").GetMethod("Load", {GetType(String)}).Invoke(Nothing, {IO.Path.Combine(sDir, "stubs", "TradingServer", "TradingServerData.xml")})
+        Dim oServer = Activator.CreateInstance(oAssembly.GetType("TradingServer.Server"), oData)
+        oServer.Start(8088, 0)
+        Return oServer
+    End Function
+
+    Private Shared Function WaitFor(poCheck As Func(Of Boolean), Optional piMilliseconds As Integer = 20000) As Boolean
+        Dim dEnd As Date = Date.UtcNow.AddMilliseconds(piMilliseconds)
+        Do Until poCheck()
+            If Date.UtcNow > dEnd Then Return False
+            Threading.Thread.Sleep(20)
+        Loop
+        Return True
+    End Function
+
+    <Fact>
+    Public Sub Host_LogsIn_GetsTheServersData_SubscribesDepthAndTrades()
+        Dim oServer = StartStandInServer()
+        Dim oHost As Host = Nothing
+        Try
+            Dim bLoggedIn As Boolean = False
+            Dim enFailure As LoginResult? = Nothing
+            oHost = New Host(APIServerType.Simulator, "APIPlusTests", Guid.NewGuid().ToString(), "STANDIN", "trader", "trade123")
+            AddHandler oHost.LoginSuccess, Sub() bLoggedIn = True
+            AddHandler oHost.LoginFailure, Sub(r) enFailure = r
+            Assert.True(WaitFor(Function() bLoggedIn OrElse enFailure.HasValue), "no login answer")
+            Assert.True(bLoggedIn, "login failed: " & enFailure.ToString)
+
+            ' The exchanges, contracts and accounts the server sent are in the host's lists.
+            Assert.True(WaitFor(Function() oHost.MarketData.GetContract("CME_Eq", "ES") IsNot Nothing), "contract ES missing")
+            Assert.NotNull(oHost.MarketData.Exchanges("NYMEX"))
+            Assert.True(WaitFor(Function() oHost.AccountData.Accounts("A1001") IsNot Nothing AndAlso oHost.AccountData.Accounts("A1001").Complete), "account A1001 not complete")
+            Assert.NotNull(oHost.AccountData.Accounts("A1002"))
+
+            ' A depth subscription receives the book.
+            Dim oLoader As MarketLoader = oHost.MarketData.GetMarket("CME_Eq", "ES", "XCME_Eq ES (M27)", False)
+            Assert.True(WaitFor(Function() oLoader.Complete AndAlso oLoader.Market IsNot Nothing), "market not loaded")
+            Dim oMarket As Market = oLoader.Market
+            Dim oDepth As MarketDepth = Nothing
+            AddHandler oMarket.MarketDepthUpdate, Sub(m, d) oDepth = d
+            oMarket.DepthSubscribe(DepthBuffer.Book_Trades, DepthLevels.All)
+            Assert.True(WaitFor(Function() oDepth IsNot Nothing AndAlso oDepth.Bids.Count > 0 AndAlso oDepth.Offers.Count > 0), "no book")
+
+            ' A bid below the market works; revised to the offer it fills and the account is long one.
+            Dim oAccount As Account = oHost.AccountData.Accounts("A1001")
+            Dim oOrder As Order = Nothing
+            Dim bFilled As Boolean = False
+            AddHandler oAccount.OrderAdded, Sub(a, p, orders)
+                                                For Each o As Order In orders
+                                                    oOrder = o
+                                                Next
+                                            End Sub
+            AddHandler oAccount.OrderFill, Sub(a, p, o, t) bFilled = True
+            Dim oBid As Price = oDepth.Bids.GetByIndex(0).Price.Value
+            Dim oOffer As Price = oDepth.Offers.GetByIndex(0).Price.Value
+            Dim oSubmit As OrderSubmit = oHost.AccountData.OrderSubmit(OrderSource.Unknown)
+            oSubmit.Add(oAccount, oMarket, BuySell.Buy, PriceType.Limit, TimeType.Normal, 1, oBid.AddIncrements(oMarket, -8))
+            Assert.Equal(OrderSendResult.Success, oSubmit.Submit())
+            Assert.True(WaitFor(Function() oOrder IsNot Nothing AndAlso oOrder.Status = OrderStatus.Working), "order not working")
+            Dim oRevise As OrderRevise = oHost.AccountData.OrderRevise()
+            oRevise.Add(oOrder, 1, oOffer, Nothing, Nothing, oOrder.Activation, 0, 0)
+            oRevise.Revise()
+            Assert.True(WaitFor(Function() bFilled), "no fill")
+            Assert.True(WaitFor(Function() oAccount.Positions(oMarket) IsNot Nothing AndAlso oAccount.Positions(oMarket).Net = 1), "position not long one")
+        Finally
+            If oHost IsNot Nothing Then oHost.Dispose()
+            oServer.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Host_TwoFactorReplySentBeforeLogin_CompletesTheLogin()
+        Dim oServer = StartStandInServer()
+        Dim oHost As Host = Nothing
+        Try
+            Dim bLoggedIn As Boolean = False
+            Dim bAsked As Boolean = False
+            oHost = New Host(APIServerType.Simulator, "APIPlusTests", Guid.NewGuid().ToString(), "STANDIN", "secure", "secure123")
+            Dim oThisHost As Host = oHost
+            AddHandler oHost.LoginSuccess, Sub() bLoggedIn = True
+            AddHandler oHost.TwoFactorAuthentication, Sub(poMsg)
+                                                          bAsked = True
+                                                          poMsg.AuthorizationToken = "246810"
+                                                          poMsg.AuthorizationType = TwoFactorAuthorizationType.Email
+                                                          poMsg.Unprepared()
+                                                          oThisHost.SendMessage(poMsg, False)
+                                                      End Sub
+            Assert.True(WaitFor(Function() bLoggedIn), "no login")
+            Assert.True(bAsked)
+        Finally
+            If oHost IsNot Nothing Then oHost.Dispose()
+            oServer.Dispose()
+        End Try
+    End Sub
+#End If
 
 End Class
