@@ -43,6 +43,7 @@ Friend Class HostConnectionReplay
       Date.TryParse(ConfigurationManager.AppSettings("ReplaySkipDepthUntil"), mdSkipDepthUntil)
 
       msFiles.AddRange(GetFiles(psReplayPath, "*.T4ConnectionLog"))
+      msFiles.AddRange(GetFiles(psReplayPath, "*.t4zip"))
       ' GetFiles gives no fixed order, so sorting the paths makes playback order repeatable.
       msFiles.Sort()
     End Sub

@@ -10,8 +10,8 @@ Partial Friend Class HostConnectionReplay
     ''' The player: reads the recorded files in order (the records Connections' ConnectionLog
     ''' writes), raises each received message as it was received, keeping the recorded gaps divided
     ''' by ReplaySpeed (no waiting when ReplaySpeed is 0 or not set), and leaves out market depth
-    ''' recorded before ReplaySkipDepthUntil. Sent messages are not played. Raises Disconnected at
-    ''' the end of the last file.
+    ''' recorded before ReplaySkipDepthUntil. Sent messages and the recorded link's heartbeats are
+    ''' not played. Raises Disconnected at the end of the last file.
     ''' </summary>
     Private Sub OnThread()
       Dim dPrevious As Date = Date.MinValue
@@ -20,6 +20,8 @@ Partial Friend Class HostConnectionReplay
           miCurrentFile = iFile
           For Each loRecord As ConnectionLogRecord In ConnectionLogRecord.ReadFile(msFiles(iFile))
             If loRecord.IsHeader OrElse loRecord.Type <> LogMessageType.Receive Then Continue For
+            ' Connection-level messages (heartbeats) belong to the recorded link, not to this one.
+            If loRecord.MessageType <= CShort(MessageType.Ack) Then Continue For
 
             If miReplaySpeed > 0 AndAlso dPrevious <> Date.MinValue Then
               Dim dblWait As Double = (loRecord.Time - dPrevious).TotalMilliseconds / miReplaySpeed
