@@ -680,9 +680,7 @@ Public Class Host
         End If
 
         Select Case poMessage.MessageType
-            Case MessageType.addmarket, MessageType.removemarket, MessageType.confnewsdir, MessageType.getnews, MessageType.Refresh_QD,
-                 MessageType.MarketDepthSubscribe, MessageType.MarketByOrderSubscribe, MessageType.ContractQuoteSubscribe,
-                 MessageType.ContractTradeSubscribe, MessageType.ContractSkewSubscribe, MessageType.ContractSnapshotRequest
+            Case MessageType.addmarket, MessageType.removemarket, MessageType.confnewsdir, MessageType.getnews, MessageType.Refresh_QD
                 ' For users in the quote streaming role, subscription, news and refresh requests
                 ' go to the streaming host, not the main connection.
                 If UseMarketDataStreaming Then
