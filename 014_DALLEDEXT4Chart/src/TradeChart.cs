@@ -32,7 +32,7 @@ namespace DALLEDEX.T4Chart
     /// the UI thread by a timer. Orders are not sent here: the chart raises OrderSubmit,
     /// OrderRevise, OrderPull and PullAll for the host to act on.
     /// </summary>
-    public class TradeChart : Control, IOutputRenderer
+    public class TradeChart : Control, IConfigHost, IOutputRenderer
     {
         private const int FlushInterval = 250;
 
@@ -1123,6 +1123,60 @@ namespace DALLEDEX.T4Chart
         public PrintDocument GetPrintDocument()
         {
             return new ChartPrintDocument(this);
+        }
+
+        #endregion
+
+        #region IConfigHost
+
+        private Action<List<ConfigParameter>> mGetAdditionalConfigParameters;
+
+        public event EventHandler<ConfigChangedEventArgs> ConfigurationChanged;
+
+        public ConfigContext ConfigContext { get { return ChartSettings.ConfigContext; } }
+
+        /// <summary>
+        /// The chart's properties, its display properties and each study's settings, then what
+        /// the host adds (GetAdditionalConfigurationParameters).
+        /// </summary>
+        public IEnumerable<ConfigParameter> GetConfigurationParameters()
+        {
+            var items = new List<ConfigParameter>();
+            int groupId = 0;
+            items.AddRange(ConfigUtil.GetObjectConfigParameters(this, mChartProperties, groupId++, false, ConfigContext));
+            items.AddRange(ConfigUtil.GetObjectConfigParameters(this, mDisplayProperties, groupId++, false, ConfigContext));
+            foreach (var study in mStudies)
+            {
+                items.AddRange(ConfigUtil.GetObjectConfigParameters(this, study, groupId++, false, ConfigContext));
+                var ex = study as IConfigurableEx;
+                if (ex != null)
+                    items.AddRange(ex.GetExConfigParameters(groupId - 1));
+            }
+            mGetAdditionalConfigParameters?.Invoke(items);
+            return items;
+        }
+
+        public void GetAdditionalConfigurationParameters(Action<List<ConfigParameter>> getparams)
+        {
+            mGetAdditionalConfigParameters = getparams;
+        }
+
+        public void PostConfig(PostConfigArgs e)
+        {
+            ReloadChart("Configuration changed.");
+        }
+
+        public void RaiseConfigChanged()
+        {
+            OnChartConfigChanged();
+            try
+            {
+                ConfigurationChanged?.Invoke(this, new ConfigChangedEventArgs());
+            }
+            catch (Exception ex)
+            {
+                Tracing.ErrorTrace("TradeChart.RaiseConfigChanged(), Event handler raised an exception: {0}", ex);
+            }
         }
 
         #endregion

@@ -11,7 +11,18 @@ namespace DALLEDEX.T4Chart.DataProvider
     {
         private Func<T,V> mFunc;
 
-        public DataField(string name, Func<T,V> f, bool isprimary, string formatstring = "", bool istickprice = false, bool vis = true) : base(name, typeof(V), isprimary, formatstring, istickprice, vis)
+        /// <summary>
+        /// The callers name the same settings in several ways: format, fieldFormat and
+        /// tooltipformat are the format string, priceField is istickprice, isvisible is vis, and
+        /// a field used as the data series (useasdataseries, isValueField) is a primary field.
+        /// </summary>
+        public DataField(string name, Func<T,V> f, bool isprimary = false, string formatstring = "", bool istickprice = false, bool vis = true,
+                         bool useasdataseries = false, bool isValueField = false, bool isvisible = true, bool priceField = false,
+                         string format = null, string fieldFormat = null, string tooltipformat = null, string description = null,
+                         bool autoDetectRange = false)
+            : base(name, typeof(V), isprimary || useasdataseries || isValueField,
+                   !string.IsNullOrEmpty(formatstring) ? formatstring : (format ?? fieldFormat ?? tooltipformat ?? ""),
+                   istickprice || priceField, vis && isvisible)
         {
             mFunc = f;
         }

@@ -11,6 +11,7 @@ using System.Windows.Forms;
 using DALLEDEX.T4Chart.Util;
 using System.Drawing.Drawing2D;
 using DALLEDEX.T4Grid.Types.Extensions;
+using DrawingUtil = DALLEDEX.T4Chart.Util.DrawingUtil;
 
 namespace DALLEDEX.T4Chart.MarketProfile
 {
@@ -666,7 +667,7 @@ namespace DALLEDEX.T4Chart.MarketProfile
                         {
                             maxvol = Math.Max(maxvol, row.RowVolume);
                         }
-                        p += mChart.PriceInterval;
+                        p += (Price)mChart.PriceInterval;
                     }
 
                     p = rng.Start;
@@ -1511,7 +1512,7 @@ namespace DALLEDEX.T4Chart.MarketProfile
                 mData.PriceRange != Range<Price>.Empty)
             {
                 // If the indicator box was clicked then center on the current price
-                Price center = (mData.PriceRange.Start + mData.PriceRange.End) / 2.0;
+                Price center = (mData.PriceRange.Start + mData.PriceRange.End) / 2m;
                 mChart.PriceScale.CenterOn(center);
                 mChart.DoRefresh(true);
             }

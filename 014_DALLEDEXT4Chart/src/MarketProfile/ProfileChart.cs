@@ -1172,7 +1172,7 @@ namespace DALLEDEX.T4Chart.MarketProfile
 			get
 			{
 				if (mMarket != null)
-					return (Double)mMarket.MinPriceIncrement * mProfileProperties.SymbolPriceRange;
+					return mMarket.MinPriceIncrement.ToDouble() * mProfileProperties.SymbolPriceRange;
 				else
 					return mProfileProperties.SymbolPriceRange;
 			}
@@ -3121,8 +3121,8 @@ namespace DALLEDEX.T4Chart.MarketProfile
             {
                 // WM_CONTEXTMENU gives screen coordinates in LParam. Keyboard-invoked menus send
                 // -1,-1, which falls outside the plot and is suppressed.
-                int mouseX = DALLEDEX.T4Grid.WinAPI.Util.GET_X_LPARAM(m.LParam);
-                int mouseY = DALLEDEX.T4Grid.WinAPI.Util.GET_Y_LPARAM(m.LParam);
+                int mouseX = (short)(m.LParam.ToInt64() & 0xFFFF);
+                int mouseY = (short)((m.LParam.ToInt64() >> 16) & 0xFFFF);
                 Point mouseLocation = new Point(mouseX, mouseY);
                 mouseLocation = PointToClient(mouseLocation);
 

@@ -16,7 +16,7 @@ namespace DALLEDEX.T4Chart.MarketProfile
     {
         public const string StandardLetters = "ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz";
 
-        private SessionTimeRange[] mSessions = new SessionTimeRange[] { SessionTimeRange.Empty };
+        private MultiSession mSessions = MultiSession.Empty;
         private int mMinutesPerSymbol = 30;
         private int mSymbolPriceRange = 1;
         private bool mSplitLetters;
@@ -42,12 +42,13 @@ namespace DALLEDEX.T4Chart.MarketProfile
         /// <summary>
         /// The sessions of a trade date shown as profiles (an empty range: the whole trade date).
         /// </summary>
-        public SessionTimeRange[] Sessions
+        [PropertyConfig("Sessions", "The sessions of a trade date, each shown as a profile.", 12, CustomEditor = "MultiSessionEditor")]
+        public MultiSession Sessions
         {
             get { return mSessions; }
             set
             {
-                mSessions = value != null && value.Length > 0 ? value : new SessionTimeRange[] { SessionTimeRange.Empty };
+                mSessions = value ?? MultiSession.Empty;
                 Raise(SessionsChanged);
             }
         }

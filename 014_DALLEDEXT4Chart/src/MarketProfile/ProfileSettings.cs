@@ -12,6 +12,10 @@ namespace DALLEDEX.T4Chart.MarketProfile
             IsSplit = isSplit;
         }
 
+        public ProfileSettings(ProfileSession session, bool isSplit) : this(new[] { session }, isSplit)
+        {
+        }
+
         public ProfileSession[] ProfileSessions { get; }
 
         public bool IsSplit { get; set; }

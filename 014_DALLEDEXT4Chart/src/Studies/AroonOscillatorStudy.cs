@@ -293,7 +293,7 @@ namespace DALLEDEX.T4Chart.Studies
 
         public IConfigCategory ConfigCategory
         {
-            get { return ((IConfigurable)Panel).ConfigCategory; }
+            get { return ((IConfigurable2)Panel).ConfigCategory; }
         }
 
         public bool FilterProperty(string propertyname)

@@ -19,7 +19,7 @@ namespace DALLEDEX.T4Chart.Studies
     [Study("CUS", "Custom Overlay", StudyType.Overlay, StudyCategory.None, Description = "A custom overlay study that is computed according to a user-defined formula.",
         Enabled = true)]
     [Configurable("Custom Overlay Study", "Computes a custom overlay study calculation using a user-defined formula.")]
-    class CustomOverlay : CustomStudy, IConfigurableEx
+    class CustomOverlay : CustomStudy, IConfigurableEx, IConfigurable
     {
         //****************************************************
         #region CustomOverlay : Construction
@@ -195,7 +195,7 @@ namespace DALLEDEX.T4Chart.Studies
                             {
                                 var color = plot.Colors.Count > 0 ? plot.Colors[0] : new ColorValue(Color.Black);
                                 var weight = plot.LineWeight;
-                                var offset = plot.Offset.GetIntValue();
+                                var offset = plot.Offset.GetIntValue(0);
 
                                 DrawLinePlot(p, color, weight, plot.LineStyle, CUSDataSeries, datafield, offset.GetValueOrDefault(), false);
                             } break;
@@ -208,7 +208,7 @@ namespace DALLEDEX.T4Chart.Studies
                                 // FillOpacity option or gives one that is not a NumValueRef.
                                 var opacity = plot.GetOption("FillOpacity") as NumValueRef ?? new NumValue(8.0);
                                 var weight = plot.LineWeight;
-                                var offset = plot.Offset.GetIntValue();
+                                var offset = plot.Offset.GetIntValue(0);
 
                                 // Band plots read Fields[1] and Fields[2] as the upper and lower
                                 // fields, with Fields[0] as the centre line.
@@ -224,7 +224,7 @@ namespace DALLEDEX.T4Chart.Studies
                                 var color2 = plot.Colors.Count > 1 ? plot.Colors[1] : ColorValue.Empty;
                                 var opacity = plot.GetOption("FillOpacity") as NumValueRef ?? new NumValue(8.0);
                                 var weight = plot.LineWeight;
-                                var offset = plot.Offset.GetIntValue();
+                                var offset = plot.Offset.GetIntValue(0);
 
                                 // Ribbon plots fill between Fields[0] and Fields[1] and then draw
                                 // each edge as its own line in the matching colour.
@@ -268,17 +268,17 @@ namespace DALLEDEX.T4Chart.Studies
                             {
                                 // Limit lines use only the value of the last item in the series,
                                 // so the line is horizontal at that value.
-                                var val = new NumValue(datafield.GetFieldValue(CUSDataSeries.GetLastItem()));
+                                var val = new NumValue((double?)datafield.GetFieldValue(CUSDataSeries.GetLastItem()));
                                 // The colour is taken from Colors[0] with no fallback.
                                 DrawLimitLine(p, val, plot.LineWeight, plot.Colors[0], plot.LineStyle);
                             } break;
 
                             case ChartPlotType.RangeMarkers:
                             {
-                                var val = new NumValue(datafield.GetFieldValue(CUSDataSeries.GetLastItem()));
+                                var val = new NumValue((double?)datafield.GetFieldValue(CUSDataSeries.GetLastItem()));
                                 // Range markers take the upper value from Fields[0] and the lower
                                 // value from Fields[1], both read from the last item.
-                                var valLower = new NumValue(dataDefinition[plot.Fields[1]].GetFieldValue(CUSDataSeries.GetLastItem()));
+                                var valLower = new NumValue((double?)dataDefinition[plot.Fields[1]].GetFieldValue(CUSDataSeries.GetLastItem()));
                                 var color2 = plot.Colors.Count > 1 ? plot.Colors[1] : new ColorValue(Color.Empty);
                                 var color1 = plot.Colors.Count > 0 ? plot.Colors[0] : new ColorValue(Color.Gray);
 

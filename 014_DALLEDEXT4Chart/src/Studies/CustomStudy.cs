@@ -144,7 +144,7 @@ namespace DALLEDEX.T4Chart.Studies
                     // Editing a parameter flags the interpreter. UpdateRequired then reports
                     // ReCompute, and the recompute clears the flag.
                     var param = new ScriptingParameter(configvar, mScriptState, () => mCUS.Interpreter.ConfigUpdated = true); //recompute when this parameter is updated
-                    ConfigParameter p = new ConfigParameter(this.Chart, this, groupordinal, config.Attr.DisplayName, i, i, param, config.Attr);
+                    ConfigParameter p = new ConfigParameter(this.Chart, (IConfigurable)this, groupordinal, config.Attr.DisplayName, i, i, param, config.Attr);
                     ret.Add(p);
                 }
                 else
@@ -498,7 +498,7 @@ namespace DALLEDEX.T4Chart.Studies
             }
         }
 
-        protected void DrawLinePlot(PaintArgs p, ColorValueRef linecolorref, NumValueRef lineweightref, ValueRef linestyleref, IDataSource data, DataField field, int offset)
+        protected void DrawLinePlot(PaintArgs p, ColorValueRef linecolorref, NumValueRef lineweightref, ValueRef linestyleref, IDataSource data, DataField field, int offset = 0)
         {
             DrawLinePlot(p, linecolorref, lineweightref, linestyleref, data, field, offset, false);
         }
@@ -536,7 +536,7 @@ namespace DALLEDEX.T4Chart.Studies
                 if (p.IsBuffered)
                 {
                     IDataSourceValue lastpoint = null;
-                    foreach (var currentpoint in data.GetPointsBetween(plotrange, RangeType.Intersection))
+                    foreach (IDataSourceValue currentpoint in data.GetPointsBetween(plotrange, RangeType.Intersection))
                     {
                         // The segment into the last point is left to the unbuffered live pass.
                         // Drawing it here as well would leave a stale line once the value changes.
@@ -767,7 +767,7 @@ namespace DALLEDEX.T4Chart.Studies
                 TimeRange plotrange = p.PlotRange;
                 IDataSourceValue lastpoint = null;
                 IDataSourceValue lastpt = data.GetLastItem();
-                foreach (var currentpoint in data.GetPointsBetween(plotrange, RangeType.Intersection))
+                foreach (IDataSourceValue currentpoint in data.GetPointsBetween(plotrange, RangeType.Intersection))
                 {
                     if (lastpoint == null)
                     {
@@ -890,7 +890,7 @@ namespace DALLEDEX.T4Chart.Studies
             if (p.IsBuffered)
             {
                 IDataSourceValue lastpt = data.GetLastItem();
-                foreach (var currentpoint in data.GetPointsBetween(p.PlotRange, RangeType.Intersection))
+                foreach (IDataSourceValue currentpoint in data.GetPointsBetween(p.PlotRange, RangeType.Intersection))
                 {
                     if (currentpoint.Time != lastpt.Time)
                     {
@@ -998,7 +998,7 @@ namespace DALLEDEX.T4Chart.Studies
             }
         }
 
-        protected void DrawPointPlot(PaintArgs p, ValueRef pointstyleref, NumValueRef pointszref, ColorValueRef bordercolorref, ColorValueRef fillcolorref, IDataSource data, DataField field, int offset)
+        protected void DrawPointPlot(PaintArgs p, ValueRef pointstyleref, NumValueRef pointszref, ColorValueRef bordercolorref, ColorValueRef fillcolorref, IDataSource data, DataField field, int offset = 0)
         {
             if (field == null)
             {
@@ -1024,7 +1024,7 @@ namespace DALLEDEX.T4Chart.Studies
                     if (p.IsBuffered)
                     {
                         //SHOW BUFFERED PLOT
-                        foreach (var currentpoint in data.GetPointsBetween(p.PlotRange, RangeType.Intersection))
+                        foreach (IDataSourceValue currentpoint in data.GetPointsBetween(p.PlotRange, RangeType.Intersection))
                         {
                             int index = -1;
                             CUSScript.CUSValue cusvalue = currentpoint as CUSScript.CUSValue;
@@ -1162,7 +1162,7 @@ namespace DALLEDEX.T4Chart.Studies
                     IDataSourceValue lastpoint = null;
                     IDataSourceValue lastpt = data.GetLastItem();
                     DateTime lastDrawn = DateTime.MinValue;
-                    foreach (var currentpoint in data.GetPointsBetween(p.PlotRange, RangeType.Intersection))
+                    foreach (IDataSourceValue currentpoint in data.GetPointsBetween(p.PlotRange, RangeType.Intersection))
                     {
                         if (currentpoint.Time == lastpt.Time)
                         {
@@ -1389,7 +1389,7 @@ namespace DALLEDEX.T4Chart.Studies
                     {
                         if (p.IsBuffered)
                         {
-                            foreach (var currentpoint in data.GetPointsBetween(p.PlotRange, RangeType.Intersection))
+                            foreach (IDataSourceValue currentpoint in data.GetPointsBetween(p.PlotRange, RangeType.Intersection))
                             {
                                 if (currentpoint != lastpt)
                                 {
@@ -1533,7 +1533,7 @@ namespace DALLEDEX.T4Chart.Studies
                     List<IDataSourceValue> pts = new List<IDataSourceValue>();
                     if (p.IsBuffered)
                     {
-                        foreach (var currentpoint in data.GetPointsBetween(p.PlotRange, RangeType.Intersection))
+                        foreach (IDataSourceValue currentpoint in data.GetPointsBetween(p.PlotRange, RangeType.Intersection))
                         {
                             if (currentpoint != lastpt)
                             {
@@ -1716,7 +1716,7 @@ namespace DALLEDEX.T4Chart.Studies
                     {
                         if (p.IsBuffered)
                         {
-                            foreach (var currentpoint in data.GetPointsBetween(p.PlotRange, RangeType.Intersection))
+                            foreach (IDataSourceValue currentpoint in data.GetPointsBetween(p.PlotRange, RangeType.Intersection))
                             {
                                 if (currentpoint != lastpt)
                                 {
@@ -1875,7 +1875,7 @@ namespace DALLEDEX.T4Chart.Studies
                     List<Point> pts1 = new List<Point>();
                     List<Point> pts2 = new List<Point>();
 
-                    foreach (var currentpoint in data.GetPointsBetween(plotrange, RangeType.Intersection))
+                    foreach (IDataSourceValue currentpoint in data.GetPointsBetween(plotrange, RangeType.Intersection))
                     {
                         var currentvalue1 = (double?)upperbandfield.GetFieldValue(currentpoint);
                         var currentvalue2 = (double?)lowerbandfield.GetFieldValue(currentpoint);

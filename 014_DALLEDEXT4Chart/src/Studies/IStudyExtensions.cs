@@ -23,7 +23,7 @@ namespace DALLEDEX.T4Chart.Studies
 		/// <param name="study"></param>
 		/// <param name="p">Paint arguments (info) regarding paint context and coordinate system.</param>
 		/// <param name="centervalue">Value reference for the line position.</param>
-		public static void DrawZeroLine(this IStudy study, PaintArgs p, double centervalue)
+		public static void DrawZeroLine(this IStudy study, PaintArgs p, double centervalue = 0)
 		{
 			DrawZeroLine(study, p, centervalue, LineStyle.Dash);
 		}
@@ -308,7 +308,7 @@ namespace DALLEDEX.T4Chart.Studies
 		/// <param name="data">The ISeries object of which point items should be plotted to the object's graphics surface.</param>
 		/// <param name="field">Specifies which item in the object's point item should be used as plot data, e.g. DataField.YVALUE to plot a point plot using 'YValue' items.</param>
 		/// <param name="offset">The offset that should be used when drawing the points.</param>
-		public static void DrawPointPlot(this IStudy study, PaintArgs p, PointStyle pointstyle, float pointsz, Pen borderpen, Brush fillbrush, IDataSource data, DataField field, int offset)
+		public static void DrawPointPlot(this IStudy study, PaintArgs p, PointStyle pointstyle, float pointsz, Pen borderpen, Brush fillbrush, IDataSource data, DataField field, int offset = 0)
 		{
 			if (field == null)
 			{
@@ -503,7 +503,7 @@ namespace DALLEDEX.T4Chart.Studies
 		/// <param name="data">The time series object of which value data should be plotted using the line.</param>
 		/// <param name="field">Specifies which item in the object's value item should be used as plot data, e.g. DataField.YVALUE to plot a step line using 'YValue' items.</param>
 		/// <param name="extendto">Defines a time to extend the last item to. Set this value to DateTime.MinValue to have the last item be excluded from the line.</param>
-		public static void DrawStepPlot(this IStudy study, PaintArgs p, Pen linepen, IDataSource data, DataField field, DateTime extendto)
+		public static void DrawStepPlot(this IStudy study, PaintArgs p, Pen linepen, IDataSource data, DataField field, DateTime extendto = default(DateTime))
 		{
 			if (field == null)
 			{
@@ -1269,7 +1269,7 @@ namespace DALLEDEX.T4Chart.Studies
 
 					var topList = new List<Point>();
 					var bottomList = new List<Point>();
-					foreach (var pointP in upperBandDataSource.GetPointsBetween(expandedPlotRange))
+					foreach (IDataSourceValue pointP in upperBandDataSource.GetPointsBetween(expandedPlotRange))
 					{
 						// The lower band is looked up by the upper band's time, so both sources
 						// must hold items at the same times.

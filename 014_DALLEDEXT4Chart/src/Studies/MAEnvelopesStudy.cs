@@ -353,7 +353,7 @@ namespace DALLEDEX.T4Chart.Studies
 
             if ((mMA == null) || (mMA.Data.Count == 0) || (!DisplayEnvelopeSummary))
             {
-                return new Summary(Summary.SummaryIcon.Line, StudyName, LineColor);
+                return new Summary(SummaryIcon.Line, StudyName, LineColor);
             }
 
             IDataProvider MA = mMA;
@@ -378,7 +378,7 @@ namespace DALLEDEX.T4Chart.Studies
                 }
                 else
                 {
-                    return new Summary(Summary.SummaryIcon.Line, StudyName, LineColor);
+                    return new Summary(SummaryIcon.Line, StudyName, LineColor);
                 }
             }
             else if (mBandMethod == BandMethod.FixPriceIncrements)
@@ -403,10 +403,10 @@ namespace DALLEDEX.T4Chart.Studies
             {
                 string FormattedLowerBand = GetFormattedPrice(Band.BottomValue);
                 string FormattedUpperBand = GetFormattedPrice(Band.TopValue);
-                return new Summary(Summary.SummaryIcon.Line, string.Format("{0} {1} - {2}", StudyName, FormattedLowerBand, FormattedUpperBand), LineColor);
+                return new Summary(SummaryIcon.Line, string.Format("{0} {1} - {2}", StudyName, FormattedLowerBand, FormattedUpperBand), LineColor);
             }
 
-            return new Summary(Summary.SummaryIcon.Line, StudyName, LineColor);
+            return new Summary(SummaryIcon.Line, StudyName, LineColor);
         }
 
         public override StudyPosition DefaultPosition

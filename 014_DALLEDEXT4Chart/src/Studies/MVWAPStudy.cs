@@ -401,7 +401,7 @@ namespace DALLEDEX.T4Chart.Studies
 					bandpen.EndCap = LineCap.Round;
                     dispose.Add(bandpen);
 
-					DrawLinePlot(p, linepen, mMA.Data, mMA.DataDefinition.PrimaryField);
+					this.DrawLinePlot(p, linepen, mMA.Data, mMA.DataDefinition.PrimaryField);
 
 					// A multiplier of zero would put both bands on the line, so they are skipped.
 					if (mBandDeviations > 0.0)
@@ -412,8 +412,8 @@ namespace DALLEDEX.T4Chart.Studies
 								mMA.Data, mMA.DataDefinition.PrimaryField,
 								mStdMA.Data, mStdMA.DataDefinition.PrimaryField, mBandDeviations, true);
 
-						DrawLinePlot(p, bandpen, bands, bands.DataDefinition["TOP"]);
-						DrawLinePlot(p, bandpen, bands, bands.DataDefinition["BOT"]);
+						this.DrawLinePlot(p, bandpen, bands, bands.DataDefinition["TOP"]);
+						this.DrawLinePlot(p, bandpen, bands, bands.DataDefinition["BOT"]);
 					}
 				}
 			}

@@ -430,7 +430,7 @@ namespace DALLEDEX.T4Chart.Studies
                         // A stable sort keeps equal closes in time order, so ties rank by sequence
                         // instead of arbitrarily; changing to an unstable sort would make tied
                         // windows give nondeterministic values.
-                        CollectionUtil.StableSortInPlace(corrvallist, comparer);
+                        CollectionUtil.StableSortInPlace(corrvallist, comparer.Compare);
                         double v = 0;
                         // After sorting, position i-1 is the price rank and Seq is the time rank;
                         // d is their difference for each bar in the window.

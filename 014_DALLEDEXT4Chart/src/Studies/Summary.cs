@@ -201,12 +201,8 @@ namespace DALLEDEX.T4Chart.Studies {
 
             using (DisposableCollection resources = new DisposableCollection())
             {
-                MarkupPainter painter = new MarkupPainter(SummaryText, defaultfont);
-                Style s = painter.GetStyle("");
-                if (Color1 != Color.Empty)
-                {
-                    s.ForeColor = Color1;
-                }
+                MarkupPainter painter = new MarkupPainter(SummaryText, defaultfont, Color.Transparent,
+                    Color1 != Color.Empty ? Color1 : ((defaultbrush as SolidBrush)?.Color ?? Color.Black), Color.Blue, Color.Yellow);
                 // This brush is not added to resources, so it is not disposed with the others.
                 Brush backgroundBrush = new SolidBrush(Color.FromArgb(175, 255, 255, 255));
                 float xpos = plotrect.X + 4;
@@ -222,7 +218,7 @@ namespace DALLEDEX.T4Chart.Studies {
                 }
                 RectangleF iconmarkuprect = new RectangleF(plotrect.X + icowidth + 2, plotrect.Y, plotrect.Width - icowidth - 2, plotrect.Height);
                 
-                SizeF textmeasure=(SizeF)painter.Meaure(g, Rectangle.Round(iconmarkuprect));
+                SizeF textmeasure=(SizeF)painter.Meaure(g, Rectangle.Round(iconmarkuprect), out int minNoWrapWidth);
                 if (TextAlign == TextAlignment.Left)
                 {
                     g.FillRectangle(backgroundBrush, new RectangleF(plotrect.X - 2, iconmarkuprect.Y - 1, textmeasure.Width + icowidth + 6, iconmarkuprect.Height));
@@ -234,8 +230,8 @@ namespace DALLEDEX.T4Chart.Studies {
                         g.DrawImageUnscaled(icon, location);
                     }
 
-                    painter.Paint(g, Rectangle.Round(iconmarkuprect));
-                    result = painter.RenderSize;
+                    painter.Paint(g, Rectangle.Round(iconmarkuprect), Point.Empty);
+                    result = Size.Ceiling(textmeasure);
                 }
                 else if (TextAlign == TextAlignment.Right)
                 {
@@ -249,8 +245,8 @@ namespace DALLEDEX.T4Chart.Studies {
                         g.DrawImageUnscaled(icon, location);
                     }
 
-                    painter.Paint(g, Rectangle.Round(textrect));
-                    result = painter.RenderSize;
+                    painter.Paint(g, Rectangle.Round(textrect), Point.Empty);
+                    result = Size.Ceiling(textmeasure);
                 }
             }
             return result;

@@ -471,7 +471,7 @@ namespace DALLEDEX.T4Chart.Studies
             {
                 KELTValue startpt = null;
 
-                DataSeries bars = BarData;
+                BarDataSeries bars = BarData;
                 if (bars != null)
                 {
                     // When the bar data reports a base point, every point newer than it is dropped

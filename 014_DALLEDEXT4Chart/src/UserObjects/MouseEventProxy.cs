@@ -18,7 +18,7 @@ namespace DALLEDEX.T4Chart.UserObjects
         /// <summary>
         /// Constructs a new event proxy for the specified targets.
         /// </summary>
-        public MouseEventProxy(IMouseHandler[] targets)
+        public MouseEventProxy(params IMouseHandler[] targets)
         {
             // The array is stored as given, not copied, so later changes to it by the caller
             // change which targets receive events.

@@ -18,7 +18,10 @@ namespace DALLEDEX.T4Chart.Util
             TopCenter,
             BottomCenter,
             MiddleLeft,
-            MiddleRight
+            MiddleRight,
+            // the names the studies use
+            Top = TopCenter,
+            Bottom = BottomCenter
         }
 
         /// <summary>

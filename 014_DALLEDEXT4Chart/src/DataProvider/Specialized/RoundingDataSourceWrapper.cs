@@ -12,7 +12,7 @@ namespace DALLEDEX.T4Chart.DataProvider.Specialized
 	/// <summary>
 	/// A data source that rounds a field of another source to a multiple of a base.
 	/// </summary>
-	class RoundingDataSourceWrapper: IDataSource
+	class RoundingDataSourceWrapper: IDataSource, IDataProvider
 	{
 		/// <summary>
 		/// A single point holding the rounded value of the base field at the source point's time.

@@ -149,12 +149,12 @@ namespace DALLEDEX.T4Chart.MarketProfile.Scales
             // moves below it, leaving the price near the top.
             if (valuepos < mPlotRange.Start)
             {
-                mCenterPrice = price - displacement;
+                mCenterPrice = price - (Price)displacement;
                 mScrollOffset = 0.0f;
             }
             else
             {
-                mCenterPrice = price + displacement;
+                mCenterPrice = price + (Price)displacement;
                 mScrollOffset = 0.0f;
             }
         }
@@ -231,7 +231,7 @@ namespace DALLEDEX.T4Chart.MarketProfile.Scales
 
             float plotcenter = (mPlotRange.Start + mPlotRange.End) / 2.0f;
             float posdiff = plotcenter + mScrollOffset - pos;
-            Price price = mCenterPrice + (mChart.PriceInterval * (posdiff / mIntervalSize));
+            Price price = mCenterPrice + (Price)(mChart.PriceInterval * (posdiff / mIntervalSize));
 
             if (((double)price.DecimalValue) % mChart.PriceInterval >= (mChart.PriceInterval / 2.0))
                 return new Price((decimal)mChart.PriceInterval + Math.Floor(price.DecimalValue / (decimal)(mChart.PriceInterval)) * (decimal)(mChart.PriceInterval));
@@ -379,7 +379,7 @@ namespace DALLEDEX.T4Chart.MarketProfile.Scales
                         }
                         g.DrawString(valuestr, tfont, foreBrush, new RectangleF(rect.X, valrange.Start, rect.Width, valrange.End - valrange.Start), tfmt);
 
-                        curpos -= (valueincr * valueskip);
+                        curpos -= (Price)(valueincr * valueskip);
                     }
                 }
 

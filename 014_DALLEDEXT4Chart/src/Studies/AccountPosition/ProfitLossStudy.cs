@@ -376,7 +376,7 @@ namespace DALLEDEX.T4Chart.Studies.AccountPosition
         /// </summary>
         private void ComputeStudy(PositionValue startpt)
         {            
-            ICollection<ProfitLoss.ProfitLossValue> matches = Chart.GetMatches();
+            ICollection<Orders.ProfitLoss.ProfitLossValue> matches = Chart.GetMatches();
             BarDataSeries bars = BarData;
 
             mData.BeginUpdate();
@@ -384,7 +384,7 @@ namespace DALLEDEX.T4Chart.Studies.AccountPosition
             {
                 // The running total adds each match onto the latest point, so matches must arrive
                 // in time order for the steps to come out right.
-                foreach (ProfitLoss.ProfitLossValue order in matches)
+                foreach (Orders.ProfitLoss.ProfitLossValue order in matches)
                 {
                     // Get trade date
                     DateTime tradedate = Market.GetTradeDate(order.Time);

@@ -803,7 +803,7 @@ namespace DALLEDEX.T4Chart.Studies.Computations
 
                         for (int j = 0; j < mPeriods; j++)
                         {
-                            regression.AddPoint(points: j, value: mSrc[i - j].Value);
+                            regression.AddPoint(j, mSrc[i - j].Value);
                         }
 
                         regression.Compute();

@@ -187,7 +187,7 @@ namespace DALLEDEX.T4Chart.Studies.Plugin
             // Tick size is captured as decimal when the snapshot is built.
             this.PriceIncrement = (decimal)series.Market.MinPriceIncrement;
 
-            foreach ( var bar in series )
+            foreach ( DALLEDEX.T4Chart.ChartData.IBarDataPoint bar in series )
             {
                 mBarData.Add( new PluginBarDataPoint( bar ) );
             }
@@ -284,7 +284,19 @@ namespace DALLEDEX.T4Chart.Studies.Plugin
         /// <summary>
         /// Both values come from the load request's bar interval.
         /// </summary>
-        public DALLEDEX.Plugin.BarInterval BarInterval => Args.BarInterval.Interval;
+        public DALLEDEX.Plugin.BarInterval BarInterval => ToPluginInterval(Args.BarInterval.Interval);
+
+        /// <summary>
+        /// The plug-in SDK's interval of the same name; months and years are reported as weeks,
+        /// Renko and Point and Figure bars as ticks.
+        /// </summary>
+        private static DALLEDEX.Plugin.BarInterval ToPluginInterval(ChartInterval interval)
+        {
+            DALLEDEX.Plugin.BarInterval result;
+            if (Enum.TryParse(interval.ToString(), out result))
+                return result;
+            return interval >= ChartInterval.Week ? DALLEDEX.Plugin.BarInterval.Week : DALLEDEX.Plugin.BarInterval.Tick;
+        }
         public int BarPeriod => Args.BarInterval.Period;
     }
 }

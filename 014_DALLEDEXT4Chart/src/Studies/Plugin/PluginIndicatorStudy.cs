@@ -39,7 +39,7 @@ namespace DALLEDEX.T4Chart.Studies.Plugin
             var config = Plugin.ValueScaleConfig ?? ValueScaleConfig.Default;
             var scale_options = new ValueScaleOptions()
             {
-                BehaviorOptions = config.BehaviorFlags
+                BehaviorOptions = (ScaleBehavior)(int)config.BehaviorFlags
             };
             // The fixed range is applied only when it is non-empty and normal, so a reversed or
             // empty range leaves the scale free to auto-fit.

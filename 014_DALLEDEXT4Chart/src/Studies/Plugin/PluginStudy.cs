@@ -20,7 +20,7 @@ namespace DALLEDEX.T4Chart.Studies.Plugin
     /// The base class definition for pluggable chart studies.
     /// </summary>
     internal abstract partial class PluginStudy<T> : Study, 
-        IConfigurableEx, IDataProvider, IPluginIdentifier, RenderArgs.IPlotRenderer
+        IConfigurableEx, IConfigurable, IDataProvider, IPluginIdentifier, RenderArgs.IPlotRenderer
         where T : DataPoint
     {
         /// <summary>
@@ -426,7 +426,7 @@ namespace DALLEDEX.T4Chart.Studies.Plugin
                 Tracing.ErrorTrace("PluginStudy.PlotPoints<>(), Invalid paint args.");
                 return;
             }
-            IStudyExtensions.DrawPointPlot(this, paint_args, style, size, r.GetPen(color), r.GetBrush(color), Data, field, 0);
+            IStudyExtensions.DrawPointPlot(this, paint_args, (DALLEDEX.T4Chart.PointStyle)(int)style, size, r.GetPen(color), r.GetBrush(color), Data, field, 0);
         }
 
         public void PlotPoints(RenderArgs r, string dataValue, Image image)
