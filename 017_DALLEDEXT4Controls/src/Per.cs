@@ -1,7 +1,7 @@
 /// <summary>
 /// Time interval for statistical volume in Volume Profile
 /// </summary>
-public enum Per
+internal enum Per
 {
     /// <summary>
     /// Statistical trade volume per hour

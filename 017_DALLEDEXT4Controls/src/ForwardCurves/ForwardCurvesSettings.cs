@@ -8,6 +8,9 @@ using DALLEDEX.T4Controls.SpreadMatrix;
 
 namespace DALLEDEX.T4Controls.ForwardCurves
 {
+    using UserLevelAttribute = DALLEDEX.T4Controls.SpreadMatrix.UserLevelAttribute;
+    using PriceDisplayMode = DALLEDEX.T4Controls.SpreadMatrix.PriceDisplayMode;
+
     /// <summary>
     /// Window-level settings object; each instance gets its own id, so ObjectId differs per window
     /// and is not stable across new instances.

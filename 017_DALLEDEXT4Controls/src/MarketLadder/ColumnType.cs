@@ -60,6 +60,14 @@ namespace DALLEDEX.T4Controls.MarketLadder
         /// <summary>
         /// Offer position in quote
         /// </summary>
-        OfferPIQ = 13
+        OfferPIQ = 13,
+        // The front-end's name for the custom (user defined) columns.
+        CustomPrice = Custom,
+        // Price columns the front-end's alert tickets name beside the ladder's own.
+        Ask = 14,
+        BestBidPrice = 15,
+        BestAskPrice = 16,
+        Last = 17,
+        TS = 18
     }
 }

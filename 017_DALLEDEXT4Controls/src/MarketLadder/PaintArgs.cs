@@ -2,6 +2,7 @@ using System.Collections.Generic;
 using System.Drawing;
 using DALLEDEX.APIPlus;
 using DALLEDEX.T4Controls.Util;
+using DALLEDEX.T4Grid.Util;
 
 namespace DALLEDEX.T4Controls.MarketLadder
 {

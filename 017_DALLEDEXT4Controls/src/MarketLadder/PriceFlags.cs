@@ -39,6 +39,8 @@ namespace DALLEDEX.T4Controls.MarketLadder
         /// <summary>
         /// Price is gradiated based on price volume history data received by Connect.
         /// </summary>
-        History = 0x0040
+        History = 0x0040,
+        LastTrade = LastTradePrice,
+        TradeEvent = 0x0080
     };
 }

@@ -4,7 +4,6 @@ using System.Drawing;
 
 
 
-using DALLEDEX.T4Chart.Displays;
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.APIPlus;
 

@@ -5,11 +5,8 @@ using System.Windows.Forms;
 using System.Linq;
 
 using DALLEDEX.APIPlus;
-using DALLEDEX.T4Grid.Painting;
 using DALLEDEX.T4Controls.WinAPI;
 using DALLEDEX.T4Grid.Types;
-using DALLEDEX.T4Grid.Engine;
-using DALLEDEX.T4Grid.Ladder;
 using DALLEDEX.T4Controls.MiniMarket.Input;
 
 namespace DALLEDEX.T4Controls.MiniMarket

@@ -2,7 +2,6 @@ using System;
 using System.Drawing;
 using DALLEDEX.APIPlus;
 using DALLEDEX.T4Grid;
-using DALLEDEX.T4Grid.TextScale;
 using DALLEDEX.T4Grid.Util;
 
 namespace DALLEDEX.T4Controls.SpreadMatrix

@@ -11,6 +11,9 @@ namespace DALLEDEX.T4Controls.SpreadMatrix
         None = 0x00,
         NetChange = 0x01,
         PctNetChange = 0x02,
-        Both = 0x03
+        Both = 0x03,
+        Rise_Fall = NetChange,
+        Percent = PctNetChange,
+        PercentNetChange = PctNetChange
     }
 }

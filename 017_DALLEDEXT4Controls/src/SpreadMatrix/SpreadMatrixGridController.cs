@@ -8,7 +8,6 @@ using DALLEDEX.APIPlus;
 using DALLEDEX.T4Grid;
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Chart;
-using DALLEDEX.T4Chart.Scroller;
 using DALLEDEX.T4Chart.Util;
 
 namespace DALLEDEX.T4Controls.SpreadMatrix

@@ -176,8 +176,8 @@ namespace DALLEDEX.T4Controls.SpreadMatrix
 				// Net change applies to spreads or outrights only when that kind's own setting
 				// asks for it. If it does and no settlement is known, the code falls through to an
 				// empty string rather than showing the raw price.
-				if (this.Market.StrategyType != StrategyType.Outright && this.Owner.Settings.SpreadPriceDisplayMode == DALLEDEX.APIPlus.PriceDisplayMode.NetChange
-						|| this.Market.StrategyType == StrategyType.Outright && this.Owner.Settings.OutrightPriceDisplayMode == DALLEDEX.APIPlus.PriceDisplayMode.NetChange)
+				if (this.Market.StrategyType != StrategyType.Outright && this.Owner.Settings.SpreadPriceDisplayMode == PriceDisplayMode.NetChange
+						|| this.Market.StrategyType == StrategyType.Outright && this.Owner.Settings.OutrightPriceDisplayMode == PriceDisplayMode.NetChange)
 				{
 					Price? prevSettle = this.mSettlement.DisplaySettlement;
 					if (prevSettle.HasValue)
@@ -535,8 +535,8 @@ namespace DALLEDEX.T4Controls.SpreadMatrix
 		{
 			if (this.mBestOffer != null && !this.mBestOffer.IsEmpty)
 			{
-				if (this.Market.StrategyType != StrategyType.Outright && this.Owner.Settings.SpreadPriceDisplayMode == DALLEDEX.APIPlus.PriceDisplayMode.NetChange
-					|| this.Market.StrategyType == StrategyType.Outright && this.Owner.Settings.OutrightPriceDisplayMode == DALLEDEX.APIPlus.PriceDisplayMode.NetChange)
+				if (this.Market.StrategyType != StrategyType.Outright && this.Owner.Settings.SpreadPriceDisplayMode == PriceDisplayMode.NetChange
+					|| this.Market.StrategyType == StrategyType.Outright && this.Owner.Settings.OutrightPriceDisplayMode == PriceDisplayMode.NetChange)
 				{
 					Price? prevSettle = this.mSettlement.DisplaySettlement;
 					// This checks the same thing twice. It works the same as a single HasValue

@@ -5,19 +5,8 @@ using System.Windows.Forms.VisualStyles;
 using System.ComponentModel;
 using DALLEDEX.T4Chart.Util;
 using DALLEDEX.T4Grid;
-using DALLEDEX.T4Grid.AdvancedStyles;
 using DALLEDEX.T4Grid.Configuration;
-using DALLEDEX.T4Grid.Configuration.EditingControl;
-using DALLEDEX.T4Grid.Grids;
-using DALLEDEX.T4Grid.SelectionControl;
-using DALLEDEX.T4Grid.SortStates;
-using DALLEDEX.T4Grid.Undo;
-using DALLEDEX.T4Grid.ViewControl;
 using DALLEDEX.APIPlus;
-using DALLEDEX.T4Grid.ColumnWidthModes;
-using DALLEDEX.T4Grid.Dragging;
-using DALLEDEX.T4Grid.HeaderMenuControl;
-using DALLEDEX.T4Grid.RowHeightModes;
 namespace DALLEDEX.T4Controls.SpreadMatrix
 {
 	/// <summary>

@@ -3,24 +3,10 @@ using System.Drawing;
 using System.Drawing.Drawing2D;
 using System.Windows.Forms;
 
-using DALLEDEX.T4Chart.GraphicsCache;
 using DALLEDEX.T4Chart.Util;
 
 using DALLEDEX.T4Grid;
-using DALLEDEX.T4Grid.AdvancedStyles;
 using DALLEDEX.T4Grid.Configuration;
-using DALLEDEX.T4Grid.Configuration.EditingControl;
-using DALLEDEX.T4Grid.Grids;
-using DALLEDEX.T4Grid.RowHeightModes;
-using DALLEDEX.T4Grid.SelectionControl;
-using DALLEDEX.T4Grid.SortStates;
-using DALLEDEX.T4Grid.Undo;
-using DALLEDEX.T4Grid.ViewControl;
-using DALLEDEX.T4Grid.ColumnWidthModes;
-using DALLEDEX.T4Grid.Clipboard;
-using DALLEDEX.T4Grid.Clipboard.ClipboardFormats;
-using DALLEDEX.T4Grid.ContextMenuControl;
-using DALLEDEX.T4Grid.Dragging;
 using DALLEDEX.APIPlus;
 using System.Windows.Forms.VisualStyles;
 

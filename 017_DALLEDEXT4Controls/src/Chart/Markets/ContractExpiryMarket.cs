@@ -9,9 +9,7 @@ using DALLEDEX.T4Chart.MarketProfile;
 using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Controls.Chart.Markets.Util;
 using DALLEDEX.APIPlus;
-using T4.Management.Controls;
 using SingleMarket = DALLEDEX.T4Controls.Chart.Markets.SingleMarket;
-using DALLEDEX.T4Chart.BuiltIns.MA;
 
 namespace DALLEDEX.T4Controls.Chart.Markets
 {

@@ -5,7 +5,6 @@ using DALLEDEX.T4Chart;
 using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Chart.MarketData;
 using DALLEDEX.T4Controls.Chart.Markets.Util;
-using T4.T4Definitions.Chart.Common;
 
 namespace DALLEDEX.T4Controls.Chart.Markets
 {

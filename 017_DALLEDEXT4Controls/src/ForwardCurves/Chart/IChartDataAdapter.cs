@@ -1,4 +1,3 @@
-using DALLEDEX.T4Chart.Chart.Common.Shared.Data;
 
 namespace DALLEDEX.T4Controls.ForwardCurves.Chart
 {

@@ -3,6 +3,7 @@ namespace DALLEDEX.T4Controls.ForwardCurves.Chart
     using System.Collections.Generic;
     using System.Drawing;
     using DALLEDEX.T4Controls.Util;
+    using DALLEDEX.T4Grid.Util;
     using System;
 
     internal class PaintArgs

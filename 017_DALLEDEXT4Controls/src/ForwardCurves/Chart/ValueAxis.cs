@@ -2,7 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Drawing;
 
-using Price;
+using static DALLEDEX.Price;
 using DALLEDEX.APIPlus;
 using DALLEDEX.T4Grid.Types;
 
