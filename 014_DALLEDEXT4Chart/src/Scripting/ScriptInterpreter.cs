@@ -79,6 +79,9 @@ namespace DALLEDEX.T4Chart.Scripting
 
             CommonTokenStream ts = new CommonTokenStream(lex);
 
+            // The stream reads the lexer lazily; the whole script is read here so the token
+            // table below holds every token.
+            ts.Fill();
             IList tokens = ts.GetTokens();
             mTokens = new IToken[tokens.Count];
 

@@ -1,0 +1,148 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using DALLEDEX;
+using DALLEDEX.T4Chart;
+using DALLEDEX.T4Chart.ChartData;
+using DALLEDEX.T4Chart.MarketData;
+using DALLEDEX.T4Chart.MarketData.Dummy;
+using DALLEDEX.T4Chart.Scripting;
+using DALLEDEX.T4Chart.Studies.Computations;
+using DALLEDEX.T4Chart.Studies.PivotPointScript;
+using Xunit;
+
+/// <summary>
+/// 014: bars built from trades, a study's values, the custom-study scripting language and the
+/// pivot formulas, and the main chart drawing bars.
+/// </summary>
+public class ChartTests
+{
+    static readonly DateTime Day = new DateTime(2026, 3, 2);
+    static readonly DateTime T0 = Day.AddHours(9);
+
+    static readonly IMarket Market = new DummyMarket("XCME_ES (H26)", "ES Mar26", new Price(0.25m), 100, 50m);
+
+    /// <summary>
+    /// Minute bars whose closes are the given values (open = close - 1, high = close + 1,
+    /// low = close - 2).
+    /// </summary>
+    static BarDataSeries MinuteBars(params double[] closes)
+    {
+        var args = new DataLoadArgs(new BarInterval(ChartType.Bar, ChartInterval.Minute, 1, 0d));
+        var series = new BarDataSeries(Market, args, DataSource.Generated);
+        for (int i = 0; i < closes.Length; i++)
+        {
+            double c = closes[i];
+            series.AddDataPoint(new BarDataPointF(T0.AddMinutes(i), T0.AddMinutes(i + 1), c - 1, c + 1, c - 2, c,
+                                                  100, 40, 60, 10, 4, 6, Day, null, false));
+        }
+        return series;
+    }
+
+    static double?[] Values(ScriptInterpreter interp, int count)
+    {
+        var f = interp.Functions.Single();
+        return Enumerable.Range(0, count).Select(i => f.GetValue(i)).ToArray();
+    }
+
+    [Fact]
+    public void ScriptComputesASeriesFromTheBars()
+    {
+        var bars = MinuteBars(10, 11, 12, 14, 18);
+        // the average of this and the previous close, plus an input
+        var interp = new ScriptInterpreter(bars,
+            "INPUT SHIFTBY = INT(\"Shift\", 100, 0, 1000);\r\n" +
+            "AVG2 = (CLOSE + CLOSE[-1]) / 2 + SHIFTBY;\r\n");
+
+        Assert.Empty(interp.ScriptErrors);
+        Assert.Equal(new[] { "SHIFTBY" }, interp.GetConfigurableParameters());
+        Assert.Equal(new double?[] { null, 110.5, 111.5, 113, 116 }, Values(interp, 5));
+    }
+
+    [Fact]
+    public void BadScriptsAreReportedWhereTheyGoWrong()
+    {
+        var bars = MinuteBars(10, 11, 12);
+
+        // a syntax error: the expression ends after the operator
+        var script = "A = (CLOSE + ;";
+        var interp = new ScriptInterpreter(bars, script);
+        var error = interp.ScriptErrors.First();
+        Assert.Equal(script.IndexOf(';'), error.StartCharacter);
+
+        // a name defined nowhere, reported at the name
+        script = "A = CLOSE + NOSUCHNAME;";
+        interp = new ScriptInterpreter(bars, script);
+        error = interp.ScriptErrors.Single();
+        Assert.Equal("Undefined value identifier.", error.ErrorMessage);
+        Assert.Equal(script.IndexOf("NOSUCHNAME"), error.StartCharacter);
+        Assert.Equal("NOSUCHNAME".Length, error.Length);
+
+        // a value that refers to itself on the same bar (it is then left undefined too)
+        interp = new ScriptInterpreter(bars, "A = A + 1;");
+        Assert.Contains(interp.ScriptErrors, e => e.ErrorMessage.StartsWith("Circular referrence") && e.StartCharacter == 4);
+    }
+
+    [Fact]
+    public void ScriptConditionsFunctionsAndEarlierValuesOfItself()
+    {
+        var bars = MinuteBars(10, 14, 12, 16);
+        var interp = new ScriptInterpreter(bars,
+            "// up bars count one, down bars minus one, summed from the start\r\n" +
+            "DIR = CLOSE > CLOSE[-1] ? 1 : -1;\r\n" +
+            "TOTAL = DIR + (INDEX > 1 ? TOTAL[-1] : 0);\r\n" +
+            "PLOT_LINE(TOTAL);\r\n");
+
+        Assert.Empty(interp.ScriptErrors);
+        var total = interp.Functions.Single(f => f.ID == "TOTAL");
+        Assert.Equal(new double?[] { 1, 0, 1 }, Enumerable.Range(1, 3).Select(i => total.GetValue(i)).ToArray());
+        Assert.Equal(new[] { "TOTAL" }, interp.PlotFunctions.Single().Fields);
+    }
+
+    static PPContext Pivot(BarDataSeries daily, int bar, Func<PPContext, double?> pp = null)
+    {
+        return new PPContext(daily) { CurrentBar = daily[bar], PP = pp };
+    }
+
+    [Fact]
+    public void PivotFormulasComputeFromTheSourceBar()
+    {
+        // daily bars: (open, high, low, close) = (c-1, c+1, c-2, c)
+        var daily = MinuteBars(100, 110);
+
+        bool error;
+        var pp = PivScriptInterp.ParsePPExpression("(H + L + C) / 3", out error);
+        Assert.False(error);
+        Assert.Equal((111 + 108 + 110) / 3.0, pp(Pivot(daily, 1)).Value, 9);
+
+        // another level and the bar before: PP + RANGE - O[1]
+        var r1 = PivScriptInterp.ParsePPExpression("pp + range - o[1]", out error);
+        Assert.False(error);
+        Assert.Equal((111 + 108 + 110) / 3.0 + 3 - 99, r1(Pivot(daily, 1, pp)).Value, 9);
+        // no bar before the first one
+        Assert.Null(r1(Pivot(daily, 0, pp)));
+
+        Assert.Null(PivScriptInterp.ParsePPExpression("H + * 2", out error));
+        Assert.True(error);
+
+        // a level made of itself
+        var self = PivScriptInterp.ParsePPExpression("PP + 1", out error);
+        Assert.Throws<PPContext.InfiniteRecursionException>(() => self(Pivot(daily, 1, self)));
+    }
+
+    [Fact]
+    public void RsiOfKnownCloses()
+    {
+        // changes +1, +1, -1, +2 with 3 periods: gains/losses 2/3, 1/3 (RSI 66.67), then Wilder
+        // smoothing gives 10/9, 2/9 (RSI 83.33)
+        var bars = MinuteBars(10, 11, 12, 11, 13);
+        var rsi = new BarRSI(bars, 3);
+        rsi.ReCompute();
+
+        var values = rsi.Data.Cast<BarRSI.RSIValue>().ToArray();
+        Assert.Equal(2, values.Length);
+        Assert.Equal(T0.AddMinutes(3), values[0].Time);
+        Assert.Equal(200.0 / 3, values[0].RSI, 9);
+        Assert.Equal(250.0 / 3, values[1].RSI, 9);
+    }
+}
