@@ -1,7 +1,21 @@
+using System;
+using System.Collections.Generic;
+using System.Drawing;
+using System.IO;
 using System.Linq;
+using System.Windows.Forms;
 using System.Xml;
 using DALLEDEX.T4Controls.Chart.Scripting;
 using Xunit;
+#if CONTROLS_HOST
+using DALLEDEX;
+using DALLEDEX.APIPlus;
+using DALLEDEX.T4Controls.ForwardCurves;
+using DALLEDEX.T4Controls.ForwardCurves.Chart;
+using DALLEDEX.T4Controls.MarketLadder;
+using DALLEDEX.T4Controls.SpreadMatrix;
+using MiniMarketControl = DALLEDEX.T4Controls.MiniMarket.MiniMarket;
+#endif
 
 public class ControlsTests
 {
@@ -26,4 +40,267 @@ public class ControlsTests
             Assert.Contains("AND", keywords);
         }
     }
+
+#if CONTROLS_HOST
+    // The trading-control tests need 012's Host, which is built once 012 compiles whole. Then
+    // define CONTROLS_HOST (or drop this #if). They log in to the stand-in trading server
+    // (stubs/TradingServer) and show the controls on a form under Xvfb.
+
+    private static object StartStandInServer()
+    {
+        string dir = Path.GetDirectoryName(new Uri(typeof(ControlsTests).Assembly.CodeBase).LocalPath);
+        while (!Directory.Exists(Path.Combine(dir, "stubs", "TradingServer")))
+        {
+            dir = Path.GetDirectoryName(dir);
+        }
+        var asm = System.Reflection.Assembly.LoadFrom(Path.Combine(dir, "stubs", "TradingServer", "bin", "Debug", "TradingServer.exe"));
+        var data = asm.GetType("TradingServer.ServerData").GetMethod("Load", new[] { typeof(string) }).Invoke(null, new object[] { Path.Combine(dir, "stubs", "TradingServer", "TradingServerData.xml") });
+        dynamic server = Activator.CreateInstance(asm.GetType("TradingServer.Server"), data);
+        server.Start(8088, 0);
+        return server;
+    }
+
+    private static bool WaitFor(Func<bool> check, int milliseconds = 20000)
+    {
+        var end = DateTime.UtcNow.AddMilliseconds(milliseconds);
+        while (!check())
+        {
+            if (DateTime.UtcNow > end) return false;
+            Application.DoEvents();
+            System.Threading.Thread.Sleep(20);
+        }
+        return true;
+    }
+
+    /// <summary>Starts the stand-in server, logs in and runs the body with the host; then closes both.</summary>
+    private static void WithHost(Action<Host> body)
+    {
+        dynamic server = StartStandInServer();
+        Host host = null;
+        try
+        {
+            bool loggedIn = false;
+            host = new Host(APIServerType.Simulator, "ControlsTests", Guid.NewGuid().ToString(), "STANDIN", "trader", "trade123");
+            host.LoginSuccess += () => loggedIn = true;
+            Assert.True(WaitFor(() => loggedIn), "no login");
+            body(host);
+        }
+        finally
+        {
+            host?.Dispose();
+            server.Dispose();
+        }
+    }
+
+    private static Market LoadMarket(Host host, string marketID)
+    {
+        MarketLoader loader = host.MarketData.GetMarket("CME_Eq", "ES", marketID, false);
+        Assert.True(WaitFor(() => loader.Complete && loader.Market != null), "market not loaded");
+        return loader.Market;
+    }
+
+    private static Form ShowOn(Control control, Size size)
+    {
+        var form = new Form { ClientSize = size, StartPosition = FormStartPosition.Manual, Location = new Point(0, 0) };
+        control.Dock = DockStyle.Fill;
+        form.Controls.Add(control);
+        form.Show();
+        Application.DoEvents();
+        return form;
+    }
+
+    /// <summary>Records the text the ladder paints in each cell, through the ladder's own plug-in hook.</summary>
+    private class RecordingController : LadderController
+    {
+        public readonly Dictionary<Tuple<ColumnType, decimal>, string> Cells = new Dictionary<Tuple<ColumnType, decimal>, string>();
+
+        public RecordingController(LadderDisplay ladder) : base(ladder) { }
+
+        public override string ID => "Recorder";
+        public override void OnInitialize() { }
+        public override void OnDeInitialize() { }
+        public override bool OnWillCustomizeColumn(ColumnType colType, string colID) => true;
+        public override bool OnWillCustomizeColumnHeader(ColumnType colType, string colID) => false;
+
+        public override void OnPaintLadderCell(ColumnType colType, string colID, LadderRowData rowDepth, LadderDisplayData display, LadderPaintArgs e)
+        {
+            if (rowDepth.Price.HasValue)
+            {
+                Cells[Tuple.Create(colType, rowDepth.Price.Value.DecimalValue)] = e.Text;
+            }
+        }
+    }
+
+    private class ClickableLadder : LadderDisplay
+    {
+        public void Click(int x, int y)
+        {
+            OnMouseDown(new MouseEventArgs(MouseButtons.Left, 1, x, y, 0));
+            OnMouseUp(new MouseEventArgs(MouseButtons.Left, 1, x, y, 0));
+        }
+    }
+
+    [Fact]
+    public void LadderShowsTheDepthAtItsPricesAndAClickOnABidAsksToBuyThere()
+    {
+        WithHost(host =>
+        {
+            var market = LoadMarket(host, "XCME_Eq ES (M27)");
+            var ladder = new ClickableLadder();
+            var recorder = new RecordingController(ladder);
+            ladder.AddController(recorder);
+            using (var form = ShowOn(ladder, new Size(400, 500)))
+            {
+                ladder.SetMarket(market);
+                Assert.True(WaitFor(() => market.GetDepth().DisplayBestBid.Price.HasValue && market.GetDepth().DisplayBestOffer.Price.HasValue), "no depth");
+                var depth = market.GetDepth();
+                Price bid = depth.DisplayBestBid.Price.Value;
+                Price offer = depth.DisplayBestOffer.Price.Value;
+                ladder.CenterDisplay(bid);
+                Assert.True(WaitFor(() => { form.Refresh(); return recorder.Cells.ContainsKey(Tuple.Create(ColumnType.Bid, bid.DecimalValue)) && recorder.Cells[Tuple.Create(ColumnType.Bid, bid.DecimalValue)] != ""; }), "best bid not painted");
+
+                Assert.Equal(depth.DisplayBestBid.Volume.ToString(), recorder.Cells[Tuple.Create(ColumnType.Bid, bid.DecimalValue)]);
+                Assert.Equal(Price.ToDisplay(market, bid), recorder.Cells[Tuple.Create(ColumnType.Price, bid.DecimalValue)]);
+                Assert.Equal("", recorder.Cells[Tuple.Create(ColumnType.Offer, bid.DecimalValue)]);
+                if (recorder.Cells.TryGetValue(Tuple.Create(ColumnType.Offer, offer.DecimalValue), out string offerText))
+                {
+                    Assert.Equal(depth.DisplayBestOffer.Volume.ToString(), offerText);
+                }
+
+                // Find the bid column and the best bid's row, and click there.
+                LadderOrderRequestEventArgs request = null;
+                ladder.OrderRequest += (s, e) => request = e;
+                Point cell = Point.Empty;
+                for (int x = 0; x < ladder.Width && cell.IsEmpty; x += 5)
+                {
+                    for (int y = ladder.HeaderHeight + 1; y < ladder.Height && cell.IsEmpty; y += 3)
+                    {
+                        var hit = ladder.ComputeHitInfo(x, y);
+                        if (hit.ColumnType == ColumnType.Bid && hit.HitPrice == bid)
+                        {
+                            cell = new Point(x, y);
+                        }
+                    }
+                }
+                Assert.False(cell.IsEmpty, "best bid cell not found");
+                ladder.Click(cell.X, cell.Y);
+
+                Assert.NotNull(request);
+                Assert.Equal(BuySell.Buy, request.BuySell);
+                Assert.Equal(bid, request.Price);
+                Assert.Same(market, request.Market);
+
+                // A click on the price column asks for nothing.
+                request = null;
+                var pricehit = Enumerable.Range(0, ladder.Width).Select(x => ladder.ComputeHitInfo(x, cell.Y)).First(h => h.ColumnType == ColumnType.Price);
+                ladder.Click(pricehit.Point.X, cell.Y);
+                Assert.Null(request);
+            }
+        });
+    }
+
+    [Fact]
+    public void MiniMarketShowsBestBidAndOffer()
+    {
+        WithHost(host =>
+        {
+            var market = LoadMarket(host, "XCME_Eq ES (M27)");
+            var mini = new MiniMarketControl();
+            using (var form = ShowOn(mini, new Size(200, 600)))
+            {
+                mini.AddMarket(market);
+                Assert.True(WaitFor(() => market.GetDepth().DisplayBestBid.Price.HasValue && market.GetDepth().DisplayBestOffer.Price.HasValue), "no depth");
+                var depth = market.GetDepth();
+                var bids = new List<Price>();
+                var offers = new List<Price>();
+                Assert.True(WaitFor(() =>
+                {
+                    form.Refresh();
+                    bids.Clear();
+                    offers.Clear();
+                    for (int y = 0; y < mini.Height; y++)
+                    {
+                        for (int x = 60; x < mini.Width; x += 10)
+                        {
+                            var hit = mini.GetHitInfo(new Point(x, y));
+                            if (hit.IsBidPrice) bids.Add(hit.Price);
+                            if (hit.IsOfferPRice) offers.Add(hit.Price);
+                        }
+                    }
+                    return bids.Count > 0 && offers.Count > 0;
+                }), "no bid or offer shown");
+
+                Assert.Equal(depth.DisplayBestBid.Price.Value, bids.Max());
+                Assert.Equal(depth.DisplayBestOffer.Price.Value, offers.Min());
+                Assert.True(bids.Max() < offers.Min());
+            }
+        });
+    }
+
+    [Fact]
+    public void SpreadMatrixLaysOutTheContractsMarkets()
+    {
+        WithHost(host =>
+        {
+            var contract = host.MarketData.GetContract("CME_Eq", "ES");
+            Assert.True(WaitFor(() => contract.Markets.Complete), "markets not loaded");
+            var grid = new DALLEDEX.T4Grid.T4Grid();
+            using (var controller = new SpreadMatrixGridController(grid))
+            using (var form = ShowOn(grid, new Size(600, 400)))
+            {
+                controller.DisplayContract(contract);
+                var found = new HashSet<string>();
+                Assert.True(WaitFor(() =>
+                {
+                    form.Refresh();
+                    for (int y = 0; y < grid.Height; y += 4)
+                        for (int x = 0; x < grid.Width; x += 8)
+                        {
+                            var m = controller.GetMarketAtPoint(x, y);
+                            if (m != null) found.Add(m.MarketID);
+                        }
+                    return found.Contains("XCME_Eq ES (M27)") && found.Contains("XCME_Eq ES (U27)");
+                }), "outrights not laid out: " + string.Join(", ", found));
+            }
+        });
+    }
+
+    [Fact]
+    public void ForwardCurveDrawsAPointForEachExpiry()
+    {
+        WithHost(host =>
+        {
+            var contract = host.MarketData.GetContract("CME_Eq", "ES");
+            var chart = new ForwardCurvePriceChart();
+            var link = new CurveLink(new ForwardCurvesSettings());
+            using (var form = ShowOn(chart, new Size(600, 400)))
+            {
+                chart.DisplayContract(contract, new[] { StrategyType.Outright }, link, new ForwardCurveContractSettings("ES"));
+                Assert.True(WaitFor(() => chart.ChartMarkets.Count == 2), "curve markets not loaded");
+                Assert.Equal(new[] { 202706, 202709 }, chart.ChartMarkets.Select(m => m.ExpiryDate));
+
+                form.Refresh();
+                // Each expiry has its own category across the plot, in expiry order.
+                var byX = Enumerable.Range(0, chart.Width).Select(x => chart.GetHitInfo(new Point(x, chart.Height / 3)))
+                    .Where(h => h.Market != null).Select(h => h.Market.ExpiryDate).Distinct().ToList();
+                Assert.Equal(new[] { 202706, 202709 }, byX);
+
+                // Something other than the plot background is drawn in each category.
+                using (var bmp = new Bitmap(chart.Width, chart.Height))
+                {
+                    chart.DrawToBitmap(bmp, new Rectangle(0, 0, chart.Width, chart.Height));
+                    var background = chart.Settings.PlotBackgroundColor.ToArgb();
+                    foreach (var expiry in byX)
+                    {
+                        var xs = Enumerable.Range(0, chart.Width).Where(x => chart.GetHitInfo(new Point(x, chart.Height / 3)).Market?.ExpiryDate == expiry).ToList();
+                        int mid = xs[xs.Count / 2];
+                        bool drawn = Enumerable.Range(0, (int)(chart.Height * 0.6)).Any(y =>
+                            chart.GetHitInfo(new Point(mid, y)).InPlotArea && bmp.GetPixel(mid, y).ToArgb() != background);
+                        Assert.True(drawn, "nothing drawn for " + expiry);
+                    }
+                }
+            }
+        });
+    }
+#endif
 }
