@@ -34,7 +34,7 @@ namespace DALLEDEX.T4Controls.MarketLadder
         {
             if (prices != null)
             {
-                foreach (var level in prices)
+                foreach (PriceOrders level in prices)
                 {
                     mWorkingBids[level.Price] = new PriceDepth(DepthType.MyBid, level.Price, level.BuyVolume);
                     // Every level makes both a bid and an offer entry, even when one side's volume
@@ -49,7 +49,7 @@ namespace DALLEDEX.T4Controls.MarketLadder
         {
             if (pos != null)
             {
-                foreach (var level in pos)
+                foreach (PriceOrders level in pos)
                 {
                     mWorkingBids[level.Price] = new PriceDepth(DepthType.MyBid, level.Price, level.BuyVolume);
                     mWorkingOffers[level.Price] = new PriceDepth(DepthType.MyOffer, level.Price, level.SellVolume);
