@@ -1058,14 +1058,33 @@ namespace DALLEDEX.T4Chart
                 TimeRange plotrange = mTimeScale.GetPlotTimeRange();
                 var bars = mPrimaryBars.BarData;
                 IBarDataPoint lastbar = bars != null ? bars.GetLastBar() : null;
+                var rects = PanelRects(bounds);
+                // every panel's plot area spans the same columns, so the time scale fits them all
+                float left = float.MinValue, right = float.MaxValue;
+                foreach (var entry in rects)
+                {
+                    entry.Key.Width = entry.Value.Width;
+                    entry.Key.Height = entry.Value.Height;
+                    var layout = entry.Key.ComputeLayout();
+                    if (layout == null) continue;
+                    left = Math.Max(left, layout.BoundingRect.Left);
+                    right = Math.Min(right, layout.BoundingRect.Right);
+                }
+                if (left < right)
+                    foreach (var entry in rects)
+                        entry.Key.FixLayout(left, right);
+
+                // the time scale spans the main panel's plot area; the value scales then fit the
+                // bars the time scale shows
+                if (left < right && mMainPanel.PlotRectangle.Width > 0)
+                    mTimeScale.PlotRange = new Range<float>(mMainPanel.PlotRectangle.Left, mMainPanel.PlotRectangle.Right);
+                foreach (var entry in rects)
+                    entry.Key.AutoScaleValues();
+
                 using (var gc = new GraphicsCache())
                 {
-                    foreach (var entry in PanelRects(bounds))
-                    {
-                        entry.Key.Width = entry.Value.Width;
-                        entry.Key.Height = entry.Value.Height;
+                    foreach (var entry in rects)
                         entry.Key.Paint(g, gc, false, entry.Value, plotrange, mTrackTime, BarInterval, lastbar);
-                    }
                 }
                 if (bars == null || bars.Count == 0)
                     PaintNoData(g, bounds);

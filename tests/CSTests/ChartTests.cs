@@ -1,6 +1,8 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using System.Drawing;
+using System.Windows.Forms;
 using DALLEDEX;
 using DALLEDEX.T4Chart;
 using DALLEDEX.T4Chart.ChartData;
@@ -144,5 +146,49 @@ public class ChartTests
         Assert.Equal(T0.AddMinutes(3), values[0].Time);
         Assert.Equal(200.0 / 3, values[0].RSI, 9);
         Assert.Equal(250.0 / 3, values[1].RSI, 9);
+    }
+
+    [Fact]
+    public void TradeChartOnAFormDrawsTheBarsOfItsMarket()
+    {
+        var market = new DummyMarket("XCME_DUMMY", "Dummy Mar26", new Price(1m), 1, 50m);
+        using (var form = new Form { Width = 800, Height = 500 })
+        {
+            var chart = new TradeChart { Dock = DockStyle.Fill };
+            form.Controls.Add(chart);
+            form.Show();
+            chart.BarInterval = new BarInterval(ChartType.Bar, ChartInterval.Minute, 30, 0d);
+            chart.LoadChart(market);
+
+            // the dummy market answers the history request on a pool thread; the chart takes
+            // the data on its UI timer
+            var until = DateTime.Now.AddSeconds(20);
+            while (DateTime.Now < until && (chart.PrimaryBars.BarData == null || chart.PrimaryBars.BarData.Count < 10))
+            {
+                Application.DoEvents();
+                System.Threading.Thread.Sleep(20);
+            }
+            var bars = chart.PrimaryBars.BarData;
+            Assert.True(bars.Count >= 10, "bars loaded: " + bars.Count);
+
+            using (var image = chart.GetImage())
+            {
+                // the last bar's column is drawn between its high and low
+                var bar = bars.GetLastBar();
+                var scale = chart.PrimaryBars.Panel.ValueScale;
+                int x = (int)Math.Round(chart.GetTimeScale().GetTimePosition(bar.Time));
+                int top = (int)scale.ValuePosition(bar.High), bottom = (int)scale.ValuePosition(bar.Low);
+                Assert.InRange(x, 0, image.Width - 1);
+                Assert.True(top < bottom);
+                // (the bar's line may stand a pixel or two beside the time's position)
+                Color background = image.GetPixel(x, top - 3);
+                int drawn = 0;
+                for (int y = top; y <= bottom; y++)
+                    if (Enumerable.Range(x - 3, 7).Any(px => px >= 0 && px < image.Width && image.GetPixel(px, y) != background))
+                        drawn++;
+                Assert.True(drawn >= (bottom - top) / 2, string.Format("{0} of {1} pixels drawn", drawn, bottom - top + 1));
+            }
+            form.Close();
+        }
     }
 }
