@@ -191,4 +191,71 @@ public class ChartTests
             form.Close();
         }
     }
+
+    /// <summary>
+    /// A series of the given chart type and interval, fed with trades (time offset in seconds,
+    /// price, volume).
+    /// </summary>
+    static BarDataSeries FromTrades(ChartType type, ChartInterval interval, int period, params (int sec, decimal price, int vol)[] trades)
+    {
+        var args = new DataLoadArgs(type, new BarInterval(type, interval, period, 0d), BarRange.Dynamic, false,
+                                    SessionTimeRange.Empty, false, false, null);
+        var series = new BarDataSeries(Market, args, DataSource.Generated);
+        foreach (var t in trades)
+            series.AddLiveTick(new TickDataPoint(T0.AddSeconds(t.sec), new Price(t.price), t.vol, TradeSide.Offer, Day, null, true));
+        return series;
+    }
+
+    static double[] Ohlc(IBarDataPoint b)
+    {
+        return new[] { b.Open, b.High, b.Low, b.Close };
+    }
+
+    [Fact]
+    public void TimeBarsFromTrades()
+    {
+        var series = FromTrades(ChartType.Bar, ChartInterval.Minute, 1,
+            (10, 100m, 1), (30, 102m, 2), (50, 99.75m, 3), (65, 101m, 4), (170, 103m, 5));
+
+        Assert.Equal(3, series.Count);
+        Assert.Equal(new[] { T0, T0.AddMinutes(1), T0.AddMinutes(2) }, series.Cast<IBarDataPoint>().Select(b => b.Time).ToArray());
+        Assert.Equal(new[] { 100, 102, 99.75, 99.75 }, Ohlc(series[0]));
+        Assert.Equal(6, series[0].Volume);
+        Assert.Equal(new[] { 101.0, 101, 101, 101 }, Ohlc(series[1]));
+        Assert.Equal(5, series[2].Volume);
+    }
+
+    [Fact]
+    public void VolumeBarsSplitATradeThatOverfillsABar()
+    {
+        // bars of 10 contracts: the trade of 8 at 102 fills the first bar with 6 and opens the
+        // second with 2
+        var series = FromTrades(ChartType.Bar, ChartInterval.Volume, 10,
+            (1, 100m, 4), (2, 102m, 8), (3, 101m, 3));
+
+        Assert.Equal(2, series.Count);
+        Assert.Equal(10, series[0].Volume);
+        Assert.Equal(new[] { 100.0, 102, 100, 102 }, Ohlc(series[0]));
+        Assert.Equal(5, series[1].Volume);
+        Assert.Equal(new[] { 102.0, 102, 101, 101 }, Ohlc(series[1]));
+    }
+
+    [Fact]
+    public void HeikinAshiBarsAverageThePlainBars()
+    {
+        // plain minute bars (100, 102, 99, 101) and (101, 104, 101, 103)
+        var series = FromTrades(ChartType.HeikenAshi, ChartInterval.Minute, 1,
+            (1, 100m, 1), (2, 102m, 1), (3, 99m, 1), (4, 101m, 1),
+            (61, 101m, 1), (62, 104m, 1), (63, 103m, 1));
+
+        Assert.Equal(2, series.Count);
+        // close = (O + H + L + C) / 4; the first open is (O + C) / 2, later ones the average of
+        // the previous bar's open and close
+        double c0 = (100 + 102 + 99 + 101) / 4.0, o0 = (100 + 101) / 2.0;
+        Assert.Equal(c0, series[0].Close, 9);
+        Assert.Equal(o0, series[0].Open, 9);
+        Assert.Equal((101 + 104 + 101 + 103) / 4.0, series[1].Close, 9);
+        Assert.Equal((o0 + c0) / 2, series[1].Open, 9);
+        Assert.Equal(104, series[1].High, 9);
+    }
 }
