@@ -360,7 +360,7 @@ namespace DALLEDEX.T4Spreader {
                         if (lcAccount.HasOrders) {
                             var lcOrderbook = lcAccount.Orderbook();
 
-                            foreach (var lcOrder in lcOrderbook) {
+                            foreach (Order lcOrder in lcOrderbook) {
                                 // Only orders tied to a strategy are included, because their
                                 // TagRelationID is set. Submitted orders count as working.
                                 if ((lcOrder.IsWorking || lcOrder.Status == OrderStatus.OrderSubmitted) && (lcOrder.TagRelationID != "" && lcOrder.TagRelationID != null)) {
@@ -433,7 +433,7 @@ namespace DALLEDEX.T4Spreader {
                         if (lcAccount.HasOrders) {
                             var lcOrderbook = lcAccount.Orderbook();
 
-                            foreach (var lcOrder in lcOrderbook) {
+                            foreach (Order lcOrder in lcOrderbook) {
                                 // Partially filled orders that are still active count as filled
                                 // here, alongside completed ones.
                                 if (lcOrder.Change == OrderChange.Complete || lcOrder.Change == OrderChange.PartialFillActive) {
@@ -497,7 +497,7 @@ namespace DALLEDEX.T4Spreader {
                         if (lcAccount.HasOrders) {
                             var lcOrderbook = lcAccount.Orderbook();
 
-                            foreach (var lcOrder in lcOrderbook) {
+                            foreach (Order lcOrder in lcOrderbook) {
                                 // This matches a custom market whose ID equals the order ID given.
                                 // The first such order is returned.
                                 if (lcOrder.Market.ContractType == ContractType.Custom) {
@@ -529,13 +529,13 @@ namespace DALLEDEX.T4Spreader {
                         if (lcAccount.HasOrders && lcAccount.AccountID == psAccountID) {
                             var lcOrderbook = lcAccount.Orderbook();
 
-                            foreach (var lcOrder in lcOrderbook) {
+                            foreach (Order lcOrder in lcOrderbook) {
                                 if (lcOrder.Change == OrderChange.Complete || lcOrder.Change == OrderChange.PartialFillActive) {
                                     if (lcOrder.TagRelationID != null && lcOrder.TagRelationID != "") {
                                         if (pbNotifyAccountActivityCurrentTrades) {
                                             foreach (LegMarket l in poSpreaderMarket.LegMarkets) {
                                                 if (l.Market.MarketID == lcOrder.Market.MarketID) {
-                                                    foreach (var lcTrade in lcOrder.Trades.Trades) {
+                                                    foreach (Trade lcTrade in lcOrder.Trades.Trades) {
                                                         // Fills before the current connection time are
                                                         // labelled as coming from earlier sessions.
                                                         if (lcTrade.Time < _ConnectionTime) {
@@ -562,7 +562,7 @@ namespace DALLEDEX.T4Spreader {
                                     else {
                                         foreach (LegMarket l in poSpreaderMarket.LegMarkets) {
                                             if (l.Market.MarketID == lcOrder.Market.MarketID) {
-                                                foreach (var lcTrade in lcOrder.Trades.Trades) {
+                                                foreach (Trade lcTrade in lcOrder.Trades.Trades) {
                                                     llLegTrades.Add(lcTrade);
 
                                                     if (pbNotifyAccountActivityRelatedTrades) {
@@ -729,7 +729,7 @@ namespace DALLEDEX.T4Spreader {
                             (lcOrder.BuySell == BuySell.Buy ? "Buy" : "Sell") + " " + lcOrder.NewVolume + "@" + (lcOrder.WorkingPrice != 0 ? Price.ToDisplay(lcOrder.Market, lcOrder.WorkingPrice) : "Market") + " (" + lcOrder.WorkingPrice + ") " +
                             "[" + lcOrder.Market.Display.Description() + "] MarketID [" + lcOrder.Market.MarketID + "] Submit Time [" + lcOrder.SubmitTime.ToString("dd MMM yyyy HH:mm:ss.fff") + "] Account [" + lcOrder.Account.AccountName + "] User [" + lcOrder.Username + "]"));
 
-                        foreach (var lcTrade in lcOrder.Trades.Trades) {
+                        foreach (Trade lcTrade in lcOrder.Trades.Trades) {
                             if (pbNotifyAccountActivity) {
                                 SpreaderHost.PostMessage(moSpreaderOperations.LabelWithNotification(
                                     "Trades of [" + lcOrder.TagRelationID + "] - Fill (" + (lcTrade.Display.BuySell == "Buy" ? "Bought" : "Sold") + " " + lcTrade.Display.Volume + " of " + lcTrade.Order.NewVolume + " @ " + lcTrade.Display.Price + ") " +
@@ -738,7 +738,7 @@ namespace DALLEDEX.T4Spreader {
                             }
                         }
 
-                        foreach (var lcTrade in lcOrder.Trades.TradeLegs) {
+                        foreach (TradeLeg lcTrade in lcOrder.Trades.TradeLegs) {
                             if (pbNotifyAccountActivity) {
                                 SpreaderHost.PostMessage(moSpreaderOperations.LabelWithNotification(
                                     "TradeLegs of [" + lcOrder.TagRelationID + "] - Fill (" + (lcTrade.Display.BuySell == "Buy" ? "Bought" : "Sold") + " " + lcTrade.Display.Volume + " of " + lcTrade.Order.NewVolume + " @ " + lcTrade.Display.Price + ") " +
@@ -860,7 +860,7 @@ namespace DALLEDEX.T4Spreader {
                     TradeData lcTradeData = ldFilledOrders[psOrderID].Trades;
                     Order lcOrder = ldFilledOrders[psOrderID];
 
-                    foreach (var lcTrade in lcTradeData.Trades) {
+                    foreach (Trade lcTrade in lcTradeData.Trades) {
                         llFilledOrderTrades.Add(lcTrade);
                         if (pbNotifyAccountActivity) {
                             SpreaderHost.PostMessage(moSpreaderOperations.LabelWithNotification(
@@ -872,7 +872,7 @@ namespace DALLEDEX.T4Spreader {
                         }
                     }
 
-                    foreach (var lcTradeLeg in lcTradeData.TradeLegs) {
+                    foreach (Trade lcTradeLeg in lcTradeData.TradeLegs) {
                         llFilledOrderTrades.Add(lcTradeLeg);
                         if (pbNotifyAccountActivity) {
                             SpreaderHost.PostMessage(moSpreaderOperations.LabelWithNotification(

@@ -152,10 +152,11 @@ namespace DALLEDEX.T4Spreader
                 SendAPIMessages(new Message[] { poMessage });
         }
 
-        public void PostMessages(Message[] poMessages)
+        public void PostMessages(IEnumerable<Message> poMessages)
         {
-            if (poMessages != null && poMessages.Length > 0)
-                SendAPIMessages(poMessages);
+            Message[] loMessages = poMessages == null ? null : new List<Message>(poMessages).ToArray();
+            if (loMessages != null && loMessages.Length > 0)
+                SendAPIMessages(loMessages);
         }
 
         private void Enqueue(Message[] poMessages)

@@ -389,8 +389,8 @@ namespace DALLEDEX.T4Spreader.API
                             // Leg 0 seeds the running totals with its high and low, each scaled by
                             // the leg multiplier and negated for a sell leg. The recursion below
                             // adds the later legs.
-                            loHighLowDifferences.Add(loPriceLimits[0].HighPrice.Value * mLegMarkets[0].LegDefinition.LegMultiplier * (LegMarkets[0].LegDefinition.LegSide == BuySell.Buy ? 1 : -1));
-                            loHighLowDifferences.Add(loPriceLimits[0].LowPrice.Value * mLegMarkets[0].LegDefinition.LegMultiplier * (LegMarkets[0].LegDefinition.LegSide == BuySell.Buy ? 1 : -1));
+                            loHighLowDifferences.Add(loPriceLimits[0].HighPrice.Value * mLegMarkets[0].LegDefinition.LegMultiplier * (LegMarkets[0].LegDefinition.LegSide == BuySell.Buy ? 1m : -1m));
+                            loHighLowDifferences.Add(loPriceLimits[0].LowPrice.Value * mLegMarkets[0].LegDefinition.LegMultiplier * (LegMarkets[0].LegDefinition.LegSide == BuySell.Buy ? 1m : -1m));
 
                             // Any nonzero count means totals exist. With one leg the recursion
                             // only sorts the two seeded values.
@@ -833,7 +833,7 @@ namespace DALLEDEX.T4Spreader.API
         {
             if (!mEnabled)
             {
-                poAction.ValidationMessages.Add(ValidationMessage.ValidationType.MarketUnavailable, "Market not available.", ValidationMessage.ValidationLevelType.Process);
+                poAction.ValidationMessages.Add(ValidationMessage.ValidationType.SpreaderMarketNotAvailable, "Market not available.", ValidationMessage.ValidationLevelType.Exception);
             }
             else
             {
@@ -866,21 +866,21 @@ namespace DALLEDEX.T4Spreader.API
                             if (!leg.Market.IsOrderTypeSupported(loOrderType))
                             {
                                 Tracing.ErrorTrace("SpreaderMarket.OnValidate(), [{0}], Leg market [{1}] does not support IC orders.", mDescription, detailsLegItem.MarketID);
-                                poAction.ValidationMessages.Add(ValidationMessage.ValidationType.OrderTypeNotSupported, "One or more leg markets do not support required order type.", ValidationMessage.ValidationLevelType.Process);
+                                poAction.ValidationMessages.Add(ValidationMessage.ValidationType.SpreaderLegMarketDoesNotSupportICOrders, "One or more leg markets do not support required order type.", ValidationMessage.ValidationLevelType.Exception);
                                 return;
                             }
                         }
                         else
                         {
                             Tracing.ErrorTrace("SpreaderMarket.OnValidate(), [{0}], Unable to load leg market [{1}]", mDescription, detailsLegItem.MarketID);
-                            poAction.ValidationMessages.Add(ValidationMessage.ValidationType.CannotLoadContractInstance, "One or more leg markets not available.", ValidationMessage.ValidationLevelType.Process);
+                            poAction.ValidationMessages.Add(ValidationMessage.ValidationType.SpreaderLegmarketUnavailable, "One or more leg markets not available.", ValidationMessage.ValidationLevelType.Exception);
                             return;
                         }
                     }
                     else
                     {
                         Tracing.ErrorTrace("SpreaderMarket.OnValidate(), [{0}], Missing leg definition [{1}]", mDescription, legIndex);
-                        poAction.ValidationMessages.Add(ValidationMessage.ValidationType.CannotLoadContractInstance, "One or more leg markets not available.", ValidationMessage.ValidationLevelType.Process);
+                        poAction.ValidationMessages.Add(ValidationMessage.ValidationType.SpreaderLegmarketUnavailable, "One or more leg markets not available.", ValidationMessage.ValidationLevelType.Exception);
                         return;
                     }
                 }
@@ -2258,7 +2258,7 @@ namespace DALLEDEX.T4Spreader.API
         {
             try
             {
-                mdecCumulativePriceVolume += (poTradeHistoryItem.Price * poTradeHistoryItem.Volume);
+                mdecCumulativePriceVolume += (poTradeHistoryItem.Price * (decimal)poTradeHistoryItem.Volume);
                 mdecCumulativeVolume += poTradeHistoryItem.Volume;
             }
             catch (Exception){ }

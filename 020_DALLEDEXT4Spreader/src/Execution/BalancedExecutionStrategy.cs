@@ -1,4 +1,5 @@
 using System;
+using DALLEDEX.APIPlus;
 using System.Collections.Generic;
 using System.Linq;
 using DALLEDEX.T4Spreader.API;

@@ -295,7 +295,7 @@ namespace DALLEDEX.T4Spreader.Execution
                                                 // Buy adds and sell subtracts, as in the other
                                                 // branches.
                                                 int liReverseStrategyTicks = (loSide == BuySell.Buy) ? 1 : -1; // Sweep one leg and let legs reject into the other direction, backout will reverse plan
-                                                loPrice += Convert.ToDouble(liReverseStrategyTicks * this.mSpreaderMarket.LegMarkets[liLegMarket].LegDefinition.SlopTicksBackOut);
+                                                loPrice += (Price)Convert.ToDouble(liReverseStrategyTicks * this.mSpreaderMarket.LegMarkets[liLegMarket].LegDefinition.SlopTicksBackOut);
                                             }
                                         }
                                     }
@@ -558,7 +558,7 @@ namespace DALLEDEX.T4Spreader.Execution
             }
             else
             {
-                TraceMarket(this.mOrder.Market, this.mOrder.Market.MarketID + " - Failed submitting orders of backout plan.");
+                TraceMarket((SpreaderMarket) this.mOrder.Market, this.mOrder.Market.MarketID + " - Failed submitting orders of backout plan.");
                 Spreader.SpreaderHost.PostMessage(SpreaderNotification.LabelWithNotification(mOrder.UniqueID + " - Failed to submit reverse strategy (backout) to account for leg " + ((poOrder.Status == OrderStatus.Rejected) ? "rejection" : "cancellation") + ". LegOrdId [" + poOrder.UniqueID + "]"), MessagePost.Asynchronous);
                 // A failed submit finishes the order with RecievedOrder, not Failed, and carries
                 // the submit result and the validation message.

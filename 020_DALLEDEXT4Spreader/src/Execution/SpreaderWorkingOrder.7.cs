@@ -54,7 +54,7 @@ namespace DALLEDEX.T4Spreader.Execution
                                     mOrder.WorkingPrice.ToString() + ") Cash (" + mOrder.WorkingPrice.GetValueOrDefault().ToCash(mOrder.Market).ToString() +
                                     ") ";
 
-                    TraceMarket(mOrder.Market, mOrder.Market.MarketID + " - Orders Finished: Leg Rejection." + slDelay + " - " + lsDisplay);
+                    TraceMarket((SpreaderMarket) mOrder.Market, mOrder.Market.MarketID + " - Orders Finished: Leg Rejection." + slDelay + " - " + lsDisplay);
 
                     return;
                 }
@@ -77,7 +77,7 @@ namespace DALLEDEX.T4Spreader.Execution
                             mExecReport.Append(new TextReportEntry("Order finished due to market closure."));
                             FinishOrder(OrderChange.ChangeFailed, "Market closed.");
                             Spreader.SpreaderHost.PostMessage(SpreaderNotification.LabelWithNotification(mOrder.UniqueID + " - Market Mode [" + spreadDepth.Mode.ToString() + "] Description [" + mOrder.Market.Display.Description(true) + "]"), MessagePost.Asynchronous);
-                            TraceMarket(mOrder.Market, mOrder.Market.MarketID + " - Orders Finished: Market Closure");
+                            TraceMarket((SpreaderMarket) mOrder.Market, mOrder.Market.MarketID + " - Orders Finished: Market Closure");
                             return;
                         }
                     }
@@ -97,7 +97,7 @@ namespace DALLEDEX.T4Spreader.Execution
                                     mOrder.WorkingVolume.ToString() + "@" + Price.ToDisplay(mOrder.Market, mOrder.WorkingPrice) + " (" +
                                     mOrder.WorkingPrice.ToString() + ") Cash (" + mOrder.WorkingPrice.GetValueOrDefault().ToCash(mOrder.Market).ToString() +
                                     ") ";
-                            TraceMarket(mOrder.Market, mOrder.Market.MarketID + " - Market Not Open. No Submittal. - " + lsDisplay);
+                            TraceMarket((SpreaderMarket) mOrder.Market, mOrder.Market.MarketID + " - Market Not Open. No Submittal. - " + lsDisplay);
                         }
 
                         return;
@@ -268,7 +268,7 @@ namespace DALLEDEX.T4Spreader.Execution
                                 if (quotes.Count > 0)
                                     lsOrders += quotes.Market.MarketID + ": " + quotes[0]?.ToString() + " ";
                             lsOrders = lsOrders.Trim() + ")";
-                            TraceMarket(mOrder.Market, mOrder.Market.MarketID + " - Working Orders Submitted - " + lsOrders);
+                            TraceMarket((SpreaderMarket) mOrder.Market, mOrder.Market.MarketID + " - Working Orders Submitted - " + lsOrders);
                             Spreader.SpreaderHost.PostMessage(SpreaderNotification.LabelWithNotification(mOrder.UniqueID + " - Current Execution Attributes: " +  lsOrders), MessagePost.Asynchronous);
                         }
                         else
@@ -278,7 +278,7 @@ namespace DALLEDEX.T4Spreader.Execution
                                 mOrder.WorkingVolume.ToString() + "@" + Price.ToDisplay(mOrder.Market, mOrder.WorkingPrice) + " (" +
                                 mOrder.WorkingPrice.ToString() + ") Cash (" + mOrder.WorkingPrice.GetValueOrDefault().ToCash(mOrder.Market).ToString() +
                                 ") ";
-                            TraceMarket(mOrder.Market, mOrder.Market.MarketID + " - Orders of Execution Plan Not Submitted - " + lsOrders);
+                            TraceMarket((SpreaderMarket) mOrder.Market, mOrder.Market.MarketID + " - Orders of Execution Plan Not Submitted - " + lsOrders);
 
                             planLog.Append("Not Submitted");
                             // For a pricing-trigger spread, a failed submit means the trigger
@@ -342,7 +342,7 @@ namespace DALLEDEX.T4Spreader.Execution
                                         " Order: " + ((item.Side == BuySell.Buy) ? "Buy" : "Sell") + " " + item.Volume.ToString() + "@" +
                                         item.Price.Value.ToString() + " [" + mSpreaderMarket.LegMarkets[i].Market.Display.Description(true) + "]");
                             }
-                            TraceMarket(mOrder.Market, mOrder.Market.MarketID + " - Leg Orders of Execution Plan for Strategy " + mOrder.PriceType.ToString() + " Order Not Submitted.");
+                            TraceMarket((SpreaderMarket) mOrder.Market, mOrder.Market.MarketID + " - Leg Orders of Execution Plan for Strategy " + mOrder.PriceType.ToString() + " Order Not Submitted.");
                             planLog.Append("Not Submitted");
                             FinishOrder(OrderChange.ChangeFailed, mOrder.Change.ToString());
                         }

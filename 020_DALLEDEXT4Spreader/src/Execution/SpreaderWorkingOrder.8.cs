@@ -240,7 +240,7 @@ namespace DALLEDEX.T4Spreader.Execution
                         // checks below use thisOrderVolume and the existing positions.
                         if (otherWorkingPositiveVolume != 0 || otherWorkingNegativeVolume != 0)
                         {
-                            TraceMarket(mOrder.Market, mOrder.Market.MarketID + " Working Volume of [" +
+                            TraceMarket((SpreaderMarket) mOrder.Market, mOrder.Market.MarketID + " Working Volume of [" +
                                                        (otherWorkingPositiveVolume - otherWorkingNegativeVolume)
                                                            .ToString() + "] (+" + otherWorkingPositiveVolume.ToString() +
                                                        ",-" + otherWorkingNegativeVolume.ToString() +

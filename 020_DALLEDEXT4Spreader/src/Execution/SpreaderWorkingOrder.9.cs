@@ -440,7 +440,7 @@ namespace DALLEDEX.T4Spreader.Execution
                   {
                      // Working and filled orders are fetched again for every shared market, so the
                      // cost grows with the number of shared legs.
-                     foreach (KeyValuePair<String, Order> entry in Spreader.GetSpreaderWorkingOrders(Order.Account.AccountID, pbStrategyOnly: false)) // Thats in Strategy Orders
+                     foreach (KeyValuePair<String, Order> entry in Spreader.GetSpreaderWorkingOrders(Order.Account.AccountID)) // Thats in Strategy Orders
                      {
                         if (pair.Key == entry.Value.Market.MarketID) //If this working order is using the same strategy leg as the Spreader.
                         {
@@ -450,7 +450,7 @@ namespace DALLEDEX.T4Spreader.Execution
                            }
                         }
                      }
-                     foreach (KeyValuePair<String, Order> entry in Spreader.GetFilledOrders(Order.Account.AccountID, pbExcludeStrategy: false, peFilledOrderType: FilledOrderType.OnlyCustomStrategies)) 
+                     foreach (KeyValuePair<String, Order> entry in Spreader.GetFilledOrders(Order.Account.AccountID, penFilledOrderType: FilledOrderType.OnlyCustomStrategies)) 
                      {
                         if (pair.Key == entry.Value.Market.MarketID) //If this working order is using the same strategy leg as the Spreader.
                         {

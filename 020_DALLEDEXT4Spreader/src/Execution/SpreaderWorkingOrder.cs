@@ -231,7 +231,7 @@ namespace DALLEDEX.T4Spreader.Execution {
                                         if (executionStrategy != null) {
                                             // The plan holds one entry per leg; legIndex also
                                             // indexes LegMarkets, so the two must line up.
-                                            PriceQuotes[] executionPlan = executionStrategy.GetExecutionPlan((PriceQuotes) null);
+                                            PriceQuotes[] executionPlan = executionStrategy.GetExecutionPlan((ExecutionPlanLog) null);
                                             for (int legIndex = 0; legIndex < executionPlan.Length; ++legIndex) {
                                                 DALLEDEX.APIPlus.MarketDepth depth = this.mSpreaderMarket.LegMarkets[legIndex].Market.GetDepth();
                                                 string bids = "Bids [";
@@ -260,7 +260,7 @@ namespace DALLEDEX.T4Spreader.Execution {
                                 }
                                 // Runs after the try, so depth is handled once at once whether or
                                 // not setup succeeded.
-                                this.mkt_MarketDepthUpdate((object) this.mSpreaderMarket, this.mSpreaderMarket.GetDepth());
+                                this.mkt_MarketDepthUpdate(this.mSpreaderMarket, this.mSpreaderMarket.GetDepth());
                             }
                         }
                     }

@@ -1,4 +1,5 @@
 using System;
+using AvgPriceCalculationType = DALLEDEX.APIPlus.Settings.AvgPriceCalculationType;
 using System.Collections.Concurrent;
 using System.Collections.Generic;
 using System.Linq;
@@ -2124,7 +2125,7 @@ namespace DALLEDEX.T4Spreader.Position
 
                     for (int i = 0; i <= poMessage.List.Count - 1; i++)
                     {
-                        updateMessage = poMessage.List[i];
+                        updateMessage = (MsgOrderUpdateBaseD)poMessage.List[i];
                         // Only a complete update may create a missing order. A partial update for
                         // an unknown order is logged and dropped.
                         order = Orders[updateMessage.UniqueID];

@@ -2,6 +2,7 @@ using System;
 using System.Drawing;
 using System.Windows.Forms;
 using DALLEDEX.T4Grid.UserEdit;
+using DALLEDEX.T4Grid.UserEdit.Editors;
 
 namespace DALLEDEX.T4Spreader.Configuration.Editors
 {
