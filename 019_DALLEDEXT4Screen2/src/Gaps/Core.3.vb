@@ -130,12 +130,6 @@ Partial Public Class Core
 #End Region
 
 #Region " Construction, login, disposal "
-    Public Sub New()
-        moSettings = New Settings.Settings
-        moAlerts = New Alerts
-        moOrderTicketControler = New OrderTicketControler
-    End Sub
-
     ''' <summary>
     ''' Logs in through the host's login window to the server type of the app.config key
     ''' "ServerType". False when the user cancels or the login fails.
@@ -156,6 +150,10 @@ Partial Public Class Core
         For Each loAccount As Account In moAccounts
             UpdateAccountItems(loAccount)
         Next
+        ' Made once logged in: the settings, alerts and tickets read the host.
+        moSettings = New Settings.Settings
+        moAlerts = New Alerts
+        moOrderTicketControler = New OrderTicketControler
         Return True
     End Function
 
@@ -168,7 +166,7 @@ Partial Public Class Core
                 loDisposable.Dispose()
             Next
             moDelayedDispose.Clear()
-            moSettings.Dispose()
+            If moSettings IsNot Nothing Then moSettings.Dispose()
             If moHost IsNot Nothing Then moHost.Dispose()
         Catch ex As Exception
             TraceException(TraceLevel.Error, ex)
@@ -479,7 +477,8 @@ Partial Public Class Core
                 CloseWindows()
             End If
 
-            ProcessUserSettings(If(loDoc IsNot Nothing, loDoc.DocumentElement, Nothing))
+            ' Without saved settings an empty workspace still builds the main window and enables it.
+            ProcessUserSettings(If(loDoc, CreateBlankUserSettingsDoc()).DocumentElement)
         Catch ex As Exception
             TraceException(TraceLevel.Error, ex)
         End Try
