@@ -2130,6 +2130,9 @@ namespace DALLEDEX.T4Spreader {
                 Tracing.InfoTrace("Spreader.InitializeSpreader(), Initializing Custom Strategies [{0}] [{1}] [{2}]", sprdrdef.Name, sprdrdef.LocalName, sprdrdef.BaseURI);
 
                 _Host = host;
+                if (host.SpreaderHost == null) {
+                    host.SpreaderHost = new SpreaderHost(host);
+                }
                 AddConnectionHandlers(host);
 
                 _Host.AccountData.Accounts.AccountComplete += new AccountList.AccountCompleteEventHandler(host_AccountComplete);

@@ -394,6 +394,21 @@ namespace DALLEDEX.T4Spreader.Defintion
             }
         }
 
+        /// <summary>
+        /// Two definitions are the same strategy when their ids match, so an edited copy of a
+        /// strategy still owns the same legs (see SpreadLegDefinition.OwnerStrategy).
+        /// </summary>
+        public override bool Equals(object obj)
+        {
+            SpreadDefinition def = obj as SpreadDefinition;
+            return def != null && string.Equals(def.mSyntheticID, mSyntheticID);
+        }
+
+        public override int GetHashCode()
+        {
+            return mSyntheticID == null ? 0 : mSyntheticID.GetHashCode();
+        }
+
         public override string ToString()
         {
             StringBuilder sb = new StringBuilder();
