@@ -91,7 +91,7 @@ Friend Class CoreHooks
         moSettings = poSettings
         moAccount = poAccount
         moWindowInfo = poWindowInfo
-        If LicenseManager.UsageMode = ComponentModel.LicenseUsageMode.Designtime Then Exit Sub
+        If ComponentModel.LicenseManager.UsageMode = ComponentModel.LicenseUsageMode.Designtime Then Exit Sub
         AddHandler Theme.Instance.ThemeChanged, AddressOf OnTheme
         If GlobalCore IsNot Nothing Then
             AddHandler GlobalCore.Settings.SettingsChanged, AddressOf OnSettings
