@@ -230,7 +230,7 @@ Public MustInherit Class Contract
                         ' A related contract unknown to the host still gets its markets loaded
                         ' through a standalone list. Only the load is wanted; the list is not
                         ' stored.
-                        Dim loList As New MarketList(Host, loRel.ExchangeID, loRel.ContractID, 0, ContractType.Nothing, StrategyType.NONE, True, Nothing)
+                        Dim loList As New MarketList(Host, loRel.ExchangeID, loRel.ContractID, 0, ContractType.Undefined, StrategyType.NONE, True, Nothing)
                         loList.LoadMarkets(False)
                     End If
                 Next
@@ -261,7 +261,7 @@ Public MustInherit Class Contract
                     If Not loContract Is Nothing Then
                         Dim loMarkets As MarketList = loContract.ExpiredOutrightMarkets
                     Else
-                        Dim loList As New MarketList(Host, loRel.ExchangeID, loRel.ContractID, 0, ContractType.Nothing, StrategyType.NONE, True, Nothing)
+                        Dim loList As New MarketList(Host, loRel.ExchangeID, loRel.ContractID, 0, ContractType.Undefined, StrategyType.NONE, True, Nothing)
                         loList.LoadMarkets(False)
                     End If
                 Next
@@ -290,7 +290,7 @@ Public MustInherit Class Contract
                 Tracing.InfoTrace("Contract::OutrightMarkets [{0}\{1} {2}]", ExchangeID, ContractID, ContractType.ToString())
                 ' Passing Markets here also starts the main market-list request if none was
                 ' made.
-                moOutrightMarkets = New MarketList(Host, ExchangeID, ContractID, 0, ContractType.Nothing, StrategyType.NONE, False, Markets)
+                moOutrightMarkets = New MarketList(Host, ExchangeID, ContractID, 0, ContractType.Undefined, StrategyType.NONE, False, Markets)
             End If
 
             Return moOutrightMarkets
@@ -478,8 +478,8 @@ Public MustInherit Class Contract
         ' ContractID is MustOverride, so these lists cannot be built in the base constructor.
         ' A derived constructor must call Init once ContractID is available. Until then
         ' Markets and ExpiredOutrightMarkets return Nothing.
-        moMarkets = New MarketList(Host, ExchangeID, ContractID, 0, ContractType.Nothing, StrategyType.Nothing, False, Nothing)
-        moExpiredOutrightMarkets = New MarketList(Host, ExchangeID, ContractID, 0, ContractType.Nothing, StrategyType.NONE, True, Nothing)
+        moMarkets = New MarketList(Host, ExchangeID, ContractID, 0, ContractType.Undefined, StrategyType.None, False, Nothing)
+        moExpiredOutrightMarkets = New MarketList(Host, ExchangeID, ContractID, 0, ContractType.Undefined, StrategyType.NONE, True, Nothing)
     End Sub
 
 #Region "IDisposable Support"

@@ -194,7 +194,7 @@ Friend Class frmContractPicker2
         moHost = poHost
         moContractTypes.Clear()
         ' The MaxValue wildcard lists all contract types.
-        moContractTypes.Add(ContractType.MaxValue)
+        moContractTypes.Add(ContractType.All)
         moExcludeClearingExchanges.Clear()
         SetupToolbar(False)
         InitExchangesAndContracts(GetDefaultContracts(poDefault))
@@ -234,7 +234,7 @@ Friend Class frmContractPicker2
         ' With no selected pane, the contracts grid is widened to the full width of the tab strip.
         pnlContracts.Width = pnlTabs.Width
         moContractTypes.Clear()
-        moContractTypes.Add(ContractType.MaxValue)
+        moContractTypes.Add(ContractType.All)
         moExcludeClearingExchanges.Clear()
         SetupToolbar(True)
         InitExchangesAndContracts(New List(Of Contract))
@@ -280,7 +280,7 @@ Friend Class frmContractPicker2
             moContractTypes = poContractTypes
         Else
             moContractTypes.Clear()
-            moContractTypes.Add(ContractType.MaxValue)
+            moContractTypes.Add(ContractType.All)
         End If
         If Not poExcludeClearingExchanges Is Nothing Then
             moExcludeClearingExchanges = poExcludeClearingExchanges
@@ -347,8 +347,8 @@ Friend Class frmContractPicker2
         gContracts.BeginUpdate()
         Dim oDefaultRow As GridRow = Nothing
         For Each oExchange As Exchange In moHost.MarketData.Exchanges
-            ' ContractType.MaxValue in the list means every contract type is allowed.
-            If moContractTypes.Contains(ContractType.MaxValue) OrElse moContractTypes.Contains(oExchange.ContractType) Then
+            ' ContractType.All in the list means every contract type is allowed.
+            If moContractTypes.Contains(ContractType.All) OrElse moContractTypes.Contains(oExchange.ContractType) Then
                 If Not moExcludeClearingExchanges.Contains(oExchange.ClearingExchange) Then
                     If oExchange.Enabled AndAlso oExchange.MarketDataType <> MarketDataType.None Then
                         If rbContracts.Checked OrElse rbMarkets.Checked OrElse rbSynthetics.Checked Then
