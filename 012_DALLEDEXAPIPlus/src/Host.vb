@@ -937,7 +937,7 @@ Public Class Host
             Dim loMsg As New MsgMissingResource
 
             For Each loResource As ResourceManager.MissingResource In ResourceManager.NewMissingResources.Values
-                loMsg.Resources.Add(loResource)
+                loMsg.Resources.Add(loResource.Key())
                 Dim lResource As ResourceManager.MissingResource = Nothing
                 ' Each resource is removed once it is added to the message. Entries added during
                 ' the loop may be sent now or on the next tick.
