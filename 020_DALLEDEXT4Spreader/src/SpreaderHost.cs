@@ -103,12 +103,14 @@ namespace DALLEDEX.T4Spreader
             mdFilledOrders.TryRemove(poOrder.UniqueID, out loRemoved);
         }
 
-        /// <summary>The strategy order is complete: it is no longer worked.</summary>
+        /// <summary>
+        /// The strategy order is complete (its working order has already unsubscribed its legs):
+        /// it is no longer worked.
+        /// </summary>
         internal void FinishOrder(SpreaderOrder poOrder)
         {
             SpreaderWorkingOrder loRemoved;
-            if (mdWorkingOrders.TryRemove(poOrder.UniqueID, out loRemoved))
-                loRemoved.HaltOrder();
+            mdWorkingOrders.TryRemove(poOrder.UniqueID, out loRemoved);
         }
 
         internal ConcurrentDictionary<string, SpreaderWorkingOrder> WorkingOrders()
