@@ -72,19 +72,19 @@ namespace DALLEDEX.T4Spreader.Execution {
                 Spreader.SpreaderHost.PostMessage(this.SpreaderNotification.LabelWithNotification(this.mOrder.UniqueID + " - Submission Failed. Invalid Market. Order Market: " + (this.mOrder.Market == null ? "" : this.mOrder.Market.Display.Description(true) + " : " + this.mOrder.Market.MarketID), "", false, "", "", ""), MessagePost.Asynchronous);
                 // The order ends here without any market subscription, so HaltOrder has nothing to
                 // undo.
-                this.FinishOrder((OrderChange) 5, "Invalid market.", new DateTime?());
+                this.FinishOrder(OrderChange.SubmitReject, "Invalid market.", new DateTime?());
             } else {
                 // Only Limit, Hit and Undefined go on; every other price type is rejected here.
                 if (this.mOrder.PriceType != PriceType.Limit && this.mOrder.PriceType != PriceType.Hit && this.mOrder.PriceType != PriceType.Undefined) {
                     string imsg = "Order";
-                    OrderChange chg = (OrderChange) 0;
+                    OrderChange chg = OrderChange.None;
                     switch (this.mOrder.PriceType) {
                     default:
                         // Every rejected price type except Market takes this change code.
-                        chg = (OrderChange) 7;
+                        chg = OrderChange.SubmitReject;
                         break;
                     case PriceType.Market:
-                        chg = (OrderChange) 35;
+                        chg = OrderChange.SubmitReject;
                         // Market is reported with its own change code and named a "Trade" in the
                         // messages.
                         imsg = "Trade";
@@ -116,10 +116,10 @@ namespace DALLEDEX.T4Spreader.Execution {
                     // accepted only while the mode is Active. Limit orders skip this check.
                     if ((this.mOrder.PriceType == PriceType.Hit || this.mOrder.PriceType == PriceType.Undefined) && marketMode != MarketMode.Active) {
                         Spreader.SpreaderHost.PostMessage(this.SpreaderNotification.LabelWithNotification(this.mOrder.UniqueID + " - Rejected on Mode [" + marketMode.ToString() + "]. " + this.mOrder.PriceType.ToString() + " Orders are only allowed while the market is open: " + (this.mOrder.Market == null ? "" : this.mOrder.Market.Display.Description(true) + " : " + this.mOrder.Market.MarketID), "", false, "", "", ""), MessagePost.Asynchronous);
-                        this.FinishOrder((OrderChange) 5, this.mOrder.PriceType.ToString() + " Orders are only allowed while the market is open.", new DateTime?());
+                        this.FinishOrder(OrderChange.SubmitReject, this.mOrder.PriceType.ToString() + " Orders are only allowed while the market is open.", new DateTime?());
                         SpreaderOrderUpdate spreaderOrderUpdate = new SpreaderOrderUpdate(this.mOrder) {
                             SubmitTime = new DateTime?(Spreader.SpreaderHost == null ? HighResolutionDateTime.Now : Spreader.SpreaderHost.Host().RemoteTime()),
-                            Change = (OrderChange) 5
+                            Change = OrderChange.SubmitReject
                         };
                         this.mOrder.UpdateOrder(spreaderOrderUpdate);
                         this.mPendingAction = PendingOrderAction.None;
@@ -134,7 +134,7 @@ namespace DALLEDEX.T4Spreader.Execution {
                                 (object) marketMode
                             });
                             Spreader.SpreaderHost.PostMessage(this.SpreaderNotification.LabelWithNotification(this.mOrder.UniqueID + " - Market Not Open. Market [" + (this.mOrder.Market == null ? "" : this.mOrder.Market.Display.Description(true) + " : " + this.mOrder.Market.MarketID) + "] Mode [" + marketMode.ToString() + "]", "", false, "", "", ""), MessagePost.Asynchronous);
-                            this.FinishOrder((OrderChange) 5, "Market not open.", new DateTime?(Spreader.SpreaderHost == null ? HighResolutionDateTime.Now : Spreader.SpreaderHost.Host().RemoteTime()));
+                            this.FinishOrder(OrderChange.SubmitReject, "Market not open.", new DateTime?(Spreader.SpreaderHost == null ? HighResolutionDateTime.Now : Spreader.SpreaderHost.Host().RemoteTime()));
                         } else {
                             this.ValidateSpreadPriceLimits(false, false);
                             // If the leg-size check fails, the method returns before any leg state
@@ -187,9 +187,9 @@ namespace DALLEDEX.T4Spreader.Execution {
                                     }
                                     SpreaderOrderUpdate spreaderOrderUpdate = new SpreaderOrderUpdate(this.mOrder) {
                                         SubmitTime = new DateTime?(Spreader.SpreaderHost == null ? HighResolutionDateTime.Now : Spreader.SpreaderHost.Host().RemoteTime()),
-                                        Change = (OrderChange) 6,
-                                        ResponsePending = (ResponsePending) 0,
-                                        Status = (OrderStatus) 1,
+                                        Change = OrderChange.SubmitSuccess,
+                                        ResponsePending = ResponsePending.None,
+                                        Status = OrderStatus.Working,
                                         StatusDetail = submittingStateDetail,
                                         WorkingVolume = this.Order.Update.NewVolume,
                                         TotalFillVolume = this.mOrderFills != null ? this.mOrderFills.BalancedQty : 0,
