@@ -258,4 +258,71 @@ public class ChartTests
         Assert.Equal((o0 + c0) / 2, series[1].Open, 9);
         Assert.Equal(104, series[1].High, 9);
     }
+
+    [Fact]
+    public void PluginStudyIsLoadedFromThePluginFolderAndDrawnByTheChart()
+    {
+        // the chart's plug-in folder: a subfolder of Plugins under the data path (none is set
+        // here, so under the current directory, a scratch one) holding the plug-in's assembly
+        string cwd = Environment.CurrentDirectory;
+        string root = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "ChartTests-" + Guid.NewGuid().ToString("N"));
+        string folder = System.IO.Path.Combine(root, "Plugins", "AverageRange");
+        System.IO.Directory.CreateDirectory(folder);
+        string dll = typeof(PluginTests).Assembly.Location;
+        System.IO.File.Copy(dll, System.IO.Path.Combine(folder, System.IO.Path.GetFileName(dll)), true);
+        try
+        {
+            Environment.CurrentDirectory = root;
+            DALLEDEX.T4Chart.Studies.Plugin.PluginStudyLoader.Initialize();
+        }
+        finally
+        {
+            Environment.CurrentDirectory = cwd;
+        }
+        var def = DALLEDEX.T4Chart.Studies.Plugin.PluginStudyLoader.PluginStudies.Single(d => d.StudyName == "Average Range");
+
+        var market = new DummyMarket("XCME_DUMMY2", "Dummy Jun26", new Price(1m), 1, 50m);
+        using (var form = new Form { Width = 800, Height = 600 })
+        {
+            var chart = new TradeChart { Dock = DockStyle.Fill };
+            form.Controls.Add(chart);
+            form.Show();
+            chart.BarInterval = new BarInterval(ChartType.Bar, ChartInterval.Minute, 30, 0d);
+            chart.LoadChart(market);
+
+            // a volatility study is an indicator: it gets a panel of its own
+            var panel = chart.CreatePanel();
+            var study = DALLEDEX.T4Chart.Studies.Plugin.PluginStudyLoader.CreateStudy(def, panel, chart.BarInterval, chart.PrimaryBars.Market);
+            Assert.NotNull(study);
+            chart.AddStudy(study);
+
+            var until = DateTime.Now.AddSeconds(20);
+            var data = ((DALLEDEX.T4Chart.DataProvider.IDataProvider)study).Data;
+            while (DateTime.Now < until && data.Count < 10)
+            {
+                Application.DoEvents();
+                System.Threading.Thread.Sleep(20);
+                data = ((DALLEDEX.T4Chart.DataProvider.IDataProvider)study).Data;
+            }
+            var bars = chart.PrimaryBars.BarData;
+            // the plug-in's average range of three bars, from the third bar on
+            Assert.Equal(bars.Count - 2, data.Count);
+            var last = Enumerable.Range(bars.Count - 3, 3).Select(i => bars[i].High - bars[i].Low).Average();
+            Assert.Equal(last, ((PluginTests.RangePoint)((DALLEDEX.T4Chart.Studies.Plugin.PluginDataPoint)data[data.Count - 1]).DataPoint).Range, 9);
+
+            // the study's panel is drawn below the bars
+            using (var image = chart.GetImage())
+            {
+                var rect = panel.PlotRectangle;
+                Assert.True(rect.Top > image.Height / 2);
+                var colors = new HashSet<int>();
+                for (int x = (int)rect.Left + 2; x < rect.Right - 2; x += 2)
+                    for (int y = (int)rect.Top + 2; y < rect.Bottom - 2; y += 2)
+                        colors.Add(image.GetPixel(x, y).ToArgb());
+                Assert.True(colors.Count > 1, "the study panel's plot is blank");
+            }
+            form.Close();
+        }
+        System.IO.Directory.Delete(root, true);
+    }
 }
