@@ -10,6 +10,7 @@ using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Grid.Types;
 
 using DALLEDEX.T4Chart.Util;
+using DALLEDEX.T4Grid.Util;
 
 namespace DALLEDEX.T4Chart.ComparativeChart
 {

@@ -15,6 +15,8 @@ using DALLEDEX.T4Chart;
 using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Chart.Studies;
 using DALLEDEX.T4Chart.Util;
+using DataPoint = DALLEDEX.T4Chart.ComparativeChart.Chart.Data.DataPoint;
+using DataSeries = DALLEDEX.T4Chart.ComparativeChart.Chart.Data.DataSeries;
 
 
 namespace DALLEDEX.T4Chart.ComparativeChart

@@ -13,6 +13,7 @@ using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Chart.ComparativeChart.Chart;
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Grid.Types;
+using DALLEDEX.T4Grid.WinAPI;
 
 namespace DALLEDEX.T4Chart.ComparativeChart
 {
@@ -738,23 +739,10 @@ namespace DALLEDEX.T4Chart.ComparativeChart
                     }
                 }
 
-                // BitBlt is faster than DrawImage for straight pixel data transfers.
-                IntPtr destDC = e.Graphics.GetHdc();
-                IntPtr memdc = Gdi32.CreateCompatibleDC(destDC);
-                IntPtr oldbmp = Gdi32.SelectObject(memdc, mBackBuffer.GetHbitmap());
-
                 // Only the clip rectangle is copied. Source and destination share coordinates
-                // because the buffer is the same size as the client or larger.
-                Gdi32.BitBlt(
-                    destDC, e.ClipRectangle.X, e.ClipRectangle.Y, e.ClipRectangle.Width, e.ClipRectangle.Height,
-                    memdc, e.ClipRectangle.X, e.ClipRectangle.Y, Gdi32.TernaryRasterOperations.SRCCOPY);
-
-                // The bitmap selected out here is the one GetHbitmap created, so deleting it
-                // releases that GDI handle. The original bitmap goes back into the memory DC.
-                IntPtr hobj = Gdi32.SelectObject(memdc, oldbmp);
-                Gdi32.DeleteObject(hobj);
-                Gdi32.DeleteDC(memdc);
-                e.Graphics.ReleaseHdc(destDC);
+                // because the buffer is the same size as the client or larger. (gdi32's BitBlt,
+                // faster on Windows, is not there under Mono.)
+                e.Graphics.DrawImage(mBackBuffer, e.ClipRectangle, e.ClipRectangle, GraphicsUnit.Pixel);
 
                 // Set only after a full paint, so DoRefresh(true) can later repaint without
                 // rebuilding the buffer content.
@@ -1139,7 +1127,7 @@ namespace DALLEDEX.T4Chart.ComparativeChart
         /// When preserverbuffer is true, the existing image is repainted without recomputing
         /// layout. OnPaint still decides whether to redraw the content.
         /// </summary>
-        internal void DoRefresh(bool preserverbuffer)
+        internal void DoRefresh(bool preserverbuffer = false)
         {
             if (!preserverbuffer)
             {

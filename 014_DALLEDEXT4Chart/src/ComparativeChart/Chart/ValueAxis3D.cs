@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Drawing;
 using System.Drawing.Drawing2D;
 using DALLEDEX.T4Chart.Util;
+using DALLEDEX.T4Grid.Util;
 
 namespace DALLEDEX.T4Chart.ComparativeChart.Chart
 {

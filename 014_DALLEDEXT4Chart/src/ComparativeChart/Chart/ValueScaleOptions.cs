@@ -36,7 +36,8 @@ namespace DALLEDEX.T4Chart.ComparativeChart.Chart
 			ScaleTight = 1,
 			ScaleLogarithmic = 2,
 			ScaleReversed = 4,
-			ScaleSymmetric = 8
+			ScaleSymmetric = 8,
+			CropAtZero = 16
 		}
 
 		#endregion

@@ -10,6 +10,7 @@ using DALLEDEX.T4Chart.DataProvider;
 using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Grid.Configuration;
 using DataPoint = DALLEDEX.T4Chart.ComparativeChart.Chart.Data.DataPoint;
+using DataSeries = DALLEDEX.T4Chart.ComparativeChart.Chart.Data.DataSeries;
 
 namespace DALLEDEX.T4Chart.ComparativeChart.Studies {
    // Abstract base class for comparisons.

@@ -6,6 +6,8 @@ using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Chart.MarketData;
 
 using DALLEDEX.T4Chart.ComparativeChart.Chart.Data;
+using DataPoint = DALLEDEX.T4Chart.ComparativeChart.Chart.Data.DataPoint;
+using DataSeries = DALLEDEX.T4Chart.ComparativeChart.Chart.Data.DataSeries;
 
 
 namespace DALLEDEX.T4Chart.ComparativeChart.Studies

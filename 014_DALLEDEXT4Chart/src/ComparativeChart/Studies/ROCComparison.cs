@@ -8,6 +8,8 @@ using DALLEDEX.T4Chart.Studies.Computations;
 using DALLEDEX.T4Chart.DataProvider;
 using DALLEDEX.T4Chart.MarketData;
 using DALLEDEX.T4Chart.ChartData;
+using DataPoint = DALLEDEX.T4Chart.ComparativeChart.Chart.Data.DataPoint;
+using DataSeries = DALLEDEX.T4Chart.ComparativeChart.Chart.Data.DataSeries;
 
 
 namespace DALLEDEX.T4Chart.ComparativeChart.Studies

@@ -4,6 +4,8 @@ using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Chart.ComparativeChart.Chart;
 using DALLEDEX.T4Chart.ComparativeChart.Chart.Data;
 using DALLEDEX.T4Chart.MarketData;
+using DataPoint = DALLEDEX.T4Chart.ComparativeChart.Chart.Data.DataPoint;
+using DataSeries = DALLEDEX.T4Chart.ComparativeChart.Chart.Data.DataSeries;
 
 namespace DALLEDEX.T4Chart.ComparativeChart.Studies
 {
