@@ -241,6 +241,19 @@ public class ChartTests
     }
 
     [Fact]
+    public void RenkoBricksFormOnceThePriceMovesAWholeBrick()
+    {
+        // bricks of 4 ticks of 0.25: the first trade sets the level, half a brick does nothing,
+        // a move of 2.25 lays two rising bricks
+        var series = FromTrades(ChartType.Renko, ChartInterval.Renko, 4,
+            (1, 100m, 1), (2, 100.5m, 1), (3, 102.25m, 1));
+
+        Assert.Equal(2, series.Count);
+        Assert.Equal(new[] { 100.0, 101, 100, 101 }, Ohlc(series[0]));
+        Assert.Equal(new[] { 101.0, 102, 101, 102 }, Ohlc(series[1]));
+    }
+
+    [Fact]
     public void HeikinAshiBarsAverageThePlainBars()
     {
         // plain minute bars (100, 102, 99, 101) and (101, 104, 101, 103)

@@ -190,7 +190,9 @@ namespace DALLEDEX.T4Chart.ChartData.Aggregators
 							
 							// Open and close are passed swapped, so these seed bricks have open
 							// below close and rise.
-							mPreviousBar = new LiveBarDataPoint(time, time, close, open, blow, bhigh, 0, 0, 0, 0, 0, 0, tradedate, tag, islive);
+							// Bricks of one price move are 1 ms apart, as in the trend loops below.
+							DateTime btime = mPreviousBar != null && time <= mPreviousBar.Time ? mPreviousBar.Time.AddMilliseconds(1) : time;
+							mPreviousBar = new LiveBarDataPoint(btime, time, close, open, blow, bhigh, 0, 0, 0, 0, 0, 0, tradedate, tag, islive);
 							
 							AddDataPoint(mPreviousBar, queueing);
 							lvl += mBrickSize;
@@ -209,7 +211,8 @@ namespace DALLEDEX.T4Chart.ChartData.Aggregators
 							
 							// Open and close are passed swapped, so these seed bricks have open
 							// above close and fall.
-							mPreviousBar = new LiveBarDataPoint(time, time, close, bhigh, blow, open, 0, 0, 0, 0, 0, 0, tradedate, tag, islive);
+							DateTime btime = mPreviousBar != null && time <= mPreviousBar.Time ? mPreviousBar.Time.AddMilliseconds(1) : time;
+							mPreviousBar = new LiveBarDataPoint(btime, time, close, bhigh, blow, open, 0, 0, 0, 0, 0, 0, tradedate, tag, islive);
 							
 							AddDataPoint(mPreviousBar, queueing);
 							lvl -= mBrickSize;
