@@ -1,4 +1,5 @@
 using DALLEDEX.T4Grid.Performance;
+using DALLEDEX.T4Controls.ForwardCurves.Chart;
 
 namespace DALLEDEX.T4Controls.ForwardCurves {
     class ChartMetrics {

@@ -13,6 +13,8 @@ using DALLEDEX.T4Grid.Scroll;
 
 using BorderStyle = DALLEDEX.T4Controls.SpreadMatrix.BorderStyle;
 using SelectionMode = DALLEDEX.T4Grid.SelectionMode;
+using MarketManager = DALLEDEX.T4Controls.SpreadMatrix.MarketManager;
+using PositionDisplay = DALLEDEX.T4Controls.SpreadMatrix.PositionDisplay;
 
 namespace DALLEDEX.T4Controls.ForwardCurves
 {
@@ -647,7 +649,7 @@ namespace DALLEDEX.T4Controls.ForwardCurves
                             }
 
                             // Cell that displays the currents position for the given contract
-                            if (Settings.GridDisplayPositions != PositionType.Invalid)
+                            if (Settings.GridDisplayPositions != PositionDisplay.None)
                             {
                                 Position position = null;
                                 if(mAccount != null)
@@ -724,7 +726,7 @@ namespace DALLEDEX.T4Controls.ForwardCurves
                                 bottomMostElement = container;
                             }
 
-                            if (Settings.GridDisplayPositions != PositionType.Invalid)
+                            if (Settings.GridDisplayPositions != PositionDisplay.None)
                             {
                                 MatrixItem container = new EmptyMatrixItem(this, col++, row);
                                 container.Borders.Set(BorderStyle.Thick, BorderSide.Left | BorderSide.Right);
@@ -803,7 +805,7 @@ namespace DALLEDEX.T4Controls.ForwardCurves
                                 }
 
                                 // Cell that displays the currents position for the given contract
-                                if (Settings.GridDisplayPositions != PositionType.Invalid)
+                                if (Settings.GridDisplayPositions != PositionDisplay.None)
                                 {
                                     Position position = null;
                                     if (mAccount != null)

@@ -2,6 +2,7 @@ using System.Drawing;
 
 using DALLEDEX.APIPlus;
 using DALLEDEX.T4Controls.Util;
+using DisposableCollection = DALLEDEX.T4Chart.DisposableCollection;
 
 namespace DALLEDEX.T4Controls.MiniMarket
 {

@@ -5,6 +5,7 @@ using DALLEDEX.T4Chart.Util;
 using DALLEDEX.T4Grid;
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Grid.Util;
+using DrawingUtil = DALLEDEX.T4Chart.Util.DrawingUtil;
 
 namespace DALLEDEX.T4Controls.SpreadMatrix
 {

@@ -4,6 +4,7 @@ using DALLEDEX.APIPlus;
 using DALLEDEX.T4Chart.Util;
 using DALLEDEX.T4Grid;
 using DALLEDEX.T4Grid.Util;
+using DrawingUtil = DALLEDEX.T4Chart.Util.DrawingUtil;
 
 namespace DALLEDEX.T4Controls.SpreadMatrix
 {

@@ -9,6 +9,7 @@ using DALLEDEX.T4Grid;
 using DALLEDEX.T4Grid.Configuration;
 using DALLEDEX.T4Chart;
 using DALLEDEX.T4Chart.Util;
+using SortDirection = DALLEDEX.T4Grid.SortDirection;
 
 namespace DALLEDEX.T4Controls.SpreadMatrix
 {
@@ -1222,7 +1223,7 @@ namespace DALLEDEX.T4Controls.SpreadMatrix
                     mb.SetCellValue(bbi);
 
                     //add the position chart cell data
-                    if (Settings.OutrightPositionDisplay != OutrightPositionDisplay.None)
+                    if (Settings.OutrightPositionDisplay != PositionDisplay.None)
                     {
                         Position pos = null;
 

@@ -7,6 +7,7 @@ using DALLEDEX.APIPlus;
 using DALLEDEX.T4Controls.MiniMarket;
 using DALLEDEX.T4Controls.Util;
 using DALLEDEX.T4Chart.Util;
+using DisposableCollection = DALLEDEX.T4Chart.DisposableCollection;
 
 namespace DALLEDEX.T4Controls.SpreadMatrix
 {

@@ -230,7 +230,7 @@ namespace DALLEDEX.T4Controls.Chart.Markets
         public string PriceToDisplay(double price)
         {
             if (mActiveMarket != null)
-                return Price.ToDisplay(this, new Price(price).RoundToNearest(this));
+                return Price.ToDisplay(this, new Price((decimal)price).RoundToNearest(this));
             Tracing.Trace("ContractExpiryMarket.TicksToDisplay(), Market is not yet initialized.");
             return price.ToString();
         }
@@ -261,7 +261,7 @@ namespace DALLEDEX.T4Controls.Chart.Markets
         public double PriceToCash(double price)
         {
             if (mActiveMarket != null)
-                return (double)new Price(price).ToCash(this);
+                return (double)new Price((decimal)price).ToCash(this);
             Tracing.Trace("ContractExpiryMarket.TicksToCash(), Market is not yet initialized.");
             return price;
         }

@@ -4,6 +4,7 @@ using DALLEDEX.APIPlus;
 using DALLEDEX.T4Chart;
 using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Chart.MarketData;
+using Dummy = DALLEDEX.T4Chart.MarketData.Dummy;
 using DALLEDEX.T4Controls.Chart.Markets.Util;
 
 namespace DALLEDEX.T4Controls.Chart.Markets
@@ -230,7 +231,7 @@ namespace DALLEDEX.T4Controls.Chart.Markets
             // Before the active market is known, conversions fall back to plain number text or
             // return the input unchanged, since no tick size or point value is available.
             if (mActiveMarket != null) 
-                return Price.ToDisplay(this, new Price(price).RoundToNearest(this));
+                return Price.ToDisplay(this, new Price((decimal)price).RoundToNearest(this));
             
             Tracing.Trace("ContractVolMarket.TicksToDisplay(), [{0}], Market is not yet initialized.", this.MarketID);
             return price.ToString();
@@ -261,7 +262,7 @@ namespace DALLEDEX.T4Controls.Chart.Markets
         public double PriceToCash(double price)
         {
             if (mActiveMarket != null)
-                return (double)new Price(price).ToCash(this);
+                return (double)new Price((decimal)price).ToCash(this);
 
             Tracing.Trace("ContractVolMarket.TicksToCash(), [{0}], Market is not yet initialized.", this.MarketID);
             return price;

@@ -209,7 +209,7 @@ namespace DALLEDEX.T4Controls.Chart.Markets
       {
          // The price is rounded to the market's nearest valid price before it is formatted, so
          // off-tick values display as a valid tick.
-         return Price.ToDisplay(this, new Price(price).RoundToNearest(this));
+         return Price.ToDisplay(this, new Price((decimal)price).RoundToNearest(this));
       }
 
       public double DisplayToPrice(string display)
@@ -227,7 +227,7 @@ namespace DALLEDEX.T4Controls.Chart.Markets
 
       public double PriceToCash(double price)
       {
-         return Convert.ToDouble(new Price(price).ToCash(this));
+         return Convert.ToDouble(new Price((decimal)price).ToCash(this));
       }
 
       public IMarketPrice PriceFromPrice(double price)

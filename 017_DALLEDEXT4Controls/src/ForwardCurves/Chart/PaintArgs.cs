@@ -38,7 +38,7 @@ namespace DALLEDEX.T4Controls.ForwardCurves.Chart
                     var p = new Price(v);
                     if (this.Data != null && this.Data.Count > 0)
                     {
-                        return p.ToDisplay(this.Data[0].Market, PriceDisplayOption.Adaptive);
+                        return Price.ToDisplay(this.Data[0].Market, p, PriceDisplayOption.Adaptive);
                     }
                     else
                     {

@@ -7,6 +7,7 @@ namespace DALLEDEX.T4Controls.ForwardCurves.Chart
 
     using DALLEDEX;
     using DALLEDEX.T4Grid.Types;
+    using DALLEDEX.APIPlus;
 
     internal class PriceAxis
     {

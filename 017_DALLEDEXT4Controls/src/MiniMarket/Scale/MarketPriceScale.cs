@@ -131,7 +131,7 @@ namespace DALLEDEX.T4Controls.MiniMarket.Scale
                 // The plot range is split into one slot per price. An inclusive range of N
                 // increments holds N+1 prices. Example: 100 px for range 0..9 gives 10 px per
                 // price.
-                return (float)DALLEDEX.T4Grid.Types.Range.Diff<float>(this.mPlotRange) / ((float)((float)this.PricePoints + 1f));
+                return (float)DALLEDEX.T4Grid.Types.Range.Diff(this.mPlotRange) / ((float)((float)this.PricePoints + 1f));
             }
         }
 
@@ -139,7 +139,7 @@ namespace DALLEDEX.T4Controls.MiniMarket.Scale
         {
             get
             {
-                return DALLEDEX.T4Grid.Types.Range.Diff<decimal>(this.mScalePriceIncrementRange);
+                return DALLEDEX.T4Grid.Types.Range.Diff(this.mScalePriceIncrementRange);
             }
         }
 
@@ -159,7 +159,7 @@ namespace DALLEDEX.T4Controls.MiniMarket.Scale
             DALLEDEX.T4Grid.Types.Range<decimal> priceRange = new DALLEDEX.T4Grid.Types.Range<decimal>(pricerange.Start.ToIncrements(this.mMarket), pricerange.End.ToIncrements(this.mMarket));
             // A change in tick size or value per tick invalidates the increment values, so the
             // scale is rebuilt. A zero-width scale, including the first update, is also rebuilt.
-            if (market.MinPriceIncrement != this.mMarket.MinPriceIncrement || market.VPT != this.mMarket.VPT || DALLEDEX.T4Grid.Types.Range.Diff<decimal>(mScalePriceIncrementRange) == 0M)
+            if (market.MinPriceIncrement != this.mMarket.MinPriceIncrement || market.VPT != this.mMarket.VPT || DALLEDEX.T4Grid.Types.Range.Diff(mScalePriceIncrementRange) == 0M)
             {
                 this.mMarket = market;
                 this.SetDefaultScaleRange(priceRange);
