@@ -123,7 +123,9 @@ namespace DALLEDEX.T4Chart.ComparativeChart.Chart
             {
                 SizeF sz = g.MeasureString(Text ?? string.Empty, font, (int)Math.Min(MaxTextWidth, int.MaxValue));
                 g.TranslateTransform(AnchorPoint.X, AnchorPoint.Y);
-                g.RotateTransform(Rotation);
+                // a positive rotation turns the text counter-clockwise: a label ending at its
+                // tick hangs down to the left of it
+                g.RotateTransform(-Rotation);
                 float x, y;
                 switch (AnchorPos)
                 {
