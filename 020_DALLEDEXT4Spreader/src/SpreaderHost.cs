@@ -163,8 +163,15 @@ namespace DALLEDEX.T4Spreader
 
         private void Enqueue(Message[] poMessages)
         {
-            if (!mbDisposed)
-                moPostQueue.Add(poMessages);
+            try
+            {
+                if (!mbDisposed)
+                    moPostQueue.Add(poMessages);
+            }
+            catch (InvalidOperationException)
+            {
+                // Disposed meanwhile: the messages are no longer wanted.
+            }
         }
 
         private void PostThread()
