@@ -1017,7 +1017,7 @@ Partial Public Class Core
         OptionStrategySolverAddStrategyItem(OptionStrategies.StrategyItem.FromMarket(poMarket))
     End Sub
 
-    Public Sub OptionStrategySolverAddStrategyItem(ByVal poItem As OptionStrategies.StrategyItem)
+    Friend Sub OptionStrategySolverAddStrategyItem(ByVal poItem As OptionStrategies.StrategyItem)
         Dim lfrm = GetOptionStrategySolver()
         lfrm.AddStrategyItem(poItem)
         OptionStrategySolverShow(True)
