@@ -338,4 +338,52 @@ public class ChartTests
         }
         System.IO.Directory.Delete(root, true);
     }
+
+    [Fact]
+    public void ComparativeChartPlacesItsMarketsAlongTheCategoryAxis()
+    {
+        var markets = new List<IMarket>
+        {
+            new DummyMarket("XCME_A", "Alpha", new Price(1m), 1, 50m),
+            new DummyMarket("XCME_B", "Beta", new Price(1m), 1, 50m),
+            new DummyMarket("XCME_C", "Gamma", new Price(1m), 1, 50m),
+        };
+        using (var form = new Form { Width = 800, Height = 500 })
+        {
+            var chart = new DALLEDEX.T4Chart.ComparativeChart.ComparativeChart { Dock = DockStyle.Fill };
+            form.Controls.Add(chart);
+            form.Show();
+            chart.SetMarkets(markets);
+            Assert.Equal(markets.Select(m => m.MarketID), chart.GetMarkets().Select(m => m.MarketID));
+
+            // walking left to right along each row, the markets under the points come in the
+            // order they were given; the category strip lies somewhere below the panels
+            List<string> found = null;
+            var until = DateTime.Now.AddSeconds(10);
+            while (DateTime.Now < until)
+            {
+                Application.DoEvents();
+                System.Threading.Thread.Sleep(20);
+                found = null;
+                for (int y = chart.Height - 1; y > chart.Height / 2 && found == null; y--)
+                {
+                    var row = new List<string>();
+                    for (int x = 0; x < chart.Width; x++)
+                    {
+                        var m = chart.GetMarketAtPoint(new Point(x, y));
+                        if (m != null && (row.Count == 0 || row[row.Count - 1] != m.MarketID))
+                            row.Add(m.MarketID);
+                    }
+                    if (row.Count == markets.Count)
+                        found = row;
+                }
+                if (found != null)
+                    break;
+            }
+            Assert.NotNull(found);
+            Assert.Equal(markets.Select(m => m.MarketID), found);
+            Assert.Null(chart.GetMarketAtPoint(new Point(-5, -5)));
+            form.Close();
+        }
+    }
 }
