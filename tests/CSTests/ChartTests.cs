@@ -254,6 +254,41 @@ public class ChartTests
     }
 
     [Fact]
+    public void PointAndFigureColumnsRiseAndReverseByWholeBoxes()
+    {
+        // boxes of 4 ticks of 0.25 (1.0), one-box reversal: the first trade fixes the grid at
+        // 100, 102.4 opens a rising column to 102, 103.6 extends it to 103, 101.9 reverses into
+        // a falling column from 102, and 99.5 extends that one down to 100
+        var series = FromTrades(ChartType.PointAndFigure, ChartInterval.Tick, 4,
+            (1, 100.3m, 1), (2, 102.4m, 1), (3, 103.6m, 1), (4, 101.9m, 1), (5, 99.5m, 1));
+
+        Assert.Equal(2, series.Count);
+        var rising = (IPointAndFigureDataPoint)series[0];
+        var falling = (IPointAndFigureDataPoint)series[1];
+        Assert.Equal(PointAndFigureDataPoint.BoxDirection.Rising, rising.Direction);
+        Assert.Equal(100, series[0].Low, 9);
+        Assert.Equal(103, series[0].High, 9);
+        Assert.Equal(PointAndFigureDataPoint.BoxDirection.Falling, falling.Direction);
+        Assert.Equal(102, series[1].High, 9);
+        Assert.Equal(100, series[1].Low, 9);
+        Assert.True(series[1].Time > series[0].Time);
+    }
+
+    [Fact]
+    public void TickBarsHoldAFixedNumberOfTrades()
+    {
+        // bars of 3 trades: 7 trades make two whole bars and one begun
+        var series = FromTrades(ChartType.Bar, ChartInterval.Tick, 3,
+            (1, 100m, 1), (2, 101m, 2), (3, 99m, 1), (4, 98m, 1), (5, 98.5m, 3), (6, 97m, 1), (7, 96m, 5));
+
+        Assert.Equal(3, series.Count);
+        Assert.Equal(new[] { 100.0, 101, 99, 99 }, Ohlc(series[0]));
+        Assert.Equal(new[] { 98.0, 98.5, 97, 97 }, Ohlc(series[1]));
+        Assert.Equal(new[] { 96.0, 96, 96, 96 }, Ohlc(series[2]));
+        Assert.Equal(new[] { 4, 5, 5 }, series.Cast<IBarDataPoint>().Select(b => b.Volume).ToArray());
+    }
+
+    [Fact]
     public void HeikinAshiBarsAverageThePlainBars()
     {
         // plain minute bars (100, 102, 99, 101) and (101, 104, 101, 103)
