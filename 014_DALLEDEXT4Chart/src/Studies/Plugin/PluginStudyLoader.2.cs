@@ -34,7 +34,9 @@ namespace DALLEDEX.T4Chart.Studies.Plugin
             {
                 string appDataPath = GetAppDataPath();
                 AggregateCatalog aggregateCatalog = new AggregateCatalog();
-                string pluginPath = Path.Combine(appDataPath, "Plugins");
+                // Made absolute here: Directory.Exists reads a relative path against the current
+                // directory, but DirectoryCatalog reads it against the application's base folder.
+                string pluginPath = Path.GetFullPath(Path.Combine(appDataPath, "Plugins"));
                 if (!Directory.Exists(pluginPath))
                 {
                     try
