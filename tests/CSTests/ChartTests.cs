@@ -13,11 +13,6 @@ using DALLEDEX.T4Chart.Studies.Computations;
 using DALLEDEX.T4Chart.Studies.PivotPointScript;
 using Xunit;
 
-// Windows Forms under Mono keeps one driver for the whole process: forms shown from several
-// test threads at once crash it (SIGSEGV). ChartTests, GridTests and ControlsTests all show
-// forms, so the assembly's test classes run one after another.
-[assembly: CollectionBehavior(DisableTestParallelization = true)]
-
 /// <summary>
 /// 014: bars built from trades, a study's values, the custom-study scripting language and the
 /// pivot formulas, and the main chart drawing bars.
