@@ -41,6 +41,40 @@ public class ControlsTests
         }
     }
 
+    [Fact]
+    public void OneScriptEditorPerStudyAndReplacingItClosesTheOldOne()
+    {
+        var registry = DALLEDEX.T4Chart.Scripting.ScriptRegistry.Instance;
+        var study = registry.CreateScript(DALLEDEX.T4Chart.StudyType.Indicator, "EditorTest", "ET", "editor test", "", DALLEDEX.T4Chart.StudyCategory.CustomIndicator);
+        var other = registry.CreateScript(DALLEDEX.T4Chart.StudyType.Indicator, "EditorTest2", "ET2", "editor test", "", DALLEDEX.T4Chart.StudyCategory.CustomIndicator);
+        var manager = ScriptEditorWindowManager.Instance;
+        using (var first = new Form { ShowInTaskbar = false })
+        using (var second = new Form { ShowInTaskbar = false })
+        using (var third = new Form { ShowInTaskbar = false })
+        {
+            bool firstClosed = false, secondClosed = false;
+            first.FormClosed += (s, e) => firstClosed = true;
+            second.FormClosed += (s, e) => secondClosed = true;
+            first.Show();
+            second.Show();
+            third.Show();
+
+            manager.RegisterEditorWindow(study, first);
+            manager.RegisterEditorWindow(other, third);
+            Assert.Same(first, manager.GetEditorWindow(study));
+
+            manager.RegisterEditorWindow(study, second);
+            Assert.True(firstClosed);
+            Assert.Same(second, manager.GetEditorWindow(study));
+            Assert.Same(third, manager.GetEditorWindow(other));
+
+            manager.DeRegisterEditorWindow(study);
+            Assert.Null(manager.GetEditorWindow(study));
+            Assert.False(secondClosed);
+            manager.DeRegisterEditorWindow(other);
+        }
+    }
+
 #if CONTROLS_HOST
     // The trading-control tests need 012's Host, which is built once 012 compiles whole. Then
     // define CONTROLS_HOST (or drop this #if). They log in to the stand-in trading server
