@@ -10,10 +10,10 @@ namespace DALLEDEX.T4Chart
 	/// </summary>
     class PerformanceTimer
     {
-        [DllImport("kernel32.dll")]
-        private static extern int QueryPerformanceFrequency(out long frequency);
-        [DllImport("kernel32.dll")]
-        private static extern int QueryPerformanceCounter(out long tick);
+        // The counter is read through Stopwatch, which is QueryPerformanceCounter on Windows and
+        // the system's monotonic clock elsewhere (kernel32 is not there under Mono).
+        private static int QueryPerformanceFrequency(out long frequency) { frequency = System.Diagnostics.Stopwatch.Frequency; return 1; }
+        private static int QueryPerformanceCounter(out long tick) { tick = System.Diagnostics.Stopwatch.GetTimestamp(); return 1; }
 
         /// <summary>
         /// _stop and _start stay zero until Stop and Start are called, so reading an elapsed value

@@ -421,4 +421,54 @@ public class ChartTests
             form.Close();
         }
     }
+
+    [Fact]
+    public void MarketProfileChartComputesAndDrawsTheProfilesOfItsMarket()
+    {
+        var market = new DummyMarket("XCME_PROFILE", "Profile Mar26", new Price(1m), 1, 50m);
+        using (var form = new Form { Width = 800, Height = 600 })
+        {
+            var chart = new DALLEDEX.T4Chart.MarketProfile.ProfileChart { Dock = DockStyle.Fill };
+            form.Controls.Add(chart);
+            form.Show();
+            var states = new List<ChartState>();
+            chart.ChartStateChanged += (s, e) => states.Add(chart.ChartState);
+            chart.LoadMarket(market);
+            Assert.Equal(ChartState.LoadingData, chart.ChartState);
+
+            // the profile data are computed (with the high-resolution timer, which must work
+            // without kernel32) once the dummy market's days arrive
+            var until = DateTime.Now.AddSeconds(20);
+            while (DateTime.Now < until && chart.ChartState != ChartState.DisplayingData)
+            {
+                Application.DoEvents();
+                System.Threading.Thread.Sleep(20);
+            }
+            Assert.Equal(ChartState.DisplayingData, chart.ChartState);
+            Assert.Contains(ChartState.DisplayingData, states);
+            for (int i = 0; i < 20; i++)
+            {
+                Application.DoEvents();
+                System.Threading.Thread.Sleep(10);
+            }
+
+            using (var image = new Bitmap(chart.Width, chart.Height))
+            {
+                chart.DrawToBitmap(image, new Rectangle(0, 0, chart.Width, chart.Height));
+                // inside the plot, away from its frame and the scales, an empty profile chart has
+                // only its light grid lines and price bands; the profiles bring their columns and
+                // the dark text of their info boxes
+                int dark = 0;
+                for (int x = 60; x < image.Width - 60; x++)
+                    for (int y = 15; y < image.Height - 40; y++)
+                    {
+                        var c = image.GetPixel(x, y);
+                        if (c.R + c.G + c.B < 200)
+                            dark++;
+                    }
+                Assert.True(dark > 200, "dark pixels in the plot: " + dark);
+            }
+            form.Close();
+        }
+    }
 }
