@@ -570,6 +570,119 @@ namespace DALLEDEX.T4Chart
             Raise(ReloadRequest, "ReloadChart");
         }
 
+        #region Commands of the chart window's toolbar and hot keys
+
+        /// <summary>
+        /// The market the chart trades and the order events name: the primary market.
+        /// </summary>
+        public IMarket ActiveMarket { get { return PrimaryMarket; } }
+
+        /// <summary>
+        /// The markets loaded, primary first.
+        /// </summary>
+        public IList<IMarket> Markets
+        {
+            get
+            {
+                var markets = new List<IMarket>();
+                if (PrimaryMarket != null) markets.Add(PrimaryMarket);
+                if (SecondaryMarket != null) markets.Add(SecondaryMarket);
+                return markets;
+            }
+        }
+
+        /// <summary>
+        /// The bar size as the window's title shows it, e.g. "5 Minutes", or "5 Minutes Renko"
+        /// for a chart type other than bars.
+        /// </summary>
+        public string ChartIntervalDescription
+        {
+            get
+            {
+                string text = BarInterval.ToString(false);
+                if (BarInterval.ChartType != ChartType.Bar)
+                    text += " " + BarInterval.ChartType.GetEnumValueDescription();
+                return text;
+            }
+        }
+
+        public void ReloadChart()
+        {
+            ReloadChart("Reload requested.");
+        }
+
+        public void ToggleCrosshairs()
+        {
+            DrawCrosshairs = !DrawCrosshairs;
+        }
+
+        /// <summary>
+        /// Global crosshairs are shared by every chart; the other charts hear of the change
+        /// through GlobalSettingsChanged.
+        /// </summary>
+        public void ToggleGlobalCrosshairs()
+        {
+            mChartProperties.GlobalCrosshairs = !mChartProperties.GlobalCrosshairs;
+            Invalidate();
+        }
+
+        public void ToggleTrading()
+        {
+            TradingEnabled = !TradingEnabled;
+        }
+
+        public void ToggleOrderDisplay()
+        {
+            mOrderDisplayOptions.DisplayOrders = !mOrderDisplayOptions.DisplayOrders;
+            ResetPaintBuffers();
+            Invalidate();
+        }
+
+        public void ToggleSummaries()
+        {
+            bool show = mMainPanel == null || !mMainPanel.DisplaySummaries;
+            foreach (var panel in mPanels)
+                panel.DisplaySummaries = show;
+            ResetPaintBuffers();
+            Invalidate();
+        }
+
+        /// <summary>
+        /// Hides the price and time scales of every panel while any is shown; shows them all
+        /// otherwise.
+        /// </summary>
+        public void ToggleAllScales()
+        {
+            bool show = !mPanels.Any(p => p.DisplayValueScale || p.DisplayTimeScale);
+            foreach (var panel in mPanels)
+            {
+                panel.DisplayValueScale = show;
+                panel.DisplayTimeScale = show;
+            }
+            ResetPaintBuffers();
+            Invalidate();
+        }
+
+        public void TogglePriceValueScales()
+        {
+            bool show = mMainPanel == null || !mMainPanel.DisplayValueScale;
+            foreach (var panel in mPanels)
+                panel.DisplayValueScale = show;
+            ResetPaintBuffers();
+            Invalidate();
+        }
+
+        public void ToggleTimeScale()
+        {
+            bool show = mMainPanel == null || !mMainPanel.DisplayTimeScale;
+            foreach (var panel in mPanels)
+                panel.DisplayTimeScale = show;
+            ResetPaintBuffers();
+            Invalidate();
+        }
+
+        #endregion
+
         /// <summary>
         /// Asks for more history while the primary bars do not fill the visible time scale.
         /// </summary>

@@ -471,4 +471,53 @@ public class ChartTests
             form.Close();
         }
     }
+
+    [Fact]
+    public void TradeChartToolbarCommandsHideTheScalesAndDescribeTheInterval()
+    {
+        var market = new DummyMarket("XCME_DUMMY3", "Dummy Sep26", new Price(1m), 1, 50m);
+        using (var form = new Form { Width = 800, Height = 500 })
+        {
+            var chart = new TradeChart { Dock = DockStyle.Fill };
+            form.Controls.Add(chart);
+            form.Show();
+            chart.BarInterval = new BarInterval(ChartType.Bar, ChartInterval.Minute, 30, 0d);
+            chart.LoadChart(market);
+            Assert.Same(market, chart.ActiveMarket);
+            Assert.Equal(new[] { (IMarket)market }, chart.Markets);
+            Assert.StartsWith("30 Minute", chart.ChartIntervalDescription);
+
+            var until = DateTime.Now.AddSeconds(20);
+            while (DateTime.Now < until && (chart.PrimaryBars.BarData == null || chart.PrimaryBars.BarData.Count < 10))
+            {
+                Application.DoEvents();
+                System.Threading.Thread.Sleep(20);
+            }
+            var panel = chart.PrimaryBars.Panel;
+            chart.GetImage().Dispose();
+            var withScales = panel.PlotRectangle;
+
+            // without scales the plot takes the room of the price scale and the time scale
+            chart.ToggleAllScales();
+            chart.GetImage().Dispose();
+            var without = panel.PlotRectangle;
+            Assert.True(without.Width > withScales.Width, without + " vs " + withScales);
+            Assert.True(without.Height > withScales.Height, without + " vs " + withScales);
+
+            chart.ToggleAllScales();
+            chart.GetImage().Dispose();
+            Assert.Equal(withScales, panel.PlotRectangle);
+
+            // the price scale alone
+            chart.TogglePriceValueScales();
+            chart.GetImage().Dispose();
+            Assert.True(panel.PlotRectangle.Width > withScales.Width);
+            Assert.Equal(withScales.Height, panel.PlotRectangle.Height);
+
+            bool trading = chart.TradingEnabled;
+            chart.ToggleTrading();
+            Assert.NotEqual(trading, chart.TradingEnabled);
+            form.Close();
+        }
+    }
 }
