@@ -66,7 +66,6 @@ namespace DALLEDEX.T4Chart
         private DateTime mTrackTime = DateTime.MaxValue;
         private int mUpdateCount;
         private bool mTradingEnabled;
-        private bool mDrawCrosshairs;
 
         public TradeChart()
         {
@@ -190,10 +189,13 @@ namespace DALLEDEX.T4Chart
             }
         }
 
+        /// <summary>
+        /// The chart's "Crosshairs" setting, saved with the chart.
+        /// </summary>
         public bool DrawCrosshairs
         {
-            get { return mDrawCrosshairs; }
-            set { mDrawCrosshairs = value; Invalidate(); }
+            get { return mChartProperties.DrawCrosshairs; }
+            set { mChartProperties.DrawCrosshairs = value; Invalidate(); }
         }
 
         /// <summary>

@@ -514,6 +514,12 @@ public class ChartTests
             Assert.True(panel.PlotRectangle.Width > withScales.Width);
             Assert.Equal(withScales.Height, panel.PlotRectangle.Height);
 
+            // the crosshairs are the chart's saved setting
+            bool crosshairs = chart.ChartProperties.DrawCrosshairs;
+            chart.ToggleCrosshairs();
+            Assert.NotEqual(crosshairs, chart.ChartProperties.DrawCrosshairs);
+            Assert.Equal(chart.ChartProperties.DrawCrosshairs, chart.DrawCrosshairs);
+
             bool trading = chart.TradingEnabled;
             chart.ToggleTrading();
             Assert.NotEqual(trading, chart.TradingEnabled);
