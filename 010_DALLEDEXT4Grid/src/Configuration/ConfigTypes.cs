@@ -104,6 +104,8 @@ namespace DALLEDEX.T4Grid.Configuration.GridEditors
 
         public int Seconds => mTimeSpan.Seconds;
 
+        public double TotalSeconds => mTimeSpan.TotalSeconds;
+
         public TimeSpan GetTimeSpan()
         {
             return mTimeSpan;

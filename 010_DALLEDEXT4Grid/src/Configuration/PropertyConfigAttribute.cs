@@ -83,6 +83,13 @@ namespace DALLEDEX.T4Grid.Configuration
 		}
 
 		/// <summary>
+		/// For the form with a name only; the description is empty.
+		/// </summary>
+		public PropertyConfigAttribute( string name ) : this( name, "" )
+		{
+		}
+
+		/// <summary>
 		/// Initializes a new instance of the <see cref="PropertyConfigAttribute"/> class.
 		/// </summary>
 		/// <param name="name">Name of the property whose configuration is described.</param>
