@@ -364,6 +364,7 @@ namespace DALLEDEX.T4Chart
 
             mTimeScale.Reset(DataLoadArgs, HighResolutionDateTime.Now);
             mFlushTimer?.Start();
+            RestoreStudies();
             ReloadChart("Market loaded.");
             Raise(ActiveMarketChanged, "LoadChart");
         }
@@ -496,6 +497,55 @@ namespace DALLEDEX.T4Chart
             if (!mStudies.Contains(study))
                 mStudies.Add(study);
             panel.AddStudy(study);
+        }
+
+        /// <summary>
+        /// Adds a built-in study by its id (the StudyAttribute's: "EMA", "RSI", "MACD" …):
+        /// overlays go in the main panel, indicators and window studies in a panel of their own.
+        /// Null when the id is unknown, disabled or needs a higher role than the chart's user has.
+        /// </summary>
+        public MarketStudy AddStudy(string studyId)
+        {
+            var study = CreateStudy(studyId, null);
+            return study == null ? null : new MarketStudy(this, study);
+        }
+
+        /// <summary>
+        /// Creates a built-in study in the given panel (null: the main panel for an overlay, a
+        /// new one otherwise) and adds it.
+        /// </summary>
+        private Study CreateStudy(string studyId, ChartPanel panel)
+        {
+            if (mMainPanel == null)
+                throw new InvalidOperationException("The chart has no primary market.");
+            var def = StudyFactory.GetStudyDefinition(studyId);
+            if (def == null)
+            {
+                Tracing.WarnTrace("TradeChart.CreateStudy(), No study with the id {0}.", studyId);
+                return null;
+            }
+            bool newPanel = false;
+            if (panel == null)
+            {
+                newPanel = def.StudyType != StudyType.Overlay;
+                panel = newPanel ? new ChartPanel(this) : mMainPanel;
+            }
+            var study = StudyFactory.CreateStudy(studyId, Guid.NewGuid().ToString(), panel, BarInterval, mPrimaryMarket, ChartSettings.UserRole);
+            if (study == null)
+                return null;
+            if (newPanel)
+                mPanels.Add(panel);
+            AddStudy(study);
+            return study;
+        }
+
+        /// <summary>
+        /// The StudyAttribute id of a built-in study; null for the bars, scripts and plug-ins.
+        /// </summary>
+        private static string GetStudyId(IStudy study)
+        {
+            var att = study.GetType().GetCustomAttributes(typeof(StudyAttribute), false);
+            return att.Length == 1 ? ((StudyAttribute)att[0]).StudyID : null;
         }
 
         /// <summary>
@@ -1337,6 +1387,32 @@ namespace DALLEDEX.T4Chart
             interval.SetAttribute("Interval", BarInterval.Interval.ToString());
             interval.SetAttribute("Period", BarInterval.Period.ToString());
             node.AppendChild(interval);
+
+            // the built-in studies with their panels (0 is the main panel) and their settings;
+            // the bars' settings under PrimaryBars
+            var studies = doc.CreateElement("Studies");
+            node.AppendChild(studies);
+            if (mPrimaryBars != null)
+            {
+                var bars = doc.CreateElement("PrimaryBars");
+                studies.AppendChild(bars);
+                ConfigUtil.SaveConfigSettings(mPrimaryBars, bars, false, false, ChartSettings.ConfigContext, true);
+            }
+            foreach (var study in mStudies)
+            {
+                if (study == mPrimaryBars || study == mSecondaryBars) continue;
+                string id = GetStudyId(study);
+                if (id == null)
+                {
+                    Tracing.InfoTrace("TradeChart.SaveSettings(), Study {0} is not a built-in study and is not saved.", study.GetType().Name);
+                    continue;
+                }
+                var element = doc.CreateElement("Study");
+                element.SetAttribute("id", id);
+                element.SetAttribute("panel", Math.Max(0, mPanels.IndexOf(study.Panel)).ToString());
+                studies.AppendChild(element);
+                ConfigUtil.SaveConfigSettings(study, element, false, true, ChartSettings.ConfigContext, true);
+            }
         }
 
         /// <summary>
@@ -1361,6 +1437,57 @@ namespace DALLEDEX.T4Chart
                     Enum.TryParse(interval.GetAttribute("Interval"), out unit) &&
                     int.TryParse(interval.GetAttribute("Period"), out period))
                     ResetPrimaryChartingInterval(new BarInterval(type, unit, period, 0d));
+            }
+
+            // the studies need the market's bars: kept until LoadChart when there are none yet
+            mPendingStudies = node.SelectSingleNode("Studies");
+            if (mMainPanel != null)
+                RestoreStudies();
+        }
+
+        private XmlNode mPendingStudies;
+
+        /// <summary>
+        /// Puts back the studies SaveSettings wrote, in place of those the chart has.
+        /// </summary>
+        private void RestoreStudies()
+        {
+            var node = mPendingStudies;
+            mPendingStudies = null;
+            if (node == null) return;
+            try
+            {
+                ClearStudies();
+                var bars = node.SelectSingleNode("PrimaryBars");
+                if (bars != null && mPrimaryBars != null)
+                    ConfigUtil.RestoreConfigSettings(mPrimaryBars, bars, false, ChartSettings.ConfigContext);
+                var panels = new Dictionary<int, ChartPanel> { { 0, mMainPanel } };
+                foreach (XmlElement element in node.SelectNodes("Study"))
+                {
+                    int index;
+                    if (!int.TryParse(element.GetAttribute("panel"), out index)) index = 0;
+                    ChartPanel panel;
+                    bool newPanel = !panels.TryGetValue(index, out panel);
+                    if (newPanel)
+                        panel = new ChartPanel(this);
+                    var study = StudyFactory.CreateStudy(element.GetAttribute("id"), Guid.NewGuid().ToString(), panel, BarInterval, mPrimaryMarket, ChartSettings.UserRole);
+                    if (study == null)
+                    {
+                        Tracing.WarnTrace("TradeChart.RestoreStudies(), The study {0} cannot be created.", element.GetAttribute("id"));
+                        continue;
+                    }
+                    if (newPanel)
+                    {
+                        panels[index] = panel;
+                        mPanels.Add(panel);
+                    }
+                    ConfigUtil.RestoreConfigSettings(study, element, true, ChartSettings.ConfigContext);
+                    AddStudy(study);
+                }
+            }
+            catch (Exception ex)
+            {
+                Tracing.ErrorTrace("TradeChart.RestoreStudies(), Error: {0}", ex);
             }
         }
 

@@ -16,7 +16,7 @@ namespace DALLEDEX.T4Chart.Studies
 {
 	[Study("AROON", "Aroon Up/Down", StudyType.Indicator, StudyCategory.Oscillator, Description="Shows whether a market is trending or oscillating.", Enabled=true)]
 	[Configurable("AROON", "Aroon Up/Down", UserDefaults=true)]
-	class AroonStudy : Study, IConfigurable2
+	class AroonStudy : Study, IConfigurable2, IConfigurable
 	{
 		/// <summary>
 		/// One computed point: Up and Down for the bar at DataIndex in BarData. Value exposes Up as

@@ -20,7 +20,7 @@ namespace DALLEDEX.T4Chart.Studies
         Description = "Shows the width between the Bollinger Bands, which represents the expanding and contracting of the bands based on recent volatility.",
         Enabled = true)]
     [Configurable("BBW", "Bollinger Band Width", UserDefaults = true)]
-    internal class BollingerBandWidthStudy : Study, IConfigurable2
+    internal class BollingerBandWidthStudy : Study, IConfigurable2, IConfigurable
     {
         #region Config Properties
 

@@ -17,7 +17,7 @@ namespace DALLEDEX.T4Chart.Studies
     [Study("CCI", "Commodity Channel Index (CCI)", StudyType.Indicator, StudyCategory.Oscillator,
         Description = "Identifies cyclical turns in commodities.", Enabled = true)]
     [Configurable("CCI", "Commodity Channel Index (CCI).", UserDefaults = true)]
-    class CCIStudy : Study, IConfigurable2, IDataProvider
+    class CCIStudy : Study, IConfigurable2, IConfigurable, IDataProvider
     {
         #region CCIStudy ValueTypes
 

@@ -20,7 +20,7 @@ namespace DALLEDEX.T4Chart.Studies
         Enabled = true)]
     [Configurable("Detrended Price Oscillator", "Indicator that attempts to eliminate the trend in prices in order to more easily identify cycles and overbought/oversold levels.",
         UserDefaults = true)]
-    class DetrendedPriceOscillatorStudy : Study, IConfigurable2, IDataProvider
+    class DetrendedPriceOscillatorStudy : Study, IConfigurable2, IConfigurable, IDataProvider
     {
         [PropertyConfig("Bar Interval", "Bar size for this study.", 
             Restorable = false)]

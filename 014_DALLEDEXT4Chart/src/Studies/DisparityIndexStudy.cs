@@ -20,7 +20,7 @@ namespace DALLEDEX.T4Chart.Studies
         Enabled = true)]
     [Configurable("Disparity Index", "A percentage display of the latest close to a choosen moving average.",
         UserDefaults = true)]
-    class DisparityIndexStudy : Study, IConfigurable2, IDataProvider
+    class DisparityIndexStudy : Study, IConfigurable2, IConfigurable, IDataProvider
     {
         [PropertyConfig("Bar Interval", "Bar size for this study.", 
             Restorable = false)]

@@ -26,7 +26,7 @@ namespace DALLEDEX.T4Chart.Studies
 	[Configurable("Exponential Moving Average", "Displays a exponential moving average overlayed over the price bars.", UserDefaults = true)]
 	[ChartTypeSupported(ChartType.Renko, true)]
 	[ChartTypeSupported(ChartType.PointAndFigure, true)]
-	internal class EMAStudy : Study, IConfigurable2, IDataProvider 
+	internal class EMAStudy : Study, IConfigurable2, IConfigurable, IDataProvider 
 	{
 		#region Variables
 

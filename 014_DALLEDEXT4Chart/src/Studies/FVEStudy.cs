@@ -23,7 +23,7 @@ namespace DALLEDEX.T4Chart.Studies
     [Study("FVE", "Finite Volume Elements", StudyType.Indicator, StudyCategory.MoneyFlow, Description = "Combines price and volume to show how money may be flowing into or out of a future.", Enabled = true)]
     [Configurable("FVE", "Finite Volume Elements", UserDefaults = true)]
     [SupportsPiggyback("PiggybackMA")]
-    class FVEStudy : Study, IConfigurable2, IDataProvider
+    class FVEStudy : Study, IConfigurable2, IConfigurable, IDataProvider
     {
         #region Static Data Def
 

@@ -21,7 +21,7 @@ namespace DALLEDEX.T4Chart.Studies
         Description = "A price-and-volume oscillator that helps determine if a market's trend is strengthening or weakening.",
         Enabled=true)]
     [Configurable("FORCE", "Force Index", UserDefaults = true)]
-    internal class ForceIndexStudy : Study, IConfigurable2, IDataProvider
+    internal class ForceIndexStudy : Study, IConfigurable2, IConfigurable, IDataProvider
     {
         /// <summary>
         /// Data definition for the Force value

@@ -22,7 +22,7 @@ namespace DALLEDEX.T4Chart.Studies
 	[ChartTypeSupported( ChartType.Renko, true )]
 	[ChartTypeSupported( ChartType.PointAndFigure, true )]
 	[Configurable( "Hull Moving Average", "Displays a Hull moving average overlayed over the price bars.", UserDefaults = true )]
-	class HMAStudy : Study, IConfigurable2, IDataProvider
+	class HMAStudy : Study, IConfigurable2, IConfigurable, IDataProvider
 	{
 		#region Private attributes
 

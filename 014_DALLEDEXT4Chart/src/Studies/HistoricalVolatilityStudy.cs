@@ -21,7 +21,7 @@ namespace DALLEDEX.T4Chart.Studies
 	[Study( "HV", "Historical Volatility", StudyType.Indicator, StudyCategory.PriceAndVolume, Description = "A measure of price fluctuation over time.", Enabled = true )]
 	[Configurable( "Historical Volatility Study", "Displays a measure of price fluctuation over time.", UserDefaults = true )]
 	[SupportsPiggyback( "PiggybackMA" )]
-	class HistoricalVolatilityStudy : Study, IConfigurable2, IDataProvider
+	class HistoricalVolatilityStudy : Study, IConfigurable2, IConfigurable, IDataProvider
 	{      
 		#region Private attributes
 

@@ -21,7 +21,7 @@ namespace DALLEDEX.T4Chart.Studies {
     [Study("IHK", "Ichimoku Cloud (IHK)", StudyType.Overlay, StudyCategory.Overlay,
         Description = "An overlay that defines support and resistance, identifies trends, and gauges momentum.", Enabled = true)]
     [Configurable("Ichimoku Cloud", "An overlay that defines support and resistance, identifies trends, and gauges momentum.", UserDefaults = true)]
-    class IchimokuCloudStudy : Study, IConfigurable2 {
+    class IchimokuCloudStudy : Study, IConfigurable2, IConfigurable {
         /// <summary>
         /// Use this to define a 'data point' for this study.
         /// </summary>

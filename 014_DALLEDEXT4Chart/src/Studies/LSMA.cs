@@ -25,7 +25,7 @@ namespace DALLEDEX.T4Chart.Studies
         UserDefaults = true)]
     [ChartTypeSupported(ChartType.Renko, true)]
     [ChartTypeSupported(ChartType.PointAndFigure, true)]
-    internal class LSMA : Study, IConfigurable2, IDataProvider
+    internal class LSMA : Study, IConfigurable2, IConfigurable, IDataProvider
     {
         MAType mMAType = MAType.LSMA;
         MAPriceType mPriceType = MAPriceType.Closing;

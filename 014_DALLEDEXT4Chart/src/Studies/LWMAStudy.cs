@@ -24,7 +24,7 @@ namespace DALLEDEX.T4Chart.Studies
         UserDefaults = true)]
     [ChartTypeSupported(ChartType.Renko, true)]
     [ChartTypeSupported(ChartType.PointAndFigure, true)]
-    internal class LWMAStudy : Study, IConfigurable2, IDataProvider
+    internal class LWMAStudy : Study, IConfigurable2, IConfigurable, IDataProvider
     {
         MAType mMAType = MAType.LWMA;
         MAPriceType mPriceType = MAPriceType.Closing;

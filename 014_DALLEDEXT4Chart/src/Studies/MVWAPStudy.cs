@@ -25,7 +25,7 @@ namespace DALLEDEX.T4Chart.Studies
     /// </summary>
     [Study("MVWAP", "Moving Volume Weighted Average Price (MVWAP)", StudyType.Overlay, StudyCategory.Overlay, Description = "A moving average smoothed version of the VWAP.", Enabled = true)]
     [Configurable("MVWAP", "Displays an overlay of MVWAP.", UserDefaults = true)]
-    class MVWAPStudy : Study, IConfigurable2, IDataProvider
+    class MVWAPStudy : Study, IConfigurable2, IConfigurable, IDataProvider
     {
         #region Member veriables
 

@@ -25,7 +25,7 @@ namespace DALLEDEX.T4Chart.Studies
 	[Study("MFI", "Money Flow Index (MFI)", StudyType.Indicator, StudyCategory.Oscillator, Description="Volume-weighted version of RSI that is a good measure of the strength of money flowing in and out of a market.", Enabled=true )]
 	[Configurable("MFI", "Money Flow Index (MFI).", UserDefaults = true)]
 	[SupportsPiggyback("PiggybackMA")]
-	class MoneyFlowIndexStudy : Study, IConfigurable2, IDataProvider
+	class MoneyFlowIndexStudy : Study, IConfigurable2, IConfigurable, IDataProvider
 	{
 		private static readonly DataDefinition DataDef;
 

@@ -23,7 +23,7 @@ namespace DALLEDEX.T4Chart.Studies
     [Study("OBV", "On Balance Volume (OBV)", StudyType.Indicator, StudyCategory.MoneyFlow, Description = "Combines price and volume in a very simple way to show how money may be flowing into or out of a future.", Enabled = true)]
     [Configurable("OBV Study", "Displays on balance volume.", UserDefaults=true)]
     [SupportsPiggyback("PiggybackMA")]
-    class OBVStudy : Study, IConfigurable2, IDataProvider
+    class OBVStudy : Study, IConfigurable2, IConfigurable, IDataProvider
     {
         DataSeries mData = new DataSeries();
 

@@ -21,7 +21,7 @@ namespace DALLEDEX.T4Chart.Studies
     [Study("PMA", "Pivot Moving Average (PMA)", StudyType.Overlay, StudyCategory.Overlay,
         Description = "Combination of pivot point calculation and simple moving average.", Enabled = true)]
     [Configurable("Pivot Moving Average", "Displays a pivot moving average overlayed over the price bars.", UserDefaults = true)]
-    internal class PMAStudy : Study, IConfigurable2, IDataProvider
+    internal class PMAStudy : Study, IConfigurable2, IConfigurable, IDataProvider
     {
         #region defaults
 

@@ -24,7 +24,7 @@ namespace DALLEDEX.T4Chart.Studies
     [Configurable("Parabolic SAR", "Sets trailing price stops for long or short positions.", UserDefaults=true)]
     [ChartTypeSupported(ChartType.Renko)]
     [ChartTypeSupported(ChartType.PointAndFigure)]
-    class ParabolicSARStudy : Study, IConfigurable2, IDataProvider
+    class ParabolicSARStudy : Study, IConfigurable2, IConfigurable, IDataProvider
     {
         double mAcclFactor = 0.02;
         double mMaxAcclFactor = 0.2;

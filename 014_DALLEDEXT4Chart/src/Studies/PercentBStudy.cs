@@ -15,7 +15,7 @@ namespace DALLEDEX.T4Chart.Studies
 	[Study("%B", "%B Study", StudyType.Indicator, StudyCategory.PriceAndVolume,
 		Description = "Quantifies price relative to Bollinger bands.", Enabled = true)]
 	[Configurable("%B", "%B", UserDefaults = true)]
-	internal class PercentBStudy : Study, IConfigurable2
+	internal class PercentBStudy : Study, IConfigurable2, IConfigurable
 	{
 		/// <summary>
 		/// Indicates whether the summary should be displayed

@@ -17,7 +17,7 @@ namespace DALLEDEX.T4Chart.Studies
     [DALLEDEX.T4Chart.Configuration.RequiresRole(UserRole.Basic)]
     [Configuration.Configurable("Net Change", "Displays net change per bar interval.", UserDefaults = true)]
     [Study("%NetChg", "Net Change", StudyType.Indicator, StudyCategory.PriceAndVolume, Description = "Displays net change per bar interval.", Enabled = true)]
-    class PercentNetChangeStudy : Study, Configuration.IConfigurable2, DataProvider.IDataProvider
+    class PercentNetChangeStudy : Study, Configuration.IConfigurable2, Configuration.IConfigurable, DataProvider.IDataProvider
     {
         public enum NetChangeDisplay
         {

@@ -14,7 +14,7 @@ namespace DALLEDEX.T4Chart.Studies
         Description = "Adds a moving average to supporting indicator studies.",
         Enabled = true, IsPiggybackStudy = true)]
     [Configurable("Piggyback Moving Average", "Displays a moving average over an indicator study.")]
-    class PiggybackMovingAverageStudy : Study, IConfigurable2, IDataProvider
+    class PiggybackMovingAverageStudy : Study, IConfigurable2, IConfigurable, IDataProvider
     {
         private string mMAValue = string.Empty;
         private MAType mMAType = MAType.SMA;

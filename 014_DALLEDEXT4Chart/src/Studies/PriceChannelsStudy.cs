@@ -22,7 +22,7 @@ namespace DALLEDEX.T4Chart.Studies
     [Study("PCHAN", "Price Channels", StudyType.Overlay, StudyCategory.Overlay, 
         Description = "A chart overlay that shows a channel made from the highest high and lowest low for a given period of time.", Enabled = true)]
     [Configurable("Price Channels", "Displays price channels overlayed over the price bars.", UserDefaults = true)]
-    internal class PriceChannelsStudy : Study, IConfigurable2, IDataProvider
+    internal class PriceChannelsStudy : Study, IConfigurable2, IConfigurable, IDataProvider
     {
         #region defaults
         public const int DefaultPeriods    = 20;

@@ -24,7 +24,7 @@ namespace DALLEDEX.T4Chart.Studies
 	[Configurable("Simple Moving Average", "Displays a simple moving average overlayed over the price bars.", UserDefaults = true)]
 	[ChartTypeSupported(ChartType.Renko,true)]
 	[ChartTypeSupported(ChartType.PointAndFigure,true)]
-	class SMAStudy : Study, IConfigurable2, IDataProvider
+	class SMAStudy : Study, IConfigurable2, IConfigurable, IDataProvider
 	{
         MAType mMAType = MAType.SMA;
         MAPriceType mPriceType = MAPriceType.Closing;

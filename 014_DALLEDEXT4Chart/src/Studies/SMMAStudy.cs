@@ -23,7 +23,7 @@ namespace DALLEDEX.T4Chart.Studies
 	[Configurable("Smoothed Moving Average", "Displays a smoothed moving average overlayed over the price bars.", UserDefaults = true)]
 	[ChartTypeSupported(ChartType.Renko,true)]
 	[ChartTypeSupported(ChartType.PointAndFigure,true)]
-	class SMMAStudy : Study, IConfigurable2, IDataProvider
+	class SMMAStudy : Study, IConfigurable2, IConfigurable, IDataProvider
 	{
         MAType mMAType = MAType.SMMA;
         MAPriceType mPriceType = MAPriceType.Closing;

@@ -17,7 +17,7 @@ namespace DALLEDEX.T4Chart.Studies
         Description="Measures extreme bullishness and bearishness that could lead to a change in sentiment and ultimately trend in a market.",
         Enabled = true)]
     [Configurable("Sentiment Zone Oscillator", "Measures extreme bullishness and bearishness that could lead to a change in sentiment and ultimately trend in a market.", UserDefaults = true)]
-    class SentimentZoneOscillatorStudy : Study, IConfigurable2, IDataProvider
+    class SentimentZoneOscillatorStudy : Study, IConfigurable2, IConfigurable, IDataProvider
     {
         private int mPeriods = 14;
 

@@ -23,7 +23,7 @@ namespace DALLEDEX.T4Chart.Studies
         Description = "Oscillator that measures the level of RSI relative to its range over a set period of time.",
          Enabled = true)]
     [Configurable("StochRSI", "Oscillator that measures the level of RSI relative to its range over a set period of time.", UserDefaults = true)]
-    class StochRSIStudy : Study, IConfigurable2, IDataProvider
+    class StochRSIStudy : Study, IConfigurable2, IConfigurable, IDataProvider
     {
         public event EventHandler<DataSeriesUpdatedEventArgs> DataSourceUpdated;
 

@@ -18,7 +18,7 @@ namespace DALLEDEX.T4Chart.Studies
     [ConfigurableAttribute("Triangular Moving Average", "Displays a triangular moving average overlayed over the price bars.", UserDefaults = true)]
     [ChartTypeSupported(ChartType.Renko, true)]
     [ChartTypeSupported(ChartType.PointAndFigure, true)]
-    class TMAStudy : Study, IConfigurable2, IDataProvider
+    class TMAStudy : Study, IConfigurable2, IConfigurable, IDataProvider
     {
         public TMAStudy(ChartPanel chart,
                         BarInterval interval,

@@ -18,7 +18,7 @@ namespace DALLEDEX.T4Chart.Studies {
         Enabled = true)]
     [Configurable("TRIX", "Displays a TRIX study.", 
         UserDefaults = true)]
-    class TRIXStudy : Study, IConfigurable2, IDataProvider {
+    class TRIXStudy : Study, IConfigurable2, IConfigurable, IDataProvider {
         #region Member Variables
         private int mTRIXPeriods = 15;
         private int mSignalLinePeriods = 9;

@@ -20,7 +20,7 @@ namespace DALLEDEX.T4Chart.Studies
         Enabled = true)]
     [Configurable("Volume Study", "Displays traded volume per bar interval.", UserDefaults = true)]
     [SupportsPiggyback("PiggybackMA")]
-    internal class VolumeStudy : Study, IConfigurable2, IDataProvider
+    internal class VolumeStudy : Study, IConfigurable2, IConfigurable, IDataProvider
     {
         #region Data and Initialization:
 

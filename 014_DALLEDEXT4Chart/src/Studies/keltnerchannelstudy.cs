@@ -19,7 +19,7 @@ namespace DALLEDEX.T4Chart.Studies
     Configurable("Keltner Channels", "Displays upper and lower limits for price movements based on the Average True Range of prices.", UserDefaults = true),
     ChartTypeSupported(ChartType.Renko, true),
     ChartTypeSupported(ChartType.PointAndFigure, true)]
-	class KeltnerChannelStudy : Study, IConfigurable2, IDataProvider
+	class KeltnerChannelStudy : Study, IConfigurable2, IConfigurable, IDataProvider
     {
         /// <summary>
         /// This is the merged point for one bar. Value is the EMA, the middle line, and the bands
