@@ -9,6 +9,7 @@ using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Chart.MarketData;
 using DALLEDEX.T4Chart.MarketData.Dummy;
 using DALLEDEX.T4Chart.Scripting;
+using DALLEDEX.T4Chart.Studies;
 using DALLEDEX.T4Chart.Studies.Computations;
 using DALLEDEX.T4Chart.Studies.PivotPointScript;
 using Xunit;
@@ -523,6 +524,57 @@ public class ChartTests
             bool trading = chart.TradingEnabled;
             chart.ToggleTrading();
             Assert.NotEqual(trading, chart.TradingEnabled);
+            form.Close();
+        }
+    }
+
+    [Fact]
+    public void TradeChartSavesItsStudiesAndTheirSettingsAndPutsThemBack()
+    {
+        var market = new DummyMarket("XCME_DUMMY4", "Dummy Dec26", new Price(1m), 1, 50m);
+        var doc = new System.Xml.XmlDocument();
+        var root = doc.AppendChild(doc.CreateElement("Chart"));
+        using (var form = new Form { Width = 800, Height = 500 })
+        {
+            var chart = new TradeChart { Dock = DockStyle.Fill };
+            form.Controls.Add(chart);
+            form.Show();
+            chart.BarInterval = new BarInterval(ChartType.Bar, ChartInterval.Minute, 15, 0d);
+            chart.LoadChart(market);
+
+            // an overlay stays in the main panel, an indicator gets a panel of its own
+            var ema = chart.AddStudy("EMA");
+            var rsi = chart.AddStudy("RSI");
+            Assert.NotNull(ema);
+            Assert.NotNull(rsi);
+            Assert.Null(chart.AddStudy("NO SUCH STUDY"));
+            Assert.Same(chart.PrimaryBars.Panel, ema.Study.Panel);
+            Assert.NotSame(chart.PrimaryBars.Panel, rsi.Study.Panel);
+            ((EMAStudy)ema.Study).Periods = 21;
+            chart.ChartProperties.DrawCrosshairs = false;
+
+            chart.SaveSettings(root);
+            form.Close();
+        }
+
+        using (var form = new Form { Width = 800, Height = 500 })
+        {
+            // settings read before the market: the studies wait for its bars
+            var chart = new TradeChart { Dock = DockStyle.Fill };
+            form.Controls.Add(chart);
+            form.Show();
+            chart.LoadSettings(root);
+            Assert.Equal(new BarInterval(ChartType.Bar, ChartInterval.Minute, 15, 0d), chart.BarInterval);
+            chart.LoadChart(market);
+
+            var studies = chart.ChartStudies.Where(st => st != chart.PrimaryBars).ToList();
+            Assert.Equal(2, studies.Count);
+            var ema = studies.OfType<EMAStudy>().Single();
+            var rsi = studies.OfType<RSIStudy>().Single();
+            Assert.Equal(21, ema.Periods);
+            Assert.Same(chart.PrimaryBars.Panel, ema.Panel);
+            Assert.NotSame(chart.PrimaryBars.Panel, rsi.Panel);
+            Assert.False(chart.ChartProperties.DrawCrosshairs);
             form.Close();
         }
     }
