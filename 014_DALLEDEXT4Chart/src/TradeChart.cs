@@ -1413,6 +1413,33 @@ namespace DALLEDEX.T4Chart
                 studies.AppendChild(element);
                 ConfigUtil.SaveConfigSettings(study, element, false, true, ChartSettings.ConfigContext, true);
             }
+
+            // the drawing tools that are finished: their anchors (time in ticks, offset, value)
+            // and settings
+            var tools = doc.CreateElement("DrawingTools");
+            studies.AppendChild(tools);
+            for (int i = 0; i < mPanels.Count; i++)
+            {
+                foreach (var uo in mPanels[i].GetUserObjects())
+                {
+                    if (!uo.IsComplete || !Enum.IsDefined(typeof(ChartTool), uo.Type) || uo.Points == null)
+                        continue;
+                    var element = doc.CreateElement("Tool");
+                    element.SetAttribute("type", uo.Type.ToString());
+                    element.SetAttribute("panel", i.ToString());
+                    element.SetAttribute("market", uo.Market.ToString());
+                    foreach (var pt in uo.Points)
+                    {
+                        var point = doc.CreateElement("Point");
+                        point.SetAttribute("time", pt.Time.Ticks.ToString(System.Globalization.CultureInfo.InvariantCulture));
+                        point.SetAttribute("offset", pt.Offset.ToString("R", System.Globalization.CultureInfo.InvariantCulture));
+                        point.SetAttribute("value", pt.Value.ToString("R", System.Globalization.CultureInfo.InvariantCulture));
+                        element.AppendChild(point);
+                    }
+                    tools.AppendChild(element);
+                    ConfigUtil.SaveConfigSettings(uo, element, false, true, ChartSettings.ConfigContext, true);
+                }
+            }
         }
 
         /// <summary>
@@ -1448,6 +1475,50 @@ namespace DALLEDEX.T4Chart
         private XmlNode mPendingStudies;
 
         /// <summary>
+        /// One drawing tool SaveSettings wrote, in its panel (by the saved panel numbers, as the
+        /// studies put them back).
+        /// </summary>
+        private void RestoreDrawingTool(XmlElement element, Dictionary<int, ChartPanel> panels)
+        {
+            var inv = System.Globalization.CultureInfo.InvariantCulture;
+            ChartTool tool;
+            StudyMarket market;
+            int index;
+            ChartPanel panel;
+            if (!Enum.TryParse(element.GetAttribute("type"), out tool) ||
+                !Enum.TryParse(element.GetAttribute("market"), out market) ||
+                !int.TryParse(element.GetAttribute("panel"), out index) ||
+                !panels.TryGetValue(index, out panel))
+            {
+                Tracing.WarnTrace("TradeChart.RestoreDrawingTool(), Skipped: {0}", element.OuterXml);
+                return;
+            }
+            var points = new List<AnchorPoint>();
+            foreach (XmlElement point in element.SelectNodes("Point"))
+            {
+                long ticks;
+                float offset;
+                double value;
+                if (!long.TryParse(point.GetAttribute("time"), System.Globalization.NumberStyles.Integer, inv, out ticks) ||
+                    !float.TryParse(point.GetAttribute("offset"), System.Globalization.NumberStyles.Float, inv, out offset) ||
+                    !double.TryParse(point.GetAttribute("value"), System.Globalization.NumberStyles.Float, inv, out value))
+                {
+                    Tracing.WarnTrace("TradeChart.RestoreDrawingTool(), Bad point: {0}", point.OuterXml);
+                    return;
+                }
+                points.Add(new AnchorPoint(new DateTime(ticks), offset, value));
+            }
+            var uo = UserObject.CreateUserObject(tool, panel, market, points.ToArray(), false);
+            if (uo == null)
+            {
+                Tracing.WarnTrace("TradeChart.RestoreDrawingTool(), The tool {0} cannot be created.", tool);
+                return;
+            }
+            ConfigUtil.RestoreConfigSettings(uo, element, true, ChartSettings.ConfigContext);
+            panel.AddUserObject(uo);
+        }
+
+        /// <summary>
         /// Puts back the studies SaveSettings wrote, in place of those the chart has.
         /// </summary>
         private void RestoreStudies()
@@ -1458,6 +1529,7 @@ namespace DALLEDEX.T4Chart
             try
             {
                 ClearStudies();
+                ClearDrawingTools();
                 var bars = node.SelectSingleNode("PrimaryBars");
                 if (bars != null && mPrimaryBars != null)
                     ConfigUtil.RestoreConfigSettings(mPrimaryBars, bars, false, ChartSettings.ConfigContext);
@@ -1484,6 +1556,9 @@ namespace DALLEDEX.T4Chart
                     ConfigUtil.RestoreConfigSettings(study, element, true, ChartSettings.ConfigContext);
                     AddStudy(study);
                 }
+
+                foreach (XmlElement element in node.SelectNodes("DrawingTools/Tool"))
+                    RestoreDrawingTool(element, panels);
             }
             catch (Exception ex)
             {

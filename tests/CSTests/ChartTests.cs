@@ -529,7 +529,7 @@ public class ChartTests
     }
 
     [Fact]
-    public void TradeChartSavesItsStudiesAndTheirSettingsAndPutsThemBack()
+    public void TradeChartSavesItsStudiesDrawingsAndSettingsAndPutsThemBack()
     {
         var market = new DummyMarket("XCME_DUMMY4", "Dummy Dec26", new Price(1m), 1, 50m);
         var doc = new System.Xml.XmlDocument();
@@ -553,6 +553,13 @@ public class ChartTests
             ((EMAStudy)ema.Study).Periods = 21;
             chart.ChartProperties.DrawCrosshairs = false;
 
+            // a line drawn on the bars, in another colour than its default
+            var line = (DALLEDEX.T4Chart.UserObjects.Line)DALLEDEX.T4Chart.UserObjects.UserObject.CreateUserObject(
+                ChartTool.Line, chart.PrimaryBars.Panel, StudyMarket.Primary,
+                new[] { new AnchorPoint(T0, 0f, 100.5), new AnchorPoint(T0.AddHours(2), 0.25f, 112.25) }, false);
+            line.LineColor = Color.Magenta;
+            chart.PrimaryBars.Panel.AddUserObject(line);
+
             chart.SaveSettings(root);
             form.Close();
         }
@@ -575,6 +582,12 @@ public class ChartTests
             Assert.Same(chart.PrimaryBars.Panel, ema.Panel);
             Assert.NotSame(chart.PrimaryBars.Panel, rsi.Panel);
             Assert.False(chart.ChartProperties.DrawCrosshairs);
+
+            var restored = (DALLEDEX.T4Chart.UserObjects.Line)chart.PrimaryBars.Panel.GetUserObjects().Single();
+            Assert.Equal(Color.Magenta.ToArgb(), restored.LineColor.ToArgb());
+            Assert.Equal(new[] { T0, T0.AddHours(2) }, restored.Points.Select(pt => pt.Time).ToArray());
+            Assert.Equal(new[] { 0f, 0.25f }, restored.Points.Select(pt => pt.Offset).ToArray());
+            Assert.Equal(new[] { 100.5, 112.25 }, restored.Points.Select(pt => pt.Value).ToArray());
             form.Close();
         }
     }
