@@ -182,6 +182,9 @@ Public Class MsgMarketByOrderUpdate
     AddOrUpdate = 0
     Delete = 1
     Clear = 2
+    ' The client API's names for the same values.
+    ADD = AddOrUpdate
+    REMOVE = Delete
   End Enum
 #End Region
 End Class

@@ -137,7 +137,7 @@ Public Class StyleTypeConverter(Of T As New)
                         Try
                             Dim poInfo As Reflection.PropertyInfo = poValue.GetType.GetProperty(loPair(0).Trim)
                             If (poInfo IsNot Nothing) Then
-                                Dim loVal As Object = XmlUtil.DecodeXmlValue(poInfo.PropertyType, loPair(1))
+                                Dim loVal As Object = DALLEDEX.T4Grid.Configuration.XmlUtil.DecodeXmlValue(poInfo.PropertyType, loPair(1))
                                 ' A Nothing result from decoding counts as failure and leaves the
                                 ' property unchanged.
                                 If (loVal IsNot Nothing) Then

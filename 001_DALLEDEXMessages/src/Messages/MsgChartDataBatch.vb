@@ -38,7 +38,7 @@ Public Class MsgChartDataBatch
     Public TradeDate As Date = Date.MinValue
     Public TTV As Integer = 0
     Public DataFormat As ChartDataFormat = CType(0, ChartDataFormat)
-    Public Data As Byte() = New Byte() {}
+    Public Data As String = ""
     Public BinData As Byte() = New Byte() {}
 
     Public Overridable Sub Write(ByVal w As BinaryWriter)
@@ -46,7 +46,7 @@ Public Class MsgChartDataBatch
       Write7BitDatetime(w, TradeDate)
       Write7BitInt(w, TTV)
       Write7BitInt(w, CInt(DataFormat))
-      WriteByteArray(w, Data)
+      WriteShortString(w, Data)
       WriteByteArray(w, BinData)
     End Sub
 
@@ -55,7 +55,7 @@ Public Class MsgChartDataBatch
       TradeDate = Read7BitDatetime(r)
       TTV = Read7BitInt(r)
       DataFormat = CType(Read7BitInt(r), ChartDataFormat)
-      Data = ReadByteArray(r)
+      Data = ReadShortString(r)
       BinData = ReadByteArray(r)
     End Sub
 

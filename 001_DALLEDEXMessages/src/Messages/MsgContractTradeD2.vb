@@ -151,6 +151,23 @@ Public Class MsgContractTradeD2
         Public Sub New()
           Type = ItemType.Trade
         End Sub
+
+        ''' <summary>
+        ''' The trade of a market's depth trade message, as a contract trade item.
+        ''' </summary>
+        Public Sub New(ByVal poTrade As MsgMarketDepthTradeD)
+          Type = ItemType.Trade
+          MarketID = poTrade.MarketID
+          Time = poTrade.Time
+          LastTradeTime = poTrade.Time
+          LastTradePrice = poTrade.LastTradePrice
+          LastTradeVolume = poTrade.LastTradeVolume
+          TotalTradedVolume = poTrade.TotalTradedVolume
+          TotalTradeCount = poTrade.TotalTradeCount
+          AtBidOrOffer = poTrade.AtBidOrOffer
+          DueToSpread = poTrade.DueToSpread
+          If poTrade.OrderVolumes IsNot Nothing Then OrderVolumes = poTrade.OrderVolumes
+        End Sub
     Public Overrides Sub Write(ByVal w As BinaryWriter)
       MyBase.Write(w)
       WritePrice(w, LastTradePrice)
@@ -224,6 +241,114 @@ Public Class MsgContractTradeD2
     End Sub
   End Class
 
+  ''' <summary>
+  ''' An item of one price with its trade date: the base of Open, High, Low, Settlement and HeldSettlement.
+  ''' </summary>
+  Public MustInherit Class PriceItem
+    Inherits Item
+    Public Price As Price? = Nothing
+    Public TradeDate As Date = Date.MinValue
+
+    Public Overrides Sub Write(ByVal w As BinaryWriter)
+      MyBase.Write(w)
+      WritePrice(w, Price)
+      Write7BitDatetime(w, TradeDate)
+    End Sub
+
+    Public Overrides Sub Read(ByVal r As BinaryReader, ByVal piVersion As Short)
+      MyBase.Read(r, piVersion)
+      Price = ReadPrice(r)
+      TradeDate = Read7BitDatetime(r)
+    End Sub
+
+    Public Overrides Sub SaveXML(ByVal poParent As XmlNode, ByVal psName As String)
+      MyBase.SaveXML(poParent, psName)
+      Dim node As XmlNode = poParent.LastChild
+      If Price IsNot Nothing Then SaveAttribute(node, "Price", Price.ToString)
+      SaveAttribute(node, "TradeDate", TradeDate)
+    End Sub
+  End Class
+
+  Public Class Open
+    Inherits PriceItem
+    Public Sub New()
+      Type = ItemType.Open
+    End Sub
+  End Class
+
+  Public Class High
+    Inherits PriceItem
+    Public Sub New()
+      Type = ItemType.High
+    End Sub
+  End Class
+
+  Public Class Low
+    Inherits PriceItem
+    Public Sub New()
+      Type = ItemType.Low
+    End Sub
+  End Class
+
+  Public Class Settlement
+    Inherits PriceItem
+    Public Sub New()
+      Type = ItemType.Settlement
+    End Sub
+  End Class
+
+  Public Class HeldSettlement
+    Inherits PriceItem
+    Public Sub New()
+      Type = ItemType.HeldSettlement
+    End Sub
+  End Class
+
+  ''' <summary>
+  ''' A volume item with its trade date: the value is in the base item's field of the same name
+  ''' (ClearedVolume, OpenInterest; PrevOpenInterest also carries its value in OpenInterest).
+  ''' </summary>
+  Public MustInherit Class VolumeItem
+    Inherits Item
+    Public TradeDate As Date = Date.MinValue
+
+    Public Overrides Sub Write(ByVal w As BinaryWriter)
+      MyBase.Write(w)
+      Write7BitDatetime(w, TradeDate)
+    End Sub
+
+    Public Overrides Sub Read(ByVal r As BinaryReader, ByVal piVersion As Short)
+      MyBase.Read(r, piVersion)
+      TradeDate = Read7BitDatetime(r)
+    End Sub
+
+    Public Overrides Sub SaveXML(ByVal poParent As XmlNode, ByVal psName As String)
+      MyBase.SaveXML(poParent, psName)
+      SaveAttribute(poParent.LastChild, "TradeDate", TradeDate)
+    End Sub
+  End Class
+
+  Public Class ClearedVolume
+    Inherits VolumeItem
+    Public Sub New()
+      Type = ItemType.ClearedVolume
+    End Sub
+  End Class
+
+  Public Class OpenInterest
+    Inherits VolumeItem
+    Public Sub New()
+      Type = ItemType.OpenInterest
+    End Sub
+  End Class
+
+  Public Class PrevOpenInterest
+    Inherits VolumeItem
+    Public Sub New()
+      Type = ItemType.PrevOpenInterest
+    End Sub
+  End Class
+
     Public Enum ItemType
       Trade = 0
       Mode = 1
@@ -267,6 +392,14 @@ Public Class MsgContractTradeD2
           Select Case lenType
             Case ItemType.Trade : loItem = New Trade
             Case ItemType.Mode : loItem = New ExpiryMode
+            Case ItemType.Open : loItem = New Open
+            Case ItemType.High : loItem = New High
+            Case ItemType.Low : loItem = New Low
+            Case ItemType.Settlement : loItem = New Settlement
+            Case ItemType.HeldSettlement : loItem = New HeldSettlement
+            Case ItemType.ClearedVolume : loItem = New ClearedVolume
+            Case ItemType.OpenInterest : loItem = New OpenInterest
+            Case ItemType.PrevOpenInterest : loItem = New PrevOpenInterest
             Case Else : loItem = New Item
           End Select
           loItem.Type = lenType

@@ -24,6 +24,18 @@ Public Class MsgMarketHighLowD
     MyBase.New(MessageType.MarketHighLow, MessageCategory.Depth, piMessageVersion, mciMessageVersion, pbData)
   End Sub
 
+  ''' <summary>
+  ''' A copy of another message of this kind, to be changed without touching the original.
+  ''' </summary>
+  Public Sub New(ByVal poSource As MsgMarketHighLowD)
+    Me.New()
+    If poSource Is Nothing Then Return
+    Dim loStream As New MemoryStream
+    poSource.WriteFields(New BinaryWriter(loStream, Encoding.UTF8))
+    loStream.Position = 0
+    ReadFields(New BinaryReader(loStream, Encoding.UTF8))
+  End Sub
+
   Protected Overrides Sub InitMessageData()
     MarketID = ""
     MarketIdent = 0

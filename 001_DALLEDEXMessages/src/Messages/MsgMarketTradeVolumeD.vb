@@ -12,6 +12,10 @@ Public Class MsgMarketTradeVolumeD
 
   Public TradeDate As Date
   Public Time As Date
+  ''' <summary>
+  ''' False on the parts of a list sent in several messages but the last.
+  ''' </summary>
+  Public Complete As Boolean
   Private moList As SortedList(Of Price, TradeVolume)
   Private ReadOnly moQueue As New List(Of TradeVolume)
 
@@ -69,6 +73,7 @@ Public Class MsgMarketTradeVolumeD
     MarketIdent = 0
     TradeDate = Date.MinValue
     Time = Date.MinValue
+    Complete = True
     moList = New SortedList(Of Price, TradeVolume)
   End Sub
 
@@ -79,6 +84,7 @@ Public Class MsgMarketTradeVolumeD
     Write7BitInt(w, MarketIdent)
     Write7BitDatetime(w, TradeDate)
     Write7BitDatetime(w, Time)
+    WriteBoolean(w, Complete)
     Write7BitInt(w, moList.Count)
     For Each loItem As TradeVolume In moList.Values
       Write7BitPrice(w, loItem.Price)
@@ -94,6 +100,7 @@ Public Class MsgMarketTradeVolumeD
     MarketIdent = Read7BitInt(r)
     TradeDate = Read7BitDatetime(r)
     Time = Read7BitDatetime(r)
+    Complete = ReadBoolean(r)
     Dim liCount As Integer = Read7BitInt(r)
     For i As Integer = 1 To liCount
       Dim loItem As New TradeVolume
@@ -110,6 +117,7 @@ Public Class MsgMarketTradeVolumeD
     xml.AppendChild(node)
     SaveAttribute(node, "MarketID", MarketID)
     SaveAttribute(node, "TradeDate", TradeDate)
+    SaveAttribute(node, "Complete", Complete)
     For Each loItem As TradeVolume In moList.Values
       Dim loNode As XmlNode = xml.CreateElement("TradeVolume")
       node.AppendChild(loNode)

@@ -14,6 +14,11 @@ Public Class MsgNewsIndicator
   Public ID2 As String
   Public SourceID As String
   Public ReportID As String
+  Public Country As String
+  Public Name As String
+  Public Deleted As Boolean
+  Public ActualRelease As Date
+  Public ScheduledRelease As Date
   Public Indicators As List(Of MsgNewsIndicator.Indicator)
 
   Public Sub New()
@@ -28,9 +33,9 @@ Public Class MsgNewsIndicator
     Public ID As String = ""
     Public ID2 As String = ""
     Public Description As String = ""
-    Public Actual As String = ""
-    Public Consensus As String = ""
-    Public Previous As String = ""
+    Public Actual As Double = 0.0R
+    Public Consensus As Double = 0.0R
+    Public Previous As Double = 0.0R
     Public HasActual As Boolean = False
     Public HasConsensus As Boolean = False
     Public HasPrevious As Boolean = False
@@ -40,9 +45,9 @@ Public Class MsgNewsIndicator
       WriteShortString(w, ID)
       WriteShortString(w, ID2)
       WriteShortString(w, Description)
-      WriteShortString(w, Actual)
-      WriteShortString(w, Consensus)
-      WriteShortString(w, Previous)
+      w.Write(CDbl(Actual))
+      w.Write(CDbl(Consensus))
+      w.Write(CDbl(Previous))
       WriteBoolean(w, HasActual)
       WriteBoolean(w, HasConsensus)
       WriteBoolean(w, HasPrevious)
@@ -53,9 +58,9 @@ Public Class MsgNewsIndicator
       ID = ReadShortString(r)
       ID2 = ReadShortString(r)
       Description = ReadShortString(r)
-      Actual = ReadShortString(r)
-      Consensus = ReadShortString(r)
-      Previous = ReadShortString(r)
+      Actual = r.ReadDouble
+      Consensus = r.ReadDouble
+      Previous = r.ReadDouble
       HasActual = ReadBoolean(r)
       HasConsensus = ReadBoolean(r)
       HasPrevious = ReadBoolean(r)
@@ -78,11 +83,20 @@ Public Class MsgNewsIndicator
     End Sub
   End Class
 
+  Public Function GetEnumerator() As IEnumerator
+    Return Indicators.GetEnumerator
+  End Function
+
   Protected Overrides Sub InitMessageData()
     ID = ""
     ID2 = ""
     SourceID = ""
     ReportID = ""
+    Country = ""
+    Name = ""
+    Deleted = False
+    ActualRelease = Date.MinValue
+    ScheduledRelease = Date.MinValue
     Indicators = New List(Of MsgNewsIndicator.Indicator)
   End Sub
 
@@ -91,6 +105,11 @@ Public Class MsgNewsIndicator
     WriteShortString(w, ID2)
     WriteShortString(w, SourceID)
     WriteShortString(w, ReportID)
+    WriteShortString(w, Country)
+    WriteShortString(w, Name)
+    WriteBoolean(w, Deleted)
+    Write7BitDatetime(w, ActualRelease)
+    Write7BitDatetime(w, ScheduledRelease)
     Write7BitInt(w, Indicators.Count)
     For Each loItem As MsgNewsIndicator.Indicator In Indicators
       loItem.Write(w)
@@ -102,6 +121,11 @@ Public Class MsgNewsIndicator
     ID2 = ReadShortString(r)
     SourceID = ReadShortString(r)
     ReportID = ReadShortString(r)
+    Country = ReadShortString(r)
+    Name = ReadShortString(r)
+    Deleted = ReadBoolean(r)
+    ActualRelease = Read7BitDatetime(r)
+    ScheduledRelease = Read7BitDatetime(r)
     Indicators = New List(Of MsgNewsIndicator.Indicator)
     For i As Integer = 1 To Read7BitInt(r)
       Dim loItem As New MsgNewsIndicator.Indicator
@@ -115,6 +139,11 @@ Public Class MsgNewsIndicator
     SaveAttribute(node, "ID2", ID2)
     SaveAttribute(node, "SourceID", SourceID)
     SaveAttribute(node, "ReportID", ReportID)
+    SaveAttribute(node, "Country", Country)
+    SaveAttribute(node, "Name", Name)
+    SaveAttribute(node, "Deleted", Deleted)
+    SaveAttribute(node, "ActualRelease", ActualRelease)
+    SaveAttribute(node, "ScheduledRelease", ScheduledRelease)
     For Each loItem As MsgNewsIndicator.Indicator In Indicators
       loItem.SaveXML(node, "Indicator")
     Next
