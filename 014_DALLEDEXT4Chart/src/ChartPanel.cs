@@ -23,7 +23,7 @@ using DrawingUtil = DALLEDEX.T4Chart.Util.DrawingUtil;
 namespace DALLEDEX.T4Chart
 {
     [Configurable("Panel", "Panel for displaying price bars and studies.")]
-    class ChartPanel : IMouseHandler, IConfigurable2
+    class ChartPanel : IMouseHandler, IConfigurable2, IConfigurable
     {
         private string mId;
         private string mChartId;

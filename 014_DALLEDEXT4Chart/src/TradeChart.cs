@@ -1414,6 +1414,16 @@ namespace DALLEDEX.T4Chart
                 ConfigUtil.SaveConfigSettings(study, element, false, true, ChartSettings.ConfigContext, true);
             }
 
+            // each panel's settings (scales, summaries …)
+            for (int i = 0; i < mPanels.Count; i++)
+            {
+                var element = doc.CreateElement("Panel");
+                element.SetAttribute("index", i.ToString());
+                ConfigUtil.SaveConfigSettings(mPanels[i], element, false, true, ChartSettings.ConfigContext, true);
+                if (element.HasChildNodes)
+                    studies.AppendChild(element);
+            }
+
             // the drawing tools that are finished: their anchors (time in ticks, offset, value)
             // and settings
             var tools = doc.CreateElement("DrawingTools");
@@ -1555,6 +1565,14 @@ namespace DALLEDEX.T4Chart
                     }
                     ConfigUtil.RestoreConfigSettings(study, element, true, ChartSettings.ConfigContext);
                     AddStudy(study);
+                }
+
+                foreach (XmlElement element in node.SelectNodes("Panel"))
+                {
+                    int index;
+                    ChartPanel panel;
+                    if (int.TryParse(element.GetAttribute("index"), out index) && panels.TryGetValue(index, out panel))
+                        ConfigUtil.RestoreConfigSettings(panel, element, true, ChartSettings.ConfigContext);
                 }
 
                 foreach (XmlElement element in node.SelectNodes("DrawingTools/Tool"))

@@ -559,6 +559,8 @@ public class ChartTests
                 new[] { new AnchorPoint(T0, 0f, 100.5), new AnchorPoint(T0.AddHours(2), 0.25f, 112.25) }, false);
             line.LineColor = Color.Magenta;
             chart.PrimaryBars.Panel.AddUserObject(line);
+            chart.TogglePriceValueScales();
+            Assert.False(chart.PrimaryBars.Panel.DisplayValueScale);
 
             chart.SaveSettings(root);
             form.Close();
@@ -582,6 +584,8 @@ public class ChartTests
             Assert.Same(chart.PrimaryBars.Panel, ema.Panel);
             Assert.NotSame(chart.PrimaryBars.Panel, rsi.Panel);
             Assert.False(chart.ChartProperties.DrawCrosshairs);
+            Assert.False(chart.PrimaryBars.Panel.DisplayValueScale);
+            Assert.False(rsi.Panel.DisplayValueScale);
 
             var restored = (DALLEDEX.T4Chart.UserObjects.Line)chart.PrimaryBars.Panel.GetUserObjects().Single();
             Assert.Equal(Color.Magenta.ToArgb(), restored.LineColor.ToArgb());
