@@ -37,9 +37,8 @@ Public Class APIPlusTests
     End Sub
 
 #If APIPLUS_HOST Then
-    ' The login tests need Host, which is built once 012 compiles whole (it waits on the parts
-    ' below it: see the 012 report). Then define APIPLUS_HOST, or drop this #If. Run against a
-    ' build of 012 with those parts' gaps stood in, both pass.
+    ' The Host login tests against the stand-in trading server (APIPLUS_HOST is defined in
+    ' VBTests.vbproj).
 
     ''' <summary>The stand-in trading server (stubs/TradingServer), its server list on BestInternetProvider's default address.</summary>
     Private Shared Function StartStandInServer() As Object
