@@ -338,18 +338,18 @@ Public Class AccountDataStreamingHost : Implements IDisposable
             Dim mnConnectionLogs As Integer = 0
             ' A missing or non-numeric setting leaves 0, so logging then depends only on the
             ' host's flags.
-            Integer.TryParse(Configuration.ConfigurationManager.AppSettings("ConnectionLog"), mnConnectionLogs)
+            Integer.TryParse(System.Configuration.ConfigurationManager.AppSettings("ConnectionLog"), mnConnectionLogs)
             If mnConnectionLogs <> 0 OrElse moHost.ConnectionLogsEnable OrElse moHost.ConnectionLogsAccountEnable Then
                 Dim msLogPath = ""
                 Try
-                    Dim lsDataPath As String = Configuration.ConfigurationManager.AppSettings("DataPath")
-                    Dim lsDataPathAbsolute As String = Configuration.ConfigurationManager.AppSettings("DataPathAbsolute")
+                    Dim lsDataPath As String = System.Configuration.ConfigurationManager.AppSettings("DataPath")
+                    Dim lsDataPathAbsolute As String = System.Configuration.ConfigurationManager.AppSettings("DataPathAbsolute")
                     ' DataPath takes precedence over DataPathAbsolute; off Windows the log path is
                     ' "/Trace" whatever DataPath holds.
                     If lsDataPath <> "" Then
                         lsDataPath = lsDataPath.Replace("%CommonApplicationData%", System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData).TrimEnd("\"c))
                         lsDataPath = lsDataPath.Replace("%LocalApplicationData%", System.Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData).TrimEnd("\"c))
-                        Dim msServerType = Trim(Configuration.ConfigurationManager.AppSettings("ServerType"))
+                        Dim msServerType = Trim(System.Configuration.ConfigurationManager.AppSettings("ServerType"))
                         lsDataPath = lsDataPath.Replace("%ServerType%", msServerType)
                         If Not OSUtil.IsWindows Then
                             msLogPath = IO.Path.Combine("/Trace")
