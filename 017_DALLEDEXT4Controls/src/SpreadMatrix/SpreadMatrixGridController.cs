@@ -355,14 +355,14 @@ namespace DALLEDEX.T4Controls.SpreadMatrix
         {
             switch (updateType)
             {
-                case ThemeUpdateType.AssignmentDefault:
+                case ThemeUpdateType.IfThemeChanged:
                     if (mSettings.DisplayTheme != theme)
                     {
                         mSettings.DisplayTheme = theme;
                         ResetThemeDefaults();
                     }
                     break;
-                case ThemeUpdateType.ForceChange:
+                case ThemeUpdateType.Force:
                     mSettings.DisplayTheme = theme;
                     ResetThemeDefaults();
                     break;

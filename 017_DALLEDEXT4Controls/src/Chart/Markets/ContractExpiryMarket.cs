@@ -867,7 +867,7 @@ namespace DALLEDEX.T4Controls.Chart.Markets
                 if (poTrade.LastTrade.Volume > 0)
                 {
                     DateTime tradedate = DateRange.PruneDate(poMarket.Contract.TradeDate.GetTradeDate(poTrade.Time));
-                    TradeSide tradeat = poTrade.AtBidOrOffer == BidOffer.Bid ? TradeSide.BidSide : (poTrade.AtBidOrOffer == BidOffer.Offer ? TradeSide.OfferSide : TradeSide.Unknown);
+                    TradeSide tradeat = poTrade.AtBidOrOffer == BidOffer.Bid ? TradeSide.Bid : (poTrade.AtBidOrOffer == BidOffer.Offer ? TradeSide.Offer : TradeSide.Unknown);
                     DALLEDEX.T4Chart.ChartData.TickDataPoint tick = new DALLEDEX.T4Chart.ChartData.TickDataPoint(poTrade.Time, poTrade.LastTrade.Price.GetValueOrDefault(), poTrade.LastTrade.Volume, 
                                                                                                     tradeat, tradedate, this, true);
                     if (MarketTrade != null)
@@ -1041,7 +1041,7 @@ namespace DALLEDEX.T4Controls.Chart.Markets
                 // rather than a plain error.
                 if (poRequest.StatusMessage.Contains("No Permission"))
                     accessdenied = true;
-                ChartDataEventArgs failref = new ChartDataEventArgs(DataRequestStatus.Error, poRequest.TotalProcessTime, 0, 
+                ChartDataEventArgs failref = new ChartDataEventArgs(DataRequestStatus.Failed, poRequest.TotalProcessTime, 0, 
                                                                     new DateRange(poRequest.TradeDatesRequested.StartDate, poRequest.TradeDatesRequested.EndDate), 
                                                                     new DateRange(), accessdenied);
                 if (callback != null)
@@ -1060,7 +1060,7 @@ namespace DALLEDEX.T4Controls.Chart.Markets
             {
                 Tracing.DataTrace("ContractExpiryMarket.IChartDataRequest_ChartDataComplete(), Status: {0}, Trade Dates Processed: {1}, Process Time: {2:N0}ms",
                                         poRequest.Status, poRequest.TradeDaysProcessed, poRequest.TotalProcessTime);
-                ChartDataEventArgs failref = new ChartDataEventArgs(DataRequestStatus.Success, poRequest.TotalProcessTime, 0, 
+                ChartDataEventArgs failref = new ChartDataEventArgs(DataRequestStatus.Sucess, poRequest.TotalProcessTime, 0, 
                                                                     new DateRange(poRequest.TradeDatesRequested.StartDate, poRequest.TradeDatesRequested.EndDate), 
                                                                     new DateRange(poRequest.TradeDatesProcessed.StartDate, poRequest.TradeDatesProcessed.EndDate), false);
                 if (callback != null)
@@ -1078,7 +1078,7 @@ namespace DALLEDEX.T4Controls.Chart.Markets
             int tradedays = poRequest.TradeDaysProcessed;
             DateRange rangerequested = new DateRange(poRequest.TradeDatesRequested.StartDate, poRequest.TradeDatesRequested.EndDate);
             DateRange rangeprocessed = new DateRange(poRequest.TradeDatesProcessed.StartDate, poRequest.TradeDatesProcessed.EndDate);
-            ChartDataEventArgs eventargs = new ChartDataEventArgs(DataRequestStatus.Success, poRequest.TotalProcessTime, tradedays, rangerequested, rangeprocessed, false);
+            ChartDataEventArgs eventargs = new ChartDataEventArgs(DataRequestStatus.Sucess, poRequest.TotalProcessTime, tradedays, rangerequested, rangeprocessed, false);
             try
             {
                 // The counts from the request are replaced by what is actually read: each Lib

@@ -578,7 +578,7 @@ namespace DALLEDEX.T4Controls.Chart.Markets
                 {
                     //Setup some values
                     DateTime tradedate = DateRange.PruneDate(poMarket.Contract.TradeDate.GetTradeDate(poTrade.Time));
-                    TradeSide side = TradeSide.Ambiguous;
+                    TradeSide side = TradeSide.None;
                     // Trades at the bid are reported as buys and trades at the offer as sells;
                     // anything else stays ambiguous.
                     if (poTrade.AtBidOrOffer == BidOffer.Bid)
@@ -890,7 +890,7 @@ namespace DALLEDEX.T4Controls.Chart.Markets
             {
                 Tracing.DataTrace("ContractVolMarket.IChartDataRequest_ChartDataComplete(), [{0}], Status: {1}, Trade Dates Processed: {2}, Process Time: {3:N0}ms", MarketID, poRequest.Status, poRequest.TradeDaysProcessed, poRequest.TotalProcessTime);
                 
-                ChartDataEventArgs args = new ChartDataEventArgs(DataRequestStatus.Success, poRequest.TotalProcessTime, 0, new DateRange(poRequest.TradeDatesRequested.StartDate, poRequest.TradeDatesRequested.EndDate), new DateRange(poRequest.TradeDatesProcessed.StartDate, poRequest.TradeDatesProcessed.EndDate), false);
+                ChartDataEventArgs args = new ChartDataEventArgs(DataRequestStatus.Sucess, poRequest.TotalProcessTime, 0, new DateRange(poRequest.TradeDatesRequested.StartDate, poRequest.TradeDatesRequested.EndDate), new DateRange(poRequest.TradeDatesProcessed.StartDate, poRequest.TradeDatesProcessed.EndDate), false);
                 if (callback != null)
                 {
                     try
@@ -910,7 +910,7 @@ namespace DALLEDEX.T4Controls.Chart.Markets
                 int daysreceived = poRequest.TradeDaysProcessed;
                 DateRange tdtr = new DateRange(poRequest.TradeDatesRequested.StartDate, poRequest.TradeDatesRequested.EndDate);
                 DateRange tdpr = new DateRange(poRequest.TradeDatesProcessed.StartDate, poRequest.TradeDatesProcessed.EndDate);
-                ChartDataEventArgs args = new ChartDataEventArgs(DataRequestStatus.Success, poRequest.TotalProcessTime, daysreceived, tdtr, tdpr, false);	
+                ChartDataEventArgs args = new ChartDataEventArgs(DataRequestStatus.Sucess, poRequest.TotalProcessTime, daysreceived, tdtr, tdpr, false);	
 
                 try
                 {

@@ -397,9 +397,9 @@ namespace DALLEDEX.T4Controls.Chart.Markets
             if (poTrade.LastTrade.Volume > 0)   // market tick actually contains trade information
             {
                var tradedate = DateRange.PruneDate(poMarket.Contract.TradeDate.GetTradeDate(poTrade.Time));
-               // A trade at the bid maps to Long and a trade at the offer maps to Short. Any other
-               // side becomes Invalid.
-               var aggressor = (poTrade.AtBidOrOffer == BidOffer.Bid) ? TradeSide.Long : (poTrade.AtBidOrOffer == BidOffer.Offer) ? TradeSide.Short : TradeSide.Invalid;
+               // A trade at the bid maps to the bid side and a trade at the offer to the offer side.
+               // Any other side becomes None.
+               var aggressor = (poTrade.AtBidOrOffer == BidOffer.Bid) ? TradeSide.Bid : (poTrade.AtBidOrOffer == BidOffer.Offer) ? TradeSide.Offer : TradeSide.None;
                var tickdata = new TickDataPoint(poTrade.Time, poTrade.LastTrade.Price.GetValueOrDefault(), poTrade.LastTrade.Volume, aggressor, tradedate, this, true);
 
                // A trade whose time or trade date is DateTime.MinValue is dropped before
@@ -651,7 +651,7 @@ namespace DALLEDEX.T4Controls.Chart.Markets
                    poRequest.Status, poRequest.TradeDaysProcessed, poRequest.TotalProcessTime);
 
                // notify callback that processing of the request has been completed.
-               var args = new ChartDataEventArgs(DataRequestStatus.Succeeded, poRequest.TotalProcessTime, 0,
+               var args = new ChartDataEventArgs(DataRequestStatus.Sucess, poRequest.TotalProcessTime, 0,
                    new DateRange(poRequest.TradeDatesRequested.StartDate, poRequest.TradeDatesRequested.EndDate),
                    new DateRange(poRequest.TradeDatesProcessed.StartDate, poRequest.TradeDatesProcessed.EndDate), false);
 
@@ -679,7 +679,7 @@ namespace DALLEDEX.T4Controls.Chart.Markets
 
                // The arguments are built before the read loop, so the counts they carry are the
                // ones the request reported.
-               var rangeArgs = new ChartDataEventArgs(DataRequestStatus.Succeeded,
+               var rangeArgs = new ChartDataEventArgs(DataRequestStatus.Sucess,
                                    poRequest.TotalProcessTime,
                                    tradedaysProcessed,
                                    tradedatesRequested,

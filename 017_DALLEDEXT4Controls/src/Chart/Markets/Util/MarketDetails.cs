@@ -159,7 +159,7 @@ namespace DALLEDEX.T4Controls.Chart.Markets.Util
         }
 
         /// <summary>
-        /// PreOpen counts as Open; any mode not listed maps to NonTrading.
+        /// PreOpen counts as Open; any mode not listed maps to Closed.
         /// </summary>
         public static MarketState ConvertMarketModeToState(MarketMode mode)
         {
@@ -173,9 +173,9 @@ namespace DALLEDEX.T4Controls.Chart.Markets.Util
                 case MarketMode.Expired:
                     return MarketState.Closed;
                 case MarketMode.Unmatched:
-                    return MarketState.Unset;
+                    return MarketState.Undefined;
                 default:
-                    return MarketState.NonTrading;
+                    return MarketState.Closed;
             }
         }
     }
