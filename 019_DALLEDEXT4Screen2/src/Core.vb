@@ -338,7 +338,7 @@ Partial Public Class Core
   ''' Every reason except OnssOnline forces the application to quit. OnssOnline only posts a
   ''' disconnect notice.
   ''' </summary>
-  Private Sub moHost_LoginFailure(penReason As APIPlus.LoginResult)
+  Private Sub moHost_LoginFailure(penReason As LoginResult)
     Trace.WriteLine("Core::moHost_LoginFailure penReason: " & penReason.ToString(), "Error")
     Dim lsMessage As String = ""
     Dim lblnQuit As Boolean = True

@@ -76,7 +76,7 @@ Public Class AccountActivitySettings
     ''' <summary>
     ''' LoadSettings
     ''' </summary>
-    Public Sub LoadSettings(Optional poNode As XmlNode = Nothing) Implements APIPlus.IAppSettings.LoadSettings
+    Public Sub LoadSettings(Optional poNode As XmlNode = Nothing) Implements APIPlus.ISettings.LoadSettings
         ' If the "HC" attribute is missing, the value falls back to False. That is the same state
         ' SaveSettings leaves by writing nothing.
         HighlightChanges = GetAttribute(poNode, "HC", False)
@@ -85,7 +85,7 @@ Public Class AccountActivitySettings
     ''' <summary>
     ''' SaveSettings
     ''' </summary>
-    Public Sub SaveSettings(poNode As XmlNode, Optional pblnMinimum As Boolean = False) Implements APIPlus.IAppSettings.SaveSettings
+    Public Sub SaveSettings(poNode As XmlNode, Optional pblnMinimum As Boolean = False) Implements APIPlus.ISettings.SaveSettings
         ' Only a True value is written. A default False leaves no attribute, and loading restores
         ' False from the fallback.
         If HighlightChanges Then SaveAttribute(poNode, "HC", HighlightChanges)

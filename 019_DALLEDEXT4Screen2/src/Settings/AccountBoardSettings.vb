@@ -89,7 +89,7 @@ Public Class AccountBoardSettings
     ''' <summary>
     ''' LoadSettings
     ''' </summary>
-    Public Sub LoadSettings(Optional poNode As XmlNode = Nothing) Implements APIPlus.IAppSettings.LoadSettings
+    Public Sub LoadSettings(Optional poNode As XmlNode = Nothing) Implements APIPlus.ISettings.LoadSettings
         ' Each missing attribute loads as its default (False, False, 0). A node saved with all
         ' defaults therefore round-trips unchanged. The attribute names must match the ones
         ' written in SaveSettings.
@@ -102,7 +102,7 @@ Public Class AccountBoardSettings
     ''' <summary>
     ''' SaveSettings
     ''' </summary>
-    Public Sub SaveSettings(poNode As XmlNode, Optional pblnMinimum As Boolean = False) Implements APIPlus.IAppSettings.SaveSettings
+    Public Sub SaveSettings(poNode As XmlNode, Optional pblnMinimum As Boolean = False) Implements APIPlus.ISettings.SaveSettings
         ' Only non-default values are written, which keeps the node small. Any default not written
         ' here is restored by the fallbacks in LoadSettings.
         If RightClickChangeAccount Then SaveAttribute(poNode, "RCCA", RightClickChangeAccount)

@@ -22,12 +22,12 @@ Namespace Settings.Config
         ''' This field must stay above the PlaySound property, because field initializers run in
         ''' declaration order and PlaySound takes its initial value from it.
         ''' </summary>
-        Private moPlaySoundButton As New ButtonValue(GetResourceString(Me.GetType, "Test"), AddressOf OnPlaySound)
+        Private moPlaySoundButton As New T4Grid.Configuration.ButtonValue(GetResourceString(Me.GetType, "Test"), AddressOf OnPlaySound)
         ''' <summary>
         ''' Both buttons call OnPlaySound, which toggles: it stops playback when a player exists and
         ''' starts it otherwise.
         ''' </summary>
-        Private moStopSoundButton As New ButtonValue(GetResourceString(Me.GetType, "Stop"), AddressOf OnPlaySound)
+        Private moStopSoundButton As New T4Grid.Configuration.ButtonValue(GetResourceString(Me.GetType, "Stop"), AddressOf OnPlaySound)
 
         ''' <summary>
         ''' AddItem is used instead of adding to the list directly so each default action gets its
@@ -70,7 +70,7 @@ Namespace Settings.Config
                     "<h4>Play Sound</h4><hr>Play the currently selected sound.</p>",
                     Restorable:=False,
                     CustomGroup:="Alert Sound")>
-        Public Property PlaySound As ButtonValue = moPlaySoundButton
+        Public Property PlaySound As T4Grid.Configuration.ButtonValue = moPlaySoundButton
 
         <PropertyConfigAttribute("Open Alert List",
                     "<h4>Open Alert List</h4><hr><p>If enabled, the alert maanger window will open when an alert triggers unless it is already open.</p>",
@@ -92,7 +92,7 @@ Namespace Settings.Config
                 "<h4>Add Action</h4><hr>Adds a new action to the alert default actions.</p>",
                 CustomGroup:="Defaults",
                 Restorable:=False)>
-        Public ReadOnly Property AddAction As ButtonValue
+        Public ReadOnly Property AddAction As T4Grid.Configuration.ButtonValue
             Get
                 Return moAddActionButtonValue
             End Get
@@ -164,7 +164,7 @@ Namespace Settings.Config
             EndPlaySound()
         End Sub
 
-        Private moAddActionButtonValue As New ButtonValue(GetResourceString(Me.GetType, "Add Action"), AddressOf OnAddAction)
+        Private moAddActionButtonValue As New T4Grid.Configuration.ButtonValue(GetResourceString(Me.GetType, "Add Action"), AddressOf OnAddAction)
         Private Sub OnAddAction()
             AddItem("DefaultActions", New AlertActionConfig)
         End Sub
