@@ -12,7 +12,7 @@ Partial Public Class Core
 
 #Region " Settings element names "
     Friend Const mcsAppName As String = "T4Screen"
-    Public Const cstrUSERSETTINGS As String = "UserSettings"
+    Public Const cstrUSERSETTINGS As String = UserSettingsElement
     Public Const cstrSHAREDSETTINGS As String = "SharedSettings"
     Public Const cstrMAIN As String = "Main"
     Public Const cstrCONTRACT As String = "Contract"

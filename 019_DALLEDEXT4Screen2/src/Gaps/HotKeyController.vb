@@ -92,7 +92,7 @@ Public Class HotKeyController
             End Using
             Return True
         Catch ex As Exception
-            TraceException(TraceLevel.Error, ex)
+            Trace.WriteLine("HotKeyController Error: " & ex.ToString, "Error")
             Return False
         End Try
     End Function

@@ -153,7 +153,7 @@ Public Class SavedWindowList
                 loSW.EndUpdate()
                 AddItem(loSW)
             Catch ex As Exception
-                TraceException(TraceLevel.Error, ex)
+                Trace.WriteLine("SavedWindowList Error: " & ex.ToString, "Error")
             End Try
         Next
     End Sub

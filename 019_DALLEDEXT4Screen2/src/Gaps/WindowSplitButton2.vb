@@ -89,7 +89,7 @@ Public Class WindowSplitButton2
             End If
             DropDownItems.Add(loItem)
         Next
-        Enabled = DropDownItems.Count > 0
+        CType(Me, ToolStripItem).Enabled = DropDownItems.Count > 0
     End Sub
 
     Private Shared Function TakesMarket(ByVal peWindow As T4ClientWindow) As Boolean
@@ -111,7 +111,7 @@ Public Class WindowSplitButton2
                 liCount += 1
             Next
         Catch ex As Exception
-            TraceException(TraceLevel.Error, ex)
+            Trace.WriteLine("WindowSplitButton2 Error: " & ex.ToString, "Error")
         End Try
     End Sub
 

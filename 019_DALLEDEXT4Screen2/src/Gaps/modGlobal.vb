@@ -8,6 +8,9 @@ Imports System.Xml
 ''' </summary>
 Public Module modGlobal
 
+    ''' <summary>The root element of a user settings (workspace) document.</summary>
+    Public Const UserSettingsElement As String = "UserSettings"
+
     ''' <summary>
     ''' Runs the method on the control's GUI thread: at once when already on it, otherwise through
     ''' Invoke (pbWait True, the caller waits) or BeginInvoke. A disposed control is skipped.
@@ -28,7 +31,7 @@ Public Module modGlobal
         Catch ex As ObjectDisposedException
             ' The control went away between the check and the call.
         Catch ex As Exception
-            TraceException(TraceLevel.Error, ex)
+            Trace.WriteLine("modGlobal Error: " & ex.ToString, "Error")
         End Try
     End Sub
 
@@ -40,7 +43,7 @@ Public Module modGlobal
     Public Function CreateBlankUserSettingsDoc() As XmlDocument
         Dim loDoc As New XmlDocument
         loDoc.AppendChild(loDoc.CreateXmlDeclaration("1.0", "utf-8", Nothing))
-        loDoc.AppendChild(loDoc.CreateElement(Core.cstrUSERSETTINGS))
+        loDoc.AppendChild(loDoc.CreateElement(UserSettingsElement))
         Return loDoc
     End Function
 
@@ -68,7 +71,7 @@ Public Module modGlobal
                 If loAttr IsNot Nothing Then Return loAttr.Description
             End If
         Catch ex As Exception
-            TraceException(TraceLevel.Error, ex)
+            Trace.WriteLine("modGlobal Error: " & ex.ToString, "Error")
         End Try
         Return Text.RegularExpressions.Regex.Replace(psName, "(?<=[a-z])(?=[A-Z])", " ")
     End Function
