@@ -5,7 +5,7 @@ Imports Xunit
 
 ''' <summary>
 ''' 019 (the front-end): the workspace a closing front-end saves is what the next start restores,
-''' and the windows the front-end opens from its menus.
+''' (the New-window button's test is in tests/VBTests/FrontEndTests.vb).
 ''' </summary>
 Public Class FrontEndTests
 
@@ -69,27 +69,6 @@ Public Class FrontEndTests
         loAgain.Remove(loAgain.First(Function(s) s.Text = "Default Chart").UniqueID)
         Assert.Equal("Default Chart", lsRemoved)
         Assert.Null(loAgain.GetDefaultWindowSettings(T4ClientWindow.Chart))
-    End Sub
-
-    ''' <summary>The "New window" button lists single window kinds and opens the one last picked.</summary>
-    <Fact>
-    Public Sub NewWindowButton_ListsTheKindsOfTheFlagsAndOpensTheDefault()
-        Dim loButton As New WindowSplitButton2
-        loButton.ShowWindowMenus(T4ClientWindow.Chart Or T4ClientWindow.Minichart Or T4ClientWindow.keyNews Or T4ClientWindow.MarketHistory)
-        Assert.Equal(New String() {"Chart", "MarketHistory"}, loButton.DropDownItems.Cast(Of ToolStripItem).Select(Function(i) i.Name).ToArray())
-
-        loButton.ShowWindowMenus(T4ClientWindow.StartPageSheetTradingWindows)
-        Assert.Contains("Contract", loButton.DropDownItems.Cast(Of ToolStripItem).Select(Function(i) i.Name))
-        Assert.DoesNotContain("StartPageSheetTradingWindows", loButton.DropDownItems.Cast(Of ToolStripItem).Select(Function(i) i.Name))
-
-        Dim leOpened As T4ClientWindow = T4ClientWindow.Undefined
-        AddHandler loButton.WindowClick, Sub(s, e) leOpened = e.Window
-        loButton.DropDownItems("OptionBoard").PerformClick()
-        Assert.Equal(T4ClientWindow.OptionBoard, leOpened)
-        Assert.Equal(T4ClientWindow.OptionBoard, loButton.DefaultWindowMenu)
-        leOpened = T4ClientWindow.Undefined
-        loButton.PerformButtonClick()
-        Assert.Equal(T4ClientWindow.OptionBoard, leOpened)
     End Sub
 
 End Class
