@@ -8,7 +8,7 @@ Imports DALLEDEX.Connections
 ''' Connections, chart connections and support hold defaults before Load runs. NewVersion stays
 ''' Nothing unless the XML has that element.
 ''' </summary>
-Public Class APIConfiguration
+Partial Public Class APIConfiguration
 
   Private moConnections As New DALLEDEX.Connections.ConnectionSvrConfiguration
   Private moChartDataConnections As New DALLEDEX.Connections.ConnectionSvrConfiguration
