@@ -25,6 +25,8 @@ Public MustInherit Class Account
         ''' </summary>
         [Group] = 1
 
+        Admin = 2
+
     End Enum
 
 
