@@ -39,7 +39,7 @@ Public Class StrategyFutureLeg
         End Get
     End Property
 
-    Public Overrides ReadOnly Property FutureOptionType As FutureOptionType
+    Public Overrides ReadOnly Property FutureOptionType As OptionsMath.FutureOptionType
         Get
             Return Enums.FutureOptionType.Futures
         End Get

@@ -66,7 +66,7 @@ Namespace OptionStrategies
             End Get
         End Property
 
-        Public ReadOnly Property CallPut As CallPutType
+        Public ReadOnly Property CallPut As OptionsMath.CallPutType
             Get
                 Return meCallPut
             End Get
@@ -141,7 +141,7 @@ Namespace OptionStrategies
             End Get
         End Property
 
-        Private meCallPut As CallPutType
+        Private meCallPut As OptionsMath.CallPutType
         Private moMarket As Market = Nothing
         Private mdblStrikeCash As Double?
         ''' <summary>
@@ -160,7 +160,7 @@ Namespace OptionStrategies
         Public MustOverride Sub CalculateValues()
         Public MustOverride Sub Init()
 
-        Public MustOverride ReadOnly Property FutureOptionType As FutureOptionType
+        Public MustOverride ReadOnly Property FutureOptionType As OptionsMath.FutureOptionType
 
         Public MustOverride ReadOnly Property IsFuture As Boolean Implements IStrategyLeg.IsFuture
         Public MustOverride ReadOnly Property IsOption As Boolean Implements IStrategyLeg.IsOption

@@ -30,8 +30,8 @@ Namespace Portfolio
         Public ReadOnly ContractID As String
         Public ReadOnly MarketID As String
         Public ReadOnly UndMarketID As String
-        Public ReadOnly CallPut As CallPutType
-        Public ReadOnly FutureOption As FutureOptionType
+        Public ReadOnly CallPut As OptionsMath.CallPutType
+        Public ReadOnly FutureOption As OptionsMath.FutureOptionType
         Public ReadOnly CurrencyRate As Double = 1.0
         Public ReadOnly StrikeDisplay As String = ""
         Public ReadOnly StrikeCash As Double?
@@ -73,7 +73,7 @@ Namespace Portfolio
 
                         ' Strike fields are set only for calls and puts that have an underlying.
                         ' Otherwise StrikeCash stays Nothing and StrikeDisplay stays "".
-                        If Me.CallPut <> CallPutType.Undefined Then
+                        If Me.CallPut <> OptionsMath.CallPutType.Undefined Then
                             ' The strike is converted with the underlying's price format, or the
                             ' market's own when there is no underlying.
                             Me.StrikeCash = Price.ToCash(poMarket.GetUnderlyingOrSelf(), poMarket.StrikePrice)
@@ -127,7 +127,7 @@ Namespace Portfolio
     Friend Class NetPositionInfo
         Private moTradeInfoList As New Dictionary(Of String, TradeInfo)
         Private mstrSeriesID As String
-        Private meCallPut As CallPutType = CallPutType.Undefined
+        Private meCallPut As OptionsMath.CallPutType = OptionsMath.CallPutType.Undefined
 
         ''' <summary>
         ''' Both accountid and marketid must be non-blank; exchangeid and contractid may be blank.
@@ -545,7 +545,7 @@ Namespace Portfolio
             Try
                 If market Is Nothing = False Then
                     Select Case Modeling.GetFutureOption(market.ContractType)
-                        Case FutureOptionType.Future
+                        Case OptionsMath.FutureOptionType.Future
                             Dim markettmp As ReferenceMarket
                             markettmp = market.Reference
                             Dim mslst As MarketSettlement = markettmp.GetSettlement
@@ -553,10 +553,10 @@ Namespace Portfolio
                                 dblPrevCash = Price.ToCash(markettmp.Reference, markettmp.GetSettlement.Price)
                             End If
 
-                        Case FutureOptionType.Option
+                        Case OptionsMath.FutureOptionType.Option
                             Dim marktmp As Market = market.Underlying
                             If Not marktmp Is Nothing Then
-                                Dim ct As CallPutType = Modeling.GetCallPut(market.ContractType)
+                                Dim ct As OptionsMath.CallPutType = Modeling.GetCallPut(market.ContractType)
                                 ' The underlying's previous value comes from this same method, so
                                 ' an option on a future is priced from that future's settlement.
                                 Dim undprevcsh As Double? = GetPreviousCashValue(marktmp)

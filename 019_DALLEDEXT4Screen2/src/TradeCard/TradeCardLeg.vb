@@ -64,13 +64,13 @@ Namespace TradeCard
                 Return Me.mdblOriginalRatio
             End Get
         End Property
-        Private menFutureOption As FutureOptionType
-        Public ReadOnly Property FutureOption As FutureOptionType
+        Private menFutureOption As OptionsMath.FutureOptionType
+        Public ReadOnly Property FutureOption As OptionsMath.FutureOptionType
             Get
                 Return Me.menFutureOption
             End Get
         End Property
-        Public Sub New(market As Market, quantity As Integer, theo As Nullable(Of Price), description As String, buysell As BuySell, futureoption As FutureOptionType,
+        Public Sub New(market As Market, quantity As Integer, theo As Nullable(Of Price), description As String, buysell As BuySell, futureoption As OptionsMath.FutureOptionType,
                        ratio As Double)
             ' Assigned to the field directly, so the setter's minimum of one does not apply to the
             ' constructor's quantity.

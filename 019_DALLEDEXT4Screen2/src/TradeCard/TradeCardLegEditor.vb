@@ -18,7 +18,7 @@ Friend Class TradeCardLegEditor
             Return moleg
         End Get
     End Property
-    Sub New(poMarket As Market, quantity As Integer, theo As Price?, description As String, buysell As BuySell, futureoption As FutureOptionType, Optional ratio As Double = 1)
+    Sub New(poMarket As Market, quantity As Integer, theo As Price?, description As String, buysell As BuySell, futureoption As OptionsMath.FutureOptionType, Optional ratio As Double = 1)
         Try
 
             Me.Market = poMarket
@@ -26,7 +26,7 @@ Friend Class TradeCardLegEditor
             InitializeComponent()
             moleg = New TradeCardLeg(poMarket, quantity, theo, description, buysell, futureoption, ratio)
             ' The quantity step buttons are hidden in the designer and shown only for option legs.
-            If futureoption = FutureOptionType.O Then bbQuantityUp.Visible = True : bbQuantityDown.Visible = True
+            If futureoption = OptionsMath.FutureOptionType.O Then bbQuantityUp.Visible = True : bbQuantityDown.Visible = True
             ' This must come after the leg is built, because Refresh reads it.
             Refresh()
 
@@ -145,7 +145,7 @@ Friend Class TradeCardLegEditor
             End If
 
             Select Case moleg.FutureOption
-                Case FutureOptionType.O
+                Case OptionsMath.FutureOptionType.O
                     ' Option legs show the contract ID and the market's short description in place
                     ' of the leg description and ratio.
                     sDescription = String.Format("{0}{1} {2}", sBuySell, Market.Contract.ContractID, Market.Display.ShortDescription(False))

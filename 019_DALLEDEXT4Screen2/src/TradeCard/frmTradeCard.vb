@@ -145,7 +145,7 @@ Friend Class frmTradeCard
 
 
             For Each loLegEditor As TradeCardLegEditor In moLegEditors
-                If loLegEditor.Leg.FutureOption = FutureOptionType.Option Then 'exclude futures
+                If loLegEditor.Leg.FutureOption = OptionsMath.FutureOptionType.Option Then 'exclude futures
                     With loLegEditor
                         ' Sums the premium over option legs only; futures never count. The sign
                         ' comes from the integer value of BuySell (sell is -1, as the flip handler
@@ -188,7 +188,7 @@ Friend Class frmTradeCard
         End Try
     End Sub
 
-    Public Sub AddLeg(ByVal poMarket As Market, ByVal ratio As Integer, ByVal theo As Price?, ByVal description As String, ByVal buysell As BuySell, ByVal futureoption As FutureOptionType, Optional ByVal legdelta As Double = 1)
+    Public Sub AddLeg(ByVal poMarket As Market, ByVal ratio As Integer, ByVal theo As Price?, ByVal description As String, ByVal buysell As BuySell, ByVal futureoption As OptionsMath.FutureOptionType, Optional ByVal legdelta As Double = 1)
 
         Try
             ' Legs with a non-positive ratio, no theo price or a BuySell of zero are dropped
@@ -212,11 +212,11 @@ Friend Class frmTradeCard
         Try
 
             For Each editor As TradeCardLegEditor In moLegEditors
-                If editor.Leg.FutureOption = FutureOptionType.Option Then
+                If editor.Leg.FutureOption = OptionsMath.FutureOptionType.Option Then
                     ' An option leg's quantity is the strategy quantity times its ratio, e.g. 3 x
                     ' 2 = 6.
                     editor.Leg.Quantity = CInt(npStrategyQuantity.NumPicker.Value) * editor.Leg.LegRatio
-                ElseIf editor.Leg.FutureOption = FutureOptionType.Future Then
+                ElseIf editor.Leg.FutureOption = OptionsMath.FutureOptionType.Future Then
                     ' Futures scale by OriginalRatio. The product is rounded by CInt only after
                     ' multiplying, so a fractional ratio gives a rounded quantity. Legs of any
                     ' other type keep their quantity.

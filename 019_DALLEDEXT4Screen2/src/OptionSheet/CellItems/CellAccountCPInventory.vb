@@ -21,10 +21,10 @@ Namespace OptionSheet.CellItems
         Private moPosition As Position
         Private moStrikeGroup As ContractExpiryStrike
         Private moStrikeMarket As Market
-        Private menCallPut As CallPutType = 0
+        Private menCallPut As OptionsMath.CallPutType = 0
         Private mbIsDisposed As Boolean = False
 
-        Public Sub New(ByVal grid As T4Grid.T4Grid, ByVal poAccount As Account, ByVal poDynamicDataHandler As DynamicDataHandler, ByVal poStrike As ContractExpiryStrike, ByVal penCallPut As CallPutType, ByVal penDisplay As modOptions.OptionSheetCellItemDisplayType, ByVal piRow As Integer, ByVal piCol As Integer)
+        Public Sub New(ByVal grid As T4Grid.T4Grid, ByVal poAccount As Account, ByVal poDynamicDataHandler As DynamicDataHandler, ByVal poStrike As ContractExpiryStrike, ByVal penCallPut As OptionsMath.CallPutType, ByVal penDisplay As modOptions.OptionSheetCellItemDisplayType, ByVal piRow As Integer, ByVal piCol As Integer)
             MyBase.New(grid, piRow, piCol)
             Init(poAccount, poDynamicDataHandler, poStrike, penCallPut, penDisplay)
         End Sub
@@ -44,7 +44,7 @@ Namespace OptionSheet.CellItems
 
 #Region " Properties "
 
-        Public ReadOnly Property CallPut() As CallPutType
+        Public ReadOnly Property CallPut() As OptionsMath.CallPutType
             Get
                 Return menCallPut
             End Get
@@ -85,7 +85,7 @@ Namespace OptionSheet.CellItems
         ''' Argument checks throw into this method's own Catch, so a null argument is traced rather
         ''' than raised. The cell is then left unsubscribed, and its text stays blank.
         ''' </summary>
-        Private Sub Init(ByVal poAccount As Account, ByVal poDynamicDataHandler As DynamicDataHandler, ByVal poStrikeGroup As ContractExpiryStrike, ByVal penCallPut As CallPutType, ByVal penDisplay As modOptions.OptionSheetCellItemDisplayType)
+        Private Sub Init(ByVal poAccount As Account, ByVal poDynamicDataHandler As DynamicDataHandler, ByVal poStrikeGroup As ContractExpiryStrike, ByVal penCallPut As OptionsMath.CallPutType, ByVal penDisplay As modOptions.OptionSheetCellItemDisplayType)
             Try
                 '
                 ' Asserts

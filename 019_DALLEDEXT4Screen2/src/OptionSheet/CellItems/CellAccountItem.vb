@@ -23,12 +23,12 @@ Namespace OptionSheet.CellItems
         Private moPosition As Position
         Private moStrikeGroup As ContractExpiryStrike
         Private moStrikeMarket As Market
-        Private menCallPut As CallPutType = 0
+        Private menCallPut As OptionsMath.CallPutType = 0
         Private moConfig As OptionSheet.Config.SheetConfig
         Private mbIsDisposed As Boolean = False
         Private mblnAtTheMoney As Boolean = False
 
-        Public Sub New(ByVal grid As T4Grid.T4Grid, ByVal poAccount As Account, ByVal poDynamicDataHandler As DynamicDataHandler, ByVal poStrikeGroup As ContractExpiryStrike, ByVal penCallPut As CallPutType, _
+        Public Sub New(ByVal grid As T4Grid.T4Grid, ByVal poAccount As Account, ByVal poDynamicDataHandler As DynamicDataHandler, ByVal poStrikeGroup As ContractExpiryStrike, ByVal penCallPut As OptionsMath.CallPutType, _
            ByVal penDisplay As modOptions.OptionSheetCellItemDisplayType, ByVal poConfig As OptionSheet.Config.SheetConfig, ByVal piRow As Integer, ByVal piCol As Integer)
             MyBase.New(grid, piRow, piCol)
             ' The at-the-money-only flag is always passed as False from this constructor.
@@ -50,7 +50,7 @@ Namespace OptionSheet.CellItems
 
 #Region " Properties "
 
-        Public ReadOnly Property CallPut() As CallPutType
+        Public ReadOnly Property CallPut() As OptionsMath.CallPutType
             Get
                 Return menCallPut
             End Get
@@ -92,7 +92,7 @@ Namespace OptionSheet.CellItems
         ''' than raised. The cell is left unsubscribed, and painting then fails inside
         ''' OnCustomPaint's own Catch.
         ''' </summary>
-        Private Sub Init(ByVal poAccount As Account, ByVal poDynamicDataHandler As DynamicDataHandler, ByVal poStrikeGroup As ContractExpiryStrike, ByVal penCallPut As CallPutType, ByVal poConfig As OptionSheet.Config.SheetConfig, _
+        Private Sub Init(ByVal poAccount As Account, ByVal poDynamicDataHandler As DynamicDataHandler, ByVal poStrikeGroup As ContractExpiryStrike, ByVal penCallPut As OptionsMath.CallPutType, ByVal poConfig As OptionSheet.Config.SheetConfig, _
            ByVal penDisplay As modOptions.OptionSheetCellItemDisplayType, ByVal pblnDisplayAtTheMoneyOnly As Boolean)
             Try
                 '

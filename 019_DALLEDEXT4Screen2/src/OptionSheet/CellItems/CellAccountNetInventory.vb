@@ -167,9 +167,9 @@ Namespace OptionSheet.CellItems
         ''' <summary>
         ''' The cell combines the call and the put, so it reports neither side.
         ''' </summary>
-        Public ReadOnly Property CallPut As CallPutType
+        Public ReadOnly Property CallPut As OptionsMath.CallPutType
             Get
-                Return CallPutType.None
+                Return OptionsMath.CallPutType.None
             End Get
         End Property
 

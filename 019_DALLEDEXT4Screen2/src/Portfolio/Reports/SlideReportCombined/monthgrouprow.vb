@@ -13,7 +13,7 @@ Friend Class MonthGroupRow
 
     Public ExchangeID As String
     Public ContractID As String
-    Public FutureOption As FutureOptionType
+    Public FutureOption As OptionsMath.FutureOptionType
     Public Expiry As Integer
     Public DTE As Double
 
@@ -23,7 +23,7 @@ Friend Class MonthGroupRow
     Public Sub New()
     End Sub
 
-    Public Sub New(undmarket As UndMarketInfo, exchangeid As String, contractid As String, futureoption As FutureOptionType, expiry As Integer, dte As Double, _
+    Public Sub New(undmarket As UndMarketInfo, exchangeid As String, contractid As String, futureoption As OptionsMath.FutureOptionType, expiry As Integer, dte As Double, _
                    slideintervals As SlideIntervalResults, slideresults As SlideResults, afcresults As AFCResults, supported As RecordSupported)
 
         Me.SlideResults = slideresults

@@ -9,7 +9,7 @@ Friend Class GroupRow
   Public ReadOnly ContractID As String
   Public ReadOnly ContractDescription As String
   Public ReadOnly Expiry As Integer
-  Public ReadOnly FutureOption As FutureOptionType
+  Public ReadOnly FutureOption As OptionsMath.FutureOptionType
   Public ReadOnly UndExchangeID As String
   Public ReadOnly UndContractID As String
   Public ReadOnly UndContractDescription As String
@@ -22,7 +22,7 @@ Friend Class GroupRow
   Public ReadOnly UndStrategyType As StrategyType
 
   Public Sub New(ByVal undmarket As UndMarketInfo,
-                 ByVal exchangeid As String, ByVal contractid As String, ByVal contractdesc As String, ByVal expiry As Integer, ByVal futureoption As FutureOptionType,
+                 ByVal exchangeid As String, ByVal contractid As String, ByVal contractdesc As String, ByVal expiry As Integer, ByVal futureoption As OptionsMath.FutureOptionType,
                  ByVal slideintervals As SlideIntervalResults, ByVal slideresults As SlideResults, ByVal afcresults As AFCResults, ByVal supported As RecordSupported)
 
     Me.UndMarket = undmarket
@@ -55,7 +55,7 @@ Friend Class GroupRow
   Private Function GetGroupID() As String
     ' Futures and cash rows group under their own contract; every other type groups under its
     ' underlying market.
-    If Me.FutureOption = FutureOptionType.FuturesAndCash Then
+    If Me.FutureOption = OptionsMath.FutureOptionType.FuturesAndCash Then
       Return String.Format("{0}_{1}_{2}",
                            Me.ExchangeID,
                            Me.ContractID,
@@ -68,7 +68,7 @@ Friend Class GroupRow
     End If
   End Function
   Private Function GetGroupID2() As String
-    If Me.FutureOption = FutureOptionType.FuturesAndCash Then
+    If Me.FutureOption = OptionsMath.FutureOptionType.FuturesAndCash Then
       ' Futures and cash rows have no second-level group, so they get an empty GroupID2.
       Return ""
     Else

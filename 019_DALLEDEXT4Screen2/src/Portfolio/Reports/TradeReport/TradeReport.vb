@@ -41,9 +41,9 @@ Namespace Portfolio.Reports.TradeReport
       Public TheoPLDisplay As String
       Public TradeDay As DateTime
       Public TradeTime As DateTime
-      Public CallPut As CallPutType
+      Public CallPut As OptionsMath.CallPutType
       Public Expiry As Integer
-      Public FutureOption As FutureOptionType
+      Public FutureOption As OptionsMath.FutureOptionType
       Private moProfile As VolatilityProfileBase = Nothing
 
       Public Sub New(fill As TradeInfo,
@@ -87,7 +87,7 @@ Namespace Portfolio.Reports.TradeReport
             CallPut = market.CallPut
             Expiry = market.Expiry
             FutureOption = market.FutureOption
-            If market.FutureOption = FutureOptionType.Futures Then
+            If market.FutureOption = OptionsMath.FutureOptionType.Futures Then
                ' Futures take the underlying's at-the-money cash as the theo in live mode. Other
                ' modes use settle cash, which is preliminary only in PrelimSettlement mode.
                mdblAFC = If(config.AnalyzerMode = AnalyzerFormConfig.AnalyzerModeType.LiveData,
@@ -139,7 +139,7 @@ Namespace Portfolio.Reports.TradeReport
          Try
             ' For option rows this reads moProfile.Series. A row built without a profile ends in
             ' the catch and returns "".
-            If moMarket.FutureOption = FutureOptionType.Options Then
+            If moMarket.FutureOption = OptionsMath.FutureOptionType.Options Then
                str = String.Format("TradeCash:{0}  Volume:{1}  AppliedFuturesCash:{2}" +
                               "  AppliedFuturesDisplay:{3}  TheoCash:{4}" +
                               "  TheoDisplay:{5}  TheoPLDisplay:{6}" +
@@ -389,7 +389,7 @@ Namespace Portfolio.Reports.TradeReport
                         Select Case name
                            Case "Expiry_ModelBuilder"
                               ' Expiry is handed out only for option rows.
-                              If rowdata.FutureOption = FutureOptionType.Options Then
+                              If rowdata.FutureOption = OptionsMath.FutureOptionType.Options Then
                                  oV = rowdata.Expiry
                                  bOK = True
                               End If

@@ -159,7 +159,7 @@ Namespace Portfolio.Reports.VerticalGreekNetReport
         Public Expiry As Integer
         Public DTE As Nullable(Of Double)
 
-        Public Sub New(exchangeid As String, contractid As String, futureoption As FutureOptionType, expiry As Integer, undexchangeid As String, undcontractid As String, undcontractdescription As String, undstrategytype As StrategyType, undshortdescription As String, undexpiry As Integer, dte As Nullable(Of Double), ByVal greeks As GreekResults, ByVal supported As RecordSupported)
+        Public Sub New(exchangeid As String, contractid As String, futureoption As OptionsMath.FutureOptionType, expiry As Integer, undexchangeid As String, undcontractid As String, undcontractdescription As String, undstrategytype As StrategyType, undshortdescription As String, undexpiry As Integer, dte As Nullable(Of Double), ByVal greeks As GreekResults, ByVal supported As RecordSupported)
             MyBase.New(undexchangeid, undcontractid, undcontractdescription, undstrategytype, undshortdescription, undexpiry, greeks, supported)
 
             Me.DTE = dte
