@@ -24,7 +24,7 @@ Public Class ImageLabel2
 #Region " Instance Variables "
   Private moImage As Image = Nothing
   Private mstrText As String = ""
-  Private moBorderColor As Drawing.Color = Color.Gray
+  Private moBorderColor As System.Drawing.Color = Color.Gray
   Private mblnOverrideGlobalFlatStyle As Boolean = False
   Private mblnShowBorder As Boolean = False
 #End Region
@@ -94,11 +94,11 @@ Public Class ImageLabel2
     End Set
   End Property
 
-  Public Property BorderColor() As Drawing.Color
+  Public Property BorderColor() As System.Drawing.Color
     Get
       BorderColor = moBorderColor
     End Get
-    Set(ByVal toValue As Drawing.Color)
+    Set(ByVal toValue As System.Drawing.Color)
       If InvokeRequired Then Throw New ApplicationException("**** NOT ON GUI THREAD. ****")
       If (moBorderColor.Equals(toValue) = False) Then
         moBorderColor = toValue
@@ -136,9 +136,9 @@ Public Class ImageLabel2
 
       Dim iOffset As Int32 = 0
 
-      Dim oFillColor As Drawing.Color = BackColor
-      Dim oTextColor As Drawing.Color = ForeColor
-      Dim oBorderColor As Drawing.Color = moBorderColor
+      Dim oFillColor As System.Drawing.Color = BackColor
+      Dim oTextColor As System.Drawing.Color = ForeColor
+      Dim oBorderColor As System.Drawing.Color = moBorderColor
 
       ' With the override off, theme colours replace BackColor, ForeColor and BorderColor, so
       ' those properties only take effect when OverrideGlobalFlatStyle is True.

@@ -24,7 +24,7 @@ Namespace AccountContract
         Private mstrDefColumnWidths As String
         Private mintTotalTradedVolume As Integer
 
-        Private moGridCellBorder As Drawing.Color = Drawing.SystemColors.Control
+        Private moGridCellBorder As System.Drawing.Color = System.Drawing.SystemColors.Control
 
         Private moContract As Contract
         Private WithEvents moAccount As Account
@@ -78,7 +78,7 @@ Namespace AccountContract
                     ' depends on its prior state. Where the flag ends up removed, selected rows
                     ' keep the colours set in CustomDrawGridCell.
                     .DefaultGridStyles.SelectedRow.StyleFlags = .DefaultGridStyles.SelectedRow.StyleFlags Xor StyleFlags.ForeColor
-                    .DefaultGridStyles.SelectedRow.BackColor = Drawing.Color.LightGray
+                    .DefaultGridStyles.SelectedRow.BackColor = System.Drawing.Color.LightGray
                     .AutoSizeOnFontChange = DALLEDEX.T4Grid.BestFitType.Proportional
                     .DefaultGridStyles.Grid.AllMargins = 2
                     .BestFitMaxRows = 10
@@ -377,12 +377,12 @@ Namespace AccountContract
 #Region "Properties"
 
         ' Gets/sets the color used for grid outline
-        Public Property GridCellBorder() As Drawing.Color
+        Public Property GridCellBorder() As System.Drawing.Color
             Get
 
                 Return moGridCellBorder
             End Get
-            Set(ByVal patColor As Drawing.Color)
+            Set(ByVal patColor As System.Drawing.Color)
 
                 moGridCellBorder = patColor
                 pgAC.GridlineColor = moGridCellBorder
