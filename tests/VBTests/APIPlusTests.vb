@@ -36,6 +36,45 @@ Public Class APIPlusTests
         Assert.False(MarketUtil.IsEMiniContract(Nothing))
     End Sub
 
+    ''' <summary>The JSON server list (login/servers) read by ServerConfigurationClient into the API configuration.</summary>
+    <Fact>
+    Public Sub ServerConfigurationClient_LoadsTheJsonServerList()
+        Dim oProbe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        oProbe.Start()
+        Dim iPort As Integer = CType(oProbe.LocalEndpoint, Net.IPEndPoint).Port
+        oProbe.Stop()
+        Using oListener As New Net.HttpListener
+            oListener.Prefixes.Add($"http://127.0.0.1:{iPort}/")
+            oListener.Start()
+            Dim sAsked As String = Nothing
+            Dim oServe = Task.Run(Sub()
+                                      Dim oContext = oListener.GetContext()
+                                      sAsked = oContext.Request.Url.PathAndQuery
+                                      Dim bBody = Text.Encoding.UTF8.GetBytes(
+                                          "{""URL"":""http://127.0.0.1/"",""UTCDate"":""2025 1 2""," &
+                                          """Connections"":{""Main"":{""Type"":""SocketConnection"",""HostAddress"":""127.0.0.1:9001"",""Compress"":true}}," &
+                                          """ChartDataConnections"":{""Chart"":[{""HostAddress"":""127.0.0.1:9002""},{""HostAddress"":""127.0.0.1:9003""}]}}")
+                                      oContext.Response.OutputStream.Write(bBody, 0, bBody.Length)
+                                      oContext.Response.Close()
+                                  End Sub)
+            Dim oConfig = DirectCast(Activator.CreateInstance(GetType(APIConfiguration), True), APIConfiguration)
+            Dim oClient As New ServerConfigurationClient($"http://127.0.0.1:{iPort}/", "STANDIN", "APIPlusTests", CInt(APIServerType.Simulator), oConfig, Nothing)
+            oClient.Request("trader")
+            oServe.Wait()
+
+            Assert.Equal($"/login/servers?firm=STANDIN&user=trader&app=APIPlusTests&sys={CInt(APIServerType.Simulator)}", sAsked)
+            Assert.Equal("http://127.0.0.1/", oConfig.URL)
+            Assert.Equal(1, oConfig.Connections.Count)
+            Assert.Equal("Main", oConfig.Connections(0).Description)
+            Assert.Equal("SocketConnection", oConfig.Connections(0)("Type"))
+            Assert.Equal("127.0.0.1:9001", oConfig.Connections(0)("HostAddress"))
+            Assert.Equal("True", oConfig.Connections(0)("Compress"))
+            ' An array gives one server per item.
+            Assert.Equal(2, oConfig.ChartDataConnections.Count)
+            Assert.Equal("127.0.0.1:9003", oConfig.ChartDataConnections(1)("HostAddress"))
+        End Using
+    End Sub
+
 #If APIPLUS_HOST Then
     ' The Host login tests against the stand-in trading server (APIPLUS_HOST is defined in
     ' VBTests.vbproj).
