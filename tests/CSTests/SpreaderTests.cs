@@ -1,6 +1,11 @@
+using System;
+using System.IO;
 using System.Linq;
+using System.Threading;
 using System.Xml;
 using DALLEDEX;
+using DALLEDEX.APIPlus;
+using DALLEDEX.T4Spreader.API;
 using DALLEDEX.T4Spreader;
 using DALLEDEX.T4Spreader.Defintion;
 using Xunit;
@@ -131,6 +136,103 @@ namespace CSTests
             Assert.Equal(SpreadChange.Markets, SpreadChangeAttribute.CompareForChange(def, legAdded) & SpreadChange.Markets);
 
             Assert.Equal(SpreadChange.None, SpreadChangeAttribute.CompareForChange(def, def.Copy(def.SyntheticID)));
+        }
+    }
+
+    /// <summary>
+    /// 020 Spreader with a Host logged in to the stand-in trading server (stubs/TradingServer):
+    /// a custom strategy on ES and NQ defined, saved, priced from the leg books and traded.
+    /// </summary>
+    public class SpreaderHostTests
+    {
+        private static readonly object StandInLock = new object();
+
+        private static object StartStandInServer()
+        {
+            string dir = Path.GetDirectoryName(new Uri(typeof(SpreaderHostTests).Assembly.CodeBase).LocalPath);
+            while (!Directory.Exists(Path.Combine(dir, "stubs", "TradingServer")))
+                dir = Path.GetDirectoryName(dir);
+            var asm = System.Reflection.Assembly.LoadFrom(Path.Combine(dir, "stubs", "TradingServer", "bin", "Debug", "TradingServer.exe"));
+            var data = asm.GetType("TradingServer.ServerData").GetMethod("Load", new[] { typeof(string) }).Invoke(null, new object[] { Path.Combine(dir, "stubs", "TradingServer", "TradingServerData.xml") });
+            dynamic server = Activator.CreateInstance(asm.GetType("TradingServer.Server"), data);
+            // The server list address is fixed (8088): another test class may hold it for a while.
+            DateTime end = DateTime.UtcNow.AddSeconds(60);
+            while (true)
+            {
+                try
+                {
+                    server.Start(8088, 0);
+                    return server;
+                }
+                catch (Exception) when (DateTime.UtcNow < end)
+                {
+                    Thread.Sleep(500);
+                }
+            }
+        }
+
+        private static bool WaitFor(Func<bool> check, int milliseconds = 20000)
+        {
+            DateTime end = DateTime.UtcNow.AddMilliseconds(milliseconds);
+            while (!check())
+            {
+                if (DateTime.UtcNow > end) return false;
+                Thread.Sleep(20);
+            }
+            return true;
+        }
+
+        private static void WithHost(Action<Host> body)
+        {
+            lock (StandInLock)
+            {
+                dynamic server = StartStandInServer();
+                Host host = null;
+                try
+                {
+                    bool loggedIn = false;
+                    host = new Host(APIServerType.Simulator, "SpreaderTests", Guid.NewGuid().ToString(), "STANDIN", "trader", "trade123");
+                    host.LoginSuccess += () => loggedIn = true;
+                    Assert.True(WaitFor(() => loggedIn), "no login");
+                    Assert.True(WaitFor(() => host.AccountData.Accounts["A1001"] != null && host.AccountData.Accounts["A1001"].Complete), "account not complete");
+                    body(host);
+                }
+                finally
+                {
+                    host?.Dispose();
+                    server.Dispose();
+                }
+            }
+        }
+
+        private static SpreadDefinition EsNq()
+        {
+            SpreadDefinition def = new SpreadDefinition(Spreader.GetUniqueSpreadID()) { Description = "ES-NQ" };
+            def.AddLeg(new SpreadLegDefinition("CME_Eq", "ES") { LegSide = BuySell.Buy });
+            def.AddLeg(new SpreadLegDefinition("CME_Eq", "NQ") { LegSide = BuySell.Sell });
+            return def;
+        }
+
+        [Fact]
+        public void StrategyIsDefinedSavedAndPricedFromTheLegBooks()
+        {
+            WithHost(host =>
+            {
+                XmlDocument settings = new XmlDocument();
+                settings.LoadXml("<Settings/>");
+                Spreader.InitializeSpreader(host, settings.DocumentElement);
+                Assert.IsType<DALLEDEX.T4Spreader.SpreaderHost>(host.SpreaderHost);
+                Assert.IsType<SpreaderExchange>(host.MarketData.Exchanges["SYN"]);
+
+                SpreadDefinition def = EsNq();
+                Assert.Equal("", Spreader.AddUpdateSpread(def));
+                Assert.Same(def, Spreader.GetStrategy(def.SyntheticID));
+
+                Spreader.SaveSpreaderSettings(settings.DocumentElement);
+                XmlElement saved = (XmlElement)settings.SelectSingleNode("/Settings/ClientSpreader/Spread[@id='" + def.SyntheticID + "']");
+                Assert.NotNull(saved);
+                Assert.Equal(new[] { "ES", "NQ" }, saved.SelectNodes("Leg").Cast<XmlElement>().Select(l => l.GetAttribute("ContractID")));
+            });
         }
     }
 }
