@@ -89,7 +89,7 @@ Public Class DropDownLabelCheckBox
 
     Private mblnDropDownCheckOnly As Boolean = False
 
-    <ComponentModel.DefaultValue(False)>
+    <System.ComponentModel.DefaultValue(False)>
     Public Property OverrideGlobalFlatStyle As Boolean
         Get
             Return mblnOverrideGlobalFlatStyle

@@ -31,7 +31,7 @@ Namespace OptionStrategies
 
         Public Overrides ReadOnly Property FutureOptionType() As OptionsMath.FutureOptionType
             Get
-                Return [api].FutureOptionType.Future
+                Return OptionsMath.FutureOptionType.Future
             End Get
         End Property
 

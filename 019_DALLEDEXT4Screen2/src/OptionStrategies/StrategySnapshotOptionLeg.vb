@@ -24,7 +24,7 @@ Namespace OptionStrategies
             End Try
         End Sub
 
-        Public Overrides ReadOnly Property FutureOptionType As FutureOptionType
+        Public Overrides ReadOnly Property FutureOptionType As OptionsMath.FutureOptionType
             Get
                 Return OptionsMath.FutureOptionType.Option
             End Get

@@ -44,7 +44,7 @@ Partial Class frmOptionsAnalyzer
     Friend WithEvents tsTools As APIPlus.ToolStripEX
     Friend WithEvents btnProperties As APIPlus.ToolStripBetterButton
     Friend WithEvents btnExpandAllToolstrips As APIPlus.ToolStripCheckButton
-    Friend WithEvents wsbNew As Portfolio.WindowSplitButton2
+    Friend WithEvents wsbNew As WindowSplitButton2
     Friend WithEvents tssbPrint As APIPlus.ToolStripBetterSplitButton
     Friend WithEvents pnlTabs As System.Windows.Forms.Panel
     Private WithEvents ttTips As APIPlus.BetterTip

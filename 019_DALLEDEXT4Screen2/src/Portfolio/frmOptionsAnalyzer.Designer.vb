@@ -22,7 +22,7 @@ Partial Class frmOptionsAnalyzer
         Me.tsTools = New DALLEDEX.APIPlus.ToolStripEX()
         Me.btnProperties = New DALLEDEX.APIPlus.ToolStripBetterButton()
         Me.btnExpandAllToolstrips = New DALLEDEX.APIPlus.ToolStripCheckButton()
-        Me.wsbNew = New DALLEDEX.T4Screen2.Portfolio.WindowSplitButton2()
+        Me.wsbNew = New WindowSplitButton2()
         Me.tssbPrint = New DALLEDEX.APIPlus.ToolStripBetterSplitButton()
         Me.tsViewTools = New DALLEDEX.APIPlus.ToolStripEX()
         Me.ddbViews = New DALLEDEX.APIPlus.ToolStripBetterDropDownButton()
