@@ -48,10 +48,10 @@ Partial Class MaxShowBar
         Me.numMX.Minimum = New Decimal(New Integer() {0, 0, 0, 65536})
         Me.numMX.Multiline = False
         Me.numMX.Name = "numMX"
-        Me.numMX.Pad = DALLEDEX.PadType.First_Tab_Values
+        Me.numMX.Pad = PadType.First_Tab_Values
         Me.numMX.Padding = New System.Windows.Forms.Padding(1)
         Me.numMX.PadFixedSizeIndex = 0
-        Me.numMX.PadOrientation = DALLEDEX.PadOrientationType.Left
+        Me.numMX.PadOrientation = PadOrientationType.Left
         Me.numMX.ReadOnly = False
         Me.numMX.Size = New System.Drawing.Size(83, 19)
         Me.numMX.TabIndex = 26

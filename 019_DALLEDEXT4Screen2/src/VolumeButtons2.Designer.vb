@@ -87,10 +87,10 @@ Partial Class VolumeButtons2
         Me.numRightVolume.Minimum = New Decimal(New Integer() {0, 0, 0, 0})
         Me.numRightVolume.Multiline = False
         Me.numRightVolume.Name = "numRightVolume"
-        Me.numRightVolume.Pad = DALLEDEX.PadType.First_Tab_Values
+        Me.numRightVolume.Pad = PadType.First_Tab_Values
         Me.numRightVolume.Padding = New System.Windows.Forms.Padding(1)
         Me.numRightVolume.PadFixedSizeIndex = 0
-        Me.numRightVolume.PadOrientation = DALLEDEX.PadOrientationType.Left
+        Me.numRightVolume.PadOrientation = PadOrientationType.Left
         Me.numRightVolume.ReadOnly = False
         Me.numRightVolume.Size = New System.Drawing.Size(68, 15)
         Me.numRightVolume.TabIndex = 0
@@ -142,10 +142,10 @@ Partial Class VolumeButtons2
         Me.numLeftVolume.Minimum = New Decimal(New Integer() {0, 0, 0, 0})
         Me.numLeftVolume.Multiline = False
         Me.numLeftVolume.Name = "numLeftVolume"
-        Me.numLeftVolume.Pad = DALLEDEX.PadType.First_Tab_Values
+        Me.numLeftVolume.Pad = PadType.First_Tab_Values
         Me.numLeftVolume.Padding = New System.Windows.Forms.Padding(1)
         Me.numLeftVolume.PadFixedSizeIndex = 0
-        Me.numLeftVolume.PadOrientation = DALLEDEX.PadOrientationType.Left
+        Me.numLeftVolume.PadOrientation = PadOrientationType.Left
         Me.numLeftVolume.ReadOnly = False
         Me.numLeftVolume.Size = New System.Drawing.Size(68, 15)
         Me.numLeftVolume.TabIndex = 0
