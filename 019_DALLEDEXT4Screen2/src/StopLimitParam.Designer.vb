@@ -43,10 +43,10 @@ Partial Public Class StopLimitParam
         Me.numLimit.Minimum = New Decimal(New Integer() {999, 0, 0, -2147483648})
         Me.numLimit.Multiline = False
         Me.numLimit.Name = "numLimit"
-        Me.numLimit.Pad = DALLEDEX.APIPlus.PadType.First_Tab_Values
+        Me.numLimit.Pad = PadType.First_Tab_Values
         Me.numLimit.Padding = New System.Windows.Forms.Padding(1)
         Me.numLimit.PadFixedSizeIndex = 0
-        Me.numLimit.PadOrientation = DALLEDEX.APIPlus.PadOrientationType.Left
+        Me.numLimit.PadOrientation = PadOrientationType.Left
         Me.numLimit.ReadOnly = True
         Me.numLimit.Size = New System.Drawing.Size(47, 19)
         Me.numLimit.TabIndex = 14

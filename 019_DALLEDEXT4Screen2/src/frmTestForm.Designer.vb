@@ -77,10 +77,10 @@ Partial Class frmTest
         Me.NumPicker31.Maximum = New Decimal(New Integer() {99999, 0, 0, 0})
         Me.NumPicker31.Minimum = New Decimal(New Integer() {0, 0, 0, 0})
         Me.NumPicker31.Name = "NumPicker31"
-        Me.NumPicker31.Pad = DALLEDEX.APIPlus.FSQuantityPad.PadType.First_Tab_Values
+        Me.NumPicker31.Pad = PadType.First_Tab_Values
         Me.NumPicker31.Padding = New System.Windows.Forms.Padding(1)
         Me.NumPicker31.PadFixedSizeIndex = 0
-        Me.NumPicker31.PadOrientation = DALLEDEX.APIPlus.NumericPad.PadOrientationType.Left
+        Me.NumPicker31.PadOrientation = PadOrientationType.Left
         Me.NumPicker31.ReadOnly = False
         Me.NumPicker31.Size = New System.Drawing.Size(313, 85)
         Me.NumPicker31.TabIndex = 1
