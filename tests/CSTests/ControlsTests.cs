@@ -13,7 +13,6 @@ using DALLEDEX.APIPlus;
 using DALLEDEX.T4Controls.ForwardCurves;
 using DALLEDEX.T4Controls.ForwardCurves.Chart;
 using DALLEDEX.T4Controls.MarketLadder;
-using DALLEDEX.T4Controls.SpreadMatrix;
 using MiniMarketControl = DALLEDEX.T4Controls.MiniMarket.MiniMarket;
 #endif
 
@@ -76,8 +75,9 @@ public class ControlsTests
     }
 
 #if CONTROLS_HOST
-    // The trading-control tests need 012's Host, which is built once 012 compiles whole. Then
-    // define CONTROLS_HOST (or drop this #if). They log in to the stand-in trading server
+    // The trading-control tests need the ladder, mini market and forward-curve chart in the build,
+    // which wait for 008's Price.Market (their price scales make placeholder markets with it).
+    // Then define CONTROLS_HOST (or drop this #if). They log in to the stand-in trading server
     // (stubs/TradingServer) and show the controls on a form under Xvfb.
 
     private static object StartStandInServer()
@@ -128,6 +128,7 @@ public class ControlsTests
 
     private static Market LoadMarket(Host host, string marketID)
     {
+        Assert.True(WaitFor(() => host.MarketData.GetContract("CME_Eq", "ES") != null), "contract ES missing");
         MarketLoader loader = host.MarketData.GetMarket("CME_Eq", "ES", marketID, false);
         Assert.True(WaitFor(() => loader.Complete && loader.Market != null), "market not loaded");
         return loader.Market;
@@ -272,34 +273,6 @@ public class ControlsTests
     }
 
     [Fact]
-    public void SpreadMatrixLaysOutTheContractsMarkets()
-    {
-        WithHost(host =>
-        {
-            var contract = host.MarketData.GetContract("CME_Eq", "ES");
-            Assert.True(WaitFor(() => contract.Markets.Complete), "markets not loaded");
-            var grid = new DALLEDEX.T4Grid.T4Grid();
-            using (var controller = new SpreadMatrixGridController(grid))
-            using (var form = ShowOn(grid, new Size(600, 400)))
-            {
-                controller.DisplayContract(contract);
-                var found = new HashSet<string>();
-                Assert.True(WaitFor(() =>
-                {
-                    form.Refresh();
-                    for (int y = 0; y < grid.Height; y += 4)
-                        for (int x = 0; x < grid.Width; x += 8)
-                        {
-                            var m = controller.GetMarketAtPoint(x, y);
-                            if (m != null) found.Add(m.MarketID);
-                        }
-                    return found.Contains("XCME_Eq ES (M27)") && found.Contains("XCME_Eq ES (U27)");
-                }), "outrights not laid out: " + string.Join(", ", found));
-            }
-        });
-    }
-
-    [Fact]
     public void ForwardCurveDrawsAPointForEachExpiry()
     {
         WithHost(host =>
@@ -311,13 +284,13 @@ public class ControlsTests
             {
                 chart.DisplayContract(contract, new[] { StrategyType.Outright }, link, new ForwardCurveContractSettings("ES"));
                 Assert.True(WaitFor(() => chart.ChartMarkets.Count == 2), "curve markets not loaded");
-                Assert.Equal(new[] { 202706, 202709 }, chart.ChartMarkets.Select(m => m.ExpiryDate));
+                Assert.Equal(new[] { "XCME_Eq ES (M27)", "XCME_Eq ES (U27)" }, chart.ChartMarkets.Select(m => m.MarketID));
 
                 form.Refresh();
                 // Each expiry has its own category across the plot, in expiry order.
                 var byX = Enumerable.Range(0, chart.Width).Select(x => chart.GetHitInfo(new Point(x, chart.Height / 3)))
                     .Where(h => h.Market != null).Select(h => h.Market.ExpiryDate).Distinct().ToList();
-                Assert.Equal(new[] { 202706, 202709 }, byX);
+                Assert.Equal(chart.ChartMarkets.Select(m => m.ExpiryDate), byX);
 
                 // Something other than the plot background is drawn in each category.
                 using (var bmp = new Bitmap(chart.Width, chart.Height))

@@ -290,12 +290,14 @@ namespace DALLEDEX.T4Controls.SpreadMatrix
                         // current local time are left out.
                         if ((!mkt.Enabled) || mkt.LastTradingDate < DateTime.Now)
                             continue;
+                        // Outrights come with StrategyType None; they are kept as Outright.
+                        StrategyType strat = mkt.StrategyType == StrategyType.None ? StrategyType.Outright : mkt.StrategyType;
                         // AllStrategy in the supported set lets every strategy type through.
                         if (!mSupportedStrategyTypes.ContainsKey(StrategyType.AllStrategy)
-                            && !mSupportedStrategyTypes.ContainsKey(mkt.StrategyType))
+                            && !mSupportedStrategyTypes.ContainsKey(strat))
                             continue;
                         List<Market> lstMarket = null;
-                        if (mSpreadMarkets.TryGetValue(mkt.StrategyType, out lstMarket))
+                        if (mSpreadMarkets.TryGetValue(strat, out lstMarket))
                         {
                             lstMarket.Add(mkt);
                         }
@@ -303,7 +305,7 @@ namespace DALLEDEX.T4Controls.SpreadMatrix
                         {
                             lstMarket = new List<Market>();
                             lstMarket.Add(mkt);
-                            mSpreadMarkets[mkt.StrategyType] = lstMarket;
+                            mSpreadMarkets[strat] = lstMarket;
                         }
                     }
                     Tracing.InfoTrace("MarketManager.mContractMarkets_MarketListComplete(), [{0}], Completed loading markets.", poMarketList.ContractID);
