@@ -29,7 +29,7 @@ namespace DALLEDEX.T4Controls.ForwardCurves
         /// </summary>
         private static readonly StrategyType[] SupportedStrategyTypes = new StrategyType[]
         {
-            StrategyType.OutrightFuture,
+            StrategyType.Outright,
             StrategyType.DoubleCalendarSpread,
             StrategyType.Butterfly
         };
