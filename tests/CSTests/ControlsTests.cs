@@ -74,6 +74,46 @@ public class ControlsTests
         }
     }
 
+    private class ClickablePicker : DALLEDEX.T4Controls.Controls.TabPicker
+    {
+        public void Click(int x, int y)
+        {
+            var e = new MouseEventArgs(MouseButtons.Left, 1, x, y, 0);
+            OnMouseMove(e);
+            OnMouseDown(e);
+            OnMouseUp(e);
+        }
+    }
+
+    [Fact]
+    public void TabPickerSizesTabsToTheirCaptionsAndReportsTheTabClicked()
+    {
+        var picker = new ClickablePicker { Dock = DockStyle.Top };
+        using (var form = new Form { ClientSize = new Size(500, 100), ShowInTaskbar = false })
+        {
+            form.Controls.Add(picker);
+            form.Show();
+            picker.ClearTabs();
+            var jun = new DALLEDEX.T4Controls.Controls.TabItem("202706", "June 2027 quarterly", null, 50);
+            var mar = new DALLEDEX.T4Controls.Controls.TabItem("202703", "Mar 27", null, 50);
+            picker.AddTab(jun);
+            picker.AddTab(mar);
+            picker.AutoSizeAllTabs();
+
+            // Tabs sort by ID and take the width their captions need.
+            Assert.Equal(new[] { "202703", "202706" }, picker.Tabs.Select(tab => tab.ID));
+            Assert.True(jun.Width > mar.Width);
+
+            DALLEDEX.T4Controls.Controls.TabItem selected = null;
+            picker.TabSelected += (s, e) => selected = e.SelectedTab;
+            form.Refresh();
+            picker.Click(mar.Width + jun.Width / 2, picker.Height / 2);
+
+            Assert.Same(jun, selected);
+            Assert.Same(jun, picker.SelectedTab);
+        }
+    }
+
 #if CONTROLS_HOST
     // The trading-control tests need the ladder, mini market and forward-curve chart in the build,
     // which wait for 008's Price.Market (their price scales make placeholder markets with it).
