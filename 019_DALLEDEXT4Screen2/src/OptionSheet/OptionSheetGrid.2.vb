@@ -456,7 +456,7 @@ Partial Friend Class OptionSheetGrid
 
 #Region "Toolstrip Event Handlers"
 
-    Private Sub VolatilityToolstripButton_Click(sender As Object, e As EventArgs)
+    Private Sub VolatilityToolstripButton_Click(sender As Object, e As System.EventArgs)
         Try
             GlobalCore.NewModelBuilder(moGridController.Contract, moGridController.ExpiryDate, APIPlus.ProfileUseType.OptionValuation)
 
@@ -465,7 +465,7 @@ Partial Friend Class OptionSheetGrid
         End Try
     End Sub
 
-    Private Sub btnVolByIncrTickUp_Click(sender As Object, e As EventArgs) Handles btnVolByIncrTickUp.Click
+    Private Sub btnVolByIncrTickUp_Click(sender As Object, e As System.EventArgs) Handles btnVolByIncrTickUp.Click
         Try
             Dim loConfig As ProfileConfig = Nothing
 
@@ -481,7 +481,7 @@ Partial Friend Class OptionSheetGrid
 
     End Sub
 
-    Private Sub btnCruxVolatility_Click(sender As Object, e As EventArgs) Handles btnCruxVolatility.Click
+    Private Sub btnCruxVolatility_Click(sender As Object, e As System.EventArgs) Handles btnCruxVolatility.Click
         Try
             ' The text "Configure" is also a state flag. While the button shows it, no profile is
             ' configured and the click is ignored. Changing DefaultSeriesDisplay therefore changes
@@ -500,7 +500,7 @@ Partial Friend Class OptionSheetGrid
         End Try
     End Sub
 
-    Private Sub btnVolByIncrTickDown_Click(sender As Object, e As EventArgs) Handles btnVolByIncrTickDown.Click
+    Private Sub btnVolByIncrTickDown_Click(sender As Object, e As System.EventArgs) Handles btnVolByIncrTickDown.Click
         Try
             Dim loConfig As ProfileConfig = Nothing
 
@@ -517,15 +517,15 @@ Partial Friend Class OptionSheetGrid
 
     End Sub
 
-    Private Sub btnMoveSheetDown_Click(sender As Object, e As EventArgs) Handles btnMoveSheetDown.Click
+    Private Sub btnMoveSheetDown_Click(sender As Object, e As System.EventArgs) Handles btnMoveSheetDown.Click
         RaiseEvent ManualMove(Me, False)
     End Sub
 
-    Private Sub btnMoveSheetUp_Click(sender As Object, e As EventArgs) Handles btnMoveSheetUp.Click
+    Private Sub btnMoveSheetUp_Click(sender As Object, e As System.EventArgs) Handles btnMoveSheetUp.Click
         RaiseEvent ManualMove(Me, True)
     End Sub
 
-    Private Sub btnATMStraddlePrice_Click(sender As Object, e As EventArgs) Handles btnATMStraddlePrice.Click
+    Private Sub btnATMStraddlePrice_Click(sender As Object, e As System.EventArgs) Handles btnATMStraddlePrice.Click
         Try
             If moGridController IsNot Nothing Then
                 Dim pt As Point = btnATMStraddlePrice.Bounds.Location
@@ -539,7 +539,7 @@ Partial Friend Class OptionSheetGrid
         End Try
     End Sub
 
-    Private Sub btnFutMonth_Click(sender As Object, e As EventArgs) Handles btnFutMonth.Click
+    Private Sub btnFutMonth_Click(sender As Object, e As System.EventArgs) Handles btnFutMonth.Click
         Try
             Dim lbolGlobalClickTradingNotAllowed = SharedSettingsHost.Instance.OptionsGlobalClickTradingConfig.ViewOnlySheet
             Dim lnGlobalClickTradingQuantity As Integer = SharedSettingsHost.Instance.OptionsGlobalClickTradingConfig.FutureQuantity

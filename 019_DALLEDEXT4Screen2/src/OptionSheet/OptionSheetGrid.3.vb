@@ -401,7 +401,7 @@ Namespace OptionSheet
 			End Get
 		End Property
 
-		Private Sub flpToolstripPanel_Resize(ByVal sender As Object, ByVal e As EventArgs) Handles flpToolstripPanel.Resize
+		Private Sub flpToolstripPanel_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles flpToolstripPanel.Resize
 			UpdateFlowPanelSize()
 		End Sub
 
@@ -413,7 +413,7 @@ Namespace OptionSheet
 		End Sub
 
 		' Handle the size changed event by updating the minimum widths
-		Private Sub OptionSheetGrid_SizeChanged(ByVal sender As Object, ByVal e As EventArgs)
+		Private Sub OptionSheetGrid_SizeChanged(ByVal sender As Object, ByVal e As System.EventArgs)
 			SetToolStripMinimumWidths()
 		End Sub
 

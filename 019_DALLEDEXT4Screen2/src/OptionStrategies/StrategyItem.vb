@@ -225,7 +225,7 @@ Namespace OptionStrategies
         ''' This is raised at the end of every calculation pass with the current disqualifying
         ''' reason.
         ''' </summary>
-        Public Event CalculationUpdate(sender As Object, e As DALLEDEX.T4Screen2.StrategyCalculationEventArgs)
+        Public Event CalculationUpdate(sender As Object, e As OptionStrategies.StrategyCalculationEventArgs)
 
         ''' <summary>
         ''' Loaded Event
@@ -233,7 +233,7 @@ Namespace OptionStrategies
         ''' <param name="sender"></param>
         ''' <param name="e"></param>
         ''' <remarks></remarks>
-        Public Shadows Event Loaded(ByVal sender As Object, ByVal e As EventArgs)
+        Public Shadows Event Loaded(ByVal sender As Object, ByVal e As System.EventArgs)
 
         ''' <summary>
         ''' New Market Details Handler
@@ -241,7 +241,7 @@ Namespace OptionStrategies
         ''' <param name="sender"></param>
         ''' <param name="e"></param>
         ''' <remarks></remarks>
-        Public Event NewMarketDetails(ByVal sender As Object, ByVal e As EventArgs)
+        Public Event NewMarketDetails(ByVal sender As Object, ByVal e As System.EventArgs)
 
         '''<summary>
         ''' Market Depth Update of the strategy
@@ -856,7 +856,7 @@ Namespace OptionStrategies
                     Next
                 Else
                     'Raise Loaded to show up the strategy here
-                    RaiseEvent Loaded(Me, EventArgs.Empty)
+                    RaiseEvent Loaded(Me, System.EventArgs.Empty)
                 End If
             Catch ex As Exception
                 modTrace.TraceException(TraceLevel.Error, ex)
@@ -1119,7 +1119,7 @@ Namespace OptionStrategies
         '''<summary>
         '''   Leg Calculation Complete
         ''' </summary>
-        Private Sub Leg_CalculationComplete(ByVal sender As Object, ByVal e As EventArgs)
+        Private Sub Leg_CalculationComplete(ByVal sender As Object, ByVal e As System.EventArgs)
             Try
                 CalculateStrategyBasedOnBuySell()
             Catch ex As Exception
@@ -1184,7 +1184,7 @@ Namespace OptionStrategies
                                 ' subscription, because that flag only applies inside Leg_Loaded.
                                 Subscribe()
 
-                                RaiseEvent NewMarketDetails(Me, EventArgs.Empty)
+                                RaiseEvent NewMarketDetails(Me, System.EventArgs.Empty)
                             End If
                         End If
                     End If
@@ -1202,7 +1202,7 @@ Namespace OptionStrategies
         ''' <param name="sender"></param>
         ''' <param name="e"></param>
         ''' <remarks></remarks>
-        Private Sub Leg_Loaded(ByVal sender As Object, ByVal e As EventArgs)
+        Private Sub Leg_Loaded(ByVal sender As Object, ByVal e As System.EventArgs)
             Try
                 ' Every leg raises Loaded, but only the call that finds all legs loaded does the
                 ' work. mbIsLoaded stops it from running again until Init resets it.
@@ -1312,7 +1312,7 @@ Namespace OptionStrategies
                     Else
                         'Set IsLoaded to true
                         mbIsLoaded = True
-                        RaiseEvent Loaded(Me, EventArgs.Empty)
+                        RaiseEvent Loaded(Me, System.EventArgs.Empty)
                     End If
 
                     'Set IsLoaded to true
@@ -1328,11 +1328,11 @@ Namespace OptionStrategies
         ''' </summary>
         ''' <param name="sender"></param>
         ''' <param name="e"></param>
-        Private Sub moOptionOnlyStrategyItem_Loaded(sender As Object, e As EventArgs)
+        Private Sub moOptionOnlyStrategyItem_Loaded(sender As Object, e As System.EventArgs)
             ' The child's Loaded is forwarded only once, because the handler comes off before
             ' Loaded is raised.
             RemoveHandler moOptionOnlyStrategyItem.Loaded, AddressOf moOptionOnlyStrategyItem_Loaded
-            RaiseEvent Loaded(Me, EventArgs.Empty)
+            RaiseEvent Loaded(Me, System.EventArgs.Empty)
         End Sub
 
         ''' <summary>
@@ -1660,8 +1660,8 @@ Namespace OptionStrategies
         ''' New Market Details
         ''' </summary>
         ''' <param name="sender">Object</param>
-        ''' <param name="e">EventArgs</param>
-        Private Sub moOptionOnlyStrategyItem_NewMarketDetails(ByVal sender As Object, ByVal e As EventArgs)
+        ''' <param name="e">System.EventArgs</param>
+        Private Sub moOptionOnlyStrategyItem_NewMarketDetails(ByVal sender As Object, ByVal e As System.EventArgs)
             ' The handler is detached first, so the request is sent only once.
             RemoveHandler moOptionOnlyStrategyItem.NewMarketDetails, AddressOf moOptionOnlyStrategyItem_NewMarketDetails
             Try

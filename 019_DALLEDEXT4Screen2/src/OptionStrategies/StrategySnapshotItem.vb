@@ -17,8 +17,8 @@ Namespace OptionStrategies
 
 #Region " Event Declarations "
         Event CalculationUpdate(sender As Object, e As StrategyCalculationEventArgs)
-        Event Loaded(sender As Object, e As EventArgs)
-        Event NewMarketDetails(sender As Object, e As EventArgs)
+        Event Loaded(sender As Object, e As System.EventArgs)
+        Event NewMarketDetails(sender As Object, e As System.EventArgs)
         Event StrategyMarketDepthUpdate(sender As Object, poDepth As MarketDepth)
 
 #End Region

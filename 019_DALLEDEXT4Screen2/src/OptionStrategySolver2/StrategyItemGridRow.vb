@@ -156,21 +156,21 @@ Public Class StrategyItemGridRow
         Return oItems
     End Function
 
-    Private Sub moStrategyItem_CalculationUpdate(sender As Object, e As EventArgs)
+    Private Sub moStrategyItem_CalculationUpdate(sender As Object, e As System.EventArgs)
         Try
         Catch ex As Exception
             TraceException(TraceLevel.Error, ex, "", "")
         End Try
     End Sub
 
-    Private Sub moStrategyItem_Loaded(sender As Object, e As EventArgs)
+    Private Sub moStrategyItem_Loaded(sender As Object, e As System.EventArgs)
         Try
         Catch ex As Exception
             TraceException(TraceLevel.Error, ex, "", "")
         End Try
     End Sub
 
-    Private Sub moStrategyItem_NewMarketDetails(sender As Object, e As EventArgs)
+    Private Sub moStrategyItem_NewMarketDetails(sender As Object, e As System.EventArgs)
         Try
         Catch ex As Exception
             TraceException(TraceLevel.Error, ex, "", "")
