@@ -1,6 +1,6 @@
 Imports System.ComponentModel
 Imports DALLEDEX.APIPlus
-Imports DALLEDEX.T4Screen2.MarketTrader2
+Imports DALLEDEX.T4Controls.MarketLadder
 Imports DALLEDEX.T4Grid.Configuration
 
 Namespace ContractWindow.Config
@@ -102,8 +102,8 @@ Namespace ContractWindow.Config
         <PropertyConfig("Order Scale", CustomGroup:="Display", ValueIncrement:=1.0, DisplayDecimals:=0, MinValue:=0, MaxValue:=10000), UserLevel(DALLEDEX.UserLevelAttribute.ConfigUserLevel.Default), DefaultValue(500)>
         Public Property OrderCountScale As Integer = 500
 
-        <PropertyConfig("Position in Queue", CustomGroup:="Display"), UserLevel(DALLEDEX.UserLevelAttribute.ConfigUserLevel.Default), DefaultValue(MarketTrader2.PIQDisplay.None)>
-        Public Property PositionInQueue As MarketTrader2.PIQDisplay = MarketTrader2.PIQDisplay.None
+        <PropertyConfig("Position in Queue", CustomGroup:="Display"), UserLevel(DALLEDEX.UserLevelAttribute.ConfigUserLevel.Default), DefaultValue(PIQDisplay.None)>
+        Public Property PositionInQueue As PIQDisplay = PIQDisplay.None
 
         <PropertyConfig("Position in Queue Indicator", CustomGroup:="Display"), UserLevel(DALLEDEX.UserLevelAttribute.ConfigUserLevel.Default), DefaultValue(False)>
         Public Property ShowPositionInQueueIndicator As Boolean = False
