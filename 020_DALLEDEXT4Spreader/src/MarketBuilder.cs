@@ -433,7 +433,7 @@ namespace DALLEDEX.T4Spreader {
 
             market.ExchangeID    = contract.ExchangeID;
             market.ContractID    = contract.ContractID;
-            market.ContractType  = ContractType.Combination;
+            market.ContractType  = ContractType.Synthetic;
             market.MarketRef     = "";
             market.Disabled      = !contract.Enabled;
             market.OrderTypes    = (int) (OrderType.Limit | OrderType.Market);

@@ -156,7 +156,7 @@ namespace CSTests
             var data = asm.GetType("TradingServer.ServerData").GetMethod("Load", new[] { typeof(string) }).Invoke(null, new object[] { Path.Combine(dir, "stubs", "TradingServer", "TradingServerData.xml") });
             dynamic server = Activator.CreateInstance(asm.GetType("TradingServer.Server"), data);
             // The server list address is fixed (8088): another test class may hold it for a while.
-            DateTime end = DateTime.UtcNow.AddSeconds(60);
+            DateTime end = DateTime.UtcNow.AddSeconds(300);
             while (true)
             {
                 try
@@ -208,8 +208,8 @@ namespace CSTests
         private static SpreadDefinition EsNq()
         {
             SpreadDefinition def = new SpreadDefinition(Spreader.GetUniqueSpreadID()) { Description = "ES-NQ" };
-            def.AddLeg(new SpreadLegDefinition("CME_Eq", "ES") { LegSide = BuySell.Buy });
-            def.AddLeg(new SpreadLegDefinition("CME_Eq", "NQ") { LegSide = BuySell.Sell });
+            def.AddLeg(new SpreadLegDefinition("CME_Eq", "ES", "XCME_Eq ES (M27)") { LegSide = BuySell.Buy });
+            def.AddLeg(new SpreadLegDefinition("CME_Eq", "NQ", "XCME_Eq NQ (M27)") { LegSide = BuySell.Sell });
             return def;
         }
 
@@ -232,7 +232,34 @@ namespace CSTests
                 XmlElement saved = (XmlElement)settings.SelectSingleNode("/Settings/ClientSpreader/Spread[@id='" + def.SyntheticID + "']");
                 Assert.NotNull(saved);
                 Assert.Equal(new[] { "ES", "NQ" }, saved.SelectNodes("Leg").Cast<XmlElement>().Select(l => l.GetAttribute("ContractID")));
+
+                // The strategy market (ES Jun27 - NQ Jun27) is quoted from the leg books: buying
+                // the spread buys ES at its offer and sells NQ at its bid.
+                SpreaderMarket snapshots = Spreader.StartStrategySnapshots(def);
+                Assert.NotNull(snapshots);
+                MarketLoader spreadLoader = host.MarketData.GetMarket("SYN", def.SyntheticID, snapshots.MarketID, false);
+                Assert.True(WaitFor(() => spreadLoader.Complete && spreadLoader.Market != null), "strategy market not in the host");
+                Market spread = spreadLoader.Market;
+                Assert.IsType<SpreaderMarket>(spread);
+                spread.DepthSubscribe(DepthBuffer.Book_Trades, DepthLevels.All);
+                Market es = LoadMarket(host, "ES", "XCME_Eq ES (M27)");
+                Market nq = LoadMarket(host, "NQ", "XCME_Eq NQ (M27)");
+                Assert.True(WaitFor(() =>
+                {
+                    MarketDepth d = spread.GetDepth(), e = es.GetDepth(), n = nq.GetDepth();
+                    return !d.BestBid.IsEmpty && !d.BestOffer.IsEmpty && !e.BestBid.IsEmpty && !n.BestOffer.IsEmpty
+                        && d.BestBid.Price == e.BestBid.Price - n.BestOffer.Price
+                        && d.BestOffer.Price == e.BestOffer.Price - n.BestBid.Price;
+                }), "spread book does not follow the leg books: " + spread.GetDepth().BestBid + " / " + spread.GetDepth().BestOffer);
             });
+        }
+
+        private static Market LoadMarket(Host host, string contract, string marketID)
+        {
+            MarketLoader loader = host.MarketData.GetMarket("CME_Eq", contract, marketID, false);
+            Assert.True(WaitFor(() => loader.Complete && loader.Market != null), "market not loaded");
+            return loader.Market;
         }
     }
 }
+
