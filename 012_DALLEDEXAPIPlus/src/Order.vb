@@ -13,6 +13,7 @@ Public MustInherit Class Order
     Public Enum OrderType As Integer
         Real = 0
         Synthetic = 1
+        Fill = 2
     End Enum
 
 #End Region

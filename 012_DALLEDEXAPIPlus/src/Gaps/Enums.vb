@@ -366,6 +366,7 @@ Public Enum DynamicImageMode
     [Style]
     [ChangeDefault]
     [Enabled]
+    [PngDynamicColorMode]
 End Enum
 
 Public Enum ImageScaleMode
