@@ -430,13 +430,13 @@ Partial Public Class AccountBoardGrid2
     'Config Code
     '************************************************************************
 
-    Protected Function GetConfigurables() As System.Collections.Generic.IEnumerable(Of Configuration.IConfigurable) Implements Configuration.IConfigHost.GetConfigurables
+    Protected Function GetConfigurables() As System.Collections.Generic.IEnumerable(Of Configuration.IConfigurable)
         ' Only the display config is exposed for configuration; column options come from
         ' GetExConfig.
         Return {moDisplayConfig}
     End Function
 
-    Protected Function GetExConfig() As System.Collections.Generic.IEnumerable(Of Configuration.ConfigParameter) Implements Configuration.IConfigHost.GetExConfig
+    Protected Function GetExConfig() As System.Collections.Generic.IEnumerable(Of Configuration.ConfigParameter)
         Return GetColumnExConfig(pgAccounts)
     End Function
 

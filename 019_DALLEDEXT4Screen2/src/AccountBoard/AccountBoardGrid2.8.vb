@@ -360,7 +360,7 @@ Partial Public Class AccountBoardGrid2
         End Get
     End Property
 
-    Public Sub RaiseConfigChanged()
+    Public Sub RaiseConfigChanged() Implements IConfigHost.RaiseConfigChanged
         RaiseEvent ConfigurationChanged(Me, ConfigChangedEventArgs.Empty)
     End Sub
 

@@ -158,7 +158,7 @@ Public Class frmChartAlert
     End Property
 
 
-    Public Sub RaiseConfigChanged()
+    Public Sub RaiseConfigChanged() Implements IConfigHost.RaiseConfigChanged
         RaiseEvent ConfigurationChanged(Me, ConfigChangedEventArgs.Empty)
     End Sub
 

@@ -120,7 +120,7 @@ Namespace ContractHistory
 #Region " Properties "
         Private WithEvents moContractGroup As ContractGroup2
 
-        Private moStrategyItemManagers As New Dictionary(Of String, OptionStrategies.StrategySnapshotItemManager)
+        Private moStrategyItemManagers As New Dictionary(Of String, StrategySnapshotItemManager)
 
         Private mbShowSpreadTrades As Boolean = False
         Private mbShowRFQs As Boolean = True
@@ -440,7 +440,7 @@ Namespace ContractHistory
                         'and goes into a loop with only the last option you selected will be in the tab.
                         If enType = FutureOptionType.Option Then
                             eMaxType = FutureOptionType.Option
-                            Dim oItem As New OptionStrategies.StrategySnapshotItemManager
+                            Dim oItem As New StrategySnapshotItemManager
                             ' Keyed by ContractKey. Dictionary.Add throws if poContracts repeats a
                             ' contract.
                             moStrategyItemManagers.Add(oContract.ContractKey, oItem)

@@ -31,7 +31,7 @@ Partial Class frmContractHistory
     Me.OH.ShowRFQs = True
     Me.OH.Size = New System.Drawing.Size(301, 530)
     Me.OH.TabIndex = 0
-    Me.OH.TradeType = DALLEDEX.APIPlus.TradeDisplayType.None
+    Me.OH.TradeType = TradeDisplayType.None
     Me.OH.TradeVolumeSound = DALLEDEX.APIPlus.AlertSoundType.None
     Me.OH.TradeVolumeSoundFileName = "C:\Program Files (x86)\Microsoft Visual Studio 12.0\Common7\IDE\Audio\Alert_OnCont" &
     "ractTrade.wav"

@@ -62,11 +62,11 @@ Partial Public Class FillBookGrid
         End Set
     End Property
 
-    Private Property Orderbook As Orderbook
+    Private Property Orderbook As APIPlus.Orderbook
         Get
             Return moOrderbook
         End Get
-        Set(value As Orderbook)
+        Set(value As APIPlus.Orderbook)
             ' Assigning the same instance does nothing and triggers no refresh. Any change,
             ' including to Nothing, refreshes the grid through GUIInvoke.
             If moOrderbook IsNot value Then

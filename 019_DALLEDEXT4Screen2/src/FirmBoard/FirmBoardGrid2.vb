@@ -1024,7 +1024,7 @@ Partial Public Class FirmBoardGrid2
 #End Region
 
 #Region " Custom Draw Events "
-    Private Sub pgFirms_CustomFilterRow(ByVal sender As Object, ByVal e As T4Grid.StackedGridCustomFilterRowEventArgs) Handles pgFirms.CustomFilterRow
+    Private Sub pgFirms_CustomFilterRow(ByVal sender As Object, ByVal e As T4Grid.StackedGrid.StackedGridCustomFilterRowEventArgs) Handles pgFirms.CustomFilterRow
         Dim strFirm As String
         ' Only top-level firm rows are tested here, because every check requires RowAddress to
         ' have length 1. Setting Filtered to True hides the row. Each tab keeps rows by the sign

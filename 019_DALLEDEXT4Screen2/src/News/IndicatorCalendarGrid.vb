@@ -141,14 +141,14 @@ Public Class IndicatorCalendarGrid
 #End Region
 
 #Region "Properties"
-    Private Shared ReadOnly Property ThisWeek As DateRange
+    Private Shared ReadOnly Property ThisWeek As T4Chart.DateRange
         Get
             Dim dtNow As Date = HighResolutionDateTime.Now
             ' The week starts on Sunday, since Sunday is DayOfWeek 0. On a Wednesday, 3 days are
             ' subtracted, and the end is the following Saturday at 23:59:59.999.
             Dim dtStartdate As Date = dtNow.Date.AddDays(0 - dtNow.DayOfWeek)
             Dim dtEndDate As Date = dtStartdate.AddDays(7).AddMilliseconds(-1)
-            Return New DateRange(dtStartdate, dtEndDate)
+            Return New T4Chart.DateRange(dtStartdate, dtEndDate)
         End Get
     End Property
 #End Region
