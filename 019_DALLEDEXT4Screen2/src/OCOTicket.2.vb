@@ -16,7 +16,7 @@ Imports MSG = T4.Message
 
 #End Region ' Imports
 
-Partial Public Class OCOTicket
+Partial Public Class OCOOrderTicket
     Inherits ctlCoreBase
     Implements DALLEDEX.APIPlus.ISettings
 

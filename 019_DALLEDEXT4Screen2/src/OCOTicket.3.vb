@@ -20,7 +20,7 @@ Imports DALLEDEX.T4Screen2.OrderTicket
 Imports DALLEDEX.APIPlus.Exceptions
 Imports DALLEDEX.T4Screen2.Settings.ScreenDefaultSettings
 
-Partial Public Class OCOTicket
+Partial Public Class OCOOrderTicket
     Inherits ctlCoreBase
     Implements ISettings
 #Region " Events "
@@ -70,7 +70,7 @@ Partial Public Class OCOTicket
     End Sub
 #End Region
 #Region " mfrmActivation_ActivationChanged "
-    Private Sub mfrmActivation_ActivationChanged(ByVal poActivation As Activation)
+    Private Sub mfrmActivation_ActivationChanged(ByVal poActivation As Activation) Handles mfrmActivation.ActivationChanged
         Try
             Dim loAction As OrderAction = GetTriggerAction()
             If loAction IsNot Nothing Then
@@ -106,7 +106,7 @@ Partial Public Class OCOTicket
     ''' Re-syncs the checkbox when the dialog closes without a change. For example, a box checked to
     ''' open the dialog but left with an Immediate trigger is unchecked again.
     ''' </summary>
-    Private Sub mfrmActivation_Closed(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mfrmActivation_Closed(ByVal sender As Object, ByVal e As EventArgs) Handles mfrmActivation.Closed
         Dim loAction As OrderAction = GetTriggerAction()
         Dim lblnChecked As Boolean = (loAction.Activation.Type <> ActivationType.Immediate)
         If Not bcbTriggerActivation.Checked = lblnChecked Then
@@ -153,7 +153,7 @@ Partial Public Class OCOTicket
     End Sub
 #End Region
 #Region " InstantFillChanged "
-    Private Sub InstantFillChanged(ByVal poOrderAction As OrderAction)
+    Private Sub InstantFillChanged(ByVal poOrderAction As OrderAction) Handles moSubmit.InstantFillChanged, moRevise.InstantFillChanged
         ' The OrderAction argument is not used; only a revalidation is queued through GUIInvoke.
         GUIInvoke(Me, New MethodInvoker(AddressOf OnInstantFillChanged), Nothing, False)
     End Sub
@@ -164,7 +164,7 @@ Partial Public Class OCOTicket
     End Sub
 #End Region
 #Region " InstantTriggerChanged "
-    Private Sub InstantTriggerChanged(ByVal poOrderAction As OrderAction)
+    Private Sub InstantTriggerChanged(ByVal poOrderAction As OrderAction) Handles moSubmit.InstantTriggerChanged, moRevise.InstantTriggerChanged
         GUIInvoke(Me, New MethodInvoker(AddressOf OnInstantTriggerChanged), Nothing, False)
     End Sub
 #End Region
@@ -174,7 +174,7 @@ Partial Public Class OCOTicket
     End Sub
 #End Region
 #Region " moRevise_OrderUpdate "
-    Private Sub moRevise_OrderUpdate(ByVal poOrderReviseAction As OrderReviseAction)
+    Private Sub moRevise_OrderUpdate(ByVal poOrderReviseAction As OrderReviseAction) Handles moRevise.OrderUpdate
         GUIInvoke(Me, New OrderUpdateDelegate(AddressOf OnOrderUpdate), New Object() {poOrderReviseAction}, False)
     End Sub
 #End Region
@@ -188,7 +188,7 @@ Partial Public Class OCOTicket
     End Sub
 #End Region
 #Region " moSubmit_OrderSubmitSent "
-    Private Sub moSubmit_OrderSubmitSent(ByVal poOrderSubmit As OrderSubmit)
+    Private Sub moSubmit_OrderSubmitSent(ByVal poOrderSubmit As OrderSubmit) Handles moSubmit.OrderSubmitSent
         GUIInvoke(Me, New OrderSubmitSentDelegate(AddressOf OrderSubmitSent), New Object() {poOrderSubmit}, False)
     End Sub
 #End Region

@@ -1,4 +1,4 @@
-Partial Class OCOTicket
+Partial Class OCOOrderTicket
     Inherits ctlCoreBase
 
 #Region " Component Designer Generated Code "

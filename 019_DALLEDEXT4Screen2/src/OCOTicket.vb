@@ -6,7 +6,7 @@ Imports DALLEDEX.T4Screen2.PopUpMessage
 Imports System.Linq
 Imports T4.Common
 
-Partial Public Class OCOTicket
+Partial Public Class OCOOrderTicket
     Inherits ctlCoreBase
     Implements DALLEDEX.APIPlus.ISettings
 

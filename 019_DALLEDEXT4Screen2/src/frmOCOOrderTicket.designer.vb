@@ -26,7 +26,7 @@ Partial Class frmOCOOrderTicket
         Me.lotTicket.Dock = System.Windows.Forms.DockStyle.Fill
         Me.lotTicket.Location = New System.Drawing.Point(0, 0)
         Me.lotTicket.Name = "lotTicket"
-        Me.lotTicket.OrderLink = Global.T4.OrderLink.None
+        Me.lotTicket.OrderLink = Global.DALLEDEX.OrderLink.None
         Me.lotTicket.Size = New System.Drawing.Size(608, 141)
         Me.lotTicket.TabIndex = 1
         Me.lotTicket.OverrideGlobalFlatStyle = True

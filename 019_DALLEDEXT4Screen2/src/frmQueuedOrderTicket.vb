@@ -25,7 +25,7 @@ Public Class frmQueuedOrderTicket
         InitializeComponent()
     End Sub
     Public Sub New(ByVal poParams As WindowStartupParams)
-        MyBase.New(poParams, T4ClientWindow.Undefined, DALLEDEX.Plugin.IcoResource.QueuedOrderTicketBmp)
+        MyBase.New(poParams, T4ClientWindow.Undefined, IcoResource.QueuedOrderTicketBmp)
 
         ' This call is required by the Windows Form Designer.
         InitializeComponent()

@@ -23,6 +23,11 @@ Public Module Dialogs
     End Function
 #End Region
 
+    ''' <summary>Confirm called without a location (the owner's centre): the same as ConfirmSmall.</summary>
+    Public Function Confirm(ByVal owner As Form, ByVal text As String, ByVal title As String, Optional ByVal locatemouse As Boolean = False, Optional ByVal important As Boolean = False, Optional ByVal okonly As Boolean = False, Optional ByVal topbar As Boolean = False, Optional ByVal maxwidth As Integer = -1) As Boolean
+        Return ConfirmSmall(owner, text, title, locatemouse, important, okonly, topbar, maxwidth)
+    End Function
+
     ''' <summary>The confirmation at the owner's centre (a short message box with no location of its own).</summary>
     Public Function ConfirmSmall(ByVal owner As Form, ByVal text As String, ByVal title As String, Optional ByVal locatemouse As Boolean = False, Optional ByVal important As Boolean = False, Optional ByVal okonly As Boolean = False, Optional ByVal topbar As Boolean = False, Optional ByVal maxwidth As Integer = -1) As Boolean
         Dim loCenter As Point = Point.Empty
