@@ -1,0 +1,63 @@
+Namespace ContractWindow
+    <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
+    Partial Class frmContract
+        Inherits DALLEDEX.T4Screen2.frmCore
+
+        Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+            Try
+                If disposing AndAlso components IsNot Nothing Then
+                    components.Dispose()
+                End If
+            Finally
+                MyBase.Dispose(disposing)
+            End Try
+        End Sub
+
+        Private components As System.ComponentModel.IContainer
+
+        <System.Diagnostics.DebuggerStepThrough()>
+        Private Sub InitializeComponent()
+            Me.apPosition = New DALLEDEX.T4Screen2.AccountPosition2()
+            Me.ladMarket = New DALLEDEX.T4Controls.MarketLadder.LadderDisplay()
+            Me.vbPad = New DALLEDEX.T4Screen2.VolumeButtons2()
+            Me.SuspendLayout()
+            '
+            'apPosition
+            '
+            Me.apPosition.Dock = DockStyle.Top
+            Me.apPosition.Name = "apPosition"
+            Me.apPosition.Size = New System.Drawing.Size(220, 40)
+            Me.apPosition.TabIndex = 0
+            '
+            'ladMarket
+            '
+            Me.ladMarket.Dock = DockStyle.Fill
+            Me.ladMarket.Name = "ladMarket"
+            Me.ladMarket.TabIndex = 1
+            '
+            'vbPad
+            '
+            Me.vbPad.Dock = DockStyle.Bottom
+            Me.vbPad.Name = "vbPad"
+            Me.vbPad.Size = New System.Drawing.Size(220, 96)
+            Me.vbPad.TabIndex = 2
+            '
+            'frmContract
+            '
+            Me.AutoScaleMode = AutoScaleMode.None
+            Me.ClientSize = New System.Drawing.Size(220, 560)
+            Me.Controls.Add(Me.ladMarket)
+            Me.Controls.Add(Me.vbPad)
+            Me.Controls.Add(Me.apPosition)
+            Me.CustomTitleBar = True
+            Me.Name = "frmContract"
+            Me.Text = "Contract"
+            Me.ResumeLayout(False)
+        End Sub
+
+        Friend WithEvents apPosition As DALLEDEX.T4Screen2.AccountPosition2
+        Friend WithEvents ladMarket As DALLEDEX.T4Controls.MarketLadder.LadderDisplay
+        Friend WithEvents vbPad As DALLEDEX.T4Screen2.VolumeButtons2
+
+    End Class
+End Namespace

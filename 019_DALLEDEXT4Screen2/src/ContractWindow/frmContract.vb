@@ -1,0 +1,198 @@
+Imports DALLEDEX.T4Controls.MarketLadder
+
+Namespace ContractWindow
+    ''' <summary>
+    ''' The contract (trading) window: the account position on top, the price ladder (017) in the
+    ''' middle and the volume pad with its order types and bars at the bottom. A click on a bid or
+    ''' offer cell sends a limit order at that price for the pad's left (left button) or right
+    ''' (right button) volume through 012's OrderSubmit; the pad's Pull, Flatten and Reverse act on
+    ''' the window's position.
+    ''' </summary>
+    Public Class frmContract
+
+        Private WithEvents moPosition As ContractPosition
+
+        Public Sub New()
+            MyBase.New()
+            InitializeComponent()
+        End Sub
+
+        Public Sub New(ByVal poParams As WindowStartupParams)
+            Me.New(poParams, T4ClientWindow.Contract)
+        End Sub
+
+        Protected Sub New(ByVal poParams As WindowStartupParams, ByVal peWindow As T4ClientWindow)
+            MyBase.New(poParams, peWindow, IcoResource.AddContract)
+            InitializeComponent()
+            Me.Text = ResourceManager.GetResourceString(Me.GetType(), "Contract")
+            CombineText = True
+        End Sub
+
+        Protected Overrides Sub OnLoad(ByVal e As System.EventArgs)
+            MyBase.OnLoad(e)
+            SuspendLayout()
+            Try
+                LoadSettings(StartupParams.Settings)
+                If StartupParams.VolumeOverride.HasValue Then vbPad.LeftVolume = StartupParams.VolumeOverride.Value
+
+                moPosition = New ContractPosition()
+                vbPad.Init(moPosition)
+                apPosition.Init(moPosition)
+                If StartupParams.Contract IsNot Nothing Then
+                    moPosition.Init(StartupParams.Contract.ExchangeID, StartupParams.Contract.ContractID, StartupParams.MarketID, "",
+                                    StartupParams.AccountID, True, StartupParams.ExpiryMonth)
+                End If
+            Catch ex As Exception
+                TraceException(TraceLevel.Error, ex, "", "")
+            End Try
+            ResumeLayout(False)
+
+            If GlobalCore IsNot Nothing Then GlobalCore.Forms.FormLoaded(Me)
+        End Sub
+
+        Protected Overrides Sub OnFormClosed(ByVal e As FormClosedEventArgs)
+            ladMarket.SetMarket(Nothing)
+            If moPosition IsNot Nothing Then moPosition.Dispose()
+            moPosition = Nothing
+            MyBase.OnFormClosed(e)
+        End Sub
+
+        ''' <summary>The market the window trades (Nothing until the contract's markets are loaded).</summary>
+        Public ReadOnly Property Market As APIPlus.Market
+            Get
+                If moPosition Is Nothing Then Return Nothing
+                Return moPosition.Market
+            End Get
+        End Property
+
+        Protected Overrides Function GetContract() As APIPlus.Contract
+            If moPosition Is Nothing Then Return Nothing
+            Return moPosition.Contract
+        End Function
+
+        Protected Overrides Function GetAccount() As APIPlus.Account
+            If moPosition Is Nothing Then Return Nothing
+            Return moPosition.Account
+        End Function
+
+        ''' <summary>
+        ''' A DDE command for a market: the window trading that market takes it and comes to the
+        ''' front; other windows leave it.
+        ''' </summary>
+        Public Function DDECommandForMarket(ByVal poMarket As APIPlus.Market, ByVal psItem As String) As Boolean
+            If poMarket Is Nothing OrElse Market Is Nothing OrElse Market.MarketID <> poMarket.MarketID Then Return False
+            ActivateWindow(True)
+            Return True
+        End Function
+
+#Region " Position "
+
+        Private Sub moPosition_MarketChanged(ByVal poCenterPrice As Price?) Handles moPosition.MarketChanged
+            If Me.InvokeRequired Then
+                GUIInvoke(Me, New MethodInvoker(AddressOf ShowMarket), Nothing, False)
+            Else
+                ShowMarket()
+            End If
+        End Sub
+
+        Private Sub moPosition_Loaded() Handles moPosition.Loaded, moPosition.AccountChanged
+            moPosition_MarketChanged(Nothing)
+        End Sub
+
+        Private Sub ShowMarket()
+            If moPosition Is Nothing Then Return
+            ladMarket.SetMarket(moPosition.Market)
+            ladMarket.SetWorkingOrders(moPosition.WorkingOrders)
+            If moPosition.Market IsNot Nothing Then Me.CustomText = moPosition.Market.Display.Description(True)
+        End Sub
+
+#End Region
+
+#Region " Click trading "
+
+        Private Sub ladMarket_OrderRequest(ByVal sender As Object, ByVal e As LadderOrderRequestEventArgs) Handles ladMarket.OrderRequest
+            Try
+                If moPosition Is Nothing OrElse moPosition.Account Is Nothing OrElse e.Market Is Nothing Then Return
+                Dim liVolume As Integer = If(e.Button = MouseButtons.Right, vbPad.RightVolume, vbPad.LeftVolume)
+                If liVolume <= 0 Then Return
+
+                Dim loSubmit As APIPlus.OrderSubmit = GlobalCore.Host.AccountData.OrderSubmit(OrderSource.Screen, OrderSourceMethod.MouseClick)
+                Dim leTime As TimeType = If(vbPad.IsGTC, TimeType.GoodTillCancel, TimeType.Day)
+                Select Case vbPad.PriceType
+                    Case PriceType.StopMarket
+                        loSubmit.Add(moPosition.Account, e.Market, e.BuySell, PriceType.StopMarket, leTime, liVolume, Nothing, e.Price,
+                                     OpenClose.IsNotApplicable, "", Nothing, vbPad.Activation, GlobalCore.IsPrimaryUser)
+                    Case PriceType.Market
+                        loSubmit.Add(moPosition.Account, e.Market, e.BuySell, PriceType.Market, leTime, liVolume, Nothing, Nothing,
+                                     OpenClose.IsNotApplicable, "", Nothing, vbPad.Activation, GlobalCore.IsPrimaryUser)
+                    Case Else
+                        loSubmit.Add(moPosition.Account, e.Market, e.BuySell, PriceType.Limit, leTime, liVolume, e.Price, Nothing,
+                                     OpenClose.IsNotApplicable, "", Nothing, vbPad.Activation, GlobalCore.IsPrimaryUser)
+                End Select
+                GlobalCore.SubmitOrder(Me, loSubmit)
+            Catch ex As Exception
+                TraceException(TraceLevel.Error, ex, "", "")
+            End Try
+        End Sub
+
+        Private Sub vbPad_PullOrders() Handles vbPad.PullOrders
+            If moPosition Is Nothing OrElse moPosition.Position Is Nothing Then Return
+            GlobalCore.PullOrders(Me, moPosition.Position, Nothing, BuySell.Unknown, "")
+        End Sub
+
+        Private Sub vbPad_FlattenPosition() Handles vbPad.FlattenPosition
+            SubmitNetMarketOrder(1)
+        End Sub
+
+        Private Sub vbPad_ReversePosition() Handles vbPad.ReversePosition
+            SubmitNetMarketOrder(2)
+        End Sub
+
+        ''' <summary>A market order against the net position, piTimes its size (1 flattens, 2 reverses).</summary>
+        Private Sub SubmitNetMarketOrder(ByVal piTimes As Integer)
+            Try
+                If moPosition Is Nothing OrElse moPosition.Position Is Nothing OrElse moPosition.Market Is Nothing Then Return
+                Dim liNet As Integer = moPosition.Position.Net
+                If liNet = 0 Then Return
+                Dim loSubmit As APIPlus.OrderSubmit = GlobalCore.Host.AccountData.OrderSubmit(OrderSource.Screen, OrderSourceMethod.MouseClick)
+                loSubmit.Add(moPosition.Account, moPosition.Market, If(liNet > 0, BuySell.Sell, BuySell.Buy), PriceType.Market, TimeType.Day,
+                             Math.Abs(liNet) * piTimes, Nothing, Nothing, OpenClose.IsNotApplicable, "", Nothing, Nothing, GlobalCore.IsPrimaryUser)
+                GlobalCore.SubmitOrder(Me, loSubmit, Nothing, True)
+            Catch ex As Exception
+                TraceException(TraceLevel.Error, ex, "", "")
+            End Try
+        End Sub
+
+#End Region
+
+#Region " Settings "
+
+        Public Overrides Sub SaveSettings(ByVal poNode As System.Xml.XmlNode, Optional ByVal pblnMinimum As Boolean = False)
+            MyBase.SaveSettings(poNode, pblnMinimum)
+            If poNode Is Nothing Then Return
+            If moPosition IsNot Nothing AndAlso moPosition.Market IsNot Nothing Then
+                SaveAttribute(poNode, "ExchangeID", moPosition.ExchangeID)
+                SaveAttribute(poNode, "ContractID", moPosition.ContractID)
+                SaveAttribute(poNode, "MarketID", moPosition.MarketID)
+            End If
+            SaveAttribute(poNode, "LVol", vbPad.LeftVolume.ToString())
+            SaveAttribute(poNode, "RVol", vbPad.RightVolume.ToString())
+            apPosition.SaveSettings(poNode, pblnMinimum)
+        End Sub
+
+        Public Overrides Sub LoadSettings(Optional ByVal poNode As System.Xml.XmlNode = Nothing)
+            MyBase.LoadSettings(poNode)
+            If poNode Is Nothing Then Return
+            Try
+                vbPad.LeftVolume = CInt(GetAttribute(poNode, "LVol", "1"))
+                vbPad.RightVolume = CInt(GetAttribute(poNode, "RVol", "1"))
+                apPosition.LoadSettings(poNode)
+            Catch ex As Exception
+                TraceException(TraceLevel.Error, ex, "", "")
+            End Try
+        End Sub
+
+#End Region
+
+    End Class
+End Namespace
