@@ -1010,7 +1010,7 @@ Namespace ModelManagement.GridEditors
                     moProfileApply.Config.StandardDevTIY = moProfileEdit.Config.StandardDevTIY
                     Dim knots As SortedList(Of Double, VolatilityItem) = moProfileEdit.Config.Knots
                     moProfileApply.VolCalc.SetKnots(knots.Values())
-                    RaiseEvent ValueUpdated(Me, EventArgs.Empty)
+                    RaiseEvent ValueUpdated(Me, System.EventArgs.Empty)
                 End If
 
                 RebuildGrid()
@@ -1091,7 +1091,7 @@ Namespace ModelManagement.GridEditors
 
 #Region " Events "
 
-        Public Event ValueUpdated(sender As Object, e As EventArgs) Implements T4Grid.UserEdit.Editors.IPopupEditorForm.ValueUpdated
+        Public Event ValueUpdated(sender As Object, e As System.EventArgs) Implements T4Grid.UserEdit.Editors.IPopupEditorForm.ValueUpdated
 
 #End Region
 
@@ -1105,7 +1105,7 @@ Namespace ModelManagement.GridEditors
         ''' Toggles only how strikes are displayed. The stored strikes and the profiles are not
         ''' changed.
         ''' </summary>
-        Private Sub FloatStrikes_Click(sender As Object, e As EventArgs) Handles btnFloatStrikes.Click
+        Private Sub FloatStrikes_Click(sender As Object, e As System.EventArgs) Handles btnFloatStrikes.Click
             mblnFloatedStrikes = Not mblnFloatedStrikes
             If mblnFloatedStrikes = True Then
                 btnFloatStrikes.Text = ResourceManager.GetResourceString(Me.GetType, "Floated Points")
