@@ -137,7 +137,7 @@ Namespace ContractWindow
 
         Private Sub vbPad_PullOrders() Handles vbPad.PullOrders
             If moPosition Is Nothing OrElse moPosition.Position Is Nothing Then Return
-            GlobalCore.PullOrders(Me, moPosition.Position, Nothing, BuySell.Unknown, "")
+            GlobalCore.PullOrders(Me, moPosition.Position, Nothing, BuySell.Undefined, "")
         End Sub
 
         Private Sub vbPad_FlattenPosition() Handles vbPad.FlattenPosition
