@@ -523,7 +523,7 @@ namespace DALLEDEX.T4Grid.Configuration
         /// True if the settings node should be created and the configuration settings saved into that node. False if the settings should be saved
         /// directly into the passed-in XmlNode.
         /// </param>
-        public static void SaveConfigSettings(object chartobject, XmlNode xmlNode, bool defaultonly, bool createsetttingsnode, ConfigContext context, bool autoRecurse = true)
+        public static void SaveConfigSettings(object chartobject, XmlNode xmlNode, bool defaultonly = false, bool createsetttingsnode = false, ConfigContext context = null, bool autoRecurse = true)
         {
             context = context ?? ConfigContext.Default;
 
@@ -850,7 +850,7 @@ namespace DALLEDEX.T4Grid.Configuration
         /// PropertySettings children restore nested objects in place, and ListPropertySettings
         /// rebuild lists. A null or non-element node does nothing.
         /// </summary>
-        public static void RestoreConfigSettings(object chartobject, XmlNode xmlNode, bool findsetttingsnode, ConfigContext context)
+        public static void RestoreConfigSettings(object chartobject, XmlNode xmlNode, bool findsetttingsnode = false, ConfigContext context = null)
         {
             context = context ?? ConfigContext.Default;
 

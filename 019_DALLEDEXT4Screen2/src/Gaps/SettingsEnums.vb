@@ -44,3 +44,11 @@ Public Enum ImageBackgroundStyle
     <Description("Centered")> Centered
     <Description("Tiled")> Tiled
 End Enum
+
+''' <summary>Which trades the option/contract history shows. None (no filter) is All.</summary>
+Public Enum TradeDisplayType
+    <Description("All")> All = 0
+    None = All
+    <Description("Spreads Only")> Flyonly = 1
+    <Description("Outrights Only")> Outrightonly = 2
+End Enum

@@ -275,7 +275,7 @@ Friend Class SharedSettingsHost
         End Get
     End Property
 
-    Public Sub RaiseConfigChanged()
+    Public Sub RaiseConfigChanged() Implements IConfigHost.RaiseConfigChanged
         RaiseEvent ConfigurationChanged(Me, ConfigChangedEventArgs.Empty)
     End Sub
 

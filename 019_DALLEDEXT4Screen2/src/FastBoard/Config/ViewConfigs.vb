@@ -441,7 +441,7 @@ Namespace FastBoard.Config
             Return ResourceManager.GetResourceString(Me.GetType, "Click to edit...")
         End Function
 
-        Public ReadOnly Property Category() As String Implements Configuration.IConfigurable.ConfigCategory
+        Public ReadOnly Property Category() As String Implements Configuration.IConfigurable.Category
             Get
                 Return "Options.FAST Board.Views"
             End Get

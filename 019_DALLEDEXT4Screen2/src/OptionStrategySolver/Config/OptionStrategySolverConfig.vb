@@ -407,9 +407,9 @@ Namespace OptionStrategySolver.Config
 #End Region
 
         ''' <summary>
-        ''' Category is not part of either interface and returns the same text as ObjectName.
+        ''' Category returns the same text as ObjectName.
         ''' </summary>
-        Public ReadOnly Property Category() As String
+        Public ReadOnly Property Category() As String Implements DALLEDEX.T4Grid.Configuration.IConfigurable.Category
             Get
                 Return "Main"
             End Get

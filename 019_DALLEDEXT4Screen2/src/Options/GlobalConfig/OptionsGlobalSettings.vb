@@ -437,13 +437,13 @@ Namespace Options.GlobalConfig
         ''' instances.
         ''' </summary>
         Private msConfigID As String = Guid.NewGuid().ToString
-        Public ReadOnly Property ObjectId As String Implements APIPlus.ISettings.ObjectId
+        Public ReadOnly Property ObjectId As String Implements IConfigurable.ObjectId
             Get
                 Return msConfigID
             End Get
         End Property
 
-        Public ReadOnly Property ObjectName As String Implements APIPlus.ISettings.ObjectName
+        Public ReadOnly Property ObjectName As String Implements IConfigurable.ObjectName
             Get
                 ' This name is not the XML element name used by LoadSettings and SaveSettings,
                 ' which is OptionsGlobalSettings.

@@ -43,13 +43,13 @@ Public Class AlertActionSettings
     ''' </summary>
     Public Overrides Function ToString() As String
         Select Case Action
-            Case Automation.TaskDef.Actions.ActionType.Email
+            Case Global.DALLEDEX.Automation.TaskDef.Actions.ActionType.EmailAlert
                 If Not String.IsNullOrEmpty(EmailAddress) Then
                     Return String.Format("Email: {0}", EmailAddress)
                 Else
                     Return "Email: not configured"
                 End If
-            Case Automation.TaskDef.Actions.ActionType.Sms
+            Case Global.DALLEDEX.Automation.TaskDef.Actions.ActionType.SMSAlert
                 If Not String.IsNullOrEmpty(PhoneNumber) Then
                     Return String.Format("SMS: {0}", PhoneNumber)
                 Else
@@ -68,7 +68,7 @@ Public Class AlertActionSettings
                     "Action to take when the alert triggers.</p>", _
                     CustomGroup:="Trigger Action" _
                     )> _
-    Public Property Action As Automation.TaskDef.Actions.ActionType = Nothing
+    Public Property Action As Global.DALLEDEX.Automation.TaskDef.Actions.ActionType = Nothing
 
     <PropertyConfig("Email Address", _
                 "<h4>Email Address</h4><hr>" & _
@@ -142,9 +142,9 @@ Public ReadOnly Property TestAction As New ButtonValue(ResourceManager.GetResour
     ''' match the property names exactly if a property is renamed.
     ''' </summary>
     Public Function FilterProperty(ByVal propertyname As String) As Boolean Implements IConfigurable.FilterProperty
-        If propertyname = "EmailAddress" AndAlso Not Action = Automation.TaskDef.Actions.ActionType.Email Then Return True
-        If propertyname = "CountryCode" AndAlso Not Action = Automation.TaskDef.Actions.ActionType.Sms Then Return True
-        If propertyname = "PhoneNumber" AndAlso Not Action = Automation.TaskDef.Actions.ActionType.Sms Then Return True
+        If propertyname = "EmailAddress" AndAlso Not Action = Global.DALLEDEX.Automation.TaskDef.Actions.ActionType.EmailAlert Then Return True
+        If propertyname = "CountryCode" AndAlso Not Action = Global.DALLEDEX.Automation.TaskDef.Actions.ActionType.SMSAlert Then Return True
+        If propertyname = "PhoneNumber" AndAlso Not Action = Global.DALLEDEX.Automation.TaskDef.Actions.ActionType.SMSAlert Then Return True
         If propertyname = "TestAction" AndAlso mbNoTest Then Return True
         Return False
     End Function

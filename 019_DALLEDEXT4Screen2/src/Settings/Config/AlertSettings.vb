@@ -14,7 +14,7 @@ Namespace Settings.Config
     Public Class AlertSettings
         Implements IConfigurable
         Implements IConfigurableListHost
-        Public Event SettingChanged As EventHandler Implements IConfigurable.SettingChanged
+        Public Event SettingChanged As EventHandler
 
         Private WithEvents moSoundPlayer As System.Media.SoundPlayer = Nothing
         Private WithEvents moPlayTimer As New Timer
