@@ -1,4 +1,4 @@
-Partial Class NumberUpDown
+Partial Class NumPicker2
     Inherits ctlCoreBase
 
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)

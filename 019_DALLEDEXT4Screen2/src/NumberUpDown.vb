@@ -1,4 +1,4 @@
-Public Class NumberUpDown
+Public Class NumPicker2
     Inherits ctlCoreBase  
 
     'Observations 2015
@@ -258,10 +258,10 @@ Public Class NumberUpDown
             ' The Up item sits at y 0 and the Down item at y DEF_FONTSIZE, each DEF_HEIGHT wide
             ' and DEF_FONTSIZE tall. Against the 20x20 template these are the top and bottom
             ' halves (20x10 each), scaled on both axes.
-            Dim oItem As MultiButtonItem = Me.mbArrows.Add("Up", New Rectangle(0, 0, NumberUpDown.DEF_HEIGHT, DEF_FONTSIZE), MultiButtonItem.SpecialButtonType.Up, Nothing, CheckModeType.Undefined, False, MultiButtonItem.ScaleModeType.Both, True, False)
+            Dim oItem As MultiButtonItem = Me.mbArrows.Add("Up", New Rectangle(0, 0, NumPicker2.DEF_HEIGHT, DEF_FONTSIZE), MultiButtonItem.SpecialButtonType.Up, Nothing, CheckModeType.Undefined, False, MultiButtonItem.ScaleModeType.Both, True, False)
             oItem.SetBorders(False, False, False, True)
 
-            oItem = Me.mbArrows.Add("Down", New Rectangle(0, DEF_FONTSIZE, NumberUpDown.DEF_HEIGHT, DEF_FONTSIZE), MultiButtonItem.SpecialButtonType.Down, Nothing, CheckModeType.Undefined, False, MultiButtonItem.ScaleModeType.Both, True, False)
+            oItem = Me.mbArrows.Add("Down", New Rectangle(0, DEF_FONTSIZE, NumPicker2.DEF_HEIGHT, DEF_FONTSIZE), MultiButtonItem.SpecialButtonType.Down, Nothing, CheckModeType.Undefined, False, MultiButtonItem.ScaleModeType.Both, True, False)
             oItem.SetBorders(True, False, False, True)
 
         Catch ex As Exception
@@ -342,26 +342,33 @@ Public Class NumberUpDown
         End Set
     End Property
 
-    Public Property Value() As Double
+    Public Property Value() As Decimal?
         Get
-            Dim dblValue As Double = 0R
-            Double.TryParse(txtValue.Text, dblValue)
-            Return dblValue
+            Dim dValue As Decimal = 0D
+            If Not Decimal.TryParse(txtValue.Text, dValue) Then Return Nothing
+            Return dValue
         End Get
 
-        Set(value As Double)
+        Set(value As Decimal?)
             ' Callers must marshal to the UI thread themselves; this setter and the others with
             ' this check throw ApplicationException rather than invoking.
             If Me.InvokeRequired Then Throw New ApplicationException("**** NOT ON GUI THREAD. ****")
+            If Not value.HasValue Then
+                If txtValue.Text <> "" Then
+                    txtValue.Text = ""
+                    RaiseEvent ValueChanged(Me, EventArgs.Empty)
+                End If
+                Exit Property
+            End If
             ' The clamp applies Maximum before Minimum, so Minimum wins if the two cross. With
             ' Maximum 100, 150 becomes 100; with Minimum 5, 2 becomes 5.
-            value = Math.Min(value, Me.Maximum)
-            value = Math.Max(value, Me.Minimum)
+            value = Math.Min(value.Value, Me.Maximum)
+            value = Math.Max(value.Value, Me.Minimum)
 
             ' With Decimals = 2 the format is "{0:0.00}", so 3.14159 is shown as "3.14".
             Dim sValue As String = String.Format(msDisplayFormat, value)
 
-            If Not txtValue.Equals(sValue) Then
+            If Not txtValue.Text.Equals(sValue) Then
                 txtValue.Text = sValue
                 RaiseEvent ValueChanged(Me, EventArgs.Empty)
             End If
@@ -382,7 +389,7 @@ Public Class NumberUpDown
                 mbArrows_ItemTicked(Me.mbArrows("Down"), ScrollSpeedRangeType.Normal)
                 Return True
             Case Else
-                MyBase.ProcessCmdKey(msg, keyData)
+                Return MyBase.ProcessCmdKey(msg, keyData)
         End Select
     End Function
 
@@ -579,7 +586,7 @@ Public Class NumberUpDown
         ' Text that does not parse is formatted as 0.
         Decimal.TryParse(Me.txtValue.Text, dCurrentValue)
         Dim sFormatValue As String = String.Format(msDisplayFormat, dCurrentValue)
-        If Not txtValue.Equals(sFormatValue) Then
+        If Not txtValue.Text.Equals(sFormatValue) Then
             txtValue.Text = sFormatValue
             RaiseEvent ValueChanged(Me, EventArgs.Empty)
         End If
