@@ -452,6 +452,7 @@ namespace DALLEDEX.T4Spreader {
             market.ExpiryDate           = legmarkets[0].Market.ExpiryDate;
             market.LastTradingDate      = legmarkets[0].Market.LastTradingDate;
             market.DelistDate           = legmarkets[0].Market.DelistDate;
+            market.ExchangeDelistDate   = legmarkets[0].Market.ExchangeDelistDate;
             for (int i = 0; i < legmarkets.Length; i++) {
                 LegMarket legmarket = legmarkets[i];
                 // The leg volume ratio is the side's integer value times TradeRatio, so a side
@@ -480,6 +481,7 @@ namespace DALLEDEX.T4Spreader {
                     market.ExpiryDate = Math.Min(market.ExpiryDate, legmarket.Market.ExpiryDate);
                     market.LastTradingDate = legmarket.Market.LastTradingDate < market.LastTradingDate ? legmarket.Market.LastTradingDate : market.LastTradingDate;
                     market.DelistDate = legmarket.Market.DelistDate < market.DelistDate ? legmarket.Market.DelistDate : market.DelistDate;
+                    market.ExchangeDelistDate = legmarket.Market.ExchangeDelistDate < market.ExchangeDelistDate ? legmarket.Market.ExchangeDelistDate : market.ExchangeDelistDate;
                 }
 
                 legMarkets.Append(legmarket.Market.MarketID);

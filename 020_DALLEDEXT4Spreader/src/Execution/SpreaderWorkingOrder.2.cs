@@ -417,7 +417,7 @@ namespace DALLEDEX.T4Spreader.Execution
             // dictionary while enumerating it throws.
             foreach (KeyValuePair<string, DALLEDEX.APIPlus.Order> kvp in mLegWorkingOrders[i])
             {
-              if (kvp.Value.TimeType != TimeType.Immediate)
+              if (kvp.Value.TimeType != TimeType.FillImmediately_FillCancel)
               {
                 // Add to the local list (using the order KeyValue) so that we could remove those immediately after.
                 legWorkingOrdersToRemove.Add(kvp.Key);

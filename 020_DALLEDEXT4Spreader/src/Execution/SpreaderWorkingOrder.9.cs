@@ -138,7 +138,7 @@ namespace DALLEDEX.T4Spreader.Execution
                      switch (loOrderType)
                      {
                         case StrategyOrderType.LimitIC:       // StrategyOrderType LIC to OrderPriceType 
-                           loSubmitOrderAction.TimeType        = TimeType.TillCancelled;
+                           loSubmitOrderAction.TimeType        = TimeType.ImmediateAndCancel;
                            loSubmitOrderAction.PriceType       = PriceType.Limit;
                            break;
                         case StrategyOrderType.Limit:

@@ -114,7 +114,7 @@ namespace DALLEDEX.T4Spreader.Execution {
                     Spreader.SpreaderHost.PostMessage(this.SpreaderNotification.LabelWithNotification(this.mOrder.UniqueID + " - Market Mode at Order Submit [" + marketMode.ToString() + "] - " + (this.mOrder.Market == null ? "" : this.mOrder.Market.Display.Description(true) + " : " + this.mOrder.Market.MarketID), "", false, "", "", ""), MessagePost.Asynchronous);
                     // Hit and Undefined are filled at once against current prices, so they are
                     // accepted only while the mode is Active. Limit orders skip this check.
-                    if ((this.mOrder.PriceType == PriceType.Hit || this.mOrder.PriceType == PriceType.Undefined) && marketMode != MarketMode.Active) {
+                    if ((this.mOrder.PriceType == PriceType.Hit || this.mOrder.PriceType == PriceType.Undefined) && marketMode != MarketMode.Open) {
                         Spreader.SpreaderHost.PostMessage(this.SpreaderNotification.LabelWithNotification(this.mOrder.UniqueID + " - Rejected on Mode [" + marketMode.ToString() + "]. " + this.mOrder.PriceType.ToString() + " Orders are only allowed while the market is open: " + (this.mOrder.Market == null ? "" : this.mOrder.Market.Display.Description(true) + " : " + this.mOrder.Market.MarketID), "", false, "", "", ""), MessagePost.Asynchronous);
                         this.FinishOrder(OrderChange.SubmitReject, this.mOrder.PriceType.ToString() + " Orders are only allowed while the market is open.", new DateTime?());
                         SpreaderOrderUpdate spreaderOrderUpdate = new SpreaderOrderUpdate(this.mOrder) {
@@ -127,7 +127,7 @@ namespace DALLEDEX.T4Spreader.Execution {
                         // Limit orders may also rest while the market is Quoted, PreOpen or
                         // OpenClearing. Any other mode is rejected, unless IsMarketModeToValidate
                         // excludes it from this check.
-                        if (this.IsMarketModeToValidate(marketMode) && (marketMode != MarketMode.Active && marketMode != MarketMode.Quoted && (marketMode != MarketMode.PreOpen && marketMode != MarketMode.OpenClearing))) {
+                        if (this.IsMarketModeToValidate(marketMode) && (marketMode != MarketMode.Open && marketMode != MarketMode.Quoted && (marketMode != MarketMode.PreOpen && marketMode != MarketMode.OpenClearing))) {
                             Tracing.WarnTrace("SpreaderWorkingOrder.WorkOrder(), [{0}], Market is not open. Market: {1}, Mode: {2}", new object[3] {
                                 this.Description,
                                 this.mOrder.Market == null ? (object) "<null>" : (object) string.Format("{0} [{1}]", (object) this.mOrder.Market.Display.Description(true), (object) this.mOrder.Market.MarketID),
