@@ -24,7 +24,6 @@ Partial Public Class FillBookGrid
 #End Region
 
 #Region " Properties "
-    Private Property Orderbook As DALLEDEX.APIPlus.Orderbook
 
 #End Region
 
