@@ -1256,7 +1256,7 @@ public partial class T4Grid : ThemeScrollControl, DefaultGridStyles.IStyleableGr
         mDataMgr.EndBatchUpdate();
     }
 
-    public GridRow AddRow(object[] rowdata)
+    public GridRow AddRow(params object[] rowdata)
     {
         return AddRow(rowdata, -1);
     }

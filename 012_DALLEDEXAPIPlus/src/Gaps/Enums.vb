@@ -292,6 +292,9 @@ Public Enum SpecialButtonType
     [ArrowUpGreen]
     [ArrowLeftRed]
     [Restore]
+    [Up]
+    [IncrementUp]
+    [IncrementDown]
 End Enum
 
 Public Enum ButtonState
