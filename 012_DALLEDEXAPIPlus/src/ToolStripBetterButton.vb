@@ -88,7 +88,7 @@ Public Class ToolStripBetterButton
     ''' These read-only members pass the base state through to the themeable interface, so drawing
     ''' code can read it without knowing the concrete type.
     ''' </summary>
-    Public ReadOnly Property Enabled As Boolean Implements IToolStripItemThemeable.Enabled
+    Private Shadows ReadOnly Property Enabled As Boolean Implements IToolStripItemThemeable.Enabled
         Get
             Return MyBase.Enabled
         End Get
@@ -105,13 +105,13 @@ Public Class ToolStripBetterButton
         End Get
     End Property
 
-    Public ReadOnly Property CheckOnClick As Boolean Implements IToolStripItemThemeable.CheckOnClick
+    Private Shadows ReadOnly Property CheckOnClick As Boolean Implements IToolStripItemThemeable.CheckOnClick
         Get
             Return MyBase.CheckOnClick
         End Get
     End Property
 
-    Public ReadOnly Property ImageAlign As ContentAlignment Implements IToolStripItemThemeable.ImageAlign
+    Private Shadows ReadOnly Property ImageAlign As ContentAlignment Implements IToolStripItemThemeable.ImageAlign
         Get
             Return MyBase.ImageAlign
         End Get
@@ -123,7 +123,7 @@ Public Class ToolStripBetterButton
         End Get
     End Property
 
-    Public ReadOnly Property Checked As Boolean Implements IToolStripItemThemeable.Checked
+    Private Shadows ReadOnly Property Checked As Boolean Implements IToolStripItemThemeable.Checked
         Get
             Return MyBase.Checked
         End Get
@@ -153,13 +153,13 @@ Public Class ToolStripBetterButton
     <DefaultValue(GetType(Color), "")>
     Public Property BackColorDynamic As Color Implements IToolStripItemThemeable.BackColorDynamic
 
-    Public ReadOnly Property BackgroundImage As Image Implements IToolStripItemThemeable.BackgroundImage
+    Private Shadows ReadOnly Property BackgroundImage As Image Implements IToolStripItemThemeable.BackgroundImage
         Get
             Return MyBase.BackgroundImage
         End Get
     End Property
 
-    Public ReadOnly Property Image As Image Implements IToolStripItemThemeable.Image
+    Private Shadows ReadOnly Property Image As Image Implements IToolStripItemThemeable.Image
         Get
             Return MyBase.Image
         End Get

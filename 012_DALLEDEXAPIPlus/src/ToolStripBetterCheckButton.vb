@@ -24,7 +24,7 @@ Public Class ToolStripBetterCheckButton
     <DefaultValue(GetType(Color), "")>
     Public Property ForeColorThemeOverride As Color Implements IToolStripItemThemeable.ForeColorThemeOverride
 
-    Public ReadOnly Property Enabled As Boolean Implements IToolStripItemThemeable.Enabled
+    Private Shadows ReadOnly Property Enabled As Boolean Implements IToolStripItemThemeable.Enabled
         Get
             Return MyBase.Enabled
         End Get
@@ -45,13 +45,13 @@ Public Class ToolStripBetterCheckButton
     ''' <summary>
     ''' This reports the base value, which the constructor set to True.
     ''' </summary>
-    Public ReadOnly Property CheckOnClick As Boolean Implements IToolStripItemThemeable.CheckOnClick
+    Private Shadows ReadOnly Property CheckOnClick As Boolean Implements IToolStripItemThemeable.CheckOnClick
         Get
             Return MyBase.CheckOnClick
         End Get
     End Property
 
-    Public ReadOnly Property ImageAlign As ContentAlignment Implements IToolStripItemThemeable.ImageAlign
+    Private Shadows ReadOnly Property ImageAlign As ContentAlignment Implements IToolStripItemThemeable.ImageAlign
         Get
             Return MyBase.ImageAlign
         End Get
@@ -63,7 +63,7 @@ Public Class ToolStripBetterCheckButton
         End Get
     End Property
 
-    Public ReadOnly Property Checked As Boolean Implements IToolStripItemThemeable.Checked
+    Private Shadows ReadOnly Property Checked As Boolean Implements IToolStripItemThemeable.Checked
         Get
             Return MyBase.Checked
         End Get
@@ -143,7 +143,7 @@ Public Class ToolStripBetterCheckButton
     End Property
     Dim meImagecheckedResource As PngResource
 
-    Public ReadOnly Property BackgroundImage As Image Implements IToolStripItemThemeable.BackgroundImage
+    Private Shadows ReadOnly Property BackgroundImage As Image Implements IToolStripItemThemeable.BackgroundImage
         Get
             Return MyBase.BackgroundImage
         End Get

@@ -15,7 +15,7 @@ Public Class ToolStripBetterDropDownButton
     <DefaultValue(GetType(Color), "")>
     Public Property ForeColorThemeOverride As Color Implements IToolStripItemThemeable.ForeColorThemeOverride
 
-    Public ReadOnly Property Enabled As Boolean Implements IToolStripItemThemeable.Enabled
+    Private Shadows ReadOnly Property Enabled As Boolean Implements IToolStripItemThemeable.Enabled
         Get
             Return MyBase.Enabled
         End Get
@@ -36,13 +36,13 @@ Public Class ToolStripBetterDropDownButton
     ''' <summary>
     ''' Fixed at False rather than read from the base class.
     ''' </summary>
-    Public ReadOnly Property CheckOnClick As Boolean Implements IToolStripItemThemeable.CheckOnClick
+    Private Shadows ReadOnly Property CheckOnClick As Boolean Implements IToolStripItemThemeable.CheckOnClick
         Get
             Return False
         End Get
     End Property
 
-    Public ReadOnly Property ImageAlign As ContentAlignment Implements IToolStripItemThemeable.ImageAlign
+    Private Shadows ReadOnly Property ImageAlign As ContentAlignment Implements IToolStripItemThemeable.ImageAlign
         Get
             Return MyBase.ImageAlign
         End Get
@@ -54,7 +54,7 @@ Public Class ToolStripBetterDropDownButton
         End Get
     End Property
 
-    Public ReadOnly Property Checked As Boolean Implements IToolStripItemThemeable.Checked
+    Private Shadows ReadOnly Property Checked As Boolean Implements IToolStripItemThemeable.Checked
         Get
             Return False
         End Get
@@ -190,13 +190,13 @@ Public Class ToolStripBetterDropDownButton
     End Property
     Dim meImagecheckedResource As PngResource
 
-    Public ReadOnly Property BackgroundImage As Image Implements IToolStripItemThemeable.BackgroundImage
+    Private Shadows ReadOnly Property BackgroundImage As Image Implements IToolStripItemThemeable.BackgroundImage
         Get
             Return MyBase.BackgroundImage
         End Get
     End Property
 
-    Public ReadOnly Property Image As Image Implements IToolStripItemThemeable.Image
+    Private Shadows ReadOnly Property Image As Image Implements IToolStripItemThemeable.Image
         Get
             Return MyBase.Image
         End Get

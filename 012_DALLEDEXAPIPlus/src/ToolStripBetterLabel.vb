@@ -35,7 +35,7 @@ Public Class ToolStripBetterLabel
     ''' These Shadows members are read-only through this type. To change the state, go through a
     ''' ToolStripItem reference.
     ''' </summary>
-    Public Shadows ReadOnly Property Enabled As Boolean Implements IToolStripItemThemeable.Enabled
+    Private Shadows ReadOnly Property Enabled As Boolean Implements IToolStripItemThemeable.Enabled
         Get
             Return MyBase.Enabled
         End Get
@@ -52,13 +52,13 @@ Public Class ToolStripBetterLabel
         End Get
     End Property
 
-    Public Shadows ReadOnly Property CheckOnClick As Boolean Implements IToolStripItemThemeable.CheckOnClick
+    Private Shadows ReadOnly Property CheckOnClick As Boolean Implements IToolStripItemThemeable.CheckOnClick
         Get
             Return False
         End Get
     End Property
 
-    Public Shadows ReadOnly Property ImageAlign As ContentAlignment Implements IToolStripItemThemeable.ImageAlign
+    Private Shadows ReadOnly Property ImageAlign As ContentAlignment Implements IToolStripItemThemeable.ImageAlign
         Get
             Return MyBase.ImageAlign
         End Get
@@ -70,7 +70,7 @@ Public Class ToolStripBetterLabel
         End Get
     End Property
 
-    Public Shadows ReadOnly Property Checked As Boolean Implements IToolStripItemThemeable.Checked
+    Private Shadows ReadOnly Property Checked As Boolean Implements IToolStripItemThemeable.Checked
         Get
             Return False
         End Get
@@ -145,13 +145,13 @@ Public Class ToolStripBetterLabel
         End Set
     End Property
 
-    Public Shadows ReadOnly Property BackgroundImage As Image Implements IToolStripItemThemeable.BackgroundImage
+    Private Shadows ReadOnly Property BackgroundImage As Image Implements IToolStripItemThemeable.BackgroundImage
         Get
             Return MyBase.BackgroundImage
         End Get
     End Property
 
-    Public Shadows ReadOnly Property Image As Image Implements IToolStripItemThemeable.Image
+    Private Shadows ReadOnly Property Image As Image Implements IToolStripItemThemeable.Image
         Get
             Return MyBase.Image
         End Get

@@ -54,7 +54,7 @@ Public Class ToolStripBetterMenuItem
     <DefaultValue(GetType(Color), "")>
     Public Property ForeColorThemeOverride As Color Implements IToolStripItemThemeable.ForeColorThemeOverride
 
-    Public Shadows ReadOnly Property Enabled As Boolean Implements IToolStripItemThemeable.Enabled
+    Private Shadows ReadOnly Property Enabled As Boolean Implements IToolStripItemThemeable.Enabled
         Get
             Return MyBase.Enabled
         End Get
@@ -72,14 +72,14 @@ Public Class ToolStripBetterMenuItem
         End Get
     End Property
 
-    Public Shadows ReadOnly Property CheckOnClick As Boolean Implements IToolStripItemThemeable.CheckOnClick
+    Private Shadows ReadOnly Property CheckOnClick As Boolean Implements IToolStripItemThemeable.CheckOnClick
         Get
             ' Reflects the base setting, so a menu item can toggle on click, unlike the label.
             Return MyBase.CheckOnClick
         End Get
     End Property
 
-    Public Shadows ReadOnly Property ImageAlign As ContentAlignment Implements IToolStripItemThemeable.ImageAlign
+    Private Shadows ReadOnly Property ImageAlign As ContentAlignment Implements IToolStripItemThemeable.ImageAlign
         Get
             Return MyBase.ImageAlign
         End Get
@@ -91,7 +91,7 @@ Public Class ToolStripBetterMenuItem
         End Get
     End Property
 
-    Public Shadows ReadOnly Property Checked As Boolean Implements IToolStripItemThemeable.Checked
+    Private Shadows ReadOnly Property Checked As Boolean Implements IToolStripItemThemeable.Checked
         Get
             ' Real checked state of the menu item, not a fixed False.
             Return MyBase.Checked
@@ -168,13 +168,13 @@ Public Class ToolStripBetterMenuItem
         End Set
     End Property
 
-    Public Shadows ReadOnly Property BackgroundImage As Image Implements IToolStripItemThemeable.BackgroundImage
+    Private Shadows ReadOnly Property BackgroundImage As Image Implements IToolStripItemThemeable.BackgroundImage
         Get
             Return MyBase.BackgroundImage
         End Get
     End Property
 
-    Public Shadows ReadOnly Property Image As Image Implements IToolStripItemThemeable.Image
+    Private Shadows ReadOnly Property Image As Image Implements IToolStripItemThemeable.Image
         Get
             Return MyBase.Image
         End Get

@@ -24,7 +24,7 @@ Public Class ToolStripBetterSplitButton
     <DefaultValue(GetType(Color), "")>
     Public Property ForeColorThemeOverride As Color Implements IToolStripItemThemeable.ForeColorThemeOverride
 
-    Public Shadows ReadOnly Property Enabled As Boolean Implements IToolStripItemThemeable.Enabled
+    Private Shadows ReadOnly Property Enabled As Boolean Implements IToolStripItemThemeable.Enabled
         Get
             Return MyBase.Enabled
         End Get
@@ -42,13 +42,13 @@ Public Class ToolStripBetterSplitButton
         End Get
     End Property
 
-    Public Shadows ReadOnly Property CheckOnClick As Boolean Implements IToolStripItemThemeable.CheckOnClick
+    Private Shadows ReadOnly Property CheckOnClick As Boolean Implements IToolStripItemThemeable.CheckOnClick
         Get
             ' Fixed False, so this split button never reports that it toggles on click.
             Return False
         End Get
     End Property
-    Public Shadows ReadOnly Property Checked As Boolean Implements IToolStripItemThemeable.Checked
+    Private Shadows ReadOnly Property Checked As Boolean Implements IToolStripItemThemeable.Checked
         Get
             Return False
         End Get
@@ -132,13 +132,13 @@ Public Class ToolStripBetterSplitButton
         End Set
     End Property
 
-    Public Shadows ReadOnly Property BackgroundImage As Image Implements IToolStripItemThemeable.BackgroundImage
+    Private Shadows ReadOnly Property BackgroundImage As Image Implements IToolStripItemThemeable.BackgroundImage
         Get
             Return MyBase.BackgroundImage
         End Get
     End Property
 
-    Public Shadows ReadOnly Property Image As Image Implements IToolStripItemThemeable.Image
+    Private Shadows ReadOnly Property Image As Image Implements IToolStripItemThemeable.Image
         Get
             Return MyBase.Image
         End Get
@@ -148,7 +148,7 @@ Public Class ToolStripBetterSplitButton
         Return Resources.GetImage(Me)
     End Function
 
-    Public Shadows ReadOnly Property ImageAlign As ContentAlignment Implements IToolStripItemThemeable.ImageAlign
+    Private Shadows ReadOnly Property ImageAlign As ContentAlignment Implements IToolStripItemThemeable.ImageAlign
         Get
             Return MyBase.ImageAlign
         End Get

@@ -30,7 +30,7 @@ Public Class ToolStripCheckButton
 #End Region
 
 #Region "Public Interface"
-    Public Shadows ReadOnly Property Enabled As Boolean Implements IToolStripItemThemeable.Enabled
+    Private Shadows ReadOnly Property Enabled As Boolean Implements IToolStripItemThemeable.Enabled
         Get
             Return MyBase.Enabled
         End Get
@@ -48,7 +48,7 @@ Public Class ToolStripCheckButton
         End Get
     End Property
 
-    Public Shadows ReadOnly Property CheckOnClick As Boolean Implements IToolStripItemThemeable.CheckOnClick
+    Private Shadows ReadOnly Property CheckOnClick As Boolean Implements IToolStripItemThemeable.CheckOnClick
         Get
             ' Read-only here. To change it after construction, go through a ToolStripButton
             ' reference.
@@ -56,7 +56,7 @@ Public Class ToolStripCheckButton
         End Get
     End Property
 
-    Public Shadows ReadOnly Property ImageAlign As ContentAlignment Implements IToolStripItemThemeable.ImageAlign
+    Private Shadows ReadOnly Property ImageAlign As ContentAlignment Implements IToolStripItemThemeable.ImageAlign
         Get
             Return MyBase.ImageAlign
         End Get
@@ -68,7 +68,7 @@ Public Class ToolStripCheckButton
         End Get
     End Property
 
-    Public Shadows ReadOnly Property Checked As Boolean Implements IToolStripItemThemeable.Checked
+    Private Shadows ReadOnly Property Checked As Boolean Implements IToolStripItemThemeable.Checked
         Get
             ' The button's real checked state, which changes on each click when CheckOnClick is
             ' on.
@@ -152,13 +152,13 @@ Public Class ToolStripCheckButton
         End Set
     End Property
 
-    Public Shadows ReadOnly Property BackgroundImage As Image Implements IToolStripItemThemeable.BackgroundImage
+    Private Shadows ReadOnly Property BackgroundImage As Image Implements IToolStripItemThemeable.BackgroundImage
         Get
             Return MyBase.BackgroundImage
         End Get
     End Property
 
-    Public Shadows ReadOnly Property Image As Image Implements IToolStripItemThemeable.Image
+    Private Shadows ReadOnly Property Image As Image Implements IToolStripItemThemeable.Image
         Get
             Return MyBase.Image
         End Get
