@@ -19,7 +19,7 @@ Namespace ContractWindow
         Private Sub InitializeComponent()
             Me.apPosition = New DALLEDEX.T4Screen2.AccountPosition2()
             Me.ladMarket = New DALLEDEX.T4Controls.MarketLadder.LadderDisplay()
-            Me.vbPad = New DALLEDEX.T4Screen2.VolumeButtons2()
+            Me.vbPad = New DALLEDEX.T4Screen2.VolumeButtons()
             Me.SuspendLayout()
             '
             'apPosition
@@ -57,7 +57,7 @@ Namespace ContractWindow
 
         Friend WithEvents apPosition As DALLEDEX.T4Screen2.AccountPosition2
         Friend WithEvents ladMarket As DALLEDEX.T4Controls.MarketLadder.LadderDisplay
-        Friend WithEvents vbPad As DALLEDEX.T4Screen2.VolumeButtons2
+        Friend WithEvents vbPad As DALLEDEX.T4Screen2.VolumeButtons
 
     End Class
 End Namespace
