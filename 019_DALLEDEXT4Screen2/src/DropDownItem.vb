@@ -321,7 +321,7 @@ Public Class DropDownItem
     ''' </summary>
 
     Public Property BorderColor As Color = Color.FromArgb(128, 128, 128)
-    Public Function GetThemeImage() As Image
+    Public Function GetThemeImage() As Image Implements APIPlus.IImageThemeable.GetThemeImage
         Return APIPlus.Resources.GetImage(Me)
     End Function
 

@@ -50,7 +50,7 @@ Public Class MultiButtonItem
         End Set
     End Property
 
-    Property Checked() As Boolean
+    Property Checked() As Boolean Implements APIPlus.IImageThemeable.Checked
         Get
             Return mblnChecked
         End Get
@@ -72,7 +72,7 @@ Public Class MultiButtonItem
         End Set
     End Property
     Private mblnEnabled As Boolean = True
-    Property Enabled() As Boolean
+    Property Enabled() As Boolean Implements APIPlus.IImageThemeable.Enabled
         Get
             Return mblnEnabled
         End Get
