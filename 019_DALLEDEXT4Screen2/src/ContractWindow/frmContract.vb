@@ -175,8 +175,7 @@ Namespace ContractWindow
                 SaveAttribute(poNode, "ContractID", moPosition.ContractID)
                 SaveAttribute(poNode, "MarketID", moPosition.MarketID)
             End If
-            SaveAttribute(poNode, "LVol", vbPad.LeftVolume.ToString())
-            SaveAttribute(poNode, "RVol", vbPad.RightVolume.ToString())
+            vbPad.SaveSettings(poNode, pblnMinimum)
             apPosition.SaveSettings(poNode, pblnMinimum)
         End Sub
 
@@ -184,8 +183,7 @@ Namespace ContractWindow
             MyBase.LoadSettings(poNode)
             If poNode Is Nothing Then Return
             Try
-                vbPad.LeftVolume = CInt(GetAttribute(poNode, "LVol", "1"))
-                vbPad.RightVolume = CInt(GetAttribute(poNode, "RVol", "1"))
+                vbPad.LoadSettings(poNode)
                 apPosition.LoadSettings(poNode)
             Catch ex As Exception
                 TraceException(TraceLevel.Error, ex, "", "")
