@@ -202,7 +202,7 @@ Partial Friend Class frmOrderDetails
                 ' default selected background if the flag was set beforehand, and running this
                 ' twice puts the flag back.
                 .DefaultGridStyles.SelectedRow.StyleFlags = .DefaultGridStyles.SelectedRow.StyleFlags Xor DALLEDEX.T4Grid.StyleFlags.DefaultSelectedBack
-                .DefaultGridStyles.SelectedRow.BackColor = Color.LightGray
+                .DefaultGridStyles.SelectedRow.BackColor = System.Drawing.Color.LightGray
                 .AutoSizeOnFontChange = DALLEDEX.T4Grid.BestFitType.ConsiderColumnHeaders
                 .DefaultGridStyles.Grid.AllMargins = 2
                 .BestFitMaxRows = 10
@@ -219,7 +219,7 @@ Partial Friend Class frmOrderDetails
                 ' Same flag flip as for the history grid; the LightGray back color below is what
                 ' selected rows use once the default is off.
                 .DefaultGridStyles.SelectedRow.StyleFlags = .DefaultGridStyles.SelectedRow.StyleFlags Xor DALLEDEX.T4Grid.StyleFlags.DefaultSelectedBack
-                .DefaultGridStyles.SelectedRow.BackColor = Color.LightGray
+                .DefaultGridStyles.SelectedRow.BackColor = System.Drawing.Color.LightGray
                 .AutoSizeOnFontChange = DALLEDEX.T4Grid.BestFitType.ConsiderColumnHeaders
                 .DefaultGridStyles.Grid.AllMargins = 2
                 .BestFitMaxRows = 10
@@ -375,8 +375,8 @@ Partial Friend Class frmOrderDetails
             'Apply any current Theme settings
             Call APIPlus.ThemeController.ApplyThemeToTip(ttTips)
 
-            Call APIPlus.ThemeController.ApplyThemeToGrid(pgTrades, Nothing)
-            Call APIPlus.ThemeController.ApplyThemeToGrid(pgHistory, Nothing)
+            Call APIPlus.ThemeController.ApplyThemeToGrid(pgTrades)
+            Call APIPlus.ThemeController.ApplyThemeToGrid(pgHistory)
 
             'Display the form
             Call Me.Show()
@@ -586,7 +586,7 @@ Partial Friend Class frmOrderDetails
             ' clipboard is left unchanged. Labels and values are tab-separated and lines end in
             ' NewLine, so pasting into a spreadsheet puts labels and values in separate columns.
             Dim lsClipBoard As String = "Order" & ControlChars.Tab & moOrder.UniqueID.ToString & ControlChars.NewLine & _
-                                        "Submitted" & ControlChars.Tab & Format(moOrder.Display.SubmitTime.LocalDate, "d MMM yyyy h:mm:ss tt") & ControlChars.NewLine & _
+                                        "Submitted" & ControlChars.Tab & Strings.Format(moOrder.Display.SubmitTime.LocalDate, "d MMM yyyy h:mm:ss tt") & ControlChars.NewLine & _
                                         "Account" & ControlChars.Tab & moOrder.Account.AccountNumber & ControlChars.NewLine & _
                                         ControlChars.NewLine & ControlChars.NewLine
 
@@ -702,7 +702,7 @@ Partial Friend Class frmOrderDetails
                                                             .CellValue = New CellValue(moOrder.UniqueID),
                                                             .StyleIndex = 1})
                                 .AppendChild(New Cell With {.DataType = CellValues.String,
-                                                            .CellValue = New CellValue(Format(moOrder.Display.SubmitTime.LocalDate, "d MMM yyyy h:mm:ss tt")),
+                                                            .CellValue = New CellValue(Strings.Format(moOrder.Display.SubmitTime.LocalDate, "d MMM yyyy h:mm:ss tt")),
                                                             .StyleIndex = 1})
                                 .AppendChild(New Cell With {.DataType = CellValues.String,
                                                             .CellValue = New CellValue(moOrder.Account.AccountNumber),

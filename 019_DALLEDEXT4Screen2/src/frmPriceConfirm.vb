@@ -425,7 +425,7 @@ Public Class frmPriceConfirm
                     .TimeType <> TimeType.Day Then
                     IsOrderSupported = False
                 End If
-                If .OrderLink <> OrderLinkType.None Then
+                If .OrderLink <> OrderLink.None Then
                     IsOrderSupported = False
                 End If
                 If .Activation.ToInvariant <> "" Then

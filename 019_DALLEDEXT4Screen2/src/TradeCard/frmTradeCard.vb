@@ -177,7 +177,7 @@ Friend Class frmTradeCard
 
             ' Put the prices into the display.
             If orderMarket IsNot Nothing Then
-                lblRatioPremValue.Text = String.Format("{0} {1}", Price.ToDisplay(orderMarket, Price.FromCash(orderMarket, absStrategyPrem)), sStrategyPrice)
+                lblRatioPremValue.Text = String.Format("{0} {1}", Price.ToDisplay(orderMarket, Price.FromCash(orderMarket, CDec(absStrategyPrem))), sStrategyPrice)
                 ' The "0" format rounds net cash to whole dollars.
                 lblNetCashValue.Text = String.Format("${0:0} {1}", Math.Abs(dNoNetCash), sNetCashText)
             End If
