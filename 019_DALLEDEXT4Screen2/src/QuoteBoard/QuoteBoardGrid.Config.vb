@@ -27,7 +27,7 @@ Namespace QuoteBoard
         End Function
 
         Public Sub RaiseConfigChanged() Implements IConfigHost.RaiseConfigChanged
-            RaiseEvent ConfigurationChanged(Me, New ConfigChangedEventArgs())
+            RaiseEvent ConfigurationChanged(Me, ConfigChangedEventArgs.Empty)
         End Sub
 
         ''' <summary>An edit in the popup: the board redraws with it and tells its listeners.</summary>
