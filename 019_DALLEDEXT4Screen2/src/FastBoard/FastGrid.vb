@@ -1036,7 +1036,7 @@ Partial Public Class FastGrid
             ' conversion that throws all show as a blank cell.
             e.FormattedValue = ""
             If e.Value IsNot Nothing Then
-                Dim sv As StrategyItemBase
+                Dim sv As OptionStrategies.StrategySnapshotItem
                 Dim bdq As Boolean = False
                 Dim sdisqualifierreason As String = ""
                 Dim rDataSnapshot As SnapshotRowData = TryCast(e.Row.RowData(CInt(FASTDataIndex.SnapshotRowData)), SnapshotRowData)

@@ -131,7 +131,7 @@ Namespace FastBoard.Config
 
         Public Overrides Function ToString() As String
             If Sort = FastFilterSortType.Undefined Then Return "not configured"
-            Return String.Format("{0}{1} {2}", Util.GetEnumAttributeDescription(Sort), If(Abs, " (abs)", ""), Direction)
+            Return String.Format("{0}{1} {2}", APIPlus.Util.GetEnumAttributeDescription(Sort), If(Abs, " (abs)", ""), Direction)
         End Function
     End Class
 

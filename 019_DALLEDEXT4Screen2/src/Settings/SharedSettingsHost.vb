@@ -808,7 +808,7 @@ Friend Class SharedSettingsHost
             Next
 
             ndeOrderList = poNode.SelectNodes("descendant-or-self::OrderConfigs/Order")
-            Dim oOrderbook As Orderbook = GlobalCore.Host.AccountData.Orderbook
+            Dim oOrderbook As APIPlus.Orderbook = GlobalCore.Host.AccountData.Orderbook
             For Each nde In ndeOrderList
                 strUniqueID = modGlobal.GetAttribute(nde, "UniqueID", "")
                 strChecked1 = modGlobal.GetAttribute(nde, "Checked1", "")

@@ -15,9 +15,9 @@ namespace DALLEDEX.T4Grid.UserEdit.Editors
         public event EventHandler CancelEditor;
 
         /// <summary>
-        /// Raised before a value is set, so the items can be (re)loaded for the cell being edited.
+        /// Called before a value is set, so the items can be (re)loaded for the cell being edited.
         /// </summary>
-        public event Action InitializeComboItems;
+        public Action InitializeComboItems;
 
         private bool mSettingValue;
 

@@ -443,7 +443,7 @@ Public Class ContractSettings
         Me.LastTradeInPrice = CBool(GetAttribute(poNode, "LTIP", CStr(True)))
         Me.ResetOrderType = CBool(GetAttribute(poNode, "SA", CStr(False)))
         Me.MouseDownTrading = CBool(GetAttribute(poNode, "MDT", CStr(False)))
-        Me.DragReviseLastOrder = CInt(GetAttribute(poNode, "DRLO", CStr((DefaultSettings.DragRevise.IndivOrder))))
+        Me.DragReviseLastOrder = CInt(GetAttribute(poNode, "DRLO", CStr((DefaultSettings.DragRevise.All))))
         Me.ForceDelayMarketConfirmation = CBool(GetAttribute(poNode, "DelayMktPrompt", CStr(True)))
 
         '' 4.5-282-3300
@@ -499,7 +499,7 @@ Public Class ContractSettings
         ' POF can only set PullOnFlatten to True. A missing or false attribute leaves the shared
         ' template's current value as it is.
         If CBool(GetAttribute(poNode, "POF", CStr(False))) Then
-            API.OrderTemplates.OrderTemplateManager.Instance.SystemTemplates.FlattenPositionTemplate.PullOnFlatten = True
+            APIPlus.OrderTemplates.OrderTemplateManager.Instance.SystemTemplates.FlattenPositionTemplate.PullOnFlatten = True
         End If
 
         ''Always have tradeconfirmations be off going forward
@@ -519,7 +519,7 @@ Public Class ContractSettings
 
 
         ''4.4.156-3579
-        Me.ScreenOrderType = CType(GetAttribute(poNode, "SOT", CStr(ScreenOrderType.Standard)), ScreenOrderType)
+        Me.ScreenOrderType = CType(GetAttribute(poNode, "SOT", CStr(ScreenOrderType.All)), ScreenOrderType)
 
 
         ' CType on the attribute text expects the numeric form that SaveSettings writes.
@@ -564,14 +564,14 @@ Public Class ContractSettings
         End If
 
         If Me.MouseDownTrading Then SaveAttribute(poNode, "MDT", CStr(Me.MouseDownTrading))
-        If Me.DragReviseLastOrder <> DefaultSettings.DragRevise.IndivOrder Then
+        If Me.DragReviseLastOrder <> DefaultSettings.DragRevise.All Then
             SaveAttribute(poNode, "DRLO", CStr(Me.DragReviseLastOrder))
         End If
         If Me.ResetOrderType Then SaveAttribute(poNode, "SA", CStr(Me.ResetOrderType))
         If Me.ShowOrderTemplates Then SaveAttribute(poNode, "SOTMP", CStr(Me.ShowOrderTemplates))
         ' PullOnFlatten belongs to the shared flatten position template, but it is stored with
         ' this window's settings.
-        If API.OrderTemplates.OrderTemplateManager.Instance.SystemTemplates.FlattenPositionTemplate.PullOnFlatten Then
+        If APIPlus.OrderTemplates.OrderTemplateManager.Instance.SystemTemplates.FlattenPositionTemplate.PullOnFlatten Then
             SaveAttribute(poNode, "POF", CStr(True))
         End If
         If GlobalCore.Settings.OrderEntrySettings.TradeConfirmations <> TradeConfirm.None Then
@@ -596,7 +596,7 @@ Public Class ContractSettings
         If Me.PriceLimits = False Then SaveAttribute(poNode, "PRCLMT", CStr(CInt(Me.PriceLimits)))
         If Me.MarketModeCountdown = False Then SaveAttribute(poNode, "MODECTDWN", CStr(CInt(Me.MarketModeCountdown)))
         If Me.MarketModeCountdownTime <> 30 Then SaveAttribute(poNode, "MODECTDWNTME", CStr(Me.MarketModeCountdownTime))
-        If Me.ScreenOrderType <> ScreenOrderType.Standard Then SaveAttribute(poNode, "SOT", CStr(Me.ScreenOrderType))
+        If Me.ScreenOrderType <> ScreenOrderType.All Then SaveAttribute(poNode, "SOT", CStr(Me.ScreenOrderType))
         If Me.OrderToolbar <> OrderToolbarType.Default Then SaveAttribute(poNode, "OTB", CStr(Me.OrderToolbar))
         If OneClickStop Then SaveAttribute(poNode, "OCS", CStr(OneClickStop))
         If FlushTimerInterval <> ContractWindowFlushTimerIntervalType.VeryFast Then SaveAttribute(poNode, "FlushTimerInterval", CStr(Me.FlushTimerInterval))
