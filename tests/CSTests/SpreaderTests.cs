@@ -214,7 +214,7 @@ namespace CSTests
         }
 
         [Fact]
-        public void StrategyIsDefinedSavedAndPricedFromTheLegBooks()
+        public void StrategyIsDefinedSavedPricedFromTheLegBooksAndTradedThroughItsLegs()
         {
             WithHost(host =>
             {
@@ -241,6 +241,13 @@ namespace CSTests
                 Assert.True(WaitFor(() => spreadLoader.Complete && spreadLoader.Market != null), "strategy market not in the host");
                 Market spread = spreadLoader.Market;
                 Assert.IsType<SpreaderMarket>(spread);
+                // Watched like a trading window watches it: the book is kept while the market
+                // checks its subscribers.
+                spread.MarketCheckSubscription += (Market m, ref DepthBuffer buffer, ref DepthLevels levels) =>
+                {
+                    buffer = m.DepthSubscribeAtLeast(DepthBuffer.Book_Trades, buffer);
+                    levels = m.DepthSubscribeAtLeast(DepthLevels.All, levels);
+                };
                 spread.DepthSubscribe(DepthBuffer.Book_Trades, DepthLevels.All);
                 Market es = LoadMarket(host, "ES", "XCME_Eq ES (M27)");
                 Market nq = LoadMarket(host, "NQ", "XCME_Eq NQ (M27)");
@@ -251,7 +258,27 @@ namespace CSTests
                         && d.BestBid.Price == e.BestBid.Price - n.BestOffer.Price
                         && d.BestOffer.Price == e.BestOffer.Price - n.BestBid.Price;
                 }), "spread book does not follow the leg books: " + spread.GetDepth().BestBid + " / " + spread.GetDepth().BestOffer);
+
+                // Buying one spread at its offer buys one ES and sells one NQ; the account then
+                // shows the spread position.
+                Account account = host.AccountData.Accounts["A1001"];
+                Assert.Equal(OrderSendResult.Success, Buy(host, account, spread, spread.GetDepth().BestOffer.Price.Value.AddIncrements(spread, 4)));
+                Assert.True(WaitFor(() => Net(account, es) == 1 && Net(account, nq) == -1), "legs not filled: ES " + Net(account, es) + ", NQ " + Net(account, nq));
+                Assert.True(WaitFor(() => Net(account, spread) == 1), "spread position: " + Net(account, spread));
             });
+        }
+
+        private static OrderSendResult Buy(Host host, Account account, Market market, Price limit)
+        {
+            OrderSubmit submit = host.AccountData.OrderSubmit(OrderSource.Unknown);
+            submit.Add(account, market, BuySell.Buy, PriceType.Limit, TimeType.Normal, 1, limit);
+            return submit.Submit();
+        }
+
+        private static int Net(Account account, Market market)
+        {
+            Position position = account.Positions[market];
+            return position == null ? 0 : position.Net;
         }
 
         private static Market LoadMarket(Host host, string contract, string marketID)

@@ -119,7 +119,7 @@ namespace DALLEDEX.T4Spreader.Execution
                 // is recalculated.
                 if (mExecutionFillCalc.Balanced)
                 {
-                    if (this.mOrder.PriceType == PriceType.UserHit || this.mOrder.PriceType == PriceType.MarketOrder)
+                    if (this.mOrder.PriceType == PriceType.Hit || this.mOrder.PriceType == PriceType.Undefined)
                     {
                         // For hit and market orders, a known best price becomes the limit. With no
                         // price, the limit is Price.MaxValue for a buy and Price.MinValue for a
@@ -133,7 +133,7 @@ namespace DALLEDEX.T4Spreader.Execution
                                 ? Price.MaxValue : Price.MinValue,
                                 this.mOrder.WorkingVolume, mExecutionFillCalc);
                     }
-                    else if (this.mOrder.PriceType == PriceType.UserCross)
+                    else if (this.mOrder.PriceType == PriceType.Limit)
                         strategy = new BalancedExecutionStrategy(mSpreaderMarket, this.mOrder, mExecutionFillCalc);
                         
                     // If we were balanced before, we need to execute again with just the balanced quantity
@@ -142,7 +142,7 @@ namespace DALLEDEX.T4Spreader.Execution
                 }
                 else // !mExecutionFillCalc.Balanced
                 {
-                    if (this.mOrder.PriceType == PriceType.UserHit || this.mOrder.PriceType == PriceType.MarketOrder)
+                    if (this.mOrder.PriceType == PriceType.Hit || this.mOrder.PriceType == PriceType.Undefined)
                     {
                         // Even when the fills are unbalanced, a hit or market order with a known
                         // best price still gets a balanced strategy. Only the no-price case and
@@ -156,7 +156,7 @@ namespace DALLEDEX.T4Spreader.Execution
                                 ? Price.MaxValue : Price.MinValue,
                                 this.mOrder.WorkingVolume, mExecutionFillCalc);
                     }
-                    else if (this.mOrder.PriceType == PriceType.UserCross)
+                    else if (this.mOrder.PriceType == PriceType.Limit)
                     {
                         if (Tracing.TraceStrategyBalanceData)
                             SpreaderExecution.Label(mOrder.Market.MarketID + ": OrdId (" + mOrder.UniqueID +
@@ -212,7 +212,7 @@ namespace DALLEDEX.T4Spreader.Execution
                     }
 
                     // Adjust first leg quantities for Market Orders
-                    if (this.mOrder.PriceType == PriceType.UserHit || this.mOrder.PriceType == PriceType.MarketOrder)
+                    if (this.mOrder.PriceType == PriceType.Hit || this.mOrder.PriceType == PriceType.Undefined)
                         AdjustPriceQuotesForHitorMarketOrders(mOrder.BuySell, planLog, ref oQuotesArray, mExecutionFillCalc, true);
 
                     // Submission needs at least one leg with positive total volume. Null entries
@@ -330,7 +330,7 @@ namespace DALLEDEX.T4Spreader.Execution
                         }
 
                         // Log for Hit / Market Leg Quotes Not Working.
-                        if (mOrder.PriceType == PriceType.UserHit || mOrder.PriceType == PriceType.MarketOrder)
+                        if (mOrder.PriceType == PriceType.Hit || mOrder.PriceType == PriceType.Undefined)
                         {
                             for (i = 0; i < mSpreaderMarket.LegMarkets.Count; i++)
                             {
