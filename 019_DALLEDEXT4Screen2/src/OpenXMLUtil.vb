@@ -25,7 +25,7 @@ Module OpenXMLUtil
                 ' Converts the grid's pixel width to Excel character units, with a floor of 5. For
                 ' example, 96 px gives (96 - 12) / 7 + 1 = 13, and 40 px gives exactly 5. Anything
                 ' narrower than 40 px is clamped to 5.
-                Dim lnColWidth As Double = Math.Max(5, ((poColumn.Width - 12) / 7D) + 1)
+                Dim lnColWidth As Double = System.Math.Max(5, ((poColumn.Width - 12) / 7D) + 1)
 
                 loColumns.Append(New Column() With {.Min = lnColCount, .Max = lnColCount, .Width = CType(lnColWidth, DoubleValue), .CustomWidth = True})
 
@@ -55,7 +55,7 @@ Module OpenXMLUtil
 
             If (poColumn.Visible) Then
 
-                Dim lnColWidth As Double = Math.Max(5, ((poColumn.Width - 12) / 7D) + 1)
+                Dim lnColWidth As Double = System.Math.Max(5, ((poColumn.Width - 12) / 7D) + 1)
 
                 loColumns.Append(New Column() With {.Min = lnColCount, .Max = lnColCount, .Width = CType(lnColWidth, DoubleValue), .CustomWidth = True})
 
@@ -69,7 +69,7 @@ Module OpenXMLUtil
 
             If (poColumn.Visible) Then
 
-                Dim lnColWidth As Double = Math.Max(5, ((poColumn.Width - 12) / 7D) + 1)
+                Dim lnColWidth As Double = System.Math.Max(5, ((poColumn.Width - 12) / 7D) + 1)
 
                 loColumns.Append(New Column() With {.Min = lnColCount, .Max = lnColCount, .Width = CType(lnColWidth, DoubleValue), .CustomWidth = True})
 
@@ -464,9 +464,9 @@ Module OpenXMLUtil
 
         Dim loRow As Row
 
-        If (loSheetData.Elements(Of Row)().Where(Function(r) r.RowIndex = rowIndex).Count() <> 0) Then
+        If (loSheetData.Elements(Of Row)().Where(Function(r) r.RowIndex.Value = rowIndex).Count() <> 0) Then
 
-            loRow = loSheetData.Elements(Of Row)().Where(Function(r) r.RowIndex = rowIndex).First()
+            loRow = loSheetData.Elements(Of Row)().Where(Function(r) r.RowIndex.Value = rowIndex).First()
 
         Else
 

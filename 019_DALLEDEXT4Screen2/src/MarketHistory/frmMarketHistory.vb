@@ -45,7 +45,7 @@ Namespace MarketHistory
             pgTrades.Dock = DockStyle.Fill
             pgTrades.Name = "pgTrades"
             Controls.Add(pgTrades)
-            ClientSize = New Drawing.Size(380, 420)
+            ClientSize = New System.Drawing.Size(380, 420)
             Try
                 With pgTrades
                     .AsyncMode = AsyncMode.NoAsync
