@@ -250,10 +250,14 @@ Partial Public Class Core
         End Get
     End Property
 
-    Public ReadOnly Property OrderDetailsSettings As XmlNode
+    ''' <summary>The order-details window's settings (its grids' layout), saved with the workspace; the window writes them back when it closes.</summary>
+    Public Property OrderDetailsSettings As XmlNode
         Get
             Return mnodeOrderDetailsSettings
         End Get
+        Set(ByVal value As XmlNode)
+            mnodeOrderDetailsSettings = value
+        End Set
     End Property
 
     Public ReadOnly Property UserSettingsMode As UserSettingsType
