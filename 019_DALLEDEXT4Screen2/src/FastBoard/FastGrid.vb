@@ -121,7 +121,7 @@ Partial Public Class FastGrid
 
             With pgRanking
                 .AsyncMode = AsyncMode.None
-                .SelectionMode = SelectionMode.One
+                .SelectionMode = T4Grid.SelectionMode.One
                 ' These override the designer values. Rows are capped at 1,000,000 with no
                 ' pruning, and user sorting is off, so row order comes only from the selected
                 ' view's sorts.

@@ -144,7 +144,7 @@ Public Module modGlobal
         Return String.Join(vbCrLf, loLines)
     End Function
 
-    Public Function GetAttribute(ByVal poNode As XmlNode, ByVal psName As String, ByVal psDefault As String) As String
+    Public Function GetAttribute(ByVal poNode As XmlNode, ByVal psName As String, Optional ByVal psDefault As String = "") As String
         Return XMLUtil.GetAttribute(poNode, psName, psDefault)
     End Function
 
