@@ -10,15 +10,15 @@ Imports DALLEDEX.T4Grid
         MyBase.New(CreateControlInstance)
     End Sub
 
-    ReadOnly Property NumPicker() As NumPicker3
+    ReadOnly Property NumPicker() As NumPicker2
         Get
-            ' Returns Nothing if the hosted control is not a NumPicker3.
-            Return TryCast(Me.Control, NumPicker3)
+            ' Returns Nothing if the hosted control is not a NumPicker2.
+            Return TryCast(Me.Control, NumPicker2)
         End Get
     End Property
 
-    Private Shared Function CreateControlInstance() As NumPicker3
-        Dim oNumPicker As New NumPicker3
+    Private Shared Function CreateControlInstance() As NumPicker2
+        Dim oNumPicker As New NumPicker2
         ' AutoSize is off so the host's DefaultSize of 96 by 17 sets the picker's size.
         oNumPicker.AutoSize = False
         oNumPicker.Maximum = 99999999
@@ -35,9 +35,9 @@ Imports DALLEDEX.T4Grid
             Return mblnOverrideGlobalFlatStyle
         End Get
         Set(ByVal value As Boolean)
-            ' The value is kept here even when no NumPicker3 is hosted.
+            ' The value is kept here even when no NumPicker2 is hosted.
             mblnOverrideGlobalFlatStyle = value
-            Dim ctl As NumPicker3 = TryCast(Me.Control, NumPicker3)
+            Dim ctl As NumPicker2 = TryCast(Me.Control, NumPicker2)
             If ctl IsNot Nothing Then
                 ctl.OverrideGlobalFlatStyle = mblnOverrideGlobalFlatStyle
             End If

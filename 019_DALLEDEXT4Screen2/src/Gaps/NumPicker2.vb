@@ -128,6 +128,11 @@ Partial Public Class NumPicker2
     ''' <summary>The quantity bar that drives this picker, when a window shows one.</summary>
     Public Property NumPickerBar() As Control
 
+    ''' <summary>The picker's TextChanged follows its editor's text.</summary>
+    Private Sub txtValue_TextChanged(ByVal sender As Object, ByVal e As EventArgs) Handles txtValue.TextChanged
+        OnTextChanged(e)
+    End Sub
+
     Private Sub NumPicker2_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
         If InitializeEditor IsNot Nothing Then InitializeEditor.Invoke(Me)
     End Sub
