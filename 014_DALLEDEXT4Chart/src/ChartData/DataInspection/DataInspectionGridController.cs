@@ -57,7 +57,7 @@ namespace DALLEDEX.T4Chart.ChartData.DataInspection {
         /// Rebuilds the columns and rows from the current study.
         /// </summary>
         public void Refresh() {
-            mGrid.BeginBatchUpdate();
+            mGrid.BeginUpdate();
             try {
                 mGrid.ClearRows();
                 mGrid.ClearColumns();
@@ -105,7 +105,9 @@ namespace DALLEDEX.T4Chart.ChartData.DataInspection {
                     mGrid.AddRow(full);
                 }
             } finally {
-                mGrid.EndBatchUpdate();
+                // an asynchronous grid holds the rows until it is flushed
+                mGrid.CommitChanges();
+                mGrid.EndUpdate();
             }
         }
 
