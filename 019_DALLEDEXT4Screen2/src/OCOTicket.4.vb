@@ -194,7 +194,7 @@ Partial Public Class OCOOrderTicket
         mblnDisplaying = True
         Try
             Dim loLimit As OrderAction = GetLimitAction()
-            Dim loEntry As OrderSubmitAction = CType(If(IsAutoOCO(), moSubmit(0), moSubmit(0)), OrderSubmitAction)
+            Dim loEntry As OrderSubmitAction = moSubmit(0)
             numVolume.Value = loEntry.Volume
             c1cBuySell.SelectedItem = loEntry.BuySell
             c1cOpenClose.SelectedItem = loEntry.OpenClose
