@@ -154,7 +154,7 @@ Namespace OptionBoard2
                     End Using
                 End Using
             Catch ex As Exception
-                DALLEDEX.APIPlus.TraceException(TraceLevel.Error, ex, "", "")
+                modTrace.TraceException(TraceLevel.Error, ex, "", "")
             Finally
                 e.Graphics.Restore(oState)
             End Try
@@ -204,7 +204,7 @@ Namespace OptionBoard2
                     End Using
                 End If
             Catch ex As Exception
-                DALLEDEX.APIPlus.TraceException(TraceLevel.Error, ex, "", "")
+                modTrace.TraceException(TraceLevel.Error, ex, "", "")
             End Try
         End Sub
 

@@ -83,7 +83,7 @@ Namespace OptionBoard2
         ''' <summary>
         ''' Both the strip and its drop-down get the renderer, so the tool list matches the toolbar.
         ''' </summary>
-        Public Sub InitTools() Implements ISettings.InitTools
+        Public Sub InitTools()
             Try
                 tsTools.Renderer = StandardRenderer.DefaultRenderer()
                 tssbTools.DropDown.Renderer = StandardRenderer.DefaultRenderer()

@@ -335,7 +335,7 @@ Partial Friend Class OptionSheetGrid
 
     End Sub
 
-    Public Function IsSubscribe() As Boolean Implements APIPlus.ISettings.IsSubscribe
+    Public Function IsSubscribe() As Boolean
         Return moGridController.DynamicDataHandler.IsSubscribed
     End Function
 
@@ -438,7 +438,7 @@ Partial Friend Class OptionSheetGrid
     ''' <summary>
     ''' Either parameter triggers a full display refresh. Other parameters are ignored.
     ''' </summary>
-    Public Sub PostConfig(e As T4Grid.Configuration.PostConfigArgs) Implements APIPlus.ISettings.PostConfig
+    Public Sub PostConfig(e As T4Grid.Configuration.PostConfigArgs)
         Try
             If e.Parameter.ParamId = "UseContractWindowEntry" Then
                 DisplayRefresh()

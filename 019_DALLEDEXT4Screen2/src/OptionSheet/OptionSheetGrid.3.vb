@@ -274,7 +274,7 @@ Namespace OptionSheet
 		End Property
 
 		' Display hide
-		Public Shadows Property Visible() As Boolean Implements APIPlus.ISettings.Visible
+		Public Shadows Property Visible() As Boolean
 			Get
 				Return MyBase.Visible
 			End Get

@@ -41,7 +41,7 @@ Public Class StrategyFutureLeg
 
     Public Overrides ReadOnly Property FutureOptionType As OptionsMath.FutureOptionType
         Get
-            Return Enums.FutureOptionType.Futures
+            Return OptionsMath.FutureOptionType.Futures
         End Get
     End Property
 
@@ -89,7 +89,7 @@ Public Class StrategyFutureLeg
             End If
             CalculateValues()
             Me.IsLoaded = True
-            RaiseLoaded(Me, EventArgs.Empty)
+            RaiseLoaded(Me, System.EventArgs.Empty)
         End If
     End Sub
 
@@ -199,14 +199,14 @@ Public Class StrategyFutureLeg
                 ' Delta 0.5 with a contract weighting of 2 gives a weighted delta of 1.0.
                 dblWeightedDelta = dblLegDelta * dblWeighting
 
-                oTheoPrice = Price.FromCash(Me.Market, Me.AtTheMoneyCash.Value)
+                oTheoPrice = Price.FromCash(Me.Market, CDec(Me.AtTheMoneyCash.Value))
 
                 If Me.LegPrice.HasValue Then
                     Dim dblVal As Double = Convert.ToDouble(Me.LegPrice.Value.ToCash(Market))
                     ' Premium is the distance from the leg price to the at-the-money price, scaled
                     ' by delta: ATM 100, leg price 98, delta 0.5 gives (100 - 98) * 0.5 = 1.0.
                     Dim dblPremiumCash As Double = (Me.AtTheMoneyCash.Value - dblVal) * dblLegDelta
-                    oPremiumPrice = Price.FromCash(Me.Market, dblPremiumCash)
+                    oPremiumPrice = Price.FromCash(Me.Market, CDec(dblPremiumCash))
                 End If
 
                 Me.TheoPrice = oTheoPrice
@@ -219,7 +219,7 @@ Public Class StrategyFutureLeg
                 ' still raised. It is not raised when an exception is caught.
                 Me.LegDisqualifyingReason = DisqualifyingReason.NoFutures
             End If
-            RaiseCalculationComplete(Me, EventArgs.Empty)
+            RaiseCalculationComplete(Me, System.EventArgs.Empty)
         Catch ex As Exception
             modTrace.TraceException(TraceLevel.Error, ex, "", "")
         End Try

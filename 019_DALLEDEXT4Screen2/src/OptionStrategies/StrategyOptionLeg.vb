@@ -53,7 +53,7 @@ Namespace OptionStrategies
                                         ' raised, so Loaded handlers already see results.
                                         CalculateValues()
                                         Me.IsLoaded = True
-                                        RaiseLoaded(Me, EventArgs.Empty)
+                                        RaiseLoaded(Me, System.EventArgs.Empty)
                                     End If
                                 End If
                                 ' Drops the local reference that the callback itself captured.
@@ -86,7 +86,7 @@ Namespace OptionStrategies
 
         Public Overrides ReadOnly Property FutureOptionType() As OptionsMath.FutureOptionType
             Get
-                Return [api].FutureOptionType.Option
+                Return OptionsMath.FutureOptionType.Option
             End Get
         End Property
 

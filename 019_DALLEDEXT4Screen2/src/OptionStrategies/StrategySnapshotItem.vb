@@ -642,7 +642,7 @@ Namespace OptionStrategies
                         Dim oLegs As List(Of StrategySnapshotLegBase) = New List(Of StrategySnapshotLegBase)
                         ' A plain market yields a single buy-one option leg only when it is an
                         ' option. A future market gives an item with no legs and no Market set.
-                        If Modeling.GetFutureOption(poMarket.ContractType) = FutureOptionType.Option Then
+                        If OptionsMath.Util.Modeling.GetFutureOption(poMarket.ContractType) = FutureOptionType.Option Then
                             oLegs.Add(New StrategySnapshotOptionLeg(poMarket, BuySell.Buy, 1, FuturesPriceCalculationScopeType.FutureMonth))
                             oStrategySnapshotItem.Market = poMarket
                             oStrategySnapshotItem.AddLegs(oLegs)
@@ -656,7 +656,7 @@ Namespace OptionStrategies
                         For i As Integer = 0 To poMarket.Legs.Count - 1
                             Dim oMarketLeg As MarketLeg = poMarket.Legs(i)
                             ' Market legs of any other contract type are skipped.
-                            Select Case Modeling.GetFutureOption(oMarketLeg.Market.ContractType)
+                            Select Case OptionsMath.Util.Modeling.GetFutureOption(oMarketLeg.Market.ContractType)
 
                                 Case FutureOptionType.Option
                                     ' The sign of Volume picks the side and its absolute value

@@ -14,7 +14,7 @@ Namespace OptionStrategies
             If market Is Nothing Then Throw New Exception("StrategyLegBase::New Error: Market can not be nothing.")
 
             moMarket = market
-            meCallPut = GetCallPut(market.ContractType)
+            meCallPut = OptionsMath.Util.Modeling.GetCallPut(market.ContractType)
             ' StrikeCash stays Nothing when the market has no strike price.
             If market.StrikePrice IsNot Nothing Then mdblStrikeCash = Price.ToCash(market.GetUnderlyingOrSelf(), market.StrikePrice)
             If moMarket IsNot Nothing Then
@@ -136,7 +136,7 @@ Namespace OptionStrategies
 
         Public ReadOnly Property DisplayTheo As String
             Get
-                Dim theo = Price.FromCash(Me.Market, TheoPrice)
+                Dim theo = TheoPrice
                 Return Price.ToDisplay(moMarket, theo)
             End Get
         End Property

@@ -130,7 +130,7 @@ Public Class StrategyItemGridRow
             oSplitItems(24) = moStrategyItem?.VegaDollars
             ' Theta is converted to a cash amount for the market and then rounded to a whole
             ' number. Math.Round rounds midpoints to even, so 2.5 gives 2 and 3.5 gives 4.
-            oSplitItems(25) = If(moStrategyItem.Market Is Nothing, 0D, System.Math.Round(Price.ToCash(moStrategyItem.Market, moStrategyItem.Theta)))
+            oSplitItems(25) = If(moStrategyItem.Market Is Nothing, 0D, System.Math.Round(Price.ToCash(moStrategyItem.Market, moStrategyItem.Theta).GetValueOrDefault))
             oSplitItems(26) = moStrategyItem?.OEV
             oSplitItems(27) = moStrategyItem?.OEG
             oSplitItems(28) = moStrategyItem?.OET

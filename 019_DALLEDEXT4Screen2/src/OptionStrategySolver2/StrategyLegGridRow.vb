@@ -155,7 +155,7 @@ Namespace OptionStrategySolver2
                                  If(moStrategyLeg Is Nothing, Nothing, moStrategyLeg.ThetaPrice),
                                  If(moStrategyLeg Is Nothing, Nothing, moStrategyLeg.WeightedDelta),
                                  If(moStrategyLeg Is Nothing, Nothing, moStrategyLeg.VegaDollars),
-                                 If(moStrategyLeg Is Nothing, 0, Math.Round(Price.ToCash(moMarket, moStrategyLeg.ThetaPrice))),
+                                 If(moStrategyLeg Is Nothing, 0, Math.Round(Price.ToCash(moMarket, moStrategyLeg.ThetaPrice).GetValueOrDefault)),
                                  If(moStrategyLeg Is Nothing, Nothing, moStrategyLeg.OEV),
                                  If(moStrategyLeg Is Nothing, Nothing, moStrategyLeg.OEG),
                                  If(moStrategyLeg Is Nothing, Nothing, moStrategyLeg.OET),

@@ -122,7 +122,7 @@ Public Class FilteringConfig
             If msStrikeMultipleWhitelist <> value Then
                 ' The text is split on commas first, so each entry must be a plain number.
                 ' TryParse then reads it with the current culture's number format.
-                Dim vals = value.Split(","c, StringSplitOptions.RemoveEmptyEntries)
+                Dim vals = value.Split({","c}, StringSplitOptions.RemoveEmptyEntries)
                 Dim keepList As New List(Of Price)
                 Dim keepStrings As New List(Of String)
                 For Each val In vals

@@ -17,6 +17,13 @@ Namespace OptionStrategies.Templates
         Public MustOverride Sub ApplyStrategy(ByRef poLegs As List(Of IStrategyLeg), buySideBiased As Boolean)
 
         ''' <summary>
+        ''' Applies the template keeping the side the legs lean to now.
+        ''' </summary>
+        Public Sub ApplyStrategy(ByRef poLegs As List(Of IStrategyLeg))
+            ApplyStrategy(poLegs, IsBuySideBiased(poLegs))
+        End Sub
+
+        ''' <summary>
         ''' True when the first leg, in strike/expiry order, is bought.
         ''' </summary>
         Public Overridable Function IsBuySideBiased(poLegs As List(Of IStrategyLeg)) As Boolean
