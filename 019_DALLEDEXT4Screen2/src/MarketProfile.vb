@@ -43,7 +43,7 @@ Partial Public Class MarketProfile
         ResetControls()
     End Sub
 
-    Public Sub GetAdditionalConfigurationParameters(getparams As Action(Of List(Of T4Grid.Configuration.ConfigParameter))) Implements ISettings.GetAdditionalConfigurationParameters
+    Public Sub GetAdditionalConfigurationParameters(getparams As Action(Of List(Of T4Grid.Configuration.ConfigParameter)))
         ChartControl.GetAdditionalConfigurationParameters(getparams)
     End Sub
 

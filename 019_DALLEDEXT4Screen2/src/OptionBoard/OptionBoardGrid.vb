@@ -173,7 +173,7 @@ Friend Class OptionBoardGrid
     ''' Before a contract is resolved, this returns the ID read from settings, so a save still
     ''' writes it back.
     ''' </summary>
-    Public ReadOnly Property ExchangeID As String Implements APIPlus.ISettings.ExchangeID
+    Public ReadOnly Property ExchangeID As String
         Get
             If moContract Is Nothing Then
                 Return msExchangeID
@@ -183,7 +183,7 @@ Friend Class OptionBoardGrid
         End Get
     End Property
 
-    Public ReadOnly Property ContractID As String Implements APIPlus.ISettings.ContractID
+    Public ReadOnly Property ContractID As String
         Get
             If moContract Is Nothing Then
                 Return msContractID
