@@ -554,7 +554,7 @@ Namespace ContractHistory
 
             ' Stored only. It is applied when CreateTabList builds the tabs after the market lists
             ' arrive.
-            msLoaded_TabName = GetAttribute(oNode, "Expiry")
+            msLoaded_TabName = GetAttribute(oNode, "Expiry", "")
             'tab must be processed AFTER loading tabs after connected to the marketdata
 
             tsmfMarketFilter.LoadSettings(poNode)
@@ -1633,7 +1633,7 @@ Namespace ContractHistory
                             End With
                         End If
                     End Sub,
-                    Me.PointToScreen(New Drawing.Point(tsbProperties.Bounds.X, tsbProperties.Bounds.Y + tsbProperties.Bounds.Height)),
+                    Me.PointToScreen(New System.Drawing.Point(tsbProperties.Bounds.X, tsbProperties.Bounds.Y + tsbProperties.Bounds.Height)),
                     pgMarket,
                     moDisplayConfig, moColumnConfig, moOptionHistoryConfig
                 )

@@ -379,7 +379,7 @@ Partial Public Class FirmBoardGrid2
 
         ' The Firm attribute has the "<name>,<flag>" form written by SaveSettings. LoadSettings
         ' reads the flag back with CType, which turns "-1" into True and "0" into False.
-        strFirm = GetAttribute(poNode, "Firm")
+        strFirm = GetAttribute(poNode, "Firm", "")
         If ddcbFirms.Count > 0 Then
             If strFirm <> "" Then
                 MyArray = Split(strFirm, ",")
@@ -398,7 +398,7 @@ Partial Public Class FirmBoardGrid2
         End If
 
         ' The search text is trimmed both when saved and when loaded.
-        strSearchString = Trim(GetAttribute(poNode, "SS"))
+        strSearchString = Trim(GetAttribute(poNode, "SS", ""))
         If txtSearch.Text <> strSearchString Then txtSearch.Text = strSearchString
 
         ' This applies the tab and search fonts before the adapter exists.
@@ -407,7 +407,7 @@ Partial Public Class FirmBoardGrid2
         'Create the data adapter.
         moGridAdapter = New FirmBoardGridDataAdapter()
         pgFirms.SetDataAdapter(CType(moGridAdapter, StackedGrid.StackedGridDataAdapter))
-        strRowState = GetAttribute(poNode, "RowState")
+        strRowState = GetAttribute(poNode, "RowState", "")
         pgFirms.SetRowStateSerialized(strRowState)
 
         SetView()

@@ -295,17 +295,17 @@ Public Class IndicatorCalendarGrid
         If e.Column.DataIndex = IColDataIndex.Links Then
             Dim podetails As IndicatorDetails = e.Row.RowData(IColDataIndex.IndicatorDetails)
             If Not String.IsNullOrEmpty(podetails.PreferredLink) Then
-                Dim poImage As Drawing.Image = Resources.GetMonocromeImage(Resources.PngResource.Add_16x16, Theme.Instance.Styles.GridDisplay.FontColor, False)
+                Dim poImage As System.Drawing.Image = Resources.GetMonocromeImage(Resources.PngResource.Add_16x16, Theme.Instance.Styles.GridDisplay.FontColor, False)
 
                 e.DrawCellBackground()
 
                 Dim rectSize As Integer
                 ' The icon is a square with side min(width, height), centred in the cell. In a
                 ' 110x17 cell, the side is 17 and the half-size is 8.
-                Dim rectIconCenter As New Drawing.Point(e.ContentRect.X + e.ContentRect.Width / 2, e.ContentRect.Y + e.ContentRect.Height / 2)
+                Dim rectIconCenter As New System.Drawing.Point(e.ContentRect.X + e.ContentRect.Width / 2, e.ContentRect.Y + e.ContentRect.Height / 2)
                 rectSize = CInt(Math.Min(e.ContentRect.Width, e.ContentRect.Height))
                 Dim halfRectSize As Integer = CInt(rectSize / 2)
-                Dim rectIcon As New Drawing.Rectangle(rectIconCenter.X - halfRectSize, rectIconCenter.Y - halfRectSize, rectSize, rectSize)
+                Dim rectIcon As New System.Drawing.Rectangle(rectIconCenter.X - halfRectSize, rectIconCenter.Y - halfRectSize, rectSize, rectSize)
 
                 e.Graphics.DrawImage(poImage, rectIcon)
 
@@ -690,7 +690,7 @@ Public Class IndicatorCalendarGrid
             Try
                 moGroupTitleFont = pgNews.Font
                 ' The sub-header font is 1.5 points smaller than the grid font.
-                moGroupSubHeaderFont = New Drawing.Font(moGroupTitleFont.FontFamily, moGroupTitleFont.Size - 1.5F, moGroupTitleFont.Style)
+                moGroupSubHeaderFont = New System.Drawing.Font(moGroupTitleFont.FontFamily, moGroupTitleFont.Size - 1.5F, moGroupTitleFont.Style)
                 Using poGrax = CreateGraphics()
                     msngGroupTitleHeight = poGrax.MeasureString("T", moGroupTitleFont).Height
                     msngGroupSubHeaderHeight = poGrax.MeasureString("S", moGroupTitleFont).Height
