@@ -149,7 +149,7 @@ Public Class ToolStripBetterCheckButton
         End Get
     End Property
 
-    Public Overloads ReadOnly Property Image As Image Implements IToolStripItemThemeable.Image
+    Private Shadows ReadOnly Property Image As Image Implements IToolStripItemThemeable.Image
         Get
             Return MyBase.Image
         End Get
