@@ -18,7 +18,7 @@ Namespace ChartControls
         Public Event OrderSubmit As EventHandler(Of OrderSubmitEventArgs)
         Public Event OrderRevise As EventHandler(Of OrderReviseEventArgs)
         Public Event OrderPull As EventHandler(Of OrderPullEventArgs)
-        Public Event PullAll As EventHandler(Of OrderPullEventArgs)
+        Public Event PullAll(sender As Object)
         Public Event ConfigurationRequest(e As ConfigurationRequestEventArgs)
         Public Event ChartConfigChanged()
         Public Event ReloadRequest()
@@ -249,7 +249,7 @@ Namespace ChartControls
         End Sub
 
         Private Sub moChart_PullAll(sender As Object, e As OrderPullEventArgs) Handles moChart.PullAll
-            RaiseEvent PullAll(Me, e)
+            RaiseEvent PullAll(Me)
         End Sub
 
         Private Sub moChart_ConfigurationRequest(sender As Object, e As ConfigurationRequestEventArgs) Handles moChart.ConfigurationRequest

@@ -6,7 +6,7 @@ Imports DALLEDEX.APIPlus.Option
 Imports T4.Globalization
 Imports T4.Grid
 Imports T4.Activity.AutomationClient
-Imports T4.Grid.Configuration
+Imports DALLEDEX.T4Grid.Configuration
 Imports T4.Grid.Controls
 Imports T4.Controls
 Imports T4.OptionSheet.Config
