@@ -61,7 +61,7 @@ Partial Class frmShareChart
         Me.bbCopy.FlatStyle = System.Windows.Forms.FlatStyle.Flat
         Me.bbCopy.Font = New System.Drawing.Font("Segoe UI", 12.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point)
         Me.bbCopy.ImageAlign = System.Drawing.ContentAlignment.MiddleCenter
-        Me.bbCopy.ImageResource = Global.PngResource.CopyIcon
+        Me.bbCopy.ImageResource = Global.DALLEDEX.APIPlus.PngResource.CopyIcon
         Me.bbCopy.Location = New System.Drawing.Point(482, 78)
         Me.bbCopy.MouseDownBackcolor = System.Drawing.Color.FromArgb(CType(CType(133, Byte), Integer), CType(CType(146, Byte), Integer), CType(CType(181, Byte), Integer))
         Me.bbCopy.MouseOverBackcolor = System.Drawing.Color.FromArgb(CType(CType(182, Byte), Integer), CType(CType(189, Byte), Integer), CType(CType(210, Byte), Integer))
