@@ -154,16 +154,16 @@ Friend Class SeriesConfig
                          "<li>Binomial: Configure Steps and choose between American or European</li>" & _
                          "</ul>", _
                          CustomGroup:="Settings", Restorable:=False)> _
-        <System.ComponentModel.DefaultValue(ModelType.CRR)> _
+        <System.ComponentModel.DefaultValue(OptionsMath.ModelType.CRR)> _
         <ModelManagement.SeriesChange(modOptions.SeriesChange.Model)> _
-        Public Property ModelType() As ModelType
+        Public Property ModelType() As OptionsMath.ModelType
             Get
                 ' None of the model setters checks its value. The MinValue and MaxValue settings
                 ' in the PropertyConfig attributes describe the editor, and nothing in this class
                 ' enforces them.
                 Return moAPIConfig.ModelType
             End Get
-            Set(ByVal value As ModelType)
+            Set(ByVal value As OptionsMath.ModelType)
                 moAPIConfig.ModelType = value
             End Set
         End Property
@@ -310,13 +310,13 @@ Friend Class SeriesConfig
                          "<li>Monthly</li>" & _
                          "</ul>", _
                          CustomGroup:="Interest Rate Components", Restorable:=False)> _
-        <System.ComponentModel.DefaultValue(ModelRateType.Annual)> _
+        <System.ComponentModel.DefaultValue(OptionsMath.ModelRateType.Annual)> _
         <ModelManagement.SeriesChange(modOptions.SeriesChange.Model)> _
-        Public Property RiskFreeRateType() As ModelRateType
+        Public Property RiskFreeRateType() As OptionsMath.ModelRateType
             Get
                 Return moAPIConfig.RiskFreeRateType
             End Get
-            Set(ByVal value As ModelRateType)
+            Set(ByVal value As OptionsMath.ModelRateType)
                 moAPIConfig.RiskFreeRateType = value
             End Set
         End Property
@@ -349,13 +349,13 @@ Friend Class SeriesConfig
                          "<hr>" & _
                          " The type of cost of carry rate that should be applied.", _
                          CustomGroup:="Interest Rate Components", Restorable:=False)> _
-        <System.ComponentModel.DefaultValue(ModelRateType.Annual)> _
+        <System.ComponentModel.DefaultValue(OptionsMath.ModelRateType.Annual)> _
         <ModelManagement.SeriesChange(modOptions.SeriesChange.Model)> _
-        Public Property CostOfCarryType() As ModelRateType
+        Public Property CostOfCarryType() As OptionsMath.ModelRateType
             Get
                 Return moAPIConfig.CostOfCarryType
             End Get
-            Set(ByVal value As ModelRateType)
+            Set(ByVal value As OptionsMath.ModelRateType)
                 moAPIConfig.CostOfCarryType = value
             End Set
         End Property
