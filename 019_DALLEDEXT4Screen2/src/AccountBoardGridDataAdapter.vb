@@ -442,7 +442,7 @@ Public Class AccountBoardGridDataAdapter : Inherits StackedGridDataAdapter : Imp
                 moAccountUpdateCounters(poAccount.AccountID) = liAccountUpdateCounter
             End If
 
-            If Settings.IsBeta Then Trace.WriteLine($"AccountBoardGridDataAdapter.moAccounts_AccountComplete(), Account={poAccount.AccountNumber} AccountUpdateCounter={liAccountUpdateCounter}", "AccountBoard")
+            If APIPlus.Settings.IsBeta Then Trace.WriteLine($"AccountBoardGridDataAdapter.moAccounts_AccountComplete(), Account={poAccount.AccountNumber} AccountUpdateCounter={liAccountUpdateCounter}", "AccountBoard")
 
             MarkUpdated()
         Catch ex As Exception
@@ -459,7 +459,7 @@ Public Class AccountBoardGridDataAdapter : Inherits StackedGridDataAdapter : Imp
                 moAccountUpdateCounters(poAccount.AccountID) = liAccountUpdateCounter
             End If
 
-            If Settings.IsBeta Then Trace.WriteLine($"AccountBoardGridDataAdapter.moAccounts_AccountDetails(), Account={poAccount.AccountNumber} AccountUpdateCounter={liAccountUpdateCounter}", "AccountBoard")
+            If APIPlus.Settings.IsBeta Then Trace.WriteLine($"AccountBoardGridDataAdapter.moAccounts_AccountDetails(), Account={poAccount.AccountNumber} AccountUpdateCounter={liAccountUpdateCounter}", "AccountBoard")
 
             MarkUpdated()
         Catch ex As Exception
@@ -476,7 +476,7 @@ Public Class AccountBoardGridDataAdapter : Inherits StackedGridDataAdapter : Imp
                 moAccountUpdateCounters(poAccount.AccountID) = liAccountUpdateCounter
             End If
 
-            If Settings.IsBeta Then Trace.WriteLine($"AccountBoardGridDataAdapter.moAccounts_AccountUpdate(), Account={poAccount.AccountNumber} AccountUpdateCounter={liAccountUpdateCounter}", "AccountBoard")
+            If APIPlus.Settings.IsBeta Then Trace.WriteLine($"AccountBoardGridDataAdapter.moAccounts_AccountUpdate(), Account={poAccount.AccountNumber} AccountUpdateCounter={liAccountUpdateCounter}", "AccountBoard")
 
             MarkUpdated()
         Catch ex As Exception
@@ -516,7 +516,7 @@ Public Class AccountBoardGridDataAdapter : Inherits StackedGridDataAdapter : Imp
                     moPositionUpdateCounters(lsPositionID) = liPositionUpdateCounter
                 End If
 
-                If Settings.IsBeta Then Trace.WriteLine($"AccountBoardGridDataAdapter.moAccounts_PositionUpdate(), PositionID={lsPositionID} PositionUpdateCounter={liPositionUpdateCounter}", "AccountBoard")
+                If APIPlus.Settings.IsBeta Then Trace.WriteLine($"AccountBoardGridDataAdapter.moAccounts_PositionUpdate(), PositionID={lsPositionID} PositionUpdateCounter={liPositionUpdateCounter}", "AccountBoard")
             Catch ex As Exception
                 Tracing.ErrorTrace("AccountBoardGridDataAdapter.moAccounts_PositionUpdate(), Error updating position [{0}]: {1}", loPositionUpdate.Position, ex)
             End Try
@@ -545,7 +545,7 @@ Public Class AccountBoardGridDataAdapter : Inherits StackedGridDataAdapter : Imp
                 moPositionUpdateCounters(lsPositionID) = liPositionUpdateCounter
             End If
 
-            If Settings.IsBeta Then Trace.WriteLine($"AccountBoardGridDataAdapter.moAccounts_OrderAdded(), PositionID={lsPositionID} PositionUpdateCounter={liPositionUpdateCounter}", "AccountBoard")
+            If APIPlus.Settings.IsBeta Then Trace.WriteLine($"AccountBoardGridDataAdapter.moAccounts_OrderAdded(), PositionID={lsPositionID} PositionUpdateCounter={liPositionUpdateCounter}", "AccountBoard")
             MarkUpdated()
         Catch ex As Exception
             Tracing.ErrorTrace("AccountBoardGridDataAdapter.moAccounts_OrderAdded(), Error: {0}", ex)
@@ -570,7 +570,7 @@ Public Class AccountBoardGridDataAdapter : Inherits StackedGridDataAdapter : Imp
                 moPositionUpdateCounters(lsPositionID) = liPositionUpdateCounter
             End If
 
-            If Settings.IsBeta Then Trace.WriteLine($"AccountBoardGridDataAdapter.moAccounts_OrderUpdate(), PositionID={lsPositionID} PositionUpdateCounter={liPositionUpdateCounter}", "AccountBoard")
+            If APIPlus.Settings.IsBeta Then Trace.WriteLine($"AccountBoardGridDataAdapter.moAccounts_OrderUpdate(), PositionID={lsPositionID} PositionUpdateCounter={liPositionUpdateCounter}", "AccountBoard")
             MarkUpdated()
         Catch ex As Exception
             Tracing.ErrorTrace("AccountBoardGridDataAdapter.moAccounts_OrderUpdate(), Error: {0}", ex)
@@ -595,7 +595,7 @@ Public Class AccountBoardGridDataAdapter : Inherits StackedGridDataAdapter : Imp
                 moPositionUpdateCounters(lsPositionID) = liPositionUpdateCounter
             End If
 
-            If Settings.IsBeta Then Trace.WriteLine($"AccountBoardGridDataAdapter.moAccounts_OrderRemoved(), PositionID={lsPositionID} PositionUpdateCounter={liPositionUpdateCounter}", "AccountBoard")
+            If APIPlus.Settings.IsBeta Then Trace.WriteLine($"AccountBoardGridDataAdapter.moAccounts_OrderRemoved(), PositionID={lsPositionID} PositionUpdateCounter={liPositionUpdateCounter}", "AccountBoard")
             MarkUpdated()
         Catch ex As Exception
             Tracing.ErrorTrace("AccountBoardGridDataAdapter.moAccounts_OrderRemoved0pt1(), Error: {0}", ex)
@@ -624,7 +624,7 @@ Public Class AccountBoardGridDataAdapter : Inherits StackedGridDataAdapter : Imp
             Dim loAccounts = GlobalCore.Accounts
             If loAccounts IsNot Nothing Then
                 For Each loAccount As APIPlus.Account In loAccounts
-                    If Settings.IsBeta Then Trace.WriteLine($"AccountBoardGridDataAdapter.InitializeAsync(), Account={loAccount.AccountNumber}", "AccountBoard")
+                    If APIPlus.Settings.IsBeta Then Trace.WriteLine($"AccountBoardGridDataAdapter.InitializeAsync(), Account={loAccount.AccountNumber}", "AccountBoard")
                     Dim loAccountData As New AccountData(loAccount)
                     moAccountData.Add(loAccountData)
                     moAccountDataIndexByID(loAccount.AccountID) = moAccountData.Count - 1

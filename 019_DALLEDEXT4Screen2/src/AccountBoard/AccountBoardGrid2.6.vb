@@ -427,7 +427,7 @@ Partial Public Class AccountBoardGrid2
             ' colsNetEquity only when Settings.IsUPLTheoBeta is set. A column left out of the
             ' lists never reaches SetColumns. The AdvancedUPL branch therefore shows Theo columns
             ' under the same flag, and the two checks have to stay in step.
-            If Settings.IsUPLTheoBeta Then
+            If APIPlus.Settings.IsUPLTheoBeta Then
                 colsNetEquity.Add(colAccountNetEquityTheo)
             End If
 
@@ -454,7 +454,7 @@ Partial Public Class AccountBoardGrid2
             ' Theo column for current-day account UPL. It is added only under
             ' Settings.IsUPLTheoBeta, the same condition the AdvancedUPL branch checks before
             ' giving it DisplayIndex 11.
-            If Settings.IsUPLTheoBeta Then
+            If APIPlus.Settings.IsUPLTheoBeta Then
                 colsUplTradeSettleDay.Add(colUPLCurDayTheo)
             End If
 
@@ -480,7 +480,7 @@ Partial Public Class AccountBoardGrid2
             ' Theo column for previous-day account UPL. It is added only under
             ' Settings.IsUPLTheoBeta, matching the flag check that gives it DisplayIndex 10 in the
             ' AdvancedUPL view.
-            If Settings.IsUPLTheoBeta Then
+            If APIPlus.Settings.IsUPLTheoBeta Then
                 colsUplSettleSettleDay.Add(colsUplAccountUPLPrevDayTheo)
             End If
 
@@ -506,7 +506,7 @@ Partial Public Class AccountBoardGrid2
             colUPLTotalTheo.ConfigCaption = ResourceManager.GetResourceString(Me.GetType(), ResourceManager.GetResourceString(Me.GetType(), "Total to Theo"))
             ' Theo column for total account UPL. It is added only under Settings.IsUPLTheoBeta,
             ' matching the AdvancedUPL branch, which shows it at DisplayIndex 12.
-            If Settings.IsUPLTheoBeta Then
+            If APIPlus.Settings.IsUPLTheoBeta Then
                 colsUplAccount.Add(colUPLTotalTheo)
             End If
 
@@ -720,7 +720,7 @@ Partial Public Class AccountBoardGrid2
             ' Position-side Theo column for current day. It is added to colCurDayPosition only
             ' under Settings.IsUPLTheoBeta and is shown in AdvancedUPL at position DisplayIndex 8
             ' under that same flag.
-            If Settings.IsUPLTheoBeta Then
+            If APIPlus.Settings.IsUPLTheoBeta Then
                 colCurDayPosition.Add(colsUplPositionUPLCurDayTheo)
             End If
 
@@ -746,7 +746,7 @@ Partial Public Class AccountBoardGrid2
             ' Position-side Theo column for previous day. It is added only under
             ' Settings.IsUPLTheoBeta and is shown in AdvancedUPL at position DisplayIndex 7 under
             ' that same flag.
-            If Settings.IsUPLTheoBeta Then
+            If APIPlus.Settings.IsUPLTheoBeta Then
                 colPrevDayPosition.Add(colUplPositionUPLPrevDayTheo)
             End If
 
@@ -773,7 +773,7 @@ Partial Public Class AccountBoardGrid2
             colsUplPositionUPLTotalTheo.ConfigCaption = ResourceManager.GetResourceString(Me.GetType(), ResourceManager.GetResourceString(Me.GetType(), "Total to Theo"))
             ' Position-side Theo total column. It is added only under Settings.IsUPLTheoBeta and
             ' is shown in AdvancedUPL at position DisplayIndex 9 under that same flag.
-            If Settings.IsUPLTheoBeta Then
+            If APIPlus.Settings.IsUPLTheoBeta Then
                 colTotalUplPosition.Add(colsUplPositionUPLTotalTheo)
             End If
 
@@ -1034,7 +1034,7 @@ Partial Public Class AccountBoardGrid2
                     ' 13. Theo position columns follow the seven non-Theo position columns (0 to
                     ' 6) at 7 to 9. With the flag off, account indexes stop at 9 and position
                     ' indexes stop at 6.
-                    If Settings.IsUPLTheoBeta Then
+                    If APIPlus.Settings.IsUPLTheoBeta Then
                         colsUplAccountUPLPrevDayTheo.Visible = True
                         colsUplAccountUPLPrevDayTheo.DisplayIndex = 10
                         colUPLCurDayTheo.Visible = True

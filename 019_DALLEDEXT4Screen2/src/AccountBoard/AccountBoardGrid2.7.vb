@@ -174,7 +174,7 @@ Namespace AccountBoard
                     End Select
 
 EXITHERE:
-                    If Settings.IsBeta Then
+                    If APIPlus.Settings.IsBeta Then
                         System.Diagnostics.Trace.WriteLine(String.Format("pgAccounts_CustomFilterRow RowAddress.Count = 1 ViewType={0} Filtered={1}", meAccountViewType.ToString, e.Filtered.ToString), "AccountBoard")
                     End If
 
@@ -213,7 +213,7 @@ EXITHERE:
                             End If
                     End Select
 
-                    If Settings.IsBeta Then
+                    If APIPlus.Settings.IsBeta Then
                         System.Diagnostics.Trace.WriteLine(String.Format("pgAccounts_CustomFilterRow RowAddress.Length = 2 ViewType={0} Filtered={1}", meAccountViewType.ToString, e.Filtered.ToString), "AccountBoard")
                     End If
                 End If
@@ -227,7 +227,7 @@ EXITHERE:
                         If sFirm.CompareTo(mstrFirm) <> 0 Then
                             e.Filtered = True
                         End If
-                        If Settings.IsBeta Then
+                        If APIPlus.Settings.IsBeta Then
                             System.Diagnostics.Trace.WriteLine(String.Format("pgAccounts_CustomFilterRow RowAddress.Length = 2 FilterFirm={0} Firm={1}  mFirm={2} ViewType={3} Filtered={4}", mblnFilterFirm, sFirm, mstrFirm, meAccountViewType.ToString, e.Filtered.ToString), "AccountBoard")
                         End If
                     End If
@@ -285,7 +285,7 @@ EXITHERE:
                                 e.Filtered = Not e.Filtered
                             End If
 
-                            If Settings.IsBeta Then
+                            If APIPlus.Settings.IsBeta Then
                                 System.Diagnostics.Trace.WriteLine(String.Format("pgAccounts_CustomFilterRow RowAddress.Length = 2 SearchText={0} Name={1}  Number={2} ViewType={3} Filtered={4}", txtSearch.Text, strName, strNumber, meAccountViewType.ToString, e.Filtered.ToString), "AccountBoard")
                             End If
                         End If
@@ -298,7 +298,7 @@ EXITHERE:
                         If Not bFavorite Then
                             e.Filtered = True
                         End If
-                        If Settings.IsBeta Then
+                        If APIPlus.Settings.IsBeta Then
                             System.Diagnostics.Trace.WriteLine(String.Format("pgAccounts_CustomFilterRow RowAddress.Length = 2 Favorite={0} ViewType={1} Filtered={2}", bFavorite, meAccountViewType.ToString, e.Filtered.ToString), "AccountBoard")
                         End If
                     End If

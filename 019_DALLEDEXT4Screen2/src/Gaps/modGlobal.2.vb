@@ -1,11 +1,22 @@
 ' Module helpers the grids call unqualified or as modGlobal.X: the short GUIInvoke form (the action
-' runs on the control's GUI thread without the caller waiting), printing a grid's print document and
-' copying the selected rows (modGlobal.3.vb holds the firm and exchange filter lists).
+' runs on the control's GUI thread without the caller waiting), the colour of a signed value, printing a grid's
+' print document and copying the selected rows (modGlobal.3.vb holds the firm and exchange filter lists).
 Partial Public Module modGlobal
 
     Public Sub GUIInvoke(ByVal poControl As Control, ByVal poAction As Action)
         GUIInvoke(poControl, CType(poAction, [Delegate]), Nothing, False)
     End Sub
+
+    ''' <summary>The colour of a signed value: positive in the buy colour, negative in the sell colour, zero black (as the fill book's own copy).</summary>
+    Public Function GetPNZColor(ByVal pdValue As Double) As Color
+        If pdValue > 0 Then
+            Return Theme.Instance.Styles.BuyOrderDisplay.FontColor
+        ElseIf pdValue < 0 Then
+            Return Theme.Instance.Styles.SellOrderDisplay.FontColor
+        Else
+            Return Color.Black
+        End If
+    End Function
 
     ''' <summary>Prints the document on the printer the user picks.</summary>
     Public Sub PrintDocument(ByVal poDocument As System.Drawing.Printing.PrintDocument, ByVal poOwner As Form)
