@@ -166,7 +166,7 @@ Partial Public Class MarketProfile
         ' Settings types are bit flags. Only a change that includes the Display bit re-applies the
         ' chart theme.
         If (SettingType And Settings.DefaultSettings.SettingType.Display) = Settings.DefaultSettings.SettingType.Display Then
-            ChartControl.SetDisplayTheme(Theme.Instance.Config.ThemeName, T4Chart.ThemeUpdateType.Display)
+            ChartControl.SetDisplayTheme(Theme.Instance.Config.ThemeName, T4Chart.ThemeUpdateType.Force)
 
             ChartControl.Refresh()
             Me.Refresh()

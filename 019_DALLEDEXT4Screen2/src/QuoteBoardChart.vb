@@ -41,10 +41,10 @@ Public Class QuoteBoardChart
     ''' change to its configuration.
     ''' </summary>
     Private Sub ComparativeChart1_ConfigurationChanged(sender As Object, e As EventArgs) Handles ComparativeChart1.ConfigurationChanged
-        If (ComparativeChart1.ComparisonType = ComparisonType.CompareCurrent) Then
+        If (ComparativeChart1.ComparisonType = ComparisonType.Current) Then
             tsCompareCurrentButton.Checked = True
             tsHistoryCompareButton.Checked = False
-        ElseIf ComparativeChart1.ComparisonType = ComparisonType.CompareHistory Then
+        ElseIf ComparativeChart1.ComparisonType = ComparisonType.HistLine Then
             tsCompareCurrentButton.Checked = False
             tsHistoryCompareButton.Checked = True
         End If
@@ -79,7 +79,7 @@ Public Class QuoteBoardChart
             tsQuickBarCombo.Text = ResourceManager.GetResourceString(Me.GetType, "Custom", ResourceStringFormatType.Standard)
         End If
 
-        If ComparativeChart1.ComparisonType = ComparisonType.CompareCurrent Then
+        If ComparativeChart1.ComparisonType = ComparisonType.Current Then
             tsQuickBarCombo.Visible = False
         Else
             ' This sets visibility from the comparison type alone, without the InRoleBasicCharting
@@ -220,7 +220,7 @@ Public Class QuoteBoardChart
         ' even when combined with other flags.
         If (SettingType And DALLEDEX.T4Screen2.Settings.DefaultSettings.SettingType.Display) _
                = DALLEDEX.T4Screen2.Settings.DefaultSettings.SettingType.Display Then
-            ComparativeChart1.SetDisplayTheme(Global.DALLEDEX.APIPlus.Theme.Instance.Config.ThemeName, ThemeUpdateType.FullConfigMinusGrids)
+            ComparativeChart1.SetDisplayTheme(Global.DALLEDEX.APIPlus.Theme.Instance.Config.ThemeName, ThemeUpdateType.Force)
             Refresh()
         End If
     End Sub
@@ -268,14 +268,14 @@ Public Class QuoteBoardChart
         ' Room for all nine interval entries without scrolling.
         tsQuickBarCombo.MaxDropDownItems = 20
 
-        tsQuickBarCombo.Items.Add(New QuickBarComboItem(New BarInterval(ChartType.TimeChart, ChartInterval.Day, 1, 0)))
-        tsQuickBarCombo.Items.Add(New QuickBarComboItem(New BarInterval(ChartType.TimeChart, ChartInterval.Week, 1, 0)))
-        tsQuickBarCombo.Items.Add(New QuickBarComboItem(New BarInterval(ChartType.TimeChart, ChartInterval.Month, 1, 0)))
-        tsQuickBarCombo.Items.Add(New QuickBarComboItem(New BarInterval(ChartType.TimeChart, ChartInterval.Minute, 30, 0)))
-        tsQuickBarCombo.Items.Add(New QuickBarComboItem(New BarInterval(ChartType.TimeChart, ChartInterval.Minute, 15, 0)))
-        tsQuickBarCombo.Items.Add(New QuickBarComboItem(New BarInterval(ChartType.TimeChart, ChartInterval.Minute, 10, 0)))
-        tsQuickBarCombo.Items.Add(New QuickBarComboItem(New BarInterval(ChartType.TimeChart, ChartInterval.Minute, 5, 0)))
-        tsQuickBarCombo.Items.Add(New QuickBarComboItem(New BarInterval(ChartType.TimeChart, ChartInterval.Minute, 1, 0)))
+        tsQuickBarCombo.Items.Add(New QuickBarComboItem(New BarInterval(ChartType.Bar, ChartInterval.Day, 1, 0)))
+        tsQuickBarCombo.Items.Add(New QuickBarComboItem(New BarInterval(ChartType.Bar, ChartInterval.Week, 1, 0)))
+        tsQuickBarCombo.Items.Add(New QuickBarComboItem(New BarInterval(ChartType.Bar, ChartInterval.Month, 1, 0)))
+        tsQuickBarCombo.Items.Add(New QuickBarComboItem(New BarInterval(ChartType.Bar, ChartInterval.Minute, 30, 0)))
+        tsQuickBarCombo.Items.Add(New QuickBarComboItem(New BarInterval(ChartType.Bar, ChartInterval.Minute, 15, 0)))
+        tsQuickBarCombo.Items.Add(New QuickBarComboItem(New BarInterval(ChartType.Bar, ChartInterval.Minute, 10, 0)))
+        tsQuickBarCombo.Items.Add(New QuickBarComboItem(New BarInterval(ChartType.Bar, ChartInterval.Minute, 5, 0)))
+        tsQuickBarCombo.Items.Add(New QuickBarComboItem(New BarInterval(ChartType.Bar, ChartInterval.Minute, 1, 0)))
 
         ' An entry with no interval. Selecting it leaves the chart's interval unchanged.
         tsQuickBarCombo.Items.Add(New QuickBarComboItem(Nothing))
@@ -312,11 +312,11 @@ Public Class QuoteBoardChart
     End Sub
 
     Private Sub tsCompareCurrentButton_Click(sender As Object, e As EventArgs) Handles tsCompareCurrentButton.Click
-        ComparativeChart1.ComparisonType = ComparisonType.CompareCurrent
+        ComparativeChart1.ComparisonType = ComparisonType.Current
     End Sub
 
     Private Sub tsHistoryCompareButton_Click(sender As Object, e As EventArgs) Handles tsHistoryCompareButton.Click
-        ComparativeChart1.ComparisonType = ComparisonType.CompareHistory
+        ComparativeChart1.ComparisonType = ComparisonType.HistLine
     End Sub
 
     Private Sub ComparativeChart1_HighlightData(sender As Object, e As HighlightEventArgs) Handles ComparativeChart1.HighlightData
