@@ -394,7 +394,7 @@ Public Class PerfGridLayout
             marrColumns.Clear()
             mhashColumns.Clear()
         End Sub
-        Default Public ReadOnly Property IndexOf(ByVal poCol As PerfGridColumn) As Integer
+        Public ReadOnly Property IndexOf(ByVal poCol As PerfGridColumn) As Integer
             Get
                 If poCol IsNot Nothing Then
                     Return marrColumns.IndexOf(poCol)
@@ -425,14 +425,14 @@ Public Class PerfGridLayout
         End Sub
 
         'by index
-        Public ReadOnly Property Item(ByVal Index As Integer) As PerfGridColumn
+        Default Public ReadOnly Property Item(ByVal Index As Integer) As PerfGridColumn
             Get
                 Return marrColumns.Item(Index)
             End Get
         End Property
 
         'by name
-        Public ReadOnly Property Item(ByVal pstrColName As String) As PerfGridColumn
+        Default Public ReadOnly Property Item(ByVal pstrColName As String) As PerfGridColumn
             Get
                 ' Returns Nothing for an unknown name, while the index form throws when out of
                 ' range.

@@ -640,7 +640,7 @@ Partial Public Class AlertManagerGrid
             ' SettingType is a bit mask; only the Display bit triggers the font change.
             If (SettingType And DefaultSettings.SettingType.Display) = DefaultSettings.SettingType.Display Then
                 ' One new font is shared by the tab strip and the toolbar.
-                Dim loFont As Drawing.Font = New Font(ddTabs.Font.FontFamily, CSng(SharedSettingsHost.Instance.DisplaySettings.Styles.TabDisplay.FontSize), SharedSettingsHost.Instance.DisplaySettings.Styles.TabDisplay.FontStyle)
+                Dim loFont As System.Drawing.Font = New Font(ddTabs.Font.FontFamily, CSng(SharedSettingsHost.Instance.DisplaySettings.Styles.TabDisplay.FontSize), SharedSettingsHost.Instance.DisplaySettings.Styles.TabDisplay.FontStyle)
                 ddTabs.Font = loFont
                 tsTools.Font = loFont
 

@@ -433,13 +433,13 @@ Namespace ContractHistory
                 ' contracts. moContractGroup_ContractTrade uses the plain row for any contract
                 ' without a manager.
                 If GlobalCore.Host.UserData.InRoleANTS1 Then
-                    Dim eMaxType As FutureOptionType = FutureOptionType.Future
+                    Dim eMaxType As OptionsMath.FutureOptionType = OptionsMath.FutureOptionType.Future
                     For Each oContract In poContracts
-                        Dim enType As FutureOptionType = OptionsMath.Util.Modeling.GetFutureOption(oContract.ContractType)
+                        Dim enType As OptionsMath.FutureOptionType = OptionsMath.Util.Modeling.GetFutureOption(oContract.ContractType)
                         'need to pick the highest menu, if its options, the show I client laods with the General menu
                         'and goes into a loop with only the last option you selected will be in the tab.
-                        If enType = FutureOptionType.Option Then
-                            eMaxType = FutureOptionType.Option
+                        If enType = OptionsMath.FutureOptionType.Option Then
+                            eMaxType = OptionsMath.FutureOptionType.Option
                             Dim oItem As New StrategySnapshotItemManager
                             ' Keyed by ContractKey. Dictionary.Add throws if poContracts repeats a
                             ' contract.
@@ -455,13 +455,13 @@ Namespace ContractHistory
                     ' "General" otherwise. A saved layout with another name is left as it is.
                     If pgMarket.SelectedGridLayout Is Nothing Then
                         Select Case eMaxType
-                            Case FutureOptionType.Option : SetView("Options")
-                            Case FutureOptionType.Future : SetView("General")
+                            Case OptionsMath.FutureOptionType.Option : SetView("Options")
+                            Case OptionsMath.FutureOptionType.Future : SetView("General")
                         End Select
                     Else
                         Select Case pgMarket.SelectedGridLayoutName
-                            Case "Options" : If eMaxType = FutureOptionType.Future Then SetView("General")
-                            Case "General" : If eMaxType = FutureOptionType.Option Then SetView("Options")
+                            Case "Options" : If eMaxType = OptionsMath.FutureOptionType.Future Then SetView("General")
+                            Case "General" : If eMaxType = OptionsMath.FutureOptionType.Option Then SetView("Options")
                         End Select
                     End If
                 Else
@@ -1777,7 +1777,7 @@ Namespace ContractHistory
                     mnuTrade.Visible = True
                     ' True for option markets despite the name. Solver, save, option board and
                     ' FaST board entries are shown only for options.
-                    Dim l_fFuture As Boolean = Modeling.GetFutureOption(moSelectedMarket.ContractType) = FutureOptionType.Option
+                    Dim l_fFuture As Boolean = OptionsMath.Util.Modeling.GetFutureOption(moSelectedMarket.ContractType) = OptionsMath.FutureOptionType.Option
                     mnuSendToSolver.Visible = l_fFuture
                     mnuSave.Visible = l_fFuture
                     mnuContractHistory.Visible = True
