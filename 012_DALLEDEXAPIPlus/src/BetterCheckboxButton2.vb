@@ -282,7 +282,7 @@ Public Class BetterCheckboxButton2
     ''' reaches the base setter.
     ''' </summary>
     <Browsable(False)>
-    Public Shadows ReadOnly Property Image As Image Implements IButtonThemeable.Image
+    Private Shadows ReadOnly Property Image As Image Implements IButtonThemeable.Image
         Get
             Return MyBase.Image
         End Get

@@ -282,7 +282,7 @@ Public Class BetterRadioButton2
       Return Me.BackgroundImage
     End Get
   End Property
-  <Browsable(False)> Public Shadows ReadOnly Property Image() As Image Implements IButtonThemeable.Image
+  <Browsable(False)> Private Shadows ReadOnly Property Image() As Image Implements IButtonThemeable.Image
     Get
       Return MyBase.Image
     End Get

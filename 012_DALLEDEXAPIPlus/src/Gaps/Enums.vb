@@ -295,6 +295,8 @@ Public Enum SpecialButtonType
     [Up]
     [IncrementUp]
     [IncrementDown]
+    [PulldownArrow]
+    [DOWNARROW_GLYPH]
 End Enum
 
 Public Enum ButtonState
