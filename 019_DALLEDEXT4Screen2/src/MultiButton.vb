@@ -404,7 +404,7 @@ Public Class MultiButton
 
             'overwrite bordercolor with contrast from backcolor if this panel is covered by outer panel. Used in groupbars.
             If Me.OverrideGlobalFlatStyle = True AndAlso Me.Parent.BackColor.Equals(Me.BackColor) Then
-                loBorderColor = Util.Drawing.GetContrastForeColor(loBorderColor, loBackColorNormal, Me.Enabled)
+                loBorderColor = Draw.GetContrastForeColor(loBorderColor, loBackColorNormal, Me.Enabled)
             End If
 
             For Each loItem As MultiButtonItem In mcolItems

@@ -47,7 +47,7 @@ Partial Class frmChartProperties
         Me.ddTabs.HideScroll = False
         Me.ddTabs.Location = New System.Drawing.Point(1, 26)
         Me.ddTabs.Name = "ddTabs"
-        Me.ddTabs.ScaleMode = DALLEDEX.T4Screen2.ImageScaleMode.FontScale
+        Me.ddTabs.ScaleMode = DALLEDEX.APIPlus.ImageScaleMode.FontScale
         Me.ddTabs.Size = New System.Drawing.Size(307, 20)
         Me.ddTabs.TabIndex = 1
         Me.ddTabs.TabStop = False

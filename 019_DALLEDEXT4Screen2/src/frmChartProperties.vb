@@ -76,7 +76,7 @@ Partial Class frmChartProperties
         Me.lblBottom.ForeColor = Theme.Instance.Styles.FlatStyleDisplay.FontColor
         Me.lblBottom.BackColor = Theme.Instance.Styles.FlatStyleDisplay.BackColor
 
-        ThemeController.ApplyThemeToGrid(Me.grdConfigGrid, Nothing)
+        ThemeController.ApplyThemeToGrid(Me.grdConfigGrid)
     End Sub
 
     Private Sub ddTabs_CheckedChanged(ByVal sender As Object, ByVal poDropDownItem As DropDownItem) Handles ddTabs.CheckedChanged

@@ -668,7 +668,7 @@ Namespace ModelManagement.GridEditors
             column.ValueTemplate = "XXX"
             column.Width = 20
             mobuttoncontroller = New T4Grid.UserEdit.ButtonController(grdSlope)
-            ThemeController.ApplyThemeToGrid(grdSlope, Nothing)
+            ThemeController.ApplyThemeToGrid(grdSlope)
         End Sub
 
         Private Sub InitScreenText()
