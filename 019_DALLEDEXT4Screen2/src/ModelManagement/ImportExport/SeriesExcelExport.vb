@@ -231,7 +231,7 @@ Namespace ModelManagement.ImportExport
                                     .Fonts.AppendChild(New Font())
                                     Dim whiteFont As New Font()
                                     whiteFont.Color = New Color() With {
-                                        .Rgb = OpenXMLUtil.GetColorHex(Drawing.Color.Black),
+                                        .Rgb = OpenXMLUtil.GetColorHex(System.Drawing.Color.Black),
                                         .Indexed = 64
                                     }
                                     .Fonts.AppendChild(whiteFont)
@@ -260,7 +260,7 @@ Namespace ModelManagement.ImportExport
                                             .PatternType = PatternValues.Solid
                                                                           }
                                     patternFill.ForegroundColor = New ForegroundColor() With {
-                                            .Rgb = OpenXMLUtil.GetColorHex(Drawing.Color.LightGray),
+                                            .Rgb = OpenXMLUtil.GetColorHex(System.Drawing.Color.LightGray),
                                             .Indexed = 64
                                         }
                                     patternFill.BackgroundColor = New BackgroundColor() With {
@@ -469,8 +469,8 @@ Namespace ModelManagement.ImportExport
                                                             Dim sd As Double? = StdDevDTE.GetImpliedStandardDeviation(volItem.StrikeCash, profile.Config.ReferenceCash, profile.VolCalc.GetCruxVolatility, profile.Model.GetTimeInYears(False))
 
                                                             ' A missing standard deviation is written as 0.
-                                                            OpenXMLUtil.InsertCellValueInWorksheet(3, runningRow, profileWorksheetPart, Math.Round(sd.GetValueOrDefault, 3).ToString)
-                                                            OpenXMLUtil.InsertCellValueInWorksheet(4, runningRow, profileWorksheetPart, Math.Round(volItem.Volatility, 8).ToString)
+                                                            OpenXMLUtil.InsertCellValueInWorksheet(3, runningRow, profileWorksheetPart, System.Math.Round(sd.GetValueOrDefault, 3).ToString)
+                                                            OpenXMLUtil.InsertCellValueInWorksheet(4, runningRow, profileWorksheetPart, System.Math.Round(volItem.Volatility, 8).ToString)
                                                         Next volItem
                                                     Case KnotCreateMethodType.Crux
 
@@ -483,7 +483,7 @@ Namespace ModelManagement.ImportExport
                                                         For Each volItem As VolatilityItem In volItems.Values
                                                             runningRow += 1
                                                             Dim strikeDisplay As String = Price.ToDisplay(underlyingMarket, Price.FromCash(underlyingMarket, volItem.StrikeCash))
-                                                            Dim volStr As String = Math.Round(volItem.Volatility, 8).ToString
+                                                            Dim volStr As String = System.Math.Round(volItem.Volatility, 8).ToString
                                                             OpenXMLUtil.InsertCellValueInWorksheet(3, runningRow, profileWorksheetPart, strikeDisplay)
                                                             OpenXMLUtil.InsertCellValueInWorksheet(4, runningRow, profileWorksheetPart, volStr)
                                                         Next volItem
@@ -534,16 +534,16 @@ Namespace ModelManagement.ImportExport
                                                     ' Picks call or put from where the strike sits
                                                     ' against refCash. Vega, theta and the non-iterative
                                                     ' gamma use that side.
-                                                    Dim cp As CallPutType = OptionsMath.Util.Modeling.GetCallPutFromATMStrike(refCash, fitem.StrikeCash)
+                                                    Dim cp As OptionsMath.CallPutType = OptionsMath.Util.Modeling.GetCallPutFromATMStrike(refCash, fitem.StrikeCash)
 
                                                     Dim strikeDisplay As String = Price.ToDisplay(underlyingMarket, Price.FromCash(underlyingMarket, fitem.StrikeCash))
                                                     OpenXMLUtil.InsertCellValueInWorksheet(9, runningRow, profileWorksheetPart, strikeDisplay)
-                                                    OpenXMLUtil.InsertCellValueInWorksheet(10, runningRow, profileWorksheetPart, Math.Round(fitem.Volatility, 8).ToString)
+                                                    OpenXMLUtil.InsertCellValueInWorksheet(10, runningRow, profileWorksheetPart, System.Math.Round(fitem.Volatility, 8).ToString)
 
                                                     ' Call and put values are model values converted to
                                                     ' the short underlying's price display.
-                                                    Dim duteValue As String = Price.ToDisplay(shortUnderlying, Price.FromCash(shortUnderlying, profile.Model.GetValue(ModelOutputType.DUTE, CallPutType.Call, refCash, fitem.StrikeCash, fitem.Volatility, False).GetValueOrDefault))
-                                                    Dim duteValue2 As String = Price.ToDisplay(shortUnderlying, Price.FromCash(shortUnderlying, profile.Model.GetValue(ModelOutputType.DUTE, CallPutType.Put, refCash, fitem.StrikeCash, fitem.Volatility, False).GetValueOrDefault))
+                                                    Dim duteValue As String = Price.ToDisplay(shortUnderlying, Price.FromCash(shortUnderlying, profile.Model.GetValue(ModelOutputType.DUTE, OptionsMath.CallPutType.Call, refCash, fitem.StrikeCash, fitem.Volatility, False).GetValueOrDefault))
+                                                    Dim duteValue2 As String = Price.ToDisplay(shortUnderlying, Price.FromCash(shortUnderlying, profile.Model.GetValue(ModelOutputType.DUTE, OptionsMath.CallPutType.Put, refCash, fitem.StrikeCash, fitem.Volatility, False).GetValueOrDefault))
 
                                                     OpenXMLUtil.InsertCellValueInWorksheet(12, runningRow, profileWorksheetPart, duteValue)
                                                     OpenXMLUtil.InsertCellValueInWorksheet(13, runningRow, profileWorksheetPart, duteValue2)
@@ -562,8 +562,8 @@ Namespace ModelManagement.ImportExport
                                                         Dim lowerTick As Double? = Price.ToCash(underlyingMarket, bid.AddIncrements(underlyingMarket, iteration))
                                                         Dim bidVol As Double? = profile.VolCalc.GetVolatility(fitem.StrikeCash, upperTick)
                                                         Dim offerVol As Double? = profile.VolCalc.GetVolatility(fitem.StrikeCash, lowerTick)
-                                                        callDeltaValue = profile.Model.GetIterativeDelta(CallPutType.Call, fitem.StrikeCash, bidVol, offerVol, upperTick, lowerTick, False).GetValueOrDefault
-                                                        putDeltaValue = profile.Model.GetIterativeDelta(CallPutType.Put, fitem.StrikeCash, bidVol, offerVol, upperTick, lowerTick, False).GetValueOrDefault
+                                                        callDeltaValue = profile.Model.GetIterativeDelta(OptionsMath.CallPutType.Call, fitem.StrikeCash, bidVol, offerVol, upperTick, lowerTick, False).GetValueOrDefault
+                                                        putDeltaValue = profile.Model.GetIterativeDelta(OptionsMath.CallPutType.Put, fitem.StrikeCash, bidVol, offerVol, upperTick, lowerTick, False).GetValueOrDefault
                                                         gammaValue = profile.Model.GetIterativeGamma(cp, refCash, fitem.StrikeCash, fitem.Volatility, bidVol, offerVol, upperTick, lowerTick, False).GetValueOrDefault
 
                                                     Else
@@ -575,11 +575,11 @@ Namespace ModelManagement.ImportExport
                                                     ' GetValueOrDefault turns a missing model output
                                                     ' into 0. ToString uses the current culture, so the
                                                     ' decimal separator follows the machine's settings.
-                                                    OpenXMLUtil.InsertCellValueInWorksheet(15, runningRow, profileWorksheetPart, Math.Round(callDeltaValue, 8).ToString)
-                                                    OpenXMLUtil.InsertCellValueInWorksheet(16, runningRow, profileWorksheetPart, Math.Round(putDeltaValue, 8).ToString)
-                                                    OpenXMLUtil.InsertCellValueInWorksheet(17, runningRow, profileWorksheetPart, Math.Round(profile.Model.GetValue(ModelOutputType.Vega, cp, refCash, fitem.StrikeCash, fitem.Volatility, False).GetValueOrDefault, 8).ToString)
-                                                    OpenXMLUtil.InsertCellValueInWorksheet(18, runningRow, profileWorksheetPart, Math.Round(gammaValue, 8).ToString)
-                                                    OpenXMLUtil.InsertCellValueInWorksheet(19, runningRow, profileWorksheetPart, Math.Round(profile.Model.GetValue(ModelOutputType.Theta, cp, refCash, fitem.StrikeCash, fitem.Volatility, False).GetValueOrDefault, 8).ToString)
+                                                    OpenXMLUtil.InsertCellValueInWorksheet(15, runningRow, profileWorksheetPart, System.Math.Round(callDeltaValue, 8).ToString)
+                                                    OpenXMLUtil.InsertCellValueInWorksheet(16, runningRow, profileWorksheetPart, System.Math.Round(putDeltaValue, 8).ToString)
+                                                    OpenXMLUtil.InsertCellValueInWorksheet(17, runningRow, profileWorksheetPart, System.Math.Round(profile.Model.GetValue(ModelOutputType.Vega, cp, refCash, fitem.StrikeCash, fitem.Volatility, False).GetValueOrDefault, 8).ToString)
+                                                    OpenXMLUtil.InsertCellValueInWorksheet(18, runningRow, profileWorksheetPart, System.Math.Round(gammaValue, 8).ToString)
+                                                    OpenXMLUtil.InsertCellValueInWorksheet(19, runningRow, profileWorksheetPart, System.Math.Round(profile.Model.GetValue(ModelOutputType.Theta, cp, refCash, fitem.StrikeCash, fitem.Volatility, False).GetValueOrDefault, 8).ToString)
 
                                                 Next
 
