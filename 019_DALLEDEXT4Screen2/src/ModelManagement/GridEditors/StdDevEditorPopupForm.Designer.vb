@@ -36,7 +36,7 @@ Namespace ModelManagement.GridEditors
             Me.grdSlope.AdvancedAsyncQueueing = True
             Me.grdSlope.AllColumnsSameWidth = False
             Me.grdSlope.AllowUserSorting = False
-            Me.grdSlope.AsyncMode = T4Grid.AsyncMode.[Default]
+            Me.grdSlope.AsyncMode = T4Grid.AsyncMode.Asynchronous
             Me.grdSlope.AsyncQueueingInterval = 100
             Me.grdSlope.AutoOpenComboEditors = False
             Me.grdSlope.AutoSizeOnFontChange = T4Grid.BestFitType.Default

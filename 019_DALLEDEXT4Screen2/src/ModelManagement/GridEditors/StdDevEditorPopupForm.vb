@@ -636,7 +636,7 @@ Namespace ModelManagement.GridEditors
             column.DataIndex = GridData.StdDev
             column.Tag = "stddev"
             column.Visible = True
-            column.FormatType = FormatType.[Double]
+            column.FormatType = FormatType.Numeric
             column.FormatString = "{0:#.000}"
             column.Editable = True
             column.Width = 75
@@ -644,7 +644,7 @@ Namespace ModelManagement.GridEditors
             column = grdSlope.AddColumn("SlopeBetween", ResourceManager.GetResourceString(Me.GetType, "Slope Between"))
             column.DataIndex = GridData.SlopeBetween
             column.Tag = "slopebetween"
-            column.FormatType = FormatType.[Double]
+            column.FormatType = FormatType.Numeric
             column.FormatString = "{0:#.00000}"
             column.Width = 75
             column.Editable = True
@@ -657,7 +657,7 @@ Namespace ModelManagement.GridEditors
             column.Visible = True
             column.Editable = True
             column.FormatString = "{0:#.00000}"
-            column.FormatType = FormatType.[Double]
+            column.FormatType = FormatType.Numeric
             column.Width = 75
             column.ColumnEditor = dblSpinner2
 
@@ -762,10 +762,10 @@ Namespace ModelManagement.GridEditors
                                 ' cs1 at 101, an entry of 110 for cs2 becomes 104.75.
                                 If item.Name.Contains("upside") Then
                                     ' If the crux is being managed, then pick the minimum of ubound and the set value- ubound will be smaller for the cruc.
-                                    strike = Math.Min(ubound, Math.Max(strike, lbound))
+                                    strike = Math.Min(ubound.Value, Math.Max(strike.Value, lbound.Value))
                                 ElseIf item.Name.Contains("downside") Then
                                     ' If the crux is being managed, then pick the maximum value of lhound and the set value- lhound will be larger for the crux.
-                                    strike = Math.Max(lbound, Math.Min(strike, ubound))
+                                    strike = Math.Max(lbound.Value, Math.Min(strike.Value, ubound.Value))
                                 End If
                                 moSlopeData.SetStrike(e.Row.RowData(GridData.Tag).ToString(), strike)
                             Else
@@ -1047,7 +1047,7 @@ Namespace ModelManagement.GridEditors
         ''' </summary>
         Public ReadOnly Property PopupResult As T4Grid.UserEdit.Editors.PopupResult Implements T4Grid.UserEdit.Editors.IPopupEditorForm.PopupResult
             Get
-                Return T4Grid.UserEdit.Editors.PopupResult.Save
+                Return T4Grid.UserEdit.Editors.PopupResult.Accepted
             End Get
         End Property
 
