@@ -208,7 +208,7 @@ Public Class PerfGrid
         End Get
     End Property
 
-    Default Public ReadOnly Property GetGridLayout(pstrLayoutName As String) As PerfGridLayout
+    Default Public ReadOnly Property Item(pstrLayoutName As String) As PerfGridLayout
         Get
             ' The grid state is copied into the selected layout before the lookup, so the returned
             ' layout reflects the grid. Nothing is returned when no layouts exist.
