@@ -405,7 +405,7 @@ Public Class OptionGridRow2
     Private mstrCurrency As String = ""
     Private mstrExchangeID As String = ""
     Private mstrContractID As String = ""
-    Private meModel As ModelType = ModelType.Undefined
+    Private meModel As OptionsMath.ModelType = OptionsMath.ModelType.Undefined
     Private moContract As Contract
     Private mdtLastTradingDate As DateTime
 #End Region

@@ -901,7 +901,7 @@ Namespace OptionSheet.CellItems
         ''' 2 and current 6 give position 0.5, so the result is (100,50,0). Before the fade start
         ''' the result is startcolor.
         ''' </summary>
-        Private Function ColorFader(ByVal startcolor As Drawing.Color, ByVal endcolor As Drawing.Color, ByVal currentduration As Double, ByVal totalduration As Double, Optional ByVal durationtostartfade As Double = 0.0) As Drawing.Color
+        Private Function ColorFader(ByVal startcolor As System.Drawing.Color, ByVal endcolor As System.Drawing.Color, ByVal currentduration As Double, ByVal totalduration As Double, Optional ByVal durationtostartfade As Double = 0.0) As System.Drawing.Color
             Dim FadeInPos As Double = 0
             ' A fade start at or beyond the total duration would leave no span, so it is reset to
             ' 0 and the fade covers the whole duration.
@@ -924,7 +924,7 @@ Namespace OptionSheet.CellItems
         ''' every component stays inside 0 to 255. For example, 0.25 between (0,0,0) and
         ''' (200,100,40) gives (50,25,10).
         ''' </summary>
-        Private Function ColorTransparency(ByVal startcolor As Drawing.Color, ByVal endcolor As Drawing.Color, ByVal ProgressLevel As Double) As Drawing.Color 'ProgressLevel 0 - 1
+        Private Function ColorTransparency(ByVal startcolor As System.Drawing.Color, ByVal endcolor As System.Drawing.Color, ByVal ProgressLevel As Double) As System.Drawing.Color 'ProgressLevel 0 - 1
             Dim R = (CDbl(endcolor.R) - CDbl(startcolor.R)) * ProgressLevel
             Dim G = (CDbl(endcolor.G) - CDbl(startcolor.G)) * ProgressLevel
             Dim B = (CDbl(endcolor.B) - CDbl(startcolor.B)) * ProgressLevel

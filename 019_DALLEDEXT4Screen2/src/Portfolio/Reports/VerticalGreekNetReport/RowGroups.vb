@@ -83,7 +83,7 @@ Namespace Portfolio.Reports.VerticalGreekNetReport
         Private Function GetSortValue() As String
             ' An enum formats as its name, not its number. This key ends in "_0", a fixed zero
             ' rather than an expiry.
-            Return String.Format("0_{0}_{1}_{2}_{3}", CType(M2.FutureOptionType.Future, M2.FutureOptionType), Me.UndExchangeID, Me.UndContractID, 0)
+            Return String.Format("0_{0}_{1}_{2}_{3}", CType(OptionsMath.FutureOptionType.Future, OptionsMath.FutureOptionType), Me.UndExchangeID, Me.UndContractID, 0)
         End Function
 
         Private Function GetGroupID() As String
@@ -127,7 +127,7 @@ Namespace Portfolio.Reports.VerticalGreekNetReport
         End Function
 
         Private Function GetSortValue() As String
-            Return String.Format("0_{0}_{1}_{2}_{3}_{4}", CType(M2.FutureOptionType.Future, M2.FutureOptionType), Me.UndExchangeID, Me.UndContractID, Me.UndStrategyType, 0)
+            Return String.Format("0_{0}_{1}_{2}_{3}_{4}", CType(OptionsMath.FutureOptionType.Future, OptionsMath.FutureOptionType), Me.UndExchangeID, Me.UndContractID, Me.UndStrategyType, 0)
         End Function
 
         Private Function GetGroupID() As String
@@ -155,7 +155,7 @@ Namespace Portfolio.Reports.VerticalGreekNetReport
 
         Public ExchangeID As String
         Public ContractID As String
-        Public FutureOption As M2.FutureOptionType
+        Public FutureOption As OptionsMath.FutureOptionType
         Public Expiry As Integer
         Public DTE As Nullable(Of Double)
 
