@@ -125,7 +125,7 @@ Public Class FilteringConfig
                 Dim vals = value.Split({","c}, StringSplitOptions.RemoveEmptyEntries)
                 Dim keepList As New List(Of Price)
                 Dim keepStrings As New List(Of String)
-                For Each val In vals
+                For Each val As String In vals
                     Dim cleaned = val.Trim()
                     Dim decVal As Decimal
                     ' Non-numeric, zero and negative entries are dropped silently. " 25,

@@ -41,7 +41,7 @@ Friend Class SeriesConfig
         ''' <summary>
         ''' Load the settings from XML
         ''' </summary>
-        Public Sub LoadSettings(ByVal node As System.Xml.XmlNode)
+        Public Sub LoadSettings(ByVal node As System.Xml.XmlNode) Implements IModelSettings.LoadSettings
 
             Try
                 ' Any exception is traced at Error level and not rethrown, so a caller cannot tell
@@ -55,7 +55,7 @@ Friend Class SeriesConfig
         ''' <summary>
         ''' Save the settings into XML
         ''' </summary>
-        Public Sub SaveSettings(ByVal node As System.Xml.XmlNode)
+        Public Sub SaveSettings(ByVal node As System.Xml.XmlNode) Implements IModelSettings.SaveSettings
 
             Try
                 ' A Nothing node is skipped silently, without a trace. Other errors are traced and
@@ -69,7 +69,7 @@ Friend Class SeriesConfig
         ''' <summary>
         ''' Set settings to default
         ''' </summary>
-        Public Sub SetToDefaultSettings() Implements IConfigurable.SetToDefaultSettings
+        Public Sub SetToDefaultSettings() Implements IModelSettings.SetToDefaultSettings
             Try
                 ' Errors are traced and swallowed here too, so the caller gets no sign that the
                 ' reset failed.
