@@ -23,6 +23,7 @@ namespace DALLEDEX.T4Grid
         Enabled = Asynchronous,
         Local = 6,
         Async = Asynchronous,
+        Default = Asynchronous,
     }
 
     [Flags]
@@ -113,6 +114,7 @@ namespace DALLEDEX.T4Grid
         On = EditOnFocus,
         SingleClickEdit = EditOnFocus,
         AlwaysEdit = EditOnFocus,
+        Advanced = EditOnFocus,
     }
 
     public enum FocusMode
@@ -150,6 +152,8 @@ namespace DALLEDEX.T4Grid
         Auto = CellFocus,
         ActiveCell = CellFocus,
         Both = CellFocus,
+        RowAndColumns = CellFocus,
+        Default = CellFocus,
     }
 
     public enum FormatType
@@ -177,6 +181,8 @@ namespace DALLEDEX.T4Grid
         StringFormatted = Other,
         Date = DateTime,
         ftNoFormat = None,
+        ToString = Other,
+        Time = DateTime,
     }
 
     public enum GridLines
@@ -190,6 +196,7 @@ namespace DALLEDEX.T4Grid
         GroupOnly = Horizontal,
         vertical_only = Vertical,
         Horizontal_Vertical = Both,
+        Default = Horizontal,
     }
 
     public enum GroupSelectionMode
@@ -379,6 +386,7 @@ namespace DALLEDEX.T4Grid
         SingleCell = SingleRow,
         SelectAllAlways = MultiRow,
         Enhanced = MultiRow,
+        Default = SingleRow,
     }
 
     public enum SortDirection
@@ -415,6 +423,7 @@ namespace DALLEDEX.T4Grid
         DefaultSelectedBack = 8192,
         Focusable = 16384,
         SmartSelectionColor = 32768,
+        CurrentCell = 65536,
     }
 
     public enum TextAlignment

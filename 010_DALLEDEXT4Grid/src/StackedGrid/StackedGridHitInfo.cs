@@ -156,6 +156,9 @@ namespace DALLEDEX.T4Grid.StackedGrid
             ColumHeaderGutterSegment,
             RowExpandCollapseGlyph,
             RowCell,
+            Row = RowCell,
+            Cell = RowCell,
+            Item = RowCell,
         }
 
         #endregion
