@@ -36,6 +36,46 @@ Public Class APIPlusTests
         Assert.False(MarketUtil.IsEMiniContract(Nothing))
     End Sub
 
+    ''' <summary>A strategy's generated ID reads back into the same legs, details holding the separators included.</summary>
+    <Fact>
+    Public Sub MarketIDGenerator_GeneratedIDReadsBackLegForLeg()
+        Dim oGen As New MarketIDGenerator(StrategyType.None, "CME_EqOp", "ES")
+        oGen.Legs.Add(New MarketIDGenerator.Leg("CME_EqOp", "ES", 20270618, ContractType.Option, "C 5250", 1, "0.5", New Price(110.25D)))
+        oGen.Legs.Add(New MarketIDGenerator.Leg("CME_Eq", "ES", 20270618, ContractType.Future, "OPT=1;PC=2:x|y", -2, "", Nothing))
+        Assert.True(oGen.Generate())
+        Assert.StartsWith("X", oGen.MarketID)
+
+        Dim oRead As New MarketIDGenerator(oGen.MarketID)
+        Assert.Equal("CME_EqOp", oRead.ExchangeID)
+        Assert.Equal("ES", oRead.ContractID)
+        Assert.Equal(2, oRead.Legs.Count)
+        Assert.Equal(ContractType.Option, oRead.Legs(0).ContractType)
+        Assert.Equal(20270618, oRead.Legs(0).ExpiryDate)
+        Assert.Equal("C 5250", oRead.Legs(0).Details)
+        Assert.Equal("0.5", oRead.Legs(0).LegDelta)
+        Assert.Equal(110.25D, oRead.Legs(0).LegPrice.Value.Value)
+        Assert.Equal("CME_Eq", oRead.Legs(1).ExchangeID)
+        Assert.Equal("OPT=1;PC=2:x|y", oRead.Legs(1).Details)
+        Assert.Equal(-2, oRead.Legs(1).LegVolume)
+        Assert.False(oRead.Legs(1).LegPrice.HasValue)
+        ' A strategy has no readable server form; no legs, no ID.
+        Assert.Equal("", oRead.GetOldFormatID())
+        Assert.False(New MarketIDGenerator(StrategyType.None, "CME_Eq", "ES").Generate())
+    End Sub
+
+    ''' <summary>One outright leg gives the server's readable ID; an ID of that form decodes to no legs.</summary>
+    <Fact>
+    Public Sub MarketIDGenerator_OutrightOldFormatIsTheServersReadableID()
+        Dim oGen As New MarketIDGenerator(StrategyType.None, "CME_EqOp", "ES")
+        oGen.Legs.Add(New MarketIDGenerator.Leg("CME_EqOp", "ES", 20270618, ContractType.Option, "C 5250", 1, "", Nothing))
+        Assert.True(oGen.Generate())
+        Assert.Equal("XCME_EqOp ES (M27) C 5250", New MarketIDGenerator(oGen.MarketID).GetOldFormatID())
+
+        Dim oPlain As New MarketIDGenerator("XCME_Eq ES (M27)")
+        Assert.Equal(0, oPlain.Legs.Count)
+        Assert.Equal("", oPlain.GetOldFormatID())
+    End Sub
+
     ''' <summary>The JSON server list (login/servers) read by ServerConfigurationClient into the API configuration.</summary>
     <Fact>
     Public Sub ServerConfigurationClient_LoadsTheJsonServerList()
@@ -124,6 +164,10 @@ Public Class APIPlusTests
             Dim oLoader As MarketLoader = oHost.MarketData.GetMarket("CME_Eq", "ES", "XCME_Eq ES (M27)", False)
             Assert.True(WaitFor(Function() oLoader.Complete AndAlso oLoader.Market IsNot Nothing), "market not loaded")
             Dim oMarket As Market = oLoader.Market
+            ' The server's OrderTypes mask: the plain types it takes, no implied orders.
+            Assert.True(oMarket.IsOrderTypeSupported(OrderType.Limit) AndAlso oMarket.IsOrderTypeSupported(OrderType.StopLimit) AndAlso oMarket.IsOrderTypeSupported(OrderType.MaxShow), "order types " & oMarket.OrderTypes)
+            Assert.False(oMarket.IsOrderTypeSupported(OrderType.Implied))
+            Assert.Equal("ES (M27)", oMarket.SymbolDisplay)
             Dim oDepth As MarketDepth = Nothing
             AddHandler oMarket.MarketDepthUpdate, Sub(m, d) oDepth = d
             oMarket.DepthSubscribe(DepthBuffer.Book_Trades, DepthLevels.All)

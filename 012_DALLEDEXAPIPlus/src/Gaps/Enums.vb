@@ -393,3 +393,8 @@ Public Enum ImageScaleMode
     [ScaleSmooth]
     [FontScale]
 End Enum
+
+''' <summary>The sound an alert plays (a grid's trade-volume alert is set to None in its designer).</summary>
+Public Enum AlertSoundType
+    None = 0
+End Enum
