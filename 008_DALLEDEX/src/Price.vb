@@ -159,6 +159,10 @@ Public Structure Price
         Return p.mValue
     End Operator
 
+    Public Shared Widening Operator CType(p As Price) As Decimal?
+        Return p.mValue
+    End Operator
+
     Public Shared Widening Operator CType(p As Price?) As Decimal?
         If p.HasValue Then Return p.Value.mValue
         Return Nothing
@@ -307,6 +311,18 @@ Public Structure Price
         Return hi
     End Function
 
+    ''' <summary>The tick price on the far side from zero: up for positive prices, down for negative.</summary>
+    Public Function RoundAwayFromZero(market As IMarketConversion) As Price
+        If mValue < 0 Then Return RoundDown(market)
+        Return RoundUp(market)
+    End Function
+
+    ''' <summary>A price the market can trade: on its tick grid, or its cabinet price.</summary>
+    Public Function IsValid(market As IMarketConversion) As Boolean
+        If market.MinCabPrice.HasValue AndAlso market.MinCabPrice.Value = Me Then Return True
+        Return RoundDown(market) = Me
+    End Function
+
 #End Region
 
 #Region " Cash "
@@ -380,6 +396,10 @@ Public Structure Price
 #End Region
 
 #Region " Display "
+
+    ''' <summary>The program-wide price and strike display modes, set from the user's settings at load.</summary>
+    Public Shared Property PriceDisplay As PriceDisplayMode = PriceDisplayMode.Price_Format
+    Public Shared Property StrikeDisplay As PriceDisplayMode = PriceDisplayMode.Price_Format
 
     ''' <summary>
     ''' Fraction layout of the price codes with a fraction part: denominator of the fraction and the
@@ -506,6 +526,10 @@ Public Structure Price
     Public Shared Function ToDisplayRounded(market As IMarketConversion, value As Decimal?, precision As Integer) As String
         If Not value.HasValue Then Return ""
         Return FormatDecimal(value.Value, precision)
+    End Function
+
+    Public Shared Function ToDisplayRounded(market As IMarketConversion, value As Price?, precision As Integer) As String
+        Return ToDisplayRounded(market, CType(value, Decimal?), precision)
     End Function
 
     ''' <summary>Reads text shown by ToDisplay (decimal or handle'fraction form); Nothing when unreadable.</summary>

@@ -177,3 +177,27 @@ Public NotInheritable Class ResourceManager
     End Function
 
 End Class
+
+''' <summary>
+''' The lookup called on the type that owns the text: GetType(X).GetResourceString("Play"). A module's
+''' members answer unqualified calls anywhere under DALLEDEX before the imported ResourceManager, so
+''' every form of ResourceManager.GetResourceString stands here.
+''' </summary>
+Public Module ResourceManagerExtensions
+
+    <Runtime.CompilerServices.Extension>
+    Public Function GetResourceString(ByVal poType As Type, ByVal psText As String) As String
+        Return ResourceManager.GetResourceString(poType, psText)
+    End Function
+
+    <Runtime.CompilerServices.Extension>
+    Public Function GetResourceString(ByVal poType As Type, ByVal psText As String, ByVal penFormat As ResourceStringFormatType) As String
+        Return ResourceManager.GetResourceString(poType, psText, penFormat)
+    End Function
+
+    <Runtime.CompilerServices.Extension>
+    Public Function GetResourceString(ByVal poType As Type, ByVal psText As String, ByVal pbFormat As Boolean, ByVal pbRecordMissing As Boolean) As String
+        Return ResourceManager.GetResourceString(poType, psText, pbFormat, pbRecordMissing)
+    End Function
+
+End Module

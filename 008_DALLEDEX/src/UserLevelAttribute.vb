@@ -25,7 +25,7 @@ Public Class UserLevelAttribute
 
     Public ReadOnly Property Level As ConfigUserLevel
 
-    Public Sub New(ByVal peLevel As ConfigUserLevel)
+    Public Sub New(Optional ByVal peLevel As ConfigUserLevel = ConfigUserLevel.Default)
         Level = peLevel
     End Sub
 

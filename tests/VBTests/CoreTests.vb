@@ -20,7 +20,7 @@ Public Class CoreTests
         Public Property ClearingDecimals As Integer = 2 Implements Price.IMarketConversion.ClearingDecimals
         Public Property RealDecimals As Integer = 2 Implements Price.IMarketConversion.RealDecimals
         Public ReadOnly Property MarketID As String = "XCME_ES_Z26" Implements Price.IMarketConversion.MarketID
-        Public ReadOnly Property MinCabPrice As Price? Implements Price.IMarketConversion.MinCabPrice
+        Public Property MinCabPrice As Price? Implements Price.IMarketConversion.MinCabPrice
         Public Property YieldBasis As Integer Implements Price.IMarketConversion.YieldBasis
         Public Property YieldParValue As Double Implements Price.IMarketConversion.YieldParValue
         Public Property YieldPaymentsPerYear As Double Implements Price.IMarketConversion.YieldPaymentsPerYear
@@ -254,6 +254,9 @@ Public Class CoreTests
         Assert.Equal(P(4500.25D), P(4500.1D).RoundUp(loFlat))
         Assert.Equal(P(4500.25D), P(4500.13D).RoundToNearest(loFlat))
         Assert.Equal(P(-0.25D), P(-0.2D).RoundToNearest(loFlat))
+        Assert.Equal(P(0.25D), P(0.1D).RoundAwayFromZero(loFlat))
+        Assert.Equal(P(-0.25D), P(-0.1D).RoundAwayFromZero(loFlat))
+        Assert.Equal(P(-0.25D), P(-0.25D).RoundAwayFromZero(loFlat))
 
         Dim loBanded As New TestMarket With {.VPT = New VPT("0.25;P>10=0.5", "M", Nothing, P(0.25D))}
         Assert.Equal(P(10.5D), P(9.75D).AddIncrements(loBanded, 2D))
@@ -263,6 +266,15 @@ Public Class CoreTests
         Assert.Equal(P(12D), Price.FromIncrements(loBanded, 44D))
         ' Two ticks up from 9.75 cross into the 0.5 band: 0.75 of price, 37.50 of cash.
         Assert.Equal(37.5D, Price.IncrementsToCash(loBanded, 2D, P(9.75D)))
+    End Sub
+
+    <Fact>
+    Public Sub Price_ValidOnATickOrTheCabinetPrice()
+        Dim loMarket As New TestMarket With {.MinCabPrice = P(0.05D)}
+        Assert.True(P(4500.75D).IsValid(loMarket))
+        Assert.False(P(4500.1D).IsValid(loMarket))
+        Assert.True(P(0.05D).IsValid(loMarket))
+        Assert.False(P(0.05D).IsValid(New TestMarket))
     End Sub
 
     <Fact>
