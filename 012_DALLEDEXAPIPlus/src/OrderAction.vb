@@ -411,7 +411,7 @@ Public MustInherit Class OrderAction
                     ValidationMessages.Add(ValidationMessage.ValidationType.TimeType, ResourceManager.GetResourceString(Me.GetType, "Immediate and Cancel orders not supported for ") & Market.Display.Description(True), ValidationMessage.ValidationLevelType.Exception)
                 End If
             Case TimeType.Normal
-                If Market.IsOrderTypeSupported(OrderType.Normal) Then
+                If Market.IsOrderTypeSupported(OrderType.Normal) = False Then
                     ValidationMessages.Add(ValidationMessage.ValidationType.TimeType, ResourceManager.GetResourceString(Me.GetType, "Normal Day orders not supported for ") & Market.Display.Description(True), ValidationMessage.ValidationLevelType.Exception)
                 End If
             Case TimeType.NA
@@ -510,7 +510,7 @@ Public MustInherit Class OrderAction
                 End If
                 If PriceType <> PriceType.Market Then ValidationMessages.Add(ValidationMessage.ValidationType.PriceType, ResourceManager.GetResourceString(Me.GetType, "Market on Open orders must also be Market orders"), ValidationMessage.ValidationLevelType.Exception)
             Case TimeType.Normal
-                If Market.IsOrderTypeSupported(OrderType.Normal) Then
+                If Market.IsOrderTypeSupported(OrderType.Normal) = False Then
                     ValidationMessages.Add(ValidationMessage.ValidationType.TimeType, ResourceManager.GetResourceString(Me.GetType, "Normal Day orders not supported for ") & Market.Display.Description(True), ValidationMessage.ValidationLevelType.Exception)
                 End If
             Case TimeType.NA

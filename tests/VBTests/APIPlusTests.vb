@@ -187,6 +187,8 @@ Public Class APIPlusTests
             Dim oOffer As Price = oDepth.Offers.GetByIndex(0).Price.Value
             Dim oSubmit As OrderSubmit = oHost.AccountData.OrderSubmit(OrderSource.Unknown)
             oSubmit.Add(oAccount, oMarket, BuySell.Buy, PriceType.Limit, TimeType.Normal, 1, oBid.AddIncrements(oMarket, -8))
+            ' A normal limit order is one the market takes (as an order ticket checks before sending).
+            Assert.True(oSubmit.IsValid(), "order not valid: " & oSubmit(0).ValidationMessages.FirstMessageText)
             Assert.Equal(OrderSendResult.Success, oSubmit.Submit())
             Assert.True(WaitFor(Function() oOrder IsNot Nothing AndAlso oOrder.Status = OrderStatus.Working), "order not working")
             Dim oRevise As OrderRevise = oHost.AccountData.OrderRevise()
