@@ -31,6 +31,75 @@ Public Structure Price
         ReadOnly Property YieldYears As Integer
     End Interface
 
+    ''' <summary>A market known only by its conversion values (the controls' price scales use one as a placeholder). A VPT spec makes its ticks variable.</summary>
+    Public Class Market
+        Implements IMarketConversion
+        Private ReadOnly msMarketID As String
+        Private ReadOnly msPriceCode As String
+        Private ReadOnly moMinPriceIncrement As Price
+        Private ReadOnly miDecimals As Integer
+        Private ReadOnly mdPointValue As Decimal
+        Private ReadOnly moVPT As VPT
+        Private ReadOnly moMinCabPrice As Price?
+        Public Sub New(marketID As String, priceCode As String, minPriceIncrement As Price, decimals As Integer, pointValue As Double, Optional vptSpec As String = "", Optional minCabPrice As Price? = Nothing)
+            msMarketID = marketID : msPriceCode = priceCode : moMinPriceIncrement = minPriceIncrement
+            miDecimals = decimals : mdPointValue = CDec(pointValue) : moMinCabPrice = minCabPrice
+            If Not String.IsNullOrEmpty(vptSpec) Then moVPT = New VPT(vptSpec, marketID, minCabPrice, minPriceIncrement)
+        End Sub
+        Public ReadOnly Property ClearingDecimals As Integer Implements IMarketConversion.ClearingDecimals
+            Get
+                Return miDecimals
+            End Get
+        End Property
+        Public ReadOnly Property Decimals As Integer Implements IMarketConversion.Decimals
+            Get
+                Return miDecimals
+            End Get
+        End Property
+        Public ReadOnly Property MarketID As String Implements IMarketConversion.MarketID
+            Get
+                Return msMarketID
+            End Get
+        End Property
+        Public ReadOnly Property MinPriceIncrement As Price Implements IMarketConversion.MinPriceIncrement
+            Get
+                Return moMinPriceIncrement
+            End Get
+        End Property
+        Public ReadOnly Property PointValue As Decimal Implements IMarketConversion.PointValue
+            Get
+                Return mdPointValue
+            End Get
+        End Property
+        Public ReadOnly Property PriceCode As String Implements IMarketConversion.PriceCode
+            Get
+                Return msPriceCode
+            End Get
+        End Property
+        Public ReadOnly Property RealDecimals As Integer Implements IMarketConversion.RealDecimals
+            Get
+                Return miDecimals
+            End Get
+        End Property
+        Public ReadOnly Property VPT As VPT Implements IMarketConversion.VPT
+            Get
+                Return moVPT
+            End Get
+        End Property
+        Public ReadOnly Property MinCabPrice As Price? Implements IMarketConversion.MinCabPrice
+            Get
+                Return moMinCabPrice
+            End Get
+        End Property
+        Public ReadOnly Property YieldBasis As Integer Implements IMarketConversion.YieldBasis
+        Public ReadOnly Property YieldParValue As Double Implements IMarketConversion.YieldParValue
+        Public ReadOnly Property YieldPaymentsPerYear As Double Implements IMarketConversion.YieldPaymentsPerYear
+        Public ReadOnly Property YieldRate As Double Implements IMarketConversion.YieldRate
+        Public ReadOnly Property YieldRedemption As Double Implements IMarketConversion.YieldRedemption
+        Public ReadOnly Property YieldValueDenominator As Integer Implements IMarketConversion.YieldValueDenominator
+        Public ReadOnly Property YieldYears As Integer Implements IMarketConversion.YieldYears
+    End Class
+
     Private ReadOnly mValue As Decimal
 
     Public Shared ReadOnly Zero As New Price(0D)

@@ -7,14 +7,12 @@ using System.Windows.Forms;
 using System.Xml;
 using DALLEDEX.T4Controls.Chart.Scripting;
 using Xunit;
-#if CONTROLS_HOST
 using DALLEDEX;
 using DALLEDEX.APIPlus;
 using DALLEDEX.T4Controls.ForwardCurves;
 using DALLEDEX.T4Controls.ForwardCurves.Chart;
 using DALLEDEX.T4Controls.MarketLadder;
 using MiniMarketControl = DALLEDEX.T4Controls.MiniMarket.MiniMarket;
-#endif
 
 public class ControlsTests
 {
@@ -114,11 +112,8 @@ public class ControlsTests
         }
     }
 
-#if CONTROLS_HOST
-    // The trading-control tests need the ladder, mini market and forward-curve chart in the build,
-    // which wait for 008's Price.Market (their price scales make placeholder markets with it).
-    // Then define CONTROLS_HOST (or drop this #if). They log in to the stand-in trading server
-    // (stubs/TradingServer) and show the controls on a form under Xvfb.
+    // The trading-control tests log in to the stand-in trading server (stubs/TradingServer)
+    // and show the controls on a form under Xvfb.
 
     private static object StartStandInServer()
     {
@@ -349,5 +344,4 @@ public class ControlsTests
             }
         });
     }
-#endif
 }
