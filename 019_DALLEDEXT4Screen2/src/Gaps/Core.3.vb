@@ -144,6 +144,8 @@ Partial Public Class Core
 
         moHost = APIPlus.Host.Login(leServer, mcsAppName, lsLicense)
         If moHost Is Nothing Then Return False
+        ' The spreader (020) serves the synthetic exchange of this login.
+        T4Spreader.Spreader.InitializeSpreader(moHost, CreateBlankUserSettingsDoc().DocumentElement)
 
         moMarketData = moHost.MarketData
         moAccounts = moHost.AccountData.Accounts
