@@ -187,10 +187,16 @@ Partial Public Class ClientSession
                 .UserID = moUser.UserID,
                 .Triggered = Not (oItem.PriceType = PriceType.StopMarket OrElse oItem.PriceType = PriceType.StopLimit)}
             Dim sReject As String = CheckOrder(oAccount, oBook, oItem)
+            ' A valid order on a market the data file marks RejectOrders is rejected by the exchange:
+            ' that answer keeps the Rejected status, the server's own checks finish the order.
+            Dim bExchangeReject As Boolean = sReject = "" AndAlso oBook.Market.RejectOrders <> ""
+            If bExchangeReject Then sReject = oBook.Market.RejectOrders
             If sReject <> "" Then
                 oOrder.Status = OrderStatus.Rejected
                 Dim oMulti As New MsgOrderUpdateMultiD With {.AccountID = poMsg.AccountID, .MarketID = poMsg.MarketID}
-                oMulti.Add(OrderUpdate(oOrder, OrderChange.SubmitReject, sReject, poMsg.MarketID))
+                Dim oUpdate = OrderUpdate(oOrder, OrderChange.SubmitReject, sReject, poMsg.MarketID)
+                If bExchangeReject Then oUpdate.Status = OrderStatus.Rejected
+                oMulti.Add(oUpdate)
                 Send(oMulti)
                 Continue For
             End If

@@ -58,6 +58,8 @@ Public Class DataMarket
     Public Strike As Decimal
     Public CallPut As String = ""
     Public StartPrice As Decimal
+    ''' <summary>Not "" when the exchange rejects every order on the market, with this reason.</summary>
+    Public RejectOrders As String = ""
 End Class
 
 Public Class ServerData
@@ -150,7 +152,8 @@ Public Class ServerData
                     .LastTradingDate = Date.Parse(Attr(oMkt, "LastTradingDate", "2099-12-31"), oInv),
                     .Strike = Decimal.Parse(Attr(oMkt, "Strike", "0"), oInv),
                     .CallPut = Attr(oMkt, "CallPut", ""),
-                    .StartPrice = Decimal.Parse(Attr(oMkt, "Price", "0"), oInv)}
+                    .StartPrice = Decimal.Parse(Attr(oMkt, "Price", "0"), oInv),
+                    .RejectOrders = Attr(oMkt, "RejectOrders", "")}
                 oCon.Markets.Add(oMarket)
                 oData.Markets(oMarket.MarketID) = oMarket
             Next

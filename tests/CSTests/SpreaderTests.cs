@@ -141,7 +141,8 @@ namespace CSTests
 
     /// <summary>
     /// 020 Spreader with a Host logged in to the stand-in trading server (stubs/TradingServer):
-    /// a custom strategy on ES and NQ defined, saved, priced from the leg books and traded.
+    /// a custom strategy on ES and NQ defined, saved, priced from the leg books and traded; a
+    /// strategy whose second leg is rejected reverses its filled first leg.
     /// </summary>
     public class SpreaderHostTests
     {
@@ -214,7 +215,7 @@ namespace CSTests
         }
 
         [Fact]
-        public void StrategyIsDefinedSavedPricedFromTheLegBooksAndTradedThroughItsLegs()
+        public void StrategyIsDefinedSavedPricedFromTheLegBooksTradedThroughItsLegsAndAFailedLegReversed()
         {
             WithHost(host =>
             {
@@ -265,7 +266,41 @@ namespace CSTests
                 Assert.Equal(OrderSendResult.Success, Buy(host, account, spread, spread.GetDepth().BestOffer.Price.Value.AddIncrements(spread, 4)));
                 Assert.True(WaitFor(() => Net(account, es) == 1 && Net(account, nq) == -1), "legs not filled: ES " + Net(account, es) + ", NQ " + Net(account, nq));
                 Assert.True(WaitFor(() => Net(account, spread) == 1), "spread position: " + Net(account, spread));
+
+                RejectedLegReversesTheFilledOne(host, es);
             });
+        }
+
+        /// <summary>
+        /// A spread whose second leg (NQ Sep27, marked RejectOrders in the stand-in's data) is
+        /// rejected: the filled ES leg is sold back, the account is flat again. On the second
+        /// account, with the spreader the first test started (it keeps the first host it is given).
+        /// </summary>
+        private static void RejectedLegReversesTheFilledOne(Host host, Market es)
+        {
+            SpreadDefinition def = new SpreadDefinition(Spreader.GetUniqueSpreadID()) { Description = "ES-NQ halted" };
+            def.AddLeg(new SpreadLegDefinition("CME_Eq", "ES", "XCME_Eq ES (M27)") { LegSide = BuySell.Buy });
+            def.AddLeg(new SpreadLegDefinition("CME_Eq", "NQ", "XCME_Eq NQ (U27)") { LegSide = BuySell.Sell });
+            def.BackoutStrategy.AtMarketPrice = true;
+            Assert.Equal("", Spreader.AddUpdateSpread(def));
+            SpreaderMarket snapshots = Spreader.StartStrategySnapshots(def);
+            MarketLoader spreadLoader = host.MarketData.GetMarket("SYN", def.SyntheticID, snapshots.MarketID, false);
+            Assert.True(WaitFor(() => spreadLoader.Complete && spreadLoader.Market != null), "strategy market not in the host");
+            Market spread = spreadLoader.Market;
+            spread.MarketCheckSubscription += (Market m, ref DepthBuffer buffer, ref DepthLevels levels) =>
+            {
+                buffer = m.DepthSubscribeAtLeast(DepthBuffer.Book_Trades, buffer);
+                levels = m.DepthSubscribeAtLeast(DepthLevels.All, levels);
+            };
+            spread.DepthSubscribe(DepthBuffer.Book_Trades, DepthLevels.All);
+            Assert.True(WaitFor(() => !spread.GetDepth().BestOffer.IsEmpty), "spread not quoted");
+
+            Account account = host.AccountData.Accounts["A1002"];
+            Assert.True(WaitFor(() => account.Complete), "account not complete");
+            Assert.Equal(OrderSendResult.Success, Buy(host, account, spread, spread.GetDepth().BestOffer.Price.Value.AddIncrements(spread, 4)));
+            Assert.True(WaitFor(() => account.Positions[es] != null && account.Positions[es].Buys == 1 && account.Positions[es].Sells == 1),
+                "ES leg not reversed: " + (account.Positions[es] == null ? "no position" : account.Positions[es].Buys + " bought, " + account.Positions[es].Sells + " sold"));
+            Assert.Equal(0, Net(account, es));
         }
 
         private static OrderSendResult Buy(Host host, Account account, Market market, Price limit)
