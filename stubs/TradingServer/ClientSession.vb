@@ -291,8 +291,10 @@ Partial Public Class ClientSession
     Private Sub ProcessMarketFilter(poMsg As MsgMarketFilterRequest)
         Dim oAnswer As New MsgMarketDetailsMulti With {.ExchangeID = poMsg.ExchangeID, .ContractID = poMsg.ContractID, .FilterID = poMsg.FilterID, .Expired = poMsg.IncludeExpired}
         Dim oContract = moServer.Data.GetContract(poMsg.ExchangeID, poMsg.ContractID)
-        If oContract IsNot Nothing AndAlso (poMsg.StrategyType = StrategyType.None OrElse poMsg.StrategyType = StrategyType.Outright) Then
+        If oContract IsNot Nothing Then
             For Each oMarket In oContract.Markets
+                ' None asks for every market of the contract, Outright for the outrights, a strategy type for its spreads.
+                If poMsg.StrategyType <> StrategyType.None AndAlso poMsg.StrategyType <> If(oMarket.StrategyType = StrategyType.None, StrategyType.Outright, oMarket.StrategyType) Then Continue For
                 If poMsg.ExpiryDate <> 0 AndAlso oMarket.ExpiryDate <> poMsg.ExpiryDate Then Continue For
                 If Not poMsg.IncludeExpired AndAlso oMarket.LastTradingDate < Date.UtcNow.Date Then Continue For
                 oAnswer.Add(MarketDetails(oMarket))
@@ -316,7 +318,7 @@ Partial Public Class ClientSession
             .ExchangeID = oCon.ExchangeID,
             .ContractID = oCon.ContractID,
             .ContractType = If(poMarket.CallPut = "", oCon.ContractType, CType([Enum].Parse(GetType(ContractType), poMarket.CallPut), ContractType)),
-            .StrategyType = StrategyType.None,
+            .StrategyType = poMarket.StrategyType,
             .Description = poMarket.Description,
             .ExpiryDate = poMarket.ExpiryDate,
             .LastTradingDate = poMarket.LastTradingDate,
@@ -340,6 +342,9 @@ Partial Public Class ClientSession
             .MaintMargin = oCon.Margin,
             .VTT = oCon.VTT}
         If poMarket.Strike <> 0 Then oMsg.StrikePrice = New Price(poMarket.Strike)
+        For i As Integer = 0 To poMarket.Legs.Count - 1
+            oMsg.Legs.Add(i, poMarket.Legs(i).Key.MarketID, poMarket.Legs(i).Value, "", "", Nothing, 0)
+        Next
         Return oMsg
     End Function
 

@@ -267,7 +267,7 @@ Public Class MarketBook
         Offers.Clear()
         Dim dPrice As Decimal = pdBestBid
         For i As Integer = 1 To Levels
-            If dPrice <= 0 Then Exit For
+            If dPrice <= 0 AndAlso Market.Legs.Count = 0 Then Exit For
             Dim iVol As Integer
             Bids(dPrice) = If(oOldBids.TryGetValue(dPrice, iVol), iVol, moRandom.Next(5, 51))
             dPrice = StepPrice(dPrice, -1)
@@ -290,7 +290,7 @@ Public Class MarketBook
             Dim dFrom As Decimal = If(LastTradePrice, Market.StartPrice)
             For i As Integer = 1 To Levels
                 Dim dPrice = StepPrice(dFrom, -i)
-                If dPrice > 0 Then Bids(dPrice) = moRandom.Next(5, 51)
+                If dPrice > 0 OrElse Market.Legs.Count > 0 Then Bids(dPrice) = moRandom.Next(5, 51)
             Next
         End If
     End Sub

@@ -39,6 +39,8 @@ Public Class DataContract
     Public Margin As Decimal
     Public VTT As String = ""
     Public Underlying As String = ""
+    ''' <summary>The exchange lists a calendar spread between each two of the contract's outright expiries.</summary>
+    Public CalendarSpreads As Boolean
     Public Markets As New List(Of DataMarket)
 
     ''' <summary>Cash value of a price move of 1.</summary>
@@ -60,6 +62,9 @@ Public Class DataMarket
     Public StartPrice As Decimal
     ''' <summary>Not "" when the exchange rejects every order on the market, with this reason.</summary>
     Public RejectOrders As String = ""
+    Public StrategyType As StrategyType = StrategyType.None
+    ''' <summary>A spread's legs with their volumes: positive bought, negative sold with one spread bought.</summary>
+    Public Legs As New List(Of KeyValuePair(Of DataMarket, Integer))
 End Class
 
 Public Class ServerData
@@ -142,7 +147,8 @@ Public Class ServerData
                 .Decimals = CInt(Attr(oNode, "Decimals", "2")),
                 .Margin = Decimal.Parse(Attr(oNode, "Margin", "0"), oInv),
                 .VTT = Attr(oNode, "VTT", ""),
-                .Underlying = Attr(oNode, "Underlying", "")}
+                .Underlying = Attr(oNode, "Underlying", ""),
+                .CalendarSpreads = Boolean.Parse(Attr(oNode, "CalendarSpreads", "False"))}
             For Each oMkt As XmlElement In oNode.SelectNodes("Market")
                 Dim oMarket As New DataMarket With {
                     .Contract = oCon,
@@ -157,10 +163,39 @@ Public Class ServerData
                 oCon.Markets.Add(oMarket)
                 oData.Markets(oMarket.MarketID) = oMarket
             Next
+            If oCon.CalendarSpreads Then AddCalendarSpreads(oData, oCon)
             oData.Contracts.Add(oCon)
         Next
         Return oData
     End Function
+
+    ''' <summary>
+    ''' A calendar spread for each two outright expiries, near and far: buying it buys the near
+    ''' expiry and sells the far one, it is priced near - far and named after both expiry codes,
+    ''' "XNYMEX CL (N27-Q27)".
+    ''' </summary>
+    Private Shared Sub AddCalendarSpreads(poData As ServerData, poCon As DataContract)
+        Dim oOutrights = poCon.Markets.OrderBy(Function(m) m.ExpiryDate).ToList
+        For i As Integer = 0 To oOutrights.Count - 2
+            For j As Integer = i + 1 To oOutrights.Count - 1
+                Dim oNear = oOutrights(i), oFar = oOutrights(j)
+                Dim iOpen As Integer = oNear.MarketID.LastIndexOf("("c)
+                Dim sFarCode As String = oFar.MarketID.Substring(oFar.MarketID.LastIndexOf("("c) + 1).TrimEnd(")"c)
+                Dim oSpread As New DataMarket With {
+                    .Contract = poCon,
+                    .MarketID = oNear.MarketID.TrimEnd(")"c) & "-" & sFarCode & ")",
+                    .ExpiryDate = oNear.ExpiryDate,
+                    .Description = oNear.Description & "-" & oFar.Description.Substring(oFar.Description.LastIndexOf(" "c) + 1),
+                    .LastTradingDate = If(oNear.LastTradingDate < oFar.LastTradingDate, oNear.LastTradingDate, oFar.LastTradingDate),
+                    .StartPrice = oNear.StartPrice - oFar.StartPrice,
+                    .StrategyType = StrategyType.CalendarSpread}
+                oSpread.Legs.Add(New KeyValuePair(Of DataMarket, Integer)(oNear, 1))
+                oSpread.Legs.Add(New KeyValuePair(Of DataMarket, Integer)(oFar, -1))
+                poCon.Markets.Add(oSpread)
+                poData.Markets(oSpread.MarketID) = oSpread
+            Next
+        Next
+    End Sub
 
     Public Function GetContract(psExchangeID As String, psContractID As String) As DataContract
         Return Contracts.FirstOrDefault(Function(c) c.ExchangeID = psExchangeID AndAlso c.ContractID = psContractID)

@@ -308,6 +308,51 @@ public class ControlsTests
     }
 
     [Fact]
+    public void SpreadMatrixLaysOutTheExpiriesAndTheSpreadsBetweenThem()
+    {
+        WithHost(host =>
+        {
+            Assert.True(WaitFor(() => host.MarketData.GetContract("NYMEX", "CL") != null), "contract CL missing");
+            var contract = host.MarketData.GetContract("NYMEX", "CL");
+            var grid = new DALLEDEX.T4Grid.T4Grid();
+            using (var matrix = new DALLEDEX.T4Controls.SpreadMatrix.SpreadMatrixGridController(grid))
+            using (var form = ShowOn(grid, new Size(700, 400)))
+            {
+                matrix.DisplayContract(contract);
+                var cells = new List<DALLEDEX.T4Controls.SpreadMatrix.MatrixHitInfo>();
+                Assert.True(WaitFor(() =>
+                {
+                    form.Refresh();
+                    cells.Clear();
+                    for (int y = 0; y < grid.Height; y += 4)
+                        for (int x = 0; x < grid.Width; x += 10)
+                        {
+                            var hit = matrix.GetHitInfo(x, y);
+                            if (hit.Market != null) cells.Add(hit);
+                        }
+                    return cells.Select(h => h.Market.MarketID).Distinct().Count() == 3;
+                }), "matrix markets: " + string.Join(", ", cells.Select(h => h.Market.MarketID).Distinct()));
+                // One column per expiry, in expiry order; the July-August spread (computed by the
+                // stand-in from the two expiries) sits in August's column, level with July's
+                // own rows and above August's prices.
+                Func<string, List<DALLEDEX.T4Controls.SpreadMatrix.MatrixHitInfo>> at = id => cells.Where(h => h.Market.MarketID == id).ToList();
+                var jul = at("XNYMEX CL (N27)");
+                var aug = at("XNYMEX CL (Q27)");
+                var spread = at("XNYMEX CL (N27-Q27)");
+                var julColumn = Assert.Single(jul.Select(h => h.Column).Distinct());
+                var augColumn = Assert.Single(aug.Select(h => h.Column).Distinct());
+                Assert.True(julColumn < augColumn, "July's column " + julColumn + ", August's " + augColumn);
+                Assert.Equal(augColumn, Assert.Single(spread.Select(h => h.Column).Distinct()));
+                Assert.Equal(2, spread.Select(h => h.Row).Distinct().Count());
+                Assert.All(spread, h => Assert.Contains(h.Row, jul.Select(j => j.Row)));
+                Assert.True(spread.Max(h => h.Row) < aug.Where(h => h.Row > 1).Min(h => h.Row));
+                Assert.Equal(StrategyType.CalendarSpread, spread[0].Market.StrategyType);
+                Assert.Equal(new[] { "XNYMEX CL (N27)", "XNYMEX CL (Q27)" }, Enumerable.Range(0, spread[0].Market.Legs.Count).Select(i => spread[0].Market.Legs[i].Market.MarketID));
+            }
+        });
+    }
+
+    [Fact]
     public void ForwardCurveDrawsAPointForEachExpiry()
     {
         WithHost(host =>
