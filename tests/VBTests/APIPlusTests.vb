@@ -156,9 +156,10 @@ Public Class APIPlusTests
 
             ' The exchanges, contracts and accounts the server sent are in the host's lists.
             Assert.True(WaitFor(Function() oHost.MarketData.GetContract("CME_Eq", "ES") IsNot Nothing), "contract ES missing")
-            Assert.NotNull(oHost.MarketData.Exchanges("NYMEX"))
+            Assert.True(WaitFor(Function() oHost.MarketData.Exchanges("NYMEX") IsNot Nothing), "exchange NYMEX missing")
             Assert.True(WaitFor(Function() oHost.AccountData.Accounts("A1001") IsNot Nothing AndAlso oHost.AccountData.Accounts("A1001").Complete), "account A1001 not complete")
-            Assert.NotNull(oHost.AccountData.Accounts("A1002"))
+            ' The accounts come one after another: A1002 may follow A1001's snapshot.
+            Assert.True(WaitFor(Function() oHost.AccountData.Accounts("A1002") IsNot Nothing), "account A1002 missing")
 
             ' A depth subscription receives the book.
             Dim oLoader As MarketLoader = oHost.MarketData.GetMarket("CME_Eq", "ES", "XCME_Eq ES (M27)", False)
