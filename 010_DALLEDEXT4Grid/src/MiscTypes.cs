@@ -92,6 +92,10 @@ namespace DALLEDEX.T4Grid.Matrix
         Bottom = 4,
         Right = 8,
         All = Top | Left | Bottom | Right,
+        /// <summary>The left side, as the option sheet names it.</summary>
+        West = Left,
+        /// <summary>Top and bottom with both vertical sides.</summary>
+        topandbottomVerticalBorders = All,
     }
 }
 

@@ -297,6 +297,10 @@ Public Enum SpecialButtonType
     [IncrementDown]
     [PulldownArrow]
     [DOWNARROW_GLYPH]
+    [ArrowLeft]
+    [ArrowRight]
+    [ArrowUp]
+    [Undefined] = [None]
 End Enum
 
 Public Enum ButtonState
