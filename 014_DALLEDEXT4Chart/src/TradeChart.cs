@@ -32,7 +32,7 @@ namespace DALLEDEX.T4Chart
     /// the UI thread by a timer. Orders are not sent here: the chart raises OrderSubmit,
     /// OrderRevise, OrderPull and PullAll for the host to act on.
     /// </summary>
-    public class TradeChart : Control, IConfigHost, IOutputRenderer
+    public partial class TradeChart : Control, IConfigHost, IOutputRenderer
     {
         private const int FlushInterval = 250;
 
