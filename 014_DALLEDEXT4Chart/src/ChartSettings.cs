@@ -9,7 +9,7 @@ namespace DALLEDEX.T4Chart
     /// (saved with the program's global settings), the user's role and whether beta features
     /// show.
     /// </summary>
-    public static class ChartSettings
+    public static partial class ChartSettings
     {
         private static readonly ConfigContext mConfigContext = ConfigContext.Default;
 
