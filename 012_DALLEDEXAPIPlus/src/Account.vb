@@ -27,6 +27,10 @@ Public MustInherit Class Account
 
         Admin = 2
 
+        Paper = 3
+
+        [Global] = 4
+
     End Enum
 
 

@@ -87,7 +87,7 @@ End Class
 ''' <summary>
 ''' A firm's actions on risk triggers, kept as the JSON the server sends (MsgFirmDetails.TriggerActionJSON).
 ''' </summary>
-Public Class FirmTriggerActions
+Partial Public Class FirmTriggerActions
   Inherits JsonDetails(Of FirmTriggerActions)
 End Class
 
