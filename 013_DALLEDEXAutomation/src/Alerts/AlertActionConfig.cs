@@ -177,6 +177,8 @@ namespace DALLEDEX.Automation.Alerts
 					return $"Email: { (string.IsNullOrEmpty(EmailAddress) ? "not configured" : EmailAddress) }";
 				case ActionType.SMSAlert:
 					return $"SMS: { (string.IsNullOrEmpty(PhoneNumber) ? "not configured" : PhoneNumber) }";
+				case ActionType.Sound:
+					return "Sound";
 				default:
 					return "";
 			}

@@ -16,5 +16,8 @@ namespace DALLEDEX.Automation.TaskDef.Actions
 
 		[Description("Text Message")]
 		SMSAlert,
+
+		[Description("Sound")]
+		Sound,
 	}
 }
