@@ -21,6 +21,10 @@ namespace DALLEDEX.T4Controls.MarketLadder
         /// </summary>
         Depth = 0x0002,
         /// <summary>
+        /// A custom column's values have changed
+        /// </summary>
+        CustomColumn = 0x0004,
+        /// <summary>
         /// Total update
         /// </summary>
         All = -1

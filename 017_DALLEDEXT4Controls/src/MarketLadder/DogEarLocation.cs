@@ -20,6 +20,10 @@ namespace DALLEDEX.T4Controls.MarketLadder
         /// <summary>
         /// DogEar located bottom right
         /// </summary>
-        BottomRight
+        BottomRight,
+        /// <summary>
+        /// No dog ear; Top and Bottom are the strategy ladder's marks above and below the price row (top and bottom right)
+        /// </summary>
+        None = -1, Top = TopRight, Bottom = BottomRight
     }
 }
