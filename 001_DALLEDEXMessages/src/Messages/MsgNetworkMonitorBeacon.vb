@@ -8,7 +8,7 @@ Public Class MsgNetworkMonitorBeacon
   Private Const mciMessageVersion As Short = 1
 
   Public Now As Date
-  Public Last As Boolean
+  Public Last As Date
 
   Public Sub New()
     MyBase.New(MessageType.NetworkMonitorBeacon, MessageCategory.Misc, mciMessageVersion)
@@ -20,17 +20,17 @@ Public Class MsgNetworkMonitorBeacon
 
   Protected Overrides Sub InitMessageData()
     Now = Date.MinValue
-    Last = False
+    Last = Date.MinValue
   End Sub
 
   Protected Overridable Sub WriteFields(ByVal w As BinaryWriter)
     Write7BitDatetime(w, Now)
-    WriteBoolean(w, Last)
+    Write7BitDatetime(w, Last)
   End Sub
 
   Protected Overridable Sub ReadFields(ByVal r As BinaryReader)
     Now = Read7BitDatetime(r)
-    Last = ReadBoolean(r)
+    Last = Read7BitDatetime(r)
   End Sub
 
   Protected Overridable Sub SaveXMLFields(ByVal node As XmlNode)
