@@ -376,6 +376,7 @@ Public Enum DynamicImageMode
     [ChangeDefault]
     [Enabled]
     [PngDynamicColorMode]
+    [HotGray]
 End Enum
 
 Public Enum ImageScaleMode

@@ -120,6 +120,11 @@ Public Enum PngResource
     [Img1223]
     [Img1224]
     [FlipBuySell]
+    [IconTool]
+    [IconEdit]
+    [IconSave]
+    [BuySell]
+    [arrowup_16]
     [HIBERNATE_ACTION_FLATTEN_PULL]
     [HIBERNATE_ACTION_FLATTEN]
     [HIBERNATE_ACTION_REVERSE_PULL]
@@ -219,6 +224,8 @@ Public Enum IcoResource
     [QueuedOrderTicketBmp]
     [Help]
     [WindowsIcon]
+    [Solver]
+    [IcoOptions]
 End Enum
 
 ''' <summary>Image sets; None is the default set, whose names carry no suffix.</summary>
