@@ -88,6 +88,8 @@ namespace DALLEDEX.T4Grid.UserEdit.Editors
     {
         Cancel = 0,
         Accepted = 1,
+        /// <summary>Closed without changing the value (nothing to apply).</summary>
+        NoChanges = 2,
     }
 
     /// <summary>
