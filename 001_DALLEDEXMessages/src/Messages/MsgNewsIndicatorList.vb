@@ -42,7 +42,7 @@ Public Class MsgNewsIndicatorList
     Public Projected As Decimal? = Nothing
     Public Revised As Decimal? = Nothing
     Public Divisor As Decimal? = Nothing
-    Public DisplayDecimals As Integer = 0
+    Public DisplayDecimals As Integer? = Nothing
     Public DisplayFormatFlags As Integer = 0
     Public DisplayLevelFlags As Integer = 0
     Public DetailsJSON As String = ""
@@ -63,7 +63,7 @@ Public Class MsgNewsIndicatorList
       Write7BitDecimalN(w, Projected)
       Write7BitDecimalN(w, Revised)
       Write7BitDecimalN(w, Divisor)
-      Write7BitInt(w, DisplayDecimals)
+      Write7BitIntN(w, DisplayDecimals)
       Write7BitInt(w, DisplayFormatFlags)
       Write7BitInt(w, DisplayLevelFlags)
       WriteShortString(w, DetailsJSON)
@@ -85,7 +85,7 @@ Public Class MsgNewsIndicatorList
       Projected = Read7BitDecimalN(r)
       Revised = Read7BitDecimalN(r)
       Divisor = Read7BitDecimalN(r)
-      DisplayDecimals = Read7BitInt(r)
+      DisplayDecimals = Read7BitIntN(r)
       DisplayFormatFlags = Read7BitInt(r)
       DisplayLevelFlags = Read7BitInt(r)
       DetailsJSON = ReadShortString(r)
@@ -109,7 +109,7 @@ Public Class MsgNewsIndicatorList
       If Projected IsNot Nothing Then SaveAttribute(node, "Projected", Projected.ToString)
       If Revised IsNot Nothing Then SaveAttribute(node, "Revised", Revised.ToString)
       If Divisor IsNot Nothing Then SaveAttribute(node, "Divisor", Divisor.ToString)
-      SaveAttribute(node, "DisplayDecimals", DisplayDecimals)
+      If DisplayDecimals IsNot Nothing Then SaveAttribute(node, "DisplayDecimals", DisplayDecimals.ToString)
       SaveAttribute(node, "DisplayFormatFlags", DisplayFormatFlags)
       SaveAttribute(node, "DisplayLevelFlags", DisplayLevelFlags)
       SaveAttribute(node, "DetailsJSON", DetailsJSON)

@@ -192,6 +192,10 @@ Public Enum PngResource
     [export_24x24xARGB_U4_png]
     [table_chart_24x24xARGB_U4_png]
     [screen_cleaner_24x24xARGB_U4_png]
+    [Add_16x16]
+    [Open_Document_16x16]
+    [Insert_Table_Row_Below_16x16]
+    [Insert_Table_Row_Above_16x16]
 End Enum
 
 Public Enum IcoResource
