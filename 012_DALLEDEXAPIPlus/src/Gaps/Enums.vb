@@ -295,6 +295,8 @@ Public Enum SpecialButtonType
     [Up]
     [IncrementUp]
     [IncrementDown]
+    [Increment]
+    [Decrement]
     [PulldownArrow]
     [DOWNARROW_GLYPH]
     [ArrowLeft]
@@ -397,6 +399,7 @@ Public Enum ImageScaleMode
     [FitToHeight]
     [ScaleSmooth]
     [FontScale]
+    [Scale]
 End Enum
 
 ''' <summary>The sound an alert plays (a grid's trade-volume alert is set to None in its designer).</summary>
