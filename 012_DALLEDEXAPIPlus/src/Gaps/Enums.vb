@@ -400,6 +400,7 @@ Public Enum ImageScaleMode
     [ScaleSmooth]
     [FontScale]
     [Scale]
+    [Normal]
 End Enum
 
 ''' <summary>The sound an alert plays (a grid's trade-volume alert is set to None in its designer).</summary>
