@@ -161,5 +161,6 @@ namespace DALLEDEX.T4Grid.Configuration
         BelowHalf = TipPanel,
         CustomPopup = TipWindow,
         ConfigEditor = TipPanel,
+        Shared = TipPanel,
     }
 }
