@@ -196,6 +196,15 @@ Public Enum PngResource
     [Open_Document_16x16]
     [Insert_Table_Row_Below_16x16]
     [Insert_Table_Row_Above_16x16]
+    [blue_gear_pad]
+    [DDE_store]
+    [person_rounded_blue]
+    [cog_edit]
+    [page_white_stack]
+    [printer_color]
+    [file_extension_pdf]
+    [page_white_copy]
+    [page_white_excel]
 End Enum
 
 Public Enum IcoResource
