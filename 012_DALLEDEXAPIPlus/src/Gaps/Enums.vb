@@ -191,15 +191,19 @@ Public Enum SkewExpiryType
     [PriorTradeDate]
 End Enum
 
+''' <summary>
+''' How a contract's slide steps are given: a number of ticks, a cash amount or a fraction of the
+''' price. The model builder, the contract user data and the analyzers name each kind differently.
+''' </summary>
 Public Enum SlideIntervalType
     [Percent]
     [Dollar]
     [Ticks]
-    [Tick]
-    [Percentage]
-    [Number]
-    [Dollars]
-    [Price]
+    [Tick] = Ticks
+    [Percentage] = Percent
+    [Number] = Ticks
+    [Dollars] = Dollar
+    [Price] = Dollar
 End Enum
 
 Public Enum OptionPayoutType
