@@ -643,7 +643,7 @@ Public Class AccountBoardGridDataAdapter : Inherits StackedGridDataAdapter : Imp
             moAccounts = loAccounts
             MarkUpdated()
         Catch ex As Exception
-            TraceException(Logging.TraceLevel.Error, ex, "", "")
+            TraceException(TraceLevel.Error, ex, "", "")
         End Try
     End Sub
 

@@ -101,11 +101,11 @@ Partial Public Class AccountPosition2
         Public ReadOnly Property Label As String
             Get
                 ' The label is rebuilt on every read, so a change of average price display shows
-                ' on the next paint without recreating items. AvgOpen falls through to the plain
+                ' on the next paint without recreating items. AvgOpenFill falls through to the plain
                 ' label, and AvgDayFill puts the Day prefix in front.
                 If GlobalCore IsNot Nothing Then
                     Select Case GlobalCore.Settings.ContractSettings.AveragePriceDisplay
-                        Case Settings.DefaultSettings.AveragePriceDisplay.AvgOpen
+                        Case Settings.DefaultSettings.AveragePriceDisplay.AvgOpenFill
                         Case Settings.DefaultSettings.AveragePriceDisplay.AvgDayFill
                             Return $"{ResourceManager.GetResourceString(Me.GetType(), "Day")}{mstrLabel}"
                     End Select

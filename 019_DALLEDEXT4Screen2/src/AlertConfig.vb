@@ -19,7 +19,7 @@ Public Class AlertConfig
       mblnEnabled As Boolean = False, _
       mstrCatagory As String = "Sounds"
 
-  Private moPlaySoundButton As ButtonValue = New ButtonValue(GetResourceString(Me.GetType(), "Play"), AddressOf OnPlaySound)
+  Private moPlaySoundButton As Configuration.ButtonValue = New Configuration.ButtonValue(GetResourceString(Me.GetType(), "Play"), AddressOf OnPlaySound)
 
   '*** Config ID ***'
   Private mConfigID As String = Guid.NewGuid().ToString()
@@ -73,11 +73,11 @@ Public Class AlertConfig
   End Property
   <Configuration.PropertyConfig("Play Sound", _
   "<h4>Play Sound</h4><hr>Play the currently selected sound.</p>", Restorable:=False)> _
-  Public Property PlaySound() As ButtonValue
+  Public Property PlaySound() As Configuration.ButtonValue
     Get
       Return moPlaySoundButton
     End Get
-    Set(ByVal value As ButtonValue)
+    Set(ByVal value As Configuration.ButtonValue)
       moPlaySoundButton = value
     End Set
   End Property
@@ -137,7 +137,7 @@ Public Class AlertConfig
     End Get
   End Property
 
-  Public Overridable Function OnGetObjectName() As String Implements IConfigurable.OnGetObjectName
+  Public Overridable Function OnGetObjectName() As String
     ' default behaviour
     Return Configuration.ConfigUtil.GetEnumValueDescription(meAlertViewType, Nothing)
   End Function

@@ -108,7 +108,7 @@ Partial Class CashPriceEditorPopupForm
 		Me.bbDown.MouseOverBackcolor = System.Drawing.Color.FromArgb(CType(CType(182, Byte), Integer), CType(CType(189, Byte), Integer), CType(CType(210, Byte), Integer))
 		Me.bbDown.Name = "bbDown"
 		Me.bbDown.Size = New System.Drawing.Size(24, 23)
-		Me.bbDown.SpecialButton = DALLEDEX.SpecialButtonType.Down
+		Me.bbDown.SpecialButton = DALLEDEX.APIPlus.SpecialButtonType.Down
 		Me.bbDown.TabIndex = 4
 		Me.bbDown.TabStop = False
 		Me.bbDown.ToolTipText = Nothing
@@ -132,7 +132,7 @@ Partial Class CashPriceEditorPopupForm
 		Me.bbPriceUp.MouseOverBackcolor = System.Drawing.Color.FromArgb(CType(CType(182, Byte), Integer), CType(CType(189, Byte), Integer), CType(CType(210, Byte), Integer))
 		Me.bbPriceUp.Name = "bbPriceUp"
 		Me.bbPriceUp.Size = New System.Drawing.Size(24, 23)
-		Me.bbPriceUp.SpecialButton = DALLEDEX.SpecialButtonType.Up
+		Me.bbPriceUp.SpecialButton = DALLEDEX.APIPlus.SpecialButtonType.Up
 		Me.bbPriceUp.TabIndex = 3
 		Me.bbPriceUp.TabStop = False
 		Me.bbPriceUp.ToolTipText = Nothing

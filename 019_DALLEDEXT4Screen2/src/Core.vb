@@ -100,7 +100,7 @@ Partial Public Class Core
                 Case cstrACCOUNTBOARD, cstrACCOUNTBOARD2
                   NewAccountBoardWindow(loChildNode, AccountBoard.Definitions.AccountViewType.Undefined)
                 Case cstrFIRMBOARD, cstrFIRMBOARD2
-                  NewFirmBoardWindow(loChildNode, FirmBoard.Definitions.FirmViewType.Undefined)
+                  NewFirmBoardWindow(loChildNode, FirmViewType.Undefined)
                 Case cstrMARKETHISTORY
                   NewMarketHistoryWindow(loChildNode, Nothing, "")
                 Case cstrOPTIONHISTORY
@@ -287,7 +287,7 @@ Partial Public Class Core
       moHost.Settings.LastTradeSpd = moSettings.GlobalSettings.LastTradeSPD
       ' PLDisplay True values unrealised P/L at bid/ask; False values it at last trade.
       If moSettings.GlobalSettings.PLDisplay Then
-        moHost.Settings.UPLCalculation = APIPlus.Settings.UPLCalculationType.BidAsk
+        moHost.Settings.UPLCalculation = APIPlus.Settings.UPLCalculationType.BestBidOffer
       Else
         moHost.Settings.UPLCalculation = APIPlus.Settings.UPLCalculationType.LastTrade
       End If

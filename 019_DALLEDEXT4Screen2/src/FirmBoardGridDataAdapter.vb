@@ -44,6 +44,7 @@ Public Class FirmBoardGridDataAdapter
         FirmPremium
         FirmFeesAndCommissions
         FirmAutoLiqAlertingMargin
+        FirmOpenPosition
     End Enum
 
     ''' <summary>
@@ -491,6 +492,12 @@ Public Class FirmBoardGridDataAdapter
         poFirmData(13) = lotw
         poFirmData(14) = poGroup.Premium
         poFirmData(15) = poGroup.FeesAndCommissions
+        ' Slot 17, FirmOpenPosition: the contracts the firm holds open, summed over its positions.
+        Dim liOpen As Integer = 0
+        For Each loPosition As APIPlus.Position In poGroup.Positions
+            liOpen += Math.Abs(loPosition.Net)
+        Next
+        poFirmData(17) = liOpen
     End Sub
 
     Private Sub UpdatePositionData(poPosition As APIPlus.Position, poPositionData() As Object, piPositionUpdateCounter As Integer)

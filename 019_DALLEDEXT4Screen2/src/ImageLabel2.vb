@@ -41,7 +41,7 @@ Public Class ImageLabel2
       ' neither resizes nor repaints.
       If (poValue IsNot moImage) Then
         moImage = poValue
-        Using oG As Drawing.Graphics = CreateGraphics
+        Using oG As System.Drawing.Graphics = CreateGraphics
           ' Adjust self size
           Size = GetMyPreferedSize(oG)
         End Using
@@ -59,7 +59,7 @@ Public Class ImageLabel2
       MyBase.Text = Value
 
       ' Unlike Image, every set re-measures, even when the text is unchanged.
-      Using oG As Drawing.Graphics = CreateGraphics
+      Using oG As System.Drawing.Graphics = CreateGraphics
         ' Adjust self size to make sure that "..." will be shown on the screen
         Size = GetMyPreferedSize(oG)
       End Using
@@ -122,7 +122,7 @@ Public Class ImageLabel2
   Protected Overrides Sub OnPaddingChanged(ByVal e As System.EventArgs)
     MyBase.OnPaddingChanged(e)
 
-    Using oG As Drawing.Graphics = CreateGraphics
+    Using oG As System.Drawing.Graphics = CreateGraphics
       ' Adjust self size
       Size = GetMyPreferedSize(oG)
       Invalidate()
@@ -155,22 +155,22 @@ Public Class ImageLabel2
         oBorderColor = oBorderColor.GetContrastForeColor(oFillColor, Enabled)
       End If
 
-      Using oPen As Drawing.Pen = New Drawing.Pen(oBorderColor)
-        Using oForeBrush As Drawing.SolidBrush = New Drawing.SolidBrush(oTextColor)
-          Using oBackBrush As Drawing.SolidBrush = New Drawing.SolidBrush(oFillColor)
+      Using oPen As System.Drawing.Pen = New System.Drawing.Pen(oBorderColor)
+        Using oForeBrush As System.Drawing.SolidBrush = New System.Drawing.SolidBrush(oTextColor)
+          Using oBackBrush As System.Drawing.SolidBrush = New System.Drawing.SolidBrush(oFillColor)
 
             ' Clear
             e.Graphics.Clear(oFillColor)
 
             ' Draw Image
-            Dim rcImage As System.Drawing.Rectangle = New Drawing.Rectangle
+            Dim rcImage As System.Drawing.Rectangle = New System.Drawing.Rectangle
             If Image IsNot Nothing Then
-              rcImage = New Drawing.Rectangle(Padding.Left, (Height - Image.Height) / 2, Image.Width, Image.Height)
+              rcImage = New System.Drawing.Rectangle(Padding.Left, (Height - Image.Height) / 2, Image.Width, Image.Height)
               ' The image is drawn as a square no larger than the height inside the padding. A
               ' 16x16 image in a label 14 high with top and bottom padding of 2 is drawn 10x10,
               ' inset 3 from its natural rectangle.
               Dim iImageDimension As Int32 = Math.Min(Math.Min(rcImage.Width, rcImage.Height), Height - (Padding.Top + Padding.Bottom))
-              Dim rcImage2 As New Drawing.Rectangle(rcImage.X + (rcImage.Width - iImageDimension) / 2, rcImage.Y + (rcImage.Height - iImageDimension) / 2, iImageDimension, iImageDimension)
+              Dim rcImage2 As New System.Drawing.Rectangle(rcImage.X + (rcImage.Width - iImageDimension) / 2, rcImage.Y + (rcImage.Height - iImageDimension) / 2, iImageDimension, iImageDimension)
               ' Text then starts at rcImage.Right plus the middle padding. With Padding.Left 2,
               ' image width 16 and middle padding 3, iOffset is 19 and the text X is 21.
               iOffset = rcImage.Right + GetMiddlePadding() - Padding.Left
@@ -184,11 +184,11 @@ Public Class ImageLabel2
               ' The box is exactly the measured text width and the full inner height, so centring
               ' only affects the vertical position.
               rcText = New RectangleF(Padding.Left + iOffset, Padding.Top, oSF.Width, Height - (Padding.Top + Padding.Bottom))
-              Using oFormat As Drawing.StringFormat = New Drawing.StringFormat(Drawing.StringFormatFlags.FitBlackBox Or Drawing.StringFormatFlags.NoWrap Or Drawing.StringFormatFlags.LineLimit Or Drawing.StringFormatFlags.NoClip)
-                oFormat.Alignment = Drawing.StringAlignment.Center
-                oFormat.LineAlignment = Drawing.StringAlignment.Center
+              Using oFormat As System.Drawing.StringFormat = New System.Drawing.StringFormat(System.Drawing.StringFormatFlags.FitBlackBox Or System.Drawing.StringFormatFlags.NoWrap Or System.Drawing.StringFormatFlags.LineLimit Or System.Drawing.StringFormatFlags.NoClip)
+                oFormat.Alignment = System.Drawing.StringAlignment.Center
+                oFormat.LineAlignment = System.Drawing.StringAlignment.Center
                 oFormat.Trimming = StringTrimming.None
-                oFormat.FormatFlags = Drawing.StringFormatFlags.FitBlackBox Or Drawing.StringFormatFlags.NoWrap Or Drawing.StringFormatFlags.NoClip
+                oFormat.FormatFlags = System.Drawing.StringFormatFlags.FitBlackBox Or System.Drawing.StringFormatFlags.NoWrap Or System.Drawing.StringFormatFlags.NoClip
                 e.Graphics.DrawString(Text, Font, oForeBrush, rcText, oFormat)
               End Using
             End If
@@ -210,9 +210,9 @@ Public Class ImageLabel2
   ''' Returns the width as left padding + image width + middle padding + text width + right padding.
   ''' The height is the larger of the text height and the current Height. Both are at least 5.
   ''' </summary>
-  Private Function GetMyPreferedSize(ByVal poGrapics As System.Drawing.Graphics) As Drawing.Size
-    Dim oTextSize = New Drawing.SizeF
-    Dim oImageSize = New Drawing.SizeF
+  Private Function GetMyPreferedSize(ByVal poGrapics As System.Drawing.Graphics) As System.Drawing.Size
+    Dim oTextSize = New System.Drawing.SizeF
+    Dim oImageSize = New System.Drawing.SizeF
 
     If Trim(Text) <> "" AndAlso poGrapics IsNot Nothing Then
       oTextSize = poGrapics.MeasureString(Text, Font)
@@ -237,7 +237,7 @@ Public Class ImageLabel2
   ''' SizeChanged, so this stops after one correction.
   ''' </summary>
   Protected Overrides Sub OnSizeChanged(ByVal e As System.EventArgs)
-    Using oG As Drawing.Graphics = CreateGraphics
+    Using oG As System.Drawing.Graphics = CreateGraphics
       ' Adjust self size
       Size = GetMyPreferedSize(oG)
       Invalidate()

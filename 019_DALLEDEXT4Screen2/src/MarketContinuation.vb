@@ -37,7 +37,7 @@ Public Class MarketContinuation
       '
       If moContract IsNot Nothing AndAlso moContinuationChartProperties IsNot Nothing AndAlso mactionMarketFound IsNot Nothing Then
 
-        If moContinuationChartProperties.ContinuationType = ContinuationType.Monthly Then
+        If moContinuationChartProperties.ContinuationType = ContinuationType.ExpirationBased Then
 
           ' Cleared before the handler is attached. The handler may then be reached both by the
           ' event and by the direct call below, but the search runs only once.
@@ -50,7 +50,7 @@ Public Class MarketContinuation
             moMarketList_MarketListComplete(moMarketList)
           End If
 
-        ElseIf moContinuationChartProperties.ContinuationType = ContinuationType.Volume Then
+        ElseIf moContinuationChartProperties.ContinuationType = ContinuationType.VolumeBased Then
           ' Asks for the most active market on the current trade date. The callback re-issues
           ' the request for earlier dates until one returns a market.
           moContract.BeginRequestActiveMarket(moContract.GetTradeDate, AddressOf ActiveMarketRequest_ChartDataComplete)
@@ -83,7 +83,7 @@ Public Class MarketContinuation
         '
         If moContract IsNot Nothing AndAlso moContinuationChartProperties IsNot Nothing AndAlso mactionMarketFound IsNot Nothing Then
 
-          If moContinuationChartProperties.ContinuationType = ContinuationType.Monthly Then
+          If moContinuationChartProperties.ContinuationType = ContinuationType.ExpirationBased Then
 
             ' Markets whose delist date is after one day before host remote time are still
             ' considered.

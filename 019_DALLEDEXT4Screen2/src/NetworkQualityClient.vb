@@ -64,7 +64,7 @@ Public Class NetworkQualityClient
     Public Sub New
         Dim nqsHost As String
         ' Each instance picks one of the two servers with equal chance.
-        If (Random.Shared.Next(0,2) Mod 2 = 0) Then
+        If ((New Random).Next(0,2) Mod 2 = 0) Then
             nqsHost = "nqs01.quality.example" 
         Else
             nqsHost = "nqs02.quality.example"

@@ -26,7 +26,7 @@ Public Class NumPicker2
 
     Private mblnKeyboardEntry As Boolean
 
-    Private msDisplayFormat As String = "0"
+    Private msDisplayFormat As String = "{0:0}"
 
     Private mblnIgnore As Boolean = False
     Private moType As Type

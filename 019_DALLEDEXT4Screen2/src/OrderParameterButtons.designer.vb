@@ -23,12 +23,12 @@ Partial Class OrderParameterButtons
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
         Me.bbEditOrderParameters = New DALLEDEX.APIPlus.BetterButton2()
-        Me.ddcbOCOs = New DALLEDEX.DropDownCheckBox()
+        Me.ddcbOCOs = New DALLEDEX.T4Screen2.DropDownCheckBox()
         Me.bcbTrail = New DALLEDEX.APIPlus.BetterCheckboxButton2()
-        Me.ddcbActivation = New DALLEDEX.DropDownCheckBox()
+        Me.ddcbActivation = New DALLEDEX.T4Screen2.DropDownCheckBox()
         Me.bcbMX = New DALLEDEX.APIPlus.BetterCheckboxButton2()
         Me.bcbGTC = New DALLEDEX.APIPlus.BetterCheckboxButton2()
-        Me.ddOrderTypes = New DALLEDEX.DropDownTabStrip2()
+        Me.ddOrderTypes = New DALLEDEX.T4Screen2.DropDownTabStrip2()
         Me.bcbAlert = New DALLEDEX.APIPlus.BetterCheckboxButton2()
         Me.SuspendLayout()
         '
@@ -179,7 +179,7 @@ Partial Class OrderParameterButtons
         Me.ddOrderTypes.HideScroll = True
         Me.ddOrderTypes.Location = New System.Drawing.Point(48, 0)
         Me.ddOrderTypes.Name = "ddOrderTypes"
-        Me.ddOrderTypes.ScaleMode = DALLEDEX.ImageScaleMode.FitToHeight
+        Me.ddOrderTypes.ScaleMode = DALLEDEX.APIPlus.ImageScaleMode.FitToHeight
         Me.ddOrderTypes.Size = New System.Drawing.Size(32, 20)
         Me.ddOrderTypes.TabIndex = 49
         Me.ddOrderTypes.TabStop = False

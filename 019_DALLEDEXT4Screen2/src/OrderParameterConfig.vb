@@ -140,6 +140,69 @@ Public Class OrderParameterConfig
         End Set
     End Property
 
+    ''' <summary>
+    ''' Only queued orders may be placed (the user has the queue-orders role but not the trading one):
+    ''' activation and market-on-close are not offered.
+    ''' </summary>
+    <Browsable(False)>
+    Public Property QueueOrdersOnly As Boolean
+
+    ''' <summary>A checked market-on-close takes the order over, as a checked alert does.</summary>
+    Private ReadOnly Property IsMarketOnClose As Boolean
+        Get
+            Return mblnActivation AndAlso meActivation = ActivationCatagoryType.MarketOnClose
+        End Get
+    End Property
+
+    ''' <summary>A checked order type other than stop-limit allows no order link and no trailing.</summary>
+    Private ReadOnly Property IsLinkableType As Boolean
+        Get
+            Return Not mblnPriceType OrElse mePriceType = PriceType.StopLimit OrElse mePriceType = PriceType.Market
+        End Get
+    End Property
+
+    Private Function Supports(ByVal peOrderType As OrderType) As Boolean
+        Return Market Is Nothing OrElse Market.IsOrderTypeSupported(peOrderType)
+    End Function
+
+    ''' <summary>The alert button is off only while a market-on-close is checked.</summary>
+    Public Function IsAlertsToolButtonEnabled() As Boolean
+        Return Not IsMarketOnClose
+    End Function
+
+    ''' <summary>Order types: not while an alert or a market-on-close is checked.</summary>
+    Public Function IsOrderTypesToolButtonEnabled() As Boolean
+        Return Not mblnAlerts AndAlso Not IsMarketOnClose
+    End Function
+
+    ''' <summary>Activation (held orders): not while an alert is checked (a market-on-close is one of its kinds).</summary>
+    Public Function IsHeldToolButtonEnabled() As Boolean
+        Return Not mblnAlerts
+    End Function
+
+    ''' <summary>Good till cancelled: where the market has it, not with an alert or a market-on-close.</summary>
+    Public Function IsGTCToolButtonEnabled() As Boolean
+        Return Not mblnAlerts AndAlso Not IsMarketOnClose AndAlso Supports(OrderType.GoodTillCanceled)
+    End Function
+
+    ''' <summary>Max show: where the market has it, not with an alert or a market-on-close.</summary>
+    Public Function IsMaxShowToolButtonEnabled() As Boolean
+        Return Not mblnAlerts AndAlso Not IsMarketOnClose AndAlso Supports(OrderType.MaximumShow)
+    End Function
+
+    ''' <summary>Order links: not with an alert, a market-on-close, a queued activation or a non-linkable order type.</summary>
+    Public Function IsOCOToolButtonEnabled() As Boolean
+        If mblnAlerts OrElse IsMarketOnClose OrElse Not IsLinkableType Then Return False
+        Return Not (mblnActivation AndAlso meActivation = ActivationCatagoryType.Queued)
+    End Function
+
+    ''' <summary>Trailing: outright markets only (no VPT), not with an alert, a market-on-close, a checked OCO or a non-linkable order type.</summary>
+    Public Function IsTrailingToolButtonEnabled() As Boolean
+        If mblnAlerts OrElse IsMarketOnClose OrElse Not IsLinkableType Then Return False
+        If mblnOrderLink AndAlso meOrderLink = DALLEDEX.OrderLink.OCO Then Return False
+        Return Market Is Nothing OrElse Market.VPT Is Nothing
+    End Function
+
     ''' <summary>Holds back ConfigurationChanged until the matching EndUpdates.</summary>
     Public Sub BeginUpdates()
         mintUpdates += 1

@@ -112,7 +112,7 @@ Public Class StackedPerfGrid
     Default Public ReadOnly Property GetGridLayout(pstrLayoutName As String) As StackedPerfGridLayout
         Get
             If moLayouts IsNot Nothing AndAlso moLayouts.Count > 0 Then
-                Return moLayouts.Item(pstrLayoutName)
+                Return moLayouts(pstrLayoutName)
             End If
             Return Nothing
         End Get
@@ -172,7 +172,7 @@ Public Class StackedPerfGrid
                 ' When no layout is selected, the first layout is used in place of the name
                 ' passed in.
                 If moLayouts.Count > 0 Then
-                    lstrLayoutName = moLayouts.Item(0).Name
+                    lstrLayoutName = moLayouts(0).Name
                 End If
             End If
 

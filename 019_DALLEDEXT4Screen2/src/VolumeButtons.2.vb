@@ -399,7 +399,7 @@ Partial Public Class VolumeButtons
         Me.ddTemplates.HideScroll = False
         Me.ddTemplates.Location = New System.Drawing.Point(321, 1)
         Me.ddTemplates.Name = "ddTemplates"
-        Me.ddTemplates.ScaleMode = DALLEDEX.Screen.ImageScaleMode.Normal
+        Me.ddTemplates.ScaleMode = DALLEDEX.APIPlus.ImageScaleMode.Normal
         Me.ddTemplates.Size = New System.Drawing.Size(140, 24)
         Me.ddTemplates.TabIndex = 37
         Me.ddTemplates.TabStop = False
@@ -489,7 +489,7 @@ Partial Public Class VolumeButtons
         Me.ddOrderTypes.HideScroll = True
         Me.ddOrderTypes.Location = New System.Drawing.Point(144, 0)
         Me.ddOrderTypes.Name = "ddOrderTypes"
-        Me.ddOrderTypes.ScaleMode = DALLEDEX.Screen.ImageScaleMode.Normal
+        Me.ddOrderTypes.ScaleMode = DALLEDEX.APIPlus.ImageScaleMode.Normal
         Me.ddOrderTypes.Size = New System.Drawing.Size(32, 24)
         Me.ddOrderTypes.TabIndex = 33
         Me.ddOrderTypes.TabStop = False

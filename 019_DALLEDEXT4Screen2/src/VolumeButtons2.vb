@@ -614,7 +614,7 @@ Partial Public Class VolumeButtons2
 
             If blnInvalidSize Then
 
-                Me.Size = New Drawing.Size(liWidth, liHeight)
+                Me.Size = New System.Drawing.Size(liWidth, liHeight)
                 Me.UpdateDisplay()
 
             End If
@@ -658,10 +658,10 @@ Partial Public Class VolumeButtons2
 
                 Dim liWidth As Integer
                 Dim liRowHeight As Integer
-                Dim lo_dlgt_right_pos As Drawing.Point
+                Dim lo_dlgt_right_pos As System.Drawing.Point
 
 
-                Using g As Drawing.Graphics = Me.CreateGraphics
+                Using g As System.Drawing.Graphics = Me.CreateGraphics
 
                     Dim stringSize As SizeF
                     ' "88888" is the widest value the boxes allow (Maximum 99999). The width is
@@ -709,7 +709,7 @@ Partial Public Class VolumeButtons2
 
                 ' Uses the pull panel's right edge, so it must come after the pull width is set
                 ' above.
-                lo_dlgt_right_pos = New Drawing.Point(pnlPull.Right, pnlOrderSwitches.Bottom)
+                lo_dlgt_right_pos = New System.Drawing.Point(pnlPull.Right, pnlOrderSwitches.Bottom)
                 If Not pnlOrderTypeParams.Location.Equals(lo_dlgt_right_pos) Then
                     pnlOrderTypeParams.Location = lo_dlgt_right_pos
                 End If

@@ -139,7 +139,7 @@ Partial Class WindowManagementGrid
         Me.ddTabs.Location = New System.Drawing.Point(98, 0)
         Me.ddTabs.Margin = New System.Windows.Forms.Padding(0)
         Me.ddTabs.Name = "ddTabs"
-        Me.ddTabs.ScaleMode = DALLEDEX.ImageScaleMode.ScaleSmooth
+        Me.ddTabs.ScaleMode = DALLEDEX.APIPlus.ImageScaleMode.ScaleSmooth
         Me.ddTabs.Size = New System.Drawing.Size(206, 20)
         Me.ddTabs.TabIndex = 35
         Me.ddTabs.TabStop = False

@@ -262,7 +262,7 @@ Public Class WindowManagementGrid
     End Sub
 
     Private Sub pgWindows_CustomDrawGroupRow(ByVal sender As Object, ByVal e As DALLEDEX.T4Grid.CustomDrawGroupRowEventArgs) Handles pgWindows.CustomDrawGroupRow
-        Dim lstrColName As String = pgWindows.GroupedColumns.Item(e.GroupLevel).Name
+        Dim lstrColName As String = pgWindows.GroupedColumns(e.GroupLevel).Name
 
         Try
             If lstrColName = SWColDataIndex.WindowDescription.ToString Then
@@ -357,7 +357,7 @@ Public Class WindowManagementGrid
                                     Dim loList As List(Of APIPlus.ContractExpiry) = Nothing
                                     ' A window opens only when the picker returns True and also
                                     ' hands back a non-null list of expiries.
-                                    If GlobalCore.Host.MarketData.ContractExpiryPicker(loList, GetResourceString(GetType(frmOptionSheet), "New Option Sheet Window"), GetResourceString(GetType(frmOptionSheet), "Please select the contract expiry months", ResourceStringFormatType.ucfirst), Nothing, Nothing) Then
+                                    If GlobalCore.Host.MarketData.ContractExpiryPicker(loList, GetResourceString(GetType(OptionSheet.frmOptionSheet), "New Option Sheet Window"), GetResourceString(GetType(OptionSheet.frmOptionSheet), "Please select the contract expiry months", ResourceStringFormatType.ucfirst), Nothing, Nothing) Then
                                         If loList IsNot Nothing Then
                                             GlobalCore.NewOptionSheetWindow(loSW.Node, loList)
                                         End If
@@ -696,8 +696,8 @@ Public Class WindowManagementGrid
     End Sub
 
     ''' <summary>
-    ''' True hides the row. Rows in the Saved state show only on the Saved tab, and ManuallySaved or
-    ''' AutoSaved rows show only on the Defaults tab. Any other state shows on both tabs. If an
+    ''' True hides the row. Rows in the Saved state show only on the Saved tab, and Manual or
+    ''' Quick rows show only on the Defaults tab. Any other state shows on both tabs. If an
     ''' exception is traced, the function falls through and returns False, so the row stays visible.
     ''' </summary>
     Private Function IsRowFiltered(ByVal poRow As GridRow) As Boolean
@@ -711,7 +711,7 @@ Public Class WindowManagementGrid
                     If meWindowViewType = WindowViewType.Defaults Then
                         lblnFiltered = True
                     End If
-                Case SavedWindowStateType.ManuallySaved, SavedWindowStateType.AutoSaved
+                Case SavedWindowStateType.Manual, SavedWindowStateType.Quick
                     If meWindowViewType = WindowViewType.Saved Then
                         lblnFiltered = True
                     End If

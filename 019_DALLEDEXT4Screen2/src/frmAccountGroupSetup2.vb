@@ -717,7 +717,7 @@ System.EventArgs) Handles txtGroupDescription.TextChanged
 
         grdAccounts.AddRow(New Object() {
                            sID, Item, New ButtonValue("X", AddressOf DeleteButtonClick, sID), 1,
-                           AccountGroup.MemberType.Last, "", New List(Of GroupMember.ContractFilter), New ButtonValue("...", AddressOf EditButtonClick, sID)})
+                           AccountGroup.MemberType.Normal, "", New List(Of GroupMember.ContractFilter), New ButtonValue("...", AddressOf EditButtonClick, sID)})
 
         ' The free list was taken before the new row claimed an account, so "+" returns only if
         ' another is still free. With 3 free, the row takes one and "+" returns; with 1 free, it
@@ -856,7 +856,7 @@ System.EventArgs) Handles txtGroupDescription.TextChanged
         ' thrown.
         If Not Disposing Then
             Try
-                ThemeController.ApplyThemeToGrid(grdAccounts, Nothing)
+                ThemeController.ApplyThemeToGrid(grdAccounts)
                 Invalidate()
             Catch ex As Exception
                 TraceException(TraceLevel.Error, ex, "", "")

@@ -166,7 +166,7 @@ Public Class frmFormPicker
 
         If (TypeOf poForm Is ContractWindow.frmContract OrElse TypeOf poForm Is frmChart OrElse TypeOf poForm Is frmMarketProfile _
             OrElse TypeOf poForm Is QuoteBoard.frmQuoteBoard OrElse TypeOf poForm Is frmSpreadMatrix _
-            OrElse TypeOf poForm Is frmOptionSheet OrElse TypeOf poForm Is MarketHistory.frmMarketHistory _
+            OrElse TypeOf poForm Is OptionSheet.frmOptionSheet OrElse TypeOf poForm Is MarketHistory.frmMarketHistory _
             OrElse TypeOf poForm Is AccountBoard.frmAccountBoard2 OrElse TypeOf poForm Is FirmBoard.frmFirmBoard2 _
             OrElse TypeOf poForm Is frmAccountActivity _
             OrElse TypeOf poForm Is OrderBook.frmOrderBook OrElse TypeOf poForm Is ForwardCurves.frmForwardCurves) _

@@ -26,7 +26,7 @@ Partial Class frmTest
         Me.ttTips = New DALLEDEX.APIPlus.BetterTip()
         Me.ToolStripEX1 = New DALLEDEX.APIPlus.ToolStripEX()
         Me.ToolStripButton1 = New System.Windows.Forms.ToolStripButton()
-        Me.NumPicker31 = New DALLEDEX.T4Screen2.NumPicker3()
+        Me.NumPicker31 = New DALLEDEX.T4Screen2.NumPicker2()
         Me.ToolStripEX1.SuspendLayout()
         Me.SuspendLayout()
         '
@@ -107,5 +107,5 @@ Partial Class frmTest
     Friend WithEvents ttTips As DALLEDEX.APIPlus.BetterTip
     Friend WithEvents ToolStripEX1 As DALLEDEX.APIPlus.ToolStripEX
     Friend WithEvents ToolStripButton1 As System.Windows.Forms.ToolStripButton
-    Friend WithEvents NumPicker31 As NumPicker3
+    Friend WithEvents NumPicker31 As NumPicker2
 End Class

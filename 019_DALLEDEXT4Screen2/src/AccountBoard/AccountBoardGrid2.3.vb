@@ -564,11 +564,11 @@ Namespace AccountBoard
         mnuPosDDESeperator.Visible = lbDDESeperatorVisible
 
 
-        ' The extremes items are shown if any column returned by GetColumns(1) holds a realized,
-        ' unrealized, equity or UPL value. The loop stops at the first match.
+        ' The extremes items are shown if any position column (GetColumns(1)) holds a realized,
+        ' unrealized or UPL extreme value. The loop stops at the first match.
         For Each loColumn As T4Grid.StackedGrid.StackedGridColumn In pgAccounts.GetColumns(1)
           Select Case loColumn.DataIndex
-            Case AccountBoardGridDataAdapter.AccountDataIndex.AccountRealized, AccountBoardGridDataAdapter.AccountDataIndex.AccountTotalRealized, AccountBoardGridDataAdapter.AccountDataIndex.AccountUnrealized, AccountBoardGridDataAdapter.AccountDataIndex.AccountEquity, AccountBoardGridDataAdapter.AccountDataIndex.AccountTotalUnrealized, AccountBoardGridDataAdapter.AccountDataIndex.AccountUPL
+            Case AccountBoardGridDataAdapter.PositionDataIndex.PositionRPL, AccountBoardGridDataAdapter.PositionDataIndex.PositionDayRPL, AccountBoardGridDataAdapter.PositionDataIndex.PositionUPL, AccountBoardGridDataAdapter.PositionDataIndex.PositionDayUPL, AccountBoardGridDataAdapter.PositionDataIndex.PositionUPLTotalSettle, AccountBoardGridDataAdapter.PositionDataIndex.PositionMaxUPL, AccountBoardGridDataAdapter.PositionDataIndex.PositionMinUPL
               mnuPosExtreamsReport.Visible = True
               mnuPosResetExtremes.Visible = True
               mnuPosExtreamsSeperator.Visible = True

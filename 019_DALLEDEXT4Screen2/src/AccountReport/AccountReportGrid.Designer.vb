@@ -75,7 +75,7 @@ Partial Class AccountReportGrid
         Me.tssbTools.Margin = New System.Windows.Forms.Padding(0)
         Me.tssbTools.Name = "tssbTools"
         Me.tssbTools.Size = New System.Drawing.Size(32, 20)
-        Me.tssbTools.SpecialButtonType = DALLEDEX.SpecialButtonType.None
+        Me.tssbTools.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
         '
         'tsbQuickSort
         '
@@ -96,7 +96,7 @@ Partial Class AccountReportGrid
         Me.tscbPositionReport.ImageTransparentColor = System.Drawing.Color.Magenta
         Me.tscbPositionReport.Name = "tscbPositionReport"
         Me.tscbPositionReport.Size = New System.Drawing.Size(92, 22)
-        Me.tscbPositionReport.SpecialButtonType = DALLEDEX.SpecialButtonType.None
+        Me.tscbPositionReport.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
         Me.tscbPositionReport.Text = "Position Report"
         '
         'tscbTradeReport
@@ -106,7 +106,7 @@ Partial Class AccountReportGrid
         Me.tscbTradeReport.ImageTransparentColor = System.Drawing.Color.Magenta
         Me.tscbTradeReport.Name = "tscbTradeReport"
         Me.tscbTradeReport.Size = New System.Drawing.Size(77, 22)
-        Me.tscbTradeReport.SpecialButtonType = DALLEDEX.SpecialButtonType.None
+        Me.tscbTradeReport.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
         Me.tscbTradeReport.Text = "Trade Report"
         '
         'ttTips

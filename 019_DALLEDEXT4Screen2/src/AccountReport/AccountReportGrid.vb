@@ -178,8 +178,8 @@ Public Class AccountReportGrid
             tsbQuickSort.ToolTipText = ResourceManager.GetResourceString(Me.GetType, "Sort Descending By Order Submission Time")
             tsbQuickSort.AutoToolTip = True
 
-            tsbProperties.ImageResource = APIImages.PngResource.cog_edit
-            tsbQuickSort.ImageResource = APIImages.PngResource.page_white_stack
+            tsbProperties.ImageResource = PngResource.cog_edit
+            tsbQuickSort.ImageResource = PngResource.page_white_stack
 
             tsTools.Renderer = StandardRenderer.DefaultRenderer()
 
@@ -217,7 +217,7 @@ Public Class AccountReportGrid
 
             Dim newButton As DALLEDEX.APIPlus.ToolStripBetterMenuItem = Nothing
 
-            newButton = tssbTools.AddItem(ResourceManager.GetResourceString(Me.GetType, "Print"), APIImages.PngResource.printer_color, AddressOf ToolClick)
+            newButton = tssbTools.AddItem(ResourceManager.GetResourceString(Me.GetType, "Print"), PngResource.printer_color, AddressOf ToolClick)
             newButton.Name = "Print"
             newButton.ToolTipText = ResourceManager.GetResourceString(Me.GetType, "Print")
             newButton.AutoToolTip = True
@@ -225,7 +225,7 @@ Public Class AccountReportGrid
             newButton.Height = 20
             newButton.Font = newFont
 
-            newButton = tssbTools.AddItem("Save to PDF", APIImages.PngResource.file_extension_pdf, AddressOf ToolClick)
+            newButton = tssbTools.AddItem("Save to PDF", PngResource.file_extension_pdf, AddressOf ToolClick)
             newButton.Name = "PDF"
             newButton.ToolTipText = ResourceManager.GetResourceString(Me.GetType, "Save to an Adobe PDF file")
             newButton.AutoToolTip = True
@@ -235,7 +235,7 @@ Public Class AccountReportGrid
             newButton.Font = newFont
 
 
-            newButton = tssbTools.AddItem(ResourceManager.GetResourceString(Me.GetType, "Copy to clipboard"), APIImages.PngResource.page_white_copy, AddressOf ToolClick)
+            newButton = tssbTools.AddItem(ResourceManager.GetResourceString(Me.GetType, "Copy to clipboard"), PngResource.page_white_copy, AddressOf ToolClick)
             newButton.Name = "Copy"
             newButton.ToolTipText = ResourceManager.GetResourceString(Me.GetType, "Copy to the clipboard")
             newButton.AutoToolTip = True
@@ -243,7 +243,7 @@ Public Class AccountReportGrid
             newButton.Height = 20
             newButton.Font = newFont
 
-            newButton = tssbTools.AddItem(ResourceManager.GetResourceString(Me.GetType, "Save to Excel"), APIImages.PngResource.page_white_excel, AddressOf ToolClick)
+            newButton = tssbTools.AddItem(ResourceManager.GetResourceString(Me.GetType, "Save to Excel"), PngResource.page_white_excel, AddressOf ToolClick)
             newButton.Name = "Excel"
             newButton.ToolTipText = ResourceManager.GetResourceString(Me.GetType, "Save to an Excel spreadsheet file")
             newButton.AutoToolTip = True
@@ -253,7 +253,7 @@ Public Class AccountReportGrid
 
             ' This resets the split button to Print each time it runs. LoadSettings later replaces
             ' it with the saved tool.
-            tssbTools.ImageResource = APIImages.PngResource.printer_color
+            tssbTools.ImageResource = PngResource.printer_color
             tssbTools.Tag = "Print"
             tssbTools.ToolTipText = ResourceManager.GetResourceString(Me.GetType, "Print")
             newButton.AutoToolTip = True

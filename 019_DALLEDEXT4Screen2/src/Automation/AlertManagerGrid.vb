@@ -258,12 +258,12 @@ Partial Public Class AlertManagerGrid
 
                     ' Finished tasks draw edit and stop in the disabled face; pause/play is
                     ' disabled outside Running and Paused.
-                    If loTask.UpdateMessage.State = AutomationTaskState.Finished Then
+                    If loTask.UpdateMessage.State = DALLEDEX.Automation.TaskDef.AutomationTaskState.Finished Then
                         loEditColor = SharedSettingsHost.Instance.DisplaySettings.Styles.GridInlineButtonFaceDisabled.FontColor
                         loCancelColor = SharedSettingsHost.Instance.DisplaySettings.Styles.GridInlineButtonFaceDisabled.FontColor
                     End If
-                    If loTask.UpdateMessage.State <> AutomationTaskState.Running AndAlso
-                       loTask.UpdateMessage.State <> AutomationTaskState.Paused Then
+                    If loTask.UpdateMessage.State <> DALLEDEX.Automation.TaskDef.AutomationTaskState.Running AndAlso
+                       loTask.UpdateMessage.State <> DALLEDEX.Automation.TaskDef.AutomationTaskState.Paused Then
                         loPauseColor = SharedSettingsHost.Instance.DisplaySettings.Styles.GridInlineButtonFaceDisabled.FontColor
                     End If
 
@@ -284,7 +284,7 @@ Partial Public Class AlertManagerGrid
 
                     'Draw buttons:
                     e.Graphics.DrawImageUnscaled(loEditImage, moEditButtonRange.Start, liTop)
-                    If loTask.UpdateMessage.State = AutomationTaskState.Paused Then
+                    If loTask.UpdateMessage.State = DALLEDEX.Automation.TaskDef.AutomationTaskState.Paused Then
                         e.Graphics.DrawImageUnscaled(loPlayImage, moPausePlayButtonRange.Start, liTop)
                     Else
                         e.Graphics.DrawImageUnscaled(loPauseImage, moPausePlayButtonRange.Start, liTop)
@@ -397,9 +397,9 @@ Partial Public Class AlertManagerGrid
                                 ' One button toggles: Running sends Pause, Paused sends Run, and
                                 ' any other state sends nothing.
                                 Case ControlButton.Pause
-                                    If loTask.UpdateMessage.State = AutomationTaskState.Running Then
+                                    If loTask.UpdateMessage.State = DALLEDEX.Automation.TaskDef.AutomationTaskState.Running Then
                                         loControl.Control = AutomationControl.Pause
-                                    ElseIf loTask.UpdateMessage.State = AutomationTaskState.Paused Then
+                                    ElseIf loTask.UpdateMessage.State = DALLEDEX.Automation.TaskDef.AutomationTaskState.Paused Then
                                         loControl.Control = AutomationControl.Run
                                     Else
                                         Exit Sub
@@ -438,25 +438,25 @@ Partial Public Class AlertManagerGrid
         Select Case menViewType
             Case ViewType.Active
                 'Hide any Finished script runs that are not flashing:
-                If loTask.UpdateMessage.State = AutomationTaskState.Finished AndAlso Not loTask.Flash Then
+                If loTask.UpdateMessage.State = DALLEDEX.Automation.TaskDef.AutomationTaskState.Finished AndAlso Not loTask.Flash Then
                     e.Filtered = True
                 End If
 
             Case ViewType.ActiveRunning
                 'Show all active, running scripts:
-                If loTask.UpdateMessage.State <> AutomationTaskState.Running Then
+                If loTask.UpdateMessage.State <> DALLEDEX.Automation.TaskDef.AutomationTaskState.Running Then
                     e.Filtered = True
                 End If
 
             Case ViewType.ActivePaused
                 'Show all active, paused scripts:
-                If loTask.UpdateMessage.State <> AutomationTaskState.Paused Then
+                If loTask.UpdateMessage.State <> DALLEDEX.Automation.TaskDef.AutomationTaskState.Paused Then
                     e.Filtered = True
                 End If
 
             Case ViewType.Finished
                 'Show all finished scripts:
-                If loTask.UpdateMessage.State <> AutomationTaskState.Finished Then
+                If loTask.UpdateMessage.State <> DALLEDEX.Automation.TaskDef.AutomationTaskState.Finished Then
                     e.Filtered = True
                 End If
 
@@ -920,11 +920,11 @@ Partial Public Class AlertManagerGrid
                 Dim llCancel As Boolean = True
 
                 'Pause/Play:
-                Dim llPause As Boolean = loTask.UpdateMessage.State = AutomationTaskState.Running OrElse
-                                         loTask.UpdateMessage.State = AutomationTaskState.Paused
+                Dim llPause As Boolean = loTask.UpdateMessage.State = DALLEDEX.Automation.TaskDef.AutomationTaskState.Running OrElse
+                                         loTask.UpdateMessage.State = DALLEDEX.Automation.TaskDef.AutomationTaskState.Paused
 
                 'Close:
-                Dim llClose As Boolean = loTask.UpdateMessage.State <> AutomationTaskState.Finished
+                Dim llClose As Boolean = loTask.UpdateMessage.State <> DALLEDEX.Automation.TaskDef.AutomationTaskState.Finished
 
                 ' Pause/play and stop follow the same state rules as the drawing code: pause/play
                 ' only while Running or Paused, stop only while not Finished. Changing one side

@@ -56,10 +56,10 @@ Public Class AlertSubmit
         End If
 
         Select Case poArgs.Config.AlertOn
-            Case Alerts.MarketAlertConfig.MarketValue.MarketPrice,
-                 Alerts.MarketAlertConfig.MarketValue.LastTradedPrice,
-                 Alerts.MarketAlertConfig.MarketValue.NominalPrice,
-                 Alerts.MarketAlertConfig.MarketValue.TheoPrice
+            Case DALLEDEX.Automation.Alerts.MarketAlertConfig.MarketValue.LastTradePrice,
+                 DALLEDEX.Automation.Alerts.MarketAlertConfig.MarketValue.BestBidPrice,
+                 DALLEDEX.Automation.Alerts.MarketAlertConfig.MarketValue.BestOfferPrice,
+                 DALLEDEX.Automation.Alerts.MarketAlertConfig.MarketValue.SettlementPrice
 
                 loSB.Append(T4Grid.Configuration.ConfigUtil.GetEnumValueDescription(poArgs.Config.AlertOn, Nothing))
                 loSB.Append(" ")
@@ -67,44 +67,44 @@ Public Class AlertSubmit
                 ' Comparisons other than the two "hitting" cases use their enum description text,
                 ' followed by the target.
                 Select Case poArgs.Config.PriceComparison
-                    Case Alerts.MarketAlertConfig.PriceCompare.HittingFromAbove
+                    Case DALLEDEX.Automation.Alerts.MarketAlertConfig.PriceCompare.HitsFromAbove
                         loSB.Append($"Hits {endBullet} from Above")
-                    Case Alerts.MarketAlertConfig.PriceCompare.HittingFromBelow
+                    Case DALLEDEX.Automation.Alerts.MarketAlertConfig.PriceCompare.HitsFromBelow
                         loSB.Append($"Hits {endBullet} from Below")
                     Case Else
                         loSB.Append($"{T4Grid.Configuration.ConfigUtil.GetEnumValueDescription(poArgs.Config.PriceComparison, Nothing)} {endBullet}")
                 End Select
 
-            Case Alerts.MarketAlertConfig.MarketValue.HighPrice
+            Case DALLEDEX.Automation.Alerts.MarketAlertConfig.MarketValue.HighPrice
                 Select Case poArgs.Config.HighLowComparison
-                    Case Alerts.MarketAlertConfig.HighLowCompare.NewToday
+                    Case DALLEDEX.Automation.Alerts.MarketAlertConfig.HighLowCompare.Changes
                         loSB.Append("Hits a New High Price")
-                    Case Alerts.MarketAlertConfig.HighLowCompare.Bullet
+                    Case DALLEDEX.Automation.Alerts.MarketAlertConfig.HighLowCompare.Reaches
                         loSB.Append($"Reaches a High of {endBullet}")
                 End Select
 
-            Case Alerts.MarketAlertConfig.MarketValue.LowPrice
+            Case DALLEDEX.Automation.Alerts.MarketAlertConfig.MarketValue.LowPrice
                 Select Case poArgs.Config.HighLowComparison
-                    Case Alerts.MarketAlertConfig.HighLowCompare.NewToday
+                    Case DALLEDEX.Automation.Alerts.MarketAlertConfig.HighLowCompare.Changes
                         loSB.Append("Hits a New Low Price")
-                    Case Alerts.MarketAlertConfig.HighLowCompare.Bullet
+                    Case DALLEDEX.Automation.Alerts.MarketAlertConfig.HighLowCompare.Reaches
                         loSB.Append($"Reaches a Low of {endBullet}")
                 End Select
 
-            Case Alerts.MarketAlertConfig.MarketValue.BestOfferVolume,
-                 Alerts.MarketAlertConfig.MarketValue.BestBidVolume
+            Case DALLEDEX.Automation.Alerts.MarketAlertConfig.MarketValue.OfferVolume,
+                 DALLEDEX.Automation.Alerts.MarketAlertConfig.MarketValue.BidVolume
                 loSB.Append(T4Grid.Configuration.ConfigUtil.GetEnumValueDescription(poArgs.Config.AlertOn, Nothing))
                 loSB.Append($" {T4Grid.Configuration.ConfigUtil.GetEnumValueDescription(poArgs.Config.BidOfferVolumeComparison, Nothing)} {poArgs.Config.TargetVolume}")
 
-            Case Alerts.MarketAlertConfig.MarketValue.TradedVolumePrice
+            Case DALLEDEX.Automation.Alerts.MarketAlertConfig.MarketValue.TradedVolume
                 Select Case poArgs.Config.TradedVolumePriceComparison
-                    Case Alerts.MarketAlertConfig.TradedVolumePriceCompare.OutsideOfSpread
+                    Case DALLEDEX.Automation.Alerts.MarketAlertConfig.TradedVolumePriceCompare.AtPrice
                         loSB.Append(T4Grid.Configuration.ConfigUtil.GetEnumValueDescription(poArgs.Config.AlertOn, Nothing))
                         loSB.Append($" @{endBullet}")
-                    Case Alerts.MarketAlertConfig.TradedVolumePriceCompare.AtOrBetter
+                    Case DALLEDEX.Automation.Alerts.MarketAlertConfig.TradedVolumePriceCompare.AtOrAbovePrice
                         loSB.Append(T4Grid.Configuration.ConfigUtil.GetEnumValueDescription(poArgs.Config.AlertOn, Nothing))
                         loSB.Append($" >={endBullet}")
-                    Case Alerts.MarketAlertConfig.TradedVolumePriceCompare.AtOrWorse
+                    Case DALLEDEX.Automation.Alerts.MarketAlertConfig.TradedVolumePriceCompare.AtOrBelowPrice
                         loSB.Append(T4Grid.Configuration.ConfigUtil.GetEnumValueDescription(poArgs.Config.AlertOn, Nothing))
                         loSB.Append($" <={endBullet}")
                 End Select
@@ -112,22 +112,22 @@ Public Class AlertSubmit
                 ' This runs after the price clause above, so both clauses are appended with no
                 ' separator and each starts with the AlertOn description.
                 Select Case poArgs.Config.TradedVolumeComparison
-                    Case Alerts.MarketAlertConfig.TradedVolumeCompare.Accumulates
+                    Case DALLEDEX.Automation.Alerts.MarketAlertConfig.TradedVolumeCompare.AccumulatesWithin
                         loSB.Append(T4Grid.Configuration.ConfigUtil.GetEnumValueDescription(poArgs.Config.AlertOn, Nothing))
                         loSB.Append($" Accumulates {poArgs.Config.TargetVolume} Within {poArgs.Config.TargetTimeSpan}")
-                    Case Alerts.MarketAlertConfig.TradedVolumeCompare.Reaches
+                    Case DALLEDEX.Automation.Alerts.MarketAlertConfig.TradedVolumeCompare.Reaches
                         loSB.Append(T4Grid.Configuration.ConfigUtil.GetEnumValueDescription(poArgs.Config.AlertOn, Nothing))
                         loSB.Append($" Reaches {poArgs.Config.TargetVolume}")
                 End Select
 
 
-            Case Alerts.MarketAlertConfig.MarketValue.TotalTradedVolume
+            Case DALLEDEX.Automation.Alerts.MarketAlertConfig.MarketValue.TotalTradedVolume
 
                 Select Case poArgs.Config.TotalTradedVolumeComparison
-                    Case Alerts.MarketAlertConfig.TotalTradedVolumeCompare.Accumulates
+                    Case DALLEDEX.Automation.Alerts.MarketAlertConfig.TotalTradedVolumeCompare.AccumulatesWithin
                         loSB.Append(T4Grid.Configuration.ConfigUtil.GetEnumValueDescription(poArgs.Config.AlertOn, Nothing))
                         loSB.Append($" Accumulates {poArgs.Config.TargetVolume} Within {poArgs.Config.TargetTimeSpan}")
-                    Case Alerts.MarketAlertConfig.TotalTradedVolumeCompare.RisesAbove
+                    Case DALLEDEX.Automation.Alerts.MarketAlertConfig.TotalTradedVolumeCompare.RisesAbove
                         loSB.Append(T4Grid.Configuration.ConfigUtil.GetEnumValueDescription(poArgs.Config.AlertOn, Nothing))
                         loSB.Append($" Rises Above {poArgs.Config.TargetVolume}")
                 End Select
@@ -142,10 +142,10 @@ Public Class AlertSubmit
         '-- Validate
 
         Select Case poArgs.Config.AlertOn
-            Case Alerts.MarketAlertConfig.MarketValue.MarketPrice,
-                 Alerts.MarketAlertConfig.MarketValue.LastTradedPrice,
-                 Alerts.MarketAlertConfig.MarketValue.NominalPrice,
-                 Alerts.MarketAlertConfig.MarketValue.TheoPrice
+            Case DALLEDEX.Automation.Alerts.MarketAlertConfig.MarketValue.LastTradePrice,
+                 DALLEDEX.Automation.Alerts.MarketAlertConfig.MarketValue.BestBidPrice,
+                 DALLEDEX.Automation.Alerts.MarketAlertConfig.MarketValue.BestOfferPrice,
+                 DALLEDEX.Automation.Alerts.MarketAlertConfig.MarketValue.SettlementPrice
 
                 If poArgs.Config.TargetPrice Is Nothing Then
                     ValidationErrors.Add("TargetPrice is Required")
@@ -153,16 +153,16 @@ Public Class AlertSubmit
 
             ' For high/low alerts, only the Bullet comparison names a target price; NewToday needs
             ' none.
-            Case Alerts.MarketAlertConfig.MarketValue.HighPrice, Alerts.MarketAlertConfig.MarketValue.LowPrice
+            Case DALLEDEX.Automation.Alerts.MarketAlertConfig.MarketValue.HighPrice, DALLEDEX.Automation.Alerts.MarketAlertConfig.MarketValue.LowPrice
                 Select Case poArgs.Config.HighLowComparison
-                    Case Alerts.MarketAlertConfig.HighLowCompare.Bullet
+                    Case DALLEDEX.Automation.Alerts.MarketAlertConfig.HighLowCompare.Reaches
                         If poArgs.Config.TargetPrice Is Nothing Then
                             ValidationErrors.Add("TargetPrice is Required")
                         End If
 
                 End Select
             ' Bid/offer volume and total traded volume alerts have no required-field check here.
-            Case Alerts.MarketAlertConfig.MarketValue.TradedVolumePrice
+            Case DALLEDEX.Automation.Alerts.MarketAlertConfig.MarketValue.TradedVolume
                 If poArgs.Config.TargetPrice Is Nothing Then
                     ValidationErrors.Add("TargetPrice is Required")
                 End If

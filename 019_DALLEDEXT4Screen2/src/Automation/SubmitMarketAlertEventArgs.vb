@@ -29,17 +29,17 @@ Namespace Automation
             ' and TS to the last traded price.
             Select Case penPriceColumn
                 Case MarketLadder.ColumnType.Bid, MarketLadder.ColumnType.BestBidPrice
-                    Me.Config.AlertOn = MarketAlertConfig.MarketValue.TheBestBid
+                    Me.Config.AlertOn = MarketAlertConfig.MarketValue.BestBidPrice
 
                     mlngBestPrice = mobjMD.DisplayBestBid.Price
 
                 Case MarketLadder.ColumnType.Ask, MarketLadder.ColumnType.BestAskPrice
-                    Me.Config.AlertOn = MarketAlertConfig.MarketValue.TheBestOffer
+                    Me.Config.AlertOn = MarketAlertConfig.MarketValue.BestOfferPrice
 
                     mlngBestPrice = mobjMD.DisplayBestOffer.Price
 
                 Case MarketLadder.ColumnType.Last, MarketLadder.ColumnType.TS
-                    Me.Config.AlertOn = MarketAlertConfig.MarketValue.LastTradedPrice
+                    Me.Config.AlertOn = MarketAlertConfig.MarketValue.LastTradePrice
 
                     mlngBestPrice = mobjMD.Market.GetTrade.DisplayLastTradePrice
 
@@ -48,15 +48,15 @@ Namespace Automation
             ' When the column is none of those listed, no reference price is read, so AlertOn and
             ' PriceComparison keep their MarketAlertConfig defaults.
             If mlngBestPrice IsNot Nothing Then
-                ' A clicked price above the current value gives GreaterThan and one below gives
-                ' LessThan; with the best bid at 100, a click at 102 gives GreaterThan and a click
-                ' at 98 gives LessThan.
+                ' A clicked price above the current value gives RisesAbove and one below gives
+                ' FallsBelow; with the best bid at 100, a click at 102 gives RisesAbove and a click
+                ' at 98 gives FallsBelow.
                 If poPrice > mlngBestPrice Then
-                    Me.Config.PriceComparison = MarketAlertConfig.PriceCompare.GreaterThan
+                    Me.Config.PriceComparison = MarketAlertConfig.PriceCompare.RisesAbove
                 ElseIf poPrice < mlngBestPrice Then
-                    Me.Config.PriceComparison = MarketAlertConfig.PriceCompare.LessThan
+                    Me.Config.PriceComparison = MarketAlertConfig.PriceCompare.FallsBelow
                 Else
-                    Me.Config.PriceComparison = MarketAlertConfig.PriceCompare.Equals
+                    Me.Config.PriceComparison = MarketAlertConfig.PriceCompare.Hits
                 End If
             End If
 
@@ -81,16 +81,16 @@ Namespace Automation
             ' Any other MarketValue only sets AlertOn, leaving the target and comparisons at their
             ' defaults.
             Select Case penAlertOn
-                Case MarketAlertConfig.MarketValue.MarketHigh
-                    Me.Config.HighLowComparison = MarketAlertConfig.HighLowCompare.High
+                Case MarketAlertConfig.MarketValue.HighPrice
+                    Me.Config.HighLowComparison = MarketAlertConfig.HighLowCompare.Changes
                     Me.Config.TargetPrice = poMarket.GetHighLow.HighPrice
 
-                Case MarketAlertConfig.MarketValue.MarketLow
-                    Me.Config.HighLowComparison = MarketAlertConfig.HighLowCompare.High
+                Case MarketAlertConfig.MarketValue.LowPrice
+                    Me.Config.HighLowComparison = MarketAlertConfig.HighLowCompare.Changes
                     Me.Config.TargetPrice = poMarket.GetHighLow.LowPrice
 
-                Case MarketAlertConfig.MarketValue.TotalTradedVol
-                    Me.Config.TotalTradedVolumeComparison = MarketAlertConfig.TotalTradedVolumeCompare.GreaterThan
+                Case MarketAlertConfig.MarketValue.TotalTradedVolume
+                    Me.Config.TotalTradedVolumeComparison = MarketAlertConfig.TotalTradedVolumeCompare.RisesAbove
                     ' The volume target starts at the current total traded volume.
                     Me.Config.TargetVolume = poMarket.GetTrade.TotalTradedVolume
                     Me.NeedsPrompt = True

@@ -47,7 +47,7 @@ Public Class frmChartAlert
     ''' them.
     ''' </summary>
     Public Sub New(ByVal poParams As WindowStartupParams)
-        MyBase.New(poParams, APIPlus.T4ClientWindow.Undefined, IcoResource.Alert)
+        MyBase.New(poParams, T4ClientWindow.Undefined, IcoResource.Alert)
 
         ' This call is required by the Windows Form Designer.
         InitializeComponent()
@@ -62,7 +62,7 @@ Public Class frmChartAlert
     ''' GetConfigurationParameters then sees them.
     ''' </summary>
     Public Sub New(ByVal poArgs As SubmitChartAlertEventArgs)
-        MyBase.New(WindowStartupParams.Empty, APIPlus.T4ClientWindow.Undefined, IcoResource.Alert)
+        MyBase.New(WindowStartupParams.Empty, T4ClientWindow.Undefined, IcoResource.Alert)
 
         ' This call is required by the Windows Form Designer.
         InitializeComponent()

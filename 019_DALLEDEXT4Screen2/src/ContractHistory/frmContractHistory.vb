@@ -29,7 +29,7 @@ Namespace ContractHistory
     Protected Overrides Sub OnCoreSettingsChanged(SettingType As Settings.DefaultSettings.SettingType)
       MyBase.OnCoreSettingsChanged(SettingType)
       If (SettingType And Settings.DefaultSettings.SettingType.Display) = Settings.DefaultSettings.SettingType.Display Then
-        ApplyThemeToTip(ttTips)
+        ThemeController.ApplyThemeToTip(ttTips)
       End If
     End Sub
 

@@ -4,9 +4,10 @@ Namespace ContractWindow
     ''' <summary>
     ''' The contract (trading) window: the account position on top, the price ladder (017) in the
     ''' middle and the volume pad with its order types and bars at the bottom. A click on a bid or
-    ''' offer cell sends a limit order at that price for the pad's left (left button) or right
-    ''' (right button) volume through 012's OrderSubmit; the pad's Pull, Flatten and Reverse act on
-    ''' the window's position.
+    ''' offer cell sends a limit order at that price (a stop or stop-limit when the pad's order type
+    ''' says so; a leg of the pad's OCO batch while its OCO link is on) for the pad's left (left
+    ''' button) or right (right button) volume through 012's OrderSubmit; the pad's Pull, Flatten
+    ''' and Reverse act on the window's position.
     ''' </summary>
     Public Class frmContract
 
@@ -116,19 +117,36 @@ Namespace ContractWindow
                 Dim liVolume As Integer = If(e.Button = MouseButtons.Right, vbPad.RightVolume, vbPad.LeftVolume)
                 If liVolume <= 0 Then Return
 
-                Dim loSubmit As APIPlus.OrderSubmit = GlobalCore.Host.AccountData.OrderSubmit(OrderSource.Screen, OrderSourceMethod.MouseClick)
                 Dim leTime As TimeType = If(vbPad.IsGTC, TimeType.GoodTillCancel, TimeType.Day)
+                ' The pad's Market is plain click trading (no order type picked): a limit at the clicked price.
+                Dim lePriceType As PriceType = PriceType.Limit
+                Dim loLimit As Price? = e.Price
+                Dim loStop As Price? = Nothing
                 Select Case vbPad.PriceType
                     Case PriceType.StopMarket
-                        loSubmit.Add(moPosition.Account, e.Market, e.BuySell, PriceType.StopMarket, leTime, liVolume, Nothing, e.Price,
-                                     OpenClose.IsNotApplicable, "", Nothing, vbPad.Activation, GlobalCore.IsPrimaryUser)
-                    Case PriceType.Market
-                        loSubmit.Add(moPosition.Account, e.Market, e.BuySell, PriceType.Market, leTime, liVolume, Nothing, Nothing,
-                                     OpenClose.IsNotApplicable, "", Nothing, vbPad.Activation, GlobalCore.IsPrimaryUser)
-                    Case Else
-                        loSubmit.Add(moPosition.Account, e.Market, e.BuySell, PriceType.Limit, leTime, liVolume, e.Price, Nothing,
-                                     OpenClose.IsNotApplicable, "", Nothing, vbPad.Activation, GlobalCore.IsPrimaryUser)
+                        lePriceType = PriceType.StopMarket
+                        loLimit = Nothing
+                        loStop = e.Price
+                    Case PriceType.StopLimit
+                        ' The stop at the clicked price, the limit the pad's distance beyond it.
+                        lePriceType = PriceType.StopLimit
+                        loStop = e.Price
+                        Dim loDistance As Price? = vbPad.StopLimitDistance
+                        If loDistance.HasValue Then
+                            loLimit = New Price(If(e.BuySell = BuySell.Buy, e.Price.Value + loDistance.Value.Value, e.Price.Value - loDistance.Value.Value))
+                        End If
                 End Select
+
+                If vbPad.Orderlink = OrderLink.OrderCancelsOrder Then
+                    ' With the OCO link on, the click adds a leg to the pad's OCO batch (sent from its bar).
+                    vbPad.OCOBar.AddOrder(e.BuySell, lePriceType, leTime, loLimit, loStop)
+                    Return
+                End If
+
+                Dim loSubmit As APIPlus.OrderSubmit = GlobalCore.Host.AccountData.OrderSubmit(OrderSource.Screen, OrderSourceMethod.MouseClick)
+                loSubmit.Add(moPosition.Account, e.Market, e.BuySell, lePriceType, leTime, liVolume, loLimit, loStop,
+                             OpenClose.IsNotApplicable, "", Nothing, vbPad.Activation, GlobalCore.IsPrimaryUser,
+                             If(vbPad.IsMaxShow, vbPad.MaxShow, 0))
                 GlobalCore.SubmitOrder(Me, loSubmit)
             Catch ex As Exception
                 TraceException(TraceLevel.Error, ex, "", "")

@@ -317,7 +317,7 @@ Partial Public Class FastGrid
 
                 ' No sort is kept in the layout. Sorting is applied from the view in
                 ' SetColumnSort.
-                .Layouts("General").SortedColumns.Clear()
+                .Item("General").SortedColumns.Clear()
                 ' Rows are matched by the ID column. RemoveRow passes MarketID as that key.
                 .SetFindDataIndex(FASTDataIndex.ID)
             End With
@@ -558,7 +558,7 @@ Partial Public Class FastGrid
                 Dim rd As SnapshotRowData = TryCast(row.RowData(FASTDataIndex.SnapshotRowData), SnapshotRowData)
                 ' Rows without a strategy item are skipped here and in Save.
                 If rd IsNot Nothing AndAlso rd.StrategyItem IsNot Nothing Then
-                    GlobalCore.OptionStrategySolverAddStrategyItem(rd.StrategyItem)
+                    GlobalCore.OptionStrategySolverAddStrategyItem(OptionStrategies.StrategyItem.FromMarket(rd.Market))
                 End If
 
             Next
@@ -572,7 +572,7 @@ Partial Public Class FastGrid
             For Each row As GridRow In pgRanking.SelectedRows
                 Dim rd As SnapshotRowData = TryCast(row.RowData(FASTDataIndex.SnapshotRowData), SnapshotRowData)
                 If rd IsNot Nothing AndAlso rd.StrategyItem IsNot Nothing Then
-                    SavedStrategies.Instance.AddStrategyItem(rd.StrategyItem, False)
+                    SavedStrategies.Instance.AddStrategyItem(OptionStrategies.StrategyItem.FromMarket(rd.Market), False)
                 End If
             Next
         Catch ex As Exception
@@ -627,11 +627,11 @@ Partial Public Class FastGrid
                                 Select Case hit.Column.DataIndex
                                     Case FASTDataIndex.NetEdgeDollars, FASTDataIndex.NetEdge
 
-                                        ' Any entry method other than AtMidSpreadMarkets processes
+                                        ' Any entry method other than (none) processes
                                         ' the click, but only PricePrompt sets a side and price.
                                         ' For the other methods bs stays None and the click falls
                                         ' through to the contract window.
-                                        bprocess = SharedSettingsHost.Instance.OptionsGlobalClickTradingConfig.EntryMethodOnNetEdge <> OptionsClickTradingConfig.EntryMethodsCWPP.AtMidSpreadMarkets
+                                        bprocess = SharedSettingsHost.Instance.OptionsGlobalClickTradingConfig.EntryMethodOnNetEdge <> OptionsClickTradingConfig.EntryMethodsCWPP.Undefined
 
                                         'executes at BID or OFFER through the price prompt
                                         If SharedSettingsHost.Instance.OptionsGlobalClickTradingConfig.EntryMethodOnNetEdge = OptionsClickTradingConfig.EntryMethodsCWPP.PricePrompt Then
@@ -667,7 +667,7 @@ Partial Public Class FastGrid
 
                                     Case FASTDataIndex.BidVolume, FASTDataIndex.BidEdge, FASTDataIndex.Bid, FASTDataIndex.Offer, FASTDataIndex.OfferEdge, FASTDataIndex.OfferVolume
 
-                                        bprocess = SharedSettingsHost.Instance.OptionsGlobalClickTradingConfig.EntryMethodOnPriceSize <> OptionsClickTradingConfig.EntryMethodsCWPP.AtMidSpreadMarkets
+                                        bprocess = SharedSettingsHost.Instance.OptionsGlobalClickTradingConfig.EntryMethodOnPriceSize <> OptionsClickTradingConfig.EntryMethodsCWPP.Undefined
 
                                         If SharedSettingsHost.Instance.OptionsGlobalClickTradingConfig.EntryMethodOnPriceSize = OptionsClickTradingConfig.EntryMethodsCWPP.PricePrompt Then
                                             ' A side and price are taken only when that side has

@@ -104,7 +104,7 @@ Partial Public Class FillBookGrid
             ' None. Setting None again is then a no-op.
             If meFillViewType <> value Then
                 meFillViewType = value
-                If meFillViewType <> FillViewType.None Then
+                If meFillViewType <> FillViewType.Undefined Then
                     ' Tab items must be named after the enum's ToString text for this lookup to
                     ' find them.
                     ddTabs.SelectItem(meFillViewType.ToString, True)

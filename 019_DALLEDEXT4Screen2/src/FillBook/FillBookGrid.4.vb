@@ -94,12 +94,12 @@ Partial Public Class FillBookGrid
                 pgFills.GroupMode = GroupMode.SortAndMove
 
                 Select Case meFillViewType
-                    Case FillViewType.PositionGrpO, FillViewType.PositionGrpP
+                    Case FillViewType.FillsByPriceGrpByPosition, FillViewType.FillsAndLegFillsByPriceGrpByPosition
                         ' The config fed here must match the one chosen in tsbProperties_Click, or
                         ' the properties panel edits columns that are not on screen.
                         moColumnConfigGrpByPosition.SetLayoutColumns(pgFills.SelectedGridLayout.Columns)
 
-                    Case FillViewType.OrderGrpO, FillViewType.OrderGrpP
+                    Case FillViewType.FillsByPriceGrpByOrder, FillViewType.FillsAndLegFillsByPriceGrpByOrder
                         moColumnConfigGrpByOrder.SetLayoutColumns(pgFills.SelectedGridLayout.Columns)
 
                     Case Else
@@ -154,8 +154,8 @@ Partial Public Class FillBookGrid
             Dim oColumnConfig As IConfigurable = moColumnConfig
 
             Select Case meFillViewType
-                Case FillViewType.PositionGrpO, FillViewType.PositionGrpP : oColumnConfig = moColumnConfigGrpByPosition
-                Case FillViewType.OrderGrpO, FillViewType.OrderGrpP : oColumnConfig = moColumnConfigGrpByOrder
+                Case FillViewType.FillsByPriceGrpByPosition, FillViewType.FillsAndLegFillsByPriceGrpByPosition : oColumnConfig = moColumnConfigGrpByPosition
+                Case FillViewType.FillsByPriceGrpByOrder, FillViewType.FillsAndLegFillsByPriceGrpByOrder : oColumnConfig = moColumnConfigGrpByOrder
                 Case Else : oColumnConfig = moColumnConfig
             End Select
 
@@ -183,14 +183,14 @@ Partial Public Class FillBookGrid
         Dim poColumn As PerfGridColumn = Nothing
 
         Select Case meFillViewType
-            Case FillViewType.OrderGrpO, FillViewType.OrderGrpP
+            Case FillViewType.FillsByPriceGrpByOrder, FillViewType.FillsAndLegFillsByPriceGrpByOrder
                 ' Order views sort GroupObject descending and Position views ascending, matching
                 ' the defaults SetView applies on a view switch.
                 pgFills.SortColumn(pgFills.Columns("GroupObject"), SortDirection.Descending, False)
                 pgFills.SortColumn(pgFills.Columns("Price"), SortDirection.Ascending, True)
                 pgFills.SortColumn(pgFills.Columns("LegPrice"), SortDirection.Ascending, True)
 
-            Case FillViewType.PositionGrpO, FillViewType.PositionGrpP
+            Case FillViewType.FillsByPriceGrpByPosition, FillViewType.FillsAndLegFillsByPriceGrpByPosition
                 pgFills.SortColumn(pgFills.Columns("GroupObject"), SortDirection.Ascending, False)
                 pgFills.SortColumn(pgFills.Columns("Price"), SortDirection.Ascending, True)
                 pgFills.SortColumn(pgFills.Columns("LegPrice"), SortDirection.Ascending, True)

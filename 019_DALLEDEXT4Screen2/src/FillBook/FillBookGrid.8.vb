@@ -119,7 +119,7 @@ Partial Public Class FillBookGrid
                         Dim lstrStatus As String = ""
                         ' Any status other than Working or WorkingAtExchange is shown as
                         ' Completed.
-                        If loOrder.Status = DALLEDEX.APIPlus.OrderStatus.Working OrElse loOrder.Status = DALLEDEX.APIPlus.OrderStatus.WorkingAtExchange Then
+                        If loOrder.Status = DALLEDEX.OrderStatus.Working OrElse loOrder.Status = DALLEDEX.OrderStatus.WorkingAtExchange Then
                             lstrStatus = "Working"
                         Else
                             lstrStatus = "Completed"

@@ -27,6 +27,10 @@ Namespace FillBook
             FillsAndLegFillsByPriceGrpByPosition = 2
             FillsByPriceGrpByOrder = 3
             FillsAndLegFillsByPriceGrpByOrder = 4
+            Totals = 5
+            Detail = 6
+            Timesale = 7
+            TimesaleDetail = 8
         End Enum
 
         ''' <summary>

@@ -327,7 +327,7 @@ Partial Class FirmBoardGrid2
         Me.bbClearSearch.MouseOverBackcolor = System.Drawing.Color.FromArgb(CType(CType(182, Byte), Integer), CType(CType(189, Byte), Integer), CType(CType(210, Byte), Integer))
         Me.bbClearSearch.Name = "bbClearSearch"
         Me.bbClearSearch.Size = New System.Drawing.Size(20, 20)
-        Me.bbClearSearch.SpecialButton = SpecialButtonType.Back
+        Me.bbClearSearch.SpecialButton = SpecialButtonType.Close
         Me.bbClearSearch.TabIndex = 5
         Me.bbClearSearch.TabStop = False
         Me.bbClearSearch.TargetReplaceColor = False

@@ -1082,13 +1082,13 @@ Partial Public Class FirmBoardGrid2
                         End If
                     Case FirmViewType.OpenPosition
                         aobjData = CType(e.ViewRow.RowData, Object())
-                        dblPos = CDbl(aobjData(BaseFirmPositionDataAdapter.FirmPositionDataIndex.FirmOpenPosition))
+                        dblPos = CDbl(aobjData(FirmBoardGridDataAdapter.FirmDataIndex.FirmOpenPosition))
                         If dblPos = 0 Then
                             e.Filtered = True
                         End If
                     Case FirmViewType.NoPosition
                         aobjData = CType(e.ViewRow.RowData, Object())
-                        dblPos = CDbl(aobjData(BaseFirmPositionDataAdapter.FirmPositionDataIndex.FirmOpenPosition))
+                        dblPos = CDbl(aobjData(FirmBoardGridDataAdapter.FirmDataIndex.FirmOpenPosition))
                         If dblPos <> 0 Then
                             e.Filtered = True
                         End If

@@ -282,20 +282,20 @@ Public Class ForwardCurveDisplay
                         (OrderSource.SpreadMatrix, OrderSourceMethod.None)
                     Dim loDepth As MarketDepth = loHitInfo.Market.GetDepth
                     Try
-                        ' The side comes from which button was hit, and the price from the best
+                        ' The side comes from what was hit (a price joins that side, a volume takes it), and the price from the best
                         ' bid or best offer including implied prices. Any other hit type leaves
                         ' the side at None, so no order line is added.
                         Select Case loHitInfo.HitType
-                            Case T4Controls.SpreadMatrix.MatrixHitType.BidBtn
+                            Case T4Controls.SpreadMatrix.MatrixHitType.BestBidPrice
                                 liSide = BuySell.Buy
                                 lnPrice = loDepth.BestBidWithImplied.Price
-                            Case T4Controls.SpreadMatrix.MatrixHitType.BidSell
+                            Case T4Controls.SpreadMatrix.MatrixHitType.BestBidVolume
                                 liSide = BuySell.Sell
                                 lnPrice = loDepth.BestBidWithImplied.Price
-                            Case T4Controls.SpreadMatrix.MatrixHitType.OfferBuy
+                            Case T4Controls.SpreadMatrix.MatrixHitType.BestOfferPrice
                                 liSide = BuySell.Sell
                                 lnPrice = loDepth.BestOfferWithImplied.Price
-                            Case T4Controls.SpreadMatrix.MatrixHitType.OfferBtn
+                            Case T4Controls.SpreadMatrix.MatrixHitType.BestOfferVolume
                                 liSide = BuySell.Buy
                                 lnPrice = loDepth.BestOfferWithImplied.Price
                         End Select
@@ -862,14 +862,14 @@ Public Class ForwardCurveDisplay
         Dim liExpiry As Integer = 0
         If StartMarketTabPicker.SelectedItem IsNot Nothing Then liExpiry = StartMarketTabPicker.SelectedItem.ExpiryDate
 
-        If moCurveLink.Settings.TableDisplay = ForwardCurvesSettings.Display.None Then
+        If moCurveLink.Settings.TableDisplay = 0 Then
             CurveGrid.Hide()
         Else
             CurveGrid.Show()
         End If
 
         ' ChartDisplay is a flag set, so the outright and spread charts are shown independently.
-        If (moCurveLink.Settings.ChartDisplay And ForwardCurvesSettings.ChartDisplays.Outright) <> ForwardCurvesSettings.ChartDisplays.Outright Then
+        If (moCurveLink.Settings.ChartDisplay And ForwardCurvesSettings.Display.Outrights) <> ForwardCurvesSettings.Display.Outrights Then
             OutrightChartsPanel.Hide()
             ' A hidden chart's row is switched to AutoSize so the remaining percent row takes its
             ' space. Row 2 is the outright chart and row 3 is the spread chart.
@@ -879,7 +879,7 @@ Public Class ForwardCurveDisplay
             CurveTableLayoutPanel.RowStyles(2).SizeType = System.Windows.Forms.SizeType.Percent
         End If
 
-        If (moCurveLink.Settings.ChartDisplay And ForwardCurvesSettings.ChartDisplays.Spread) <> ForwardCurvesSettings.ChartDisplays.Spread Then
+        If (moCurveLink.Settings.ChartDisplay And ForwardCurvesSettings.Display.CalendarSpreads) <> ForwardCurvesSettings.Display.CalendarSpreads Then
             SpreadChartsPanel.Hide()
             CurveTableLayoutPanel.RowStyles(3).SizeType = System.Windows.Forms.SizeType.AutoSize
         Else

@@ -399,6 +399,24 @@ Partial Public Class Core
     End Sub
 #End Region
 
+#Region " Chart sharing "
+    ''' <summary>
+    ''' Shares a chart: its settings node is saved with the user's settings on the server under
+    ''' "ChartShare_" and the share id (a new one when psShareID is empty); the link names that id.
+    ''' </summary>
+    Public Function ShareChart(ByVal poNode As XmlNode, ByVal psShareID As String) As Task(Of ShareChartArgs)
+        Return Task.Run(Function()
+                            Dim loArgs As New ShareChartArgs
+                            loArgs.ShareID = If(psShareID <> "", psShareID, Guid.NewGuid().ToString("N"))
+                            loArgs.OwnerID = moHost.UserData.Username
+                            Dim loDoc As New XmlDocument
+                            loDoc.AppendChild(loDoc.ImportNode(poNode, True))
+                            loArgs.Sharing = moHost.UserData.MasterUser.SaveUserSettings(loDoc, "ChartShare_" & loArgs.ShareID)
+                            Return loArgs
+                        End Function)
+    End Function
+#End Region
+
 #Region " User settings (workspace) "
     ''' <summary>The folder of the named local layouts.</summary>
     Private Function GetCacheFolder() As String
@@ -783,7 +801,7 @@ Partial Public Class Core
 #Region " Windows "
     Private Sub NewWindow(ByVal poParams As WindowStartupParams, Optional ByVal pbSingleInstance As Boolean = False)
         If moForms.MainForm IsNot Nothing AndAlso moForms.MainForm.InvokeRequired Then
-            moForms.MainForm.BeginInvoke(New NewWindowDelegate(AddressOf moForms.NewWindow), poParams, pbSingleInstance)
+            moForms.MainForm.BeginInvoke(New Action(Of WindowStartupParams, Boolean)(AddressOf moForms.NewWindow), poParams, pbSingleInstance)
         Else
             moForms.NewWindow(poParams, pbSingleInstance)
         End If

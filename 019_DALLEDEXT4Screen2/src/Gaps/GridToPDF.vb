@@ -13,8 +13,21 @@ Partial Public Module modGlobal
     Private Const PDF_LINE_HEIGHT As Integer = 11
 
     Public Sub GridToPDF(ByVal poGrid As T4Grid.T4Grid, ByVal poOwnerForm As Form, ByVal psTitle As String)
+        If poGrid Is Nothing Then Exit Sub
+        SavePDF(poOwnerForm, psTitle, Function() GridToPDFBytes(poGrid, psTitle))
+    End Sub
+
+    ''' <summary>
+    ''' A stacked grid (account and firm boards) as a PDF: the visible columns of both levels side by
+    ''' side, one line per child row prefixed with its parent's cells, or the parent's cells alone.
+    ''' </summary>
+    Public Sub GridToPDF(ByVal poGrid As T4Grid.StackedGrid.StackedGridView, ByVal poOwnerForm As Form, ByVal psTitle As String)
+        If poGrid Is Nothing Then Exit Sub
+        SavePDF(poOwnerForm, psTitle, Function() StackedGridToPDFBytes(poGrid, psTitle))
+    End Sub
+
+    Private Sub SavePDF(ByVal poOwnerForm As Form, ByVal psTitle As String, ByVal poBytes As Func(Of Byte()))
         Try
-            If poGrid Is Nothing Then Exit Sub
             Using loDialog As New SaveFileDialog()
                 loDialog.Filter = "PDF Files (*.pdf)|*.pdf"
                 Dim sName As String = String.Format("{0} {1:d MMM yyyy HHmmss}", psTitle, HighResolutionDateTime.Now)
@@ -23,7 +36,7 @@ Partial Public Module modGlobal
                 Next
                 loDialog.FileName = sName
                 If loDialog.ShowDialog(poOwnerForm) <> DialogResult.OK OrElse loDialog.FileName = "" Then Exit Sub
-                File.WriteAllBytes(loDialog.FileName, GridToPDFBytes(poGrid, psTitle))
+                File.WriteAllBytes(loDialog.FileName, poBytes())
                 Process.Start(loDialog.FileName)
             End Using
         Catch ex As Exception
@@ -31,22 +44,53 @@ Partial Public Module modGlobal
         End Try
     End Sub
 
+    Friend Function StackedGridToPDFBytes(ByVal poGrid As T4Grid.StackedGrid.StackedGridView, ByVal psTitle As String) As Byte()
+        Dim loParentCols = poGrid.GetColumns(0).Where(Function(c) c.Visible).ToList()
+        Dim loChildCols = poGrid.GetColumns(1).Where(Function(c) c.Visible).ToList()
+        Dim loWidths As New List(Of Integer)
+        Dim loLines As New List(Of String())
+        loLines.Add(loParentCols.Concat(loChildCols).Select(Function(c) c.Caption).ToArray())
+        For Each loCol In loParentCols.Concat(loChildCols)
+            loWidths.Add(loCol.Width)
+        Next
+        For Each loRow In poGrid.GetRowSnapshot(False)
+            Dim loParent = StackedCellTexts(loRow, loParentCols)
+            If loRow.ChildRows IsNot Nothing AndAlso loRow.ChildRows.Count > 0 Then
+                For Each loChild In loRow.ChildRows
+                    loLines.Add(loParent.Concat(StackedCellTexts(loChild, loChildCols)).ToArray())
+                Next
+            Else
+                loLines.Add(loParent.Concat(loChildCols.Select(Function(c) "")).ToArray())
+            End If
+        Next
+        Return PDFTableBytes(psTitle, loWidths, loLines)
+    End Function
+
+    Private Function StackedCellTexts(ByVal poRow As T4Grid.StackedGrid.StackedGridViewRow, ByVal poCols As List(Of T4Grid.StackedGrid.StackedGridColumn)) As List(Of String)
+        Dim aoData As Object() = poRow.RowData
+        Return poCols.Select(Function(c) If(aoData IsNot Nothing AndAlso c.DataIndex >= 0 AndAlso c.DataIndex < aoData.Length, poRow.GetFormattedCellText(c), "")).ToList()
+    End Function
+
     ''' <summary>The PDF document: a title line, the column captions, then one line per visible row.</summary>
     Friend Function GridToPDFBytes(ByVal poGrid As T4Grid.T4Grid, ByVal psTitle As String) As Byte()
         Dim loCols As List(Of T4Grid.GridColumn) = GridReportColumns(poGrid)
-        ' Column x positions in proportion to the grid's column widths across the printable width.
-        Dim dTotal As Double = Math.Max(1, loCols.Sum(Function(c) Math.Max(c.Width, 1)))
-        Dim aX(loCols.Count - 1) As Double
-        Dim dX As Double = PDF_MARGIN
-        For i As Integer = 0 To loCols.Count - 1
-            aX(i) = dX
-            dX += Math.Max(loCols(i).Width, 1) / dTotal * (PDF_PAGE_WIDTH - 2 * PDF_MARGIN)
-        Next
-
         Dim loLines As New List(Of String())
         loLines.Add(loCols.Select(Function(c) c.Caption).ToArray())
         For Each loRow As T4Grid.GridRow In GridReportRows(poGrid, False)
             loLines.Add(loCols.Select(Function(c) loRow.GetCellDisplayValue(c)).ToArray())
+        Next
+        Return PDFTableBytes(psTitle, loCols.Select(Function(c) c.Width).ToList(), loLines)
+    End Function
+
+    ''' <summary>The PDF table: column x positions from the widths, the first line as captions.</summary>
+    Private Function PDFTableBytes(ByVal psTitle As String, ByVal poWidths As List(Of Integer), ByVal loLines As List(Of String())) As Byte()
+        ' Column x positions in proportion to the grid's column widths across the printable width.
+        Dim dTotal As Double = Math.Max(1, poWidths.Sum(Function(w) Math.Max(w, 1)))
+        Dim aX(poWidths.Count - 1) As Double
+        Dim dX As Double = PDF_MARGIN
+        For i As Integer = 0 To poWidths.Count - 1
+            aX(i) = dX
+            dX += Math.Max(poWidths(i), 1) / dTotal * (PDF_PAGE_WIDTH - 2 * PDF_MARGIN)
         Next
 
         Dim iPerPage As Integer = (PDF_PAGE_HEIGHT - 2 * PDF_MARGIN) \ PDF_LINE_HEIGHT - 2
@@ -57,7 +101,7 @@ Partial Public Module modGlobal
             sb.AppendFormat("BT /F1 {0} Tf {1} {2} Td ({3}) Tj ET", PDF_FONT_SIZE + 2, PDF_MARGIN, dY, PdfText(psTitle)).Append(vbLf)
             dY -= 2 * PDF_LINE_HEIGHT
             For iLine As Integer = iStart To Math.Min(loLines.Count - 1, iStart + iPerPage - 1)
-                For i As Integer = 0 To loCols.Count - 1
+                For i As Integer = 0 To poWidths.Count - 1
                     sb.AppendFormat(Globalization.CultureInfo.InvariantCulture, "BT /F1 {0} Tf {1:0.##} {2:0.##} Td ({3}) Tj ET", PDF_FONT_SIZE, aX(i), dY, PdfText(loLines(iLine)(i))).Append(vbLf)
                 Next
                 dY -= PDF_LINE_HEIGHT

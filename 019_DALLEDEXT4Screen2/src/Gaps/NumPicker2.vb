@@ -125,8 +125,18 @@ Partial Public Class NumPicker2
     ''' <summary>Called once the picker is loaded, to adjust its editor.</summary>
     Public Property InitializeEditor() As Action(Of NumPicker2)
 
-    ''' <summary>The quantity bar that drives this picker, when a window shows one.</summary>
-    Public Property NumPickerBar() As Control
+    Private moNumPickerBar As NumPickerBar2
+
+    ''' <summary>The quantity bar that drives this picker, when a window shows one (it writes into this picker).</summary>
+    Public Property NumPickerBar() As NumPickerBar2
+        Get
+            Return moNumPickerBar
+        End Get
+        Set(ByVal value As NumPickerBar2)
+            moNumPickerBar = value
+            If value IsNot Nothing Then value.NumPicker = Me
+        End Set
+    End Property
 
     ''' <summary>The picker's TextChanged follows its editor's text.</summary>
     Private Sub txtValue_TextChanged(ByVal sender As Object, ByVal e As EventArgs) Handles txtValue.TextChanged

@@ -237,5 +237,56 @@ Namespace Portfolio.Config
         <PropertyConfig("MA Equity Slides", "Shows the MA Equity Slides column.")>
         Public Property ShowMAEquitySlides As Boolean = True
 
+        ''' <summary>
+        ''' Whether the slide report row of this name shows in the view; each row name maps to one of
+        ''' the Show flags (for example "Delta" to ShowSlideDelta, "PositionEquityShockUp" and
+        ''' "PositionEquityShockDown" to ShowSlidePositionEquityShock). Unknown names are hidden.
+        ''' </summary>
+        Public Function IsConfigEnabled(ByVal name As String) As Boolean
+            Select Case name
+                Case "PriorDayInvTheoPL" : Return ShowSlideChangeToTheoPLPreviousInventoryOnly
+                Case "TodaysInvTheoPL" : Return ShowSlideChangeToTheoPLTodayTradesOnly
+                Case "TheoPL" : Return ShowSlideChangeToTheoPL
+                Case "PLChange" : Return ShowSlideChangeToTheoPLChange
+                Case "PositionEquity" : Return ShowSlidePositionEquity
+                Case "PositionEquityShockUp", "PositionEquityShockDown" : Return ShowSlidePositionEquityShock
+                Case "PositionEquityChange" : Return ShowSlidePositionEquityChange
+                Case "PositionEquityShockUpChange", "PositionEquityShockDownChange" : Return ShowSlidePositionEquityShockChange
+                Case "PositionEquitySlideAndShockUpChange", "PositionEquitySlideAndShockDownChange" : Return ShowSlidePositionEquitySlideAndShockChange
+                Case "PositionEquityChangeAtExpiration" : Return ShowSlidePositionEquityChangeAtExpiration
+                Case "PositionEquityAtExpiration" : Return ShowSlidePositionEquityAtExpiration
+                Case "PEChangeShockImpactUndUpVolUp", "PEChangeShockImpactUndUpVolDown", "PEChangeShockImpactUndDownVolUp", "PEChangeShockImpactUndDownVolDown" : Return ShowSlidePEChangeShockImpact
+                Case "MaintenanceMargin" : Return ShowSlideMaintenanceMargin
+                Case "MaintenanceMarginUVS", "MaintenanceMarginLVS" : Return ShowSlideMaintenanceMarginVarianceScan
+                Case "InitialMargin" : Return ShowSlideInitialMargin
+                Case "InitialMarginUVS", "InitialMarginLVS" : Return ShowSlideInitialMarginVarianceScan
+                Case "Price" : Return ShowSlideUnderlyingPrice
+                Case "IntervalChange" : Return ShowSlideIntervalChange
+                Case "Delta" : Return ShowSlideDelta
+                Case "ExpiryDelta" : Return ShowSlideExpiryDelta
+                Case "Vega" : Return ShowSlideVegaDollars
+                Case "Gamma" : Return ShowSlideGamma
+                Case "Theta" : Return ShowSlideThetaDollars
+                Case "OEV" : Return ShowSlideOEV
+                Case "OEG" : Return ShowSlideOEG
+                Case "OET" : Return ShowSlideOET
+                Case "COEV" : Return ShowSlideCOEV
+                Case "COEG" : Return ShowSlideCOEG
+                Case "COET" : Return ShowSlideCOET
+                Case "DeltaTime" : Return ShowSlideDeltaTime
+                Case "VegaTime" : Return ShowSlideVegaDollarsTime
+                Case "DeltaVol" : Return ShowSlideDeltaVol
+                Case "VegaVol" : Return ShowSlideVegaDollarsVol
+                Case "DeltaInterestRate" : Return ShowSlideDeltaInterestRate
+                Case "NetOptionCountUpside", "NetOptionCountDownside" : Return ShowSlideNetOptionCountUpsideDownside
+                Case "NetOptionCountAboveUnderlying", "NetOptionCountBelowUnderlying" : Return ShowSlideNetOptionCountAboveBelowUnderlying
+                Case "NetOptionCount" : Return ShowSlideNetOptionCount
+                Case "SkewRiskCashUpside", "SkewRiskCashDownside" : Return ShowSlideSkewRiskCashUpsideDownside
+                Case "SkewRiskDeltaUpside", "SkewRiskDeltaDownside" : Return ShowSlideSkewRiskDeltaUpsideDownside
+                Case "SkewRiskVegaUpside", "SkewRiskVegaDownside" : Return ShowSlideSkewRiskVegaUpsideDownside
+            End Select
+            Return False
+        End Function
+
     End Class
 End Namespace

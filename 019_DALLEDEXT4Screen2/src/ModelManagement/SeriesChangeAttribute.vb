@@ -72,11 +72,11 @@ Namespace ModelManagement
                 'Compare the series and its config
                 changeflags = changeflags Or CompareMemberInfo(curseries, newseries)
 
-                Dim oldconfig As SeriesConfig = Nothing
+                Dim oldconfig As OptionSheet.Config.SeriesConfig = Nothing
                 ' The TryGetConfigEx results are ignored. If either lookup fails, that config is
                 ' Nothing, and CompareMemberInfo throws on it, which the Catch below absorbs.
                 curseries.Config.TryGetConfigEx(oldconfig)
-                Dim newconfig As SeriesConfig = Nothing
+                Dim newconfig As OptionSheet.Config.SeriesConfig = Nothing
                 newseries.Config.TryGetConfigEx(newconfig)
                 changeflags = changeflags Or CompareMemberInfo(oldconfig, newconfig)
 

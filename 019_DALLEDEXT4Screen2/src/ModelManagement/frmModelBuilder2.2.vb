@@ -23,7 +23,7 @@ Namespace ModelManagement
         ''' Called for each configurable member to decide whether it is shown, read-only or
         ''' disabled. Non-property members are always displayed.
         ''' </summary>
-        Private Function LeftTopConfigMemberFilter(ByVal memberinfo As MemberInfo, ByVal filterreason As FilterReason) As ConfigFilter Implements IConfigurable.ConfigMemberFilter
+        Private Function LeftTopConfigMemberFilter(ByVal memberinfo As MemberInfo, ByVal filterreason As FilterReason) As ConfigFilter
             Try
                 LeftTopConfigMemberFilter = ConfigFilter.Display
 
@@ -183,7 +183,7 @@ Namespace ModelManagement
                                             Case NameOf(OptionSheet.Config.SeriesConfig.BasisCash)
                                                 ' Basis cash is shown only for the jump-diffusion
                                                 ' binomial model.
-                                                If moProfile.Series.Config.ModelType = ModelType.JumpDiffusionBinomial Then
+                                                If moProfile.Series.Config.ModelType = OptionsMath.ModelType.JumpDiffusionBinomial Then
                                                     LeftTopConfigMemberFilter = ConfigFilter.Display
                                                 End If
 

@@ -457,7 +457,7 @@ Partial Class frmModelBuilder2
         Me.ddTabs.HideScroll = False
         Me.ddTabs.Location = New System.Drawing.Point(0, 25)
         Me.ddTabs.Name = "ddTabs"
-        Me.ddTabs.ScaleMode = DropDownTabStrip2.ImageScaleMode.Scale
+        Me.ddTabs.ScaleMode = ImageScaleMode.Scale
         Me.ddTabs.Size = New System.Drawing.Size(272, 20)
         Me.ddTabs.TabIndex = 34
         Me.ddTabs.TabStop = False

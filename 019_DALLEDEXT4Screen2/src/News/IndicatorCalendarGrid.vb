@@ -295,7 +295,7 @@ Public Class IndicatorCalendarGrid
         If e.Column.DataIndex = IColDataIndex.Links Then
             Dim podetails As IndicatorDetails = e.Row.RowData(IColDataIndex.IndicatorDetails)
             If Not String.IsNullOrEmpty(podetails.PreferredLink) Then
-                Dim poImage As System.Drawing.Image = Resources.GetMonocromeImage(Resources.PngResource.Add_16x16, Theme.Instance.Styles.GridDisplay.FontColor, False)
+                Dim poImage As System.Drawing.Image = Resources.GetMonocromeImage(PngResource.Add_16x16, Theme.Instance.Styles.GridDisplay.FontColor, False)
 
                 e.DrawCellBackground()
 
@@ -557,10 +557,10 @@ Public Class IndicatorCalendarGrid
 
     Public Sub InitTools()
         Try
-            Me.bbProperties.ImageResource = Resources.PngResource.Open_Document_16x16
-            Me.bbPrint.ImageResource = Resources.PngResource.Print_16x16
-            Me.optExpand.ImageResource = Resources.PngResource.Insert_Table_Row_Below_16x16
-            Me.optCollapse.ImageResource = Resources.PngResource.Insert_Table_Row_Above_16x16
+            Me.bbProperties.ImageResource = PngResource.Open_Document_16x16
+            Me.bbPrint.ImageResource = PngResource.Print_16x16
+            Me.optExpand.ImageResource = PngResource.Insert_Table_Row_Below_16x16
+            Me.optCollapse.ImageResource = PngResource.Insert_Table_Row_Above_16x16
 
             If mhashCategories.Count > 0 Then
                 Me.bbCategoryFilter.BackColor = Color.FromArgb(221, 221, 248)

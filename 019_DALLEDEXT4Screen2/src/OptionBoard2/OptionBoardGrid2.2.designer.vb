@@ -46,7 +46,7 @@ Partial Public Class OptionBoardGrid2
         Me.pnlTicketControl2 = New System.Windows.Forms.Panel()
         Me.lblMarket = New DALLEDEX.APIPlus.BetterLabel2()
         Me.pgMarkets = New DALLEDEX.T4Screen2.PerfGrid()
-        Me.mobSummary = New DALLEDEX.T4Screen2.OBSummary()
+        Me.mobSummary = New DALLEDEX.T4Screen2.OptionBoard2.OBSummary()
         Me.mnuContext.SuspendLayout()
         CType(Me.picFocus, System.ComponentModel.ISupportInitialize).BeginInit()
         Me.pnlOrderControls.SuspendLayout()
@@ -231,7 +231,7 @@ Partial Public Class OptionBoardGrid2
         '
         Me.wsbNew.AllowSubMenus = False
         Me.wsbNew.AutoSize = False
-        Me.wsbNew.DefaultWindowMenu = DALLEDEX.APIPlus.T4ClientWindow.Undefined
+        Me.wsbNew.DefaultWindowMenu = T4ClientWindow.Undefined
         Me.wsbNew.DisplayStyle = System.Windows.Forms.ToolStripItemDisplayStyle.Image
         Me.wsbNew.DropDownImageScaling = System.Windows.Forms.ToolStripItemImageScaling.None
         Me.wsbNew.DropDownPadding = New System.Windows.Forms.Padding(0)

@@ -76,7 +76,7 @@ Partial Public Class OptionBoardGrid2
 			pgMarkets.Dock = System.Windows.Forms.DockStyle.Fill
 			pgMarkets.BringToFront()
 
-			tsbProperties.ImageResource = DALLEDEX.ImageResources.blue_gear_pad
+			tsbProperties.ImageResource = PngResource.blue_gear_pad
 			' new icon for properties
 
 			TabPicker1.ClearTabs()
@@ -86,13 +86,13 @@ Partial Public Class OptionBoardGrid2
 			TabPicker1.SortUsing(New OptionBoardTabComparer)
 
 			tsbDDE.DisplayStyle = System.Windows.Forms.ToolStripItemDisplayStyle.ImageAndText
-			tsbDDE.ImageResource = DALLEDEX.ImageResources.DDE_store
+			tsbDDE.ImageResource = PngResource.DDE_store
 			tsbDDE.ToolTipText = ResourceManager.GetResourceString( Me.GetType, "Copy DDE links for this optionboard" )
 			tsbDDE.Text = ResourceManager.GetResourceString( Me.GetType, "DDE" )
 			tsbDDE.AutoToolTip = True
 
 			acctSearch.Text = ""
-			acctSearch.ImageResource = DALLEDEX.ImageResources.person_rounded_blue
+			acctSearch.ImageResource = PngResource.person_rounded_blue
 			acctSearch.DynamicImageMode = DynamicImageMode.Brightness
 			acctSearch.ScaleMode = DALLEDEX.APIPlus.ImageScaleMode.FitToItemBounds
 
@@ -123,10 +123,10 @@ Partial Public Class OptionBoardGrid2
 			mnuContext.ShowImageMargin = False
 
 			'''' until all icons have been updated ...
-			tsbProperties.ImageResource = DALLEDEX.ImageResources.blue_gear_pad
-			acctSearch.ImageResource = DALLEDEX.ImageResources.person_rounded_blue
+			tsbProperties.ImageResource = PngResource.blue_gear_pad
+			acctSearch.ImageResource = PngResource.person_rounded_blue
 			acctSearch.DynamicImageMode = DynamicImageMode.Brightness
-			tsbDDE.ImageResource = DALLEDEX.ImageResources.DDE_store
+			tsbDDE.ImageResource = PngResource.DDE_store
 
 
 		Catch ex As Exception
@@ -162,7 +162,7 @@ Partial Public Class OptionBoardGrid2
 								' Each grid row must hold its OptionGridRow2 in cell 1. The
 								' assignment converts the cell to that type, so a row built any
 								' other way throws here and stops the rest of the cleanup.
-								CallGridRow = GridRow.Cell(1)
+								CallGridRow = GridRow(1)
 								' The handler is detached before the row is disposed. Otherwise a
 								' market update arriving afterwards would still call
 								' OnMarketUpdate on this closing panel.

@@ -137,7 +137,7 @@ Partial Public Class OptionBoardGrid2
                         e.DrawCellBackground()
                         e.DrawCellBorder()
 
-                        Using loSF As New StringFormat(Drawing.StringFormatFlags.FitBlackBox Or Drawing.StringFormatFlags.NoWrap Or Drawing.StringFormatFlags.NoClip)
+                        Using loSF As New StringFormat(System.Drawing.StringFormatFlags.FitBlackBox Or System.Drawing.StringFormatFlags.NoWrap Or System.Drawing.StringFormatFlags.NoClip)
                             Using loText As New SolidBrush(e.Style.ForeColor)
                                 loSF.Trimming = StringTrimming.None
                                 loSF.LineAlignment = StringAlignment.Center
@@ -296,7 +296,7 @@ Partial Public Class OptionBoardGrid2
 			e.DrawCellBorder()
 			e.DrawSortGylph()
 
-            Using loSF As New StringFormat(Drawing.StringFormatFlags.FitBlackBox Or Drawing.StringFormatFlags.NoWrap Or Drawing.StringFormatFlags.NoClip)
+            Using loSF As New StringFormat(System.Drawing.StringFormatFlags.FitBlackBox Or System.Drawing.StringFormatFlags.NoWrap Or System.Drawing.StringFormatFlags.NoClip)
 
                 Using loText As New SolidBrush(e.Style.ForeColor)
                     loSF.Trimming = StringTrimming.None

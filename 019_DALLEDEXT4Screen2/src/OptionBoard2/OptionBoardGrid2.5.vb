@@ -292,7 +292,7 @@ Partial Public Class OptionBoardGrid2
                         blnReturn = False
 
                     ' Esc and "/" both cancel the ticket.
-                    Case ControlChars.Esc, "/"c
+                    Case ChrW(Keys.Escape), "/"c
                         'Cancel Ticket
                         DisableTicket()
                         e.Handled = True

@@ -24,7 +24,7 @@ Namespace OptionBoard2
         'It can be modified using the Windows Form Designer.  
         'Do not modify it using the code editor.
         <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
-            Me.OMG = New DALLEDEX.OptionBoardGrid2
+            Me.OMG = New DALLEDEX.T4Screen2.OptionBoard2.OptionBoardGrid2
             Me.SuspendLayout()
             '
             'OMG

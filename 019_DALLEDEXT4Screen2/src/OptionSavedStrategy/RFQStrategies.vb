@@ -95,7 +95,7 @@ Namespace OptionSavedStrategy
         Private Sub MarketData_MarketRFQ(poMarket As APIPlus.Market, penBuySell As BuySell, piVolume As Integer, psID As String, pdTime As Date)
             Try
                 ' RFQs on markets that are not options are ignored.
-                If OptionsMath.Util.Modeling.GetFutureOption(poMarket.ContractType) = FutureOptionType.OPTION Then
+                If OptionsMath.Util.Modeling.GetFutureOption(poMarket.ContractType) = OptionsMath.FutureOptionType.OPTION Then
                     Dim strategyitem As StrategyItem = Nothing
                     ' Matches on the same Market object, not on StrategyID. A repeat RFQ refreshes
                     ' the time and calls Init again but does not move the item, so eviction
@@ -166,9 +166,9 @@ Namespace OptionSavedStrategy
 
 
 #Region "IStrategiesCollection"
-        Public Event StrategyRemoved As IStrategiesCollection.StrategyRemovedEventHandler
-        Public Event StrategyUpdated As IStrategiesCollection.StrategyUpdatedEventHandler
-        Public Event StrategyCheckSubscription As IStrategiesCollection.StrategyCheckSubscriptionEventHandler
+        Public Event StrategyRemoved As IStrategiesCollection.StrategyRemovedEventHandler Implements IStrategiesCollection.StrategyRemoved
+        Public Event StrategyUpdated As IStrategiesCollection.StrategyUpdatedEventHandler Implements IStrategiesCollection.StrategyUpdated
+        Public Event StrategyCheckSubscription As IStrategiesCollection.StrategyCheckSubscriptionEventHandler Implements IStrategiesCollection.StrategyCheckSubscription
 
         Public ReadOnly Property CalculationTimer As OptionSheet.CalculationTimer
             Get

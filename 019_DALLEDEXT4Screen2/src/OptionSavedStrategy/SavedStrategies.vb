@@ -214,7 +214,7 @@ Namespace OptionSavedStrategy
                             ' Strategies are built in this callback, after the leg contracts'
                             ' markets have loaded, because legs need real Market objects.
                             Dim contractlistmarketsloader As New APIPlus.ContractListMarketsLoader(
-                                    Sub(contractlist)
+                                    Sub(contractlist As List(Of Contract))
                                         Dim xmlnodes2 As XmlNodeList = oSettingsNodecopy.SelectNodes("descendant-or-self::SavedStrategies/Strategy")
 
                                         If xmlnodes2 IsNot Nothing Then
@@ -381,9 +381,9 @@ Namespace OptionSavedStrategy
             End Try
         End Sub
 
-        Public Event StrategyRemoved As IStrategiesCollection.StrategyRemovedEventHandler
-        Public Event StrategyUpdated As IStrategiesCollection.StrategyUpdatedEventHandler
-        Public Event StrategyCheckSubscription As IStrategiesCollection.StrategyCheckSubscriptionEventHandler
+        Public Event StrategyRemoved As IStrategiesCollection.StrategyRemovedEventHandler Implements IStrategiesCollection.StrategyRemoved
+        Public Event StrategyUpdated As IStrategiesCollection.StrategyUpdatedEventHandler Implements IStrategiesCollection.StrategyUpdated
+        Public Event StrategyCheckSubscription As IStrategiesCollection.StrategyCheckSubscriptionEventHandler Implements IStrategiesCollection.StrategyCheckSubscription
 
         Public ReadOnly Property CalculationTimer() As OptionSheet.CalculationTimer
             Get

@@ -29,7 +29,7 @@ Namespace OptionSheet
         Friend WithEvents tsControls As APIPlus.ToolStripEX
         Friend WithEvents btnExpandAllToolstrips As APIPlus.ToolStripBetterCheckButton
         Friend WithEvents btnProperties As APIPlus.ToolStripBetterButton
-        Friend WithEvents wsbNew As DALLEDEX.T4Screen2.OptionSheet.WindowSplitButton2
+        Friend WithEvents wsbNew As DALLEDEX.T4Screen2.WindowSplitButton2
         Friend WithEvents lblSeries As APIPlus.ToolStripBetterLabel
         Friend WithEvents lblDTE As APIPlus.ToolStripBetterLabel
         Friend WithEvents lblFutSettle As APIPlus.ToolStripBetterLabel

@@ -86,7 +86,7 @@ Partial Friend Class OptionSheetGrid
                 ' objProfile.Config.AllowManualDTE instead. If no config can be read, the flag
                 ' stays False.
                 Dim lbolAllowManualDTE As Boolean = False
-                Dim loProfileConfig As ProfileConfig = Nothing
+                Dim loProfileConfig As Config.ProfileConfig = Nothing
                 If moGridController.Profile.Config.TryGetConfigEx(loProfileConfig) Then
                     lbolAllowManualDTE = loProfileConfig.AdvConfig.AllowManualDTE
                 End If
@@ -272,7 +272,7 @@ Partial Friend Class OptionSheetGrid
 
     Private Sub IncrementFuturesPrice(ByVal increase As Boolean)
         Try
-            Dim loConfig As ProfileConfig = Nothing
+            Dim loConfig As Config.ProfileConfig = Nothing
 
             ' A click starts from the static price if one is set, otherwise from the live ATM
             ' price. If neither exists, nothing changes. Any result is stored as a static price,
@@ -467,7 +467,7 @@ Partial Friend Class OptionSheetGrid
 
     Private Sub btnVolByIncrTickUp_Click(sender As Object, e As System.EventArgs) Handles btnVolByIncrTickUp.Click
         Try
-            Dim loConfig As ProfileConfig = Nothing
+            Dim loConfig As Config.ProfileConfig = Nothing
 
             If moGridController.Profile.Config.TryGetConfigEx(loConfig) Then
                 ' The volatility step comes from the skew config's VolatilityIncrement. If no
@@ -502,7 +502,7 @@ Partial Friend Class OptionSheetGrid
 
     Private Sub btnVolByIncrTickDown_Click(sender As Object, e As System.EventArgs) Handles btnVolByIncrTickDown.Click
         Try
-            Dim loConfig As ProfileConfig = Nothing
+            Dim loConfig As Config.ProfileConfig = Nothing
 
             If moGridController.Profile.Config.TryGetConfigEx(loConfig) Then
                 Dim lnVolIncrement As Double? = loConfig.SkewConfig.Increments.VolatilityIncrement
@@ -544,11 +544,11 @@ Partial Friend Class OptionSheetGrid
             Dim lbolGlobalClickTradingNotAllowed = SharedSettingsHost.Instance.OptionsGlobalClickTradingConfig.ViewOnlySheet
             Dim lnGlobalClickTradingQuantity As Integer = SharedSettingsHost.Instance.OptionsGlobalClickTradingConfig.FutureQuantity
 
-            Dim loConfig As ProfileConfig = Nothing
+            Dim loConfig As Config.ProfileConfig = Nothing
             ' If no stored profile config exists, a new ProfileConfig is used, so the ViewOnly and
             ' quantity checks below always have an object.
             If Not moGridController.Profile.Config.TryGetConfigEx(loConfig) Then
-                loConfig = New ProfileConfig(moGridController.Profile)
+                loConfig = New Config.ProfileConfig(moGridController.Profile)
             End If
             ' The futures window opens only when neither the global setting nor the profile marks
             ' the sheet view-only.

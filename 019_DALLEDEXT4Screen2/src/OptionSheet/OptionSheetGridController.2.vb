@@ -169,9 +169,9 @@ Partial Friend Class OptionSheetGridController
     ''' These colours apply only until the first theme change or DisplayRefresh overwrites them from
     ''' the sheet format settings.
     ''' </summary>
-    Private moLightBorderStyle As New BorderStyle(1, Drawing.Color.DarkGray)
-    Private moDarkBorderStyle As New BorderStyle(1, Drawing.Color.Black)
-    Private moAccentBorderStyle As New BorderStyle(1, Drawing.Color.Orange)
+    Private moLightBorderStyle As New BorderStyle(1, System.Drawing.Color.DarkGray)
+    Private moDarkBorderStyle As New BorderStyle(1, System.Drawing.Color.Black)
+    Private moAccentBorderStyle As New BorderStyle(1, System.Drawing.Color.Orange)
 
     Public Sub New(ByVal poGrid As T4Grid.T4Grid)
         ' A grid is mandatory. Every method here dereferences moGrid without a check.

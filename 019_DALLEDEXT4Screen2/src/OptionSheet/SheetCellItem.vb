@@ -18,6 +18,17 @@ Namespace OptionSheet
             moGrid = grid
         End Sub
 
+        ''' <summary>
+        ''' Starts the cell's live updates while it is displayed. Cells without live data have
+        ''' nothing to start.
+        ''' </summary>
+        Public Overridable Sub Start()
+        End Sub
+
+        ''' <summary>Stops the cell's live updates when it is no longer displayed.</summary>
+        Public Overridable Sub [Stop]()
+        End Sub
+
         ''' <summary>The grid the cell belongs to.</summary>
         Public ReadOnly Property Grid As T4Grid.T4Grid
             Get

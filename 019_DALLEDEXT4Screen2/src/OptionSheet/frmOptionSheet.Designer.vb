@@ -53,10 +53,10 @@ Partial Class frmOptionSheet
         Me.btnSortDTE = New DALLEDEX.APIPlus.ToolStripBetterButton()
         Me.tsMain = New DALLEDEX.T4Chart.Controls.ToolStripEx()
         Me.ddbViews = New System.Windows.Forms.ToolStripDropDownButton()
-        Me.wsbNew = New DALLEDEX.T4Screen2.OptionSheet.WindowSplitButton2()
+        Me.wsbNew = New DALLEDEX.T4Screen2.WindowSplitButton2()
         Me.btnContractWindowEntry = New DALLEDEX.APIPlus.ToolStripCheckButton()
         Me.btnCenterSheet = New DALLEDEX.APIPlus.ToolStripBetterButton()
-        Me.navSheets = New DALLEDEX.T4Screen2.OptionSheet.MultiButton()
+        Me.navSheets = New DALLEDEX.T4Screen2.MultiButton()
         Me.pnlSheets = New System.Windows.Forms.Panel()
         Me.ttTips = New DALLEDEX.APIPlus.BetterTip()
         Me.pnlToolstrip.SuspendLayout()
@@ -124,7 +124,7 @@ Partial Class frmOptionSheet
         Me.btnExpandAllToolstrips.Margin = New System.Windows.Forms.Padding(4, 1, 3, 0)
         Me.btnExpandAllToolstrips.Name = "btnExpandAllToolstrips"
         Me.btnExpandAllToolstrips.Size = New System.Drawing.Size(23, 20)
-        Me.btnExpandAllToolstrips.SpecialButtonType = DALLEDEX.T4Screen2.SpecialButtonType.Undefined
+        Me.btnExpandAllToolstrips.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.Undefined
         '
         'btnSortDTE
         '
@@ -172,7 +172,7 @@ Partial Class frmOptionSheet
         Me.wsbNew.Margin = New System.Windows.Forms.Padding(0, 1, 4, 0)
         Me.wsbNew.Name = "wsbNew"
         Me.wsbNew.Size = New System.Drawing.Size(32, 20)
-        Me.wsbNew.SpecialButton = DALLEDEX.T4Screen2.SpecialButtonType.Undefined
+        Me.wsbNew.SpecialButton = DALLEDEX.APIPlus.SpecialButtonType.Undefined
         '
         'btnContractWindowEntry
         '
@@ -182,7 +182,7 @@ Partial Class frmOptionSheet
         Me.btnContractWindowEntry.Margin = New System.Windows.Forms.Padding(2, 1, 4, 0)
         Me.btnContractWindowEntry.Name = "btnContractWindowEntry"
         Me.btnContractWindowEntry.Size = New System.Drawing.Size(23, 20)
-        Me.btnContractWindowEntry.SpecialButtonType = DALLEDEX.T4Screen2.SpecialButtonType.Undefined
+        Me.btnContractWindowEntry.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.Undefined
         Me.btnContractWindowEntry.Text = "vb.net"
         '
         'btnCenterSheet

@@ -29,8 +29,8 @@ Public Class frmOptionSheet
     ''' <summary>
     ''' Holds the default value for the button value setting. This is used to call the OnSetDefaultWindow
     ''' </summary>
-    Private mDefaultButtonValue As ButtonValue
-    Private mDefaultSaveCopyValue As ButtonValue
+    Private mDefaultButtonValue As Configuration.ButtonValue
+    Private mDefaultSaveCopyValue As Configuration.ButtonValue
 
     ''' <summary>
     ''' Holds the context of the config object to add width the editor if available
@@ -98,7 +98,7 @@ Public Class frmOptionSheet
     Public Event ConfigurationChanged As EventHandler(Of ConfigChangedEventArgs) Implements IConfigHost.ConfigurationChanged
 
     ''' <summary>Raises the configuration changed event.</summary>
-    Public Sub RaiseConfigChanged()
+    Public Sub RaiseConfigChanged() Implements IConfigHost.RaiseConfigChanged
         RaiseEvent ConfigurationChanged(Me, ConfigChangedEventArgs.Empty)
     End Sub
 
@@ -891,11 +891,11 @@ Public Class frmOptionSheet
 
 
                     '(beginwidth, minheight), maxwidth, beginheight, maxheight)
-                    navSheets.SetScaleBothTemplate(New Point(liSideButtonSize, 0), New Drawing.Size(Me.moSheets.Count * 10, navSheets.Height))
-                    navSheets.SetScaleHeightTemplate(New Point(0, 0), New Drawing.Size(liSideButtonSize, navSheets.Height))
+                    navSheets.SetScaleBothTemplate(New Point(liSideButtonSize, 0), New System.Drawing.Size(Me.moSheets.Count * 10, navSheets.Height))
+                    navSheets.SetScaleHeightTemplate(New Point(0, 0), New System.Drawing.Size(liSideButtonSize, navSheets.Height))
 
-                    navSheets.Add("Left", New Drawing.Rectangle(0, 0, liSideButtonSize / 2, mconNavDistFromEdge), MultiButtonItem.SpecialButtonType.Left, Nothing, CheckModeType.Undefined, False, MultiButtonItem.ScaleModeType.Height, False, False)
-                    navSheets.Add("Right", New Drawing.Rectangle(liSideButtonSize / 2, 0, liSideButtonSize / 2, mconNavDistFromEdge), MultiButtonItem.SpecialButtonType.Right, Nothing, CheckModeType.Undefined, False, MultiButtonItem.ScaleModeType.Height, False, False)
+                    navSheets.Add("Left", New System.Drawing.Rectangle(0, 0, liSideButtonSize / 2, mconNavDistFromEdge), MultiButtonItem.SpecialButtonType.Left, Nothing, CheckModeType.Undefined, False, MultiButtonItem.ScaleModeType.Height, False, False)
+                    navSheets.Add("Right", New System.Drawing.Rectangle(liSideButtonSize / 2, 0, liSideButtonSize / 2, mconNavDistFromEdge), MultiButtonItem.SpecialButtonType.Right, Nothing, CheckModeType.Undefined, False, MultiButtonItem.ScaleModeType.Height, False, False)
 
                     Dim loSheet As OptionSheetGrid = Nothing
 
@@ -906,7 +906,7 @@ Public Class frmOptionSheet
                         ' tags still match moSheets positions.
                         If loSheet IsNot Nothing AndAlso loSheet.IsBuilt Then
 
-                            Dim loNewItm As MultiButtonItem = navSheets.Add(liLop.ToString, New Drawing.Rectangle(liLop * 10, 0, 10, mconNavDistFromEdge), loSheet.ShortDescription, Nothing, False, CheckModeType.Undefined, False, MultiButtonItem.ScaleModeType.Both, False, False)
+                            Dim loNewItm As MultiButtonItem = navSheets.Add(liLop.ToString, New System.Drawing.Rectangle(liLop * 10, 0, 10, mconNavDistFromEdge), loSheet.ShortDescription, Nothing, False, CheckModeType.Undefined, False, MultiButtonItem.ScaleModeType.Both, False, False)
                             ' The tag is the sheet's index in moSheets. Any reorder or removal
                             ' therefore needs BuildNavBar again, or clicks jump to the wrong
                             ' sheet.
@@ -930,13 +930,13 @@ Public Class frmOptionSheet
 
 
                     '(beginwidth, minheight), maxwidth, beginheight, maxheight)
-                    navSheets.SetScaleBothTemplate(New Point(0, liSideButtonSize), New Drawing.Size(mconNavDistFromEdge, Me.moSheets.Count * 10))
-                    navSheets.SetScaleWidthTemplate(New Point(0, 0), New Drawing.Size(mconNavDistFromEdge, liSideButtonSize))
+                    navSheets.SetScaleBothTemplate(New Point(0, liSideButtonSize), New System.Drawing.Size(mconNavDistFromEdge, Me.moSheets.Count * 10))
+                    navSheets.SetScaleWidthTemplate(New Point(0, 0), New System.Drawing.Size(mconNavDistFromEdge, liSideButtonSize))
 
                     ' The Up/Down arrows keep the names "Left" and "Right". navSheets_ItemClicked
                     ' and UpdateNavBar look them up by those names in both layouts.
-                    navSheets.Add("Left", New Drawing.Rectangle(0, 0, mconNavDistFromEdge, liSideButtonSize / 2), MultiButtonItem.SpecialButtonType.Up, Nothing, CheckModeType.Undefined, False, MultiButtonItem.ScaleModeType.Width, False, False)
-                    navSheets.Add("Right", New Drawing.Rectangle(0, liSideButtonSize / 2, mconNavDistFromEdge, liSideButtonSize / 2), MultiButtonItem.SpecialButtonType.Down, Nothing, CheckModeType.Undefined, False, MultiButtonItem.ScaleModeType.Width, False, False)
+                    navSheets.Add("Left", New System.Drawing.Rectangle(0, 0, mconNavDistFromEdge, liSideButtonSize / 2), MultiButtonItem.SpecialButtonType.Up, Nothing, CheckModeType.Undefined, False, MultiButtonItem.ScaleModeType.Width, False, False)
+                    navSheets.Add("Right", New System.Drawing.Rectangle(0, liSideButtonSize / 2, mconNavDistFromEdge, liSideButtonSize / 2), MultiButtonItem.SpecialButtonType.Down, Nothing, CheckModeType.Undefined, False, MultiButtonItem.ScaleModeType.Width, False, False)
 
 
                     Dim loSheet As OptionSheetGrid = Nothing
@@ -946,7 +946,7 @@ Public Class frmOptionSheet
 
                         If loSheet IsNot Nothing AndAlso loSheet.IsBuilt Then
 
-                            Dim loNewItm As MultiButtonItem = navSheets.Add(liLop.ToString, New Drawing.Rectangle(0, liLop * 10, mconNavDistFromEdge, 10), loSheet.ShortDescription, Nothing, False, CheckModeType.Undefined, False, MultiButtonItem.ScaleModeType.Both, False, True)
+                            Dim loNewItm As MultiButtonItem = navSheets.Add(liLop.ToString, New System.Drawing.Rectangle(0, liLop * 10, mconNavDistFromEdge, 10), loSheet.ShortDescription, Nothing, False, CheckModeType.Undefined, False, MultiButtonItem.ScaleModeType.Both, False, True)
                             loNewItm.Tag = liLop
 
                             loNewItm.SetBorders(True, True, True, True)
@@ -1282,7 +1282,7 @@ Public Class frmOptionSheet
 
 #Region "Save and Load Settings"
 
-    Public Function GetConfigurationParameters() As System.Collections.Generic.IEnumerable(Of ConfigParameter) Implements IConfigurable.GetConfigurationParameters
+    Public Function GetConfigurationParameters() As System.Collections.Generic.IEnumerable(Of ConfigParameter) Implements IConfigHost.GetConfigurationParameters
         Dim loConfigBuilder As New ConfigBuilder(Me, moCContext)
         Try
             loConfigBuilder.AddComponent(Me)
@@ -1395,9 +1395,9 @@ Public Class frmOptionSheet
         SuspendLayout()
         Try
 
-            mDefaultButtonValue = New ButtonValue(ResourceManager.GetResourceString(Me.GetType(), "Save as Default"), _
+            mDefaultButtonValue = New Configuration.ButtonValue(ResourceManager.GetResourceString(Me.GetType(), "Save as Default"), _
                                                   AddressOf OnSetDefaultWindow)
-            mDefaultSaveCopyValue = New ButtonValue(ResourceManager.GetResourceString(Me.GetType(), "Save Copy"), _
+            mDefaultSaveCopyValue = New Configuration.ButtonValue(ResourceManager.GetResourceString(Me.GetType(), "Save Copy"), _
                                                     AddressOf OnSaveCopy)
 
 
@@ -1438,7 +1438,7 @@ Public Class frmOptionSheet
     ''' Allow the user to set this as the default window.
     ''' </summary>
     <PropertyConfig("Layout", "Sets the default window.", Restorable:=False)> _
-    Public ReadOnly Property DefaultWindow() As ButtonValue
+    Public ReadOnly Property DefaultWindow() As Configuration.ButtonValue
         Get
             Return mDefaultButtonValue
         End Get
@@ -1448,7 +1448,7 @@ Public Class frmOptionSheet
     ''' Let the user save a copy of the Options Sheet.
     ''' </summary>
     <PropertyConfig("Save", "Saves a copy of the window settings.", Restorable:=False)> _
-        Public ReadOnly Property NewSaveCopy() As ButtonValue
+        Public ReadOnly Property NewSaveCopy() As Configuration.ButtonValue
         Get
             Return mDefaultSaveCopyValue
         End Get

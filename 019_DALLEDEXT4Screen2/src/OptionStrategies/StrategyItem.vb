@@ -1640,7 +1640,7 @@ Namespace OptionStrategies
                     If Me.moStrategyMarket.IsOrderTypeSupported(APIPlus.OrderType.RFQ) Then
                         ' The RFQ is a day order with no side and zero quantity on the strategy
                         ' market. It is sent only if the market supports RFQ.
-                        Dim orderSubmit As APIPlus.OrderSubmit = modMain.GlobalCore.Host.AccountData.OrderSubmit()
+                        Dim orderSubmit As APIPlus.OrderSubmit = modMain.GlobalCore.Host.AccountData.OrderSubmit(OrderSource.Strategy)
                         orderSubmit.Add(modMain.GlobalCore.Account, Me.moStrategyMarket, BuySell.None, PriceType.RFQ, TimeType.Day, 0)
                         orderSubmit.Submit()
                     End If

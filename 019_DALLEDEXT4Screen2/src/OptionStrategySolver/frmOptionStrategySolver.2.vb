@@ -67,7 +67,7 @@ Partial Public Class frmOptionStrategySolver
     End Sub
 
     Public Sub New(ByVal poParams As WindowStartupParams)
-        MyBase.New(poParams, App.T4ClientWindow.OptionStrategySolver, App.IcoResource.IcoOptions)
+        MyBase.New(poParams, T4ClientWindow.OptionStrategySolver, IcoResource.IcoOptions)
 
         Try
             'caution, changing these lines can affect code in designer
@@ -104,12 +104,12 @@ Partial Public Class frmOptionStrategySolver
                 btnSave.Visible = False
             End If
 
-            btnProperties.ImageResource = App.PngResource.IconTool
-            btnClear.ImageResource = App.PngResource.IconEdit
-            btnClear.DynamicImageMode = App.DynamicImageMode.HotGray
-            btnSave.ImageResource = App.PngResource.IconSave
-            btnBuySell.ImageResource = App.PngResource.BuySell
-            btnSendToQuoteboard.ImageResource = App.PngResource.arrowup_16
+            btnProperties.ImageResource = PngResource.IconTool
+            btnClear.ImageResource = PngResource.IconEdit
+            btnClear.DynamicImageMode = DynamicImageMode.HotGray
+            btnSave.ImageResource = PngResource.IconSave
+            btnBuySell.ImageResource = PngResource.BuySell
+            btnSendToQuoteboard.ImageResource = PngResource.arrowup_16
 
             ' Tooltips stay off at start on the form and on all four strips.
             ttTips.Active = False
@@ -137,7 +137,7 @@ Partial Public Class frmOptionStrategySolver
             ' ClearAll applies the same default, so a cleared window matches a new one.
             moConfig.FuturesPriceCalculationScope = moConfig.DefaultFuturesPriceScope
 
-            Me.MinimumSize = New Drawing.Size(300, 150)
+            Me.MinimumSize = New System.Drawing.Size(300, 150)
 
         Catch ex As Exception
             modTrace.TraceException(TraceLevel.Error, ex, "", "")
@@ -252,7 +252,7 @@ Partial Public Class frmOptionStrategySolver
     ''' <summary>
     ''' buysell defaults to 0 when the caller gives no side.
     ''' </summary>
-    Friend Sub AddLeg(ByVal market As Market, legprice As Price?, Optional legdelta As String = "", Optional buysell As App.BuySell = 0)
+    Friend Sub AddLeg(ByVal market As Market, legprice As Price?, Optional legdelta As String = "", Optional buysell As BuySell = 0)
         Try
             ' Adding a leg always shows the window and brings it to the front.
             Me.Show()
@@ -273,7 +273,7 @@ Partial Public Class frmOptionStrategySolver
                     Dim templatebase As Templates.StrategyTemplateBase = Nothing
                     ' Legs are rebuilt after the ratio change, so template matching sees the new
                     ' ratio.
-                    Dim legs As List(Of IStrategyLeg) = GetBuySellLegs(GetEditorLegs()).ConvertAll(Function(leg As StrategyLegBase) leg)
+                    Dim legs As List(Of IStrategyLeg) = GetBuySellLegs(GetEditorLegs()).ConvertAll(Of IStrategyLeg)(Function(leg As StrategyLegBase) leg)
                     templatebase = StrategyTemplates.Instance.GetTemplate(legs, StrategyTemplates.TemplateType.CME)
                     If templatebase IsNot Nothing Then
                         ' When no CME template matches, the bumped ratio is kept as it is.
@@ -314,7 +314,7 @@ Partial Public Class frmOptionStrategySolver
                 UpdateApplicableTemplateTabs()
                 ' Futures legs, and the Combo auto-apply setting, skip the default template and
                 ' only recalculate the strategy item.
-                If market.ContractType <> ContractType.Future AndAlso moConfig.AutoApplyTemplateButton <> Enums.TemplateTypeEnum.Combo Then ApplyDefaultTemplate() Else UpdateStrategyItem()
+                If market.ContractType <> ContractType.Future AndAlso moConfig.AutoApplyTemplateButton <> Config.OptionStrategySolverConfig.DefaultStrategyTemplateButton.Undefined Then ApplyDefaultTemplate() Else UpdateStrategyItem()
             End If
 
         Catch ex As Exception

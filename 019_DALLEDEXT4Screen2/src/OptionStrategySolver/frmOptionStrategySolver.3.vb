@@ -34,9 +34,9 @@ Partial Public Class frmOptionStrategySolver
                     lblTheoTheta.Text = oTheta.ToString
                     ' Every digit placeholder is optional and there are no decimals, so cents are
                     ' rounded away and a zero amount renders as "$" alone.
-                    lblTheoThetaDollars.Text = String.Format("${0:###,###,###}", Math.Abs(Price.ToCash(moStrategyItem.IMarketConversion, moStrategyItem.Theta)))
+                    lblTheoThetaDollars.Text = String.Format("${0:###,###,###}", Math.Abs(Price.ToCash(moStrategyItem.IMarketConversion, moStrategyItem.Theta).GetValueOrDefault()))
                     lblTheoVega.Text = oVega.ToString
-                    lblTheoVegaDollars.Text = String.Format("${0:###,###,###}", Math.Abs(Price.ToCash(moStrategyItem.IMarketConversion, moStrategyItem.Vega)))
+                    lblTheoVegaDollars.Text = String.Format("${0:###,###,###}", Math.Abs(Price.ToCash(moStrategyItem.IMarketConversion, moStrategyItem.Vega).GetValueOrDefault()))
 
                     ' A missing Greek shows as 0 here through GetValueOrDefault, while the non-ABS
                     ' branch formats the empty nullable as blank text.

@@ -47,7 +47,7 @@ Partial Class frmOptionStrategySolver2
     Private Sub InitializeComponent()
         Me.tsStrategies = New DALLEDEX.APIPlus.ToolStripEX()
         Me.btnProperties = New DALLEDEX.APIPlus.ToolStripBetterButton()
-        Me.wsbNew = New Global.DALLEDEX.APIPlus.WindowSplitButton2()
+        Me.wsbNew = New Global.DALLEDEX.T4Screen2.WindowSplitButton2()
         Me.btnClearAll = New DALLEDEX.APIPlus.ToolStripBetterButton()
         Me.pnlTop = New System.Windows.Forms.Panel()
         Me.ttTips = New DALLEDEX.APIPlus.BetterTip()

@@ -95,7 +95,7 @@ Namespace OptionStrategySolver2
         ''' and saved settings are applied later, in OnLoad.
         ''' </summary>
         Public Sub New(ByVal poParams As WindowStartupParams)
-            MyBase.New(poParams, T4ClientWindow.OptionStrategySolver2, Resources.IcoResource.Solver)
+            MyBase.New(poParams, T4ClientWindow.OptionStrategySolver2, IcoResource.Solver)
 
             'This call is required by the Windows Form Designer.
             InitializeComponent()
@@ -203,7 +203,7 @@ Namespace OptionStrategySolver2
             Try
 
                 Text = ResourceManager.GetResourceString(Me.GetType, "Solver 2")
-                Me.Icon = APIPlus.Resources.GetIcon(Me.IcoResource)
+                Me.Icon = APIPlus.Resources.GetIcon(IcoResource.Solver)
 
             Catch ex As Exception
 
@@ -259,7 +259,7 @@ Namespace OptionStrategySolver2
                 ComboEdit.DropDownStyle = ComboBoxStyle.DropDownList
                 Dim ComboEditStrike As New ComboBoxEditor
                 ComboEditStrike.DropDownStyle = ComboBoxStyle.DropDownList
-                Dim EnumEditCallPut As New EnumEditor(Of CallPutType)
+                Dim EnumEditCallPut As New EnumEditor(Of OptionsMath.CallPutType)
                 Dim EnumEditBuySell As New EnumEditor(Of BuySell)
 
                 Dim oColumn As PerfGridColumn
@@ -537,7 +537,7 @@ Namespace OptionStrategySolver2
                 moStrategyItemGridRow = New StrategyItemGridRow(moCalculationTimer)
                 pgStrategies.SetRowData(moStrategyItemGridRow.ToArray)
                 pgStrategies.SetRowData(New Object() {"Blank Row", Nothing})
-                pgStrategies.SetRowData(New Object() {"Add Leg", New ButtonValue(" + Add Leg", New ButtonValue.ButtonClickEventHandler(AddressOf OnAddLeg), Me)})
+                pgStrategies.SetRowData(New Object() {"Add Leg", New DALLEDEX.T4Grid.ButtonValue(" + Add Leg", New DALLEDEX.T4Grid.ButtonValue.ButtonClickEventHandler(AddressOf OnAddLeg), Me)})
 
 
             Catch ex As Exception
@@ -844,13 +844,13 @@ Namespace OptionStrategySolver2
                 If a.ObjectID = Me.moDisplayConfig.ObjectId Then
                     Select Case a.Parameter.ParamId
                         Case "FontSize", "LocalFont"
-                            Me.pgStrategies.BestFit()
+                            Me.pgStrategies.BestFit(BestFitType.Columns)
                         Case "SharedLayout"
                             SetView("")
                     End Select
                 End If
             End Sub,
-            Me.PointToScreen(New Drawing.Point(Me.btnProperties.Bounds.X, Me.btnProperties.Bounds.Y + Me.btnProperties.Bounds.Height)), Me.pgStrategies, moDisplayConfig, moColumnConfig)
+            Me.PointToScreen(New System.Drawing.Point(Me.btnProperties.Bounds.X, Me.btnProperties.Bounds.Y + Me.btnProperties.Bounds.Height)), Me.pgStrategies, moDisplayConfig, moColumnConfig)
 
         End Sub
 

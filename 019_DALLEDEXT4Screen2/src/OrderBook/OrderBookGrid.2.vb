@@ -40,7 +40,7 @@ Partial Public Class OrderBookGrid
                 ' Act, User and API times in ms. Any other count draws nothing past the background
                 ' and border. Handled is already set by then, so the grid draws no default text
                 ' either.
-                Dim sSplit() = Split(CStr(e.Row(ROrderColIndex.Speed)), "|")
+                Dim sSplit() = Split(CStr(e.Row(OColDataIndex.Speed)), "|")
                 If sSplit.GetUpperBound(0) = 4 Then
 
                     Dim txt As String = sSplit(0)
@@ -112,7 +112,7 @@ Partial Public Class OrderBookGrid
             Dim obOrder As APIPlus.Order = Me.Orderbook(CStr(e.Row.Item(0)))
             If Not obOrder Is Nothing Then
                 If GlobalCore.Settings.OrderbookSettings.HighlightChanges Then
-                    Dim dtHighlight As Date = CDate(e.Row.Item(ROrderColIndex.HighlightTime))
+                    Dim dtHighlight As Date = CDate(e.Row.Item(OColDataIndex.HighlightTime))
                     ' A row stays highlighted while its HighlightTime is still in the future.
                     If dtHighlight.CompareTo(HighResolutionDateTime.Now) > 0 Then
                         bHighlight = True
@@ -245,11 +245,11 @@ Partial Public Class OrderBookGrid
             ' matches neither side add nothing.
             group = e.GetGroupRows()
             For Each obRow As GridRow In group
-                Select Case CStr(obRow.Item(ROrderColIndex.BuySell))
+                Select Case CStr(obRow.Item(OColDataIndex.BuySell))
                     Case BuySell.Buy.ToString
-                        buyCt += CInt(obRow.Item(ROrderColIndex.Quantity))
+                        buyCt += CInt(obRow.Item(OColDataIndex.CurrentVolume))
                     Case BuySell.Sell.ToString
-                        sellCt += CInt(obRow.Item(ROrderColIndex.Quantity))
+                        sellCt += CInt(obRow.Item(OColDataIndex.CurrentVolume))
                 End Select
             Next
 
@@ -355,11 +355,11 @@ Partial Public Class OrderBookGrid
             Dim buyCt, sellCt, totCt, ordCt As Integer
             group = e.GetGroupRows()
             For Each obRow As GridRow In group
-                Select Case CStr(obRow.Item(ROrderColIndex.BuySell))
+                Select Case CStr(obRow.Item(OColDataIndex.BuySell))
                     Case BuySell.Buy.ToString
-                        buyCt += CInt(obRow.Item(ROrderColIndex.Quantity))
+                        buyCt += CInt(obRow.Item(OColDataIndex.CurrentVolume))
                     Case BuySell.Sell.ToString
-                        sellCt += CInt(obRow.Item(ROrderColIndex.Quantity))
+                        sellCt += CInt(obRow.Item(OColDataIndex.CurrentVolume))
                 End Select
             Next
             ' Total adds both sides' quantities. Orders is the row count, which also counts rows

@@ -128,7 +128,7 @@ Namespace OrderBook
             mnuDetails.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
             mnuDetails.Name = "mnuDetails"
             mnuDetails.Size = New System.Drawing.Size(220, 22)
-            mnuDetails.SpecialButtonType = DALLEDEX.T4Screen2.SpecialButtonType.None
+            mnuDetails.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
             mnuDetails.Text = "Details"
             mnuDetails.Visible = False
             ' 
@@ -137,7 +137,7 @@ Namespace OrderBook
             mnuRevise.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
             mnuRevise.Name = "mnuRevise"
             mnuRevise.Size = New System.Drawing.Size(220, 22)
-            mnuRevise.SpecialButtonType = DALLEDEX.T4Screen2.SpecialButtonType.None
+            mnuRevise.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
             mnuRevise.Text = "Revise"
             mnuRevise.Visible = False
             ' 
@@ -146,7 +146,7 @@ Namespace OrderBook
             mnuReviseToMarket.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
             mnuReviseToMarket.Name = "mnuReviseToMarket"
             mnuReviseToMarket.Size = New System.Drawing.Size(220, 22)
-            mnuReviseToMarket.SpecialButtonType = DALLEDEX.T4Screen2.SpecialButtonType.None
+            mnuReviseToMarket.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
             mnuReviseToMarket.Text = "Revise To Market"
             mnuReviseToMarket.Visible = False
             ' 
@@ -155,7 +155,7 @@ Namespace OrderBook
             mnuRequestStatus.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
             mnuRequestStatus.Name = "mnuRequestStatus"
             mnuRequestStatus.Size = New System.Drawing.Size(220, 22)
-            mnuRequestStatus.SpecialButtonType = DALLEDEX.T4Screen2.SpecialButtonType.None
+            mnuRequestStatus.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
             mnuRequestStatus.Text = "Request Status"
             mnuRequestStatus.Visible = False
             ' 
@@ -170,7 +170,7 @@ Namespace OrderBook
             mnuPull.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
             mnuPull.Name = "mnuPull"
             mnuPull.Size = New System.Drawing.Size(220, 22)
-            mnuPull.SpecialButtonType = DALLEDEX.T4Screen2.SpecialButtonType.None
+            mnuPull.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
             mnuPull.Text = "Pull"
             mnuPull.Visible = False
             ' 
@@ -185,7 +185,7 @@ Namespace OrderBook
             mnuSwitchAccount.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
             mnuSwitchAccount.Name = "mnuSwitchAccount"
             mnuSwitchAccount.Size = New System.Drawing.Size(220, 22)
-            mnuSwitchAccount.SpecialButtonType = DALLEDEX.T4Screen2.SpecialButtonType.None
+            mnuSwitchAccount.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
             mnuSwitchAccount.Text = "Switch Account"
             ' 
             ' mnuSeperator3
@@ -199,7 +199,7 @@ Namespace OrderBook
             mnuActivateQueuedOrder.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
             mnuActivateQueuedOrder.Name = "mnuActivateQueuedOrder"
             mnuActivateQueuedOrder.Size = New System.Drawing.Size(220, 22)
-            mnuActivateQueuedOrder.SpecialButtonType = DALLEDEX.T4Screen2.SpecialButtonType.None
+            mnuActivateQueuedOrder.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
             mnuActivateQueuedOrder.Text = "Activate Queued Orders"
             mnuActivateQueuedOrder.Visible = False
             ' 
@@ -208,7 +208,7 @@ Namespace OrderBook
             mnuManageQueuedOrder.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
             mnuManageQueuedOrder.Name = "mnuManageQueuedOrder"
             mnuManageQueuedOrder.Size = New System.Drawing.Size(220, 22)
-            mnuManageQueuedOrder.SpecialButtonType = DALLEDEX.T4Screen2.SpecialButtonType.None
+            mnuManageQueuedOrder.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
             mnuManageQueuedOrder.Text = "Manage Queued Order"
             mnuManageQueuedOrder.Visible = False
             ' 
@@ -217,7 +217,7 @@ Namespace OrderBook
             mnuWorkingToQueued.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
             mnuWorkingToQueued.Name = "mnuWorkingToQueued"
             mnuWorkingToQueued.Size = New System.Drawing.Size(220, 22)
-            mnuWorkingToQueued.SpecialButtonType = DALLEDEX.T4Screen2.SpecialButtonType.None
+            mnuWorkingToQueued.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
             mnuWorkingToQueued.Text = "Working to Queued"
             mnuWorkingToQueued.Visible = False
             ' 
@@ -226,7 +226,7 @@ Namespace OrderBook
             mnuBustFilledQueued.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
             mnuBustFilledQueued.Name = "mnuBustFilledQueued"
             mnuBustFilledQueued.Size = New System.Drawing.Size(220, 22)
-            mnuBustFilledQueued.SpecialButtonType = DALLEDEX.T4Screen2.SpecialButtonType.None
+            mnuBustFilledQueued.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
             mnuBustFilledQueued.Text = "Bust Filled Queued"
             mnuBustFilledQueued.Visible = False
             ' 
@@ -241,7 +241,7 @@ Namespace OrderBook
             mnuShowOrders.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
             mnuShowOrders.Name = "mnuShowOrders"
             mnuShowOrders.Size = New System.Drawing.Size(220, 22)
-            mnuShowOrders.SpecialButtonType = DALLEDEX.T4Screen2.SpecialButtonType.None
+            mnuShowOrders.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
             mnuShowOrders.Text = "Show Orders"
             ' 
             ' mnuShowFills
@@ -249,7 +249,7 @@ Namespace OrderBook
             mnuShowFills.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
             mnuShowFills.Name = "mnuShowFills"
             mnuShowFills.Size = New System.Drawing.Size(220, 22)
-            mnuShowFills.SpecialButtonType = DALLEDEX.T4Screen2.SpecialButtonType.None
+            mnuShowFills.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
             mnuShowFills.Text = "Show Fills"
             ' 
             ' mnuSeperator5
@@ -263,7 +263,7 @@ Namespace OrderBook
             mnuAcctActivity.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
             mnuAcctActivity.Name = "mnuAcctActivity"
             mnuAcctActivity.Size = New System.Drawing.Size(220, 22)
-            mnuAcctActivity.SpecialButtonType = DALLEDEX.T4Screen2.SpecialButtonType.None
+            mnuAcctActivity.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
             mnuAcctActivity.Text = "Show Account Activty"
             ' 
             ' mnuAccountReport
@@ -271,7 +271,7 @@ Namespace OrderBook
             mnuAccountReport.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
             mnuAccountReport.Name = "mnuAccountReport"
             mnuAccountReport.Size = New System.Drawing.Size(220, 22)
-            mnuAccountReport.SpecialButtonType = DALLEDEX.T4Screen2.SpecialButtonType.None
+            mnuAccountReport.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
             mnuAccountReport.Text = "Show Account Report"
             ' 
             ' mnuAccountContract
@@ -279,7 +279,7 @@ Namespace OrderBook
             mnuAccountContract.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
             mnuAccountContract.Name = "mnuAccountContract"
             mnuAccountContract.Size = New System.Drawing.Size(220, 22)
-            mnuAccountContract.SpecialButtonType = DALLEDEX.T4Screen2.SpecialButtonType.None
+            mnuAccountContract.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
             mnuAccountContract.Text = "Show Account Contract"
             ' 
             ' mnuSeperator6
@@ -293,7 +293,7 @@ Namespace OrderBook
             mnuContract.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
             mnuContract.Name = "mnuContract"
             mnuContract.Size = New System.Drawing.Size(220, 22)
-            mnuContract.SpecialButtonType = DALLEDEX.T4Screen2.SpecialButtonType.None
+            mnuContract.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
             mnuContract.Text = "Trade Contract"
             mnuContract.Visible = False
             ' 
@@ -302,7 +302,7 @@ Namespace OrderBook
             mnuChart.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
             mnuChart.Name = "mnuChart"
             mnuChart.Size = New System.Drawing.Size(220, 22)
-            mnuChart.SpecialButtonType = DALLEDEX.T4Screen2.SpecialButtonType.None
+            mnuChart.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
             mnuChart.Text = "Chart"
             ' 
             ' mnuQuoteBoardFromOrders
@@ -310,7 +310,7 @@ Namespace OrderBook
             mnuQuoteBoardFromOrders.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
             mnuQuoteBoardFromOrders.Name = "mnuQuoteBoardFromOrders"
             mnuQuoteBoardFromOrders.Size = New System.Drawing.Size(220, 22)
-            mnuQuoteBoardFromOrders.SpecialButtonType = DALLEDEX.T4Screen2.SpecialButtonType.None
+            mnuQuoteBoardFromOrders.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
             mnuQuoteBoardFromOrders.Text = "Quote Board From Orders"
             ' 
             ' mnuQuoteBoardFromAccount
@@ -318,7 +318,7 @@ Namespace OrderBook
             mnuQuoteBoardFromAccount.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
             mnuQuoteBoardFromAccount.Name = "mnuQuoteBoardFromAccount"
             mnuQuoteBoardFromAccount.Size = New System.Drawing.Size(220, 22)
-            mnuQuoteBoardFromAccount.SpecialButtonType = DALLEDEX.T4Screen2.SpecialButtonType.None
+            mnuQuoteBoardFromAccount.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
             mnuQuoteBoardFromAccount.Text = "Quote Board From Account"
             ' 
             ' mnuSeparator7
@@ -332,7 +332,7 @@ Namespace OrderBook
             mnuCheck1All.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
             mnuCheck1All.Name = "mnuCheck1All"
             mnuCheck1All.Size = New System.Drawing.Size(220, 22)
-            mnuCheck1All.SpecialButtonType = DALLEDEX.T4Screen2.SpecialButtonType.None
+            mnuCheck1All.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
             mnuCheck1All.Text = "Check 1 All"
             ' 
             ' mnuUncheck1All
@@ -340,7 +340,7 @@ Namespace OrderBook
             mnuUncheck1All.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
             mnuUncheck1All.Name = "mnuUncheck1All"
             mnuUncheck1All.Size = New System.Drawing.Size(220, 22)
-            mnuUncheck1All.SpecialButtonType = DALLEDEX.T4Screen2.SpecialButtonType.None
+            mnuUncheck1All.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
             mnuUncheck1All.Text = "Uncheck 1 All"
             ' 
             ' mnuCheck2All
@@ -348,7 +348,7 @@ Namespace OrderBook
             mnuCheck2All.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
             mnuCheck2All.Name = "mnuCheck2All"
             mnuCheck2All.Size = New System.Drawing.Size(220, 22)
-            mnuCheck2All.SpecialButtonType = DALLEDEX.T4Screen2.SpecialButtonType.None
+            mnuCheck2All.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
             mnuCheck2All.Text = "Check 2 All"
             ' 
             ' mnuUncheck2All
@@ -356,7 +356,7 @@ Namespace OrderBook
             mnuUncheck2All.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
             mnuUncheck2All.Name = "mnuUncheck2All"
             mnuUncheck2All.Size = New System.Drawing.Size(220, 22)
-            mnuUncheck2All.SpecialButtonType = DALLEDEX.T4Screen2.SpecialButtonType.None
+            mnuUncheck2All.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
             mnuUncheck2All.Text = "Uncheck 2 All"
             ' 
             ' pgOrders
@@ -682,7 +682,7 @@ Namespace OrderBook
             ddTabs.Location = New System.Drawing.Point(0, 0)
             ddTabs.MinimumSize = New System.Drawing.Size(20, 20)
             ddTabs.Name = "ddTabs"
-            ddTabs.ScaleMode = DALLEDEX.T4Screen2.ImageScaleMode.None
+            ddTabs.ScaleMode = DALLEDEX.APIPlus.ImageScaleMode.None
             ddTabs.Size = New System.Drawing.Size(611, 20)
             ddTabs.TabIndex = 34
             ddTabs.TabStop = False
@@ -725,7 +725,7 @@ Namespace OrderBook
             tssbTools.Margin = New System.Windows.Forms.Padding(0)
             tssbTools.Name = "tssbTools"
             tssbTools.Size = New System.Drawing.Size(32, 20)
-            tssbTools.SpecialButtonType = DALLEDEX.T4Screen2.SpecialButtonType.None
+            tssbTools.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
             ' 
             ' tsbQuickSort
             ' 
@@ -773,7 +773,7 @@ Namespace OrderBook
             tscbLock.Margin = New System.Windows.Forms.Padding(0)
             tscbLock.Name = "tscbLock"
             tscbLock.Size = New System.Drawing.Size(23, 20)
-            tscbLock.SpecialButtonType = DALLEDEX.T4Screen2.SpecialButtonType.None
+            tscbLock.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
             ' 
             ' tsbCollapse
             ' 

@@ -113,6 +113,14 @@ Namespace OrderBook
          ActionPrice
          PIQOrders
          PIQContracts
+         OrderText1
+         OrderNote
+         ImpliedOrderText
+         ImpliedUser
+         ImpliedFirm
+         ImpliedOrderTextNew
+         ImpliedUserNew
+         ImpliedFirmNew
       End Enum
       ''' <summary>
       ''' Order view Index

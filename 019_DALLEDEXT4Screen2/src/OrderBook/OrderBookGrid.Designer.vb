@@ -30,10 +30,10 @@ Namespace OrderBook
         Friend WithEvents bbTicket As BetterButton2
         Friend WithEvents bbTicketPull As BetterButton2
         Friend WithEvents pnlFilterBar As System.Windows.Forms.Panel
-        Friend WithEvents ddcbFirms As T4Grid.DropDownCheckBox
+        Friend WithEvents ddcbFirms As DropDownCheckBox
         Friend WithEvents tmrHighlight As System.Windows.Forms.Timer
         Friend WithEvents sfdSave As System.Windows.Forms.SaveFileDialog
-        Friend WithEvents ddcbChk As T4Grid.DropDownCheckBox
+        Friend WithEvents ddcbChk As DropDownCheckBox
         Friend WithEvents ofdFile As System.Windows.Forms.OpenFileDialog
         Friend WithEvents pnlTabs As System.Windows.Forms.Panel
         Friend WithEvents tsTools As APIPlus.ToolStripEX
@@ -101,7 +101,6 @@ Namespace OrderBook
 
 #Region " Declarations "
 
-        Private moGridCellBorder As Color
         Private moAccountSpecific As Account
         Private moPositionSpecific As Position
         Private moOrderRevise As OrderRevise

@@ -108,7 +108,7 @@ Namespace OrderBook
 
                     ' The spreader views get columns only for users in the strategy role; code
                     ' that switches to a spreader view must allow for those columns being absent.
-                    If GlobalCore.Host.UserData().InRoleStrategy Then
+                    If GlobalCore.Host.UserData.InRoleStrategy Then
 
                         CreateColumns(OrderViewType.SpreaderAll)
                         CreateColumns(OrderViewType.SpreaderFilled)

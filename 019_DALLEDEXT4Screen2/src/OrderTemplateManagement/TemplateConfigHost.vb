@@ -43,14 +43,14 @@ Namespace OrderTemplateManagement
 #Region "T4Grid Config Handling"
 
         Public Event ConfigurationChanged(sender As Object, e As ConfigChangedEventArgs) Implements IConfigHost.ConfigurationChanged
-        Public Event TemplatePostConfig(sender As Object, e As EventArgs)
+        Public Event TemplatePostConfig(sender As Object, e As System.EventArgs)
 
         Public Overridable ReadOnly Property ConfigContext As ConfigContext Implements IConfigHost.ConfigContext
             Get
                 Return OrderTemplateManager.Instance.ConfigContext
             End Get
         End Property
-        Public Overridable Function GetConfigurationParameters() As IEnumerable(Of ConfigParameter) Implements IConfigurable.GetConfigurationParameters
+        Public Overridable Function GetConfigurationParameters() As IEnumerable(Of ConfigParameter) Implements IConfigHost.GetConfigurationParameters
             ' This builds with ConfigContext.Default, not the manager context returned by the
             ' ConfigContext property.
             Dim oBuilder As New ConfigBuilder(Me, T4Grid.Configuration.ConfigContext.Default)
@@ -71,13 +71,13 @@ Namespace OrderTemplateManagement
             Return oBuilder
         End Function
 
-        Public Overridable Sub PostConfig(e As PostConfigArgs) Implements IConfigurable.PostConfig
+        Public Overridable Sub PostConfig(e As PostConfigArgs) Implements IConfigHost.PostConfig
             ' This tells listeners that edited settings have been applied to the template.
-            RaiseEvent TemplatePostConfig(Me, New EventArgs)
+            RaiseEvent TemplatePostConfig(Me, New System.EventArgs)
 
         End Sub
 
-        Public Sub RaiseConfigChanged()
+        Public Sub RaiseConfigChanged() Implements IConfigHost.RaiseConfigChanged
             RaiseEvent ConfigurationChanged(Me, ConfigChangedEventArgs.Empty)
         End Sub
 
@@ -125,13 +125,13 @@ Namespace OrderTemplateManagement
         ''' </summary>
         Private msConfigID As String = System.Guid.NewGuid.ToString
 
-        ReadOnly Property ObjectId As String Implements IConfigHost.ObjectId
+        ReadOnly Property ObjectId As String Implements IConfigurable.ObjectId
             Get
                 Return msConfigID
             End Get
         End Property
 
-        ReadOnly Property ObjectName As String Implements IConfigHost.ObjectName
+        ReadOnly Property ObjectName As String Implements IConfigurable.ObjectName
             Get
                 Return "Refresh"
             End Get

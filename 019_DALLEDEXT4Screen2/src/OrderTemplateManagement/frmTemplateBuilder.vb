@@ -46,7 +46,7 @@ Partial Public Class frmTemplateBuilder
 
         ' The theme is applied once at construction; afterwards OnThemeChanged is called on theme
         ' changes.
-        If Not (GlobalCore Is Nothing) Then OnThemeChanged(Theme.Instance, EventArgs.Empty)
+        If Not (GlobalCore Is Nothing) Then OnThemeChanged(Theme.Instance, System.EventArgs.Empty)
         moConfigEditor.InitEditor("", "", {moConfigHost})
 
     End Sub
@@ -257,14 +257,14 @@ Partial Public Class frmTemplateBuilder
         End Try
     End Sub
 
-    Private Sub bbCancel_Click(sender As Object, e As EventArgs) Handles bbCancel.Click
+    Private Sub bbCancel_Click(sender As Object, e As System.EventArgs) Handles bbCancel.Click
         Me.Close()
     End Sub
 
     ''' <summary>
     ''' submit and create a new copy
     ''' </summary>
-    Private Sub bbApply_Click(sender As Object, e As EventArgs) Handles bbApply.Click
+    Private Sub bbApply_Click(sender As Object, e As System.EventArgs) Handles bbApply.Click
         Try
 
             Dim blnExit As Boolean = True
@@ -384,7 +384,7 @@ Partial Public Class frmTemplateBuilder
         End Try
     End Sub
 
-    Private Sub bbDelete_Click(sender As Object, e As EventArgs) Handles bbDelete.Click
+    Private Sub bbDelete_Click(sender As Object, e As System.EventArgs) Handles bbDelete.Click
         Try
 
             If Not moTemplate Is Nothing Then
@@ -488,12 +488,12 @@ Partial Public Class frmTemplateBuilder
 
 #Region "cboTemplate Selected Item "
 
-    Private Sub cboTemplate_GotFocus(sender As Object, e As EventArgs) Handles cboTemplate.GotFocus
+    Private Sub cboTemplate_GotFocus(sender As Object, e As System.EventArgs) Handles cboTemplate.GotFocus
         ' Clears the text highlight the combo would otherwise show on focus.
         Me.cboTemplate.SelectionLength = 0
     End Sub
 
-    Private Sub cboTemplate_SelectionChangeCommitted(sender As Object, e As EventArgs) Handles cboTemplate.SelectionChangeCommitted
+    Private Sub cboTemplate_SelectionChangeCommitted(sender As Object, e As System.EventArgs) Handles cboTemplate.SelectionChangeCommitted
         Try
 
             Dim template As OrderSubmissionTemplateBase = Nothing
@@ -579,16 +579,16 @@ Partial Public Class frmTemplateBuilder
         End Try
     End Sub
 
-    Private Sub bbDrop_Click(sender As Object, e As EventArgs)
+    Private Sub bbDrop_Click(sender As Object, e As System.EventArgs)
         Me.cboTemplate.DroppedDown = True
     End Sub
 
-    Private Sub moConfigHost_ConfigurationChanged(sender As Object, e As EventArgs) Handles moConfigHost.ConfigurationChanged
+    Private Sub moConfigHost_ConfigurationChanged(sender As Object, e As System.EventArgs) Handles moConfigHost.ConfigurationChanged
         ' Relies on UpdateGridController having left a controller in place.
         moGridController.RefreshDisplay()
     End Sub
 
-    Private Sub moConfigHost_TemplatePostConfig(sender As Object, e As EventArgs) Handles moConfigHost.TemplatePostConfig
+    Private Sub moConfigHost_TemplatePostConfig(sender As Object, e As System.EventArgs) Handles moConfigHost.TemplatePostConfig
         moGridController.RefreshDisplay()
     End Sub
 
@@ -597,7 +597,7 @@ Partial Public Class frmTemplateBuilder
         Me.mgrdPriceLevels.Focus()
     End Sub
 
-    Private Sub splMiddle_GotFocus(sender As Object, e As EventArgs) Handles splMiddle.GotFocus
+    Private Sub splMiddle_GotFocus(sender As Object, e As System.EventArgs) Handles splMiddle.GotFocus
         Me.mgrdPriceLevels.Focus()
     End Sub
 
@@ -605,7 +605,7 @@ Partial Public Class frmTemplateBuilder
         Me.mgrdPriceLevels.Focus()
     End Sub
 
-    Private Sub frmTemplateBuilder_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub frmTemplateBuilder_Load(sender As Object, e As System.EventArgs) Handles MyBase.Load
         Try
 
             ' Runs only when the form was not placed manually by Display.

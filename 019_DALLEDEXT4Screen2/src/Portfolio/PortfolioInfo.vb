@@ -142,42 +142,90 @@ Namespace Portfolio
     End Class
 
     ''' <summary>
-    ''' The underlying market of a group of option positions: its contract, price conversion,
-    ''' maintenance margin and the spot cash the margin scenarios start from. An empty one stands
-    ''' for positions without an underlying.
+    ''' The underlying market of a group of option positions (a future is its own underlying): its
+    ''' contract, price conversion, the maintenance margin move and short option minimum the margin
+    ''' scenarios use, and the maintenance-to-initial ratio. An empty one stands for positions
+    ''' without an underlying.
     ''' </summary>
     Friend Class UndMarketInfo
         Public ReadOnly uMarketID As String = ""
         Public ReadOnly uMarket As Market
         Public ReadOnly uContract As Contract
+        Public ReadOnly uExchangeID As String = ""
+        Public ReadOnly uContractID As String = ""
+        Public ReadOnly uContractDescription As String = ""
+        Public ReadOnly uDescription As String = ""
+        Public ReadOnly uExpiry As Integer
+        Public ReadOnly uStrategyType As StrategyType
         Public ReadOnly uConvDef As PriceConversionDefinition
+        ''' <summary>Maintenance margin of one contract as a cash move of the underlying.</summary>
         Public ReadOnly uMaintMargin As Double?
+        ''' <summary>Short option minimum of one contract in cash.</summary>
         Public ReadOnly uSOMCash As Double?
+        ''' <summary>Charge per inter-month spread; the contract definition carries none, so 0.</summary>
+        Public ReadOnly uSpreadCharge As Double = 0
         Public ReadOnly IsEmpty As Boolean = True
 
-        Public Sub New(ByVal undmarket As Market, ByVal maintmargin As Double?, ByVal somcash As Double?)
+        Public Sub New(ByVal undmarket As Market)
             If undmarket IsNot Nothing Then
                 uMarket = undmarket
                 uMarketID = undmarket.MarketID
                 uContract = undmarket.Contract
+                uExchangeID = undmarket.Contract.ExchangeID
+                uContractID = undmarket.Contract.ContractID
+                uContractDescription = undmarket.Contract.Display.Description(True)
+                uDescription = undmarket.Display.Description(True)
+                uExpiry = undmarket.ExpiryDate
+                uStrategyType = undmarket.StrategyType
                 uConvDef = New PriceConversionDefinition(undmarket.MinPriceIncrement, undmarket.Decimals, undmarket.PointValue, undmarket.PriceCode)
-                uMaintMargin = maintmargin
-                uSOMCash = somcash
+                ' Percentages are fractions of the underlying's at-the-money cash.
+                Dim atm As Double? = GetAtTheMoneyCash(undmarket)
+                uMaintMargin = GetMarginCash(undmarket.Contract.MarginMaintenanceSpec, atm)
+                uSOMCash = GetMarginCash(undmarket.Contract.MarginSOM, atm)
                 IsEmpty = False
             End If
         End Sub
 
+        Private Shared Function GetMarginCash(ByVal margin As PercentOrNumber, ByVal atmcash As Double?) As Double?
+            If Not margin.HasValue Then Return Nothing
+            If margin.IsPercentage Then
+                If Not atmcash.HasValue Then Return Nothing
+                Return CDbl(margin.Value) * atmcash.Value
+            End If
+            Return CDbl(margin.Value)
+        End Function
+
+        ''' <summary>
+        ''' Initial margin over maintenance margin (1.1 for 1100 over 1000): the hedge margins for XL
+        ''' accounts, the speculative ones otherwise; 1 when the contract does not give both.
+        ''' </summary>
+        Public Function GetMaintToInitialPerc(ByVal margintype As AccountMarginType) As Double
+            If IsEmpty Then Return 1.0
+            Dim ratio As Double? = If(margintype = AccountMarginType.XL, uContract.MarginMaintenanceToInitialPercentageHedge, uContract.MarginMaintenanceToInitialPercentageSpec)
+            Return ratio.GetValueOrDefault(1.0)
+        End Function
+
         Public Shared Function CreateDefaultInfo() As UndMarketInfo
-            Return New UndMarketInfo(Nothing, Nothing, Nothing)
+            Return New UndMarketInfo(Nothing)
         End Function
 
         Public Overrides Function ToString() As String
             Return String.Format("UnderlyingMarketID:{0} MaintMargin:{1} SOMCash:{2} {3}", uMarketID, uMaintMargin, uSOMCash, uConvDef)
         End Function
+
+        ''' <summary>Infos of one underlying market compare equal, so reports group by them.</summary>
+        Public Overrides Function Equals(obj As Object) As Boolean
+            Dim other As UndMarketInfo = TryCast(obj, UndMarketInfo)
+            Return other IsNot Nothing AndAlso String.Equals(uMarketID, other.uMarketID)
+        End Function
+
+        Public Overrides Function GetHashCode() As Integer
+            Return If(uMarketID, "").GetHashCode()
+        End Function
     End Class
 
     ''' <summary>
-    ''' One fill as the analyzer counts it: BuySell is +1 or -1 so Volume * BuySell is the signed
+    ''' One fill as the analyzer counts it: BuySell is Buy (+1) or Sell (-1) so Volume * BuySell is the signed
     ''' quantity, and TradeCash the trade price in cash.
     ''' </summary>
     Friend Class TradeInfo
@@ -185,15 +233,15 @@ Namespace Portfolio
         Public ReadOnly TradeID As String
         Public ReadOnly AccountID As String
         Public ReadOnly MarketID As String
-        Public ReadOnly BuySell As Integer
+        Public ReadOnly BuySell As BuySell
         Public ReadOnly Volume As Integer
-        Public ReadOnly TradeCash As Double
+        Public ReadOnly TradeCash As Decimal
         Public ReadOnly Inventory As InventoryType
         Public ReadOnly TradeDate As DateTime
         Public ReadOnly TradeTime As DateTime
         Public ReadOnly SequenceOrder As Integer
 
-        Public Sub New(ByVal tradeid As String, ByVal accountid As String, ByVal marketid As String, ByVal buysell As Integer, ByVal volume As Integer, ByVal tradecash As Double, ByVal inventory As InventoryType, ByVal tradedate As DateTime, ByVal tradetime As DateTime, ByVal sequenceorder As Integer)
+        Public Sub New(ByVal tradeid As String, ByVal accountid As String, ByVal marketid As String, ByVal buysell As BuySell, ByVal volume As Integer, ByVal tradecash As Decimal, ByVal inventory As InventoryType, ByVal tradedate As DateTime, ByVal tradetime As DateTime, ByVal sequenceorder As Integer)
             Me.TradeID = tradeid
             Me.UniqueID = accountid & "|" & marketid & "|" & tradeid
             Me.AccountID = accountid

@@ -55,7 +55,7 @@ Partial Public Class frmOptionsAnalyzer
                         If loEx IsNot Nothing AndAlso loCt IsNot Nothing AndAlso loMk Is Nothing Then
                             'if we have exchange and contract info, then we might be able to get the next expiries contract
                             'for this future spread try to get the appropriate market
-                            loMk = Reports.ReportBase.GetMarket(loEx.ExchangeID, loCt.ContractID, liExpiry, CallPutType.All, "")
+                            loMk = Reports.ReportBase.GetMarket(loEx.ExchangeID, loCt.ContractID, liExpiry, OptionsMath.CallPutType.All, "")
                         End If
                     End If
 
@@ -101,7 +101,7 @@ Partial Public Class frmOptionsAnalyzer
                                     loBuySell = BuySell.Buy
                                     loPrice = loMk.GetDepth.DisplayBestOffer.Price
                                     lbSelectBestBidOffer = False
-                                    loOrderSubmit.Add(loAcct, loMk, loBuySell, , , liHedgeQtyAbs, loPrice, , , , , , GlobalCore.IsPrimaryUser)
+                                    loOrderSubmit.Add(loAcct, loMk, loBuySell, PriceType.Limit, TimeType.Normal, liHedgeQtyAbs, loPrice, , , , , , GlobalCore.IsPrimaryUser)
 
                                     ' Only the ConfirmPanelOnly global setting carries over. Every
                                     ' other global setting still submits with Immediate.
@@ -119,7 +119,7 @@ Partial Public Class frmOptionsAnalyzer
                                     ' on the buy side.
                                     lbSelectBestBidOffer = True
                                     'getting up the final details for submt
-                                    loOrderSubmit.Add(loAcct, loMk, loBuySell, , , liHedgeQtyAbs, loPrice, , , , , , GlobalCore.IsPrimaryUser)
+                                    loOrderSubmit.Add(loAcct, loMk, loBuySell, PriceType.Limit, TimeType.Normal, liHedgeQtyAbs, loPrice, , , , , , GlobalCore.IsPrimaryUser)
 
                                     Dim loTradeConfirmations As TradeConfirm = TradeConfirm.Immediate
                                     If GlobalCore.Settings.OrderEntrySettings.TradeConfirmations = TradeConfirm.ConfirmPanelOnly Then
@@ -300,8 +300,8 @@ Partial Public Class frmOptionsAnalyzer
         tsMessages.AutoSize = False
         tsMessages.Height = 0
 
-        If Not (moConfig.AnalyzerMode = Config.AnalyzerFormConfig.AnalyzerModeType.IntraDay AndAlso
-           moConfig.StepIntervalOverrideType = Config.AnalyzerFormConfig.AnalyzerSlideIncrementOverride.NotSet AndAlso
+        If Not (moConfig.AnalyzerMode = Config.AnalyzerFormConfig.AnalyzerModeType.Undefined AndAlso
+           moConfig.StepIntervalOverrideType = Config.AnalyzerFormConfig.StepIntervalOverrideModeType.UnderlyingBucket AndAlso
            (moConfig.TradeDataType = Config.AnalyzerFormConfig.TypeOfTradeData.CurrentTradeDate OrElse Me.moConfig.AnalyzerMode = Config.AnalyzerFormConfig.AnalyzerModeType.Settlement) AndAlso
            (Me.moConfig.ApplyWhatIf = False OrElse moAnalysis.CurrentReport.AccountSpecific = False) AndAlso Me.moConfig.ApplyWeight = False) OrElse moConfig.DisableLiveMarketUpdates Then
             tsMessages.AutoSize = True
@@ -314,8 +314,8 @@ Partial Public Class frmOptionsAnalyzer
     ''' </summary>
     Private Sub UpdateVisibiltyForWarnings()
 
-        lblWarningAnalyzerMode.Visible = (Not moConfig.AnalyzerMode = Config.AnalyzerFormConfig.AnalyzerModeType.IntraDay)
-        lblWarningStepIntervalMode.Visible = (Not moConfig.StepIntervalOverrideType = Config.AnalyzerFormConfig.AnalyzerSlideIncrementOverride.NotSet)
+        lblWarningAnalyzerMode.Visible = (Not moConfig.AnalyzerMode = Config.AnalyzerFormConfig.AnalyzerModeType.Undefined)
+        lblWarningStepIntervalMode.Visible = (Not moConfig.StepIntervalOverrideType = Config.AnalyzerFormConfig.StepIntervalOverrideModeType.UnderlyingBucket)
         lblWarningInventoryType.Visible = (Not moConfig.TradeDataType = Config.AnalyzerFormConfig.TypeOfTradeData.CurrentTradeDate AndAlso Not moConfig.AnalyzerMode = Config.AnalyzerFormConfig.AnalyzerModeType.Settlement)
         lblWarningWhatIf.Visible = (Me.moConfig.ApplyWhatIf AndAlso moAnalysis.CurrentReport.AccountSpecific)
         lblWarningWeighted.Visible = Me.moConfig.ApplyWeight
@@ -456,7 +456,7 @@ Partial Public Class frmOptionsAnalyzer
             Dim lsWeight = ResourceManager.GetResourceString(Me.GetType, "Weightings Applied")
             Dim lbWeightApplied = Me.moConfig.ApplyWeight
             Dim lbWhatIfApplied = Me.moConfig.ApplyWhatIf
-            Dim lbIsSettlement = Me.moConfig.AnalyzerMode <> Config.AnalyzerFormConfig.AnalyzerModeType.IntraDay
+            Dim lbIsSettlement = Me.moConfig.AnalyzerMode <> Config.AnalyzerFormConfig.AnalyzerModeType.Undefined
 
             Dim lsInventory As String = ResourceManager.GetResourceString(Me.GetType, "Previous Inventory")
             Dim lsModeType As String = Nothing

@@ -184,11 +184,11 @@ Partial Public Class frmOptionsAnalyzer
                 Dim _qty As Integer = GetHedgeQuantityFromHitInfo(Me.moHitInfo)
 
                 If market Is Nothing = False Then
-                    Dim FutOptionType As FutureOptionType = OptionsMath.Util.Modeling.GetFutureOption(market.ContractType)
+                    Dim FutOptionType As OptionsMath.FutureOptionType = OptionsMath.Util.Modeling.GetFutureOption(market.ContractType)
 
                     ' The solver is opened only for options on futures; other contract types do
                     ' nothing.
-                    If FutOptionType = FutureOptionType.OptionsOnFutures Then
+                    If FutOptionType = OptionsMath.FutureOptionType.OptionsOnFutures Then
                         Call GlobalCore.OptionStrategySolverDialog(market)
                     End If
 
@@ -350,15 +350,15 @@ Partial Public Class frmOptionsAnalyzer
         End Get
     End Property
 
-    Public ReadOnly Property ConfigContext As T4Grid.Configuration.ConfigContext Implements Configuration.IConfigurable.ConfigContext
+    Public ReadOnly Property ConfigContext As T4Grid.Configuration.ConfigContext Implements Configuration.IConfigHost.ConfigContext
         Get
             Return moCContext
         End Get
     End Property
 
-    Public Event ConfigurationChanged As System.EventHandler(Of Configuration.ConfigChangedEventArgs) Implements Configuration.IConfigurable.ConfigurationChanged
+    Public Event ConfigurationChanged As System.EventHandler(Of Configuration.ConfigChangedEventArgs) Implements Configuration.IConfigHost.ConfigurationChanged
 
-    Public Function GetConfigurationParameters() As System.Collections.Generic.IEnumerable(Of Configuration.ConfigParameter) Implements Configuration.IConfigurable.GetConfigurationParameters
+    Public Function GetConfigurationParameters() As System.Collections.Generic.IEnumerable(Of Configuration.ConfigParameter) Implements Configuration.IConfigHost.GetConfigurationParameters
         ' On error the builder is still returned, holding whichever components were added before
         ' the failure.
         Dim _config As New Configuration.ConfigBuilder(Me, Me.moCContext)

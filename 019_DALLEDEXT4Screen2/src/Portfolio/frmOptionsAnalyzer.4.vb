@@ -60,12 +60,12 @@ Namespace Portfolio
                 Me.ContractDescription = poMarket.Contract.Display.Description(True)
                 Me.Expiry = poMarket.ExpiryDate
                 Me.LastTradingDate = poMarket.LastTradingDate
-                Me.FutureOption = Modeling.GetFutureOption(poMarket.ContractType)
+                Me.FutureOption = OptionsMath.Util.Modeling.GetFutureOption(poMarket.ContractType)
                 ' This is the rate that GetTheoreticalPL multiplies cash differences by.
                 Me.CurrencyRate = GlobalCore.Host.CurrencyData.GetCurrency(poMarket.Contract.Currency).Rate
-                Me.CallPut = Modeling.GetCallPut(poMarket.ContractType)
-                ' A stock is treated as its own underlying.
-                If poMarket.ContractType = ContractType.Stock Then
+                Me.CallPut = OptionsMath.Util.Modeling.GetCallPut(poMarket.ContractType)
+                ' A stock, and a future without an underlying, is treated as its own underlying.
+                If poMarket.ContractType = ContractType.Stock OrElse (Me.FutureOption = OptionsMath.FutureOptionType.Future AndAlso poMarket.Underlying Is Nothing) Then
                     Me.UndMarketID = poMarket.MarketID
                 Else
                     If poMarket.Underlying IsNot Nothing Then
@@ -544,7 +544,7 @@ Namespace Portfolio
 
             Try
                 If market Is Nothing = False Then
-                    Select Case Modeling.GetFutureOption(market.ContractType)
+                    Select Case OptionsMath.Util.Modeling.GetFutureOption(market.ContractType)
                         Case OptionsMath.FutureOptionType.Future
                             Dim markettmp As ReferenceMarket
                             markettmp = market.Reference
@@ -556,7 +556,7 @@ Namespace Portfolio
                         Case OptionsMath.FutureOptionType.Option
                             Dim marktmp As Market = market.Underlying
                             If Not marktmp Is Nothing Then
-                                Dim ct As OptionsMath.CallPutType = Modeling.GetCallPut(market.ContractType)
+                                Dim ct As OptionsMath.CallPutType = OptionsMath.Util.Modeling.GetCallPut(market.ContractType)
                                 ' The underlying's previous value comes from this same method, so
                                 ' an option on a future is priced from that future's settlement.
                                 Dim undprevcsh As Double? = GetPreviousCashValue(marktmp)
@@ -618,7 +618,7 @@ Namespace Portfolio.Reports
         Public Sub New(ByVal poAccountInfo As AccountInfo)
             ' poAccountInfo must not be Nothing, because AccountNumber is read while calling the
             ' base constructor.
-            MyBase.New(RecordSupported.RecordSupported.CreateRecordSupported(poAccountInfo, Nothing), "", poAccountInfo.AccountNumber)
+            MyBase.New(RecordSupported.CreateRecordSupported(poAccountInfo, Nothing), "", poAccountInfo.AccountNumber)
             Me.AccountInfo = poAccountInfo
         End Sub
     End Class

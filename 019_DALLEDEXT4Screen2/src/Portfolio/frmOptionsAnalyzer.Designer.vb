@@ -18,7 +18,7 @@ Partial Class frmOptionsAnalyzer
         Me.mnuResizeColumns = New DALLEDEX.APIPlus.ToolStripBetterMenuItem()
         Me.pnlHeader = New System.Windows.Forms.Panel()
         Me.pnlTabs = New System.Windows.Forms.Panel()
-        Me.ddTabs = New DALLEDEX.T4Screen2.Portfolio.DropDownTabStrip2()
+        Me.ddTabs = New DALLEDEX.T4Screen2.DropDownTabStrip2()
         Me.tsTools = New DALLEDEX.APIPlus.ToolStripEX()
         Me.btnProperties = New DALLEDEX.APIPlus.ToolStripBetterButton()
         Me.btnExpandAllToolstrips = New DALLEDEX.APIPlus.ToolStripCheckButton()
@@ -254,7 +254,7 @@ Partial Class frmOptionsAnalyzer
         '
         Me.wsbNew.AllowSubMenus = False
         Me.wsbNew.AutoSize = False
-        Me.wsbNew.DefaultWindowMenu = DALLEDEX.T4ClientWindow.Undefined
+        Me.wsbNew.DefaultWindowMenu = T4ClientWindow.Undefined
         Me.wsbNew.DisplayStyle = System.Windows.Forms.ToolStripItemDisplayStyle.Image
         Me.wsbNew.DropDownImageScaling = System.Windows.Forms.ToolStripItemImageScaling.None
         Me.wsbNew.DropDownPadding = New System.Windows.Forms.Padding(0)

@@ -42,17 +42,11 @@ Partial Public Class frmOptionsAnalyzer
     ''' </summary>
     Private miInitSplitterDist As Integer?
 
-    Private mDefaultButtonValue As ButtonValue
-    Private mDefaultSaveCopyValue As ButtonValue
+    Private mDefaultButtonValue As Configuration.ButtonValue
+    Private mDefaultSaveCopyValue As Configuration.ButtonValue
 #End Region
 
 #Region " Event Handling "
-
-    ''' <summary>
-    ''' This is the IConfigurable.ConfigurationChanged event, so callers that hold the form only
-    ''' through that interface still receive it.
-    ''' </summary>
-    Public Event ConfigurationChanged As EventHandler(Of ConfigChangedEventArgs) Implements IConfigurable.ConfigurationChanged
 
     Private mConfigId As Guid
 

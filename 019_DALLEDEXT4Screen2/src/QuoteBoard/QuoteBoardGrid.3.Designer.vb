@@ -66,7 +66,7 @@ Partial Public Class QuoteBoardGrid
 		Me.bbTicket = New DALLEDEX.APIPlus.BetterButton2()
 		Me.lblMarket = New DALLEDEX.APIPlus.BetterLabel2()
 		Me.picFocus = New System.Windows.Forms.PictureBox()
-		Me.aaAltAccountPicker = New DALLEDEX.T4Screen2.QuoteBoard.AltAccount()
+		Me.aaAltAccountPicker = New DALLEDEX.T4Screen2.AltAccount()
 		Me.bcbGTC = New DALLEDEX.APIPlus.BetterCheckboxButton2()
 		Me.bcbQueued = New DALLEDEX.APIPlus.BetterCheckboxButton2()
 		Me.pnlHeader = New System.Windows.Forms.Panel()
@@ -83,7 +83,7 @@ Partial Public Class QuoteBoardGrid
 		Me.tsbComparisonChart = New DALLEDEX.APIPlus.ToolStripBetterButton()
 		Me.Splitter1 = New DALLEDEX.APIPlus.ThemeSplitter()
 		Me.pnlChart = New System.Windows.Forms.Panel()
-		Me.QuoteBoardChart1 = New DALLEDEX.T4Screen2.QuoteBoard.QuoteBoardChart()
+		Me.QuoteBoardChart1 = New DALLEDEX.T4Screen2.QuoteBoardChart()
 		Me.mnuContext.SuspendLayout()
 		Me.cmsTabs.SuspendLayout()
 		Me.pnlGrid.SuspendLayout()
@@ -109,7 +109,7 @@ Partial Public Class QuoteBoardGrid
 		Me.mnuTradeMarket.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
 		Me.mnuTradeMarket.Name = "mnuTradeMarket"
 		Me.mnuTradeMarket.Size = New System.Drawing.Size(288, 30)
-		Me.mnuTradeMarket.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.[Default]
+		Me.mnuTradeMarket.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
 		Me.mnuTradeMarket.Text = "Trade Contract..."
 		'
 		'mnuChart
@@ -117,7 +117,7 @@ Partial Public Class QuoteBoardGrid
 		Me.mnuChart.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
 		Me.mnuChart.Name = "mnuChart"
 		Me.mnuChart.Size = New System.Drawing.Size(288, 30)
-		Me.mnuChart.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.[Default]
+		Me.mnuChart.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
 		Me.mnuChart.Text = "Chart..."
 		'
 		'mnuMarketProfile
@@ -125,7 +125,7 @@ Partial Public Class QuoteBoardGrid
 		Me.mnuMarketProfile.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
 		Me.mnuMarketProfile.Name = "mnuMarketProfile"
 		Me.mnuMarketProfile.Size = New System.Drawing.Size(288, 30)
-		Me.mnuMarketProfile.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.[Default]
+		Me.mnuMarketProfile.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
 		Me.mnuMarketProfile.Text = "Market Profile..."
 		'
 		'mnuSpreadMatrix
@@ -133,7 +133,7 @@ Partial Public Class QuoteBoardGrid
 		Me.mnuSpreadMatrix.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
 		Me.mnuSpreadMatrix.Name = "mnuSpreadMatrix"
 		Me.mnuSpreadMatrix.Size = New System.Drawing.Size(288, 30)
-		Me.mnuSpreadMatrix.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.[Default]
+		Me.mnuSpreadMatrix.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
 		Me.mnuSpreadMatrix.Text = "Spread Matrix..."
 		'
 		'mnuMarketHistory
@@ -141,7 +141,7 @@ Partial Public Class QuoteBoardGrid
 		Me.mnuMarketHistory.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
 		Me.mnuMarketHistory.Name = "mnuMarketHistory"
 		Me.mnuMarketHistory.Size = New System.Drawing.Size(288, 30)
-		Me.mnuMarketHistory.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.[Default]
+		Me.mnuMarketHistory.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
 		Me.mnuMarketHistory.Text = "Market History..."
 		'
 		'mnuOptionBoard
@@ -149,7 +149,7 @@ Partial Public Class QuoteBoardGrid
 		Me.mnuOptionBoard.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
 		Me.mnuOptionBoard.Name = "mnuOptionBoard"
 		Me.mnuOptionBoard.Size = New System.Drawing.Size(288, 30)
-		Me.mnuOptionBoard.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.[Default]
+		Me.mnuOptionBoard.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
 		Me.mnuOptionBoard.Text = "Option Strategy Board..."
 		'
 		'mnuOptionBoard2
@@ -157,7 +157,7 @@ Partial Public Class QuoteBoardGrid
 		Me.mnuOptionBoard2.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
 		Me.mnuOptionBoard2.Name = "mnuOptionBoard2"
 		Me.mnuOptionBoard2.Size = New System.Drawing.Size(288, 30)
-		Me.mnuOptionBoard2.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.[Default]
+		Me.mnuOptionBoard2.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
 		Me.mnuOptionBoard2.Text = "Option Board..."
 		'
 		'mnuAddRemoveSeparator
@@ -170,7 +170,7 @@ Partial Public Class QuoteBoardGrid
 		Me.mnuAdd.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
 		Me.mnuAdd.Name = "mnuAdd"
 		Me.mnuAdd.Size = New System.Drawing.Size(288, 30)
-		Me.mnuAdd.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.[Default]
+		Me.mnuAdd.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
 		Me.mnuAdd.Text = "Add Next..."
 		'
 		'mnuRemove
@@ -178,7 +178,7 @@ Partial Public Class QuoteBoardGrid
 		Me.mnuRemove.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
 		Me.mnuRemove.Name = "mnuRemove"
 		Me.mnuRemove.Size = New System.Drawing.Size(288, 30)
-		Me.mnuRemove.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.[Default]
+		Me.mnuRemove.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
 		Me.mnuRemove.Text = "Remove..."
 		'
 		'mnuRemoveDups
@@ -186,7 +186,7 @@ Partial Public Class QuoteBoardGrid
 		Me.mnuRemoveDups.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
 		Me.mnuRemoveDups.Name = "mnuRemoveDups"
 		Me.mnuRemoveDups.Size = New System.Drawing.Size(288, 30)
-		Me.mnuRemoveDups.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.[Default]
+		Me.mnuRemoveDups.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
 		Me.mnuRemoveDups.Text = "Remove Duplicates..."
 		'
 		'mnuGroupingSeparator
@@ -199,7 +199,7 @@ Partial Public Class QuoteBoardGrid
 		Me.mnuSendToSolver.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
 		Me.mnuSendToSolver.Name = "mnuSendToSolver"
 		Me.mnuSendToSolver.Size = New System.Drawing.Size(288, 30)
-		Me.mnuSendToSolver.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.[Default]
+		Me.mnuSendToSolver.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
 		Me.mnuSendToSolver.Text = "Send to Solver"
 		'
 		'mnuRFQ
@@ -207,7 +207,7 @@ Partial Public Class QuoteBoardGrid
 		Me.mnuRFQ.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
 		Me.mnuRFQ.Name = "mnuRFQ"
 		Me.mnuRFQ.Size = New System.Drawing.Size(288, 30)
-		Me.mnuRFQ.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.[Default]
+		Me.mnuRFQ.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
 		Me.mnuRFQ.Text = "RFQ"
 		'
 		'mnuOptionsSeparator
@@ -221,7 +221,7 @@ Partial Public Class QuoteBoardGrid
 		Me.mnuCreateGroup.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
 		Me.mnuCreateGroup.Name = "mnuCreateGroup"
 		Me.mnuCreateGroup.Size = New System.Drawing.Size(288, 30)
-		Me.mnuCreateGroup.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.[Default]
+		Me.mnuCreateGroup.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
 		Me.mnuCreateGroup.Text = "Create Group(s)"
 		'
 		'mnuGroupThisRow
@@ -229,7 +229,7 @@ Partial Public Class QuoteBoardGrid
 		Me.mnuGroupThisRow.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
 		Me.mnuGroupThisRow.Name = "mnuGroupThisRow"
 		Me.mnuGroupThisRow.Size = New System.Drawing.Size(197, 30)
-		Me.mnuGroupThisRow.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.[Default]
+		Me.mnuGroupThisRow.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
 		Me.mnuGroupThisRow.Text = "For This Row"
 		'
 		'mnuGroupExchange
@@ -237,7 +237,7 @@ Partial Public Class QuoteBoardGrid
 		Me.mnuGroupExchange.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
 		Me.mnuGroupExchange.Name = "mnuGroupExchange"
 		Me.mnuGroupExchange.Size = New System.Drawing.Size(197, 30)
-		Me.mnuGroupExchange.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.[Default]
+		Me.mnuGroupExchange.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
 		Me.mnuGroupExchange.Text = "By Exchange"
 		'
 		'mnuGroupContract
@@ -245,7 +245,7 @@ Partial Public Class QuoteBoardGrid
 		Me.mnuGroupContract.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
 		Me.mnuGroupContract.Name = "mnuGroupContract"
 		Me.mnuGroupContract.Size = New System.Drawing.Size(197, 30)
-		Me.mnuGroupContract.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.[Default]
+		Me.mnuGroupContract.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
 		Me.mnuGroupContract.Text = "By Contract"
 		'
 		'mnuGroupExpiry
@@ -253,7 +253,7 @@ Partial Public Class QuoteBoardGrid
 		Me.mnuGroupExpiry.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
 		Me.mnuGroupExpiry.Name = "mnuGroupExpiry"
 		Me.mnuGroupExpiry.Size = New System.Drawing.Size(197, 30)
-		Me.mnuGroupExpiry.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.[Default]
+		Me.mnuGroupExpiry.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
 		Me.mnuGroupExpiry.Text = "By Expiry"
 		'
 		'mnuRenameGroup
@@ -261,7 +261,7 @@ Partial Public Class QuoteBoardGrid
 		Me.mnuRenameGroup.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
 		Me.mnuRenameGroup.Name = "mnuRenameGroup"
 		Me.mnuRenameGroup.Size = New System.Drawing.Size(288, 30)
-		Me.mnuRenameGroup.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.[Default]
+		Me.mnuRenameGroup.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
 		Me.mnuRenameGroup.Text = "Edit Group"
 		'
 		'mnuRemoveGroups
@@ -269,7 +269,7 @@ Partial Public Class QuoteBoardGrid
 		Me.mnuRemoveGroups.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
 		Me.mnuRemoveGroups.Name = "mnuRemoveGroups"
 		Me.mnuRemoveGroups.Size = New System.Drawing.Size(288, 30)
-		Me.mnuRemoveGroups.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.[Default]
+		Me.mnuRemoveGroups.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
 		Me.mnuRemoveGroups.Text = "Clear Groups"
 		'
 		'mnuDDERTDSeperator
@@ -282,7 +282,7 @@ Partial Public Class QuoteBoardGrid
 		Me.mnuCopyDDERTDLink.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
 		Me.mnuCopyDDERTDLink.Name = "mnuCopyDDERTDLink"
 		Me.mnuCopyDDERTDLink.Size = New System.Drawing.Size(288, 30)
-		Me.mnuCopyDDERTDLink.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.[Default]
+		Me.mnuCopyDDERTDLink.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
 		Me.mnuCopyDDERTDLink.Text = "Copy DDE Link"
 		'
 		'mnuCopyMarketDepthRTDLink
@@ -290,7 +290,7 @@ Partial Public Class QuoteBoardGrid
 		Me.mnuCopyMarketDepthRTDLink.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
 		Me.mnuCopyMarketDepthRTDLink.Name = "mnuCopyMarketDepthRTDLink"
 		Me.mnuCopyMarketDepthRTDLink.Size = New System.Drawing.Size(288, 30)
-		Me.mnuCopyMarketDepthRTDLink.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.[Default]
+		Me.mnuCopyMarketDepthRTDLink.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
 		Me.mnuCopyMarketDepthRTDLink.Text = "Copy Market Depth RTD Link"
 		'
 		'mnuPositionSeperator
@@ -303,7 +303,7 @@ Partial Public Class QuoteBoardGrid
 		Me.mnuFlatten.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
 		Me.mnuFlatten.Name = "mnuFlatten"
 		Me.mnuFlatten.Size = New System.Drawing.Size(288, 30)
-		Me.mnuFlatten.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.[Default]
+		Me.mnuFlatten.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
 		Me.mnuFlatten.Text = "Flatten Position"
 		'
 		'mnuReversePosition
@@ -311,7 +311,7 @@ Partial Public Class QuoteBoardGrid
 		Me.mnuReversePosition.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
 		Me.mnuReversePosition.Name = "mnuReversePosition"
 		Me.mnuReversePosition.Size = New System.Drawing.Size(288, 30)
-		Me.mnuReversePosition.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.[Default]
+		Me.mnuReversePosition.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
 		Me.mnuReversePosition.Text = "Reverse Position"
 		'
 		'mnuPullOrders
@@ -319,7 +319,7 @@ Partial Public Class QuoteBoardGrid
 		Me.mnuPullOrders.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
 		Me.mnuPullOrders.Name = "mnuPullOrders"
 		Me.mnuPullOrders.Size = New System.Drawing.Size(288, 30)
-		Me.mnuPullOrders.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.[Default]
+		Me.mnuPullOrders.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
 		Me.mnuPullOrders.Text = "Pull Orders"
 		'
 		'mnuRelatedSeparator
@@ -341,7 +341,7 @@ Partial Public Class QuoteBoardGrid
 		Me.mnuRename.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
 		Me.mnuRename.Name = "mnuRename"
 		Me.mnuRename.Size = New System.Drawing.Size(123, 30)
-		Me.mnuRename.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.[Default]
+		Me.mnuRename.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
 		Me.mnuRename.Text = "Rename"
 		Me.mnuRename.TextAlign = System.Drawing.ContentAlignment.MiddleLeft
 		'
@@ -352,7 +352,7 @@ Partial Public Class QuoteBoardGrid
 		Me.mnuRemoveTab.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
 		Me.mnuRemoveTab.Name = "mnuRemoveTab"
 		Me.mnuRemoveTab.Size = New System.Drawing.Size(123, 30)
-		Me.mnuRemoveTab.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.[Default]
+		Me.mnuRemoveTab.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
 		Me.mnuRemoveTab.Text = "Remove"
 		Me.mnuRemoveTab.TextAlign = System.Drawing.ContentAlignment.MiddleLeft
 		'
@@ -881,7 +881,7 @@ Partial Public Class QuoteBoardGrid
 		Me.tssbTools.Margin = New System.Windows.Forms.Padding(0)
 		Me.tssbTools.Name = "tssbTools"
 		Me.tssbTools.Size = New System.Drawing.Size(36, 20)
-		Me.tssbTools.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.[Default]
+		Me.tssbTools.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
 		'
 		'tsbNew
 		'
@@ -904,7 +904,7 @@ Partial Public Class QuoteBoardGrid
 		Me.tsmfMarketFilter.Margin = New System.Windows.Forms.Padding(0)
 		Me.tsmfMarketFilter.Name = "tsmfMarketFilter"
 		Me.tsmfMarketFilter.Size = New System.Drawing.Size(36, 20)
-		Me.tsmfMarketFilter.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.[Default]
+		Me.tsmfMarketFilter.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
 		Me.tsmfMarketFilter.Text = "SP"
 		'
 		'tscbLock
@@ -915,7 +915,7 @@ Partial Public Class QuoteBoardGrid
 		Me.tscbLock.ImageTransparentColor = System.Drawing.Color.Magenta
 		Me.tscbLock.Name = "tscbLock"
 		Me.tscbLock.Size = New System.Drawing.Size(23, 20)
-		Me.tscbLock.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.[Default]
+		Me.tscbLock.SpecialButtonType = DALLEDEX.APIPlus.SpecialButtonType.None
 		'
 		'tsbDDERTD
 		'

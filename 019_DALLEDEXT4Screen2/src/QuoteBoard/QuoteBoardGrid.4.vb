@@ -178,8 +178,8 @@ Namespace QuoteBoard
 
 
                         ' Add, and its separator, appear only for continuation rows.
-                        mnuAdd.Visible = loGridRow.ContinuationProperties.ContinuationType <> ContinuationType.None
-                        mnuAddRemoveSeparator.Visible = loGridRow.ContinuationProperties.ContinuationType <> ContinuationType.None
+                        mnuAdd.Visible = loGridRow.ContinuationProperties.ContinuationType <> ContinuationType.Undefined
+                        mnuAddRemoveSeparator.Visible = loGridRow.ContinuationProperties.ContinuationType <> ContinuationType.Undefined
 
                         ' determine the visiblity of Copy DDE/RTD menu option and ClearDDERTDSeparator
 
@@ -324,7 +324,7 @@ Namespace QuoteBoard
                         loColumn = pgMarkets.SelectedGridLayout.Columns("Index")
                         ' The Index sort is forced back to ascending so appended markets land at
                         ' the end.
-                        loColumn.SortDirection = SortDirection.ASC
+                        loColumn.SortDirection = T4Grid.SortDirection.Asc
                     End If
 
                     ' Group indexes for added markets continue from the current visible row count
@@ -450,9 +450,9 @@ Namespace QuoteBoard
                                 Dim lsColumnName As String = GetAttribute(loSortNode, "colname", "")
                                 ' An unrecognised direction name makes Enum.Parse throw, ending
                                 ' the whole load through the catch.
-                                Dim lsDir As SortDirection = CType([Enum].Parse(GetType(SortDirection), GetAttribute(loSortNode, "dir", SortDirection.None.ToString())), SortDirection)
+                                Dim lsDir As T4Grid.SortDirection = CType([Enum].Parse(GetType(T4Grid.SortDirection), GetAttribute(loSortNode, "dir", T4Grid.SortDirection.None.ToString())), T4Grid.SortDirection)
                                 ' Sorts with a blank column name or a None direction are dropped.
-                                If (Not String.IsNullOrEmpty(lsColumnName) AndAlso lsDir <> SortDirection.None) Then
+                                If (Not String.IsNullOrEmpty(lsColumnName) AndAlso lsDir <> T4Grid.SortDirection.None) Then
                                     loTabState.ColumSorts.Add(New ColumnSort With {
                                         .ColumnName = lsColumnName,
                                         .SortDirection = lsDir
@@ -484,7 +484,7 @@ Namespace QuoteBoard
                                 End If
                                 ' Continuation markets restore from their continuation properties
                                 ' instead of a market ID.
-                                If loContinuationProperites.ContinuationType = T4Chart.ContinuationType.None Then
+                                If loContinuationProperites.ContinuationType = T4Chart.ContinuationType.Undefined Then
                                     Dim lsMarketID As String = GetAttribute(loNode, "MarketID", "")
                                     Dim lsMktDetail As String = GetAttribute(loNode, "MktDetail", "")
                                     Dim lsMktDescr As String = GetAttribute(loNode, "MktDescr", "")

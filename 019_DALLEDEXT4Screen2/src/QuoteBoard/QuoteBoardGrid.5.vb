@@ -159,7 +159,7 @@ Partial Public Class QuoteBoardGrid
                                     moMarketNode.SetAttribute("ContractID", loRow.Market.Display.ContractID)
                                     moMarketNode.SetAttribute("Vol", loRow.Volume.ToString)
 
-                                    If loRow.ContinuationProperties.ContinuationType = ContinuationType.Continuation Then
+                                    If loRow.ContinuationProperties.ContinuationType = ContinuationType.Undefined Then
                                         'old style
                                         moMarketNode.SetAttribute("MarketID", loRow.Market.Display.MarketID)
                                         ' MktDetail is always present for these rows, as an empty
@@ -373,7 +373,7 @@ Partial Public Class QuoteBoardGrid
             If (SettingType And SettingType.Contract_Global) = SettingType.Contract_Global OrElse (SettingType And SettingType.Global) = SettingType.Global Then
                 For Each loRow As GridRow In pgMarkets.Rows
                     Dim loMarketRow As MarketGridRow = loRow(2)
-                    If loMarketRow.DepthBuffer <> DepthBufferSize.None AndAlso loMarketRow.DepthBuffer <> GlobalCore.Settings.ContractSettings.QBDepthBuffer Then
+                    If loMarketRow.DepthBuffer <> DepthBuffer.None AndAlso loMarketRow.DepthBuffer <> GlobalCore.Settings.ContractSettings.QBDepthBuffer Then
                         ' A row whose depth buffer is set and differs from the global quote-board
                         ' depth buffer clears the grid's row filter.
                         pgMarkets.SetRowFilter(Nothing)

@@ -34,6 +34,7 @@ Namespace QuoteBoard
         Public Sub PostConfig(ByVal e As PostConfigArgs) Implements IConfigHost.PostConfig
             Try
                 pgMarkets.Invalidate()
+                ApplyAccountsConfig()
                 RaiseConfigChanged()
             Catch ex As Exception
                 TraceException(TraceLevel.Error, ex, "", "")

@@ -28,7 +28,7 @@ Namespace QuoteBoard
                     Dim loTabs As List(Of QuoteboardTabInfo) = qbGrid.GetTabListInfo()
                     If loTabs.Count > 0 Then
                         For Each loMarket As APIPlus.Market In StartupParams.Markets
-                            loTabs(0).AddMarketToTab(loTabs(0), loMarket)
+                            loTabs(0).AddMarketToTab.Invoke(loTabs(0), loMarket)
                         Next
                     End If
                 End If
@@ -49,6 +49,7 @@ Namespace QuoteBoard
             MyBase.LoadSettings(poNode)
             Try
                 qbGrid.LoadSettings(poNode)
+                qbGrid.ApplyAccountsConfig()
             Catch ex As Exception
                 TraceException(TraceLevel.Error, ex, "", "")
             End Try

@@ -393,7 +393,7 @@ Friend Class SharedSettingsHost
             If e.Parameter.Owner IsNot GlobalCore.Settings.AlertSettings Then
                 UpdateT4Colors()
                 Theme.Instance.RaiseThemeChanged()
-                GlobalCore.Settings.RaiseSettingsChanged()
+                GlobalCore.Settings.RaiseSettingsChanged(DefaultSettings.SettingType.All)
                 ' The numpad gets its own extra event only when the edited object is the NumPicker
                 ' settings.
                 If e.ObjectID = GlobalCore.Settings.NumPickerSettings.ObjectId Then

@@ -67,7 +67,7 @@ Namespace ModelManagement.ImportExport
                             For Each profile As VolatilityProfileBase In moSeries
                                 Dim market As Market = Nothing
                                 If profile.TryGetUnderlyingMarket(market) Then
-                                    Dim config As SeriesConfig = Nothing
+                                    Dim config As OptionSheet.Config.SeriesConfig = Nothing
                                     Dim wsp As WorksheetPart = Nothing
                                     If profile.Series.Config.TryGetConfigEx(config) AndAlso _
                                        expiryDateWorksheets.TryGetValue(profile.ExpiryDate, wsp) Then

@@ -9,7 +9,7 @@ Imports DALLEDEX.APIPlus
 Namespace OptionSavedStrategy.Config
 <ConfigurableAttribute("General Configurations")>
 Public Class GeneralConfig
-    Implements IConfigurable, ISettings
+    Implements IConfigurable, IFilterableConfigurable, ISettings
 
 
 #Region " GRID Configuration "
@@ -63,11 +63,11 @@ Public Class GeneralConfig
         End Get
     End Property
 
-    Public Function FilterProperty(propertyname As String) As Boolean Implements DALLEDEX.T4Grid.Configuration.IFilterableConfigurable.FilterProperty
+    Public Function FilterProperty(propertyname As String) As Boolean Implements DALLEDEX.T4Grid.Configuration.IFilterableConfigurable.FilterProperty, IConfigurable.FilterProperty
         Return False
     End Function
 
-    Public Function IsEnabled(propertyname As String) As Boolean Implements DALLEDEX.T4Grid.Configuration.IFilterableConfigurable.IsEnabled
+    Public Function IsEnabled(propertyname As String) As Boolean Implements DALLEDEX.T4Grid.Configuration.IFilterableConfigurable.IsEnabled, IConfigurable.IsEnabled
 
     End Function
 

@@ -92,7 +92,7 @@ Partial Friend Class frmOptionSavedStrategyProperties
             If Not mbInitialized Then
                 Me.ShowIcon = False
                 Me.ForceCustomTitleBar = True
-                APIPlus.ThemeController.ApplyThemeToGrid(Me.grdConfigGrid.GridControl, Nothing)
+                APIPlus.ThemeController.ApplyThemeToGrid(Me.grdConfigGrid.GridControl, fontsizeoverride:=Nothing)
                 Call AddHandlers()
                 mbInitialized = True
             End If
@@ -128,7 +128,7 @@ Partial Friend Class frmOptionSavedStrategyProperties
     Public Overrides Sub OnThemeChanged(sender As Object, e As System.EventArgs)
         MyBase.OnThemeChanged(sender, e)
         ' The grid is themed again on every theme change, with the same call used at load.
-        APIPlus.ThemeController.ApplyThemeToGrid(Me.grdConfigGrid.GridControl, Nothing)
+        APIPlus.ThemeController.ApplyThemeToGrid(Me.grdConfigGrid.GridControl, fontsizeoverride:=Nothing)
     End Sub
 
 End Class

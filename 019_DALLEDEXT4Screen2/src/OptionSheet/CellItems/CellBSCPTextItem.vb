@@ -173,7 +173,7 @@ Namespace OptionSheet.CellItems
                     Dim text As String = Me.GetDescriptionText
                     ' Vertical layout measures the description rotated, as it is painted in
                     ' PaintCell.
-                    If Me.moConfig.Layout = DALLEDEX.modOptions.OptionSheetLayoutType.Vertical Then
+                    If Me.moConfig.Layout = DALLEDEX.T4Screen2.modOptions.OptionSheetLayoutType.Vertical Then
                         sf.FormatFlags = sf.FormatFlags Or StringFormatFlags.DirectionVertical
                     End If
                     Dim TextF As SizeF = g.MeasureString(text, moFont, New Point(0, 0), sf)
@@ -181,7 +181,7 @@ Namespace OptionSheet.CellItems
 
                     ' Vertical stacks the label over the description. With margins of 2 on each
                     ' side, a 10x14 label and 20x60 text, this gives 24 wide and 78 high.
-                    If Me.moConfig.Layout = DALLEDEX.modOptions.OptionSheetLayoutType.Vertical Then
+                    If Me.moConfig.Layout = DALLEDEX.T4Screen2.modOptions.OptionSheetLayoutType.Vertical Then
                         szPrefered = New Size(style.MarginLeft + style.MarginRight + _
                                               Math.Max(szCallPut.Width, szDisplayText.Width), _
                                               style.MarginTop + style.MarginBottom + _
@@ -203,7 +203,7 @@ Namespace OptionSheet.CellItems
         End Function
         Private Function GetDescriptionText() As String
 
-            Dim nDesType As DALLEDEX.modOptions.SheetHeadersDescriptionType = DALLEDEX.T4Screen2.Settings.SharedSettingsHost.Instance.DisplaySettings.SheetFormats.Header.Descriptions
+            Dim nDesType As DALLEDEX.T4Screen2.modOptions.SheetHeadersDescriptionType = DALLEDEX.T4Screen2.Settings.SharedSettingsHost.Instance.DisplaySettings.SheetFormats.Header.Descriptions
             ' The description setting is 1-based and is clamped into the array bounds. Setting 3
             ' with two entries picks index 1, and 0 picks index 0. An empty array throws here;
             ' both callers catch and trace it.
@@ -271,7 +271,7 @@ Namespace OptionSheet.CellItems
                         Using CallPutBuySellBrush As New SolidBrush(CallPutBuySellColor)
                             Using CallPutColorBrush As New SolidBrush(CallPutColor)
 
-                                If Me.moConfig.Layout = DALLEDEX.modOptions.OptionSheetLayoutType.Horizontal Then
+                                If Me.moConfig.Layout = DALLEDEX.T4Screen2.modOptions.OptionSheetLayoutType.Horizontal Then
 
                                     sf.Alignment = StringAlignment.Center
                                     sf.LineAlignment = StringAlignment.Center
@@ -312,7 +312,7 @@ Namespace OptionSheet.CellItems
                                         End If
                                     End If
 
-                                ElseIf Me.moConfig.Layout = DALLEDEX.modOptions.OptionSheetLayoutType.Vertical Then
+                                ElseIf Me.moConfig.Layout = DALLEDEX.T4Screen2.modOptions.OptionSheetLayoutType.Vertical Then
 
                                     sf.Alignment = StringAlignment.Center
                                     sf.LineAlignment = StringAlignment.Center

@@ -49,7 +49,7 @@ Namespace OptionStrategies.LadderControllers
         ''' </summary>
         Public Sub Init(ByVal contractposition As ContractPosition)
             mContractPosition = contractposition
-            If mContractPosition.Contract.ContractType.GetFutureOption = FutureOptionType.Option Then
+            If mContractPosition.Contract.ContractType.GetFutureOption = OptionsMath.FutureOptionType.Option Then
                 ContractPosition_StrategyItemCalculation()
             End If
         End Sub

@@ -23,6 +23,11 @@ Public Class DisplayConfig
     'Constructor
     '
     '*********************************************************************************
+    ''' <summary>A display config without the shared-layout choice and with no hidden properties.</summary>
+    Public Sub New(ByVal control As System.Windows.Forms.Control)
+        Me.New(control, False)
+    End Sub
+
     Public Sub New(ByVal control As System.Windows.Forms.Control, ByVal enablesharedlayout As Boolean, ByVal ParamArray filterproperties As String())
         ' Decides whether SharedLayout is offered in the editor at all; see FilterProperty.
         mblnEnableSharedLayout = enablesharedlayout

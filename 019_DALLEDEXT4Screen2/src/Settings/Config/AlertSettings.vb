@@ -36,7 +36,7 @@ Namespace Settings.Config
         Public Sub New()
             'set defaults:
 
-            AddItem("DefaultActions", New AlertActionConfig With {.Action = ActionType.Email})
+            AddItem("DefaultActions", New AlertActionConfig With {.Action = ActionType.EmailAlert})
             AddItem("DefaultActions", New AlertActionConfig With {.Action = ActionType.Sound})
         End Sub
 
@@ -103,7 +103,7 @@ Namespace Settings.Config
         Public Property ArrowHeight As Integer = 9
 
         Public Property ForceComparisonType As Boolean = False
-        Public Property ComparisonType As ComparisonTriggerDef.ValueCompare = ComparisonTriggerDef.ValueCompare.Contains
+        Public Property ComparisonType As ComparisonTriggerDef.ValueCompare = ComparisonTriggerDef.ValueCompare.Hits
 
         ''' <summary>
         ''' A missing file or a null AlarmSoundFile does nothing, and any exception is only traced.

@@ -174,7 +174,7 @@ Namespace Settings.Config
                 For Each fd As DALLEDEX.APIPlus.Firm In modMain.GlobalCore.Host.AccountData.Firms
                     ' Case-insensitive match, first hit wins, so a duplicate firm name later in
                     ' the list is never read.
-                    If String.Equals(fd.Firm, userFirm, StringComparison.OrdinalIgnoreCase) Then
+                    If String.Equals(fd.iu, userFirm, StringComparison.OrdinalIgnoreCase) Then
                         firmData = fd
                         Exit For
                     End If

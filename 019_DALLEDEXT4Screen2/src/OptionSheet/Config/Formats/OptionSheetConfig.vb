@@ -397,16 +397,16 @@ Namespace OptionSheet.Config.Formats
                                     Case "BACKCOLORPRICE"
                                         ' Color.FromName does not throw on an unrecognised name;
                                         ' it gives a colour that is not a known colour.
-                                        oMonthConfig.BackColorPrice = Drawing.Color.FromName(asColorNames(1))
+                                        oMonthConfig.BackColorPrice = System.Drawing.Color.FromName(asColorNames(1))
 
                                     Case "FONTCOLORPRICE"
-                                        oMonthConfig.FontColorPrice = Drawing.Color.FromName(asColorNames(1))
+                                        oMonthConfig.FontColorPrice = System.Drawing.Color.FromName(asColorNames(1))
 
                                     Case "BACKCOLORDELTA"
-                                        oMonthConfig.BackColorDelta = Drawing.Color.FromName(asColorNames(1))
+                                        oMonthConfig.BackColorDelta = System.Drawing.Color.FromName(asColorNames(1))
 
                                     Case "FONTCOLORDELTA"
-                                        oMonthConfig.FontColorDelta = Drawing.Color.FromName(asColorNames(1))
+                                        oMonthConfig.FontColorDelta = System.Drawing.Color.FromName(asColorNames(1))
 
                                 End Select
 

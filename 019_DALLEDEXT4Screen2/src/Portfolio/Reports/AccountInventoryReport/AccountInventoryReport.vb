@@ -266,7 +266,7 @@ Namespace Portfolio.Reports.AccountInventoryReport
                         Join a In D.Accounts
                         On n.AccountID Equals a.AccountID
                         Group Join grp_m In D.Markets
-                        On If(m.FutureOption = FutureOptionType.Future, m.MarketID, u.uMarketID) Equals grp_m.MarketID
+                        On If(m.FutureOption = OptionsMath.FutureOptionType.Future, m.MarketID, u.uMarketID) Equals grp_m.MarketID
                         Into mg = Group
                         From undfutm In mg.DefaultIfEmpty(MarketInfo.CreateDefaultInfo())
                         Select a.AccountID,
@@ -301,8 +301,8 @@ Namespace Portfolio.Reports.AccountInventoryReport
                                                                                                   a.LastTradingDate,
                                                                                                   a.StrikeDisplay,
                                                                                                   a.StrikeCash,
-                                                                                                  a.Group.Sum(Function(c) If(c.Market.CallPut = CallPutType.Call, c.NetPos.GetNet(Config), 0)),
-                                                                                                  a.Group.Sum(Function(p) If(p.Market.CallPut = CallPutType.Put, p.NetPos.GetNet(Config), 0)),
+                                                                                                  a.Group.Sum(Function(c) If(c.Market.CallPut = OptionsMath.CallPutType.Call, c.NetPos.GetNet(Config), 0)),
+                                                                                                  a.Group.Sum(Function(p) If(p.Market.CallPut = OptionsMath.CallPutType.Put, p.NetPos.GetNet(Config), 0)),
                                                                                                   a.Group.Sum(Function(n) n.NetPos.GetNet(Config)),
                                                                                                   a.Und,
                                                                                                   a.Group.Aggregate(New GreekResults(a.FutureOption), Function(v, acc) GreekResults.Sum(acc.Greeks, v)),
@@ -394,7 +394,7 @@ Namespace Portfolio.Reports.AccountInventoryReport
                                                 Dim stringundstrategy As String = ""
                                                 ' The strategy suffix is added only when the
                                                 ' underlying has a strategy group.
-                                                If g.UndStrategyType <> StrategyGroup.None Then
+                                                If g.UndStrategyType <> StrategyType.None Then
                                                     stringundstrategy = "- " & g.UndStrategyType.ToString
                                                 End If
                                                 ' Level 0 uses the alternate group row style, while
@@ -404,11 +404,11 @@ Namespace Portfolio.Reports.AccountInventoryReport
                                                 e.Handled = True
                                             ElseIf e.GroupLevel = 1 Then
                                                 e.Graphics.FillRectangle(backbrush2, rect)
-                                                If g.FutureOption = FutureOptionType.Future Then
+                                                If g.FutureOption = OptionsMath.FutureOptionType.Future Then
                                                     e.Graphics.DrawString(String.Format("{0} - {1} ({2})", ResourceManager.GetResourceString(Me.[GetType](), g.FutureOption.ToString), g.UndContractDescription, g.UndContractID),
                                                                           Grid.Font, sbrush2, rect, sf)
                                                     e.Handled = True
-                                                ElseIf g.FutureOption = FutureOptionType.Option Then
+                                                ElseIf g.FutureOption = OptionsMath.FutureOptionType.Option Then
 
                                                     Dim seriesdescstring As String
                                                     ' The series description includes the applied
@@ -468,7 +468,7 @@ Namespace Portfolio.Reports.AccountInventoryReport
                             Case "Call", "Put"
                                 ' A future has no call or put side, so these cells are blanked for
                                 ' futures.
-                                If g.FutureOption = FutureOptionType.Future Then
+                                If g.FutureOption = OptionsMath.FutureOptionType.Future Then
                                     e.FormattedValue = ""
                                 End If
 
@@ -476,7 +476,7 @@ Namespace Portfolio.Reports.AccountInventoryReport
                                 e.FormattedValue = g.StrikeDisplay
 
                             Case "Expiry"
-                                If g.FutureOption = FutureOptionType.Future Then
+                                If g.FutureOption = OptionsMath.FutureOptionType.Future Then
                                     e.FormattedValue = GetExpiryDateDisplay(g.ExpiryDate)
                                 Else
                                     e.FormattedValue = ""
@@ -579,9 +579,9 @@ Namespace Portfolio.Reports.AccountInventoryReport
                                     Dim m As Market = Nothing
                                     Select Case col.Name
                                         Case "Call"
-                                            m = GetMarket(rt.ExchangeID, rt.ContractID, rt.ExpiryDate, CallPutType.Call, rt.StrikeDisplay)
+                                            m = GetMarket(rt.ExchangeID, rt.ContractID, rt.ExpiryDate, OptionsMath.CallPutType.Call, rt.StrikeDisplay)
                                         Case "Put"
-                                            m = GetMarket(rt.ExchangeID, rt.ContractID, rt.ExpiryDate, CallPutType.Put, rt.StrikeDisplay)
+                                            m = GetMarket(rt.ExchangeID, rt.ContractID, rt.ExpiryDate, OptionsMath.CallPutType.Put, rt.StrikeDisplay)
                                     End Select
 
                                     If m IsNot Nothing Then
@@ -597,23 +597,23 @@ Namespace Portfolio.Reports.AccountInventoryReport
                                 ' Model builder and solver values are offered only for option
                                 ' rows.
                                 Case "ExchangeID_ModelBuilder", "ExchangeID_Solver"
-                                    If rt.FutureOption = FutureOptionType.Option Then
+                                    If rt.FutureOption = OptionsMath.FutureOptionType.Option Then
                                         fv = rt.ExchangeID
                                         found = True
                                     End If
                                 Case "ContractID_ModelBuilder", "ContractID_Solver"
-                                    If rt.FutureOption = FutureOptionType.Option Then
+                                    If rt.FutureOption = OptionsMath.FutureOptionType.Option Then
                                         fv = rt.ContractID
                                         found = True
                                     End If
                                 Case "MarketID_Solver"
-                                    If rt.FutureOption = FutureOptionType.Option Then
+                                    If rt.FutureOption = OptionsMath.FutureOptionType.Option Then
                                         Dim m As Market = Nothing
                                         Select Case col.Name
                                             Case "Call"
-                                                m = GetMarket(rt.ExchangeID, rt.ContractID, rt.ExpiryDate, CallPutType.Call, rt.StrikeDisplay)
+                                                m = GetMarket(rt.ExchangeID, rt.ContractID, rt.ExpiryDate, OptionsMath.CallPutType.Call, rt.StrikeDisplay)
                                             Case "Put"
-                                                m = GetMarket(rt.ExchangeID, rt.ContractID, rt.ExpiryDate, CallPutType.Put, rt.StrikeDisplay)
+                                                m = GetMarket(rt.ExchangeID, rt.ContractID, rt.ExpiryDate, OptionsMath.CallPutType.Put, rt.StrikeDisplay)
                                         End Select
                                         If m IsNot Nothing Then
                                             fv = m.MarketID
@@ -624,11 +624,11 @@ Namespace Portfolio.Reports.AccountInventoryReport
 
                             End Select
 
-                        ElseIf value.[GetType]().Equals(GetType([Integer])) Then
+                        ElseIf value.[GetType]().Equals(GetType(Integer)) Then
 
                             Select Case name
                                 Case "Expiry_ModelBuilder"
-                                    If rt.FutureOption = FutureOptionType.Option Then
+                                    If rt.FutureOption = OptionsMath.FutureOptionType.Option Then
                                         fv = rt.ExpiryDate
                                         found = True
                                     End If

@@ -12,7 +12,7 @@ Namespace Portfolio.Reports.AccountInventoryReport
             Contract = contractValue
             ExchangeID = contractValue.ExchangeID
             ContractID = contractValue.ContractID
-            FutureOption = Modeling.GetFutureOption(contractValue.ContractType)
+            FutureOption = OptionsMath.Util.Modeling.GetFutureOption(contractValue.ContractType)
             ContractDescription = contractValue.Display.Description(True)
             ExpiryDate = expiryDateValue
             LastTradingDate = lastTradingDateValue

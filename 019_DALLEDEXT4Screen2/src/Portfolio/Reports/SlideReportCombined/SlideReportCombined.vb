@@ -193,7 +193,7 @@ Friend Class SlideReportCombined
             End If
 
             Dim fo As String = ResourceManager.GetResourceString(Me.GetType(), "Opt")
-            If grouprow.FutureOption = FutureOptionType.Future Then fo = ResourceManager.GetResourceString(Me.GetType(), "Fut")
+            If grouprow.FutureOption = OptionsMath.FutureOptionType.Future Then fo = ResourceManager.GetResourceString(Me.GetType(), "Fut")
             ' The text is "<Opt or Fut text> - <ContractID> <expiry display>". Only Future takes
             ' the Fut text; every other type keeps the Opt text.
             Dim undcontractmonth As String = String.Format("{0} - {1} {2}", fo, grouprow.ContractID, GetExpiryDateDisplay(grouprow.Expiry))
@@ -617,7 +617,7 @@ Friend Class SlideReportCombined
                         ' Future months get only P&L, slide position-equity change and Delta. The
                         ' option branch adds the shocks, Greeks, net option counts and skew risk.
                         ' Any other FutureOptionType gets only the blank row.
-                        If m.FutureOption = FutureOptionType.Future Then
+                        If m.FutureOption = OptionsMath.FutureOptionType.Future Then
                             ' Price and IntervalChange normally sit on contract-month rows. When
                             ' that level is hidden they go on each month row instead, so they stay
                             ' visible.
@@ -632,7 +632,7 @@ Friend Class SlideReportCombined
                             TryAddRowData(Config, view, "PLChange", m, reportrowdata)
                             TryAddRowData(Config, view, "PositionEquityChange", m, reportrowdata)
                             TryAddRowData(Config, view, "Delta", m, reportrowdata)
-                        ElseIf m.FutureOption = FutureOptionType.Option Then
+                        ElseIf m.FutureOption = OptionsMath.FutureOptionType.Option Then
                             If Config.HideCSRContractMonth Then
                                 TryAddRowData(Config, view, "Price", m, reportrowdata)
                                 TryAddRowData(Config, view, "IntervalChange", m, reportrowdata)
@@ -800,12 +800,12 @@ Friend Class SlideReportCombined
                         TryAddRowData(Config, view, "PositionEquityChangeAtExpiration", p, reportrowdata)
                         TryAddRowData(Config, view, "PositionEquityAtExpiration", p, reportrowdata)
                         ' Margin rows are added only at portfolio level.
-                        TryAddRowData(Config, view, "MaintenanceMarginUpperVarianceScan", p, reportrowdata)
+                        TryAddRowData(Config, view, "MaintenanceMarginUVS", p, reportrowdata)
                         TryAddRowData(Config, view, "MaintenanceMargin", p, reportrowdata)
-                        TryAddRowData(Config, view, "MaintenanceMarginLowerVarianceScan", p, reportrowdata)
-                        TryAddRowData(Config, view, "InitialMarginUpperVarianceScan", p, reportrowdata)
+                        TryAddRowData(Config, view, "MaintenanceMarginLVS", p, reportrowdata)
+                        TryAddRowData(Config, view, "InitialMarginUVS", p, reportrowdata)
                         TryAddRowData(Config, view, "InitialMargin", p, reportrowdata)
-                        TryAddRowData(Config, view, "InitialMarginLowerVarianceScan", p, reportrowdata)
+                        TryAddRowData(Config, view, "InitialMarginLVS", p, reportrowdata)
                         TryAddRowData(Config, view, "Delta", p, reportrowdata)
                         TryAddRowData(Config, view, "ExpiryDelta", p, reportrowdata)
                         TryAddRowData(Config, view, "Vega", p, reportrowdata)
@@ -962,12 +962,12 @@ Friend Class SlideReportCombined
                                     valueexists = True
 
                                 Case "ExchangeID_ModelBuilder"
-                                    If mgr.FutureOption = FutureOptionType.Option Then
+                                    If mgr.FutureOption = OptionsMath.FutureOptionType.Option Then
                                         outval = mgr.ExchangeID
                                         valueexists = True
                                     End If
                                 Case "ContractID_ModelBuilder"
-                                    If mgr.FutureOption = FutureOptionType.Option Then
+                                    If mgr.FutureOption = OptionsMath.FutureOptionType.Option Then
                                         outval = mgr.ContractID
                                         valueexists = True
                                     End If
@@ -975,7 +975,7 @@ Friend Class SlideReportCombined
                         Case TypeOf value Is Integer
                             Select Case name
                                 Case "Expiry_ModelBuilder"
-                                    If mgr.FutureOption = FutureOptionType.Option Then
+                                    If mgr.FutureOption = OptionsMath.FutureOptionType.Option Then
                                         outval = mgr.Expiry
                                         valueexists = True
                                     End If
@@ -986,7 +986,7 @@ Friend Class SlideReportCombined
                                     outval = mgr.SlideResults
                                     valueexists = True
                             End Select
-                        Case TypeOf value Is FutureOptionType
+                        Case TypeOf value Is OptionsMath.FutureOptionType
                             Select Case name
                                 Case "FutureOption"
                                     outval = mgr.FutureOption

@@ -90,21 +90,21 @@ Namespace Portfolio.Reports.TradeReport
             If market.FutureOption = OptionsMath.FutureOptionType.Futures Then
                ' Futures take the underlying's at-the-money cash as the theo in live mode. Other
                ' modes use settle cash, which is preliminary only in PrelimSettlement mode.
-               mdblAFC = If(config.AnalyzerMode = AnalyzerFormConfig.AnalyzerModeType.LiveData,
+               mdblAFC = If(config.AnalyzerMode = AnalyzerFormConfig.AnalyzerModeType.Undefined,
                   modOptions.GetAtTheMoneyCash(undmarket.uMarketID),
                   SlideResults.GetSettleCash(undmarket.uMarketID, config.AnalyzerMode = AnalyzerFormConfig.AnalyzerModeType.PrelimSettlement))
                ' With no cash value, mdblTheoCash and TheoDisplay stay Nothing, and the P&L below
                ' gets a Nothing theo.
                If mdblAFC.HasValue Then
                   mdblTheoCash = mdblAFC
-                  TheoDisplay = Price.ToDisplayRounded(market.ConvDef, Price.FromCash(market.ConvDef, mdblTheoCash.GetValueOrDefault),
+                  TheoDisplay = Price.ToDisplayRounded(market.ConvDef, Price.FromCash(market.ConvDef, CDec(mdblTheoCash.GetValueOrDefault)),
                                                        SharedSettingsHost.Instance.OptionsGlobalSettings.PrecisionTheo)
                End If
             Else
                ' Options with no analysis profile get no theo. ToString then depends on moProfile,
                ' which is Nothing.
                If ReportBase.TryGetAnalysisProfile(market.Market, config, moProfile) Then
-                  mdblAFC = If(config.AnalyzerMode = AnalyzerFormConfig.AnalyzerModeType.LiveData,
+                  mdblAFC = If(config.AnalyzerMode = AnalyzerFormConfig.AnalyzerModeType.Undefined,
                      modOptions.GetAtTheMoneyCash(undmarket.uMarketID),
                      SlideResults.GetSettleCash(undmarket.uMarketID, config.AnalyzerMode = AnalyzerFormConfig.AnalyzerModeType.PrelimSettlement))
                   ' Needs both an applied futures price and a non-empty underlying before the
@@ -118,7 +118,7 @@ Namespace Portfolio.Reports.TradeReport
                         moProfile.Series.Model.GetValue(OptionsMath.Util.ModelOutputType.Value, market.CallPut,
                                 mdblAFC, market.StrikeCash,
                                 dblIV, dblTIY, Price.ToCash(undmarket.uConvDef, undmarket.uConvDef.MinPriceIncrement))
-                     TheoDisplay = Price.ToDisplayRounded(market.ConvDef, Price.FromCash(market.ConvDef, mdblTheoCash.GetValueOrDefault),
+                     TheoDisplay = Price.ToDisplayRounded(market.ConvDef, Price.FromCash(market.ConvDef, CDec(mdblTheoCash.GetValueOrDefault)),
                                                           SharedSettingsHost.Instance.OptionsGlobalSettings.PrecisionTheo)
                   End If
                End If
@@ -263,7 +263,7 @@ Namespace Portfolio.Reports.TradeReport
       Public Overrides Sub OnGetRowData(ByRef reportrowdata As List(Of Object()),
                                         ByRef reportrowdataex As IEnumerable(Of ExclusionRow))
          Try
-            Dim perftimer As New DALLEDEX.APIPlus.PerformanceTimer(True)
+            Dim perftimer As New DALLEDEX.PerformanceTimer(True)
             Dim details As New List(Of String)
 
             If Grid IsNot Nothing AndAlso Not IsDisposed Then
