@@ -69,7 +69,7 @@ Friend Class frmContractPicker2
         ' example, names C, A, B get 3, 1, 2. Every value except Unknown gets an index, so the
         ' lookup when adding market rows cannot miss.
         For Each eStrategy As StrategyType In [Enum].GetValues(GetType(StrategyType))
-            If Not eStrategy.Equals(StrategyType.Unknown) Then
+            If Not eStrategy.Equals(StrategyType.Unknown) AndAlso Not oSortedStrategies.ContainsKey(eStrategy.ToString) Then
                 oSortedStrategies.Add(eStrategy.ToString, eStrategy)
             End If
         Next
