@@ -12,6 +12,9 @@ namespace DALLEDEX.T4Grid.TextRendering
     ///</summary>
     internal class PerfectMeasureGDITextRenderer : ITextRenderer
     {
+        // Where there is no gdi32 (Mono on Linux) the text is measured and drawn with GDI+.
+        private readonly PerfectMeasureGDIPlusTextRenderer mManaged = new PerfectMeasureGDIPlusTextRenderer();
+
         #region ITextRenderer Members
 
         public TextRenderMode TextRenderMode
@@ -22,6 +25,8 @@ namespace DALLEDEX.T4Grid.TextRendering
 
         public SizeF MeasureString(Graphics g, string s, Font font, StringFormat format)
         {
+            if (!User32.IsWindows)
+                return mManaged.MeasureString(g, s, font, format);
             // Get DC and HFONT for the graphics
             IntPtr hdc = g.GetHdc();
             IntPtr hfont = font.ToHfont();
@@ -58,6 +63,8 @@ namespace DALLEDEX.T4Grid.TextRendering
         /// </summary>
         public SizeF MeasureString(Graphics g, string s, Font font, int width, StringFormat format)
         {
+            if (!User32.IsWindows)
+                return mManaged.MeasureString(g, s, font, width, format);
             // Get DC and HFONT for the graphics
             IntPtr hdc = g.GetHdc();
             IntPtr hfont = font.ToHfont();
@@ -82,6 +89,11 @@ namespace DALLEDEX.T4Grid.TextRendering
 
         public void DrawString(Graphics g, string s, Font font, Color foreColor, Color backColor, Rectangle layoutRectangle, StringFormat format)
         {
+            if (!User32.IsWindows)
+            {
+                mManaged.DrawString(g, s, font, foreColor, backColor, layoutRectangle, format);
+                return;
+            }
             // Get DC and HFONT for the graphics
             IntPtr hdc = g.GetHdc();
             IntPtr hfont = font.ToHfont();
