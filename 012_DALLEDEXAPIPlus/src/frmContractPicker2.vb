@@ -352,7 +352,7 @@ Friend Class frmContractPicker2
                 If Not moExcludeClearingExchanges.Contains(oExchange.ClearingExchange) Then
                     If oExchange.Enabled AndAlso oExchange.MarketDataType <> MarketDataType.None Then
                         If rbContracts.Checked OrElse rbMarkets.Checked OrElse rbSynthetics.Checked Then
-                           If oExchange.Type = MarketType.Standard OrElse oExchange.Type = MarketType.Synthetic Then
+                           If oExchange.Type = MarketType.Real OrElse oExchange.Type = MarketType.Synthetic Then
                                 Dim alContracts As ArrayList = oExchange.Contracts.GetPermissionedList()
                                 If alContracts.Count > 0 Then
                                     For Each oContract As Contract In alContracts
