@@ -13,7 +13,7 @@ Public Class ctlCoreBase
     End Sub
 
     ''' <summary>When True the control keeps its own colours instead of the theme's.</summary>
-    Public Overridable Property OverrideGlobalFlatStyle As Boolean = False
+    Public Overridable Property OverrideGlobalFlatStyle As Boolean
 
     Protected Overridable Sub OnThemeChanged(ByVal sender As Object, ByVal e As EventArgs)
         If IsDisposed OrElse Disposing Then Exit Sub
@@ -50,7 +50,7 @@ Public MustInherit Class ctlCoreBaseThemeScroll
         moHooks = New CoreHooks(Me, AddressOf OnThemeChanged, AddressOf OnCoreSettingsChanged, AddressOf OnCoreAccountChanged, AddressOf OnWindowInfoChanged)
     End Sub
 
-    Public Overridable Property OverrideGlobalFlatStyle As Boolean = False
+    Public Overridable Property OverrideGlobalFlatStyle As Boolean
 
     Protected Overridable Sub OnThemeChanged(ByVal sender As Object, ByVal e As EventArgs)
         If IsDisposed OrElse Disposing Then Exit Sub
