@@ -52,7 +52,7 @@ Public Class Server
     ''' <summary>Starts both listeners on 127.0.0.1; a port of 0 takes a free one.</summary>
     Public Sub Start(piHttpPort As Integer, piTcpPort As Integer)
         miTcpPort = If(piTcpPort = 0, FreePort(), piTcpPort)
-        moHttp = New ServerListHttp(piHttpPort, miTcpPort)
+        moHttp = New ServerListHttp(piHttpPort, miTcpPort, Data)
         moHttp.Start()
         miHttpPort = moHttp.Port
 

@@ -76,6 +76,8 @@ Public Class ServerData
     Public Firm As String
     Public ParentFirmID As String
     Public ParentFirm As String
+    ''' <summary>The firm's disclaimer text (served as /Disclaimers/FIRM.rtf); "" serves none.</summary>
+    Public Disclaimer As String = ""
     Public ReadOnly Users As New Dictionary(Of String, DataUser)(StringComparer.OrdinalIgnoreCase)
     Public ReadOnly Accounts As New Dictionary(Of String, DataAccount)
     Public ReadOnly Exchanges As New List(Of DataExchange)
@@ -102,6 +104,7 @@ Public Class ServerData
         oData.Firm = Attr(oFirm, "Firm", "")
         oData.ParentFirmID = Attr(oFirm, "ParentFirmID", "")
         oData.ParentFirm = Attr(oFirm, "ParentFirm", "")
+        oData.Disclaimer = Attr(oFirm, "Disclaimer", "")
 
         For Each oNode As XmlElement In oRoot.SelectNodes("Users/User")
             Dim oUser As New DataUser With {

@@ -1,15 +1,18 @@
 ' Stand-in trading server (stands in for the trading server these machines lack): the web server
-' the client asks for its server list at login (GET /Servers/GetServers.aspx), on 127.0.0.1 only.
+' the client asks for its server list at login (GET /Servers/GetServers.aspx) and the firm's disclaimer
+' (GET /Disclaimers/FIRM.rtf, shown after login), on 127.0.0.1 only.
 
 Public Class ServerListHttp
     Implements IDisposable
 
     Private ReadOnly moListener As TcpListener
     Private ReadOnly miTcpPort As Integer
+    Private ReadOnly moData As ServerData
     Private mbStopping As Boolean
 
-    Public Sub New(piHttpPort As Integer, piTcpPort As Integer)
+    Public Sub New(piHttpPort As Integer, piTcpPort As Integer, poData As ServerData)
         miTcpPort = piTcpPort
+        moData = poData
         moListener = New TcpListener(IPAddress.Loopback, piHttpPort)
     End Sub
 
@@ -81,6 +84,10 @@ Public Class ServerListHttp
                 iStatus = 200
                 sBody = GetServersXml()
                 sType = "text/xml; charset=utf-8"
+            ElseIf moData.Disclaimer <> "" AndAlso String.Equals(sPath, "/Disclaimers/" & moData.Firm & ".rtf", StringComparison.OrdinalIgnoreCase) Then
+                iStatus = 200
+                sBody = "{\rtf1\ansi{\fonttbl{\f0 Arial;}}\f0\fs20 " & moData.Disclaimer.Replace("\", "\\").Replace("{", "\{").Replace("}", "\}") & "\par}"
+                sType = "application/rtf"
             End If
         ElseIf asParts.Length >= 1 Then
             iStatus = 405

@@ -120,7 +120,7 @@ Public Class APIPlusTests
     ' VBTests.vbproj).
 
     ''' <summary>The stand-in trading server (stubs/TradingServer), its server list on BestInternetProvider's default address.</summary>
-    Private Shared Function StartStandInServer() As Object
+    Friend Shared Function StartStandInServer() As Object
         Dim sDir As String = IO.Path.GetDirectoryName(New Uri(GetType(APIPlusTests).Assembly.CodeBase).LocalPath)
         Do Until IO.Directory.Exists(IO.Path.Combine(sDir, "stubs", "TradingServer"))
             sDir = IO.Path.GetDirectoryName(sDir)

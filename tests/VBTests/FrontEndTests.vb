@@ -3,10 +3,80 @@ Imports DALLEDEX.T4Screen2
 Imports Xunit
 
 ''' <summary>
-''' 019 (the front-end): the "New window" button the grids and windows use to open other windows.
-''' (The tests of the workspace save and restore wait in 019_DALLEDEXT4Screen2/tests_pending.)
+''' 019 (the front-end): its start (login, main window, the workspace kept on exit and restored at the
+''' next start), the "New window" button the grids and windows use to open other windows, hot keys.
 ''' </summary>
 Public Class FrontEndTests
+
+    ''' <summary>
+    ''' The start as Client.Main runs it: a wrong password is refused with the server's answer, the right one
+    ''' logs in; the workspace opens the main window, whose Tools menu opens the Window Manager; closing the
+    ''' main window keeps the workspace, and the next start brings the Window Manager back.
+    ''' </summary>
+    <Fact>
+    Public Sub Start_RefusesAWrongPassword_LogsIn_AndTheNextStartRestoresTheWorkspaceKeptOnExit()
+        Dim loMessages As New List(Of String)
+        Dim loCore As Core = FrontEndSession.Login("trader", {"wrong", "trade123"}, loMessages)
+        Assert.NotNull(loCore)
+        Assert.Contains(loMessages, Function(m) m.Contains("BadLogin"))
+        FrontEndSession.OnUi(Sub() loCore.LoadUserSettings(UserSettingsType.Undefined, "", Nothing))
+        Dim loMain As Form = loCore.Forms.MainForm
+        Assert.NotNull(loMain)
+        ' A workspace kept by an earlier run may hold a Window Manager already.
+        FrontEndSession.OnUi(Sub() FrontEndSession.OpenForms("frmWindowManagement").ForEach(Sub(f) f.Close()))
+        Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.OpenForms("frmWindowManagement").Count = 0))
+
+        FrontEndSession.OnUi(Sub()
+                                 loMain.Show()
+                                 Dim loTools = loMain.MainMenuStrip.Items.OfType(Of ToolStripMenuItem).First(Function(i) i.Text.Contains("Tools"))
+                                 loTools.DropDownItems("mnuWindowManagement").PerformClick()
+                             End Sub)
+        Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.OpenForms("frmWindowManagement").Count = 1), "no Window Manager")
+
+        ' Closing the main window, then what Client.Main does when its loop ends.
+        FrontEndSession.OnUi(Sub() loMain.Close())
+        FrontEndSession.OnUi(Sub() loCore.SaveAutoSharedUserSettings())
+        FrontEndSession.Close(loCore)
+        Assert.Empty(FrontEndSession.OpenForms("frmWindowManagement"))
+
+        Dim loNext As Core = FrontEndSession.Login("trader", {"trade123"}, Nothing)
+        Try
+            FrontEndSession.OnUi(Sub() loNext.LoadUserSettings(UserSettingsType.Undefined, "", Nothing))
+            Assert.NotNull(loNext.Forms.MainForm)
+            Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.OpenForms("frmWindowManagement").Count = 1), "the Window Manager was not restored")
+        Finally
+            FrontEndSession.Close(loNext)
+        End Try
+    End Sub
+
+    ''' <summary>Every window the main window opens is saved under an element the restore reads back.</summary>
+    <Fact>
+    Public Sub Workspace_EveryWindowKindIsSavedUnderAnElementTheRestoreReads()
+        ' The element names ProcessUserSettings restores (Core.vb's Select Case).
+        Dim loRestored As New HashSet(Of String) From {
+            Core.cstrCONTRACT, Core.cstrORDERBOOK, Core.cstrALERTMANAGER, Core.cstrFILLBOOK, Core.cstrACCOUNTBOARD2,
+            Core.cstrFIRMBOARD2, Core.cstrMARKETHISTORY, Core.cstrOPTIONHISTORY, Core.cstrQUOTEBOARD, Core.cstrOPTIONBOARD,
+            Core.cstrOPTIONBOARDCALLPUT, Core.cstrOPTIONSHEET, Core.cstrOPTIONSTRATEGYSOLVER, Core.cstrOPTIONSAVEDSTRATEGY,
+            Core.cstrOPTIONSTRATEGYSOLVER2, Core.cstrACCOUNTCONTRACT, Core.cstrACCOUNTACTIVITY, Core.cstrCHART,
+            Core.cstrMARKETPROFILE, Core.cstrNews, Core.cstrNewsIndicatorCalendar, Core.cstrWindowManagement,
+            Core.cstrSPREADERMANAGER, Core.cstrSPREADMATRIX, Core.cstrFORWARDCURVES, Core.cstrACCOUNTREPORT,
+            Core.cstrOPTIONSANALYZER, Core.cstrFASTBOARD, Core.cstrMODELBUILDER}
+        For Each leWindow As T4ClientWindow In New T4ClientWindow() {
+                T4ClientWindow.Contract, T4ClientWindow.Chart, T4ClientWindow.AccountBoard, T4ClientWindow.QuoteBoard,
+                T4ClientWindow.OrderBook, T4ClientWindow.MarketHistory, T4ClientWindow.News, T4ClientWindow.AccountContract,
+                T4ClientWindow.AccountActivity, T4ClientWindow.AccountReport, T4ClientWindow.WindowManagement,
+                T4ClientWindow.MarketProfile, T4ClientWindow.FirmBoard, T4ClientWindow.OptionBoard, T4ClientWindow.AdvOptionBoard,
+                T4ClientWindow.SpreaderManager, T4ClientWindow.OptionHistory, T4ClientWindow.SpreadMatrix,
+                T4ClientWindow.OptionsSheet, T4ClientWindow.OptionStrategySolver, T4ClientWindow.OptionSavedStrategy,
+                T4ClientWindow.PortfolioAnalyzer, T4ClientWindow.ModelManagement, T4ClientWindow.FastBoard,
+                T4ClientWindow.FillBook, T4ClientWindow.ForwardCurves, T4ClientWindow.AlertManager,
+                T4ClientWindow.NewsIndicatorCalendar, T4ClientWindow.OptionStrategySolver2}
+            Assert.Contains(Core.GetSettingsNodeName(leWindow), loRestored)
+        Next
+        ' The main window and the support window are not part of the saved windows.
+        Assert.Equal("", Core.GetSettingsNodeName(T4ClientWindow.Undefined))
+        Assert.Equal("", Core.GetSettingsNodeName(T4ClientWindow.Support))
+    End Sub
 
     ''' <summary>The "New window" button lists single window kinds and opens the one last picked.</summary>
     <Fact>

@@ -1,0 +1,160 @@
+Imports System.Windows.Forms
+Imports DALLEDEX.T4Screen2
+
+''' <summary>
+''' The front-end as Client.Main joins it, for the tests: a Core logged in to the stand-in trading server
+''' (started here on 127.0.0.1:8088 unless one already listens there) through its login window, made the
+''' program's GlobalCore, with its workspace loaded (the main window open). The windows live on one UI
+''' thread (STA, with its message loop); run every call that touches them through OnUi.
+''' </summary>
+Public NotInheritable Class FrontEndSession
+
+    Private Shared ReadOnly moLock As New Object
+    Private Shared moInvoker As Control
+    Private Shared moServer As Object
+    Private Shared moCore As Core
+
+    ''' <summary>The session's Core (user trader, firm STANDIN), logged in and with its workspace loaded at first use.</summary>
+    Public Shared ReadOnly Property Core As Core
+        Get
+            SyncLock moLock
+                If moCore Is Nothing OrElse moCore.IsClosing Then
+                    moCore = Login("trader", {"trade123"}, Nothing)
+                    OnUi(Sub() moCore.LoadUserSettings(UserSettingsType.Undefined, "", Nothing))
+                End If
+                Return moCore
+            End SyncLock
+        End Get
+    End Property
+
+    ''' <summary>Runs the work on the UI thread and waits for it.</summary>
+    Public Shared Sub OnUi(ByVal poWork As Action)
+        StartUiThread()
+        moInvoker.Invoke(poWork)
+    End Sub
+
+    Public Shared Function OnUi(Of T)(ByVal poWork As Func(Of T)) As T
+        StartUiThread()
+        Return CType(moInvoker.Invoke(poWork), T)
+    End Function
+
+    ''' <summary>Waits (off the UI thread) until the check, run on the UI thread, holds.</summary>
+    Public Shared Function WaitFor(ByVal poCheck As Func(Of Boolean), Optional ByVal piMilliseconds As Integer = 20000) As Boolean
+        Dim ldEnd As Date = Date.UtcNow.AddMilliseconds(piMilliseconds)
+        Do Until OnUi(poCheck)
+            If Date.UtcNow > ldEnd Then Return False
+            Threading.Thread.Sleep(50)
+        Loop
+        Return True
+    End Function
+
+    ''' <summary>The open windows of a class (by name: most window classes are Friend to the program).</summary>
+    Public Shared Function OpenForms(ByVal psClassName As String) As List(Of Form)
+        Return OnUi(Function() Application.OpenForms.Cast(Of Form).Where(Function(f) f.GetType().Name = psClassName AndAlso Not f.IsDisposed).ToList())
+    End Function
+
+    ''' <summary>
+    ''' Logs a new Core in as Client.Main does (Core.Login shows the login window), typing the firm, the user and
+    ''' each password in turn into the login window; the text of every message window shown meanwhile (a refused
+    ''' login) goes to poMessages and the window is closed as its OK would. The Core becomes GlobalCore.
+    ''' Returns Nothing when the login window was left without a login.
+    ''' </summary>
+    Public Shared Function Login(ByVal psUser As String, ByVal pasPasswords() As String, ByVal poMessages As List(Of String)) As Core
+        StartServer()
+        Return OnUi(Function()
+                        Dim loCore As New Core
+                        GetType(Client).GetField("moCore", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, loCore)
+                        Dim liNext As Integer = 0
+                        ' Set from a click until the login's answer (a message, or the window closing).
+                        Dim lbWaiting As Boolean = False
+                        Dim loTimer As New Timer With {.Interval = 200}
+                        AddHandler loTimer.Tick, Sub()
+                                                     For Each loForm As Form In Application.OpenForms.Cast(Of Form).ToList()
+                                                         If loForm.GetType().Name = "frmLogin" OrElse Not loForm.Visible OrElse loForm.IsDisposed OrElse Not loForm.Modal Then Continue For
+                                                         ' A message over the login window: keep its text and close it.
+                                                         If poMessages IsNot Nothing Then poMessages.Add(String.Join(" ", AllTexts(loForm)))
+                                                         loForm.DialogResult = DialogResult.OK
+                                                         loForm.Close()
+                                                         lbWaiting = False
+                                                         Exit Sub
+                                                     Next
+                                                     Dim loLogin As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.GetType().Name = "frmLogin" AndAlso f.Visible AndAlso f.Enabled)
+                                                     If loLogin Is Nothing OrElse lbWaiting Then Exit Sub
+                                                     Dim loOK As Button = CType(loLogin.Controls.Find("cmdOK", True).FirstOrDefault(), Button)
+                                                     If loOK Is Nothing OrElse Not loOK.Enabled Then Exit Sub
+                                                     If liNext >= pasPasswords.Length Then
+                                                         loLogin.DialogResult = DialogResult.Cancel
+                                                         loLogin.Close()
+                                                         Exit Sub
+                                                     End If
+                                                     loLogin.Controls.Find("txtFirm", True)(0).Text = "STANDIN"
+                                                     loLogin.Controls.Find("txtUsername", True)(0).Text = psUser
+                                                     loLogin.Controls.Find("txtPassword", True)(0).Text = pasPasswords(liNext)
+                                                     liNext += 1
+                                                     lbWaiting = True
+                                                     ' Clicked after this tick: the login (and a message it shows) runs its own message loop.
+                                                     loLogin.BeginInvoke(New Action(AddressOf loOK.PerformClick))
+                                                 End Sub
+                        loTimer.Start()
+                        Try
+                            If Not loCore.Login() Then Return Nothing
+                        Finally
+                            loTimer.Stop()
+                            loTimer.Dispose()
+                        End Try
+                        Return loCore
+                    End Function)
+    End Function
+
+    ''' <summary>Closes every window of the Core and disposes it (the end of Client.Main); the session makes a new one when asked.</summary>
+    Public Shared Sub Close(ByVal poCore As Core)
+        OnUi(Sub()
+                 ' The program ends here (End): its windows go with it.
+                 For Each loForm As Form In Application.OpenForms.Cast(Of Form).ToList()
+                     loForm.Dispose()
+                 Next
+                 poCore.Dispose()
+             End Sub)
+        SyncLock moLock
+            If poCore Is moCore Then moCore = Nothing
+        End SyncLock
+    End Sub
+
+    Private Shared Function AllTexts(ByVal poControl As Control) As IEnumerable(Of String)
+        Return {poControl.Text}.Concat(poControl.Controls.Cast(Of Control).SelectMany(Function(c) AllTexts(c)))
+    End Function
+
+    Private Shared Sub StartUiThread()
+        SyncLock moLock
+            If moInvoker IsNot Nothing Then Exit Sub
+            Dim loReady As New Threading.ManualResetEvent(False)
+            Dim loThread As New Threading.Thread(Sub()
+                                                     moInvoker = New Control
+                                                     moInvoker.CreateControl()
+                                                     Dim lh = moInvoker.Handle
+                                                     loReady.Set()
+                                                     Application.Run()
+                                                 End Sub)
+            loThread.SetApartmentState(Threading.ApartmentState.STA)
+            loThread.IsBackground = True
+            loThread.Start()
+            loReady.WaitOne()
+        End SyncLock
+    End Sub
+
+    ''' <summary>The stand-in trading server on 8088, unless one listens there already.</summary>
+    Private Shared Sub StartServer()
+        SyncLock moLock
+            If moServer IsNot Nothing Then Exit Sub
+            Try
+                Using loProbe As New Net.Sockets.TcpClient("127.0.0.1", 8088)
+                    moServer = loProbe.Connected
+                    Exit Sub
+                End Using
+            Catch ex As Net.Sockets.SocketException
+            End Try
+            moServer = APIPlusTests.StartStandInServer()
+        End SyncLock
+    End Sub
+
+End Class
