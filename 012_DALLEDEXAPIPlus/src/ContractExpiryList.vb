@@ -55,7 +55,7 @@ Public Class ContractExpiryList
 
         ' Only independent and option-simulation markets are kept.
         Select Case poMarket.StrategyType
-            Case StrategyType.Independent, StrategyType.OptionSimulation
+            Case StrategyType.None, StrategyType.Independent, StrategyType.OptionSimulation
             Case Else
                 Exit Sub
         End Select

@@ -259,7 +259,7 @@ Public Class MarketDisplay
             msShortDescription = moMarket.InternalDescription
         Else
             Select Case moMarket.StrategyType
-                Case StrategyType.Outright, StrategyType.OutrightCombination
+                Case StrategyType.None, StrategyType.Outright, StrategyType.OutrightCombination
                     msShortDescription = GetOutrightDescription()
                 Case StrategyType.Strip, StrategyType.Pleiades, StrategyType.MiniStrip, StrategyType.MidcurveRecurringStrip
                     msShortDescription = GetStripDescription()
