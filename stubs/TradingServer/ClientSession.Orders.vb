@@ -34,7 +34,7 @@ Partial Public Class ClientSession
             Send(New MsgAccountCurrency With {.Currency = sCurrency, .Rate = 1D, .ImportFactor = 1D})
         Next
         For Each oContract In moServer.Data.Contracts
-            Send(New MsgContractDetails2 With {
+            Dim oMsg As New MsgContractDetails2 With {
                 .ExchangeID = oContract.ExchangeID,
                 .ContractID = oContract.ContractID,
                 .ContractType = oContract.ContractType,
@@ -43,7 +43,14 @@ Partial Public Class ClientSession
                 .ClearingCode = oContract.ContractID,
                 .FloorCode = oContract.ContractID,
                 .ClearingExchange = oContract.ExchangeID,
-                .MarketDataType = MarketDataType.Simulated})
+                .MarketDataType = MarketDataType.Simulated}
+            ' An option contract names its underlying future as the client looks it up: an EFP relation of priority 5, in force now.
+            Dim oUnderlying = moServer.Data.Contracts.FirstOrDefault(Function(c) c.Markets.Any(Function(m) m.MarketID = oContract.Underlying))
+            If oUnderlying IsNot Nothing Then
+                oMsg.Relations.Add(New MsgContractDetails2.Relation With {.Priority = 5, .ExchangeID = oUnderlying.ExchangeID, .ContractID = oUnderlying.ContractID,
+                                   .ContractType = ContractType.InterCommodityEFP, .StartDate = Date.UtcNow.AddYears(-1), .EndDate = Date.UtcNow.AddYears(10)})
+            End If
+            Send(oMsg)
         Next
     End Sub
 
