@@ -105,7 +105,7 @@ Public Module MarketUtil
     ''' </summary>
     Public Function GetMarketStrikeDetails(ByVal penContractType As ContractType, ByVal psDetails As String) As MarketStrikeDetails
         Select Case penContractType
-            Case ContractType.Option, ContractType.VanillaOption, ContractType.AmericanOption, ContractType.AsianOption, ContractType.QuantoOption
+            Case ContractType.Option, ContractType.Call, ContractType.Put, ContractType.VanillaOption, ContractType.AmericanOption, ContractType.AsianOption, ContractType.QuantoOption
                 If String.IsNullOrWhiteSpace(psDetails) Then Return Nothing
                 For Each sPart As String In psDetails.Split(New Char() {" "c, "|"c, ";"c}, StringSplitOptions.RemoveEmptyEntries)
                     Dim s As String = sPart.Trim().TrimStart("C"c, "P"c, "c"c, "p"c).TrimEnd("C"c, "P"c, "c"c, "p"c)
