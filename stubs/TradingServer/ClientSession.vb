@@ -320,6 +320,7 @@ Partial Public Class ClientSession
             .ContractType = If(poMarket.CallPut = "", oCon.ContractType, CType([Enum].Parse(GetType(ContractType), poMarket.CallPut), ContractType)),
             .StrategyType = poMarket.StrategyType,
             .Description = poMarket.Description,
+            .Details = If(poMarket.Strike = 0, "", poMarket.CallPut.Substring(0, 1) & poMarket.Strike.ToString(Globalization.CultureInfo.InvariantCulture)),
             .ExpiryDate = poMarket.ExpiryDate,
             .LastTradingDate = poMarket.LastTradingDate,
             .ActivationDate = Date.UtcNow.Date.AddYears(-1),
