@@ -38,14 +38,34 @@ Public Module ThreadUtil
         End SyncLock
     End Sub
 
+    ''' <summary>
+    ''' Waits for all the threads to end within one StopTimeout together (not one each: at exit most of them
+    ''' never end on their own), then aborts those still running.
+    ''' </summary>
     Public Sub StopAllThreads()
         Dim loThreads As List(Of Thread)
         SyncLock moThreads
             loThreads = New List(Of Thread)(moThreads)
         End SyncLock
+        Dim ldEnd As Date = Date.UtcNow.AddMilliseconds(StopTimeout)
         For Each loThread As Thread In loThreads
-            If loThread.IsAlive Then StopThread(loThread)
+            If loThread.IsAlive AndAlso loThread IsNot Thread.CurrentThread Then
+                loThread.Join(CInt(Math.Max(0, (ldEnd - Date.UtcNow).TotalMilliseconds)))
+            End If
         Next
+        For Each loThread As Thread In loThreads
+            If loThread.IsAlive AndAlso loThread IsNot Thread.CurrentThread Then
+                Trace.WriteLine(String.Format("ThreadUtil.StopThread: thread '{0}' did not stop, aborting", loThread.Name))
+                Try
+                    loThread.Abort()
+                Catch ex As Exception
+                    Trace.WriteLine(String.Format("ThreadUtil.StopThread: thread '{0}' {1}", loThread.Name, ex.Message))
+                End Try
+            End If
+        Next
+        SyncLock moThreads
+            moThreads.RemoveAll(Function(t) loThreads.Contains(t))
+        End SyncLock
     End Sub
 
     ''' <summary>Flushes and closes the trace listeners at exit.</summary>

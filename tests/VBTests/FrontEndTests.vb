@@ -43,7 +43,9 @@ Public Class FrontEndTests
         Try
             FrontEndSession.OnUi(Sub() loNext.LoadUserSettings(UserSettingsType.Undefined, "", Nothing))
             Assert.NotNull(loNext.Forms.MainForm)
-            Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.OpenForms("frmWindowManagement").Count = 1), "the Window Manager was not restored")
+            ' Application.Run shows the main window.
+            FrontEndSession.OnUi(Sub() loNext.Forms.MainForm.Show())
+            Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.OpenForms("frmWindowManagement").Any(Function(f) f.Visible)), "the Window Manager was not restored: " & FrontEndSession.OnUi(Function() String.Join(";", FrontEndSession.OpenForms("frmWindowManagement").Select(Function(f) f.Visible & " " & f.WindowState.ToString & " " & f.Bounds.ToString & " owner " & (f.Owner IsNot Nothing) & " created " & f.IsHandleCreated))))
         Finally
             FrontEndSession.Close(loNext)
         End Try

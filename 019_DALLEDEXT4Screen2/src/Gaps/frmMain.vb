@@ -184,13 +184,15 @@ Partial Public Class frmMain
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The windows are owned by the main window already (frmCore.Show); owning them again here would
+    ''' hide them under Mono.
+    ''' </summary>
     Protected Overrides Sub OnLoad(e As EventArgs)
         MyBase.OnLoad(e)
-        If GlobalCore IsNot Nothing Then
-            GlobalCore.Forms.ApplyOwnerForm()
-            StartDDE()
-        End If
+        If GlobalCore IsNot Nothing Then StartDDE()
     End Sub
+
 
     ''' <summary>The workspace is kept while every window is still open.</summary>
     Protected Overrides Sub OnFormClosing(e As FormClosingEventArgs)
