@@ -619,7 +619,6 @@ namespace DALLEDEX.T4Chart
             RefreshScales(true);
             ResetPaintBuffers();
             Invalidate();
-            Raise(ReloadRequest, "ReloadChart");
         }
 
         #region Commands of the chart window's toolbar and hot keys

@@ -23,6 +23,8 @@ Namespace MarketHistory
 
         Friend WithEvents pgTrades As PerfGrid
         Private WithEvents moMarket As Market
+        ''' <summary>Finds the market once the contract's markets are in (the front month when no market is named).</summary>
+        Private WithEvents moContractPosition As ContractPosition
         Private moConfig As New MarketHistoryConfig
         Private msLoadedExchangeID As String = ""
         Private msLoadedContractID As String = ""
@@ -75,7 +77,10 @@ Namespace MarketHistory
                     loContract = GlobalCore.Host.MarketData.GetContract(msLoadedExchangeID, msLoadedContractID)
                     sMarketID = msLoadedMarketID
                 End If
-                If loContract IsNot Nothing AndAlso Not String.IsNullOrEmpty(sMarketID) Then SetMarket(loContract.Markets(sMarketID))
+                If loContract IsNot Nothing Then
+                    moContractPosition = New ContractPosition
+                    moContractPosition.Init(loContract, sMarketID, True)
+                End If
             Catch ex As Exception
                 Trace.WriteLine("frmMarketHistory::OnLoad Error: " & ex.ToString, "Error")
             End Try
@@ -84,6 +89,10 @@ Namespace MarketHistory
 
         Protected Overrides Sub OnFormClosed(ByVal e As FormClosedEventArgs)
             SetMarket(Nothing)
+            If moContractPosition IsNot Nothing Then
+                moContractPosition.Dispose()
+                moContractPosition = Nothing
+            End If
             MyBase.OnFormClosed(e)
         End Sub
 
@@ -107,6 +116,12 @@ Namespace MarketHistory
             msLoadedMarketID = GetAttribute(poNode, "MarketID", "")
             T4Grid.Configuration.ConfigUtil.RestoreConfigSettings(moConfig, poNode)
             pgTrades.LoadSettings(poNode)
+        End Sub
+
+        Private Sub moContractPosition_Loaded() Handles moContractPosition.Loaded
+            GUIInvoke(Me, New MethodInvoker(Sub()
+                                             If moContractPosition IsNot Nothing Then SetMarket(moContractPosition.Market)
+                                         End Sub), Nothing, False)
         End Sub
 
         ''' <summary>Follows the market's trades (subscribing to its depth while shown) and titles the window with it.</summary>

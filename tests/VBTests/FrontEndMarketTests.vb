@@ -1,0 +1,80 @@
+Imports System.Windows.Forms
+Imports DALLEDEX
+Imports DALLEDEX.APIPlus
+Imports DALLEDEX.T4Grid
+Imports DALLEDEX.T4Screen2
+Imports Xunit
+
+''' <summary>
+''' 019 (the front-end), market windows: quote board, market history, chart, market profile, news and
+''' the indicator calendar, opened as the main window opens them, against the stand-in (ES, NQ, CL;
+''' its books trade every half second).
+''' </summary>
+Public Class FrontEndMarketTests
+
+    Private Const ES As String = "XCME_Eq ES (M27)"
+
+    ''' <summary>The ES Jun27 market, loaded.</summary>
+    Private Shared Function GetES(ByVal poCore As Core) As Market
+        Dim loLoader As MarketLoader = FrontEndSession.OnUi(Function() poCore.Host.MarketData.GetMarket("CME_Eq", "ES", ES, False))
+        Assert.True(FrontEndSession.WaitFor(Function() loLoader.Complete AndAlso loLoader.Market IsNot Nothing), "ES not loaded")
+        Return loLoader.Market
+    End Function
+
+    ''' <summary>The one open window of the class that the call opens (a window already open is closed first).</summary>
+    Private Shared Function OpenWindow(ByVal psClassName As String, ByVal poOpen As Action) As Form
+        For Each loOld As Form In FrontEndSession.OpenForms(psClassName)
+            FrontEndSession.OnUi(Sub() loOld.Close())
+        Next
+        FrontEndSession.OnUi(poOpen)
+        Dim loForm As Form = Nothing
+        Assert.True(FrontEndSession.WaitFor(Function()
+                                                loForm = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.GetType().Name = psClassName AndAlso f.Visible)
+                                                Return loForm IsNot Nothing
+                                            End Function), psClassName & " not open")
+        Return loForm
+    End Function
+
+    Private Shared Function Find(Of T As Control)(ByVal poParent As Control, ByVal psName As String) As T
+        Return FrontEndSession.OnUi(Function() CType(poParent.Controls.Find(psName, True).First(), T))
+    End Function
+
+    Private Shared Function FindOfType(Of T As Control)(ByVal poParent As Control) As T
+        For Each loChild As Control In poParent.Controls
+            If TypeOf loChild Is T Then Return CType(loChild, T)
+            Dim loFound As T = FindOfType(Of T)(loChild)
+            If loFound IsNot Nothing Then Return loFound
+        Next
+        Return Nothing
+    End Function
+
+    Private Shared Function Cell(ByVal poGrid As DALLEDEX.T4Grid.T4Grid, ByVal piRow As Integer, ByVal psColumn As String) As String
+        Return FrontEndSession.OnUi(Function() If(poGrid.Rows.Count > piRow, poGrid.Rows(piRow).GetCellDisplayValue(psColumn), Nothing))
+    End Function
+
+    ''' <summary>
+    ''' A market handed to a new quote board lands on its first tab as a row that fills with the
+    ''' stand-in's bid, offer and last trade, and the prices move as the book trades.
+    ''' </summary>
+    <Fact>
+    Public Sub QuoteBoard_AddedMarketShowsTheStandInsPricesAsTheyTick()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loMarket As Market = GetES(loCore)
+        Dim loForm As Form = OpenWindow("frmQuoteBoard", Sub() loCore.NewQuoteBoardWindow(New List(Of Market) From {loMarket}, Nothing))
+        Dim loGrid As DALLEDEX.T4Grid.T4Grid = Find(Of DALLEDEX.T4Grid.T4Grid)(loForm, "pgMarkets")
+        Try
+            Assert.True(FrontEndSession.WaitFor(Function() loGrid.Rows.Count = 1 AndAlso Not String.IsNullOrEmpty(loGrid.Rows(0).GetCellDisplayValue("BestBidPrice"))), "no row with a bid")
+            Assert.Equal("E-mini S&P 500 M27", Cell(loGrid, 0, "Contract") & " " & Cell(loGrid, 0, "Market"))
+            Dim lsFirst As String = Cell(loGrid, 0, "BestBidPrice") & "/" & Cell(loGrid, 0, "BestOfferPrice") & "/" & Cell(loGrid, 0, "LastTradePrice") & "/" & Cell(loGrid, 0, "TotalTradedVolume")
+            ' The bid is under the offer, both written as prices (ES trades in quarters).
+            Dim ldBid As Decimal = Decimal.Parse(Cell(loGrid, 0, "BestBidPrice"), Globalization.CultureInfo.InvariantCulture)
+            Dim ldOffer As Decimal = Decimal.Parse(Cell(loGrid, 0, "BestOfferPrice"), Globalization.CultureInfo.InvariantCulture)
+            Assert.True(ldBid < ldOffer, lsFirst)
+            Assert.Equal(0D, ldBid Mod 0.25D)
+            Assert.True(FrontEndSession.WaitFor(Function() lsFirst <> loGrid.Rows(0).GetCellDisplayValue("BestBidPrice") & "/" & loGrid.Rows(0).GetCellDisplayValue("BestOfferPrice") & "/" & loGrid.Rows(0).GetCellDisplayValue("LastTradePrice") & "/" & loGrid.Rows(0).GetCellDisplayValue("TotalTradedVolume")), "prices did not move")
+        Finally
+            FrontEndSession.OnUi(Sub() loForm.Close())
+        End Try
+    End Sub
+
+End Class
