@@ -601,7 +601,7 @@ Partial Public Class Core
     Private Sub LoadSharedUserSettings()
         Dim loDoc As XmlDocument = ReadXmlFile(GetAutoSaveFile(cstrSHAREDSETTINGS))
         If loDoc Is Nothing Then loDoc = GetServerSettings(cstrSHAREDSETTINGS)
-        Dim loNode As XmlNode = If(loDoc IsNot Nothing, loDoc.DocumentElement, Nothing)
+        Dim loNode As XmlNode = If(loDoc IsNot Nothing, loDoc.DocumentElement, New XmlDocument().CreateElement(cstrSHAREDSETTINGS))
         T4Screen2.Settings.SharedSettingsHost.Instance.LoadSettings(loNode)
         If loNode IsNot Nothing Then
             Dim loGroups As XmlNode = loNode.SelectSingleNode("AGL")
