@@ -59,7 +59,7 @@ End Enum
 
 ''' <summary>
 ''' Whether a contract is an option (and of which kind) or a future. Util.Modeling.GetFutureOption
-''' gives FOP for calls, puts and FOP contracts, OOF for OOF contracts and NONE otherwise; the
+''' gives FOP for calls, puts and FOP contracts, OOF for OOF contracts, Future for futures and NONE otherwise; the
 ''' callers compare it with Option (= FOP) and Future.
 ''' </summary>
 Public Enum FutureOptionType
@@ -85,6 +85,7 @@ End Enum
 ''' </summary>
 Public Enum ContractType
     Undefined = 0
+    Future = 1
     [Call] = 2
     Put = 3
     OOF = 11

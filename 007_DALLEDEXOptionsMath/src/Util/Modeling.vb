@@ -89,6 +89,8 @@ Namespace Util
 				  ContractType.Call = contracttype OrElse
 				  ContractType.Put = contracttype Then
 				Return FutureOptionType.FOP
+			ElseIf ContractType.Future = contracttype Then
+				Return FutureOptionType.Future
 			Else
 				Return FutureOptionType.NONE
 			End If
