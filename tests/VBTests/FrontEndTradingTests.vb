@@ -1,3 +1,5 @@
+Imports System.Windows.Forms
+Imports DALLEDEX
 Imports DALLEDEX.T4Screen2
 Imports Xunit
 
@@ -33,10 +35,6 @@ Public Class FrontEndTradingTests
         Assert.Equal(DALLEDEX.OrderLink.AutoOCO, loConfig.OrderLinkDisplayed)
     End Sub
 
-#If FRONTEND_WHOLE Then
-    ' Through the volume pad and the order parameter rules, which build once 019 builds whole
-    ' (FRONTEND_WHOLE is then defined in VBTests.vbproj).
-
     ''' <summary>
     ''' The parameter buttons' rules: a checked alert leaves only the alert button; an order type
     ''' other than stop-limit takes no order link and no trailing; a market-on-close leaves the
@@ -70,17 +68,103 @@ Public Class FrontEndTradingTests
     Public Sub VolumePad_VolumesRoundTripThroughTheWorkspace()
         Dim loDoc As New Xml.XmlDocument
         Dim loNode As Xml.XmlNode = loDoc.AppendChild(loDoc.CreateElement("Contract"))
-        Using loPad As New VolumeButtons, loRestored As New VolumeButtons
-            loPad.LeftVolume = 3
-            loPad.RightVolume = 7
-            loPad.MaxShow = 5
-            loPad.SaveSettings(loNode)
-            loRestored.LoadSettings(loNode)
-            Assert.Equal(3, loRestored.LeftVolume)
-            Assert.Equal(7, loRestored.RightVolume)
-            Assert.Equal(5, loRestored.MaxShow)
-        End Using
+        FrontEndSession.OnUi(Sub()
+                                 Using loPad As New VolumeButtons, loRestored As New VolumeButtons
+                                     loPad.LeftVolume = 3
+                                     loPad.RightVolume = 7
+                                     loPad.MaxShow = 5
+                                     loPad.SaveSettings(loNode)
+                                     loRestored.LoadSettings(loNode)
+                                     Assert.Equal(3, loRestored.LeftVolume)
+                                     Assert.Equal(7, loRestored.RightVolume)
+                                     Assert.Equal(5, loRestored.MaxShow)
+                                 End Using
+                             End Sub)
     End Sub
-#End If
+
+    ''' <summary>
+    ''' The contract window against the stand-in (account A1002, ES Jun27): a left click on the
+    ''' ladder's bid side sends a limit buy for the pad's left volume at the clicked price, a right
+    ''' click on the offer side a sell for its right volume; with stop-limit picked the click price
+    ''' is the stop and the limit lies the stop-limit bar's distance beyond it; the pad's Pull pulls
+    ''' the window's working orders.
+    ''' </summary>
+    <Fact>
+    Public Sub ContractWindow_LadderClicksSendThePadsOrdersAndPullPullsThem()
+        Const ES As String = "XCME_Eq ES (M27)"
+        Dim loCore As Core = FrontEndSession.Core
+        Assert.True(FrontEndSession.WaitFor(Function() loCore.Host.AccountData.Accounts("A1002") IsNot Nothing AndAlso loCore.Host.MarketData.GetContract("CME_Eq", "ES") IsNot Nothing), "no A1002 or ES")
+        Dim loAccount As DALLEDEX.APIPlus.Account = loCore.Host.AccountData.Accounts("A1002")
+        Dim loOrders As New List(Of DALLEDEX.APIPlus.Order)
+        Dim loOnAdded = Sub(a As DALLEDEX.APIPlus.Account, p As DALLEDEX.APIPlus.Position, o As DALLEDEX.APIPlus.OrderList.UpdateList)
+                            SyncLock loOrders
+                                For Each loOrder As DALLEDEX.APIPlus.Order In o
+                                    If loOrder.Market IsNot Nothing AndAlso loOrder.Market.MarketID = ES Then loOrders.Add(loOrder)
+                                Next
+                            End SyncLock
+                        End Sub
+        AddHandler loAccount.OrderAdded, loOnAdded
+
+        For Each loOld As Form In FrontEndSession.OpenForms("frmContract")
+            FrontEndSession.OnUi(Sub() loOld.Close())
+        Next
+        FrontEndSession.OnUi(Sub() loCore.NewContractWindow(Nothing, loCore.Host.MarketData.GetContract("CME_Eq", "ES"), ES, "A1002"))
+        Dim loForm As ContractWindow.frmContract = Nothing
+        Assert.True(FrontEndSession.WaitFor(Function()
+                                                loForm = Application.OpenForms.OfType(Of ContractWindow.frmContract).FirstOrDefault(Function(f) f.Visible)
+                                                Return loForm IsNot Nothing AndAlso loForm.Market IsNot Nothing
+                                            End Function), "contract window without its market")
+        Const Hidden As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        Dim loPad As VolumeButtons = CType(GetType(ContractWindow.frmContract).GetProperty("vbPad", Hidden).GetValue(loForm), VolumeButtons)
+        Dim loLadder As Object = GetType(ContractWindow.frmContract).GetProperty("ladMarket", Hidden).GetValue(loForm)
+        Dim loMarket As DALLEDEX.APIPlus.Market = loForm.Market
+        Dim loClick = Sub(peSide As BuySell, poPrice As Price, peButton As MouseButtons)
+                          FrontEndSession.OnUi(Sub() GetType(ContractWindow.frmContract).GetMethod("ladMarket_OrderRequest", Hidden).Invoke(loForm,
+                              New Object() {loLadder, New DALLEDEX.T4Controls.MarketLadder.LadderOrderRequestEventArgs(loMarket, peSide, poPrice, Nothing, peButton)}))
+                      End Sub
+        Try
+            Dim loDepth As DALLEDEX.APIPlus.MarketDepth = Nothing
+            Assert.True(FrontEndSession.WaitFor(Function()
+                                                    loDepth = loMarket.GetDepth()
+                                                    Return loDepth IsNot Nothing AndAlso loDepth.Bids.Count > 0 AndAlso loDepth.Offers.Count > 0 AndAlso loPad.PriceType = DALLEDEX.PriceType.Market
+                                                End Function), "no book, or the pad not loaded")
+            Dim loBid As Price = loDepth.Bids.GetByIndex(0).Price.Value.AddIncrements(loMarket, -20)
+            Dim loOffer As Price = loDepth.Offers.GetByIndex(0).Price.Value.AddIncrements(loMarket, 20)
+            FrontEndSession.OnUi(Sub()
+                                     loPad.LeftVolume = 2
+                                     loPad.RightVolume = 5
+                                 End Sub)
+
+            loClick(BuySell.Buy, loBid, MouseButtons.Left)
+            Assert.True(FrontEndSession.WaitFor(Function() loOrders.Count = 1 AndAlso loOrders(0).Status = OrderStatus.Working), "left click: no working order")
+            Assert.Equal(DALLEDEX.PriceType.Limit, loOrders(0).PriceType)
+            Assert.Equal(BuySell.Buy, loOrders(0).BuySell)
+            Assert.Equal(2, loOrders(0).CurrentVolume)
+            Assert.Equal(CType(loBid, Price?), loOrders(0).CurrentLimitPrice)
+
+            loClick(BuySell.Sell, loOffer, MouseButtons.Right)
+            Assert.True(FrontEndSession.WaitFor(Function() loOrders.Count = 2 AndAlso loOrders(1).Status = OrderStatus.Working), "right click: no working order")
+            Assert.Equal(5, loOrders(1).CurrentVolume)
+            Assert.Equal(BuySell.Sell, loOrders(1).BuySell)
+
+            FrontEndSession.OnUi(Sub()
+                                     loPad.SetOrderType(DALLEDEX.PriceType.StopLimit, False, OrderLink.None, False, Nothing, False, Nothing, False)
+                                     CType(GetType(VolumeButtons).GetProperty("StopLimitBar", Hidden).GetValue(loPad), StopLimitBar).LimitDistance = New Price(loMarket.MinPriceIncrement.Value * 4)
+                                 End Sub)
+            Assert.Equal(DALLEDEX.PriceType.StopLimit, loPad.PriceType)
+            Dim loStop As Price = loOffer.AddIncrements(loMarket, 8)
+            loClick(BuySell.Buy, loStop, MouseButtons.Left)
+            Assert.True(FrontEndSession.WaitFor(Function() loOrders.Count = 3 AndAlso loOrders(2).Status = OrderStatus.Working AndAlso loOrders(2).CurrentStopPrice.HasValue), "stop-limit click: no working order")
+            Assert.Equal(DALLEDEX.PriceType.StopLimit, loOrders(2).PriceType)
+            Assert.Equal(CType(loStop, Price?), loOrders(2).CurrentStopPrice)
+            Assert.Equal(CType(loStop.AddIncrements(loMarket, 4), Price?), loOrders(2).CurrentLimitPrice)
+
+            FrontEndSession.OnUi(Sub() GetType(Control).GetMethod("OnClick", Hidden).Invoke(GetType(VolumeButtons).GetProperty("bbPull", Hidden).GetValue(loPad), New Object() {EventArgs.Empty}))
+            Assert.True(FrontEndSession.WaitFor(Function() loOrders.All(Function(o) o.Status <> OrderStatus.Working)), "orders still working after Pull")
+        Finally
+            RemoveHandler loAccount.OrderAdded, loOnAdded
+            FrontEndSession.OnUi(Sub() loForm.Close())
+        End Try
+    End Sub
 
 End Class
