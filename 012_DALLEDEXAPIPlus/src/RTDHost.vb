@@ -67,8 +67,8 @@ Public Class RTDHost
                 loCnf.Add("Type", "SocketConnectionSvr")
                 ' The listening port is built from the server type as two padded digits after
                 ' "111". ServerType 3 gives ":11103", and a value of 100 or more adds digits,
-                ' for example ":111100".
-                Dim HostAddress As String = String.Format(":111{0:00}", CInt(moHost.Settings.ServerType))
+                ' for example ":111100". The RTD clients (Excel) run on this machine: loopback only.
+                Dim HostAddress As String = String.Format("127.0.0.1:111{0:00}", CInt(moHost.Settings.ServerType))
 
                 loCnf.Add("HostAddress", HostAddress)
                 loCnf.Add("Timer", "5000")
