@@ -56,11 +56,12 @@ Public Module MarketUtil
 
     ''' <summary>
     ''' True when a subscription with buffer penCheckIn delivers what penCheckFor asks for: the same
-    ''' buffer, or any subscription for None, or a trade feed when trades are asked for.
+    ''' buffer, or any subscription for None, or a trade feed when trades are asked for. A change
+    ''' that names no buffer (the contract quote feed's) reaches every listener.
     ''' </summary>
     Public Function IsDepthBufferSet(ByVal penCheckFor As DepthBuffer, ByVal penCheckIn As DepthBuffer) As Boolean
         If penCheckFor = DepthBuffer.None Then Return True
-        If penCheckIn = DepthBuffer.None Then Return False
+        If penCheckIn = DepthBuffer.None Then Return True
         If penCheckFor = penCheckIn Then Return True
         If penCheckFor = DepthBuffer.Trades Then Return IsDepthTradeFeed(penCheckIn)
         Return False
