@@ -162,7 +162,8 @@ Friend Class ChartManager
     Private Sub moConChart_Message(ByVal poCon As HostConnection, ByVal poMessage As DALLEDEX.Messages.Message) Handles moConChart.Message
         Select Case (poMessage.MessageType)
             Case MessageType.MsgChartDataResponseProfile2, MessageType.MsgChartCacheMarketDone, _
-                 MessageType.MsgChartCacheLastOptExp, MessageType.MsgChartCacheAccessTime
+                 MessageType.MsgChartCacheLastOptExp, MessageType.MsgChartCacheAccessTime, _
+                 MessageType.ChartContractData, MessageType.ChartDataBatch, MessageType.ChartConsolidatedData, MessageType.ChartCacheGeneration
                 ' Handler exceptions are logged here so they do not propagate into the
                 ' connection's message dispatch.
                 Try

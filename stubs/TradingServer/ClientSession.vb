@@ -93,6 +93,8 @@ Partial Public Class ClientSession
                 ProcessChangePassword(CType(poMessage, MsgChangePassword))
             Case MessageType.OrderTradeHistoryRequest
                 ProcessTradeHistory(CType(poMessage, MsgOrderTradeHistoryRequest))
+            Case MessageType.ChartDataBatchRequest
+                ProcessChartDataBatch(CType(poMessage, MsgChartDataBatchRequest))
             Case Else
                 ProcessOrderMessage(poMessage)
         End Select
