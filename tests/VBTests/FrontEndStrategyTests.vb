@@ -1,0 +1,270 @@
+Imports System.Windows.Forms
+Imports DALLEDEX
+Imports DALLEDEX.APIPlus
+Imports DALLEDEX.T4Screen2
+Imports Xunit
+
+''' <summary>
+''' 019 (the front-end), strategy and risk windows: the option strategy solvers, the saved strategies,
+''' the portfolio analyzer, the spread matrix, the forward curves and the spreader manager, opened as the
+''' main window's Windows menu opens them, against the stand-in (ES futures and options, CL calendar spreads).
+''' </summary>
+Public Class FrontEndStrategyTests
+
+    ''' <summary>A member of a window (most are Friend to the program), by name, from its class or a base class.</summary>
+    Private Shared Function Member(ByVal poObject As Object, ByVal psName As String) As Object
+        Const Flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.DeclaredOnly
+        Dim loType As Type = poObject.GetType()
+        Do While loType IsNot Nothing
+            Dim loProperty = loType.GetProperty(psName, Flags)
+            If loProperty IsNot Nothing Then Return loProperty.GetValue(poObject)
+            Dim loField = loType.GetField(psName, Flags)
+            If loField IsNot Nothing Then Return loField.GetValue(poObject)
+            Dim loMethod = loType.GetMethod(psName, Flags)
+            If loMethod IsNot Nothing Then Return loMethod
+            loType = loType.BaseType
+        Loop
+        Throw New MissingMemberException(poObject.GetType().Name, psName)
+    End Function
+
+    Private Shared Function GetMarket(ByVal poCore As Core, ByVal psExchange As String, ByVal psContract As String, ByVal psMarket As String) As Market
+        Dim loLoader As MarketLoader = poCore.Host.MarketData.GetMarket(psExchange, psContract, psMarket, False)
+        Assert.True(FrontEndSession.WaitFor(Function() loLoader.Complete AndAlso loLoader.Market IsNot Nothing), "market " & psMarket)
+        Return loLoader.Market
+    End Function
+
+    ''' <summary>The one open window of the class (waits for it).</summary>
+    Private Shared Function WaitForForm(ByVal psClassName As String) As Form
+        Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.OpenForms(psClassName).Count > 0), psClassName & " not open")
+        Return FrontEndSession.OpenForms(psClassName).Last()
+    End Function
+
+    ''' <summary>Every cell text of the grid, row by row.</summary>
+    Private Shared Function GridTexts(ByVal poGrid As DALLEDEX.T4Grid.T4Grid) As List(Of String())
+        Dim loRows As New List(Of String())
+        For r As Integer = 0 To poGrid.RowCount - 1
+            Dim liRow As Integer = r
+            loRows.Add(poGrid.Columns.Cast(Of DALLEDEX.T4Grid.GridColumn).Select(Function(c) poGrid.Rows(liRow).GetCellDisplayValue(c.Name)).ToArray())
+        Next
+        Return loRows
+    End Function
+
+    ''' <summary>
+    ''' Send to Solver on an ES option: the solver window shows the option as the strategy's one leg, bought
+    ''' once, and prices the strategy from its market (the option's best bid and offer).
+    ''' </summary>
+    <Fact>
+    Public Sub Solver_SendToSolverBuildsTheStrategyFromTheESOptionAndShowsItsMarket()
+        Dim loCore As Core = FrontEndSession.Core
+        GetMarket(loCore, "CME_Eq", "ES", "XCME_Eq ES (M27)")
+        Dim loCall As Market = GetMarket(loCore, "CME_EqOp", "ES", "XCME_EqOp ES (M27) C 5250")
+        Dim loDepth As MarketDepth = Nothing
+        AddHandler loCall.MarketDepthUpdate, Sub(m, d) loDepth = d
+        loCall.DepthSubscribe(DepthBuffer.Book_Trades, DepthLevels.All)
+        Assert.True(FrontEndSession.WaitFor(Function() loDepth IsNot Nothing AndAlso loDepth.Bids.Count > 0 AndAlso loDepth.Offers.Count > 0), "no book")
+
+        FrontEndSession.OnUi(Sub() loCore.OptionStrategySolverDialog(loCall))
+        Dim loSolver As Form = WaitForForm("frmOptionStrategySolver")
+
+        Dim loEditors As IList = CType(Member(loSolver, "moLegEditors"), IList)
+        Assert.Equal(1, FrontEndSession.OnUi(Function() loEditors.Count))
+        Dim loLeg As Object = FrontEndSession.OnUi(Function() Member(loEditors(0), "Leg"))
+        Assert.Same(loCall, Member(loLeg, "Market"))
+        Assert.Equal(BuySell.Buy, CType(Member(loLeg, "BuySell"), BuySell))
+        Assert.Equal(1, CInt(Member(loLeg, "Ratio")))
+
+        Dim lsBid As String = ""
+        Dim lsOffer As String = ""
+        Assert.True(FrontEndSession.WaitFor(Function()
+                                                lsBid = loCall.GetDepth().DisplayBestBidString
+                                                lsOffer = loCall.GetDepth().DisplayBestOfferString
+                                                Return CType(Member(loSolver, "btnBidPrice"), ToolStripItem).Text = lsBid AndAlso
+                                                       CType(Member(loSolver, "btnOfferPrice"), ToolStripItem).Text = lsOffer
+                                            End Function),
+                    "bid/offer " & FrontEndSession.OnUi(Function() CType(Member(loSolver, "btnBidPrice"), ToolStripItem).Text & " / " & CType(Member(loSolver, "btnOfferPrice"), ToolStripItem).Text) & ", expected " & lsBid & " / " & lsOffer)
+        FrontEndSession.OnUi(Sub() loSolver.Close())
+    End Sub
+
+    ''' <summary>
+    ''' Solver 2 opens with its strategy summary row and the Add Leg button row under it.
+    ''' </summary>
+    <Fact>
+    Public Sub Solver2_OpensWithTheSummaryAndTheAddLegRow()
+        Dim loCore As Core = FrontEndSession.Core
+        FrontEndSession.OnUi(Sub() loCore.NewOptionStrategySolver2(Nothing))
+        Dim loSolver As Form = WaitForForm("frmOptionStrategySolver2")
+        Dim loGrid = CType(Member(loSolver, "pgStrategies"), DALLEDEX.T4Grid.T4Grid)
+        Assert.Equal(3, FrontEndSession.OnUi(Function() loGrid.RowCount))
+        Assert.Contains(FrontEndSession.OnUi(Function() GridTexts(loGrid)), Function(r) r.Any(Function(c) c IsNot Nothing AndAlso c.Contains("Add Leg")))
+        FrontEndSession.OnUi(Sub() loSolver.Close())
+    End Sub
+
+    ''' <summary>
+    ''' The saved strategies window opens on the saved strategies; RFQ switches it to the strategies quoted
+    ''' by request, Saved back (Remove works on saved ones only).
+    ''' </summary>
+    <Fact>
+    Public Sub SavedStrategies_SwitchesBetweenSavedAndRFQStrategies()
+        Dim loCore As Core = FrontEndSession.Core
+        FrontEndSession.OnUi(Sub() loCore.NewOptionSavedStrategyWindow(Nothing))
+        Dim loForm As Form = WaitForForm("frmSavedOptionStrategies")
+        Dim loSaved = CType(Member(loForm, "btnSaved"), ToolStripButton)
+        Dim loRFQ = CType(Member(loForm, "btnRFQ"), ToolStripButton)
+        Dim loRemove = CType(Member(loForm, "btnRemove"), ToolStripItem)
+        Assert.True(FrontEndSession.OnUi(Function() loSaved.Checked AndAlso Not loRFQ.Checked AndAlso loRemove.Enabled))
+        FrontEndSession.OnUi(Sub() loRFQ.PerformClick())
+        Assert.True(FrontEndSession.OnUi(Function() loRFQ.Checked AndAlso Not loSaved.Checked AndAlso Not loRemove.Enabled))
+        FrontEndSession.OnUi(Sub() loSaved.PerformClick())
+        Assert.True(FrontEndSession.OnUi(Function() loSaved.Checked AndAlso loRemove.Enabled))
+        FrontEndSession.OnUi(Sub() loForm.Close())
+    End Sub
+
+    ''' <summary>
+    ''' A fill on ES makes a position that the portfolio analyzer's slide report shows: the month's rows with
+    ''' the underlying's price slid by the steps around the mid of the book and the theo P&amp;L at each step
+    ''' (a loss on one side, a gain on the other), and nothing excluded.
+    ''' </summary>
+    <Fact>
+    Public Sub PortfolioAnalyzer_PositionFromAFillShowsInTheSlideReport()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loFuture As Market = GetMarket(loCore, "CME_Eq", "ES", "XCME_Eq ES (M27)")
+        ' The ES contract's futures price: the mid of the book (the contract's ATM price method, as the
+        ' user sets it in its properties).
+        loFuture.Contract.UserData.ATMPriceMethod = FuturesPriceCalculationType.MidBidAsk
+        Dim loDepth As MarketDepth = Nothing
+        AddHandler loFuture.MarketDepthUpdate, Sub(m, d) loDepth = d
+        loFuture.DepthSubscribe(DepthBuffer.Book_Trades, DepthLevels.All)
+        Assert.True(FrontEndSession.WaitFor(Function() loDepth IsNot Nothing AndAlso loDepth.Offers.Count > 0 AndAlso loDepth.Bids.Count > 0), "no book")
+
+        Dim loAccount As Account = loCore.Account
+        Dim lbFilled As Boolean = False
+        Dim loFill As Account.OrderFillEventHandler = Sub(a, p, o, t) lbFilled = True
+        AddHandler loAccount.OrderFill, loFill
+        Try
+            Dim loSubmit As OrderSubmit = loCore.Host.AccountData.OrderSubmit(OrderSource.Unknown)
+            loSubmit.Add(loAccount, loFuture, BuySell.Buy, PriceType.Limit, TimeType.Normal, 1, loDepth.Offers.GetByIndex(0).Price.Value)
+            Assert.Equal(OrderSendResult.Success, FrontEndSession.OnUi(Function() loSubmit.Submit()))
+            Assert.True(FrontEndSession.WaitFor(Function() lbFilled), "no fill")
+        Finally
+            RemoveHandler loAccount.OrderFill, loFill
+        End Try
+
+        FrontEndSession.OnUi(Sub() loCore.NewPortfolioAnalyzerWindow(Nothing, loAccount))
+        Dim loForm As Form = WaitForForm("frmOptionsAnalyzer")
+        Dim loGrid = CType(Member(loForm, "grdReport"), DALLEDEX.T4Grid.T4Grid)
+        Dim loExclusions = CType(Member(loForm, "grdExclusions"), DALLEDEX.T4Grid.T4Grid)
+        Dim lsMonth As String = "CME_Eq_ES_20270618"
+        Assert.True(FrontEndSession.WaitFor(Function() GridTexts(loGrid).Any(Function(r) r.Any(Function(c) c IsNot Nothing AndAlso c.StartsWith("TheoPL__" & lsMonth)))), "no slide rows for the ES month")
+        Dim loRows = FrontEndSession.OnUi(Function() GridTexts(loGrid))
+        Dim liLow As Integer = loGrid.Columns.Cast(Of DALLEDEX.T4Grid.GridColumn).ToList().FindIndex(Function(c) c.Name = "Slide_-1")
+        Dim liCenter As Integer = liLow + 1
+        Dim liHigh As Integer = liLow + 2
+        Assert.True(liLow >= 0)
+
+        Dim lsPrices() As String = loRows.First(Function(r) r.Any(Function(c) c IsNot Nothing AndAlso c.StartsWith("Price__" & lsMonth)))
+        Dim ldMid As Double = Price.ToCash(loFuture, Price.Midpoint(loDepth.DisplayBestBid.Price, loDepth.DisplayBestOffer.Price)).Value / loFuture.PointValue
+        Assert.Equal(ldMid, Double.Parse(lsPrices(liCenter), Globalization.CultureInfo.InvariantCulture), 0)
+        Assert.True(Double.Parse(lsPrices(liLow), Globalization.CultureInfo.InvariantCulture) < ldMid AndAlso Double.Parse(lsPrices(liHigh), Globalization.CultureInfo.InvariantCulture) > ldMid)
+
+        Dim lsPL() As String = loRows.First(Function(r) r.Any(Function(c) c IsNot Nothing AndAlso c.StartsWith("TheoPL__" & lsMonth)))
+        Assert.NotEqual(lsPL(liLow).StartsWith("-"), lsPL(liHigh).StartsWith("-"))
+        Assert.Equal(0, FrontEndSession.OnUi(Function() loExclusions.RowCount))
+        FrontEndSession.OnUi(Sub() loForm.Close())
+    End Sub
+
+    ''' <summary>
+    ''' The spread matrix of CL lays out its months (N27, Q27) along both sides with the calendar spread
+    ''' between them, each cell with its market's book.
+    ''' </summary>
+    <Fact>
+    Public Sub SpreadMatrix_LaysOutTheCLCalendarSpreads()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loCL As Contract = loCore.Host.MarketData.GetContract("NYMEX", "CL")
+        Assert.NotNull(loCL)
+        FrontEndSession.OnUi(Sub() loCore.NewSpreadMatrixWindow(Nothing, loCL, ""))
+        Dim loForm As Form = WaitForForm("frmSpreadMatrix")
+        Dim loGrid = CType(Member(loForm, "grdMatrix"), DALLEDEX.T4Grid.T4Grid)
+        Assert.True(FrontEndSession.WaitFor(Function() GridTexts(loGrid).Any(Function(r) r.Any(Function(c) c IsNot Nothing AndAlso c.Contains("@")))), "no prices in the matrix")
+        Dim loCells As List(Of String) = FrontEndSession.OnUi(Function() GridTexts(loGrid).SelectMany(Function(r) r).ToList())
+        Assert.Contains("N27", loCells)
+        Assert.Contains("Q27", loCells)
+
+        ' The spread's cell: the market under it is the N27-Q27 calendar spread.
+        Dim loController = Member(loForm, "moController")
+        Dim loMarkets As List(Of Market) = FrontEndSession.OnUi(Function()
+                                                                     Dim loFound As New List(Of Market)
+                                                                     For x As Integer = 2 To loGrid.Width - 2 Step 10
+                                                                         For y As Integer = 2 To loGrid.Height - 2 Step 6
+                                                                             Dim loMarket As Market = CType(loController.GetMarketAtPoint(x, y), Market)
+                                                                             If loMarket IsNot Nothing AndAlso Not loFound.Contains(loMarket) Then loFound.Add(loMarket)
+                                                                         Next
+                                                                     Next
+                                                                     Return loFound
+                                                                 End Function)
+        Assert.Contains(loMarkets, Function(m) m.StrategyType = StrategyType.CalendarSpread AndAlso m.Contract Is loCL)
+        FrontEndSession.OnUi(Sub() loForm.Close())
+    End Sub
+
+    ''' <summary>
+    ''' The forward curves of CL show its months in order with each month's prices under it.
+    ''' </summary>
+    <Fact>
+    Public Sub ForwardCurves_ShowTheCLCurve()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loCL As Contract = loCore.Host.MarketData.GetContract("NYMEX", "CL")
+        FrontEndSession.OnUi(Sub() loCore.NewForwardCurvesWindow(Nothing, loCL, ""))
+        Dim loForm As Form = WaitForForm("frmForwardCurves")
+        Dim loGrid = CType(Member(Member(loForm, "moDisplay"), "CurveGrid"), DALLEDEX.T4Grid.T4Grid)
+        Assert.True(FrontEndSession.WaitFor(Function()
+                                                Dim loRows = GridTexts(loGrid)
+                                                Return loRows.Count > 1 AndAlso loRows(1).Length > 1 AndAlso Not String.IsNullOrEmpty(loRows(1)(0)) AndAlso Not String.IsNullOrEmpty(loRows(1)(1))
+                                            End Function), "no curve prices")
+        Dim loCells = FrontEndSession.OnUi(Function() GridTexts(loGrid))
+        Assert.Equal("N27", loCells(0)(0))
+        Assert.Equal("Q27", loCells(0)(1))
+        For i As Integer = 0 To 1
+            Dim ldPrice As Double = Double.Parse(loCells(1)(i), Globalization.CultureInfo.InvariantCulture)
+            Assert.InRange(ldPrice, 60.0, 85.0)
+        Next
+        FrontEndSession.OnUi(Sub() loForm.Close())
+    End Sub
+
+    ''' <summary>
+    ''' The spreader manager lists the spreader's strategy definitions (a CL N27/Q27 spread) with their
+    ''' legs, and Delete takes the selected one out of the spreader.
+    ''' </summary>
+    <Fact>
+    Public Sub SpreaderManager_ListsTheSpreaderDefinitionsAndDeletesOne()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loCL As Contract = loCore.Host.MarketData.GetContract("NYMEX", "CL")
+        Dim lsKey As String = "SM_Test_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim loDefinition As T4Spreader.Defintion.SpreadDefinition = New T4Spreader.Defintion.SpreadDefinition(lsKey)
+        For Each lsMarket As String In {"XNYMEX CL (N27)", "XNYMEX CL (Q27)"}
+            GetMarket(loCore, loCL.ExchangeID, loCL.ContractID, lsMarket)
+            Dim loLeg As New T4Spreader.Defintion.SpreadLegDefinition(loCL.ExchangeID, loCL.ContractID, lsMarket)
+            loLeg.LegSide = If(lsMarket.Contains("N27"), BuySell.Buy, BuySell.Sell)
+            loLeg.TradeRatio = 1
+            loLeg.LegMultiplier = 1
+            loDefinition.AddLeg(loLeg)
+        Next
+        loDefinition.Description = "CL test spread"
+        Dim lsError As String = FrontEndSession.OnUi(Function() T4Spreader.Spreader.AddUpdateSpread(loDefinition, True))
+        Assert.True(String.IsNullOrEmpty(lsError), lsError)
+
+        FrontEndSession.OnUi(Sub() loCore.Forms.NewWindow(New WindowStartupParams(T4ClientWindow.SpreaderManager), True))
+        Dim loForm As Form = WaitForForm("frmSpreaderManager")
+        Dim loList = CType(Member(loForm, "lvDefinitions"), ListView)
+        Assert.True(FrontEndSession.WaitFor(Function() loList.Items.ContainsKey(loDefinition.SyntheticID)), "definition not listed")
+        Assert.Equal("2", FrontEndSession.OnUi(Function() loList.Items(loDefinition.SyntheticID).SubItems(2).Text))
+
+        FrontEndSession.OnUi(Sub()
+                                 loList.Items(loDefinition.SyntheticID).Selected = True
+                                 CType(Member(loForm, "bbDelete"), Button).PerformClick()
+                             End Sub)
+        ' (The spreader keeps a deleted definition disabled, so its ID stays taken.)
+        Assert.DoesNotContain(T4Spreader.Spreader.SpreadDefinitions, Function(d) d.SyntheticID = loDefinition.SyntheticID)
+        Assert.False(FrontEndSession.OnUi(Function() loList.Items.ContainsKey(loDefinition.SyntheticID)))
+        FrontEndSession.OnUi(Sub() loForm.Close())
+    End Sub
+
+End Class
