@@ -366,6 +366,7 @@ namespace DALLEDEX.T4Chart
             mFlushTimer?.Start();
             RestoreStudies();
             ReloadChart("Market loaded.");
+            Raise(ChartConfigChanged, "LoadChart");
             Raise(ActiveMarketChanged, "LoadChart");
         }
 

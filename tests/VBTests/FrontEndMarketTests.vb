@@ -2,6 +2,7 @@ Imports System.Windows.Forms
 Imports DALLEDEX
 Imports DALLEDEX.APIPlus
 Imports DALLEDEX.T4Grid
+Imports DALLEDEX.T4Chart.ChartData.DataInspection
 Imports DALLEDEX.T4Screen2
 Imports Xunit
 
@@ -72,6 +73,64 @@ Public Class FrontEndMarketTests
             Assert.True(ldBid < ldOffer, lsFirst)
             Assert.Equal(0D, ldBid Mod 0.25D)
             Assert.True(FrontEndSession.WaitFor(Function() lsFirst <> loGrid.Rows(0).GetCellDisplayValue("BestBidPrice") & "/" & loGrid.Rows(0).GetCellDisplayValue("BestOfferPrice") & "/" & loGrid.Rows(0).GetCellDisplayValue("LastTradePrice") & "/" & loGrid.Rows(0).GetCellDisplayValue("TotalTradedVolume")), "prices did not move")
+        Finally
+            FrontEndSession.OnUi(Sub() loForm.Close())
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Opened on a contract alone (as from the Windows menu), market history follows the contract's
+    ''' front month and lists the stand-in's trades, newest first, with their side and traded volume.
+    ''' </summary>
+    <Fact>
+    Public Sub MarketHistory_ListsTheFrontMonthsTradesNewestFirst()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loMarket As Market = GetES(loCore)
+        Dim loForm As Form = OpenWindow("frmMarketHistory", Sub() loCore.NewMarketHistoryWindow(Nothing, loMarket.Contract, ""))
+        Dim loGrid As DALLEDEX.T4Grid.T4Grid = Find(Of DALLEDEX.T4Grid.T4Grid)(loForm, "pgTrades")
+        Try
+            Assert.True(FrontEndSession.WaitFor(Function() loGrid.Rows.Count >= 3, 30000), "trades: " & loGrid.Rows.Count)
+            Assert.Contains("M27", FrontEndSession.OnUi(Function() loForm.Text))
+            Dim loRows As List(Of GridRow) = FrontEndSession.OnUi(Function() loGrid.Rows.VisibleRows.Cast(Of GridRow).ToList())
+            Dim loTimes As List(Of Date) = FrontEndSession.OnUi(Function() loRows.Select(Function(r) CDate(r(0))).ToList())
+            Assert.Equal(loTimes.OrderByDescending(Function(t) t).ToList(), loTimes)
+            FrontEndSession.OnUi(Sub()
+                                     For Each loRow As GridRow In loRows
+                                         Assert.Contains(CStr(loRow(3)), {"Bid", "Offer"})
+                                         Assert.True(CInt(loRow(2)) > 0)
+                                         Assert.Equal(0D, Decimal.Parse(CStr(loRow(1)), Globalization.CultureInfo.InvariantCulture) Mod 0.25D)
+                                     Next
+                                     ' The traded volume grows from one trade to the next.
+                                     Assert.True(CInt(loRows(0)(4)) > CInt(loRows(loRows.Count - 1)(4)))
+                                 End Sub)
+        Finally
+            FrontEndSession.OnUi(Sub() loForm.Close())
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A chart opened on a contract and market charts that market: the trades the stand-in's book makes
+    ''' build its bars, and the window names the market.
+    ''' </summary>
+    <Fact>
+    Public Sub Chart_BuildsBarsFromTheMarketsTrades()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loMarket As Market = GetES(loCore)
+        Dim loForm As Form = OpenWindow("frmChart", Sub() loCore.NewChartWindow(Nothing, loMarket.Contract, ES))
+        Try
+            Dim loChart As T4Chart.TradeChart = FrontEndSession.OnUi(Function() FindOfType(Of T4Chart.TradeChart)(loForm))
+            Dim loGrid As New DALLEDEX.T4Grid.T4Grid
+            Dim loController As T4Chart.ChartData.DataInspection.DataInspectionGridController = FrontEndSession.OnUi(Function() loChart.GetDataInspectionGridController(loGrid))
+            Assert.True(FrontEndSession.WaitFor(Function()
+                                                    loController.Refresh()
+                                                    Return loGrid.RowCount >= 1
+                                                End Function, 30000), "no bars")
+            Assert.Contains("M27", FrontEndSession.OnUi(Function() loForm.Text))
+            FrontEndSession.OnUi(Sub()
+                                     Dim ldHigh As Double = loChart.PrimaryMarket.DisplayToPrice(loGrid.Rows(0).GetCellDisplayValue("High"))
+                                     Dim ldLow As Double = loChart.PrimaryMarket.DisplayToPrice(loGrid.Rows(0).GetCellDisplayValue("Low"))
+                                     Assert.True(ldHigh >= ldLow)
+                                 End Sub)
         Finally
             FrontEndSession.OnUi(Sub() loForm.Close())
         End Try

@@ -61,6 +61,7 @@ Namespace MarketHistory
                 pgTrades.AddColumn(LAYOUT_NAME, ColDataIndex.TotalVolume.ToString, ColDataIndex.TotalVolume, ResourceManager.GetResourceString(Me.GetType, "TTV"), True, TextAlignment.MiddleRight, FormatType.Int32, "", 80)
                 Dim loLayout As PerfGridLayout = pgTrades(LAYOUT_NAME)
                 loLayout.SortedColumns.Add(loLayout.Columns.Item(ColDataIndex.Time.ToString))
+                pgTrades.SetGridLayout(LAYOUT_NAME)
             Catch ex As Exception
                 Trace.WriteLine("frmMarketHistory::InitializeGrid Error: " & ex.ToString, "Error")
             End Try
