@@ -102,12 +102,12 @@ Public Module MarketUtil
 
     ''' <summary>
     ''' The strike of an option market read from its details text (for example "C 4500", "4500 P"
-    ''' or "4500"); other contract types have none.
+    ''' or "4500"); other contract types have none (an empty one, as a market starts with).
     ''' </summary>
     Public Function GetMarketStrikeDetails(ByVal penContractType As ContractType, ByVal psDetails As String) As MarketStrikeDetails
         Select Case penContractType
             Case ContractType.Option, ContractType.Call, ContractType.Put, ContractType.VanillaOption, ContractType.AmericanOption, ContractType.AsianOption, ContractType.QuantoOption
-                If String.IsNullOrWhiteSpace(psDetails) Then Return Nothing
+                If String.IsNullOrWhiteSpace(psDetails) Then Return New MarketStrikeDetails
                 For Each sPart As String In psDetails.Split(New Char() {" "c, "|"c, ";"c}, StringSplitOptions.RemoveEmptyEntries)
                     Dim s As String = sPart.Trim().TrimStart("C"c, "P"c, "c"c, "p"c).TrimEnd("C"c, "P"c, "c"c, "p"c)
                     Dim dbl As Double
@@ -116,7 +116,7 @@ Public Module MarketUtil
                     End If
                 Next
         End Select
-        Return Nothing
+        Return New MarketStrikeDetails
     End Function
 
 End Module
