@@ -880,6 +880,8 @@ Partial Public Class Core
     Public Sub NewOptionHistoryWindow(ByVal poSettings As XmlNode, Optional ByVal poContract As Contract = Nothing, Optional ByVal psTab As String = "")
         Dim loParams As New WindowStartupParams(T4ClientWindow.OptionHistory, poContract, poSettings)
         loParams.ExpiryMonth = If(psTab, "")
+        ' The history window reads its contracts from ContractList.
+        If poContract IsNot Nothing Then loParams.ContractList = New List(Of Contract) From {poContract}
         NewWindow(loParams)
     End Sub
 
