@@ -136,4 +136,22 @@ Public Class FrontEndMarketTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' A market profile opened on a contract and market loads that market's day (the stand-in's answer
+    ''' and its live trades) and leaves the loading state to show the profile, the window naming the market.
+    ''' </summary>
+    <Fact>
+    Public Sub MarketProfile_LoadsTheMarketAndShowsItsProfile()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loMarket As Market = GetES(loCore)
+        Dim loForm As Form = OpenWindow("frmMarketProfile", Sub() loCore.NewMarketProfileWindow(Nothing, loMarket.Contract, ES))
+        Try
+            Dim loChart As T4Chart.MarketProfile.ProfileChart = FrontEndSession.OnUi(Function() FindOfType(Of T4Chart.MarketProfile.ProfileChart)(loForm))
+            Assert.True(FrontEndSession.WaitFor(Function() loChart.ChartState = T4Chart.ChartState.DisplayingData, 30000), "state: " & loChart.ChartState.ToString)
+            Assert.Contains("M27", FrontEndSession.OnUi(Function() loForm.Text))
+        Finally
+            FrontEndSession.OnUi(Sub() loForm.Close())
+        End Try
+    End Sub
+
 End Class
