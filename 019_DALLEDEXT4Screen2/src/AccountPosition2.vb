@@ -631,7 +631,7 @@ Partial Public Class AccountPosition2
     End Sub
 
     Private Sub moContractPosition_Loaded() Handles moContractPosition.Loaded
-        GUIInvoke(Me, AddressOf PositionUpdate, Nothing, True)
+        GUIInvoke(Me, AddressOf PositionUpdate, Nothing, False)
     End Sub
 
 

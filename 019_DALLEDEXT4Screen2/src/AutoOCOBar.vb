@@ -203,7 +203,7 @@ Public Class AutoOCOBar
     Private Sub moContractPosition_MarketChanged(poCenterPrice As Price?)
         ' MarketChanged is handed to GUIInvoke instead of being called directly, so the picker and
         ' label updates go through that path with the same center price.
-        GUIInvoke(Me, New ContractPosition.MarketChangedEventHandler(AddressOf MarketChanged), New Object() {poCenterPrice}, True)
+        GUIInvoke(Me, New ContractPosition.MarketChangedEventHandler(AddressOf MarketChanged), New Object() {poCenterPrice}, False)
     End Sub
 
     Private Sub MarketChanged(poCenterPrice As Price?)

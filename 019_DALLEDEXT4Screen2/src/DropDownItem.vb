@@ -39,7 +39,7 @@ Public Class DropDownItem
 
     Private moDropDownColor As Color
     Private mstrCheckedText As String
-    Private mstrText As String
+    Private mstrText As String = ""
     Private mstrTextDropDown As String
     Private mstrName As String
 

@@ -122,7 +122,7 @@ Public Class AlertAutoResetDistanceBar
     End Sub
 
     Private Sub moContractPosition_MarketChanged(ByVal poCenterPrice As System.Nullable(Of DALLEDEX.Price))
-        GUIInvoke(Me, New ContractPosition.MarketChangedEventHandler(AddressOf MarketChanged), New Object() {poCenterPrice}, True)
+        GUIInvoke(Me, New ContractPosition.MarketChangedEventHandler(AddressOf MarketChanged), New Object() {poCenterPrice}, False)
     End Sub
 
     ''' <summary>

@@ -317,9 +317,11 @@ Partial Public Class VolumeButtons2
             If bcbAlert.Checked <> pblnIsAlert Then bcbAlert.Checked = pblnIsAlert
 
             Dim lblnTemplates As Boolean = bcbOrderTypeTemplates.Checked
-            ShowBar(StopLimitBar, Not lblnTemplates AndAlso mePriceType = PriceType.StopLimit)
+            Dim lblnStopLimit As Boolean = Not lblnTemplates AndAlso mePriceType = PriceType.StopLimit
+            Dim lblnMaxShow As Boolean = Not lblnTemplates AndAlso mblnIsMaxShow
+            ShowBar(StopLimitBar, lblnStopLimit)
             StopLimitBar.Reset()
-            ShowBar(MaxShowBar, Not lblnTemplates AndAlso mblnIsMaxShow)
+            ShowBar(MaxShowBar, lblnMaxShow)
             MaxShowBar.Reset()
             ShowBar(OCOBar, Not lblnTemplates AndAlso meOrderlink = OrderLink.OrderCancelsOrder)
             ShowBar(AutoOCOBar, Not lblnTemplates AndAlso (meOrderlink = OrderLink.AutoOCO OrElse meOrderlink = OrderLink.AutoLiq))
@@ -327,9 +329,9 @@ Partial Public Class VolumeButtons2
                 OCOBar.Reset()
                 AutoOCOBar.Reset()
             End If
-            pnlLeftBars.Visible = StopLimitBar.Visible OrElse MaxShowBar.Visible
-            If pnlLeftBars.Visible Then pnlLeftBars.Width = Math.Max(If(StopLimitBar.Visible, StopLimitBar.MinSize.Width, 0), If(MaxShowBar.Visible, MaxShowBar.MinSize.Width, 0)) + 3
-            pnlAlert.Visible = pblnIsAlert
+            ShowBar(pnlLeftBars, lblnStopLimit OrElse lblnMaxShow)
+            If lblnStopLimit OrElse lblnMaxShow Then pnlLeftBars.Width = Math.Max(If(lblnStopLimit, StopLimitBar.MinSize.Width, 0), If(lblnMaxShow, MaxShowBar.MinSize.Width, 0)) + 3
+            ShowBar(pnlAlert, pblnIsAlert)
             DisplayActivation()
             PushOrderParameters(pblnIsAlert)
             SetMinSize()
@@ -347,6 +349,11 @@ Partial Public Class VolumeButtons2
         poBar.Visible = pblnShow
         poBar.Tag = If(pblnShow, "Show", "Hide")
     End Sub
+
+    ''' <summary>Shown by ShowBar (its Tag; Visible also reads the parents, hidden while the pad is).</summary>
+    Private Function IsShown(ByVal poBar As Control) As Boolean
+        Return poBar.Tag IsNot Nothing AndAlso poBar.Tag.ToString() = "Show"
+    End Function
 
     ''' <summary>Back to plain click trading (trailing, GTC and max show kept unless the ResetOrderType setting or pblnForce clears them).</summary>
     Public Sub Reset(Optional ByVal pblnForce As Boolean = False)
@@ -462,7 +469,7 @@ Partial Public Class VolumeButtons2
     ''' <summary>The widest row (switches, shown parameter bars, the volume rows), the pull column and the padding.</summary>
     Public Function MinWidth() As Integer
         Dim liWidth As Integer = WidthPanelControls(pnlOrderSwitches)
-        If pnlOrderTypeParams.Visible Then liWidth = Math.Max(liWidth, WidthPanelControls(pnlOrderTypeParams))
+        liWidth = Math.Max(liWidth, WidthPanelControls(pnlOrderTypeParams))
         liWidth += pnlPull.Width
         liWidth = Math.Max(liWidth, WidthPanelControls(pnlLeftClick))
         liWidth = Math.Max(liWidth, DEF_MINWIDTH)
@@ -473,12 +480,12 @@ Partial Public Class VolumeButtons2
     Public Function MinHeight() As Integer
         Dim liHeight As Integer = pnlOrderSwitches.Bottom
         Dim liParams As Integer = pnlOrderTypeParams.Top + pnlOrderTypeParams.Padding.Vertical
-        If StopLimitBar.Visible Then liHeight = Math.Max(liHeight, liParams + StopLimitBar.Top + StopLimitBar.MinSize.Height)
-        If MaxShowBar.Visible Then liHeight = Math.Max(liHeight, liParams + MaxShowBar.Top + MaxShowBar.MinSize.Height)
-        If OCOBar.Visible Then liHeight = Math.Max(liHeight, liParams + OCOBar.Top + OCOBar.MinHeight)
-        If AutoOCOBar.Visible Then liHeight = Math.Max(liHeight, liParams + AutoOCOBar.Top + AutoOCOBar.MinSize.Height)
+        If IsShown(StopLimitBar) Then liHeight = Math.Max(liHeight, liParams + StopLimitBar.Top + StopLimitBar.MinSize.Height)
+        If IsShown(MaxShowBar) Then liHeight = Math.Max(liHeight, liParams + MaxShowBar.Top + MaxShowBar.MinSize.Height)
+        If IsShown(OCOBar) Then liHeight = Math.Max(liHeight, liParams + OCOBar.Top + OCOBar.MinHeight)
+        If IsShown(AutoOCOBar) Then liHeight = Math.Max(liHeight, liParams + AutoOCOBar.Top + AutoOCOBar.MinSize.Height)
         liHeight += pnlActivation.Height
-        If pnlAlert.Visible Then liHeight += pnlAlert.Height
+        If IsShown(pnlAlert) Then liHeight += pnlAlert.Height
         Return liHeight + Me.Padding.Bottom
     End Function
 

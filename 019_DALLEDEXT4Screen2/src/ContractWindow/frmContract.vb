@@ -58,6 +58,18 @@ Namespace ContractWindow
             MyBase.OnFormClosed(e)
         End Sub
 
+        ''' <summary>
+        ''' The window is never narrower than the volume pad's minimum width: the pad sizes itself up
+        ''' to it, and a docked pad narrower than that would keep resizing against the window.
+        ''' </summary>
+        Protected Overrides Sub OnLayout(ByVal levent As LayoutEventArgs)
+            If vbPad IsNot Nothing AndAlso Not IsDisposed Then
+                Dim liMinWidth As Integer = vbPad.MinWidth() + (Width - ClientSize.Width)
+                If MinimumSize.Width <> liMinWidth AndAlso liMinWidth > 0 Then MinimumSize = New Size(liMinWidth, MinimumSize.Height)
+            End If
+            MyBase.OnLayout(levent)
+        End Sub
+
         ''' <summary>The market the window trades (Nothing until the contract's markets are loaded).</summary>
         Public ReadOnly Property Market As APIPlus.Market
             Get
