@@ -31,6 +31,8 @@ Partial Public Class ClientSession
     Private ReadOnly moMBO As New Dictionary(Of String, Integer)
     ''' <summary>Markets of the contracts whose quotes are followed: market ID → the book's change count last sent.</summary>
     Private ReadOnly moQuotes As New Dictionary(Of String, Integer)
+    ''' <summary>Contracts whose trades are followed (ExchangeID|ContractID).</summary>
+    Private ReadOnly moContractTrades As New HashSet(Of String)
 
     Public Sub New(poServer As Server, poConnection As DALLEDEX.Connections.Connection)
         moServer = poServer
@@ -89,12 +91,17 @@ Partial Public Class ClientSession
                 ProcessMBOSubscribe(CType(poMessage, MsgMarketByOrderSubscribe))
             Case MessageType.ContractQuoteSubscribe
                 ProcessContractQuoteSubscribe(CType(poMessage, MsgContractQuoteSubscribe))
+            Case MessageType.ContractTradeSubscribe
+                Dim oTradeSub = CType(poMessage, MsgContractTradeSubscribe)
+                If oTradeSub.Subscribe Then moContractTrades.Add(oTradeSub.ExchangeID & "|" & oTradeSub.ContractID) Else moContractTrades.Remove(oTradeSub.ExchangeID & "|" & oTradeSub.ContractID)
             Case MessageType.changePassword
                 ProcessChangePassword(CType(poMessage, MsgChangePassword))
             Case MessageType.OrderTradeHistoryRequest
                 ProcessTradeHistory(CType(poMessage, MsgOrderTradeHistoryRequest))
             Case MessageType.ChartDataBatchRequest
                 ProcessChartDataBatch(CType(poMessage, MsgChartDataBatchRequest))
+            Case MessageType.NewsSubscribe
+                ProcessNewsSubscribe(CType(poMessage, MsgNewsSubscribe))
             Case Else
                 ProcessOrderMessage(poMessage)
         End Select
@@ -498,6 +505,16 @@ Partial Public Class ClientSession
             oQuote.Quotes.Add(Quote(poBook))
             moQuotes(poBook.Market.MarketID) = poBook.ChangeCount
             Send(oQuote)
+        End If
+        ' The contract's trade feed: each market trade as it happens.
+        If mbLoggedIn AndAlso moContractTrades.Contains(poBook.Market.Contract.ExchangeID & "|" & poBook.Market.Contract.ContractID) AndAlso poTrades.Any(Function(t) t.IsMarketTrade) Then
+            Dim oTrades As New MsgContractTradeD2 With {.ExchangeID = poBook.Market.Contract.ExchangeID, .ContractID = poBook.Market.Contract.ContractID, .Mode = MarketMode.Open}
+            For Each oTrade In poTrades.Where(Function(t) t.IsMarketTrade)
+                oTrades.Items.Add(New MsgContractTradeD2.Trade With {.MarketID = poBook.Market.MarketID, .Time = oTrade.Time, .LastTradeTime = oTrade.Time,
+                                  .LastTradePrice = New Price(oTrade.Price), .LastTradeVolume = oTrade.Volume, .TotalTradedVolume = oTrade.TotalTradedVolume,
+                                  .AtBidOrOffer = If(oTrade.Aggressor = BuySell.Buy, BidOffer.Offer, BidOffer.Bid), .Mode = MarketMode.Open})
+            Next
+            Send(oTrades)
         End If
         Dim oSub As Subscription = Nothing
         If Not mbLoggedIn OrElse Not moDepth.TryGetValue(poBook.Market.MarketID, oSub) Then Return
