@@ -141,7 +141,7 @@ Public Enum StrategyType
     Outright = 1
     CalendarSpread = 2
     IntercommoditySpread = 3
-    [Single] = 4
+    [Single] = None
     Butterfly = 5
     Pack = 6
     Bundle = 7
