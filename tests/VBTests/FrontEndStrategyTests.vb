@@ -86,16 +86,35 @@ Public Class FrontEndStrategyTests
     End Sub
 
     ''' <summary>
-    ''' Solver 2 opens with its strategy summary row and the Add Leg button row under it.
+    ''' Solver 2: a leg on the ES options contract (as the contract picker of its first Add Leg gives it)
+    ''' starts at an option of the first expiry, bought once; the next Add Leg adds the next strike up of
+    ''' that expiry, and the grid shows both legs under the summary and the Add Leg row.
     ''' </summary>
     <Fact>
-    Public Sub Solver2_OpensWithTheSummaryAndTheAddLegRow()
+    Public Sub Solver2_AddLegBuildsTheLegsFromTheESOptions()
         Dim loCore As Core = FrontEndSession.Core
+        GetMarket(loCore, "CME_Eq", "ES", "XCME_Eq ES (M27)")
+        Dim loCall As Market = GetMarket(loCore, "CME_EqOp", "ES", "XCME_EqOp ES (M27) C 5250")
         FrontEndSession.OnUi(Sub() loCore.NewOptionStrategySolver2(Nothing))
         Dim loSolver As Form = WaitForForm("frmOptionStrategySolver2")
         Dim loGrid = CType(Member(loSolver, "pgStrategies"), DALLEDEX.T4Grid.T4Grid)
         Assert.Equal(3, FrontEndSession.OnUi(Function() loGrid.RowCount))
-        Assert.Contains(FrontEndSession.OnUi(Function() GridTexts(loGrid)), Function(r) r.Any(Function(c) c IsNot Nothing AndAlso c.Contains("Add Leg")))
+
+        Dim loRows As IList = CType(Member(loSolver, "moStrategyLegGridRows"), IList)
+        Dim loRowType As Type = loRows.GetType().GetGenericArguments()(0)
+        Dim loOnAddLeg = CType(Member(loSolver, "OnAddLeg"), Reflection.MethodInfo)
+        FrontEndSession.OnUi(Sub()
+                                 loRows.Add(Activator.CreateInstance(loRowType, loCall.Contract, Member(loSolver, "moCalculationTimer")))
+                                 loOnAddLeg.Invoke(loSolver, New Object() {Nothing})
+                             End Sub)
+        Assert.Equal(2, FrontEndSession.OnUi(Function() loRows.Count))
+        Dim loFirst As Market = CType(Member(Member(loRows(0), "moStrategyLeg"), "Market"), Market)
+        Dim loSecond As Market = CType(Member(Member(loRows(1), "moStrategyLeg"), "Market"), Market)
+        Assert.Equal(loCall.ExpiryDate, loFirst.ExpiryDate)
+        Assert.Equal(loFirst.ExpiryDate, loSecond.ExpiryDate)
+        Assert.True(loSecond.StrikePriceValue > loFirst.StrikePriceValue, loFirst.MarketID & " then " & loSecond.MarketID)
+        Assert.Equal(BuySell.Buy, CType(Member(Member(loRows(1), "moStrategyLeg"), "BuySell"), BuySell))
+        Assert.True(FrontEndSession.WaitFor(Function() loGrid.RowCount = 5, 5000), "grid rows " & FrontEndSession.OnUi(Function() loGrid.RowCount))
         FrontEndSession.OnUi(Sub() loSolver.Close())
     End Sub
 

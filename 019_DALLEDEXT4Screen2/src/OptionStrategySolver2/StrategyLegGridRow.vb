@@ -95,7 +95,7 @@ Namespace OptionStrategySolver2
          InfoTrace("StrategyLegGridRown.moMarkets_MarketListComplete(), {0}", poMarketList)
          If moMarket Is Nothing Then
             ' --- We just select some market from this strategy
-            Dim oMarket As APIPlus.Market = TryCast(moMarkets.GetFirstOptionMarkets(StrategyType.Outright, 0).Item(0), APIPlus.Market)
+            Dim oMarket As APIPlus.Market = TryCast(moMarkets.GetFirstOptionMarkets(StrategyType.None, 0).Item(0), APIPlus.Market)
             ' The strike nearest the money is looked up only for options on a future or basis
             ' future that have an underlying. Any other market is used as it is.
             If oMarket IsNot Nothing AndAlso oMarket.Underlying IsNot Nothing AndAlso (oMarket.ContractType = ContractType.Future OrElse oMarket.ContractType = ContractType.BasisFuture) Then
