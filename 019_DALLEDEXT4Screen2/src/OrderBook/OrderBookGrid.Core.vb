@@ -416,16 +416,27 @@ Namespace OrderBook
         End Sub
 
         Private Sub moOrderbook_OrderAdded(ByVal poPosition As Position, ByVal poOrders As OrderList.UpdateList) Handles moOrderbook.OrderAdded
-            UpdateOrders(poOrders, True)
+            UpdateOrders(ToOrders(poOrders), True)
         End Sub
 
         Private Sub moOrderbook_OrderRemoved(ByVal poPosition As Position, ByVal poOrders As OrderList.UpdateList) Handles moOrderbook.OrderRemoved
-            RemoveOrders(poOrders)
+            RemoveOrders(ToOrders(poOrders))
         End Sub
 
         Private Sub moOrderbook_OrderUpdate(ByVal sender As Object, ByVal e As OrderUpdateEventArgs) Handles moOrderbook.OrderUpdate
-            UpdateOrders(e.UpdateList, Not e.Silent)
+            UpdateOrders(ToOrders(e.UpdateList), Not e.Silent)
         End Sub
+
+        ''' <summary>The update list's orders (an UpdateList enumerates but is no IEnumerable).</summary>
+        Private Shared Function ToOrders(ByVal poOrders As OrderList.UpdateList) As List(Of Order)
+            Dim loOrders As New List(Of Order)
+            If poOrders IsNot Nothing Then
+                For Each loOrder As Order In poOrders
+                    loOrders.Add(loOrder)
+                Next
+            End If
+            Return loOrders
+        End Function
 
         Private Sub moOrderbook_OrderFill(ByVal poPosition As Position, ByVal poOrder As Order, ByVal poTrade As Trade) Handles moOrderbook.OrderFill
             UpdateOrders(New Order() {poOrder}, True)
