@@ -122,7 +122,8 @@ Partial Public Class FillBookGrid
     Private Sub InitGrid()
         Try
             With pgFills
-                .AsyncMode = AsyncMode.Off
+                ' Asynchronous: the orderbook's events add rows from the API thread, in batches.
+                .AsyncMode = AsyncMode.Asynchronous
                 .SelectionMode = T4Grid.SelectionMode.DataRowsOnly
                 .GroupSelectionMode = GroupSelectionMode.All
                 .SetFindDataIndex(0)
