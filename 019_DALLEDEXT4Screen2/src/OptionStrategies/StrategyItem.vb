@@ -1790,7 +1790,7 @@ Namespace OptionStrategies
                 ' A single market becomes a leg only if it is an option. A single futures market
                 ' gives a strategy with no legs. Legs are not initialised here.
                 Select Case poMarket.StrategyType
-                    Case StrategyType.None, StrategyType.Single
+                    Case StrategyType.Single
                         If DALLEDEX.OptionsMath.Util.Modeling.GetFutureOption(poMarket.ContractType) = OptionsMath.FutureOptionType.Option Then
                             Dim legProtos As New List(Of StrategyLegBase)
                             legProtos.Add(New StrategyOptionLeg(poMarket, BuySell.Buy, 1, DALLEDEX.APIPlus.FuturesPriceCalculationScopeType.SimulatedFutPrice))
