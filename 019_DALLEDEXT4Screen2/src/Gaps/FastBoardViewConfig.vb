@@ -10,6 +10,15 @@ Namespace FastBoard.Config
     <Configurable("Views"), SharedSettingsChanged(SharedSettingsChangedCategory.FastBoardViews)>
     Public Class ViewConfig
         Inherits ViewConfigBase
+        Implements Global.DALLEDEX.T4Grid.IRowFilter
+
+        ''' <summary>The grid's row filter: a row is left out when a configured filter does not pass its value.</summary>
+        Public Function IsFiltered(row As GridRow) As Boolean Implements Global.DALLEDEX.T4Grid.IRowFilter.IsFiltered
+            For Each oFilter As FilterConfig In Filters
+                If oFilter.IsConfigured AndAlso Not oFilter.CheckValue(row(FastGrid.FilterToDataIndex(oFilter.Filter))) Then Return True
+            Next
+            Return False
+        End Function
 
         Public Sub New(viewname As String)
             MyBase.New(viewname)

@@ -10,6 +10,8 @@ Namespace FastBoard.Snapshot
     ''' ToArray gives the row's values in FASTDataIndex order for the grid and its filters.
     ''' </summary>
     Friend Class SnapshotRowData
+        Implements IDisposable
+
         Private ReadOnly moMarket As Market
         Private WithEvents moStrategyItem As StrategySnapshotItem
 
@@ -30,6 +32,12 @@ Namespace FastBoard.Snapshot
             moMarket = market
             moStrategyItem = StrategySnapshotItem.FromMarket(market)
             moStrategyItem.Init(calculationtimer)
+        End Sub
+
+        ''' <summary>The row's strategy item goes with it (the snapshot manager hands removed rows to Core.DelayedDispose).</summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
+            If moStrategyItem IsNot Nothing Then moStrategyItem.Dispose()
+            moStrategyItem = Nothing
         End Sub
 
         Public ReadOnly Property Market As Market
