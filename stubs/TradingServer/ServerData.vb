@@ -67,6 +67,33 @@ Public Class DataMarket
     Public Legs As New List(Of KeyValuePair(Of DataMarket, Integer))
 End Class
 
+''' <summary>A news story the server sends its news subscribers (categories separated by commas).</summary>
+Public Class DataNewsStory
+    Public ID As String
+    Public Title As String
+    Public Description As String
+    Public Author As String
+    Public Text As String
+    Public Categories As New List(Of String)
+    Public Created As Date
+End Class
+
+''' <summary>An economic indicator of the server's calendar (sent to subscribers of direct news).</summary>
+Public Class DataIndicator
+    Public UID As String
+    Public ReportID As String
+    Public Name As String
+    Public Category As String
+    Public Country As String
+    Public Unit As String
+    Public Consensus As Decimal?
+    Public Previous As Decimal?
+    Public Current As Decimal?
+    Public Released As Date
+    ''' <summary>012's display level flags: 1 marks a high-impact indicator.</summary>
+    Public DisplayLevelFlags As Integer
+End Class
+
 Public Class ServerData
     Public ServerName As String = "StandIn"
     Public ServerVersion As String = "1.0.0"
@@ -83,6 +110,8 @@ Public Class ServerData
     Public ReadOnly Exchanges As New List(Of DataExchange)
     Public ReadOnly Contracts As New List(Of DataContract)
     Public ReadOnly Markets As New Dictionary(Of String, DataMarket)
+    Public ReadOnly NewsStories As New List(Of DataNewsStory)
+    Public ReadOnly Indicators As New List(Of DataIndicator)
 
     Public Shared Function Load(psPath As String) As ServerData
         Dim oDoc As New XmlDocument
@@ -168,6 +197,32 @@ Public Class ServerData
             Next
             If oCon.CalendarSpreads Then AddCalendarSpreads(oData, oCon)
             oData.Contracts.Add(oCon)
+        Next
+
+        For Each oNode As XmlElement In oRoot.SelectNodes("News/Story")
+            Dim oStory As New DataNewsStory With {
+                .ID = Attr(oNode, "ID", ""),
+                .Title = Attr(oNode, "Title", ""),
+                .Description = Attr(oNode, "Description", ""),
+                .Author = Attr(oNode, "Author", ""),
+                .Text = Attr(oNode, "Text", ""),
+                .Created = Date.Parse(Attr(oNode, "Created", "2026-01-01T00:00:00Z"), oInv, Globalization.DateTimeStyles.AdjustToUniversal)}
+            oStory.Categories.AddRange(Attr(oNode, "Categories", "").Split({","c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(c) c.Trim))
+            oData.NewsStories.Add(oStory)
+        Next
+        For Each oNode As XmlElement In oRoot.SelectNodes("News/Indicator")
+            oData.Indicators.Add(New DataIndicator With {
+                .UID = Attr(oNode, "UID", ""),
+                .ReportID = Attr(oNode, "ReportID", ""),
+                .Name = Attr(oNode, "Name", ""),
+                .Category = Attr(oNode, "Category", ""),
+                .Country = Attr(oNode, "Country", ""),
+                .Unit = Attr(oNode, "Unit", ""),
+                .Consensus = If(oNode.HasAttribute("Consensus"), Decimal.Parse(Attr(oNode, "Consensus", "0"), oInv), CType(Nothing, Decimal?)),
+                .Previous = If(oNode.HasAttribute("Previous"), Decimal.Parse(Attr(oNode, "Previous", "0"), oInv), CType(Nothing, Decimal?)),
+                .Current = If(oNode.HasAttribute("Current"), Decimal.Parse(Attr(oNode, "Current", "0"), oInv), CType(Nothing, Decimal?)),
+                .Released = Date.Parse(Attr(oNode, "Released", "2026-01-01T00:00:00Z"), oInv, Globalization.DateTimeStyles.AdjustToUniversal),
+                .DisplayLevelFlags = CInt(Attr(oNode, "DisplayLevelFlags", "0"))})
         Next
         Return oData
     End Function

@@ -154,4 +154,46 @@ Public Class FrontEndMarketTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The news window subscribes to the stand-in's news and lists its stories, newest first, once the
+    ''' snapshot is complete.
+    ''' </summary>
+    <Fact>
+    Public Sub News_ListsTheStoriesNewestFirst()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loForm As Form = OpenWindow("frmNews", Sub() loCore.NewNewsWindow(Nothing))
+        Dim loGrid As DALLEDEX.T4Grid.T4Grid = Find(Of DALLEDEX.T4Grid.T4Grid)(loForm, "pgNews")
+        Try
+            Assert.True(FrontEndSession.WaitFor(Function() loGrid.Rows.Count >= 2), "stories: " & loGrid.Rows.Count)
+            Dim lsTitles As List(Of String) = FrontEndSession.OnUi(Function() loGrid.Rows.VisibleRows.Cast(Of GridRow).Select(Function(r) CStr(r(4))).ToList())
+            Assert.Equal(2, lsTitles.Count)
+            ' Latest view: the story that arrived last comes first.
+            Assert.Equal({"Equity futures steady ahead of payrolls", "Crude inventories fall for a third week"}, lsTitles.ToArray())
+        Finally
+            FrontEndSession.OnUi(Sub() loForm.Close())
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The indicator calendar subscribes to direct news and lists the stand-in's economic indicators with
+    ''' their country and values; its default high-impact view leaves the low-impact one out.
+    ''' </summary>
+    <Fact>
+    Public Sub IndicatorCalendar_ListsTheHighImpactIndicators()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loForm As Form = OpenWindow("frmIndicatorCalendar", Sub() loCore.NewNewsIndicatorCalendarWindow(Nothing))
+        Dim loGrid As DALLEDEX.T4Grid.T4Grid = Find(Of DALLEDEX.T4Grid.T4Grid)(loForm, "pgNews")
+        Try
+            Assert.True(FrontEndSession.WaitFor(Function() loGrid.Rows.VisibleRows.Count >= 2), "indicators: " & FrontEndSession.OnUi(Function() loGrid.Rows.Count))
+            Dim loShown As List(Of DALLEDEX.Messages.MsgNewsIndicatorList.Indicator) = FrontEndSession.OnUi(Function() loGrid.Rows.VisibleRows.Cast(Of GridRow).Select(Function(r) CType(r(1), DALLEDEX.Messages.MsgNewsIndicatorList.Indicator)).ToList())
+            Assert.Equal({"Crude Oil Inventories", "Nonfarm Payrolls"}, loShown.Select(Function(i) i.Name).OrderBy(Function(n) n).ToArray())
+            Dim loCrude As DALLEDEX.Messages.MsgNewsIndicatorList.Indicator = loShown.Single(Function(i) i.Name = "Crude Oil Inventories")
+            Assert.Equal("US", loCrude.Country)
+            Assert.Equal(-2.1D, loCrude.Current)
+            Assert.Null(loShown.Single(Function(i) i.Name = "Nonfarm Payrolls").Current)
+        Finally
+            FrontEndSession.OnUi(Sub() loForm.Close())
+        End Try
+    End Sub
+
 End Class

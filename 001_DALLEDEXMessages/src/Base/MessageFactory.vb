@@ -132,6 +132,7 @@ Partial Public MustInherit Class Message
       Case MessageType.NetworkMonitorBeacon : Return New MsgNetworkMonitorBeacon(piMsgVer, pbData)
       Case MessageType.NetworkMonitorTimingResponse : Return New MsgNetworkMonitorTimingResponse(piMsgVer, pbData)
       Case MessageType.eMsgNewsCategoryList : Return New MsgNewsCategoryList(piMsgVer, pbData)
+      Case MessageType.eMsgNewsComplete : Return New MsgNewsComplete(piMsgVer, pbData)
       Case MessageType.eMsgNewsIndicator : Return New MsgNewsIndicator(piMsgVer, pbData)
       Case MessageType.eMsgNewsIndicatorList : Return New MsgNewsIndicatorList(piMsgVer, pbData)
       Case MessageType.eMsgNewsStory : Return New MsgNewsStory(piMsgVer, pbData)

@@ -51,6 +51,7 @@ Namespace News
                     .AutoSizeRowHeights = True
                 End With
                 CreateColumns()
+                pgNews.SetGridLayout(LAYOUT_NAME)
             Catch ex As Exception
                 Trace.WriteLine("NewsGrid::New Error: " & ex.ToString, "Error")
             End Try
@@ -133,10 +134,15 @@ Namespace News
                 Dim loCol As PerfGridColumn = loLayout.Columns.Item(If(menNewsView = NewsViewType.StoryByCreated, ColDataIndex.Created, ColDataIndex.Arrived).ToString())
                 loCol.SortDirection = SortDirection.Descending
                 loLayout.SortedColumns.Add(loCol)
-                pgNews.Refresh()
+                pgNews.SortColumn(loCol, SortDirection.Descending, False)
             End If
             RaiseEvent ViewDescription(String.Format("{0} - {1}", ResourceManager.GetResourceString(Me.GetType(), "News"),
                                                      ResourceManager.GetResourceString(Me.GetType(), If(menNewsView = NewsViewType.StoryByCreated, "By Time Created", "Latest"))))
+        End Sub
+
+        ''' <summary>The stories of the subscription's snapshot raise no event each: the list is read again at its end.</summary>
+        Private Sub moNewsData_NewsComplete() Handles moNewsData.NewsComplete
+            GUIInvoke(Me, New MethodInvoker(AddressOf LoadStories), Nothing, False)
         End Sub
 
         Private Sub moNewsData_NewsStory(ByVal poStory As NewsStory) Handles moNewsData.NewsStory
