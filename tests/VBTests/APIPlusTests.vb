@@ -203,6 +203,33 @@ Public Class APIPlusTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The RTD server's market subscriber (RTDHost's MarketSubscriptionItem) with the buffer the Excel add-in asks
+    ''' for: the market subscribes that buffer as its book and trades feed, and the depth that feed brings reaches
+    ''' the subscriber (the add-in's prices stayed "--" until a later client got a snapshot).
+    ''' </summary>
+    <Fact>
+    Public Sub Host_RTDMarketSubscription_GetsTheDepthOfTheFeedItsMarketSubscribes()
+        Dim oServer = StartStandInServer()
+        Dim oHost As Host = Nothing
+        Try
+            Dim bLoggedIn As Boolean = False
+            oHost = New Host(APIServerType.Simulator, "APIPlusTests", Guid.NewGuid().ToString(), "STANDIN", "trader", "trade123")
+            AddHandler oHost.LoginSuccess, Sub() bLoggedIn = True
+            Assert.True(WaitFor(Function() bLoggedIn AndAlso oHost.MarketData.GetContract("CME_Eq", "ES") IsNot Nothing), "no login")
+            Dim oLoader As MarketLoader = oHost.MarketData.GetMarket("CME_Eq", "ES", "XCME_Eq ES (M27)", False)
+            Assert.True(WaitFor(Function() oLoader.Complete AndAlso oLoader.Market IsNot Nothing), "market not loaded")
+            Dim oItem As New MarketSubscriptionItem(oLoader.Market, DepthBuffer.DefaultPricePreferenceChanged, DepthLevels.One)
+            Dim oDepth As MarketDepth = Nothing
+            AddHandler oItem.MarketDepthUpdate, Sub(m, d, bIdentChanged) oDepth = d
+            oItem.DepthSubscribe()
+            Assert.True(WaitFor(Function() oDepth IsNot Nothing AndAlso oDepth.Bids.Count > 0 AndAlso oDepth.Offers.Count > 0), "no depth update")
+        Finally
+            If oHost IsNot Nothing Then oHost.Dispose()
+            oServer.Dispose()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub Host_TwoFactorReplySentBeforeLogin_CompletesTheLogin()
         Dim oServer = StartStandInServer()

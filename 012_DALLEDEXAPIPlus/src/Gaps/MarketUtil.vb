@@ -44,7 +44,7 @@ Public Module MarketUtil
 
     ''' <summary>The fuller of the two buffers: the current one when it already gives what is required.</summary>
     Public Function DepthSubscribeAtLeast(ByVal penRequired As DepthBuffer, ByVal penCurrent As DepthBuffer) As DepthBuffer
-        If IsDepthBufferSet(penRequired, penCurrent) Then Return penCurrent
+        If penCurrent <> DepthBuffer.None AndAlso IsDepthBufferSet(penRequired, penCurrent) Then Return penCurrent
         Return penRequired
     End Function
 
@@ -56,15 +56,32 @@ Public Module MarketUtil
 
     ''' <summary>
     ''' True when a subscription with buffer penCheckIn delivers what penCheckFor asks for: the same
-    ''' buffer, or any subscription for None, or a trade feed when trades are asked for. A change
-    ''' that names no buffer (the contract quote feed's) reaches every listener.
+    ''' buffer or the feed a market subscribes for it, or any subscription for None, or a trade feed
+    ''' when trades are asked for. A change that names no buffer (the contract quote feed's) reaches
+    ''' every listener.
     ''' </summary>
     Public Function IsDepthBufferSet(ByVal penCheckFor As DepthBuffer, ByVal penCheckIn As DepthBuffer) As Boolean
         If penCheckFor = DepthBuffer.None Then Return True
         If penCheckIn = DepthBuffer.None Then Return True
-        If penCheckFor = penCheckIn Then Return True
+        If penCheckFor = penCheckIn OrElse GetSubscribedFeed(penCheckFor) = penCheckIn Then Return True
         If penCheckFor = DepthBuffer.Trades Then Return IsDepthTradeFeed(penCheckIn)
         Return False
+    End Function
+
+    ''' <summary>
+    ''' The feed Market.DepthSubscribe subscribes for a buffer (its GetBufferTradeFeed): the book and
+    ''' trade feeds, the implied ones as their plain form, any other buffer as Book_Trades.
+    ''' </summary>
+    Private Function GetSubscribedFeed(ByVal penDepthBuffer As DepthBuffer) As DepthBuffer
+        Select Case penDepthBuffer
+            Case DepthBuffer.Full_BookImplied_TradesAggregated : Return DepthBuffer.BookImplied_TradesAggregated
+            Case DepthBuffer.All_BookImplied_Trades : Return DepthBuffer.Book_Trades
+            Case DepthBuffer.Top_BookImplied_Trades : Return DepthBuffer.Top_Book_Trades
+            Case DepthBuffer.Full_BookImplied_TradesTickByTick : Return DepthBuffer.None
+            Case DepthBuffer.None, DepthBuffer.Top_Book_Trades, DepthBuffer.Book_Trades, DepthBuffer.BookImplied_TradesAggregated
+                Return penDepthBuffer
+        End Select
+        Return DepthBuffer.Book_Trades
     End Function
 
     ''' <summary>Buffers whose feed carries the trades.</summary>
