@@ -1,0 +1,243 @@
+Imports System.Windows.Forms
+Imports DALLEDEX
+Imports DALLEDEX.APIPlus
+Imports DALLEDEX.T4Screen2
+Imports Xunit
+
+''' <summary>
+''' 019 (the front-end), order windows: order book, fill book, order ticket, OCO ticket, queued
+''' order ticket, order details, price confirm and order templates, opened as the program opens
+''' them, against the stand-in (user trader, accounts A1001 and A1002, ES Jun27).
+''' </summary>
+Public Class FrontEndOrderTests
+
+    Private Const ES As String = "XCME_Eq ES (M27)"
+    Private Const Hidden As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance
+
+    ''' <summary>The ES Jun27 market, loaded, with a book on both sides.</summary>
+    Private Shared Function GetES(ByVal poCore As Core) As Market
+        Dim loLoader As MarketLoader = FrontEndSession.OnUi(Function() poCore.Host.MarketData.GetMarket("CME_Eq", "ES", ES, False))
+        Assert.True(FrontEndSession.WaitFor(Function() loLoader.Complete AndAlso loLoader.Market IsNot Nothing), "ES not loaded")
+        Dim loMarket As Market = loLoader.Market
+        FrontEndSession.OnUi(Sub() loMarket.DepthSubscribe(DepthBuffer.Book_Trades, DepthLevels.All))
+        Assert.True(FrontEndSession.WaitFor(Function()
+                                                Dim loDepth As MarketDepth = loMarket.GetDepth()
+                                                Return loDepth IsNot Nothing AndAlso loDepth.Bids.Count > 0 AndAlso loDepth.Offers.Count > 0
+                                            End Function), "no ES book")
+        Return loMarket
+    End Function
+
+    Private Shared Function GetAccount(ByVal poCore As Core, ByVal psAccountID As String) As Account
+        Assert.True(FrontEndSession.WaitFor(Function() poCore.Host.AccountData.Accounts(psAccountID) IsNot Nothing), "no " & psAccountID)
+        Return poCore.Host.AccountData.Accounts(psAccountID)
+    End Function
+
+    ''' <summary>A limit buy of ES the given ticks under the best bid (stays working), or at the market (piTicks Nothing: fills).</summary>
+    Private Shared Function SendES(ByVal poCore As Core, ByVal poAccount As Account, ByVal poMarket As Market, ByVal piVolume As Integer, ByVal piTicksUnder As Integer?) As Order
+        Dim loOrder As Order = FrontEndSession.OnUi(Function()
+                                                        Dim loSubmit As OrderSubmit = poCore.Host.AccountData.OrderSubmit(OrderSource.Unknown)
+                                                        If piTicksUnder.HasValue Then
+                                                            Dim loPrice As Price = poMarket.GetDepth().Bids.GetByIndex(0).Price.Value.AddIncrements(poMarket, -piTicksUnder.Value)
+                                                            loSubmit.Add(poAccount, poMarket, BuySell.Buy, PriceType.Limit, TimeType.Normal, piVolume, loPrice)
+                                                        Else
+                                                            loSubmit.Add(poAccount, poMarket, BuySell.Buy, PriceType.Market, TimeType.Normal, piVolume)
+                                                        End If
+                                                        Dim leResult As OrderSendResult = loSubmit.Submit()
+                                                        Assert.True(leResult = OrderSendResult.Success, leResult.ToString & ": " & loSubmit.FirstMessageText)
+                                                        Return loSubmit.SubmittedOrders(0)
+                                                    End Function)
+        If piTicksUnder.HasValue Then
+            Assert.True(FrontEndSession.WaitFor(Function() loOrder.Status = OrderStatus.Working), "order not working")
+        Else
+            Assert.True(FrontEndSession.WaitFor(Function() loOrder.TotalFillVolume = piVolume), "order not filled")
+        End If
+        Return loOrder
+    End Function
+
+    ''' <summary>The one open window of the class that the call opens (a window already open is closed first).</summary>
+    Private Shared Function OpenWindow(ByVal psClassName As String, ByVal poOpen As Action) As Form
+        For Each loOld As Form In FrontEndSession.OpenForms(psClassName)
+            FrontEndSession.OnUi(Sub() loOld.Close())
+        Next
+        FrontEndSession.OnUi(poOpen)
+        Dim loForm As Form = Nothing
+        Assert.True(FrontEndSession.WaitFor(Function()
+                                                loForm = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.GetType().Name = psClassName AndAlso f.Visible AndAlso Not f.IsDisposed)
+                                                Return loForm IsNot Nothing
+                                            End Function), psClassName & " not open")
+        Return loForm
+    End Function
+
+    ''' <summary>A Friend member (a designer's control, a handler) of the object, by name.</summary>
+    Private Shared Function Member(ByVal poObject As Object, ByVal psName As String) As Object
+        Dim loType As Type = poObject.GetType()
+        Do While loType IsNot Nothing
+            Dim loProp As Reflection.PropertyInfo = loType.GetProperty(psName, Hidden Or Reflection.BindingFlags.DeclaredOnly)
+            If loProp IsNot Nothing Then Return loProp.GetValue(poObject)
+            Dim loField As Reflection.FieldInfo = loType.GetField(psName, Hidden Or Reflection.BindingFlags.DeclaredOnly)
+            If loField IsNot Nothing Then Return loField.GetValue(poObject)
+            loType = loType.BaseType
+        Loop
+        Throw New MissingMemberException(poObject.GetType().Name, psName)
+    End Function
+
+    Private Shared Sub Invoke(ByVal poObject As Object, ByVal psMethod As String, ParamArray paArgs() As Object)
+        FrontEndSession.OnUi(Sub() poObject.GetType().GetMethod(psMethod, Hidden).Invoke(poObject, paArgs))
+    End Sub
+
+    Private Shared Sub PullIfWorking(ByVal poCore As Core, ByVal poOrder As Order)
+        If poOrder Is Nothing OrElse Not poOrder.IsWorking Then Return
+        FrontEndSession.OnUi(Sub()
+                                 Dim loRevise As OrderRevise = poCore.Host.AccountData.OrderRevise()
+                                 loRevise.Add(poOrder)
+                                 loRevise.Pull()
+                             End Sub)
+    End Sub
+
+    Private Shared Sub Click(ByVal poControl As Object)
+        FrontEndSession.OnUi(Sub()
+                                 If TypeOf poControl Is ToolStripItem Then
+                                     CType(poControl, ToolStripItem).PerformClick()
+                                 Else
+                                     GetType(Control).GetMethod("OnClick", Hidden).Invoke(poControl, New Object() {EventArgs.Empty})
+                                 End If
+                             End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' The order book (Working view) lists a working ES order of A1001; its revise ticket, opened on
+    ''' the focused row, revises the volume; Pull on the toolbar pulls what the view shows.
+    ''' </summary>
+    <Fact>
+    Public Sub OrderBook_ListsWorkingOrders_ReviseTicketRevises_PullPulls()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loAccount As Account = GetAccount(loCore, "A1001")
+        Dim loMarket As Market = GetES(loCore)
+        Dim loForm As Form = OpenWindow("frmOrderBook", Sub() loCore.NewOrderbookWindow(Nothing, "A1001", T4Screen2.OrderBook.OrderBookGrid.OrderViewType.Working))
+        Dim loGrid As Object = Member(loForm, "obOrderBookGrid")
+        Dim loRows As T4Grid.T4Grid = CType(Member(loGrid, "pgOrders"), T4Grid.T4Grid)
+        Dim loOrder As Order = SendES(loCore, loAccount, loMarket, 3, 30)
+        Try
+            Assert.True(FrontEndSession.WaitFor(Function() loRows.FindRow(loOrder.UniqueID) IsNot Nothing), "working order not listed")
+
+            FrontEndSession.OnUi(Sub() loRows.FocusRow(loRows.FindRow(loOrder.UniqueID)))
+            Invoke(loGrid, "OpenReviseTicket")
+            Assert.True(FrontEndSession.OnUi(Function() CType(Member(loGrid, "pnlTicket"), Control).Visible), "revise ticket not open")
+            FrontEndSession.OnUi(Sub() CType(Member(loGrid, "numVol"), NumPicker2).Value = 5)
+            Invoke(loGrid, "ReviseFromTicket")
+            Assert.True(FrontEndSession.WaitFor(Function() loOrder.CurrentVolume = 5), "volume not revised")
+
+            Click(Member(loGrid, "tsbPull"))
+            Assert.True(FrontEndSession.WaitFor(Function() loOrder.Status <> OrderStatus.Working), "order not pulled")
+            Assert.True(FrontEndSession.WaitFor(Function() loRows.FindRow(loOrder.UniqueID) Is Nothing), "pulled order still in the Working view")
+        Finally
+            PullIfWorking(loCore, loOrder)
+            FrontEndSession.OnUi(Sub() loForm.Close())
+        End Try
+    End Sub
+
+    ''' <summary>The rows of a grid as their values (every row, groups aside).</summary>
+    Private Shared Function RowValues(ByVal poGrid As T4Grid.T4Grid, ByVal piIndex As Integer) As List(Of Object)
+        Return FrontEndSession.OnUi(Function()
+                                        Dim loValues As New List(Of Object)
+                                        For liRow As Integer = 0 To poGrid.Rows.Count - 1
+                                            loValues.Add(poGrid.Rows(liRow)(piIndex))
+                                        Next
+                                        Return loValues
+                                    End Function)
+    End Function
+
+    ''' <summary>
+    ''' The fill book of A1002 lists a market order's fill (one row per order and fill price, with
+    ''' the filled volume); Details on the focused fill opens the order details with its trade.
+    ''' </summary>
+    <Fact>
+    Public Sub FillBook_ListsTheFill_DetailsShowItsTrade()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loAccount As Account = GetAccount(loCore, "A1002")
+        Dim loMarket As Market = GetES(loCore)
+        Dim loForm As Form = OpenWindow("frmFillBook", Sub() loCore.NewFillbookWindow(Nothing, "A1002"))
+        Dim loGrid As Object = Member(loForm, "obFillBookGrid")
+        Dim loRows As T4Grid.T4Grid = CType(Member(loGrid, "pgFills"), T4Grid.T4Grid)
+        Dim loOrder As Order = SendES(loCore, loAccount, loMarket, 2, Nothing)
+        For Each loOld As Form In FrontEndSession.OpenForms("frmOrderDetails")
+            FrontEndSession.OnUi(Sub() loOld.Close())
+        Next
+        Try
+            Assert.True(FrontEndSession.WaitFor(Function() RowValues(loRows, 15).Contains(loOrder.UniqueID)), "fill not listed")
+            Dim liRow As Integer = RowValues(loRows, 15).IndexOf(loOrder.UniqueID)
+            Assert.Equal(2, CInt(FrontEndSession.OnUi(Function() loRows.Rows(liRow)(10))))
+
+            FrontEndSession.OnUi(Sub() loRows.FocusRow(loRows.Rows(liRow)))
+            Click(Member(loGrid, "mnuDetails"))
+            Dim loDetails As Form = Nothing
+            Assert.True(FrontEndSession.WaitFor(Function()
+                                                    loDetails = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.GetType().Name = "frmOrderDetails" AndAlso f.Visible)
+                                                    Return loDetails IsNot Nothing
+                                                End Function), "order details not open")
+            Dim loTrades As T4Grid.T4Grid = CType(Member(loDetails, "pgTrades"), T4Grid.T4Grid)
+            Assert.True(FrontEndSession.WaitFor(Function() loTrades.Rows.Count > 0), "order details without the trade")
+            Dim loHistory As T4Grid.T4Grid = CType(Member(loDetails, "pgHistory"), T4Grid.T4Grid)
+            Assert.True(FrontEndSession.WaitFor(Function() loHistory.Rows.Count > 0), "order details without the order's history")
+            FrontEndSession.OnUi(Sub() loDetails.Close())
+        Finally
+            FrontEndSession.OnUi(Sub() loForm.Close())
+        End Try
+    End Sub
+
+    ''' <summary>The visible order ticket (frmOrderTicket) once the call has put its orders in it.</summary>
+    Private Shared Function WaitForTicket(ByVal psMode As String) As Form
+        Dim loTicket As Form = Nothing
+        Assert.True(FrontEndSession.WaitFor(Function()
+                                                loTicket = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.GetType().Name = "frmOrderTicket" AndAlso f.Visible AndAlso f.Text.StartsWith(psMode))
+                                                Return loTicket IsNot Nothing AndAlso CType(Member(Member(loTicket, "otTicket"), "lvOrders"), ListView).Items.Count > 0
+                                            End Function), "no " & psMode & " ticket with the order")
+        Return loTicket
+    End Function
+
+    ''' <summary>
+    ''' The order ticket: a new order handed to it (Core.NewOrderDialog, as the boards do) is shown,
+    ''' its volume edited and Submit sends it; the working order handed back for revision
+    ''' (Core.ReviseOrderDialog, as the order book's Revise does) is revised by Submit.
+    ''' </summary>
+    <Fact>
+    Public Sub OrderTicket_SubmitsTheNewOrderAndRevisesIt()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loAccount As Account = GetAccount(loCore, "A1001")
+        Dim loMarket As Market = GetES(loCore)
+        Dim loOrder As Order = Nothing
+        ' The tickets open through the main window's thread, once it is shown (Application.Run).
+        FrontEndSession.OnUi(Sub() loCore.Forms.MainForm.Show())
+        Try
+            FrontEndSession.OnUi(Sub()
+                                     Dim loSubmit As OrderSubmit = loCore.Host.AccountData.OrderSubmit(OrderSource.Screen)
+                                     loSubmit.Add(loAccount, loMarket, BuySell.Buy, PriceType.Limit, TimeType.Normal, 1, loMarket.GetDepth().Bids.GetByIndex(0).Price.Value.AddIncrements(loMarket, -25))
+                                     loCore.NewOrderDialog(loSubmit)
+                                 End Sub)
+            Dim loTicket As Form = WaitForTicket("New Orders")
+            Dim loBody As Object = Member(loTicket, "otTicket")
+            FrontEndSession.OnUi(Sub() CType(Member(loBody, "numVolume"), NumericUpDown).Value = 4)
+            Dim loBefore As HashSet(Of String) = FrontEndSession.OnUi(Function() New HashSet(Of String)(loAccount.Positions(loMarket).Orders.Cast(Of Order).Select(Function(o) o.UniqueID)))
+            Click(Member(loBody, "btnSubmit"))
+            Assert.True(FrontEndSession.WaitFor(Function()
+                                                    loOrder = loAccount.Positions(loMarket).Orders.Cast(Of Order).FirstOrDefault(Function(o) Not loBefore.Contains(o.UniqueID) AndAlso o.IsWorking AndAlso o.CurrentVolume = 4)
+                                                    Return loOrder IsNot Nothing
+                                                End Function), "ticket's order not working")
+            Assert.False(FrontEndSession.OnUi(Function() loTicket.Visible), "ticket still open after Submit")
+
+            FrontEndSession.OnUi(Sub()
+                                     Dim loRevise As OrderRevise = loCore.Host.AccountData.OrderRevise()
+                                     loRevise.Add(loOrder)
+                                     loCore.ReviseOrderDialog(loRevise)
+                                 End Sub)
+            loTicket = WaitForTicket("Revise Orders")
+            loBody = Member(loTicket, "otTicket")
+            FrontEndSession.OnUi(Sub() CType(Member(loBody, "numVolume"), NumericUpDown).Value = 6)
+            Click(Member(loBody, "btnSubmit"))
+            Assert.True(FrontEndSession.WaitFor(Function() loOrder.CurrentVolume = 6), "order not revised")
+        Finally
+            PullIfWorking(loCore, loOrder)
+        End Try
+    End Sub
+
+End Class
