@@ -190,6 +190,13 @@ Public Class TradingServerTests
         ' The trade shows in the market's trades and in its high and low.
         Assert.Equal(oFill.Price, oClient.Get(Of MsgMarketDepthTradeD)().LastTradePrice)
         Assert.Equal(oFill.Price, oClient.Get(Of MsgMarketHighLowD)().HighPrice)
+
+        ' A later login is told the position's market before the account snapshot that holds the position.
+        Dim oNext = LoggedIn()
+        Dim oSnapshot = oNext.Get(Of MsgAccountSnapshot)(Function(m) m.AccountID = "A1001")
+        Dim oReceived = oNext.Received.ToList
+        Dim iDetails As Integer = oReceived.FindIndex(Function(m) TypeOf m Is MsgMarketDetails AndAlso CType(m, MsgMarketDetails).MarketID = ES)
+        Assert.InRange(iDetails, 0, oReceived.IndexOf(oSnapshot) - 1)
     End Sub
 
     Private Shared Function Position(poClient As Client, psAccountID As String, poCheck As Func(Of MsgAccountPosition2, Boolean)) As MsgAccountPosition2
