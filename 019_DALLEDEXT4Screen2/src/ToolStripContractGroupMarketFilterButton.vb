@@ -514,6 +514,7 @@ Public Class ToolStripContractGroupMarketFilterButton
 
     Private Function IsInFilter(ByVal penStrategyType As StrategyType) As Boolean
 
+        If penStrategyType = StrategyType.None Then penStrategyType = StrategyType.Outright
         Try
             'strategy level
             For Each oItem As Item In Me.moItems.Values
@@ -617,6 +618,8 @@ Public Class ToolStripContractGroupMarketFilterButton
             For Each oMarketList As Contract In moContracts
                 If (oMarketList.ExchangeID <> "SYN") Then
                     For Each eStrategyType As StrategyType In oMarketList.Markets.StrategyTypes
+                        ' An outright market's type is None; its filter item is the Outrights one.
+                        If eStrategyType = StrategyType.None Then eStrategyType = StrategyType.Outright
 
                         If (Not (loStrategyTypes.Contains(eStrategyType))) Then
                             loStrategyTypes.Add(eStrategyType)

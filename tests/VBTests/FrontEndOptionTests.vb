@@ -1,0 +1,175 @@
+Imports System.Windows.Forms
+Imports DALLEDEX.APIPlus
+Imports DALLEDEX.T4Screen2
+Imports Xunit
+
+''' <summary>
+''' 019 (the front-end), option windows: the option strategy board, the call/put option board, the option
+''' history, the FaST board, the options sheet and model management, against the stand-in's ES options
+''' (calls and a put on ES Jun27, whose underlying is the ES Jun27 future) and its CL calendar spread.
+''' </summary>
+Public Class FrontEndOptionTests
+
+    Private Shared Function Contract(ByVal poCore As Core, ByVal psExchange As String, ByVal psContract As String) As Contract
+        Dim loContract As Contract = Nothing
+        Assert.True(FrontEndSession.WaitFor(Function()
+                                                loContract = poCore.Host.MarketData.GetContract(psExchange, psContract)
+                                                Return loContract IsNot Nothing AndAlso loContract.Markets.Complete
+                                            End Function), "contract " & psContract)
+        Return loContract
+    End Function
+
+    Private Shared Function Grids(ByVal poControl As Control) As IEnumerable(Of DALLEDEX.T4Grid.T4Grid)
+        Dim loOwn As IEnumerable(Of DALLEDEX.T4Grid.T4Grid) = If(TypeOf poControl Is DALLEDEX.T4Grid.T4Grid, {CType(poControl, DALLEDEX.T4Grid.T4Grid)}, {})
+        Return loOwn.Concat(poControl.Controls.Cast(Of Control).SelectMany(Function(c) Grids(c)))
+    End Function
+
+    ''' <summary>The one window of the class the call opened, and its grid of that name.</summary>
+    Private Shared Function OpenedGrid(ByVal psForm As String, ByVal psGrid As String, ByRef poForm As Form) As DALLEDEX.T4Grid.T4Grid
+        Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.OpenForms(psForm).Count = 1), "no " & psForm)
+        poForm = FrontEndSession.OpenForms(psForm).Single()
+        Dim loForm As Form = poForm
+        Return FrontEndSession.OnUi(Function() Grids(loForm).Single(Function(g) g.Name = psGrid))
+    End Function
+
+    ''' <summary>The grid's rows as shown: each a map of column name to the text in its cell.</summary>
+    Private Shared Function Shown(ByVal poGrid As DALLEDEX.T4Grid.T4Grid) As List(Of Dictionary(Of String, String))
+        Return FrontEndSession.OnUi(Function() poGrid.Rows.VisibleRows.Select(Function(r) poGrid.Columns.Cast(Of DALLEDEX.T4Grid.GridColumn).ToDictionary(Function(c) c.Name, Function(c) r.GetCellDisplayValue(c))).ToList())
+    End Function
+
+    Private Shared Function IsPrice(ByVal psText As String) As Boolean
+        Dim ld As Decimal
+        Return Decimal.TryParse(psText, Globalization.NumberStyles.Number, Globalization.CultureInfo.InvariantCulture, ld) AndAlso ld > 0
+    End Function
+
+    Private Shared Sub CloseAll(ByVal psForm As String)
+        For Each loForm As Form In FrontEndSession.OpenForms(psForm)
+            FrontEndSession.OnUi(Sub() loForm.Close())
+        Next
+    End Sub
+
+    ''' <summary>The strategy board lists the contract's strategy markets (CL's Jul27-Aug27 calendar spread) with their quotes.</summary>
+    <Fact>
+    Public Sub OptionStrategyBoard_ListsTheContractsStrategyMarketsWithTheirQuotes()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loCL As Contract = Contract(loCore, "NYMEX", "CL")
+        Dim loForm As Form = Nothing
+        FrontEndSession.OnUi(Sub() loCore.NewOptionBoardWindow(Nothing, loCL))
+        Try
+            Dim loGrid = OpenedGrid("frmOptionBoard", "pgMarkets", loForm)
+            Assert.True(FrontEndSession.WaitFor(Function() Shown(loGrid).Any(Function(r) IsPrice(r("BestBidPrice")) AndAlso IsPrice(r("BestOfferPrice")))), "no quoted strategy row")
+            Dim loRows = Shown(loGrid)
+            ' One row: the spread; the two outright futures are no strategies.
+            Assert.Single(loRows)
+            Assert.True(CDec(loRows(0)("BestBidPrice")) < CDec(loRows(0)("BestOfferPrice")))
+            Assert.Contains("Crude Oil", FrontEndSession.OnUi(Function() loForm.Text))
+        Finally
+            CloseAll("frmOptionBoard")
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The call/put board shows one row a strike of the expiry, the call and the put of a strike side by side
+    ''' with the quotes of the contract's quote feed, and the underlying future's quote above.
+    ''' </summary>
+    <Fact>
+    Public Sub CallPutBoard_PairsEachStrikesCallAndPutWithTheirQuotes()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loES As Contract = Contract(loCore, "CME_EqOp", "ES")
+        Dim loForm As Form = Nothing
+        FrontEndSession.OnUi(Sub() loCore.NewAdvancedOptionBoardWindow(Nothing, loES, "", ""))
+        Try
+            Dim loGrid = OpenedGrid("frmOptionBoardCallPut", "pgMarkets", loForm)
+            Assert.True(FrontEndSession.WaitFor(Function() Shown(loGrid).Count = 2 AndAlso Shown(loGrid).All(Function(r) IsPrice(r("CallBestBidPrice")))), "strike rows without call quotes")
+            Dim loRows = Shown(loGrid).OrderBy(Function(r) r("WordWrap")).ToList()
+            Assert.Equal({"5250", "5600"}, loRows.Select(Function(r) r("WordWrap")).ToArray())
+            Assert.Equal("M27", loRows(0)("ExpiryDate"))
+            ' 5250 has a call and a put; 5600 only a call.
+            Assert.True(FrontEndSession.WaitFor(Function() IsPrice(Shown(loGrid).Single(Function(r) r("WordWrap") = "5250")("PutBestBidPrice"))), "no put quote at 5250")
+            Assert.Equal("", loRows(1)("PutBestBidPrice"))
+            Assert.True(CDec(loRows(0)("CallBestBidPrice")) > CDec(loRows(1)("CallBestBidPrice")), "the lower strike's call is worth more")
+        Finally
+            CloseAll("frmOptionBoardCallPut")
+        End Try
+    End Sub
+
+    ''' <summary>The option history lists each trade of the contract's markets as it happens, an outright's with no spread mark.</summary>
+    <Fact>
+    Public Sub OptionHistory_ListsTheContractsTradesAsTheyHappen()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loES As Contract = Contract(loCore, "CME_EqOp", "ES")
+        Dim loForm As Form = Nothing
+        FrontEndSession.OnUi(Sub() loCore.NewOptionHistoryWindow(Nothing, loES, ""))
+        Try
+            Dim loGrid = OpenedGrid("frmContractHistory", "pgMarket", loForm)
+            Assert.Contains("E-mini S&P 500 Options", FrontEndSession.OnUi(Function() loForm.Text))
+            ' A buy at the 5600 call's offer trades.
+            Dim loCall As Market = loES.Markets.Item("XCME_EqOp ES (M27) C 5600")
+            Assert.True(FrontEndSession.WaitFor(Function() Not loCall.GetDepth.DisplayBestOffer.IsEmpty), "no offer")
+            Dim loSubmit As OrderSubmit = loCore.Host.AccountData.OrderSubmit(DALLEDEX.OrderSource.Unknown)
+            loSubmit.Add(loCore.Host.AccountData.Accounts("A1001"), loCall, DALLEDEX.BuySell.Buy, DALLEDEX.PriceType.Limit, DALLEDEX.TimeType.Normal, 1, loCall.GetDepth.DisplayBestOffer.Price)
+            Assert.Equal(DALLEDEX.OrderSendResult.Success, loSubmit.Submit())
+            Assert.True(FrontEndSession.WaitFor(Function() Shown(loGrid).Any(Function(r) r("Description").Contains("5600C"))), "no 5600 call trade listed")
+            For Each loRow In Shown(loGrid)
+                Assert.Equal("ES", loRow("ContractID"))
+                Assert.Equal("CME_EqOp", loRow("ExchangeID"))
+                Assert.Equal("", loRow("Type"))
+                Assert.True(IsPrice(loRow("Price")) AndAlso CInt(loRow("Volume")) > 0)
+            Next
+        Finally
+            CloseAll("frmContractHistory")
+        End Try
+    End Sub
+
+    ''' <summary>The FaST board ranks a quote snapshot of every option market of the contract.</summary>
+    <Fact>
+    Public Sub FastBoard_ShowsASnapshotRowForEveryOptionMarket()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loES As Contract = Contract(loCore, "CME_EqOp", "ES")
+        Dim loForm As Form = Nothing
+        FrontEndSession.OnUi(Sub() loCore.NewFastBoardWindow(Nothing, loES))
+        Try
+            Dim loGrid = OpenedGrid("frmFastBoard", "pgRanking", loForm)
+            Assert.True(FrontEndSession.WaitFor(Function() Shown(loGrid).Count = 3 AndAlso Shown(loGrid).All(Function(r) IsPrice(r("Bid")) AndAlso IsPrice(r("Offer")))), "no quoted snapshot rows")
+            Assert.Equal({"M27 5250C", "M27 5250P", "M27 5600C"}, Shown(loGrid).Select(Function(r) r("MarketDescription").Substring(r("MarketDescription").IndexOf("M27"))).OrderBy(Function(s) s).ToArray())
+            Assert.All(Shown(loGrid), Sub(r) Assert.True(CDec(r("Bid")) < CDec(r("Offer"))))
+        Finally
+            CloseAll("frmFastBoard")
+        End Try
+    End Sub
+
+    ''' <summary>A FaST view hides the rows a configured filter does not pass, and shows them again when they pass.</summary>
+    <Fact>
+    Public Sub FastBoardView_HidesTheRowsAFilterDoesNotPass()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loES As Contract = Contract(loCore, "CME_EqOp", "ES")
+        Dim loForm As Form = Nothing
+        FrontEndSession.OnUi(Sub() loCore.NewFastBoardWindow(Nothing, loES))
+        ' The shared settings host (Friend to the program) holds the views; the board shows the default one.
+        Dim loHost As Object = GetType(Core).Assembly.GetType("DALLEDEX.T4Screen2.Settings.SharedSettingsHost").GetField("Instance").GetValue(Nothing)
+        Dim loView As FastBoard.Config.ViewConfig = FrontEndSession.OnUi(Function() CType(loHost.FASTViews.GetView(""), FastBoard.Config.ViewConfig))
+        Try
+            Dim loGrid = OpenedGrid("frmFastBoard", "pgRanking", loForm)
+            Assert.True(FrontEndSession.WaitFor(Function() Shown(loGrid).Count = 3), "no snapshot rows")
+            Dim lfFilter = Sub(pdValue As Double)
+                               FrontEndSession.OnUi(Sub()
+                                                        loView.Filter1.Filter = modOptions.FastFilterSortType.BidVolume
+                                                        Dim loEditor = CType(loView.Filter1.FilterEditor, FastBoard.Config.AbsFilterEditor)
+                                                        loEditor.FOperator = modOptions.FastFilterOperator.GreaterThanOrEqualTo
+                                                        loEditor.Value = pdValue
+                                                        loHost.RaiseSharedSettingsChanged(New OptionSheet.EventArgs.SharedSettingsChangedEventArgs(DALLEDEX.T4Screen2.Settings.SharedSettingsChangedCategory.FastBoardViews, ""))
+                                                    End Sub)
+                           End Sub
+            ' No bid is a million lots: every row is left out.
+            lfFilter(1000000)
+            Assert.True(FrontEndSession.WaitFor(Function() Shown(loGrid).Count = 0), "rows shown that fail the filter")
+            ' Every bid is at least one lot.
+            lfFilter(1)
+            Assert.True(FrontEndSession.WaitFor(Function() Shown(loGrid).Count = 3), "rows left out that pass the filter")
+        Finally
+            FrontEndSession.OnUi(Sub() loView.Filter1.Filter = modOptions.FastFilterSortType.Undefined)
+            CloseAll("frmFastBoard")
+        End Try
+    End Sub
+
+End Class
