@@ -28,9 +28,14 @@ Public Class frmSpreadMatrix
         SuspendLayout()
         Try
             LoadSettings(StartupParams.Settings)
-            If StartupParams.Contract IsNot Nothing Then
-                moController.DisplayContract(StartupParams.Contract)
-                Me.CustomText = StartupParams.Contract.Display.Description(True)
+            ' A window restored from the workspace finds its contract in its settings.
+            Dim loContract As APIPlus.Contract = StartupParams.Contract
+            If loContract Is Nothing AndAlso StartupParams.Settings IsNot Nothing Then
+                loContract = GlobalCore.Host.MarketData.GetContract(GetAttribute(StartupParams.Settings, "ExchangeID"), GetAttribute(StartupParams.Settings, "ContractID"))
+            End If
+            If loContract IsNot Nothing Then
+                moController.DisplayContract(loContract)
+                Me.CustomText = loContract.Display.Description(True)
             End If
             If GlobalCore IsNot Nothing Then
                 moController.DisplayAccount(GlobalCore.Account)
@@ -72,7 +77,13 @@ Public Class frmSpreadMatrix
 
     Public Overrides Sub SaveSettings(ByVal poNode As System.Xml.XmlNode, Optional ByVal pblnMinimum As Boolean = False)
         MyBase.SaveSettings(poNode, pblnMinimum)
-        If poNode IsNot Nothing AndAlso moController IsNot Nothing Then moController.SaveSettings(poNode, pblnMinimum, moContext)
+        If poNode IsNot Nothing AndAlso moController IsNot Nothing Then
+            If moController.Contract IsNot Nothing Then
+                SaveAttribute(poNode, "ExchangeID", moController.Contract.ExchangeID)
+                SaveAttribute(poNode, "ContractID", moController.Contract.ContractID)
+            End If
+            moController.SaveSettings(poNode, pblnMinimum, moContext)
+        End If
     End Sub
 
     Public Overrides Sub LoadSettings(Optional ByVal poNode As System.Xml.XmlNode = Nothing)

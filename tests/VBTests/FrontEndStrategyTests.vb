@@ -256,6 +256,40 @@ Public Class FrontEndStrategyTests
     End Sub
 
     ''' <summary>
+    ''' The workspace keeps the spread matrix and the forward curves with their contract: each window's element
+    ''' from the saved workspace opens the window again on CL.
+    ''' </summary>
+    <Fact>
+    Public Sub Workspace_BringsBackTheSpreadMatrixAndTheForwardCurvesOnTheirContract()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loCL As Contract = loCore.Host.MarketData.GetContract("NYMEX", "CL")
+        For Each lsKind As String In {"SpreadMatrix", "ForwardCurves"}
+            Dim lsClass As String = "frm" & lsKind
+            Dim lsElement As String = lsKind
+            Dim loOpen As Action(Of Xml.XmlNode, Contract) = If(lsKind = "SpreadMatrix",
+                Sub(n As Xml.XmlNode, c As Contract) loCore.NewSpreadMatrixWindow(n, c, ""),
+                Sub(n As Xml.XmlNode, c As Contract) loCore.NewForwardCurvesWindow(n, c, ""))
+            For Each loOld As Form In FrontEndSession.OpenForms(lsClass)
+                FrontEndSession.OnUi(Sub() loOld.Close())
+            Next
+            FrontEndSession.OnUi(Sub() loOpen(Nothing, loCL))
+            Dim loForm As Form = WaitForForm(lsClass)
+            Dim loNode As Xml.XmlNode = FrontEndSession.OnUi(Function() loCore.CreateUserSettings().DocumentElement.SelectSingleNode(lsElement))
+            Assert.NotNull(loNode)
+            FrontEndSession.OnUi(Sub() loForm.Close())
+            Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.OpenForms(lsClass).Count = 0), lsClass & " not closed")
+
+            FrontEndSession.OnUi(Sub() loOpen(loNode, Nothing))
+            loForm = WaitForForm(lsClass)
+            Dim loShown As Contract = If(lsKind = "SpreadMatrix",
+                CType(Member(Member(loForm, "moController"), "Contract"), Contract),
+                CType(Member(Member(loForm, "moDisplay"), "Contract"), Contract))
+            Assert.Same(loCL, loShown)
+            FrontEndSession.OnUi(Sub() loForm.Close())
+        Next
+    End Sub
+
+    ''' <summary>
     ''' The spreader manager lists the spreader's strategy definitions (a CL N27/Q27 spread) with their
     ''' legs, and Delete takes the selected one out of the spreader.
     ''' </summary>

@@ -31,11 +31,16 @@ Namespace ForwardCurves
             MyBase.OnLoad(e)
             SuspendLayout()
             Try
-                If StartupParams.Contract IsNot Nothing Then
-                    moDisplay = New ForwardCurveDisplay(StartupParams.Contract, New CurveLink(moCurveSettings), moContext)
+                ' A window restored from the workspace finds its contract in its settings.
+                Dim loContract As APIPlus.Contract = StartupParams.Contract
+                If loContract Is Nothing AndAlso StartupParams.Settings IsNot Nothing Then
+                    loContract = GlobalCore.Host.MarketData.GetContract(GetAttribute(StartupParams.Settings, "ExchangeID"), GetAttribute(StartupParams.Settings, "ContractID"))
+                End If
+                If loContract IsNot Nothing Then
+                    moDisplay = New ForwardCurveDisplay(loContract, New CurveLink(moCurveSettings), moContext)
                     moDisplay.Dock = DockStyle.Fill
                     Controls.Add(moDisplay)
-                    Me.CustomText = StartupParams.Contract.Display.Description(True)
+                    Me.CustomText = loContract.Display.Description(True)
                 End If
                 LoadSettings(StartupParams.Settings)
                 If moDisplay IsNot Nothing Then moDisplay.InitializeOnLoad()
@@ -52,6 +57,8 @@ Namespace ForwardCurves
             If poNode Is Nothing Then Return
             ConfigUtil.SaveConfigSettings(moCurveSettings, poNode, pblnMinimum, True, moContext, True)
             If moDisplay IsNot Nothing Then
+                SaveAttribute(poNode, "ExchangeID", moDisplay.Contract.ExchangeID)
+                SaveAttribute(poNode, "ContractID", moDisplay.Contract.ContractID)
                 Dim loCurve As System.Xml.XmlNode = poNode.OwnerDocument.CreateElement(cstrCurve)
                 poNode.AppendChild(loCurve)
                 moDisplay.SaveSettings(loCurve, pblnMinimum)
