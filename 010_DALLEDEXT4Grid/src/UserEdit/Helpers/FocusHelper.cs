@@ -424,12 +424,16 @@ namespace DALLEDEX.T4Grid.Util {
 				// Synthesized key presses after activation: one key is tapped, then a second key
 				// is held while the first is tapped again, then the second is released. Each
 				// key-down has a matching key-up, so no key is left held.
-				keybd_event(0x9, 0, 0, 0);
-				keybd_event(0x9, 0, KEYEVENTF_KEYUP, 0);
-				keybd_event(0x10, 0, 0, 0);
-				keybd_event(0x9, 0, 0, 0);
-				keybd_event(0x9, 0, KEYEVENTF_KEYUP, 0);
-				keybd_event(0x10, 0, KEYEVENTF_KEYUP, 0);
+				try {
+					keybd_event(0x9, 0, 0, 0);
+					keybd_event(0x9, 0, KEYEVENTF_KEYUP, 0);
+					keybd_event(0x10, 0, 0, 0);
+					keybd_event(0x9, 0, 0, 0);
+					keybd_event(0x9, 0, KEYEVENTF_KEYUP, 0);
+					keybd_event(0x10, 0, KEYEVENTF_KEYUP, 0);
+				} catch (EntryPointNotFoundException) {
+					// No user32 keyboard input where Windows Forms runs without Windows (Mono): no keys.
+				}
 				// Set last; until then the filter ignores mouse presses.
 				filter.Popup = popup;
 			} catch (Exception e) {
