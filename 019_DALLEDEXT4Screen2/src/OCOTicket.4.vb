@@ -159,8 +159,8 @@ Partial Public Class OCOOrderTicket
         Dim loSubmit As OrderSubmit = GlobalCore.Host.AccountData.OrderSubmit(OrderSource.ScreenRight, OrderSourceMethod.OrderTicket)
         loSubmit.OrderLink = OrderLink.OCO
         Dim loPrice As Price? = If(loFirst.LimitPrice, loFirst.StopPrice)
-        loSubmit.Add(loFirst.Account, moMarket, loFirst.BuySell, PriceType.Limit, TimeType.Normal, loFirst.Volume, poLimitPrice:=loPrice, poActivation:=New Activation(moMarket, ActivationType.Immediate))
-        loSubmit.Add(loFirst.Account, moMarket, loFirst.BuySell, PriceType.StopMarket, TimeType.Normal, loFirst.Volume, poStopPrice:=loPrice, poActivation:=New Activation(moMarket, ActivationType.Immediate))
+        loSubmit.Add(loFirst.Account, moMarket, loFirst.BuySell, PriceType.Limit, TimeType.Day, loFirst.Volume, poLimitPrice:=loPrice, poActivation:=New Activation(moMarket, ActivationType.Immediate))
+        loSubmit.Add(loFirst.Account, moMarket, loFirst.BuySell, PriceType.StopMarket, TimeType.Day, loFirst.Volume, poStopPrice:=loPrice, poActivation:=New Activation(moMarket, ActivationType.Immediate))
         moSubmit = loSubmit
         ShowSubmit()
     End Sub
@@ -178,8 +178,8 @@ Partial Public Class OCOOrderTicket
         Dim leOther As BuySell = If(loFirst.BuySell = BuySell.Buy, BuySell.Sell, BuySell.Buy)
         loSubmit.Add(loFirst.Account, moMarket, loFirst.BuySell, loFirst.PriceType, loFirst.TimeType, loFirst.Volume, loFirst.LimitPrice, loFirst.StopPrice, poTrailPrice:=loFirst.TrailPrice, poActivation:=New Activation(moMarket, ActivationType.Immediate))
         Dim loPrice As Price? = If(loFirst.LimitPrice, loFirst.StopPrice)
-        loSubmit.Add(loFirst.Account, moMarket, leOther, PriceType.Limit, TimeType.Normal, 0, poLimitPrice:=loPrice, poActivation:=New Activation(moMarket, ActivationType.Hold))
-        loSubmit.Add(loFirst.Account, moMarket, leOther, PriceType.StopMarket, TimeType.Normal, 0, poStopPrice:=loPrice, poActivation:=New Activation(moMarket, ActivationType.Hold))
+        loSubmit.Add(loFirst.Account, moMarket, leOther, PriceType.Limit, TimeType.Day, 0, poLimitPrice:=loPrice, poActivation:=New Activation(moMarket, ActivationType.Hold))
+        loSubmit.Add(loFirst.Account, moMarket, leOther, PriceType.StopMarket, TimeType.Day, 0, poStopPrice:=loPrice, poActivation:=New Activation(moMarket, ActivationType.Hold))
         moSubmit = loSubmit
         ShowSubmit()
     End Sub
@@ -457,7 +457,7 @@ Partial Public Class OCOOrderTicket
     Private Sub bcbGTC_CheckedChanged(ByVal sender As Object, ByVal e As EventArgs) Handles bcbGTC.CheckedChanged
         If mblnDisplaying OrElse moSubmit Is Nothing Then Exit Sub
         For Each loAction As OrderSubmitAction In moSubmit.ToArray()
-            loAction.TimeType = If(bcbGTC.Checked, TimeType.GoodTillCancel, TimeType.Normal)
+            loAction.TimeType = If(bcbGTC.Checked, TimeType.GoodTillCancel, TimeType.Day)
         Next
         ValidateTicket()
     End Sub

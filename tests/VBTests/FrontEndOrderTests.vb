@@ -27,6 +27,24 @@ Public Class FrontEndOrderTests
         Return loMarket
     End Function
 
+    ''' <summary>A price the given ticks from the best bid (the best offer when the bid side is empty: other front-ends trade the same book).</summary>
+    Private Shared Function NearMarket(ByVal poMarket As Market, ByVal piTicks As Integer) As Price
+        Dim loPrice As Price = Nothing
+        Assert.True(FrontEndSession.WaitFor(Function()
+                                                Dim loDepth As MarketDepth = poMarket.GetDepth()
+                                                If loDepth Is Nothing Then Return False
+                                                If loDepth.Bids.Count > 0 Then
+                                                    loPrice = loDepth.Bids.GetByIndex(0).Price.Value
+                                                ElseIf loDepth.Offers.Count > 0 Then
+                                                    loPrice = loDepth.Offers.GetByIndex(0).Price.Value
+                                                Else
+                                                    Return False
+                                                End If
+                                                Return True
+                                            End Function), "no ES price " & FrontEndSession.OnUi(Function() If(poMarket.GetDepth() Is Nothing, "no depth", poMarket.GetDepth().Bids.Count & "/" & poMarket.GetDepth().Offers.Count)))
+        Return loPrice.AddIncrements(poMarket, piTicks)
+    End Function
+
     Private Shared Function GetAccount(ByVal poCore As Core, ByVal psAccountID As String) As Account
         Assert.True(FrontEndSession.WaitFor(Function() poCore.Host.AccountData.Accounts(psAccountID) IsNot Nothing), "no " & psAccountID)
         Return poCore.Host.AccountData.Accounts(psAccountID)
@@ -34,10 +52,10 @@ Public Class FrontEndOrderTests
 
     ''' <summary>A limit buy of ES the given ticks under the best bid (stays working), or at the market (piTicks Nothing: fills).</summary>
     Private Shared Function SendES(ByVal poCore As Core, ByVal poAccount As Account, ByVal poMarket As Market, ByVal piVolume As Integer, ByVal piTicksUnder As Integer?) As Order
+        Dim loPrice As Price = If(piTicksUnder.HasValue, NearMarket(poMarket, -piTicksUnder.Value), Nothing)
         Dim loOrder As Order = FrontEndSession.OnUi(Function()
                                                         Dim loSubmit As OrderSubmit = poCore.Host.AccountData.OrderSubmit(OrderSource.Unknown)
                                                         If piTicksUnder.HasValue Then
-                                                            Dim loPrice As Price = poMarket.GetDepth().Bids.GetByIndex(0).Price.Value.AddIncrements(poMarket, -piTicksUnder.Value)
                                                             loSubmit.Add(poAccount, poMarket, BuySell.Buy, PriceType.Limit, TimeType.Normal, piVolume, loPrice)
                                                         Else
                                                             loSubmit.Add(poAccount, poMarket, BuySell.Buy, PriceType.Market, TimeType.Normal, piVolume)
@@ -208,10 +226,11 @@ Public Class FrontEndOrderTests
         Dim loOrder As Order = Nothing
         ' The tickets open through the main window's thread, once it is shown (Application.Run).
         FrontEndSession.OnUi(Sub() loCore.Forms.MainForm.Show())
+        Dim loPrice As Price = NearMarket(loMarket, -25)
         Try
             FrontEndSession.OnUi(Sub()
                                      Dim loSubmit As OrderSubmit = loCore.Host.AccountData.OrderSubmit(OrderSource.Screen)
-                                     loSubmit.Add(loAccount, loMarket, BuySell.Buy, PriceType.Limit, TimeType.Normal, 1, loMarket.GetDepth().Bids.GetByIndex(0).Price.Value.AddIncrements(loMarket, -25))
+                                     loSubmit.Add(loAccount, loMarket, BuySell.Buy, PriceType.Limit, TimeType.Normal, 1, loPrice)
                                      loCore.NewOrderDialog(loSubmit)
                                  End Sub)
             Dim loTicket As Form = WaitForTicket("New Orders")
@@ -237,6 +256,54 @@ Public Class FrontEndOrderTests
             Assert.True(FrontEndSession.WaitFor(Function() loOrder.CurrentVolume = 6), "order not revised")
         Finally
             PullIfWorking(loCore, loOrder)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The OCO ticket (the one the workspace load makes): an OCO from a clicked buy becomes a buy
+    ''' limit under the market and a buy stop over it, sent as one OCO by Submit (the stand-in keeps
+    ''' no link, so the ticket's revise and pull of a linked pair, which need it, are not reached).
+    ''' </summary>
+    <Fact>
+    Public Sub OCOTicket_SubmitsTheLimitAndStopAsOneOCO()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loAccount As Account = GetAccount(loCore, "A1001")
+        Dim loMarket As Market = GetES(loCore)
+        FrontEndSession.OnUi(Sub() loCore.Forms.MainForm.Show())
+        Dim loForm As frmOCOOrderTicket = CType(Member(loCore, "moOCOOrderTicket"), frmOCOOrderTicket)
+        Assert.NotNull(loForm)
+        Dim loBody As Object = Member(loForm, "lotTicket")
+        Dim loLimit As Price = Nothing, loStop As Price = Nothing
+        Dim loBefore As HashSet(Of String) = FrontEndSession.OnUi(Function() New HashSet(Of String)(loAccount.Positions(loMarket).Orders.Cast(Of Order).Select(Function(o) o.UniqueID)))
+        loLimit = NearMarket(loMarket, -20)
+        loStop = NearMarket(loMarket, 40)
+        FrontEndSession.OnUi(Sub()
+                                 Dim loSubmit As OrderSubmit = loCore.Host.AccountData.OrderSubmit(OrderSource.Screen)
+                                 loSubmit.Add(loAccount, loMarket, BuySell.Buy, PriceType.Limit, TimeType.Normal, 1, loLimit)
+                                 loForm.NewOCO(loSubmit)
+                             End Sub)
+        Dim loNew As List(Of Order) = Nothing
+        Try
+            Assert.True(FrontEndSession.OnUi(Function() loForm.Visible), "OCO ticket not shown")
+            FrontEndSession.OnUi(Sub()
+                                     CType(Member(loBody, "numLimitPrice"), NumPicker2).Value = loLimit.Value
+                                     CType(Member(loBody, "numStopStopPrice"), NumPicker2).Value = loStop.Value
+                                 End Sub)
+            Assert.True(FrontEndSession.OnUi(Function() CType(Member(loBody, "btnSubmit"), Control).Enabled), "OCO not valid: " & FrontEndSession.OnUi(Function() CType(Member(loBody, "lblStopSummary"), Control).Text))
+            Assert.Equal(OrderLink.OCO, CType(Member(loBody, "moSubmit"), OrderSubmit).OrderLink)
+            Click(Member(loBody, "btnSubmit"))
+            Assert.True(FrontEndSession.WaitFor(Function()
+                                                    loNew = loAccount.Positions(loMarket).Orders.Cast(Of Order).Where(Function(o) Not loBefore.Contains(o.UniqueID) AndAlso o.IsWorking).ToList()
+                                                    Return loNew.Count = 2
+                                                End Function), "the OCO pair not working")
+            Dim loLimitOrder As Order = loNew.Single(Function(o) o.PriceType = PriceType.Limit)
+            Dim loStopOrder As Order = loNew.Single(Function(o) o.PriceType = PriceType.StopMarket)
+            Assert.Equal(CType(loLimit, Price?), loLimitOrder.CurrentLimitPrice)
+            Assert.Equal(CType(loStop, Price?), loStopOrder.CurrentStopPrice)
+            Assert.True(FrontEndSession.WaitFor(Function() Not loForm.Visible), "OCO ticket still shown after Submit")
+        Finally
+            If loNew IsNot Nothing Then loNew.ForEach(Sub(o) PullIfWorking(loCore, o))
+            FrontEndSession.OnUi(Sub() loForm.Hide())
         End Try
     End Sub
 
