@@ -307,4 +307,36 @@ Public Class FrontEndOrderTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The queued order ticket lists the orders handed to it, each ticked, and Pull pulls the
+    ''' ticked ones and hides the ticket (the stand-in holds no queued orders, so Release, which
+    ''' sends held orders to the market, is not reached).
+    ''' </summary>
+    <Fact>
+    Public Sub QueuedOrderTicket_ListsTheOrdersAndPullPullsThem()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loAccount As Account = GetAccount(loCore, "A1002")
+        Dim loMarket As Market = GetES(loCore)
+        Dim loOrder As Order = SendES(loCore, loAccount, loMarket, 1, 35)
+        Dim loForm As frmQueuedOrderTicket = Nothing
+        Try
+            FrontEndSession.OnUi(Sub()
+                                     loForm = New frmQueuedOrderTicket(New WindowStartupParams(T4ClientWindow.Undefined, Nothing))
+                                     loForm.Reset(loCore.Forms.MainForm)
+                                     Dim loRevise As OrderRevise = loCore.Host.AccountData.OrderRevise()
+                                     loRevise.Add(loOrder)
+                                     loForm.ReviseOrder(loRevise)
+                                 End Sub)
+            Dim loBody As Object = Member(loForm, "qotTicket")
+            Dim loList As ListView = CType(Member(loBody, "lvOrders"), ListView)
+            Assert.True(FrontEndSession.OnUi(Function() loForm.Visible AndAlso loList.Items.Count = 1 AndAlso loList.Items(0).Checked), "order not listed")
+            Click(Member(loBody, "btnPull"))
+            Assert.True(FrontEndSession.WaitFor(Function() Not loOrder.IsWorking), "order not pulled")
+            Assert.False(FrontEndSession.OnUi(Function() loForm.Visible), "ticket still shown after Pull")
+        Finally
+            PullIfWorking(loCore, loOrder)
+            If loForm IsNot Nothing Then FrontEndSession.OnUi(Sub() loForm.Dispose())
+        End Try
+    End Sub
+
 End Class
