@@ -339,4 +339,47 @@ Public Class FrontEndOrderTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The price confirmation (Dialogs.PriceConfirm, as the option sheet's click with confirm on
+    ''' calls it) shows a ladder of prices around the clicked one; clicking a row sends the order
+    ''' at that row's price with the ladder's volume and closes the ladder.
+    ''' </summary>
+    <Fact>
+    Public Sub PriceConfirm_ClickedRowSendsTheOrderAtItsPrice()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loAccount As Account = GetAccount(loCore, "A1002")
+        Dim loMarket As Market = GetES(loCore)
+        FrontEndSession.OnUi(Sub() loCore.Forms.MainForm.Show())
+        Dim loPrice As Price = NearMarket(loMarket, -30)
+        Dim loSubmit As OrderSubmit = Nothing
+        FrontEndSession.OnUi(Sub()
+                                 loSubmit = loCore.Host.AccountData.OrderSubmit(OrderSource.Screen)
+                                 loSubmit.Add(loAccount, loMarket, BuySell.Buy, PriceType.Limit, TimeType.Day, 1, loPrice)
+                                 ' Modal: started after this call returns.
+                                 loCore.Forms.MainForm.BeginInvoke(New Action(Sub() T4Screen2.Dialogs.PriceConfirm(loCore.Forms.MainForm, loMarket, loPrice, New Drawing.Rectangle(300, 300, 60, 18), loSubmit, 3, Nothing, False, True)))
+                             End Sub)
+        Dim loForm As Form = Nothing
+        Dim loOrder As Order = Nothing
+        Try
+            Assert.True(FrontEndSession.WaitFor(Function()
+                                                    loForm = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.GetType().Name = "frmPriceConfirm" AndAlso f.Visible)
+                                                    Return loForm IsNot Nothing
+                                                End Function), "price ladder not shown")
+            Dim loTarget As Price = loPrice.AddIncrements(loMarket, -1)
+            Dim loRow As ToolStripItem = FrontEndSession.OnUi(Function() CType(Member(loForm, "tsPrices"), ToolStrip).Items.Cast(Of ToolStripItem).FirstOrDefault(Function(i) TypeOf i.Tag Is Price AndAlso CType(i.Tag, Price) = loTarget))
+            Assert.True(loRow IsNot Nothing, "no ladder row one tick under the clicked price")
+            FrontEndSession.OnUi(Sub() CType(Member(loForm, "numVolume"), NumPicker2).Value = 3)
+            Invoke(loForm, "PriceMouseDown", loRow, EventArgs.Empty)
+            Invoke(loForm, "PriceMouseUp", loRow, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
+            Assert.True(FrontEndSession.WaitFor(Function() loSubmit.SubmittedOrders.Count = 1 AndAlso loSubmit.SubmittedOrders(0).IsWorking), "order not sent from the ladder")
+            loOrder = loSubmit.SubmittedOrders(0)
+            Assert.Equal(CType(loTarget, Price?), loOrder.CurrentLimitPrice)
+            Assert.Equal(3, loOrder.CurrentVolume)
+            Assert.True(FrontEndSession.WaitFor(Function() Not loForm.Visible), "ladder still shown")
+        Finally
+            PullIfWorking(loCore, loOrder)
+            If loForm IsNot Nothing AndAlso FrontEndSession.OnUi(Function() loForm.Visible) Then FrontEndSession.OnUi(Sub() loForm.Close())
+        End Try
+    End Sub
+
 End Class

@@ -50,7 +50,11 @@ Public Module Dialogs
         If poOrderSubmit Is Nothing Then Return False
         If pbConfirm Then
             Dim lfrm As New frmPriceConfirm
-            Return lfrm.Display(poOwner, poMarket, poPrice, poPriceScrRect, poOrderSubmit, piPriceLevels, poFont, pbToolsRight)
+            If Not lfrm.Display(poOwner, poMarket, poPrice, poPriceScrRect, poOrderSubmit, piPriceLevels, poFont, pbToolsRight) Then Return False
+            ' Display only lays the ladder out: it is shown here until a price is clicked or it is closed.
+            lfrm.ShowDialog(poOwner)
+            lfrm.Dispose()
+            Return True
         End If
         Dim leResult As OrderSendResult = GlobalCore.SubmitOrder(poOwner, poOrderSubmit)
         Return leResult <> OrderSendResult.NotSent AndAlso leResult <> OrderSendResult.Failed
