@@ -192,13 +192,13 @@ Friend Class frmContractExpiryPicker
 	
 	Private Sub cmdCancel_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdCancel.Click
 		mbOK = False
-		Me.Hide()
+		DialogResult = DialogResult.Cancel
 	End Sub
 	
 	
 	Private Sub cmdOK_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdOK.Click
 		mbOK = True
-		Me.Hide()
+		DialogResult = DialogResult.OK
 	End Sub
 	
 	

@@ -411,12 +411,12 @@ Friend Class frmContractPicker2
 	
 	Private Sub cmdCancel_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdCancel.Click
 		mbOK = False
-		Hide()
+		DialogResult = DialogResult.Cancel
 	End Sub
 	
 	Private Sub cmdOK_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdOK.Click
 		mbOK = True
-		Hide()
+		DialogResult = DialogResult.OK
 	End Sub
 	
 	Public Delegate Sub MarketListCompleteDelegate(ByVal poMarketList As MarketList)
@@ -558,7 +558,7 @@ Friend Class frmContractPicker2
                         ' loaded accepts the dialog with OK.
                         If Not gSelected.Visible Then
                             mbOK = True
-                            Hide()
+                            DialogResult = DialogResult.OK
                         End If
                     Next
                 Else
@@ -566,7 +566,7 @@ Friend Class frmContractPicker2
                     SelectItem(oMarket)
                     If Not gSelected.Visible Then
                         mbOK = True
-                        Hide()
+                        DialogResult = DialogResult.OK
                     End If
                 End If
             End If
@@ -619,7 +619,7 @@ Friend Class frmContractPicker2
 					' DisplayMarketChart then returns the Contract.
 					If mbAddActiveMarket AndAlso oData.Market Is Nothing AndAlso oData.Contract.MarketListComplete Then
 						mbOK = True
-						Hide()
+						DialogResult = DialogResult.OK
 					Else
 						Dim oLoader As New ContractMarketsLoader(oData.Contract, Sub() SelectContractMarketListComplete(oData.Contract.Markets))
 						SetCursor(Cursors.WaitCursor)

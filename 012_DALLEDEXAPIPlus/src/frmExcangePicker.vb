@@ -296,7 +296,7 @@ Friend Class frmExcangePicker
         ' Set the flag to indicate the ABORT button was pressed.
         mbOK = False
         ' Hide the window.
-        Me.Hide()
+        DialogResult = DialogResult.Cancel
 
     End Sub
 
@@ -304,7 +304,7 @@ Friend Class frmExcangePicker
         ' Set the flag to indicate the OK button was pressed.
         mbOK = True
         ' Hide the window.
-        Me.Hide()
+        DialogResult = DialogResult.OK
 
     End Sub
 
