@@ -76,7 +76,7 @@ Partial Public Class ClientSession
                 .Mode = AccountMode.Test,
                 .OrderRouting = True})
             ' The client makes a position or order only in a market it knows: their markets' details go first.
-            For Each oMarket In oAccount.Positions.Values.Select(Function(p) p.Market).Concat(oAccount.Orders.Values.Where(Function(o) o.WorkingVolume > 0).Select(Function(o) o.Market)).Distinct()
+            For Each oMarket In oAccount.Positions.Values.Select(Function(p) p.Market).Concat(oAccount.Orders.Values.Where(Function(o) o.Market IsNot Nothing).Select(Function(o) o.Market)).Distinct()
                 Send(MarketDetails(oMarket))
             Next
             Dim oSnapshot As New MsgAccountSnapshot With {.AccountID = sAccountID}
@@ -84,7 +84,8 @@ Partial Public Class ClientSession
             For Each oPosition In oAccount.Positions.Values
                 oSnapshot.Add(PositionUpdate(oAccount, oPosition))
             Next
-            For Each oGroup In oAccount.Orders.Values.Where(Function(o) o.WorkingVolume > 0).GroupBy(Function(o) o.Market.MarketID)
+            ' The day's orders, working or done, each with its fills.
+            For Each oGroup In oAccount.Orders.Values.Where(Function(o) o.Market IsNot Nothing).GroupBy(Function(o) o.Market.MarketID)
                 Dim oMulti As New MsgOrderUpdateMultiD With {.AccountID = sAccountID, .MarketID = oGroup.Key}
                 For Each oOrder In oGroup
                     oMulti.Add(OrderUpdate(oOrder, OrderChange.SubmitSuccess, ""))
