@@ -197,6 +197,9 @@ Public Class TradingServerTests
         Dim oReceived = oNext.Received.ToList
         Dim iDetails As Integer = oReceived.FindIndex(Function(m) TypeOf m Is MsgMarketDetails AndAlso CType(m, MsgMarketDetails).MarketID = ES)
         Assert.InRange(iDetails, 0, oReceived.IndexOf(oSnapshot) - 1)
+        ' The snapshot holds the day's orders that are done too, with their fills.
+        Dim oDone = oSnapshot.List.OfType(Of MsgOrderUpdateMultiD).SelectMany(Function(m) m.List.OfType(Of MsgOrderUpdateD)).Single(Function(o) o.UniqueID = "ORD-1")
+        Assert.Equal(oFill.Price, oDone.Trades.Single.Price)
     End Sub
 
     Private Shared Function Position(poClient As Client, psAccountID As String, poCheck As Func(Of MsgAccountPosition2, Boolean)) As MsgAccountPosition2
