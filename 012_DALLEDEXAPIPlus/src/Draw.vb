@@ -30,7 +30,7 @@ Public Class Draw
                 Dim lbDrawImage As Boolean = (item.DisplayStyle = ToolStripItemDisplayStyle.Image OrElse item.DisplayStyle = ToolStripItemDisplayStyle.ImageAndText)
                 ' Text-only style counts as text even when the text is empty. Image-and-text style
                 ' counts text only when it is non-empty.
-                Dim lbDrawText As Boolean = (Not (item.Text.Equals("")) AndAlso item.DisplayStyle = ToolStripItemDisplayStyle.ImageAndText) OrElse item.DisplayStyle = ToolStripItemDisplayStyle.Text
+                Dim lbDrawText As Boolean = (Not String.IsNullOrEmpty(item.Text) AndAlso item.DisplayStyle = ToolStripItemDisplayStyle.ImageAndText) OrElse item.DisplayStyle = ToolStripItemDisplayStyle.Text
                 Dim loTextSize As SizeF = SizeF.Empty
                 Dim loImageSize As Size = Size.Empty
                 ' An item not yet on a parent has no Graphics to measure with, so its text

@@ -897,7 +897,7 @@ namespace DALLEDEX.T4Controls.Chart.Markets
                     lasttradedate = lasttradedate.AddDays(-1);
                     awareness = poMarket.Contract.TradeDate.GetTradeDate(lasttradedate);
                 }
-                double lastslp = Convert.ToDouble(settlement.Price.GetValueOrDefault());
+                double lastslp = Convert.ToDouble((decimal)settlement.Price.GetValueOrDefault());
                 current = new DALLEDEX.T4Chart.ChartData.Settlement(awareness, lasthighlow, lastslp);
             }
             else
@@ -939,7 +939,7 @@ namespace DALLEDEX.T4Controls.Chart.Markets
                 lasttradedate = lasttradedate.AddDays(-1);
                 awareness = poMarket.Contract.TradeDate.GetTradeDate(lasttradedate);
             }
-            double lastslp = Convert.ToDouble(poSettlement.Price.GetValueOrDefault());
+            double lastslp = Convert.ToDouble((decimal)poSettlement.Price.GetValueOrDefault());
             DALLEDEX.T4Chart.ChartData.Settlement settlement = new DALLEDEX.T4Chart.ChartData.Settlement(awareness, lasthighlow, lastslp);
             // The indicator needs to store the settlement upon receipt of a settlement notification.
             MarketDetails details = new MarketDetails(poMarket, settlement);
@@ -995,7 +995,7 @@ namespace DALLEDEX.T4Controls.Chart.Markets
                     lasttradedate = lasttradedate.AddDays(-1);
                     awareness = poMarket.Contract.TradeDate.GetTradeDate(lasttradedate);
                 }
-                double lastslp = Convert.ToDouble(settlement.Price.GetValueOrDefault());
+                double lastslp = Convert.ToDouble((decimal)settlement.Price.GetValueOrDefault());
                 current = new DALLEDEX.T4Chart.ChartData.Settlement(awareness, lasthighlow, lastslp);
             }
             else

@@ -120,7 +120,7 @@ namespace DALLEDEX.T4Controls.Chart.Markets.Util
             {
                 if (mNetChangeTicks.HasValue)
                 {
-                    return System.Convert.ToDouble(mNetChangeTicks);
+                    return System.Convert.ToDouble((decimal)mNetChangeTicks.GetValueOrDefault());
                 }
                 else
                 {
