@@ -172,4 +172,49 @@ Public Class FrontEndOptionTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Model Management fits the expiry's skew to the implied volatilities (007's model) of the live option prices:
+    ''' "Fit All - Live" puts a knot at each strike, Apply keeps it in the contract's trade series. The underlying
+    ''' future's price comes from the call/put board open on the contract.
+    ''' </summary>
+    <Fact>
+    Public Sub ModelManagement_FitsTheSkewToTheLiveImpliedVolatilities()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loES As Contract = Contract(loCore, "CME_EqOp", "ES")
+        Dim loBoard As Form = Nothing
+        Dim loForm As Form = Nothing
+        FrontEndSession.OnUi(Sub() loCore.NewAdvancedOptionBoardWindow(Nothing, loES, "", ""))
+        Try
+            OpenedGrid("frmOptionBoardCallPut", "pgMarkets", loBoard)
+            Dim loExpiry As ContractExpiry = Nothing
+            Assert.True(FrontEndSession.WaitFor(Function() loES.Expiries.TryGetFirstExpiry(loExpiry) AndAlso Not loExpiry.UnderlyingMarket.GetDepth.DisplayBestBid.IsEmpty), "no underlying quote")
+            FrontEndSession.OnUi(Sub() loCore.NewModelBuilder(loES, Nothing, ProfileUseType.ModelBuilder))
+            Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.OpenForms("frmModelBuilder2").Count = 1), "no model management window")
+            loForm = FrontEndSession.OpenForms("frmModelBuilder2").Single()
+            Assert.Equal("Model Management - E-mini S&P 500 Options", FrontEndSession.OnUi(Function() loForm.Text))
+            Assert.True(FrontEndSession.WaitFor(Function() loES.Markets.Cast(Of Market).All(Function(m) Not m.GetDepth.DisplayBestBid.IsEmpty)), "no option quotes")
+
+            ' The button's own action (a grid button of the settings panel), then Apply.
+            Dim loButton As Object = loForm.GetType().GetProperty("FitAllElectronicButton").GetValue(loForm)
+            Dim loEditor As Object = loButton.GetType().GetProperty("ButtonEditor", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(loButton)
+            Dim loAction = CType(loEditor.GetType().GetField("mAction", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(loEditor), Action)
+            Dim loApply As Control = FrontEndSession.OnUi(Function() loForm.Controls.Find("bbApply", True).Single())
+            FrontEndSession.OnUi(Sub()
+                                     loAction()
+                                     GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(loApply, {EventArgs.Empty})
+                                 End Sub)
+
+            Dim loProfile As VolatilityProfileBase = Nothing
+            Assert.True(loES.TradeSeries.TryGetProfile(loExpiry.ExpiryDate, loProfile))
+            ' One knot a strike: the 5250 put (below the future) and the 5600 call, each at its implied volatility.
+            Dim loKnots = loProfile.Config.Knots
+            Assert.Equal(2, loKnots.Count)
+            Assert.All(loKnots.Values, Sub(k) Assert.InRange(k.Volatility, 0.01, 1.0))
+            Assert.NotEqual(loKnots.Values(0).Volatility, loKnots.Values(1).Volatility)
+        Finally
+            CloseAll("frmModelBuilder2")
+            CloseAll("frmOptionBoardCallPut")
+        End Try
+    End Sub
+
 End Class

@@ -35,6 +35,8 @@ Namespace OptionSheet
                 If moContractExpiry IsNot Nothing Then
                     moTabMonthsController.Init(moContractExpiry)
                     moGridController.BuildSheet(GlobalCore.Account, moContractExpiry)
+                    ' The grid stays hidden (designer) until it holds a sheet.
+                    OptionsGrid.Visible = True
                     wsbNew.ShowWindowMenus(ClientWindows.AllWindows, moContractExpiry.Contract)
                 End If
                 UpdateExpandToolbar()
