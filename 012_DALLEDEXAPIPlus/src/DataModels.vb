@@ -43,8 +43,8 @@ Public Class SupportConfiguration
                 Dim oCurrCult As CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
                 ' The culture name is used as a child element name. For example, "de-DE"
                 ' selects <de-DE> under the node. en-US is the fallback when the user's
-                ' culture has no entry.
-                Dim currNode As XmlNode = moNode.SelectSingleNode(oCurrCult.Name)
+                ' culture has no entry or no name (the invariant culture).
+                Dim currNode As XmlNode = If(oCurrCult.Name = "", Nothing, moNode.SelectSingleNode(oCurrCult.Name))
                 If currNode Is Nothing Then
                     currNode = moNode.SelectSingleNode("en-US")
                 End If

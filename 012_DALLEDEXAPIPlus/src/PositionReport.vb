@@ -595,7 +595,7 @@ Public Class PositionReportDisplay
     End Property
     Public ReadOnly Property AvgPLPerTrade() As Decimal
         Get
-            Return Price.ToCash(moPositionReport.Position.Market, moPositionReport.TotalTrades.PLPricePerTrade)
+            Return If(Price.ToCash(moPositionReport.Position.Market, moPositionReport.TotalTrades.PLPricePerTrade), 0D)
         End Get
     End Property
 
@@ -629,13 +629,13 @@ Public Class PositionReportDisplay
 
     Public ReadOnly Property AvgWin() As Decimal
         Get
-            Return Price.ToCash(moPositionReport.Position.Market, moPositionReport.TotalWinningTrades.PLPricePerTrade)
+            Return If(Price.ToCash(moPositionReport.Position.Market, moPositionReport.TotalWinningTrades.PLPricePerTrade), 0D)
         End Get
     End Property
 
     Public ReadOnly Property AvgLoss() As Decimal
         Get
-            Return Price.ToCash(moPositionReport.Position.Market, moPositionReport.TotalLosingTrades.PLPricePerTrade)
+            Return If(Price.ToCash(moPositionReport.Position.Market, moPositionReport.TotalLosingTrades.PLPricePerTrade), 0D)
         End Get
     End Property
 

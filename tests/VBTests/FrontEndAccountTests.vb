@@ -90,4 +90,84 @@ Public Class FrontEndAccountTests
         FrontEndSession.OnUi(Sub() loForm.Close())
     End Sub
 
+    ''' <summary>
+    ''' The firm board lists the firm STANDIN; a fill in A1001 shows under the firm as the position
+    ''' of the firm's group account in that market, with its buys and net.
+    ''' </summary>
+    <Fact>
+    Public Sub FirmBoard_ListsTheFirmAndItsPositions()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loForm As Form = OpenWindow("frmFirmBoard2", Sub() loCore.NewFirmBoardWindow(Nothing, Definitions.FirmViewType.All))
+        Dim loGrid As StackedGridView = Find(Of StackedGridView)(loForm, "pgFirms")
+        Assert.True(FrontEndSession.WaitFor(Function() Rows(loGrid).ContainsKey("STANDIN")), "firm not listed")
+
+        Dim loMarket As Market = BuyOneES(loCore, "A1001")
+        Dim loGroup As Account = loCore.FirmsUnsorted("STANDIN").Group
+        Dim lsPosition As String = loGroup.AccountID & "|" & loMarket.MarketID
+        Dim loPosition As Position = loGroup.Positions(loMarket)
+        Assert.True(FrontEndSession.WaitFor(Function() loPosition.Buys > 0 AndAlso Rows(loGrid).ContainsKey(lsPosition) AndAlso
+                                                CInt(Rows(loGrid)(lsPosition).RowData(FirmBoardGridDataAdapter.PositionDataIndex.PositionBuys)) = loPosition.Buys), "position not shown: " & String.Join(",", Rows(loGrid).Keys))
+        Assert.Equal(loPosition.Net, CInt(Rows(loGrid)(lsPosition).RowData(FirmBoardGridDataAdapter.PositionDataIndex.PositionNet)))
+        FrontEndSession.OnUi(Sub() loForm.Close())
+    End Sub
+
+    ''' <summary>
+    ''' The account contract window sums the account's positions in one contract by expiry: a fill
+    ''' in ES Jun27 (arriving on the API's thread) updates the M27 row and the total.
+    ''' </summary>
+    <Fact>
+    Public Sub AccountContract_SumsThePositionsOfTheContractByExpiry()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loMarket As Market = GetES(loCore)
+        Dim loAccount As Account = loCore.Host.AccountData.Accounts("A1001")
+        Dim loForm As Form = OpenWindow("frmAccountContract", Sub() loCore.NewAccountContractWindow(Nothing, loMarket.Contract, loAccount))
+        Dim loGrid As DALLEDEX.T4Grid.T4Grid = Find(Of DALLEDEX.T4Grid.T4Grid)(loForm, "pgAC")
+        Dim lfBuys As Func(Of String, Integer) = Function(psMonth) FrontEndSession.OnUi(Function() loGrid.Rows.Cast(Of DALLEDEX.T4Grid.GridRow).
+                                                       Where(Function(r) CStr(r(AccountContract.AccountContract.ACColDataIndex.Month)) = psMonth).
+                                                       Select(Function(r) CInt(r(AccountContract.AccountContract.ACColDataIndex.Buys))).DefaultIfEmpty(-1).First())
+        BuyOneES(loCore, "A1001")
+        Dim liBuys As Integer = loAccount.Positions(loMarket).Buys
+        Assert.True(FrontEndSession.WaitFor(Function() lfBuys("M27") = liBuys AndAlso lfBuys("Total") = liBuys), "M27 " & lfBuys("M27") & " total " & lfBuys("Total") & " buys " & liBuys)
+        FrontEndSession.OnUi(Sub() loForm.Close())
+    End Sub
+
+    ''' <summary>The account activity window lists an order of the account and its fill as they happen.</summary>
+    <Fact>
+    Public Sub AccountActivity_ListsTheOrderAndItsFill()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loAccount As Account = loCore.Host.AccountData.Accounts("A1001")
+        Dim loForm As Form = OpenWindow("frmAccountActivity", Sub() loCore.NewAccountActivityWindow(Nothing, loAccount, AccountActivity.AccountActivityGrid.ActivityViewType.All))
+        Dim loGrid As DALLEDEX.T4Grid.T4Grid = Find(Of DALLEDEX.T4Grid.T4Grid)(loForm, "pgActivity")
+        Dim liBefore As Integer = FrontEndSession.OnUi(Function() loGrid.RowCount)
+        BuyOneES(loCore, "A1001")
+        ' Status and activity text are the grid's slots 2 and 3.
+        Dim lfRows As Func(Of List(Of String)) = Function() FrontEndSession.OnUi(Function() loGrid.Rows.Cast(Of DALLEDEX.T4Grid.GridRow).Select(Function(r) CStr(r(2)) & "|" & CStr(r(3))).ToList())
+        Assert.True(FrontEndSession.WaitFor(Function() lfRows().Any(Function(r) r.StartsWith("Fill|") AndAlso r.Contains("Buy"))), String.Join(vbLf, lfRows()))
+        Assert.True(FrontEndSession.OnUi(Function() loGrid.RowCount) > liBefore)
+        FrontEndSession.OnUi(Sub() loForm.Close())
+    End Sub
+
+    ''' <summary>
+    ''' The account report's position report has a row for each market the account traded; a round
+    ''' trip (a buy, then a sell) in ES counts as a trade there, with its average loss or win.
+    ''' </summary>
+    <Fact>
+    Public Sub AccountReport_ReportsTheTradesOfEachMarket()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loAccount As Account = loCore.Host.AccountData.Accounts("A1002")
+        Dim loMarket As Market = BuyOneES(loCore, "A1002")
+        FrontEndSession.OnUi(Sub()
+                                 Dim loSubmit As OrderSubmit = loCore.Host.AccountData.OrderSubmit(OrderSource.Unknown)
+                                 loSubmit.Add(loAccount, loMarket, BuySell.Sell, PriceType.Market, TimeType.Normal, 1)
+                                 Assert.Equal(OrderSendResult.Success, loSubmit.Submit())
+                             End Sub)
+        Dim loForm As Form = OpenWindow("frmAccountReport", Sub() loCore.NewAccountReport(Nothing, loAccount))
+        Dim loGrid As DALLEDEX.T4Grid.T4Grid = Find(Of DALLEDEX.T4Grid.T4Grid)(loForm, "pgAccountReport")
+        Dim lfTrades As Func(Of Integer) = Function() FrontEndSession.OnUi(Function() loGrid.Rows.Cast(Of DALLEDEX.T4Grid.GridRow).
+                                               Where(Function(r) CStr(r(T4Screen2.AccountReport.AccountReportGrid.PRColDataIndex.Account)) = loAccount.AccountNumber).
+                                               Select(Function(r) CInt(r(T4Screen2.AccountReport.AccountReportGrid.PRColDataIndex.TotalTrades))).DefaultIfEmpty(-1).Max())
+        Assert.True(FrontEndSession.WaitFor(Function() lfTrades() > 0), "trades: " & lfTrades())
+        FrontEndSession.OnUi(Sub() loForm.Close())
+    End Sub
+
 End Class

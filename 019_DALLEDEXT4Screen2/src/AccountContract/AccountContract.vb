@@ -496,7 +496,7 @@ Namespace AccountContract
             ' This test must stay in step with the filter in LoadPositions, or updates to included
             ' positions would not refresh the grid.
             If poPosition.Market.Contract Is moContract OrElse CheckOtherContractSpread(poPosition.Market) Then
-                LoadPositions()
+                GUIInvoke(Me, AddressOf LoadPositions, Nothing, False)
             End If
         End Sub
 

@@ -736,7 +736,7 @@ Partial Public Class Core
             Case UserSettingsType.LocalFile
                 If Trim(lfrm.LocalFileName) <> "" Then
                     CheckCacheFolder()
-                    SaveLocalUserSettings(GetCacheFolder() & "\" & Trim(lfrm.LocalFileName) & ".xml")
+                    SaveLocalUserSettings(lfrm.LocalFileName)
                 End If
         End Select
         lfrm.Dispose()
@@ -748,7 +748,7 @@ Partial Public Class Core
         Dim lsLast As String = GetLocalName(mstrLastLocalName)
         Dim leType As UserSettingsType = lfrm.DisplayLoad(poOwner, GetResourceString(GetType(Core), "Load User Settings"), lsLast, GetLocalSettingsFileNames())
         Dim lsFile As String = ""
-        If leType = UserSettingsType.LocalFile Then lsFile = GetCacheFolder() & "\" & lfrm.LocalFileName & ".xml"
+        If leType = UserSettingsType.LocalFile Then lsFile = lfrm.LocalFileName
         lfrm.Dispose()
         If leType <> UserSettingsType.Undefined Then LoadUserSettings(leType, lsFile, poOwner)
     End Sub
