@@ -382,4 +382,61 @@ Public Class FrontEndOrderTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The order template builder (the volume pad's Edit Template): New with the batch kind adds a
+    ''' batch template to the list, named after its kind; with its legs entered, Ok keeps it in the
+    ''' template manager and hands its ID back to the pad.
+    ''' </summary>
+    <Fact>
+    Public Sub TemplateBuilder_NewTemplateIsKeptAndHandedBack()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loMarket As Market = GetES(loCore)
+        Dim lsSelected As String = Nothing
+        Dim loOwner As Form = Nothing
+        Dim loBuilder As Form = Nothing
+        Dim loTemplate As APIPlus.OrderTemplates.Templates.OrderSubmissionTemplateBase = Nothing
+        Try
+            loBuilder = FrontEndSession.OnUi(Function()
+                                                 loOwner = New Form With {.StartPosition = FormStartPosition.Manual, .Location = New Drawing.Point(100, 100)}
+                                                 Dim loButton As New BetterButton2
+                                                 loOwner.Controls.Add(loButton)
+                                                 loOwner.Show()
+                                                 Return CType(OrderTemplateManagement.frmTemplateBuilder.Display(loButton, loMarket, "", Sub(id) lsSelected = id), Form)
+                                             End Function)
+            Assert.True(FrontEndSession.OnUi(Function() loBuilder IsNot Nothing AndAlso loBuilder.Visible), "template builder not shown")
+            Dim loCombo As ComboBox = CType(Member(loBuilder, "cboTemplate"), ComboBox)
+            Dim liBefore As Integer = FrontEndSession.OnUi(Function() loCombo.Items.Count)
+
+            FrontEndSession.OnUi(Sub() loBuilder.BeginInvoke(New Action(Sub() Click(Member(loBuilder, "bbNew")))))
+            Dim loAdd As Form = Nothing
+            Assert.True(FrontEndSession.WaitFor(Function()
+                                                    loAdd = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.GetType().Name = "frmAddTemplate" AndAlso f.Visible)
+                                                    Return loAdd IsNot Nothing
+                                                End Function), "template kinds not offered")
+            ' The batch (multi-item) kind.
+            FrontEndSession.OnUi(Sub() CType(Member(loAdd, "cboBatchType"), ComboBox).SelectedIndex = 1)
+            FrontEndSession.OnUi(Sub() loAdd.BeginInvoke(New Action(Sub() Click(Member(loAdd, "bbApply")))))
+            Assert.True(FrontEndSession.WaitFor(Function() loCombo.Items.Count = liBefore + 1), "no new template listed")
+            loTemplate = FrontEndSession.OnUi(Function() CType(loCombo.SelectedItem, APIPlus.OrderTemplates.Templates.OrderSubmissionTemplateBase))
+            Assert.NotNull(loTemplate)
+            Assert.Equal(OrderTemplateType.Batch, loTemplate.TemplateType)
+            Assert.StartsWith("Batch (", loTemplate.Name)
+            ' Its legs, as the price-level grid enters them: 2 bought at the clicked price, 1 two levels under.
+            FrontEndSession.OnUi(Sub()
+                                     loTemplate.Update(2, BuySell.Buy, 0, 0, PriceType.Limit, TimeType.Day)
+                                     loTemplate.Update(1, BuySell.Buy, -2, 0, PriceType.Limit, TimeType.Day)
+                                 End Sub)
+
+            Click(Member(loBuilder, "bbApply"))
+            Assert.True(FrontEndSession.WaitFor(Function() lsSelected = loTemplate.UniqueID), "template not handed back: " & FrontEndSession.OnUi(Function() loTemplate.Name))
+            Dim loKept As APIPlus.OrderTemplates.Templates.OrderSubmissionTemplateBase = Nothing
+            Assert.True(APIPlus.OrderTemplates.OrderTemplateManager.Instance.Templates.TryGetValue(loTemplate.UniqueID, loKept))
+            Assert.False(FrontEndSession.OnUi(Function() loBuilder.Visible), "builder still shown after Ok")
+        Finally
+            If loTemplate IsNot Nothing Then FrontEndSession.OnUi(Sub() APIPlus.OrderTemplates.OrderTemplateManager.Instance.Templates.Remove(loTemplate))
+            If loBuilder IsNot Nothing Then FrontEndSession.OnUi(Sub() loBuilder.Close())
+            If loOwner IsNot Nothing Then FrontEndSession.OnUi(Sub() loOwner.Dispose())
+        End Try
+    End Sub
+
 End Class

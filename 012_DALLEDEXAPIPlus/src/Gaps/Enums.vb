@@ -1,26 +1,31 @@
 ' Enums of DALLEDEX.APIPlus that the files use and no file declares.
 
+''' <summary>
+''' One value per template kind, under the names the templates, the template builder and its
+''' add dialog use (an AutoOCOm template is created as AutoOCOmOrder and reports AutoOCOm); each
+''' name of a kind shows as the kind.
+''' </summary>
 Public Enum OrderTemplateType
-    [Batch]
+    <System.ComponentModel.Description("Batch")> [Batch]
     [ReversePosition]
     [FlattenAccountNode]
     [FlattenPositionNode]
-    [Slicer]
+    <System.ComponentModel.Description("Slicer")> [Slicer]
     [ReverseAccount]
-    [Spark2]
-    [AutoOCOm]
+    <System.ComponentModel.Description("Spark2")> [Spark2]
+    <System.ComponentModel.Description("AutoOCOm")> [AutoOCOm]
     [FlattenPosition]
-    [AutoOCOmOrder]
-    [Spark2Order]
-    [BatchOrder]
-    [SlicerOrder]
-    [AutoOCO]
-    [Spark]
-    [AutomaticOCO]
-    [SINGLE]
-    [BATCH_MULTI_ITEM]
-    [PRODUCT]
-    [Slice]
+    <System.ComponentModel.Description("AutoOCOm")> [AutoOCOmOrder] = AutoOCOm
+    <System.ComponentModel.Description("Spark2")> [Spark2Order] = Spark2
+    <System.ComponentModel.Description("Batch")> [BatchOrder] = Batch
+    <System.ComponentModel.Description("Slicer")> [SlicerOrder] = Slicer
+    <System.ComponentModel.Description("AutoOCOm")> [AutoOCO] = AutoOCOm
+    <System.ComponentModel.Description("Spark2")> [Spark] = Spark2
+    <System.ComponentModel.Description("AutoOCOm")> [AutomaticOCO] = AutoOCOm
+    [SINGLE] = 9
+    <System.ComponentModel.Description("Batch")> [BATCH_MULTI_ITEM] = Batch
+    [PRODUCT] = 10
+    <System.ComponentModel.Description("Slicer")> [Slice] = Slicer
 End Enum
 
 Public Enum ChartRequestStatus
