@@ -123,17 +123,20 @@ Public Class FrontEndOrderTests
     End Sub
 
     ''' <summary>
-    ''' The order book (Working view) lists a working ES order of A1001; its revise ticket, opened on
-    ''' the focused row, revises the volume; Pull on the toolbar pulls what the view shows.
+    ''' The order book, opened as the main window's menu opens it (no view asked for: the All view),
+    ''' lists a working ES order of A1001; its revise ticket, opened on the focused row, revises the
+    ''' volume; in the Working view, Pull on the toolbar pulls what the view shows and the order
+    ''' leaves the view.
     ''' </summary>
     <Fact>
     Public Sub OrderBook_ListsWorkingOrders_ReviseTicketRevises_PullPulls()
         Dim loCore As Core = FrontEndSession.Core
         Dim loAccount As Account = GetAccount(loCore, "A1001")
         Dim loMarket As Market = GetES(loCore)
-        Dim loForm As Form = OpenWindow("frmOrderBook", Sub() loCore.NewOrderbookWindow(Nothing, "A1001", T4Screen2.OrderBook.OrderBookGrid.OrderViewType.Working))
+        Dim loForm As Form = OpenWindow("frmOrderBook", Sub() loCore.NewOrderbookWindow(Nothing, "", T4Screen2.OrderBook.OrderBookGrid.OrderViewType.Undefined))
         Dim loGrid As Object = Member(loForm, "obOrderBookGrid")
         Dim loRows As T4Grid.T4Grid = CType(Member(loGrid, "pgOrders"), T4Grid.T4Grid)
+        Assert.Equal(T4Screen2.OrderBook.OrderBookGrid.OrderViewType.All, CType(Member(loGrid, "OrderView"), T4Screen2.OrderBook.OrderBookGrid.OrderViewType))
         Dim loOrder As Order = SendES(loCore, loAccount, loMarket, 3, 30)
         Try
             Assert.True(FrontEndSession.WaitFor(Function() loRows.FindRow(loOrder.UniqueID) IsNot Nothing), "working order not listed")
@@ -145,6 +148,8 @@ Public Class FrontEndOrderTests
             Invoke(loGrid, "ReviseFromTicket")
             Assert.True(FrontEndSession.WaitFor(Function() loOrder.CurrentVolume = 5), "volume not revised")
 
+            FrontEndSession.OnUi(Sub() loGrid.GetType().GetProperty("OrderView").SetValue(loGrid, T4Screen2.OrderBook.OrderBookGrid.OrderViewType.Working))
+            Assert.True(FrontEndSession.WaitFor(Function() loRows.FindRow(loOrder.UniqueID) IsNot Nothing), "working order not in the Working view")
             Click(Member(loGrid, "tsbPull"))
             Assert.True(FrontEndSession.WaitFor(Function() loOrder.Status <> OrderStatus.Working), "order not pulled")
             Assert.True(FrontEndSession.WaitFor(Function() loRows.FindRow(loOrder.UniqueID) Is Nothing), "pulled order still in the Working view")

@@ -61,13 +61,13 @@ Namespace OrderBook
             End Set
         End Property
 
-        ''' <summary>The view shown: its layout, its tab and the orders its rules select.</summary>
+        ''' <summary>The view shown: its layout, its tab and the orders its rules select (Undefined, no view asked for, keeps it).</summary>
         Public Property OrderView As OrderViewType
             Get
                 Return meOrderViewType
             End Get
             Set(ByVal value As OrderViewType)
-                If meOrderViewType <> value Then
+                If meOrderViewType <> value AndAlso value <> OrderViewType.Undefined Then
                     meOrderViewType = value
                     If ddTabs IsNot Nothing AndAlso ddTabs.Count > 0 Then ddTabs.SelectItem(value.ToString, True)
                     SetView()
