@@ -9,12 +9,18 @@ Partial Public Class ClientSession
     Public Const ChartFlagNoCache As Integer = 1
 
     Private Sub ProcessChartDataBatch(poMsg As MsgChartDataBatchRequest)
+        ' The current trade date is answered as a day of its own (with no trades yet), so the charts
+        ' take the range as loaded and add the day's live trades.
+        Dim oDays As New List(Of MsgChartDataBatch.MarketData)
+        If poMsg.TradeDateStart <= Date.UtcNow.Date AndAlso Date.UtcNow.Date <= poMsg.TradeDateEnd Then
+            oDays.Add(New MsgChartDataBatch.MarketData With {.MarketID = poMsg.MarketID, .TradeDate = Date.UtcNow.Date})
+        End If
         Send(New MsgChartDataBatch With {
             .RequestID = poMsg.RequestID, .ExchangeID = poMsg.ExchangeID, .ContractID = poMsg.ContractID, .MarketID = poMsg.MarketID,
             .DataType = poMsg.DataType, .TradeDateStart = poMsg.TradeDateStart, .TradeDateEnd = poMsg.TradeDateEnd,
             .SessionStartTime = poMsg.SessionStartTime, .SessionEndTime = poMsg.SessionEndTime,
             .Status = ChartStatusSuccess, .Flags = ChartFlagNoCache, .CacheGenerationDate = Date.UtcNow,
-            .BatchData = New List(Of MsgChartDataBatch.MarketData)})
+            .BatchData = oDays})
     End Sub
 
 End Class

@@ -138,7 +138,7 @@ Public Class FrontEndMarketTests
 
     ''' <summary>
     ''' A market profile opened on a contract and market loads that market's day (the stand-in's answer
-    ''' and its live trades) and leaves the loading state to show the profile, the window naming the market.
+    ''' and its live trades), leaves the loading state and puts the day's trades into today's profile.
     ''' </summary>
     <Fact>
     Public Sub MarketProfile_LoadsTheMarketAndShowsItsProfile()
@@ -149,6 +149,10 @@ Public Class FrontEndMarketTests
             Dim loChart As T4Chart.MarketProfile.ProfileChart = FrontEndSession.OnUi(Function() FindOfType(Of T4Chart.MarketProfile.ProfileChart)(loForm))
             Assert.True(FrontEndSession.WaitFor(Function() loChart.ChartState = T4Chart.ChartState.DisplayingData, 30000), "state: " & loChart.ChartState.ToString)
             Assert.Contains("M27", FrontEndSession.OnUi(Function() loForm.Text))
+            ' The day's live trades go into today's profile data (the chart holds it privately; the window paints it).
+            Dim loHostData As Object = FrontEndSession.OnUi(Function() loChart.GetType().GetField("mHostData", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(loChart))
+            Dim loDays As IEnumerable = FrontEndSession.OnUi(Function() CType(loHostData.GetType().GetField("mTradeDays", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(loHostData), IEnumerable))
+            Assert.True(FrontEndSession.WaitFor(Function() loDays.Cast(Of Object).Any(Function(d) d.TradeDate = Date.UtcNow.Date AndAlso d.TPOData.Count > 0), 30000), "today's profile has no trades")
         Finally
             FrontEndSession.OnUi(Sub() loForm.Close())
         End Try
