@@ -124,7 +124,7 @@ Public Class FrontEndOrderTests
 
     ''' <summary>
     ''' The order book, opened as the main window's menu opens it (no view asked for: the All view),
-    ''' lists a working ES order of A1001; its revise ticket, opened on the focused row, revises the
+    ''' lists the working ES order A1001 has; its revise ticket, opened on the focused row, revises the
     ''' volume; in the Working view, Pull on the toolbar pulls what the view shows and the order
     ''' leaves the view.
     ''' </summary>
@@ -133,11 +133,11 @@ Public Class FrontEndOrderTests
         Dim loCore As Core = FrontEndSession.Core
         Dim loAccount As Account = GetAccount(loCore, "A1001")
         Dim loMarket As Market = GetES(loCore)
+        Dim loOrder As Order = SendES(loCore, loAccount, loMarket, 3, 30)
         Dim loForm As Form = OpenWindow("frmOrderBook", Sub() loCore.NewOrderbookWindow(Nothing, "", T4Screen2.OrderBook.OrderBookGrid.OrderViewType.Undefined))
         Dim loGrid As Object = Member(loForm, "obOrderBookGrid")
         Dim loRows As T4Grid.T4Grid = CType(Member(loGrid, "pgOrders"), T4Grid.T4Grid)
         Assert.Equal(T4Screen2.OrderBook.OrderBookGrid.OrderViewType.All, CType(Member(loGrid, "OrderView"), T4Screen2.OrderBook.OrderBookGrid.OrderViewType))
-        Dim loOrder As Order = SendES(loCore, loAccount, loMarket, 3, 30)
         Try
             Assert.True(FrontEndSession.WaitFor(Function() loRows.FindRow(loOrder.UniqueID) IsNot Nothing), "working order not listed")
 
@@ -216,6 +216,57 @@ Public Class FrontEndOrderTests
                                                 Return loTicket IsNot Nothing AndAlso CType(Member(Member(loTicket, "otTicket"), "lvOrders"), ListView).Items.Count > 0
                                             End Function), "no " & psMode & " ticket with the order")
         Return loTicket
+    End Function
+
+    ''' <summary>
+    ''' The fill book's Save to Excel writes the fills it shows into the workbook the save dialog
+    ''' names (the header row, then each order's group row and its fill row).
+    ''' </summary>
+    <Fact>
+    Public Sub FillBook_SaveToExcelWritesTheFills()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loAccount As Account = GetAccount(loCore, "A1002")
+        Dim loMarket As Market = GetES(loCore)
+        Dim loOrder As Order = SendES(loCore, loAccount, loMarket, 1, Nothing)
+        Dim loForm As Form = OpenWindow("frmFillBook", Sub() loCore.NewFillbookWindow(Nothing, "A1002"))
+        Dim loGrid As Object = Member(loForm, "obFillBookGrid")
+        Dim loRows As T4Grid.T4Grid = CType(Member(loGrid, "pgFills"), T4Grid.T4Grid)
+        Dim lsFile As String = IO.Path.Combine(IO.Path.GetTempPath(), "FrontEndOrderTests_" & Guid.NewGuid().ToString("N") & ".xlsx")
+        Try
+            Assert.True(FrontEndSession.WaitFor(Function() RowValues(loRows, 15).Contains(loOrder.UniqueID)), "fill not listed")
+            Dim loTools As ToolStripItem = CType(Member(loGrid, "tssbTools"), ToolStripItem)
+            FrontEndSession.OnUi(Sub()
+                                     loTools.Tag = "Excel"
+                                     ' The save dialog is modal: started after this call returns.
+                                     loForm.BeginInvoke(New Action(Sub() loGrid.GetType().GetMethod("ToolClick", Hidden).Invoke(loGrid, New Object() {loTools, EventArgs.Empty})))
+                                 End Sub)
+            Dim loDialog As Form = Nothing
+            Assert.True(FrontEndSession.WaitFor(Function()
+                                                    loDialog = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Visible AndAlso f.Modal AndAlso f IsNot loForm)
+                                                    Return loDialog IsNot Nothing
+                                                End Function), "no save dialog")
+            FrontEndSession.OnUi(Sub()
+                                     Dim loName As Control = AllControls(loDialog).First(Function(c) TypeOf c Is ComboBox AndAlso c.Text.StartsWith("Fills"))
+                                     loName.Text = lsFile
+                                     Dim loSave As Button = AllControls(loDialog).OfType(Of Button).First(Function(b) b.Text.Replace("&", "") = "Save")
+                                     loSave.PerformClick()
+                                 End Sub)
+            Assert.True(FrontEndSession.WaitFor(Function() IO.File.Exists(lsFile) AndAlso Application.OpenForms.Cast(Of Form).All(Function(f) f IsNot loDialog OrElse Not f.Visible)), "no workbook written")
+            Using loZip As New IO.Compression.ZipArchive(IO.File.OpenRead(lsFile))
+                Using loReader As New IO.StreamReader(loZip.GetEntry("xl/worksheets/sheet1.xml").Open())
+                    Dim lsSheet As String = loReader.ReadToEnd()
+                    Assert.Contains(">Fill Volume<", lsSheet)
+                    Assert.Contains(">SI-1002<", lsSheet)
+                End Using
+            End Using
+        Finally
+            FrontEndSession.OnUi(Sub() loForm.Close())
+            If IO.File.Exists(lsFile) Then IO.File.Delete(lsFile)
+        End Try
+    End Sub
+
+    Private Shared Function AllControls(ByVal poParent As Control) As IEnumerable(Of Control)
+        Return poParent.Controls.Cast(Of Control).SelectMany(Function(c) {c}.Concat(AllControls(c)))
     End Function
 
     ''' <summary>
