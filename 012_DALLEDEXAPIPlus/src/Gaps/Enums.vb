@@ -158,7 +158,6 @@ Public Enum FuturesPriceCalculationScopeType
 End Enum
 
 Public Enum FuturesPriceCalculationType
-    [Strategy]
     [BestChange]
     [LastTrade]
     [MatrixCurveChange]
@@ -175,6 +174,8 @@ Public Enum FuturesPriceCalculationType
     [AutomaticStraddle]
     [LastTradevsBestOffer]
     [MidBidAsk]
+    ' The contract's default at-the-money price: the mid of the underlying's best bid and offer.
+    [Strategy] = [MidBidAsk]
     [MidPointBid]
     [MidPointAsk]
     [Settle]
