@@ -97,6 +97,9 @@ Namespace ModelManagement
         Public Function Fit(ByVal poProfile As VolatilityProfileBase, ByVal pblnSettlement As Boolean) As Boolean
             Dim loVols = GetImpliedVolatilities(poProfile, pblnSettlement)
             If loVols.Count = 0 Then Return False
+            ' The knots are at the underlying's level of the fit: it is their reference cash.
+            Dim loUnderlying As Market = Nothing
+            If poProfile.TryGetUnderlyingMarket(loUnderlying) Then poProfile.Config.ReferenceCash = GetUnderlyingCash(loUnderlying, pblnSettlement)
             poProfile.VolCalc.SetKnots(loVols.Values)
             Return True
         End Function
