@@ -6,7 +6,7 @@ Imports Xunit
 ''' <summary>
 ''' 019 (the front-end), option windows: the option strategy board, the call/put option board, the option
 ''' history, the FaST board, the options sheet and model management, against the stand-in's ES options
-''' (calls and a put on ES Jun27, whose underlying is the ES Jun27 future) and its CL calendar spread.
+''' (calls and puts on ES Jun27, whose underlying is the ES Jun27 future) and its CL calendar spread.
 ''' </summary>
 Public Class FrontEndOptionTests
 
@@ -80,14 +80,14 @@ Public Class FrontEndOptionTests
         FrontEndSession.OnUi(Sub() loCore.NewAdvancedOptionBoardWindow(Nothing, loES, "", ""))
         Try
             Dim loGrid = OpenedGrid("frmOptionBoardCallPut", "pgMarkets", loForm)
-            Assert.True(FrontEndSession.WaitFor(Function() Shown(loGrid).Count = 2 AndAlso Shown(loGrid).All(Function(r) IsPrice(r("CallBestBidPrice")))), "strike rows without call quotes")
+            Assert.True(FrontEndSession.WaitFor(Function() Shown(loGrid).Count = 3 AndAlso Shown(loGrid).All(Function(r) IsPrice(r("CallBestBidPrice")))), "strike rows without call quotes")
             Dim loRows = Shown(loGrid).OrderBy(Function(r) r("WordWrap")).ToList()
-            Assert.Equal({"5250", "5600"}, loRows.Select(Function(r) r("WordWrap")).ToArray())
+            Assert.Equal({"5000", "5250", "5600"}, loRows.Select(Function(r) r("WordWrap")).ToArray())
             Assert.Equal("M27", loRows(0)("ExpiryDate"))
-            ' 5250 has a call and a put; 5600 only a call.
+            ' 5000 and 5250 have a call and a put; 5600 only a call.
             Assert.True(FrontEndSession.WaitFor(Function() IsPrice(Shown(loGrid).Single(Function(r) r("WordWrap") = "5250")("PutBestBidPrice"))), "no put quote at 5250")
-            Assert.Equal("", loRows(1)("PutBestBidPrice"))
-            Assert.True(CDec(loRows(0)("CallBestBidPrice")) > CDec(loRows(1)("CallBestBidPrice")), "the lower strike's call is worth more")
+            Assert.Equal("", loRows(2)("PutBestBidPrice"))
+            Assert.True(CDec(loRows(0)("CallBestBidPrice")) > CDec(loRows(1)("CallBestBidPrice")) AndAlso CDec(loRows(1)("CallBestBidPrice")) > CDec(loRows(2)("CallBestBidPrice")), "a lower strike's call is worth more")
         Finally
             CloseAll("frmOptionBoardCallPut")
         End Try
@@ -130,8 +130,8 @@ Public Class FrontEndOptionTests
         FrontEndSession.OnUi(Sub() loCore.NewFastBoardWindow(Nothing, loES))
         Try
             Dim loGrid = OpenedGrid("frmFastBoard", "pgRanking", loForm)
-            Assert.True(FrontEndSession.WaitFor(Function() Shown(loGrid).Count = 3 AndAlso Shown(loGrid).All(Function(r) IsPrice(r("Bid")) AndAlso IsPrice(r("Offer")))), "no quoted snapshot rows")
-            Assert.Equal({"M27 5250C", "M27 5250P", "M27 5600C"}, Shown(loGrid).Select(Function(r) r("MarketDescription").Substring(r("MarketDescription").IndexOf("M27"))).OrderBy(Function(s) s).ToArray())
+            Assert.True(FrontEndSession.WaitFor(Function() Shown(loGrid).Count = 5 AndAlso Shown(loGrid).All(Function(r) IsPrice(r("Bid")) AndAlso IsPrice(r("Offer")))), "no quoted snapshot rows")
+            Assert.Equal({"M27 5000C", "M27 5000P", "M27 5250C", "M27 5250P", "M27 5600C"}, Shown(loGrid).Select(Function(r) r("MarketDescription").Substring(r("MarketDescription").IndexOf("M27"))).OrderBy(Function(s) s).ToArray())
             Assert.All(Shown(loGrid), Sub(r) Assert.True(CDec(r("Bid")) < CDec(r("Offer"))))
         Finally
             CloseAll("frmFastBoard")
@@ -150,7 +150,7 @@ Public Class FrontEndOptionTests
         Dim loView As FastBoard.Config.ViewConfig = FrontEndSession.OnUi(Function() CType(loHost.FASTViews.GetView(""), FastBoard.Config.ViewConfig))
         Try
             Dim loGrid = OpenedGrid("frmFastBoard", "pgRanking", loForm)
-            Assert.True(FrontEndSession.WaitFor(Function() Shown(loGrid).Count = 3), "no snapshot rows")
+            Assert.True(FrontEndSession.WaitFor(Function() Shown(loGrid).Count = 5), "no snapshot rows")
             Dim lfFilter = Sub(pdValue As Double)
                                FrontEndSession.OnUi(Sub()
                                                         loView.Filter1.Filter = modOptions.FastFilterSortType.BidVolume
@@ -165,7 +165,7 @@ Public Class FrontEndOptionTests
             Assert.True(FrontEndSession.WaitFor(Function() Shown(loGrid).Count = 0), "rows shown that fail the filter")
             ' Every bid is at least one lot.
             lfFilter(1)
-            Assert.True(FrontEndSession.WaitFor(Function() Shown(loGrid).Count = 3), "rows left out that pass the filter")
+            Assert.True(FrontEndSession.WaitFor(Function() Shown(loGrid).Count = 5), "rows left out that pass the filter")
         Finally
             FrontEndSession.OnUi(Sub() loView.Filter1.Filter = modOptions.FastFilterSortType.Undefined)
             CloseAll("frmFastBoard")
@@ -174,8 +174,8 @@ Public Class FrontEndOptionTests
 
     ''' <summary>
     ''' Model Management fits the expiry's skew to the implied volatilities (007's model) of the live option prices:
-    ''' "Fit All - Live" puts a knot at each strike, Apply keeps it in the contract's trade series. The underlying
-    ''' future's price comes from the call/put board open on the contract.
+    ''' "Fit All - Live" puts a knot at each strike, Apply keeps it in the contract's trade series, and the FaST
+    ''' board prices each option from it. The underlying future's price comes from the call/put board open on the contract.
     ''' </summary>
     <Fact>
     Public Sub ModelManagement_FitsTheSkewToTheLiveImpliedVolatilities()
@@ -206,12 +206,23 @@ Public Class FrontEndOptionTests
 
             Dim loProfile As VolatilityProfileBase = Nothing
             Assert.True(loES.TradeSeries.TryGetProfile(loExpiry.ExpiryDate, loProfile))
-            ' One knot a strike: the 5250 put (below the future) and the 5600 call, each at its implied volatility.
+            ' One knot a strike: the 5000 and 5250 puts (below the future) and the 5600 call, each at its implied volatility.
             Dim loKnots = loProfile.Config.Knots
-            Assert.Equal(2, loKnots.Count)
+            Assert.Equal(3, loKnots.Count)
             Assert.All(loKnots.Values, Sub(k) Assert.InRange(k.Volatility, 0.01, 1.0))
-            Assert.NotEqual(loKnots.Values(0).Volatility, loKnots.Values(1).Volatility)
+            Assert.Equal(3, loKnots.Values.Select(Function(k) k.Volatility).Distinct().Count())
+
+            ' The FaST board's theoretical value of each option comes from the fitted curve: near the market's price.
+            Dim loFast As Form = Nothing
+            FrontEndSession.OnUi(Sub() loCore.NewFastBoardWindow(Nothing, loES))
+            Dim loGrid = OpenedGrid("frmFastBoard", "pgRanking", loFast)
+            Assert.True(FrontEndSession.WaitFor(Function() Shown(loGrid).Count = 5 AndAlso Shown(loGrid).All(Function(r) r("Theo") <> "" AndAlso IsPrice(r("Bid")))), "no theoretical values")
+            For Each loRow In Shown(loGrid)
+                Dim ldMid As Decimal = (CDec(loRow("Bid")) + CDec(loRow("Offer"))) / 2
+                Assert.InRange(Math.Abs(CDec(loRow("Theo"))), ldMid * 0.8D - 1, ldMid * 1.2D + 1)
+            Next
         Finally
+            CloseAll("frmFastBoard")
             CloseAll("frmModelBuilder2")
             CloseAll("frmOptionBoardCallPut")
         End Try
