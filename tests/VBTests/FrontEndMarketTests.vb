@@ -137,6 +137,32 @@ Public Class FrontEndMarketTests
     End Sub
 
     ''' <summary>
+    ''' The chart's tab strip lists the contract's markets; picking another one charts that market and
+    ''' the window names it.
+    ''' </summary>
+    <Fact>
+    Public Sub Chart_AMarketTabChartsThatMarket()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loMarket As Market = GetES(loCore)
+        Dim loForm As Form = OpenWindow("frmChart", Sub() loCore.NewChartWindow(Nothing, loMarket.Contract, ES))
+        Try
+            Dim loChart As T4Chart.TradeChart = FrontEndSession.OnUi(Function() FindOfType(Of T4Chart.TradeChart)(loForm))
+            Dim loTabs As ToolStrip = FrontEndSession.OnUi(Function() FindOfType(Of ToolStrip)(FindOfType(Of ContractTab)(loForm)))
+            Dim loU27 As ToolStripButton = Nothing
+            Assert.True(FrontEndSession.WaitFor(Function()
+                                                    loU27 = loTabs.Items.OfType(Of ToolStripButton).FirstOrDefault(Function(b) b.Text.EndsWith("U27"))
+                                                    Return loU27 IsNot Nothing AndAlso loChart.PrimaryMarket IsNot Nothing
+                                                End Function), "no U27 tab")
+            Assert.Contains("M27", FrontEndSession.OnUi(Function() loChart.PrimaryMarket.Description))
+            FrontEndSession.OnUi(Sub() loU27.PerformClick())
+            Assert.True(FrontEndSession.WaitFor(Function() loChart.PrimaryMarket.Description.Contains("U27") AndAlso loForm.Text.Contains("U27")), FrontEndSession.OnUi(Function() loChart.PrimaryMarket.Description & " / " & loForm.Text))
+            Assert.True(FrontEndSession.OnUi(Function() loU27.Checked))
+        Finally
+            FrontEndSession.OnUi(Sub() loForm.Close())
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' A market profile opened on a contract and market loads that market's day (the stand-in's answer
     ''' and its live trades), leaves the loading state and puts the day's trades into today's profile.
     ''' </summary>
