@@ -475,15 +475,18 @@ Public Class StandardRenderer
             Dim oRect As New Rectangle(1, 1, e.Item.Width - 2, e.Item.Height - 2)
             Dim oBorderRect As New Rectangle(0, 0, oMenuItem.Bounds.Width - 1, oMenuItem.Bounds.Height - 1)
             Dim oItemBackgroundColor As Color = GetBackgroundColor(e.Item)
-            ' Menu items are painted with Graphics.Clear, so the transparent preset uses the
-            ' theme's opaque back colour here.
+            ' Menu items are painted opaque, so the transparent preset uses the theme's opaque back
+            ' colour here.
             If oItemBackgroundColor = Color.Transparent Then
                 oItemBackgroundColor = Theme.Instance.Styles.FlatStyleDisplay.BackColor
             End If
             Dim oItemBorderColor As Color = GetBorderColor(e.Item, True)
             ' Order matters: clearing wipes the item area, then the image is drawn, then the
             ' border and arrow go on top.
-            e.Graphics.Clear(oItemBackgroundColor)
+            ' Filled, not cleared: under Mono an item paints on its strip's whole surface, which Clear wiped (the items above lost their text).
+            Using oBackBrush As New SolidBrush(oItemBackgroundColor)
+                e.Graphics.FillRectangle(oBackBrush, New Rectangle(Point.Empty, e.Item.Size))
+            End Using
             DrawImage(e.Graphics, e.Item)
             Using oBorderPen As New Pen(oItemBorderColor)
                 Using oBrush As New SolidBrush(oItemBorderColor)
