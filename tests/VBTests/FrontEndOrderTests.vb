@@ -171,6 +171,38 @@ Public Class FrontEndOrderTests
     End Function
 
     ''' <summary>
+    ''' The order book's views keep the orders their rules select: a filled order shows in Filled
+    ''' and not in Canceled, a pulled order without fills in Canceled and not in Filled, and neither
+    ''' in Working.
+    ''' </summary>
+    <Fact>
+    Public Sub OrderBook_ViewsSelectFilledCanceledAndWorkingOrders()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loAccount As Account = GetAccount(loCore, "A1002")
+        Dim loMarket As Market = GetES(loCore)
+        Dim loFilled As Order = SendES(loCore, loAccount, loMarket, 1, Nothing)
+        Dim loPulled As Order = SendES(loCore, loAccount, loMarket, 2, 40)
+        PullIfWorking(loCore, loPulled)
+        Assert.True(FrontEndSession.WaitFor(Function() Not loPulled.IsWorking), "order not pulled")
+        Dim loForm As Form = OpenWindow("frmOrderBook", Sub() loCore.NewOrderbookWindow(Nothing, "A1002", T4Screen2.OrderBook.OrderBookGrid.OrderViewType.Filled))
+        Dim loGrid As Object = Member(loForm, "obOrderBookGrid")
+        Dim loRows As T4Grid.T4Grid = CType(Member(loGrid, "pgOrders"), T4Grid.T4Grid)
+        Dim loShows = Function(peView As T4Screen2.OrderBook.OrderBookGrid.OrderViewType, poOrder As Order) FrontEndSession.OnUi(Function()
+                                                                                                                                      loGrid.GetType().GetProperty("OrderView").SetValue(loGrid, peView)
+                                                                                                                                      Return loRows.FindRow(poOrder.UniqueID) IsNot Nothing
+                                                                                                                                  End Function)
+        Try
+            Assert.True(loShows(T4Screen2.OrderBook.OrderBookGrid.OrderViewType.Filled, loFilled), "filled order not in Filled")
+            Assert.False(loShows(T4Screen2.OrderBook.OrderBookGrid.OrderViewType.Filled, loPulled), "pulled order in Filled")
+            Assert.True(loShows(T4Screen2.OrderBook.OrderBookGrid.OrderViewType.Canceled, loPulled), "pulled order not in Canceled")
+            Assert.False(loShows(T4Screen2.OrderBook.OrderBookGrid.OrderViewType.Canceled, loFilled), "filled order in Canceled")
+            Assert.False(loShows(T4Screen2.OrderBook.OrderBookGrid.OrderViewType.Working, loPulled) OrElse loShows(T4Screen2.OrderBook.OrderBookGrid.OrderViewType.Working, loFilled), "done order in Working")
+        Finally
+            FrontEndSession.OnUi(Sub() loForm.Close())
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' The fill book of A1002 lists a market order's fill (one row per order and fill price, with
     ''' the filled volume); Details on the focused fill opens the order details with its trade.
     ''' </summary>
