@@ -228,4 +228,23 @@ Public Class FrontEndOptionTests
         End Try
     End Sub
 
+    ''' <summary>The options sheet builds the expiry's sheet: the strike line holds each strike of the chain, in order.</summary>
+    <Fact>
+    Public Sub OptionsSheet_BuildsTheExpirysSheetWithEveryStrike()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loES As Contract = Contract(loCore, "CME_EqOp", "ES")
+        Dim loForm As Form = Nothing
+        FrontEndSession.OnUi(Sub() loCore.NewOptionSheetWindow(Nothing, loES.Expiries.ToList()))
+        Try
+            Dim loGrid = OpenedGrid("frmOptionSheet", "OptionsGrid", loForm)
+            Assert.True(FrontEndSession.WaitFor(Function() Shown(loGrid).Any(Function(r) r("0") = "strike")), "no strike line")
+            Dim loStrikes = Shown(loGrid).Single(Function(r) r("0") = "strike")
+            Assert.Equal({"5000", "5250", "5600"}, loStrikes.Where(Function(c) c.Key <> "0" AndAlso c.Value <> "" AndAlso IsNumeric(c.Value) AndAlso CInt(c.Value) >= 1000).Select(Function(c) c.Value).ToArray())
+            Assert.True(FrontEndSession.OnUi(Function() loGrid.Visible), "the sheet's grid is hidden")
+            Assert.Contains("E-mini S&P 500 Options", FrontEndSession.OnUi(Function() loForm.Text))
+        Finally
+            CloseAll("frmOptionSheet")
+        End Try
+    End Sub
+
 End Class

@@ -34,9 +34,13 @@ Namespace OptionSheet
                 SetAllToolTips()
                 If moContractExpiry IsNot Nothing Then
                     moTabMonthsController.Init(moContractExpiry)
-                    moGridController.BuildSheet(GlobalCore.Account, moContractExpiry)
-                    ' The grid stays hidden (designer) until it holds a sheet.
+                    ' The grid is hidden in the designer; it is shown before the sheet is built on it. Its window,
+                    ' made while the sheet had none, is put on the sheet again (Mono leaves it on its parking window).
+                    Controls.Remove(OptionsGrid)
+                    Controls.Add(OptionsGrid)
+                    OptionsGrid.BringToFront()
                     OptionsGrid.Visible = True
+                    moGridController.BuildSheet(GlobalCore.Account, moContractExpiry)
                     wsbNew.ShowWindowMenus(ClientWindows.AllWindows, moContractExpiry.Contract)
                 End If
                 UpdateExpandToolbar()
