@@ -438,9 +438,9 @@ Public Class IndicatorCalendarGrid
     ''' only the rows of that report are replaced.
     ''' </summary>
     Private Sub moNewsData_NewsIndicator(psReportID As String, poIndicators As IEnumerable(Of MsgNewsIndicatorList.Indicator)) Handles moNewsData.NewsIndicatorCalendarUpdated
-        ' The update arrives on the host's receive thread; the grid is changed on its own.
-        If InvokeRequired Then
-            GUIInvoke(Me, New Action(Of String, IEnumerable(Of MsgNewsIndicatorList.Indicator))(AddressOf moNewsData_NewsIndicator), New Object() {psReportID, poIndicators}, False)
+        ' The update arrives on the host's receive thread; the grid is changed on its own thread.
+        If pgNews.InvokeRequired Then
+            GUIInvoke(pgNews, New Action(Of String, IEnumerable(Of MsgNewsIndicatorList.Indicator))(AddressOf moNewsData_NewsIndicator), New Object() {psReportID, poIndicators}, False)
             Exit Sub
         End If
         If String.IsNullOrEmpty(psReportID) Then

@@ -140,13 +140,16 @@ Namespace News
                                                      ResourceManager.GetResourceString(Me.GetType(), If(menNewsView = NewsViewType.StoryByCreated, "By Time Created", "Latest"))))
         End Sub
 
-        ''' <summary>The stories of the subscription's snapshot raise no event each: the list is read again at its end.</summary>
+        ''' <summary>
+        ''' The stories of the subscription's snapshot raise no event each: the list is read again at its end,
+        ''' on the grid's thread (under Mono the grid can have its window before this control has).
+        ''' </summary>
         Private Sub moNewsData_NewsComplete() Handles moNewsData.NewsComplete
-            GUIInvoke(Me, New MethodInvoker(AddressOf LoadStories), Nothing, False)
+            GUIInvoke(pgNews, New MethodInvoker(AddressOf LoadStories), Nothing, False)
         End Sub
 
         Private Sub moNewsData_NewsStory(ByVal poStory As NewsStory) Handles moNewsData.NewsStory
-            GUIInvoke(Me, New MethodInvoker(Sub() AddStory(poStory)), Nothing, False)
+            GUIInvoke(pgNews, New MethodInvoker(Sub() AddStory(poStory)), Nothing, False)
         End Sub
 
     End Class
