@@ -109,6 +109,29 @@ Public Class FrontEndMarketTests
     End Sub
 
     ''' <summary>
+    ''' A market history saved with a volume filter leaves out the trades smaller than it.
+    ''' </summary>
+    <Fact>
+    Public Sub MarketHistory_VolumeFilterLeavesOutSmallerTrades()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loMarket As Market = GetES(loCore)
+        Dim loDoc As New Xml.XmlDocument
+        Dim loNode As Xml.XmlElement = loDoc.CreateElement("MarketHistory")
+        loDoc.AppendChild(loNode)
+        DALLEDEX.T4Grid.Configuration.ConfigUtil.SaveConfigSettings(New MarketHistory.Config.MarketHistoryConfig With {.VolumeFilter = 4}, loNode)
+        Dim loForm As Form = OpenWindow("frmMarketHistory", Sub() loCore.NewMarketHistoryWindow(loNode, loMarket.Contract, ES))
+        Dim loGrid As DALLEDEX.T4Grid.T4Grid = Find(Of DALLEDEX.T4Grid.T4Grid)(loForm, "pgTrades")
+        Try
+            ' The stand-in's book trades 1 to 5 lots a time (more when an order takes several levels): none under 4 is listed.
+            Assert.True(FrontEndSession.WaitFor(Function() loGrid.Rows.Count >= 2, 40000), "trades: " & loGrid.Rows.Count)
+            Dim liVolumes As List(Of Integer) = FrontEndSession.OnUi(Function() loGrid.Rows.Cast(Of GridRow).Select(Function(r) CInt(r(2))).ToList())
+            Assert.All(liVolumes, Sub(v) Assert.True(v >= 4, v.ToString))
+        Finally
+            FrontEndSession.OnUi(Sub() loForm.Close())
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' A chart opened on a contract and market charts that market: the trades the stand-in's book makes
     ''' build its bars, and the window names the market.
     ''' </summary>
