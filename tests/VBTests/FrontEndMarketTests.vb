@@ -79,6 +79,34 @@ Public Class FrontEndMarketTests
     End Sub
 
     ''' <summary>
+    ''' A quote board kept in the workspace comes back with its markets (as a restored workspace opens it).
+    ''' </summary>
+    <Fact>
+    Public Sub QuoteBoard_ComesBackFromItsSavedSettingsWithItsMarkets()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loMarket As Market = GetES(loCore)
+        Dim loForm As frmCore = CType(OpenWindow("frmQuoteBoard", Sub() loCore.NewQuoteBoardWindow(New List(Of Market) From {loMarket}, Nothing)), frmCore)
+        Dim loGrid As DALLEDEX.T4Grid.T4Grid = Find(Of DALLEDEX.T4Grid.T4Grid)(loForm, "pgMarkets")
+        Assert.True(FrontEndSession.WaitFor(Function() loGrid.Rows.Count = 1), "no row")
+        Dim loDoc As New Xml.XmlDocument
+        Dim loNode As Xml.XmlElement = loDoc.CreateElement("QuoteBoard")
+        loDoc.AppendChild(loNode)
+        FrontEndSession.OnUi(Sub()
+                                 loForm.SaveSettings(loNode)
+                                 loForm.Close()
+                             End Sub)
+
+        loForm = CType(OpenWindow("frmQuoteBoard", Sub() loCore.NewQuoteBoardWindow(loNode)), frmCore)
+        loGrid = Find(Of DALLEDEX.T4Grid.T4Grid)(loForm, "pgMarkets")
+        Try
+            Assert.True(FrontEndSession.WaitFor(Function() loGrid.Rows.Count = 1 AndAlso Not String.IsNullOrEmpty(loGrid.Rows(0).GetCellDisplayValue("BestBidPrice"))), "not restored: " & loNode.OuterXml)
+            Assert.Equal("E-mini S&P 500 M27", Cell(loGrid, 0, "Contract") & " " & Cell(loGrid, 0, "Market"))
+        Finally
+            FrontEndSession.OnUi(Sub() loForm.Close())
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Opened on a contract alone (as from the Windows menu), market history follows the contract's
     ''' front month and lists the stand-in's trades, newest first, with their side and traded volume.
     ''' </summary>
@@ -180,6 +208,34 @@ Public Class FrontEndMarketTests
             FrontEndSession.OnUi(Sub() loU27.PerformClick())
             Assert.True(FrontEndSession.WaitFor(Function() loChart.PrimaryMarket.Description.Contains("U27") AndAlso loForm.Text.Contains("U27")), FrontEndSession.OnUi(Function() loChart.PrimaryMarket.Description & " / " & loForm.Text))
             Assert.True(FrontEndSession.OnUi(Function() loU27.Checked))
+        Finally
+            FrontEndSession.OnUi(Sub() loForm.Close())
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A chart kept in the workspace comes back on the market it showed (not the contract's front month).
+    ''' </summary>
+    <Fact>
+    Public Sub Chart_ComesBackFromItsSavedSettingsOnItsMarket()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loMarket As Market = GetES(loCore)
+        Dim loForm As frmCore = CType(OpenWindow("frmChart", Sub() loCore.NewChartWindow(Nothing, loMarket.Contract, "XCME_Eq ES (U27)")), frmCore)
+        Dim loChart As T4Chart.TradeChart = FrontEndSession.OnUi(Function() FindOfType(Of T4Chart.TradeChart)(loForm))
+        Assert.True(FrontEndSession.WaitFor(Function() loChart.PrimaryMarket IsNot Nothing AndAlso loChart.PrimaryMarket.Description.Contains("U27")), "U27 not charted")
+        Dim loDoc As New Xml.XmlDocument
+        Dim loNode As Xml.XmlElement = loDoc.CreateElement("Chart")
+        loDoc.AppendChild(loNode)
+        FrontEndSession.OnUi(Sub()
+                                 loForm.SaveSettings(loNode)
+                                 loForm.Close()
+                             End Sub)
+
+        loForm = CType(OpenWindow("frmChart", Sub() loCore.NewChartWindow(loNode, Nothing, "")), frmCore)
+        loChart = FrontEndSession.OnUi(Function() FindOfType(Of T4Chart.TradeChart)(loForm))
+        Try
+            Assert.True(FrontEndSession.WaitFor(Function() loChart.PrimaryMarket IsNot Nothing AndAlso loChart.PrimaryMarket.Description.Contains("U27")),
+                        "restored on " & FrontEndSession.OnUi(Function() If(loChart.PrimaryMarket Is Nothing, "nothing", loChart.PrimaryMarket.Description)))
         Finally
             FrontEndSession.OnUi(Sub() loForm.Close())
         End Try
