@@ -251,6 +251,34 @@ Public Class FrontEndOrderTests
     End Function
 
     ''' <summary>
+    ''' The fill book's day filter: a fill of today stays under Current and leaves under Previous;
+    ''' unchecking the filter shows every day again.
+    ''' </summary>
+    <Fact>
+    Public Sub FillBook_DayFilterKeepsTodaysFillsUnderCurrentOnly()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loAccount As Account = GetAccount(loCore, "A1002")
+        Dim loMarket As Market = GetES(loCore)
+        Dim loOrder As Order = SendES(loCore, loAccount, loMarket, 1, Nothing)
+        Dim loForm As Form = OpenWindow("frmFillBook", Sub() loCore.NewFillbookWindow(Nothing, "A1002"))
+        Dim loGrid As Object = Member(loForm, "obFillBookGrid")
+        Dim loRows As T4Grid.T4Grid = CType(Member(loGrid, "pgFills"), T4Grid.T4Grid)
+        Dim loDay As DropDownLabelCheckBox = CType(Member(loGrid, "ddcbDay"), DropDownLabelCheckBox)
+        Dim loListed = Function() RowValues(loRows, 15).Contains(loOrder.UniqueID)
+        Try
+            Assert.True(FrontEndSession.WaitFor(loListed), "fill not listed")
+            FrontEndSession.OnUi(Sub() loDay.SelectItem("Previous", True))
+            Assert.True(FrontEndSession.WaitFor(Function() Not loListed()), "today's fill listed under Previous")
+            FrontEndSession.OnUi(Sub() loDay.SelectItem("Current", True))
+            Assert.True(FrontEndSession.WaitFor(loListed), "today's fill not listed under Current")
+            FrontEndSession.OnUi(Sub() loDay.Checked = False)
+            Assert.True(FrontEndSession.WaitFor(loListed), "fill not listed with the filter off")
+        Finally
+            FrontEndSession.OnUi(Sub() loForm.Close())
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' The fill book's Save to Excel writes the fills it shows into the workbook the save dialog
     ''' names (the header row, then each order's group row and its fill row).
     ''' </summary>
