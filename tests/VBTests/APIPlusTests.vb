@@ -121,6 +121,8 @@ Public Class APIPlusTests
 
     ''' <summary>The stand-in trading server (stubs/TradingServer), its server list on BestInternetProvider's default address.</summary>
     Friend Shared Function StartStandInServer() As Object
+        ' A front-end test session may hold the port.
+        FrontEndSession.Shutdown()
         Dim sDir As String = IO.Path.GetDirectoryName(New Uri(GetType(APIPlusTests).Assembly.CodeBase).LocalPath)
         Do Until IO.Directory.Exists(IO.Path.Combine(sDir, "stubs", "TradingServer"))
             sDir = IO.Path.GetDirectoryName(sDir)

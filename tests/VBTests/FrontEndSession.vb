@@ -120,6 +120,23 @@ Public NotInheritable Class FrontEndSession
         End SyncLock
     End Sub
 
+    ''' <summary>
+    ''' Ends the session (its windows, its Core and the stand-in it started), for a test that needs the server
+    ''' port to itself or a start of its own; the next use of Core starts a new session.
+    ''' </summary>
+    Public Shared Sub Shutdown()
+        Dim loCore As Core
+        Dim loServer As Object
+        SyncLock moLock
+            loCore = moCore
+            loServer = moServer
+            moCore = Nothing
+            moServer = Nothing
+        End SyncLock
+        If loCore IsNot Nothing Then Close(loCore)
+        If TypeOf loServer Is IDisposable Then CType(loServer, IDisposable).Dispose()
+    End Sub
+
     Private Shared Function AllTexts(ByVal poControl As Control) As IEnumerable(Of String)
         Return {poControl.Text}.Concat(poControl.Controls.Cast(Of Control).SelectMany(Function(c) AllTexts(c)))
     End Function

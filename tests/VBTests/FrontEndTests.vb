@@ -15,6 +15,8 @@ Public Class FrontEndTests
     ''' </summary>
     <Fact>
     Public Sub Start_RefusesAWrongPassword_LogsIn_AndTheNextStartRestoresTheWorkspaceKeptOnExit()
+        ' A start of its own: no other session's windows.
+        FrontEndSession.Shutdown()
         Dim loMessages As New List(Of String)
         Dim loCore As Core = FrontEndSession.Login("trader", {"wrong", "trade123"}, loMessages)
         Assert.NotNull(loCore)

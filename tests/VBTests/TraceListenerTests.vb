@@ -90,17 +90,18 @@ Public Class TraceListenerTests
             ' 8 header lines (sequences 0-7) open the file, then the messages in order
             Assert.Equal(Enumerable.Range(0, 8).Select(Function(i) i.ToString()), loLines.Take(8).Select(Function(e) e.@s))
             Assert.Contains("T4TraceListener version", loLines(0).@m)
-            Dim loBody = loLines.Skip(8).ToList()
+            ' (this thread's lines: other tests' background threads may trace meanwhile)
+            Dim lsThread As String = Thread.CurrentThread.ManagedThreadId.ToString()
+            Dim loBody = loLines.Skip(8).Where(Function(e) e.@t = lsThread).ToList()
             Assert.Equal({"Orders", "ERROR", "Warning", "Data"}, loBody.Select(Function(e) e.@c))
             Assert.Equal("line one\n\rline two", loBody(0).@m)
             Assert.Equal("slow answer", loBody(2).@m)
-            Assert.True(CLng(loBody(0).@s) >= 1000 AndAlso CLng(loBody(3).@s) = CLng(loBody(0).@s) + 3)
-            Assert.Equal(Thread.CurrentThread.ManagedThreadId.ToString(), loBody(0).@t)
+            Assert.True(CLng(loBody(0).@s) >= 1000 AndAlso CLng(loBody(1).@s) > CLng(loBody(0).@s) AndAlso CLng(loBody(3).@s) > CLng(loBody(2).@s))
             Date.Parse(loBody(0).@d)
 
             ' only the error and warning reach the error log
             Dim lsErrors = WaitForText(lsDir, "app_" & lsPid & "_*.T4TraceErrorLog", "slow answer")
-            Assert.Equal({"ERROR", "Warning"}, Entries(lsErrors).Skip(8).Select(Function(e) e.@c))
+            Assert.Equal({"ERROR", "Warning"}, Entries(lsErrors).Skip(8).Where(Function(e) e.@t = lsThread).Select(Function(e) e.@c))
         Finally
             Trace.Listeners.Remove(loListener)
             loListener.Close()
