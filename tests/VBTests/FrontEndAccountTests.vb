@@ -170,4 +170,102 @@ Public Class FrontEndAccountTests
         FrontEndSession.OnUi(Sub() loForm.Close())
     End Sub
 
+    ''' <summary>A mouse click on the button (the program's buttons take no focus, so PerformClick does nothing).</summary>
+    Private Shared Sub Click(ByVal poButton As Control)
+        GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(poButton, {EventArgs.Empty})
+    End Sub
+
+    ''' <summary>Runs the work once on the first open window of the class that a modal call shows (from a timer on the UI thread).</summary>
+    Private Shared Function OnDialog(ByVal psClassName As String, ByVal poWork As Action(Of Form)) As Timer
+        Dim loTimer As New Timer With {.Interval = 200}
+        AddHandler loTimer.Tick, Sub()
+                                     Dim loForm As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.GetType().Name = psClassName AndAlso f.Visible)
+                                     If loForm Is Nothing Then Exit Sub
+                                     loTimer.Stop()
+                                     poWork(loForm)
+                                 End Sub
+        loTimer.Start()
+        Return loTimer
+    End Function
+
+    ''' <summary>
+    ''' Save Settings keeps the workspace under the slot picked in its dialog (Secondary) on the
+    ''' server; Load Settings of that slot closes the windows and opens the saved ones again.
+    ''' </summary>
+    <Fact>
+    Public Sub UserSettings_SaveToSecondaryAndLoadItBack()
+        Dim loCore As Core = FrontEndSession.Core
+        OpenWindow("frmAccountBoard2", Sub() loCore.NewAccountBoardWindow(Nothing, AccountBoard.Definitions.AccountViewType.All))
+        FrontEndSession.OnUi(Sub()
+                                 OnDialog("frmUserSettings", Sub(f)
+                                                                 CType(f.Controls.Find("brbSecondary", True)(0), RadioButton).Checked = True
+                                                                 Click(f.Controls.Find("bbOK", True)(0))
+                                                             End Sub)
+                                 loCore.SaveUserSettings(loCore.Forms.MainForm)
+                             End Sub)
+        Assert.Equal(UserSettingsType.Secondary, loCore.UserSettingsMode)
+
+        For Each loOld As Form In FrontEndSession.OpenForms("frmAccountBoard2")
+            FrontEndSession.OnUi(Sub() loOld.Close())
+        Next
+        FrontEndSession.OnUi(Sub()
+                                 ' Picking a slot in the load dialog closes it.
+                                 OnDialog("frmUserSettings", Sub(f) CType(f.Controls.Find("brbSecondary", True)(0), RadioButton).Checked = True)
+                                 loCore.LoadUserSettings(loCore.Forms.MainForm)
+                             End Sub)
+        Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.OpenForms("frmAccountBoard2").Count = 1), "account board not restored")
+        FrontEndSession.OnUi(Sub() FrontEndSession.OpenForms("frmAccountBoard2")(0).Close())
+    End Sub
+
+    ''' <summary>
+    ''' The support window shows the contact details and the program's version (the About text)
+    ''' whatever the culture, and the market subscription counts as the market data has them.
+    ''' </summary>
+    <Fact>
+    Public Sub Support_ShowsTheVersionAndTheSubscriptionCounts()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loForm As Form = OpenWindow("frmSupport", Sub() loCore.Forms.NewWindow(New WindowStartupParams(T4ClientWindow.Support), True))
+        Dim lsAbout As String = FrontEndSession.OnUi(Function() Find(Of Control)(loForm, "mkupLabel").Text)
+        Assert.Contains("version: " & loCore.Host.Settings.Version, lsAbout)
+        Dim lsCounts As String = FrontEndSession.OnUi(Function() Find(Of Control)(loForm, "lblSubscriptionCount").Text)
+        Assert.StartsWith(String.Format("Market Subscriptions: Depth: [{0:#,##0}/{1:#,##0}]", loCore.Host.MarketData.MarketDepthSubscriptionCount, loCore.Host.MarketData.MarketMaxDepthSubscriptionCount), lsCounts)
+        FrontEndSession.OnUi(Sub() loForm.Close())
+    End Sub
+
+    ''' <summary>File > Properties opens the main properties with the groups of the program's settings.</summary>
+    <Fact>
+    Public Sub Properties_ListsTheGroupsOfTheSettings()
+        Dim loCore As Core = FrontEndSession.Core
+        ' As the main window's File menu opens it.
+        Dim loForm As Form = OpenWindow("frmProperties2", Sub() CType(loCore.Forms.MainForm.MainMenuStrip.Items(0), ToolStripMenuItem).DropDownItems.Cast(Of ToolStripItem).
+                                                                 First(Function(i) i.Text = "&Properties...").PerformClick())
+        Dim loTree As DALLEDEX.T4Grid.Configuration.ConfigEditorTree = Find(Of DALLEDEX.T4Grid.Configuration.ConfigEditorTree)(loForm, "configEditorTree")
+        Dim loGroups As List(Of String) = FrontEndSession.OnUi(Function() loTree.TreeViewControl.Nodes.Cast(Of TreeNode).Select(Function(n) n.Text).ToList())
+        Assert.Contains("General", loGroups)
+        Assert.Contains("Order Entry", loGroups)
+        Assert.Contains("Windows", loGroups)
+        FrontEndSession.OnUi(Sub() loForm.Close())
+    End Sub
+
+    ''' <summary>The alert manager lists a market alert submitted from the alert editor, as an active task.</summary>
+    <Fact>
+    Public Sub AlertManager_ListsASubmittedMarketAlert()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loMarket As Market = GetES(loCore)
+        Dim loForm As Form = OpenWindow("frmAlertManagement", Sub() loCore.NewAlertManagerWindow(Nothing))
+        Dim loGrid As DALLEDEX.T4Grid.T4Grid = Find(Of DALLEDEX.T4Grid.T4Grid)(loForm, "pgTasks")
+        Dim liBefore As Integer = FrontEndSession.OnUi(Function() loGrid.Rows.Count)
+        FrontEndSession.OnUi(Sub()
+                                 Dim loArgs As New Automation.SubmitMarketAlertEventArgs(loMarket, DALLEDEX.Automation.Alerts.MarketAlertConfig.MarketValue.LastTradePrice)
+                                 loArgs.Config.TargetPrice = New Price(6000D)
+                                 Dim loEditor As New Automation.frmMarketAlert(loArgs)
+                                 loEditor.Show()
+                                 Click(loEditor.Controls.Find("btnSubmit", True)(0))
+                             End Sub)
+        Assert.True(FrontEndSession.WaitFor(Function() loGrid.Rows.Count > liBefore), "no task listed")
+        ' The description (slot 5) names the market.
+        Assert.True(FrontEndSession.OnUi(Function() loGrid.Rows.Cast(Of DALLEDEX.T4Grid.GridRow).Any(Function(r) CStr(r(5)).StartsWith(loMarket.Display.Description(True)))), String.Join(vbLf, FrontEndSession.OnUi(Function() loGrid.Rows.Cast(Of DALLEDEX.T4Grid.GridRow).Select(Function(r) CStr(r(5))).ToList())))
+        FrontEndSession.OnUi(Sub() loForm.Close())
+    End Sub
+
 End Class

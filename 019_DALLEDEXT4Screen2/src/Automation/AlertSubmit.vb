@@ -170,7 +170,7 @@ Public Class AlertSubmit
 
         ' Built even when validation failed; callers are expected to check NeedsPrompt first. The
         ' uppercased GUID becomes the AutomationID for both messages in Submit.
-        AlertDefinition = New AutomationTaskDef(Guid.NewGuid.ToString.ToUpper, AutomationTaskType.Alert) With {.AlertDetailConfig = poArgs.AlertConfig, .MarketAlertConfig = poArgs.Config}
+        AlertDefinition = New AutomationTaskDef(Guid.NewGuid.ToString.ToUpper, AutomationTaskType.Market) With {.AlertDetailConfig = poArgs.AlertConfig, .MarketAlertConfig = poArgs.Config}
 
 
     End Sub
