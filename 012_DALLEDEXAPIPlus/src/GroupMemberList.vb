@@ -124,6 +124,7 @@ Public Class GroupMemberList
 	''' <returns>The member at the given index, or nothing</returns>
 	Default Public ReadOnly Property Item(ByVal index As Integer) As GroupMember
 		Get
+			If index < 0 OrElse index >= moHA.Count Then Return Nothing
 			Return CType(moHA(index), GroupMember)
 		End Get
 	End Property

@@ -268,4 +268,52 @@ Public Class FrontEndAccountTests
         FrontEndSession.OnUi(Sub() loForm.Close())
     End Sub
 
+    ''' <summary>
+    ''' Account Groups (File menu) adds a group of the user's accounts: the new group, with a
+    ''' member for each account added with "+", is one of the program's accounts.
+    ''' </summary>
+    <Fact>
+    Public Sub AccountGroups_AddsAGroupOfTheUsersAccounts()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim lsName As String = "G" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        FrontEndSession.OnUi(Sub()
+                                 ' The editor's grid takes rows on its own timer: each step waits for the rows of the one before.
+                                 Dim liStep As Integer = 0
+                                 Dim loTimer As New Timer With {.Interval = 100}
+                                 AddHandler loTimer.Tick, Sub()
+                                                              Dim loSetup As frmAccountGroupSetup2 = Application.OpenForms.OfType(Of frmAccountGroupSetup2).FirstOrDefault(Function(f) f.Visible)
+                                                              If loSetup Is Nothing Then Exit Sub
+                                                              Dim loRows As List(Of String) = CType(loSetup.Controls.Find("grdAccounts", True)(0), DALLEDEX.T4Grid.T4Grid).Rows.VisibleRows.Cast(Of DALLEDEX.T4Grid.GridRow).Select(Function(r) CStr(r(0))).ToList()
+                                                              Select Case liStep
+                                                                  Case 0
+                                                                      Click(loSetup.Controls.Find("bbAdd", True)(0))
+                                                                      loSetup.Controls.Find("txtGroupName", True)(0).Text = lsName
+                                                                      liStep = 1
+                                                                  Case 1, 2
+                                                                      ' The "+" row (ID "") adds the next free account.
+                                                                      If loRows.Count = liStep AndAlso loRows.Contains("") Then
+                                                                          loSetup.AddButtonClick("")
+                                                                          liStep += 1
+                                                                      End If
+                                                                  Case 3
+                                                                      If loRows.Where(Function(r) r <> "").Count() = 2 Then
+                                                                          loTimer.Stop()
+                                                                          Click(loSetup.Controls.Find("bbApply", True)(0))
+                                                                      End If
+                                                              End Select
+                                                          End Sub
+                                 loTimer.Start()
+                                 CType(loCore.Forms.MainForm.MainMenuStrip.Items(0), ToolStripMenuItem).DropDownItems.Cast(Of ToolStripItem).
+                                     First(Function(i) i.Text = "&Account Groups...").PerformClick()
+                             End Sub)
+        Dim loGroup As AccountGroup = FrontEndSession.OnUi(Function() loCore.Accounts.Cast(Of Account).OfType(Of AccountGroup).FirstOrDefault(Function(g) g.AccountNumber = lsName))
+        Assert.NotNull(loGroup)
+        Try
+            Assert.Equal(2, loGroup.GroupMembers.Count)
+            Assert.True(loGroup.GroupMembers.Contains("A1001") AndAlso loGroup.GroupMembers.Contains("A1002"))
+        Finally
+            FrontEndSession.OnUi(Sub() loGroup.SetDeleted(True))
+        End Try
+    End Sub
+
 End Class
