@@ -48,7 +48,37 @@ Partial Public Class ClientSession
     End Sub
 
     Friend Sub Send(poMessage As Message)
+        SendUnknownMarkets(poMessage)
         moConnection.SendMessage(poMessage)
+    End Sub
+
+    ''' <summary>Markets whose details this connection has had.</summary>
+    Private ReadOnly moMarketsSent As New HashSet(Of String)
+
+    ''' <summary>
+    ''' The client keeps positions and orders only in markets it knows: the details of a market that a
+    ''' position or order message (alone or in an account snapshot) names go to the client first, once.
+    ''' </summary>
+    Private Sub SendUnknownMarkets(poMessage As Message)
+        Dim sMarketID As String
+        If TypeOf poMessage Is MsgAccountSnapshot Then
+            For Each oInner As Message In CType(poMessage, MsgAccountSnapshot)
+                SendUnknownMarkets(oInner)
+            Next
+            Return
+        ElseIf TypeOf poMessage Is MsgAccountPosition2 Then
+            sMarketID = CType(poMessage, MsgAccountPosition2).MarketID
+        ElseIf TypeOf poMessage Is MsgOrderUpdateMultiD Then
+            sMarketID = CType(poMessage, MsgOrderUpdateMultiD).MarketID
+        Else
+            Return
+        End If
+        Dim oMarket As DataMarket = Nothing
+        If sMarketID Is Nothing OrElse Not moServer.Data.Markets.TryGetValue(sMarketID, oMarket) Then Return
+        SyncLock moMarketsSent
+            If Not moMarketsSent.Add(sMarketID) Then Return
+        End SyncLock
+        moConnection.SendMessage(MarketDetails(oMarket))
     End Sub
 
     Private Sub moConnection_Disconnected(poConnection As DALLEDEX.Connections.Connection, psReason As String, ByRef pbRetry As Boolean) Handles moConnection.Disconnected
