@@ -222,6 +222,9 @@ Public Class FrontEndOrderTests
             Assert.True(FrontEndSession.WaitFor(Function() RowValues(loRows, 15).Contains(loOrder.UniqueID)), "fill not listed")
             Dim liRow As Integer = RowValues(loRows, 15).IndexOf(loOrder.UniqueID)
             Assert.Equal(2, CInt(FrontEndSession.OnUi(Function() loRows.Rows(liRow)(10))))
+            ' The order's fills are grouped under its group row, and the count shows the groups.
+            Assert.Equal(0, CInt(FrontEndSession.OnUi(Function() loRows.Rows(liRow).StartsGroup)))
+            Assert.True(FrontEndSession.WaitFor(Function() CStr(FrontEndSession.OnUi(Function() CType(Member(loGrid, "lblCount"), Control).Text)) <> "0"), "count reads 0")
 
             FrontEndSession.OnUi(Sub() loRows.FocusRow(loRows.Rows(liRow)))
             Click(Member(loGrid, "mnuDetails"))
