@@ -75,10 +75,6 @@ Partial Public Class ClientSession
                 .ParentFirmID = moServer.Data.ParentFirmID,
                 .Mode = AccountMode.Test,
                 .OrderRouting = True})
-            ' The client makes a position or order only in a market it knows: their markets' details go first.
-            For Each oMarket In oAccount.Positions.Values.Select(Function(p) p.Market).Concat(oAccount.Orders.Values.Where(Function(o) o.Market IsNot Nothing).Select(Function(o) o.Market)).Distinct()
-                Send(MarketDetails(oMarket))
-            Next
             Dim oSnapshot As New MsgAccountSnapshot With {.AccountID = sAccountID}
             oSnapshot.Add(AccountUpdate(oAccount))
             For Each oPosition In oAccount.Positions.Values
