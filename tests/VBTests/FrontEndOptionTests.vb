@@ -37,6 +37,11 @@ Public Class FrontEndOptionTests
         Return FrontEndSession.OnUi(Function() poGrid.Rows.VisibleRows.Select(Function(r) poGrid.Columns.Cast(Of DALLEDEX.T4Grid.GridColumn).ToDictionary(Function(c) c.Name, Function(c) r.GetCellDisplayValue(c))).ToList())
     End Function
 
+    ''' <summary>The texts of a line of the options sheet (its name in column 0, its number in column 1).</summary>
+    Private Shared Function SheetLine(ByVal poGrid As DALLEDEX.T4Grid.T4Grid, ByVal psLine As String) As List(Of String)
+        Return Shown(poGrid).Single(Function(r) r("0") = psLine).Where(Function(c) c.Key <> "0" AndAlso c.Key <> "1").Select(Function(c) c.Value).ToList()
+    End Function
+
     Private Shared Function IsPrice(ByVal psText As String) As Boolean
         Dim ld As Decimal
         Return Decimal.TryParse(psText, Globalization.NumberStyles.Number, Globalization.CultureInfo.InvariantCulture, ld) AndAlso ld > 0
@@ -221,14 +226,23 @@ Public Class FrontEndOptionTests
                 Dim ldMid As Decimal = (CDec(loRow("Bid")) + CDec(loRow("Offer"))) / 2
                 Assert.InRange(Math.Abs(CDec(loRow("Theo"))), ldMid * 0.8D - 1, ldMid * 1.2D + 1)
             Next
+            ' The options sheet's volatility line is the fitted curve at each strike.
+            Dim loSheet As Form = Nothing
+            FrontEndSession.OnUi(Sub() loCore.NewOptionSheetWindow(Nothing, loES.Expiries.ToList()))
+            Dim loSheetGrid = OpenedGrid("frmOptionSheet", "OptionsGrid", loSheet)
+            Assert.True(FrontEndSession.WaitFor(Function() Shown(loSheetGrid).Any(Function(r) r("0") = "vol") AndAlso SheetLine(loSheetGrid, "vol").Where(Function(v) v <> "").Count() = 3), "no volatility on the sheet")
+            For Each lsVol As String In SheetLine(loSheetGrid, "vol").Where(Function(v) v <> "")
+                Assert.InRange(Double.Parse(lsVol, Globalization.CultureInfo.InvariantCulture), 0.01, 1.0)
+            Next
         Finally
+            CloseAll("frmOptionSheet")
             CloseAll("frmFastBoard")
             CloseAll("frmModelBuilder2")
             CloseAll("frmOptionBoardCallPut")
         End Try
     End Sub
 
-    ''' <summary>The options sheet builds the expiry's sheet: the strike line holds each strike of the chain, in order.</summary>
+    ''' <summary>The options sheet builds the expiry's sheet: the strike line holds each strike of the chain, in order, with the calls' quotes.</summary>
     <Fact>
     Public Sub OptionsSheet_BuildsTheExpirysSheetWithEveryStrike()
         Dim loCore As Core = FrontEndSession.Core
@@ -241,6 +255,7 @@ Public Class FrontEndOptionTests
             Dim loStrikes = Shown(loGrid).Single(Function(r) r("0") = "strike")
             Assert.Equal({"5000", "5250", "5600"}, loStrikes.Where(Function(c) c.Key <> "0" AndAlso c.Value <> "" AndAlso IsNumeric(c.Value) AndAlso CInt(c.Value) >= 1000).Select(Function(c) c.Value).ToArray())
             Assert.True(FrontEndSession.OnUi(Function() loGrid.Visible), "the sheet's grid is hidden")
+            Assert.True(FrontEndSession.WaitFor(Function() SheetLine(loGrid, "bidprice_c").Where(Function(v) IsPrice(v)).Count() = 3 AndAlso SheetLine(loGrid, "offerprice_c").Where(Function(v) IsPrice(v)).Count() = 3), "no call quotes on the sheet")
             Assert.Contains("E-mini S&P 500 Options", FrontEndSession.OnUi(Function() loForm.Text))
         Finally
             CloseAll("frmOptionSheet")
