@@ -64,7 +64,8 @@ Public Module XMLUtil
     Private Function ToText(ByVal poValue As Object) As String
         If poValue Is Nothing Then Return ""
         If TypeOf poValue Is Date Then Return CDate(poValue).ToString("yyyy-MM-ddTHH:mm:ss.FFFFFFF", CultureInfo.InvariantCulture)
-        If TypeOf poValue Is [Enum] Then Return poValue.ToString()
+        ' An enum is kept as its number: the readers convert the text straight to the enum (or Parse it, which takes numbers too).
+        If TypeOf poValue Is [Enum] Then Return Convert.ToInt64(poValue, CultureInfo.InvariantCulture).ToString(CultureInfo.InvariantCulture)
         Return Convert.ToString(poValue, CultureInfo.InvariantCulture)
     End Function
 
