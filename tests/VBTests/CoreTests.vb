@@ -327,6 +327,20 @@ Public Class CoreTests
         Assert.Equal("XCME_C ES-(Z26)", ChartFormat.SafeToMarketID(lsSafe))
     End Sub
 
+    ''' <summary>
+    ''' A saved attribute reads back as the program's files read it: an enum straight from the text (as
+    ''' GroupMember's member type), or parsed.
+    ''' </summary>
+    <Fact>
+    Public Sub XMLUtil_AnEnumSavedAsAnAttributeReadsBackStraightAndParsed()
+        Dim loDoc As New Xml.XmlDocument
+        Dim loNode As Xml.XmlElement = loDoc.CreateElement("M")
+        XMLUtil.SaveAttribute(loNode, "MT", BuySell.Sell)
+        Dim leStraight As BuySell = XMLUtil.GetAttribute(loNode, "MT", "0")
+        Assert.Equal(BuySell.Sell, leStraight)
+        Assert.Equal(BuySell.Sell, [Enum].Parse(GetType(BuySell), XMLUtil.GetAttribute(loNode, "MT", "")))
+    End Sub
+
 #End Region
 
 End Class
