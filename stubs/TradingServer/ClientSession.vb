@@ -132,6 +132,8 @@ Partial Public Class ClientSession
                 ProcessChartDataBatch(CType(poMessage, MsgChartDataBatchRequest))
             Case MessageType.NewsSubscribe
                 ProcessNewsSubscribe(CType(poMessage, MsgNewsSubscribe))
+            Case MessageType.ContractSkewSubscribe
+                ProcessSkewSubscribe(CType(poMessage, MsgContractSkewSubscribe))
             Case Else
                 ProcessOrderMessage(poMessage)
         End Select
