@@ -82,6 +82,13 @@ Public Class FrontEndStrategyTests
                                                        CType(Member(loSolver, "btnOfferPrice"), ToolStripItem).Text = lsOffer
                                             End Function),
                     "bid/offer " & FrontEndSession.OnUi(Function() CType(Member(loSolver, "btnBidPrice"), ToolStripItem).Text & " / " & CType(Member(loSolver, "btnOfferPrice"), ToolStripItem).Text) & ", expected " & lsBid & " / " & lsOffer)
+
+        ' The strategy's theoretical value, from the ES future's price by the contract's default method
+        ' and the leg's volatility: shown, with no message asking for a futures price or a series.
+        Dim loTheo = CType(Member(loSolver, "btnTheoPrice"), ToolStripItem)
+        Dim loMessage = CType(Member(loSolver, "lblMessages"), ToolStripItem)
+        Assert.True(FrontEndSession.WaitFor(Function() loTheo.Text.Trim() <> "" AndAlso Not loMessage.Available),
+                    "theo '" & FrontEndSession.OnUi(Function() loTheo.Text) & "', message '" & FrontEndSession.OnUi(Function() If(loMessage.Available, loMessage.Text, "")) & "'")
         FrontEndSession.OnUi(Sub() loSolver.Close())
     End Sub
 
@@ -147,55 +154,50 @@ Public Class FrontEndStrategyTests
     Public Sub PortfolioAnalyzer_PositionFromAFillShowsInTheSlideReport()
         Dim loCore As Core = FrontEndSession.Core
         Dim loFuture As Market = GetMarket(loCore, "CME_Eq", "ES", "XCME_Eq ES (M27)")
-        ' The ES contract's futures price: the mid of the book (the contract's ATM price method, as the
-        ' user sets it in its properties).
-        Dim leMethod As FuturesPriceCalculationType = loFuture.Contract.UserData.ATMPriceMethod
-        loFuture.Contract.UserData.ATMPriceMethod = FuturesPriceCalculationType.MidBidAsk
+        ' The ES contract's futures price by the contract's default ATM price method (Strategy, the mid of
+        ' the book), which the user has not changed.
+        Assert.Equal(FuturesPriceCalculationType.Strategy, loFuture.Contract.UserData.ATMPriceMethod)
+        Dim loDepth As MarketDepth = Nothing
+        AddHandler loFuture.MarketDepthUpdate, Sub(m, d) loDepth = d
+        loFuture.DepthSubscribe(DepthBuffer.Book_Trades, DepthLevels.All)
+        Assert.True(FrontEndSession.WaitFor(Function() loDepth IsNot Nothing AndAlso loDepth.Offers.Count > 0 AndAlso loDepth.Bids.Count > 0), "no book")
+
+        Dim loAccount As Account = loCore.Account
+        Dim lbFilled As Boolean = False
+        Dim loFill As Account.OrderFillEventHandler = Sub(a, p, o, t) lbFilled = True
+        AddHandler loAccount.OrderFill, loFill
         Try
-            Dim loDepth As MarketDepth = Nothing
-            AddHandler loFuture.MarketDepthUpdate, Sub(m, d) loDepth = d
-            loFuture.DepthSubscribe(DepthBuffer.Book_Trades, DepthLevels.All)
-            Assert.True(FrontEndSession.WaitFor(Function() loDepth IsNot Nothing AndAlso loDepth.Offers.Count > 0 AndAlso loDepth.Bids.Count > 0), "no book")
-
-            Dim loAccount As Account = loCore.Account
-            Dim lbFilled As Boolean = False
-            Dim loFill As Account.OrderFillEventHandler = Sub(a, p, o, t) lbFilled = True
-            AddHandler loAccount.OrderFill, loFill
-            Try
-                Dim loSubmit As OrderSubmit = loCore.Host.AccountData.OrderSubmit(OrderSource.Unknown)
-                loSubmit.Add(loAccount, loFuture, BuySell.Buy, PriceType.Limit, TimeType.Normal, 1, loDepth.Offers.GetByIndex(0).Price.Value)
-                Assert.Equal(OrderSendResult.Success, FrontEndSession.OnUi(Function() loSubmit.Submit()))
-                Assert.True(FrontEndSession.WaitFor(Function() lbFilled), "no fill")
-            Finally
-                RemoveHandler loAccount.OrderFill, loFill
-            End Try
-
-            FrontEndSession.OnUi(Sub() loCore.NewPortfolioAnalyzerWindow(Nothing, loAccount))
-            Dim loForm As Form = WaitForForm("frmOptionsAnalyzer")
-            Dim loGrid = CType(Member(loForm, "grdReport"), DALLEDEX.T4Grid.T4Grid)
-            Dim loExclusions = CType(Member(loForm, "grdExclusions"), DALLEDEX.T4Grid.T4Grid)
-            Dim lsMonth As String = "CME_Eq_ES_20270618"
-            Assert.True(FrontEndSession.WaitFor(Function() GridTexts(loGrid).Any(Function(r) r.Any(Function(c) c IsNot Nothing AndAlso c.StartsWith("TheoPL__" & lsMonth)))), "no slide rows for the ES month")
-            Dim loRows = FrontEndSession.OnUi(Function() GridTexts(loGrid))
-            Dim liLow As Integer = loGrid.Columns.Cast(Of DALLEDEX.T4Grid.GridColumn).ToList().FindIndex(Function(c) c.Name = "Slide_-1")
-            Dim liCenter As Integer = liLow + 1
-            Dim liHigh As Integer = liLow + 2
-            Assert.True(liLow >= 0)
-
-            Dim lsPrices() As String = loRows.First(Function(r) r.Any(Function(c) c IsNot Nothing AndAlso c.StartsWith("Price__" & lsMonth)))
-            Dim ldMid As Double = Price.ToCash(loFuture, Price.Midpoint(loDepth.DisplayBestBid.Price, loDepth.DisplayBestOffer.Price)).Value / loFuture.PointValue
-            ' (The book moves on the stand-in's ticks meanwhile.)
-            Assert.InRange(Double.Parse(lsPrices(liCenter), Globalization.CultureInfo.InvariantCulture), ldMid - 10, ldMid + 10)
-            Dim ldCenter As Double = Double.Parse(lsPrices(liCenter), Globalization.CultureInfo.InvariantCulture)
-            Assert.True(Double.Parse(lsPrices(liLow), Globalization.CultureInfo.InvariantCulture) < ldCenter AndAlso Double.Parse(lsPrices(liHigh), Globalization.CultureInfo.InvariantCulture) > ldCenter)
-
-            Dim lsPL() As String = loRows.First(Function(r) r.Any(Function(c) c IsNot Nothing AndAlso c.StartsWith("TheoPL__" & lsMonth)))
-            Assert.NotEqual(lsPL(liLow).StartsWith("-"), lsPL(liHigh).StartsWith("-"))
-            Assert.Equal(0, FrontEndSession.OnUi(Function() loExclusions.RowCount))
-            FrontEndSession.OnUi(Sub() loForm.Close())
+            Dim loSubmit As OrderSubmit = loCore.Host.AccountData.OrderSubmit(OrderSource.Unknown)
+            loSubmit.Add(loAccount, loFuture, BuySell.Buy, PriceType.Limit, TimeType.Normal, 1, loDepth.Offers.GetByIndex(0).Price.Value)
+            Assert.Equal(OrderSendResult.Success, FrontEndSession.OnUi(Function() loSubmit.Submit()))
+            Assert.True(FrontEndSession.WaitFor(Function() lbFilled), "no fill")
         Finally
-            loFuture.Contract.UserData.ATMPriceMethod = leMethod
+            RemoveHandler loAccount.OrderFill, loFill
         End Try
+
+        FrontEndSession.OnUi(Sub() loCore.NewPortfolioAnalyzerWindow(Nothing, loAccount))
+        Dim loForm As Form = WaitForForm("frmOptionsAnalyzer")
+        Dim loGrid = CType(Member(loForm, "grdReport"), DALLEDEX.T4Grid.T4Grid)
+        Dim loExclusions = CType(Member(loForm, "grdExclusions"), DALLEDEX.T4Grid.T4Grid)
+        Dim lsMonth As String = "CME_Eq_ES_20270618"
+        Assert.True(FrontEndSession.WaitFor(Function() GridTexts(loGrid).Any(Function(r) r.Any(Function(c) c IsNot Nothing AndAlso c.StartsWith("TheoPL__" & lsMonth)))), "no slide rows for the ES month")
+        Dim loRows = FrontEndSession.OnUi(Function() GridTexts(loGrid))
+        Dim liLow As Integer = loGrid.Columns.Cast(Of DALLEDEX.T4Grid.GridColumn).ToList().FindIndex(Function(c) c.Name = "Slide_-1")
+        Dim liCenter As Integer = liLow + 1
+        Dim liHigh As Integer = liLow + 2
+        Assert.True(liLow >= 0)
+
+        Dim lsPrices() As String = loRows.First(Function(r) r.Any(Function(c) c IsNot Nothing AndAlso c.StartsWith("Price__" & lsMonth)))
+        Dim ldMid As Double = Price.ToCash(loFuture, Price.Midpoint(loDepth.DisplayBestBid.Price, loDepth.DisplayBestOffer.Price)).Value / loFuture.PointValue
+        ' (The book moves on the stand-in's ticks meanwhile.)
+        Assert.InRange(Double.Parse(lsPrices(liCenter), Globalization.CultureInfo.InvariantCulture), ldMid - 10, ldMid + 10)
+        Dim ldCenter As Double = Double.Parse(lsPrices(liCenter), Globalization.CultureInfo.InvariantCulture)
+        Assert.True(Double.Parse(lsPrices(liLow), Globalization.CultureInfo.InvariantCulture) < ldCenter AndAlso Double.Parse(lsPrices(liHigh), Globalization.CultureInfo.InvariantCulture) > ldCenter)
+
+        Dim lsPL() As String = loRows.First(Function(r) r.Any(Function(c) c IsNot Nothing AndAlso c.StartsWith("TheoPL__" & lsMonth)))
+        Assert.NotEqual(lsPL(liLow).StartsWith("-"), lsPL(liHigh).StartsWith("-"))
+        Assert.Equal(0, FrontEndSession.OnUi(Function() loExclusions.RowCount))
+        FrontEndSession.OnUi(Sub() loForm.Close())
     End Sub
 
     ''' <summary>

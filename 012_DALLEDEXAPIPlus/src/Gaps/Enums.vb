@@ -158,28 +158,31 @@ Public Enum FuturesPriceCalculationScopeType
 End Enum
 
 Public Enum FuturesPriceCalculationType
-    [BestChange]
-    [LastTrade]
-    [MatrixCurveChange]
-    [MidPrice]
-    [BidPrice]
-    [AskPrice]
-    [SettlementPrice]
-    [LastTradedPrice]
-    [MarketPrice]
-    [Settlement]
-    [FuturesLastTradePrice]
-    [FuturesBestBidBestOfferMid]
-    [FuturesPrevSettlementPrice]
-    [AutomaticStraddle]
-    [LastTradevsBestOffer]
+    ' One value per method: the parts call each method by other names (012 OptionsCalc and Position,
+    ' 019 modOptions, the option board, the option sheet, the contract's user data and its save).
     [MidBidAsk]
-    ' The contract's default at-the-money price: the mid of the underlying's best bid and offer.
-    [Strategy] = [MidBidAsk]
     [MidPointBid]
     [MidPointAsk]
     [Settle]
+    [LastTrade]
     [LastUpBidAsk]
+    [AutomaticStraddle]
+    [MidPrice] = [MidBidAsk]
+    [FuturesBestBidBestOfferMid] = [MidBidAsk]
+    [BestChange] = [MidBidAsk]
+    ' The contract's default at-the-money price (MatrixCurveChange to its save): the mid of the
+    ' underlying's best bid and offer.
+    [Strategy] = [MidBidAsk]
+    [MatrixCurveChange] = [MidBidAsk]
+    [BidPrice] = [MidPointBid]
+    [AskPrice] = [MidPointAsk]
+    [SettlementPrice] = [Settle]
+    [Settlement] = [Settle]
+    [FuturesPrevSettlementPrice] = [Settle]
+    [LastTradedPrice] = [LastTrade]
+    [FuturesLastTradePrice] = [LastTrade]
+    [MarketPrice] = [LastUpBidAsk]
+    [LastTradevsBestOffer] = [LastUpBidAsk]
 End Enum
 
 Public Enum HedgeDeltaType
