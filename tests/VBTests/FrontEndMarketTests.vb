@@ -300,6 +300,8 @@ Public Class FrontEndMarketTests
             Assert.Equal("US", loCrude.Country)
             Assert.Equal(-2.1D, loCrude.Current)
             Assert.Null(loShown.Single(Function(i) i.Name = "Nonfarm Payrolls").Current)
+            ' The indicators are grouped under their date's group row.
+            Assert.Equal(0, FrontEndSession.OnUi(Function() loGrid.Rows.VisibleRows.Cast(Of GridRow).First().StartsGroup))
         Finally
             FrontEndSession.OnUi(Sub() loForm.Close())
         End Try
