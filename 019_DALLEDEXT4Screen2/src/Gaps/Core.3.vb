@@ -470,7 +470,12 @@ Partial Public Class Core
         Try
             Select Case penType
                 Case UserSettingsType.Undefined
-                    LoadSharedUserSettings()
+                    ' Shared settings that fail to load leave the workspace's windows to load still.
+                    Try
+                        LoadSharedUserSettings()
+                    Catch ex As Exception
+                        TraceException(TraceLevel.Error, ex)
+                    End Try
                     loDoc = ReadXmlFile(GetAutoSaveFile(cstrUSERSETTINGS))
                     If loDoc IsNot Nothing Then
                         Dim lsMode As String = GetAttribute(loDoc.DocumentElement, "Mode", "")
