@@ -142,11 +142,9 @@ Public Enum FuturesPriceCalculationScopeType
     [Expiry]
     [SimulatedFutPrice]
     [FutureMonth]
-    [FuturePrice]
     [ContractMonth]
     [UseStrategyUnderlyingPrice]
     [FuturesAndOptions]
-    [StaticPrice]
     [Auto]
     [RelativeToSelectedDate]
     [Expire]
@@ -155,6 +153,10 @@ Public Enum FuturesPriceCalculationScopeType
     [BasedOnSideOfStrategy]
     [Day_EndOfDay]
     [LinkedMonth]
+    ' The scope in which a user static price stands for the futures price, as 019 modOptions (the
+    ' analyzer) and 012 OptionsCalc name it: the option sheet's (its static price buttons set it).
+    [FuturePrice] = [Expiry]
+    [StaticPrice] = [Expiry]
 End Enum
 
 Public Enum FuturesPriceCalculationType
