@@ -5,6 +5,7 @@ Imports DALLEDEX.T4Grid
 Imports DALLEDEX.T4Chart.ChartData.DataInspection
 Imports DALLEDEX.T4Screen2
 Imports Xunit
+Imports VBTests.FrontEndSession
 
 ''' <summary>
 ''' 019 (the front-end), market windows: quote board, market history, chart, market profile, news and
@@ -15,30 +16,7 @@ Public Class FrontEndMarketTests
 
     Private Const ES As String = "XCME_Eq ES (M27)"
 
-    ''' <summary>The ES Jun27 market, loaded.</summary>
-    Private Shared Function GetES(ByVal poCore As Core) As Market
-        Dim loLoader As MarketLoader = FrontEndSession.OnUi(Function() poCore.Host.MarketData.GetMarket("CME_Eq", "ES", ES, False))
-        Assert.True(FrontEndSession.WaitFor(Function() loLoader.Complete AndAlso loLoader.Market IsNot Nothing), "ES not loaded")
-        Return loLoader.Market
-    End Function
 
-    ''' <summary>The one open window of the class that the call opens (a window already open is closed first).</summary>
-    Private Shared Function OpenWindow(ByVal psClassName As String, ByVal poOpen As Action) As Form
-        For Each loOld As Form In FrontEndSession.OpenForms(psClassName)
-            FrontEndSession.OnUi(Sub() loOld.Close())
-        Next
-        FrontEndSession.OnUi(poOpen)
-        Dim loForm As Form = Nothing
-        Assert.True(FrontEndSession.WaitFor(Function()
-                                                loForm = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.GetType().Name = psClassName AndAlso f.Visible)
-                                                Return loForm IsNot Nothing
-                                            End Function), psClassName & " not open")
-        Return loForm
-    End Function
-
-    Private Shared Function Find(Of T As Control)(ByVal poParent As Control, ByVal psName As String) As T
-        Return FrontEndSession.OnUi(Function() CType(poParent.Controls.Find(psName, True).First(), T))
-    End Function
 
     Private Shared Function FindOfType(Of T As Control)(ByVal poParent As Control) As T
         For Each loChild As Control In poParent.Controls

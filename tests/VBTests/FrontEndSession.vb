@@ -1,5 +1,7 @@
 Imports System.Windows.Forms
+Imports DALLEDEX.APIPlus
 Imports DALLEDEX.T4Screen2
+Imports Xunit
 
 ''' <summary>
 ''' The front-end as Client.Main joins it, for the tests: a Core logged in to the stand-in trading server
@@ -136,6 +138,32 @@ Public NotInheritable Class FrontEndSession
         If loCore IsNot Nothing Then Close(loCore)
         If TypeOf loServer Is IDisposable Then CType(loServer, IDisposable).Dispose()
     End Sub
+
+    ''' <summary>The ES Jun27 market, loaded.</summary>
+    Public Shared Function GetES(ByVal poCore As Core) As Market
+        Dim loLoader As MarketLoader = FrontEndSession.OnUi(Function() poCore.Host.MarketData.GetMarket("CME_Eq", "ES", "XCME_Eq ES (M27)", False))
+        Assert.True(FrontEndSession.WaitFor(Function() loLoader.Complete AndAlso loLoader.Market IsNot Nothing), "ES not loaded")
+        Return loLoader.Market
+    End Function
+
+    ''' <summary>The one open window of the class that the call opens (a window already open is closed first).</summary>
+    Public Shared Function OpenWindow(ByVal psClassName As String, ByVal poOpen As Action) As Form
+        For Each loOld As Form In FrontEndSession.OpenForms(psClassName)
+            FrontEndSession.OnUi(Sub() loOld.Close())
+        Next
+        FrontEndSession.OnUi(poOpen)
+        Dim loForm As Form = Nothing
+        Assert.True(FrontEndSession.WaitFor(Function()
+                                                loForm = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.GetType().Name = psClassName AndAlso f.Visible)
+                                                Return loForm IsNot Nothing
+                                            End Function), psClassName & " not open")
+        Return loForm
+    End Function
+
+    ''' <summary>The control of the name inside the parent.</summary>
+    Public Shared Function Find(Of T As Control)(ByVal poParent As Control, ByVal psName As String) As T
+        Return FrontEndSession.OnUi(Function() CType(poParent.Controls.Find(psName, True).First(), T))
+    End Function
 
     Private Shared Function AllTexts(ByVal poControl As Control) As IEnumerable(Of String)
         Return {poControl.Text}.Concat(poControl.Controls.Cast(Of Control).SelectMany(Function(c) AllTexts(c)))
