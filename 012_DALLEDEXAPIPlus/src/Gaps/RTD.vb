@@ -116,11 +116,7 @@ Public NotInheritable Class RTD
             Case "AccountUPLTotalSettle" : field = "UPLSettle"
             Case "AccountUPLTotalMidPrice" : field = "UPLMidPrice"
             Case "AccountUPLTotalTheo" : field = "UPLTheo"
-            Case Else
-                If fieldalias Is Nothing OrElse Not fieldalias.StartsWith("Account") Then Return False
-                Dim sRest As String = fieldalias.Substring("Account".Length)
-                If Not mastrAccountFields.Contains(sRest) Then Return False
-                field = sRest
+            Case Else : Return TryGetPrefixedField(fieldalias, "Account", mastrAccountFields, field)
         End Select
         Return True
     End Function
@@ -155,16 +151,21 @@ Public NotInheritable Class RTD
             Case "PositionUPLTotalSettle" : field = "UPLSettle"
             Case "PositionUPLTotalMidPrice" : field = "UPLMidPrice"
             Case "PositionUPLTotalTheo" : field = "UPLTheo"
-            Case Else
-                If fieldalias Is Nothing OrElse Not fieldalias.StartsWith("Position") Then Return False
-                Dim sRest As String = fieldalias.Substring("Position".Length)
-                If Not mastrPositionFields.Contains(sRest) Then Return False
-                field = sRest
+            Case Else : Return TryGetPrefixedField(fieldalias, "Position", mastrPositionFields, field)
         End Select
         Return True
     End Function
 
 #End Region
+
+    ''' <summary>A column named the prefix and one of the add-in's fields gives that field.</summary>
+    Private Shared Function TryGetPrefixedField(ByVal fieldalias As String, ByVal prefix As String, ByVal fields As HashSet(Of String), ByRef field As String) As Boolean
+        If fieldalias Is Nothing OrElse Not fieldalias.StartsWith(prefix) Then Return False
+        Dim sRest As String = fieldalias.Substring(prefix.Length)
+        If Not fields.Contains(sRest) Then Return False
+        field = sRest
+        Return True
+    End Function
 
     Private Shared Function Quote(ByVal value As String) As String
         Return """" & If(value, "").Replace("""", """""") & """"
