@@ -20,12 +20,12 @@ Public Module ThreadUtil
         Return loThread
     End Function
 
-    ''' <summary>Waits for the thread to end; one that does not end in time is aborted.</summary>
-    Public Sub StopThread(poThread As Thread)
+    ''' <summary>Waits for the thread to end (StopTimeout unless given); one that does not end in time is aborted.</summary>
+    Public Sub StopThread(poThread As Thread, Optional piTimeout As Integer = StopTimeout)
         If poThread Is Nothing Then Return
         Try
             If poThread IsNot Thread.CurrentThread AndAlso (poThread.ThreadState And ThreadState.Unstarted) = 0 Then
-                If Not poThread.Join(StopTimeout) Then
+                If Not poThread.Join(piTimeout) Then
                     Trace.WriteLine(String.Format("ThreadUtil.StopThread: thread '{0}' did not stop, aborting", poThread.Name))
                     poThread.Abort()
                 End If
@@ -40,7 +40,7 @@ Public Module ThreadUtil
 
     ''' <summary>
     ''' Waits for all the threads to end within one StopTimeout together (not one each: at exit most of them
-    ''' never end on their own), then aborts those still running.
+    ''' never end on their own), aborting those still running.
     ''' </summary>
     Public Sub StopAllThreads()
         Dim loThreads As List(Of Thread)
@@ -49,23 +49,8 @@ Public Module ThreadUtil
         End SyncLock
         Dim ldEnd As Date = Date.UtcNow.AddMilliseconds(StopTimeout)
         For Each loThread As Thread In loThreads
-            If loThread.IsAlive AndAlso loThread IsNot Thread.CurrentThread Then
-                loThread.Join(CInt(Math.Max(0, (ldEnd - Date.UtcNow).TotalMilliseconds)))
-            End If
+            If loThread.IsAlive Then StopThread(loThread, CInt(Math.Max(0, (ldEnd - Date.UtcNow).TotalMilliseconds)))
         Next
-        For Each loThread As Thread In loThreads
-            If loThread.IsAlive AndAlso loThread IsNot Thread.CurrentThread Then
-                Trace.WriteLine(String.Format("ThreadUtil.StopThread: thread '{0}' did not stop, aborting", loThread.Name))
-                Try
-                    loThread.Abort()
-                Catch ex As Exception
-                    Trace.WriteLine(String.Format("ThreadUtil.StopThread: thread '{0}' {1}", loThread.Name, ex.Message))
-                End Try
-            End If
-        Next
-        SyncLock moThreads
-            moThreads.RemoveAll(Function(t) loThreads.Contains(t))
-        End SyncLock
     End Sub
 
     ''' <summary>Flushes and closes the trace listeners at exit.</summary>
