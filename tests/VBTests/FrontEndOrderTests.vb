@@ -3,6 +3,7 @@ Imports DALLEDEX
 Imports DALLEDEX.APIPlus
 Imports DALLEDEX.T4Screen2
 Imports Xunit
+Imports VBTests.FrontEndSession
 
 ''' <summary>
 ''' 019 (the front-end), order windows: order book, fill book, order ticket, OCO ticket, queued
@@ -86,18 +87,6 @@ Public Class FrontEndOrderTests
         Return loForm
     End Function
 
-    ''' <summary>A Friend member (a designer's control, a handler) of the object, by name.</summary>
-    Private Shared Function Member(ByVal poObject As Object, ByVal psName As String) As Object
-        Dim loType As Type = poObject.GetType()
-        Do While loType IsNot Nothing
-            Dim loProp As Reflection.PropertyInfo = loType.GetProperty(psName, Hidden Or Reflection.BindingFlags.DeclaredOnly)
-            If loProp IsNot Nothing Then Return loProp.GetValue(poObject)
-            Dim loField As Reflection.FieldInfo = loType.GetField(psName, Hidden Or Reflection.BindingFlags.DeclaredOnly)
-            If loField IsNot Nothing Then Return loField.GetValue(poObject)
-            loType = loType.BaseType
-        Loop
-        Throw New MissingMemberException(poObject.GetType().Name, psName)
-    End Function
 
     Private Shared Sub Invoke(ByVal poObject As Object, ByVal psMethod As String, ParamArray paArgs() As Object)
         FrontEndSession.OnUi(Sub() poObject.GetType().GetMethod(psMethod, Hidden).Invoke(poObject, paArgs))

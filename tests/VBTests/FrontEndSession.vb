@@ -165,6 +165,22 @@ Public NotInheritable Class FrontEndSession
         Return FrontEndSession.OnUi(Function() CType(poParent.Controls.Find(psName, True).First(), T))
     End Function
 
+    ''' <summary>A member of a window (most are Friend to the program), by name, from its class or a base class.</summary>
+    Public Shared Function Member(ByVal poObject As Object, ByVal psName As String) As Object
+        Const Flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.DeclaredOnly
+        Dim loType As Type = poObject.GetType()
+        Do While loType IsNot Nothing
+            Dim loProperty = loType.GetProperty(psName, Flags)
+            If loProperty IsNot Nothing Then Return loProperty.GetValue(poObject)
+            Dim loField = loType.GetField(psName, Flags)
+            If loField IsNot Nothing Then Return loField.GetValue(poObject)
+            Dim loMethod = loType.GetMethod(psName, Flags)
+            If loMethod IsNot Nothing Then Return loMethod
+            loType = loType.BaseType
+        Loop
+        Throw New MissingMemberException(poObject.GetType().Name, psName)
+    End Function
+
     Private Shared Function AllTexts(ByVal poControl As Control) As IEnumerable(Of String)
         Return {poControl.Text}.Concat(poControl.Controls.Cast(Of Control).SelectMany(Function(c) AllTexts(c)))
     End Function

@@ -3,6 +3,7 @@ Imports DALLEDEX
 Imports DALLEDEX.APIPlus
 Imports DALLEDEX.T4Screen2
 Imports Xunit
+Imports VBTests.FrontEndSession
 
 ''' <summary>
 ''' 019 (the front-end), strategy and risk windows: the option strategy solvers, the saved strategies,
@@ -11,21 +12,6 @@ Imports Xunit
 ''' </summary>
 Public Class FrontEndStrategyTests
 
-    ''' <summary>A member of a window (most are Friend to the program), by name, from its class or a base class.</summary>
-    Private Shared Function Member(ByVal poObject As Object, ByVal psName As String) As Object
-        Const Flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.DeclaredOnly
-        Dim loType As Type = poObject.GetType()
-        Do While loType IsNot Nothing
-            Dim loProperty = loType.GetProperty(psName, Flags)
-            If loProperty IsNot Nothing Then Return loProperty.GetValue(poObject)
-            Dim loField = loType.GetField(psName, Flags)
-            If loField IsNot Nothing Then Return loField.GetValue(poObject)
-            Dim loMethod = loType.GetMethod(psName, Flags)
-            If loMethod IsNot Nothing Then Return loMethod
-            loType = loType.BaseType
-        Loop
-        Throw New MissingMemberException(poObject.GetType().Name, psName)
-    End Function
 
     Private Shared Function GetMarket(ByVal poCore As Core, ByVal psExchange As String, ByVal psContract As String, ByVal psMarket As String) As Market
         Dim loLoader As MarketLoader = poCore.Host.MarketData.GetMarket(psExchange, psContract, psMarket, False)
