@@ -8,11 +8,12 @@ dotnet build DALLEDEX.sln -nologo -v q -clp:NoSummary
 [ "${1:-}" = test ] || exit 0
 runner=$(ls -d "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
 xvfb=()
-if [ -z "${DISPLAY:-}" ]; then xvfb=(xvfb-run -a -s "-screen 0 1280x1024x24"); fi
+# One X server for both test assemblies: a second xvfb-run -a can take the display number of the first one while that
+# server is still going away, and lose its socket to the old server's clean-up.
+if [ -z "${DISPLAY:-}" ]; then xvfb=(xvfb-run -a -e /dev/stderr -s "-screen 0 1280x1024x24"); fi
 status=0
-for t in tests/VBTests/bin/Debug/VBTests.dll tests/CSTests/bin/Debug/CSTests.dll; do
-  "${xvfb[@]}" mono "$runner" "$t" -parallel none -noshadow -xml "$t.xml" || status=1
-done
+"${xvfb[@]}" bash -c 'for t in "${@:2}"; do mono "$1" "$t" -parallel none -noshadow -xml "$t.xml" || s=1; done; exit ${s:-0}' \
+  - "$runner" tests/VBTests/bin/Debug/VBTests.dll tests/CSTests/bin/Debug/CSTests.dll || status=1
 python3 - tests/*/bin/Debug/*Tests.dll.xml <<'PY'
 import sys, xml.etree.ElementTree as ET
 p = f = s = 0
