@@ -20,13 +20,23 @@ Public Class FrontEndOrderTests
         Dim loLoader As MarketLoader = FrontEndSession.OnUi(Function() poCore.Host.MarketData.GetMarket("CME_Eq", "ES", ES, False))
         Assert.True(FrontEndSession.WaitFor(Function() loLoader.Complete AndAlso loLoader.Market IsNot Nothing), "ES not loaded")
         Dim loMarket As Market = loLoader.Market
-        FrontEndSession.OnUi(Sub() loMarket.DepthSubscribe(DepthBuffer.Book_Trades, DepthLevels.All))
+        ' Held as the program's windows hold a book: each later re-check of the subscription keeps it.
+        FrontEndSession.OnUi(Sub()
+                                 RemoveHandler loMarket.MarketCheckSubscription, AddressOf KeepBook
+                                 AddHandler loMarket.MarketCheckSubscription, AddressOf KeepBook
+                                 loMarket.DepthSubscribe(DepthBuffer.Book_Trades, DepthLevels.All)
+                             End Sub)
         Assert.True(FrontEndSession.WaitFor(Function()
                                                 Dim loDepth As MarketDepth = loMarket.GetDepth()
                                                 Return loDepth IsNot Nothing AndAlso loDepth.Bids.Count > 0 AndAlso loDepth.Offers.Count > 0
                                             End Function), "no ES book")
         Return loMarket
     End Function
+
+    Private Shared Sub KeepBook(ByVal poMarket As Market, ByRef penDepthBuffer As DepthBuffer, ByRef penDepthLevels As DepthLevels)
+        penDepthBuffer = poMarket.DepthSubscribeAtLeast(DepthBuffer.Book_Trades, penDepthBuffer)
+        penDepthLevels = poMarket.DepthSubscribeAtLeast(DepthLevels.All, penDepthLevels)
+    End Sub
 
     ''' <summary>A price the given ticks from the best bid (the best offer when the bid side is empty: other front-ends trade the same book).</summary>
     Private Shared Function NearMarket(ByVal poMarket As Market, ByVal piTicks As Integer) As Price
