@@ -30,6 +30,10 @@ Public Class ServerOrder
     ''' <summary>Every change of the order, as sent in an order history.</summary>
     Public ReadOnly History As New List(Of MsgOrderHistoryItem2)
     Public Revision As Integer
+    ''' <summary>The orders of its OCO submission, itself among them: a fill of one cancels the others.</summary>
+    Public OcoGroup As List(Of ServerOrder)
+    ''' <summary>The session that submitted it (it sends the cancel of the order's OCO group).</summary>
+    Public Session As ClientSession
 
     Public ReadOnly Property WorkingVolume As Integer
         Get

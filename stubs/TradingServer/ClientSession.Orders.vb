@@ -176,6 +176,7 @@ Partial Public Class ClientSession
         Dim oAccount = OwnAccount(poMsg.AccountID)
         Dim oBook As MarketBook = Nothing
         moServer.Books.TryGetValue(poMsg.MarketID, oBook)
+        Dim oOco As List(Of ServerOrder) = If(poMsg.OrderLink = OrderLink.OCO, New List(Of ServerOrder), Nothing)
         For Each oItem As MsgOrderSubmission2.Order In poMsg.Orders
             Dim oOrder As New ServerOrder With {
                 .UniqueID = oItem.UniqueID,
@@ -193,6 +194,7 @@ Partial Public Class ClientSession
                 .Tag = oItem.Tag,
                 .Username = moUser.Username,
                 .UserID = moUser.UserID,
+                .Session = Me,
                 .Triggered = Not (oItem.PriceType = PriceType.StopMarket OrElse oItem.PriceType = PriceType.StopLimit)}
             Dim sReject As String = CheckOrder(oAccount, oBook, oItem)
             ' A valid order on a market the data file marks RejectOrders is rejected by the exchange:
@@ -209,6 +211,7 @@ Partial Public Class ClientSession
                 Continue For
             End If
             oAccount.Orders(oOrder.UniqueID) = oOrder
+            If oOco IsNot Nothing Then oOco.Add(oOrder) : oOrder.OcoGroup = oOco
             RecordHistory(oOrder, OrderChange.SubmitSuccess, "")
             SendOrderUpdate(oAccount, OrderUpdate(oOrder, OrderChange.SubmitSuccess, ""))
             Dim oTrades = oBook.Submit(oOrder)
@@ -262,14 +265,19 @@ Partial Public Class ClientSession
                 SendFailed(poMsg.AccountID, poMsg.MarketID, oItem.UniqueID, OrderChange.DeleteFailed, "Order is not working")
                 Continue For
             End If
-            oOrder.Status = OrderStatus.Finished
-            oOrder.ChangeTime = Date.UtcNow
-            Dim oBook = moServer.Books(oOrder.Market.MarketID)
-            oBook.Remove(oOrder)
-            RecordHistory(oOrder, OrderChange.DeleteSuccess, "")
-            SendOrderUpdate(oAccount, OrderUpdate(oOrder, OrderChange.DeleteSuccess, ""))
-            moServer.PublishMarket(oBook, New List(Of BookTrade))
+            PullOrder(oAccount, oOrder, OrderChange.DeleteSuccess, "")
         Next
+    End Sub
+
+    ''' <summary>Takes a working order out of its book, finished, and tells the account's sessions.</summary>
+    Friend Sub PullOrder(poAccount As AccountState, poOrder As ServerOrder, penChange As OrderChange, psDetail As String)
+        poOrder.Status = OrderStatus.Finished
+        poOrder.ChangeTime = Date.UtcNow
+        Dim oBook = moServer.Books(poOrder.Market.MarketID)
+        oBook.Remove(poOrder)
+        RecordHistory(poOrder, penChange, psDetail)
+        SendOrderUpdate(poAccount, OrderUpdate(poOrder, penChange, psDetail))
+        moServer.PublishMarket(oBook, New List(Of BookTrade))
     End Sub
 
     Private Sub ProcessStatusRequest(poMsg As MsgOrderStatusRequest)

@@ -158,6 +158,10 @@ Public Class Server
             For Each oSession In moSessions
                 If oSession.FollowsAccount(oGroup.Key) Then oSession.SendFills(oAccount, poBook, oOrders, oGroup.ToList)
             Next
+            ' A fill of an OCO order cancels the other orders submitted with it.
+            For Each oOther In oOrders.Where(Function(o) o.OcoGroup IsNot Nothing).SelectMany(Function(o) o.OcoGroup).Where(Function(o) o.WorkingVolume > 0 AndAlso Not oOrders.Contains(o)).ToList
+                oOther.Session.PullOrder(oAccount, oOther, OrderChange.Cancelled, "OCO: another order of the group filled")
+            Next
         Next
     End Sub
 

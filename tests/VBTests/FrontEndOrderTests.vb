@@ -419,6 +419,14 @@ Public Class FrontEndOrderTests
             Assert.Equal(CType(loLimit, Price?), loLimitOrder.CurrentLimitPrice)
             Assert.Equal(CType(loStop, Price?), loStopOrder.CurrentStopPrice)
             Assert.True(FrontEndSession.WaitFor(Function() Not loForm.Visible), "OCO ticket still shown after Submit")
+            ' A fill of one cancels the other: the limit revised up to the best offer fills.
+            Dim loOffer As Price = FrontEndSession.OnUi(Function() loMarket.GetDepth().Offers.GetByIndex(0).Price.Value)
+            FrontEndSession.OnUi(Sub()
+                                     Dim loRevise As OrderRevise = loCore.Host.AccountData.OrderRevise()
+                                     loRevise.Add(loLimitOrder, 1, loOffer, Nothing, Nothing, Nothing, 0, 0)
+                                     loRevise.Revise()
+                                 End Sub)
+            Assert.True(FrontEndSession.WaitFor(Function() Not loLimitOrder.IsWorking AndAlso Not loStopOrder.IsWorking), "the stop still working after the limit filled")
         Finally
             If loNew IsNot Nothing Then loNew.ForEach(Sub(o) PullIfWorking(loCore, o))
             FrontEndSession.OnUi(Sub() loForm.Hide())
