@@ -285,4 +285,44 @@ Public Class FrontEndMarketTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The main window's DDE server answers the link the program copies for a market (as a
+    ''' spreadsheet's DDE formula asks it) with the market's best bid, and its advise loop pushes
+    ''' the bid again as the book moves.
+    ''' </summary>
+    <Fact>
+    Public Sub DDE_MarketLinkGivesTheBestBidAndPushesItAsTheBookMoves()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loMarket As Market = GetES(loCore)
+        FrontEndSession.OnUi(Sub() loCore.Forms.MainForm.Show())
+        Dim lsLink As String = Nothing
+        Assert.True(DDE.TryGetMarketLink(loMarket, "BestBidPrice", lsLink))
+        Dim loLink As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(lsLink, "^=(\w+)\|'(.+)'!(\w+)$")
+        Assert.True(loLink.Success, lsLink)
+        Using loClient As New NDde.Client.DdeClient(loLink.Groups(1).Value, loLink.Groups(2).Value)
+            loClient.Connect()
+            ' As a spreadsheet does: the advise loop first (it makes the market's topic), then the request.
+            Dim loPushed As New List(Of String)
+            AddHandler loClient.Advise, Sub(sender, e)
+                                            SyncLock loPushed
+                                                loPushed.Add(e.Text)
+                                            End SyncLock
+                                        End Sub
+            loClient.StartAdvise(loLink.Groups(3).Value, 1, True, 5000)
+            Dim lsBid As String = Nothing, lsBook As String = Nothing
+            Assert.True(FrontEndSession.WaitFor(Function()
+                                                    lsBid = loClient.Request(loLink.Groups(3).Value, 5000)
+                                                    Dim loDepth As MarketDepth = loMarket.GetDepth()
+                                                    lsBook = If(loDepth Is Nothing OrElse loDepth.Bids.Count = 0, "", loDepth.Bids.GetByIndex(0).Price.Value.ToString())
+                                                    Dim ldBid As Decimal
+                                                    Return lsBook <> "" AndAlso Decimal.TryParse(lsBid, Globalization.NumberStyles.Number, Globalization.CultureInfo.InvariantCulture, ldBid) AndAlso ldBid = Decimal.Parse(lsBook, Globalization.CultureInfo.InvariantCulture)
+                                                End Function), "DDE bid " & lsBid & ", book " & lsBook)
+            Assert.True(FrontEndSession.WaitFor(Function()
+                                                    SyncLock loPushed
+                                                        Return loPushed.Distinct().Count() >= 2
+                                                    End SyncLock
+                                                End Function), "DDE pushed " & String.Join(",", loPushed))
+        End Using
+    End Sub
+
 End Class

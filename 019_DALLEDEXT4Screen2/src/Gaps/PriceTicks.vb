@@ -5,7 +5,7 @@ Public Module PriceTicks
 
     <Extension()>
     Public Function ToTicks(ByVal poPrice As Price, ByVal poMarket As Price.IMarketConversion) As Decimal
-        Return poMarket.VPT.PriceToIncrements(poPrice)
+        Return poPrice.ToIncrements(poMarket)
     End Function
 
 End Module
