@@ -161,13 +161,19 @@ public class ChartTests
             chart.BarInterval = new BarInterval(ChartType.Bar, ChartInterval.Minute, 30, 0d);
             chart.LoadChart(market);
 
-            // the dummy market answers the history request on a pool thread; the chart takes
-            // the data on its UI timer
+            // the dummy market answers the history requests (today first, then the days before) on
+            // pool threads; the chart takes the data on its UI timer: the bars are read once their
+            // count has stood still for a second
             var until = DateTime.Now.AddSeconds(20);
-            while (DateTime.Now < until && (chart.PrimaryBars.BarData == null || chart.PrimaryBars.BarData.Count < 10))
+            int seen = -1;
+            var since = DateTime.Now;
+            while (DateTime.Now < until)
             {
                 Application.DoEvents();
                 System.Threading.Thread.Sleep(20);
+                int count = chart.PrimaryBars.BarData == null ? 0 : chart.PrimaryBars.BarData.Count;
+                if (count != seen) { seen = count; since = DateTime.Now; }
+                else if (count >= 10 && DateTime.Now - since > TimeSpan.FromSeconds(1)) break;
             }
             var bars = chart.PrimaryBars.BarData;
             Assert.True(bars.Count >= 10, "bars loaded: " + bars.Count);
