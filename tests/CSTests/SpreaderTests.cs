@@ -195,7 +195,7 @@ namespace CSTests
                     host = new Host(APIServerType.Simulator, "SpreaderTests", Guid.NewGuid().ToString(), "STANDIN", "trader", "trade123");
                     host.LoginSuccess += () => loggedIn = true;
                     Assert.True(WaitFor(() => loggedIn), "no login");
-                    Assert.True(WaitFor(() => host.AccountData.Accounts["A1001"] != null && host.AccountData.Accounts["A1001"].Complete), "account not complete");
+                    Assert.True(WaitFor(() => host.AccountData.Accounts["00000000-0000-0000-0000-000000001001"] != null && host.AccountData.Accounts["00000000-0000-0000-0000-000000001001"].Complete), "account not complete");
                     body(host);
                 }
                 finally
@@ -262,7 +262,7 @@ namespace CSTests
 
                 // Buying one spread at its offer buys one ES and sells one NQ; the account then
                 // shows the spread position.
-                Account account = host.AccountData.Accounts["A1001"];
+                Account account = host.AccountData.Accounts["00000000-0000-0000-0000-000000001001"];
                 Assert.Equal(OrderSendResult.Success, Buy(host, account, spread, spread.GetDepth().BestOffer.Price.Value.AddIncrements(spread, 4)));
                 Assert.True(WaitFor(() => Net(account, es) == 1 && Net(account, nq) == -1), "legs not filled: ES " + Net(account, es) + ", NQ " + Net(account, nq));
                 Assert.True(WaitFor(() => Net(account, spread) == 1), "spread position: " + Net(account, spread));
@@ -295,7 +295,7 @@ namespace CSTests
             spread.DepthSubscribe(DepthBuffer.Book_Trades, DepthLevels.All);
             Assert.True(WaitFor(() => !spread.GetDepth().BestOffer.IsEmpty), "spread not quoted");
 
-            Account account = host.AccountData.Accounts["A1002"];
+            Account account = host.AccountData.Accounts["00000000-0000-0000-0000-000000001002"];
             Assert.True(WaitFor(() => account.Complete), "account not complete");
             Assert.Equal(OrderSendResult.Success, Buy(host, account, spread, spread.GetDepth().BestOffer.Price.Value.AddIncrements(spread, 4)));
             Assert.True(WaitFor(() => account.Positions[es] != null && account.Positions[es].Buys == 1 && account.Positions[es].Sells == 1),

@@ -159,9 +159,9 @@ Public Class APIPlusTests
             ' The exchanges, contracts and accounts the server sent are in the host's lists.
             Assert.True(WaitFor(Function() oHost.MarketData.GetContract("CME_Eq", "ES") IsNot Nothing), "contract ES missing")
             Assert.True(WaitFor(Function() oHost.MarketData.Exchanges("NYMEX") IsNot Nothing), "exchange NYMEX missing")
-            Assert.True(WaitFor(Function() oHost.AccountData.Accounts("A1001") IsNot Nothing AndAlso oHost.AccountData.Accounts("A1001").Complete), "account A1001 not complete")
-            ' The accounts come one after another: A1002 may follow A1001's snapshot.
-            Assert.True(WaitFor(Function() oHost.AccountData.Accounts("A1002") IsNot Nothing), "account A1002 missing")
+            Assert.True(WaitFor(Function() oHost.AccountData.Accounts("00000000-0000-0000-0000-000000001001") IsNot Nothing AndAlso oHost.AccountData.Accounts("00000000-0000-0000-0000-000000001001").Complete), "account SI-1001 not complete")
+            ' The accounts come one after another: SI-1002 may follow SI-1001's snapshot.
+            Assert.True(WaitFor(Function() oHost.AccountData.Accounts("00000000-0000-0000-0000-000000001002") IsNot Nothing), "account SI-1002 missing")
 
             ' A depth subscription receives the book.
             Dim oLoader As MarketLoader = oHost.MarketData.GetMarket("CME_Eq", "ES", "XCME_Eq ES (M27)", False)
@@ -177,7 +177,7 @@ Public Class APIPlusTests
             Assert.True(WaitFor(Function() oDepth IsNot Nothing AndAlso oDepth.Bids.Count > 0 AndAlso oDepth.Offers.Count > 0), "no book")
 
             ' A bid below the market works; revised to the offer it fills and the account is long one.
-            Dim oAccount As Account = oHost.AccountData.Accounts("A1001")
+            Dim oAccount As Account = oHost.AccountData.Accounts("00000000-0000-0000-0000-000000001001")
             Dim oOrder As Order = Nothing
             Dim bFilled As Boolean = False
             AddHandler oAccount.OrderAdded, Sub(a, p, orders)

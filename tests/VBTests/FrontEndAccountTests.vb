@@ -9,8 +9,8 @@ Imports VBTests.FrontEndSession
 ''' <summary>
 ''' 019 (the front-end), account windows and tools: account board, firm board, account contract,
 ''' account activity, account report, alert manager, support, properties, user settings and account
-''' groups, opened as the main window opens them, against the stand-in (user trader, accounts A1001
-''' and A1002).
+''' groups, opened as the main window opens them, against the stand-in (user trader, accounts SI-1001
+''' and SI-1002).
 ''' </summary>
 Public Class FrontEndAccountTests
 
@@ -47,7 +47,7 @@ Public Class FrontEndAccountTests
     End Function
 
     ''' <summary>
-    ''' The account board lists the user's accounts with their balance; a fill in A1001 adds the
+    ''' The account board lists the user's accounts with their balance; a fill in SI-1001 adds the
     ''' position under the account with its net and the buys.
     ''' </summary>
     <Fact>
@@ -55,13 +55,13 @@ Public Class FrontEndAccountTests
         Dim loCore As Core = FrontEndSession.Core
         Dim loForm As Form = OpenWindow("frmAccountBoard2", Sub() loCore.NewAccountBoardWindow(Nothing, AccountBoard.Definitions.AccountViewType.All))
         Dim loGrid As StackedGridView = Find(Of StackedGridView)(loForm, "pgAccounts")
-        Assert.True(FrontEndSession.WaitFor(Function() Rows(loGrid).ContainsKey("A1001") AndAlso Rows(loGrid).ContainsKey("A1002")), "accounts not listed")
-        Dim loRow As StackedGridViewRow = Rows(loGrid)("A1001")
+        Assert.True(FrontEndSession.WaitFor(Function() Rows(loGrid).ContainsKey("00000000-0000-0000-0000-000000001001") AndAlso Rows(loGrid).ContainsKey("00000000-0000-0000-0000-000000001002")), "accounts not listed")
+        Dim loRow As StackedGridViewRow = Rows(loGrid)("00000000-0000-0000-0000-000000001001")
         Assert.Equal("SI-1001", loRow.RowData(AccountBoardGridDataAdapter.AccountDataIndex.AccountNumber))
 
-        Dim loMarket As Market = BuyOneES(loCore, "A1001")
-        Dim lsPosition As String = "A1001|" & loMarket.MarketID
-        Dim loPosition As Position = loCore.Host.AccountData.Accounts("A1001").Positions(loMarket)
+        Dim loMarket As Market = BuyOneES(loCore, "00000000-0000-0000-0000-000000001001")
+        Dim lsPosition As String = "00000000-0000-0000-0000-000000001001|" & loMarket.MarketID
+        Dim loPosition As Position = loCore.Host.AccountData.Accounts("00000000-0000-0000-0000-000000001001").Positions(loMarket)
         Assert.True(FrontEndSession.WaitFor(Function() Rows(loGrid).ContainsKey(lsPosition) AndAlso
                                                 CInt(Rows(loGrid)(lsPosition).RowData(AccountBoardGridDataAdapter.PositionDataIndex.PositionBuys)) = loPosition.Buys), "position not shown: " & String.Join(",", Rows(loGrid).Keys) & " " & loPosition.Buys)
         Assert.Equal(loPosition.Net, CInt(Rows(loGrid)(lsPosition).RowData(AccountBoardGridDataAdapter.PositionDataIndex.PositionNet)))
@@ -69,7 +69,7 @@ Public Class FrontEndAccountTests
     End Sub
 
     ''' <summary>
-    ''' The firm board lists the firm STANDIN; a fill in A1001 shows under the firm as the position
+    ''' The firm board lists the firm STANDIN; a fill in SI-1001 shows under the firm as the position
     ''' of the firm's group account in that market, with its buys and net.
     ''' </summary>
     <Fact>
@@ -79,7 +79,7 @@ Public Class FrontEndAccountTests
         Dim loGrid As StackedGridView = Find(Of StackedGridView)(loForm, "pgFirms")
         Assert.True(FrontEndSession.WaitFor(Function() Rows(loGrid).ContainsKey("STANDIN")), "firm not listed")
 
-        Dim loMarket As Market = BuyOneES(loCore, "A1001")
+        Dim loMarket As Market = BuyOneES(loCore, "00000000-0000-0000-0000-000000001001")
         Dim loGroup As Account = loCore.FirmsUnsorted("STANDIN").Group
         Dim lsPosition As String = loGroup.AccountID & "|" & loMarket.MarketID
         Dim loPosition As Position = loGroup.Positions(loMarket)
@@ -97,13 +97,13 @@ Public Class FrontEndAccountTests
     Public Sub AccountContract_SumsThePositionsOfTheContractByExpiry()
         Dim loCore As Core = FrontEndSession.Core
         Dim loMarket As Market = GetES(loCore)
-        Dim loAccount As Account = loCore.Host.AccountData.Accounts("A1001")
+        Dim loAccount As Account = loCore.Host.AccountData.Accounts("00000000-0000-0000-0000-000000001001")
         Dim loForm As Form = OpenWindow("frmAccountContract", Sub() loCore.NewAccountContractWindow(Nothing, loMarket.Contract, loAccount))
         Dim loGrid As DALLEDEX.T4Grid.T4Grid = Find(Of DALLEDEX.T4Grid.T4Grid)(loForm, "pgAC")
         Dim lfBuys As Func(Of String, Integer) = Function(psMonth) FrontEndSession.OnUi(Function() loGrid.Rows.Cast(Of DALLEDEX.T4Grid.GridRow).
                                                        Where(Function(r) CStr(r(AccountContract.AccountContract.ACColDataIndex.Month)) = psMonth).
                                                        Select(Function(r) CInt(r(AccountContract.AccountContract.ACColDataIndex.Buys))).DefaultIfEmpty(-1).First())
-        BuyOneES(loCore, "A1001")
+        BuyOneES(loCore, "00000000-0000-0000-0000-000000001001")
         Dim liBuys As Integer = loAccount.Positions(loMarket).Buys
         Assert.True(FrontEndSession.WaitFor(Function() lfBuys("M27") = liBuys AndAlso lfBuys("Total") = liBuys), "M27 " & lfBuys("M27") & " total " & lfBuys("Total") & " buys " & liBuys)
         FrontEndSession.OnUi(Sub() loForm.Close())
@@ -113,11 +113,11 @@ Public Class FrontEndAccountTests
     <Fact>
     Public Sub AccountActivity_ListsTheOrderAndItsFill()
         Dim loCore As Core = FrontEndSession.Core
-        Dim loAccount As Account = loCore.Host.AccountData.Accounts("A1001")
+        Dim loAccount As Account = loCore.Host.AccountData.Accounts("00000000-0000-0000-0000-000000001001")
         Dim loForm As Form = OpenWindow("frmAccountActivity", Sub() loCore.NewAccountActivityWindow(Nothing, loAccount, AccountActivity.AccountActivityGrid.ActivityViewType.All))
         Dim loGrid As DALLEDEX.T4Grid.T4Grid = Find(Of DALLEDEX.T4Grid.T4Grid)(loForm, "pgActivity")
         Dim liBefore As Integer = FrontEndSession.OnUi(Function() loGrid.RowCount)
-        BuyOneES(loCore, "A1001")
+        BuyOneES(loCore, "00000000-0000-0000-0000-000000001001")
         ' Status and activity text are the grid's slots 2 and 3.
         Dim lfRows As Func(Of List(Of String)) = Function() FrontEndSession.OnUi(Function() loGrid.Rows.Cast(Of DALLEDEX.T4Grid.GridRow).Select(Function(r) CStr(r(2)) & "|" & CStr(r(3))).ToList())
         Assert.True(FrontEndSession.WaitFor(Function() lfRows().Any(Function(r) r.StartsWith("Fill|") AndAlso r.Contains("Buy"))), String.Join(vbLf, lfRows()))
@@ -132,8 +132,8 @@ Public Class FrontEndAccountTests
     <Fact>
     Public Sub AccountReport_ReportsTheTradesOfEachMarket()
         Dim loCore As Core = FrontEndSession.Core
-        Dim loAccount As Account = loCore.Host.AccountData.Accounts("A1002")
-        Dim loMarket As Market = BuyOneES(loCore, "A1002")
+        Dim loAccount As Account = loCore.Host.AccountData.Accounts("00000000-0000-0000-0000-000000001002")
+        Dim loMarket As Market = BuyOneES(loCore, "00000000-0000-0000-0000-000000001002")
         FrontEndSession.OnUi(Sub()
                                  Dim loSubmit As OrderSubmit = loCore.Host.AccountData.OrderSubmit(OrderSource.Unknown)
                                  loSubmit.Add(loAccount, loMarket, BuySell.Sell, PriceType.Market, TimeType.Normal, 1)
@@ -288,7 +288,7 @@ Public Class FrontEndAccountTests
         Assert.NotNull(loGroup)
         Try
             Assert.Equal(2, loGroup.GroupMembers.Count)
-            Assert.True(loGroup.GroupMembers.Contains("A1001") AndAlso loGroup.GroupMembers.Contains("A1002"))
+            Assert.True(loGroup.GroupMembers.Contains("00000000-0000-0000-0000-000000001001") AndAlso loGroup.GroupMembers.Contains("00000000-0000-0000-0000-000000001002"))
         Finally
             FrontEndSession.OnUi(Sub() loGroup.SetDeleted(True))
         End Try

@@ -288,7 +288,7 @@ Public Class FrontEndMarketTests
     ''' <summary>
     ''' The main window's DDE server answers the link the program copies for a market (as a
     ''' spreadsheet's DDE formula asks it) with the market's best bid, and its advise loop pushes
-    ''' the bid again as the book moves.
+    ''' the bid again as the book moves; an account's link gives its balance.
     ''' </summary>
     <Fact>
     Public Sub DDE_MarketLinkGivesTheBestBidAndPushesItAsTheBookMoves()
@@ -322,6 +322,15 @@ Public Class FrontEndMarketTests
                                                         Return loPushed.Distinct().Count() >= 2
                                                     End SyncLock
                                                 End Function), "DDE pushed " & String.Join(",", loPushed))
+        End Using
+        ' An account's link names the account by its ID in the topic, and reads the same way.
+        Dim loAccount As Account = loCore.Host.AccountData.Accounts("00000000-0000-0000-0000-000000001001")
+        Assert.True(DDE.TryGetAccountLink(loAccount, "AccountBalance", lsLink))
+        loLink = Text.RegularExpressions.Regex.Match(lsLink, "^=(\w+)\|'(.+)'!(\w+)$")
+        Using loClient As New NDde.Client.DdeClient(loLink.Groups(1).Value, loLink.Groups(2).Value)
+            loClient.Connect()
+            loClient.StartAdvise(loLink.Groups(3).Value, 1, True, 5000)
+            Assert.Equal(loAccount.Display.Balance().ToString(), loClient.Request(loLink.Groups(3).Value, 5000))
         End Using
     End Sub
 

@@ -112,7 +112,7 @@ Public Class FrontEndOptionTests
             Dim loCall As Market = loES.Markets.Item("XCME_EqOp ES (M27) C 5600")
             Assert.True(FrontEndSession.WaitFor(Function() Not loCall.GetDepth.DisplayBestOffer.IsEmpty), "no offer")
             Dim loSubmit As OrderSubmit = loCore.Host.AccountData.OrderSubmit(DALLEDEX.OrderSource.Unknown)
-            loSubmit.Add(loCore.Host.AccountData.Accounts("A1001"), loCall, DALLEDEX.BuySell.Buy, DALLEDEX.PriceType.Limit, DALLEDEX.TimeType.Normal, 1, loCall.GetDepth.DisplayBestOffer.Price)
+            loSubmit.Add(loCore.Host.AccountData.Accounts("00000000-0000-0000-0000-000000001001"), loCall, DALLEDEX.BuySell.Buy, DALLEDEX.PriceType.Limit, DALLEDEX.TimeType.Normal, 1, loCall.GetDepth.DisplayBestOffer.Price)
             Assert.Equal(DALLEDEX.OrderSendResult.Success, loSubmit.Submit())
             Assert.True(FrontEndSession.WaitFor(Function() Shown(loGrid).Any(Function(r) r("Description").Contains("5600C"))), "no 5600 call trade listed")
             For Each loRow In Shown(loGrid)

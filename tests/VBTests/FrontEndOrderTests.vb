@@ -8,7 +8,7 @@ Imports VBTests.FrontEndSession
 ''' <summary>
 ''' 019 (the front-end), order windows: order book, fill book, order ticket, OCO ticket, queued
 ''' order ticket, order details, price confirm and order templates, opened as the program opens
-''' them, against the stand-in (user trader, accounts A1001 and A1002, ES Jun27).
+''' them, against the stand-in (user trader, accounts SI-1001 and SI-1002, ES Jun27).
 ''' </summary>
 Public Class FrontEndOrderTests
 
@@ -123,14 +123,14 @@ Public Class FrontEndOrderTests
 
     ''' <summary>
     ''' The order book, opened as the main window's menu opens it (no view asked for: the All view),
-    ''' lists the working ES order A1001 has; its revise ticket, opened on the focused row, revises the
+    ''' lists the working ES order SI-1001 has; its revise ticket, opened on the focused row, revises the
     ''' volume; in the Working view, Pull on the toolbar pulls what the view shows and the order
     ''' leaves the view.
     ''' </summary>
     <Fact>
     Public Sub OrderBook_ListsWorkingOrders_ReviseTicketRevises_PullPulls()
         Dim loCore As Core = FrontEndSession.Core
-        Dim loAccount As Account = GetAccount(loCore, "A1001")
+        Dim loAccount As Account = GetAccount(loCore, "00000000-0000-0000-0000-000000001001")
         Dim loMarket As Market = GetES(loCore)
         Dim loOrder As Order = SendES(loCore, loAccount, loMarket, 3, 30)
         Dim loForm As Form = OpenWindow("frmOrderBook", Sub() loCore.NewOrderbookWindow(Nothing, "", T4Screen2.OrderBook.OrderBookGrid.OrderViewType.Undefined))
@@ -177,13 +177,13 @@ Public Class FrontEndOrderTests
     <Fact>
     Public Sub OrderBook_ViewsSelectFilledCanceledAndWorkingOrders()
         Dim loCore As Core = FrontEndSession.Core
-        Dim loAccount As Account = GetAccount(loCore, "A1002")
+        Dim loAccount As Account = GetAccount(loCore, "00000000-0000-0000-0000-000000001002")
         Dim loMarket As Market = GetES(loCore)
         Dim loFilled As Order = SendES(loCore, loAccount, loMarket, 1, Nothing)
         Dim loPulled As Order = SendES(loCore, loAccount, loMarket, 2, 40)
         PullIfWorking(loCore, loPulled)
         Assert.True(FrontEndSession.WaitFor(Function() Not loPulled.IsWorking), "order not pulled")
-        Dim loForm As Form = OpenWindow("frmOrderBook", Sub() loCore.NewOrderbookWindow(Nothing, "A1002", T4Screen2.OrderBook.OrderBookGrid.OrderViewType.Filled))
+        Dim loForm As Form = OpenWindow("frmOrderBook", Sub() loCore.NewOrderbookWindow(Nothing, "00000000-0000-0000-0000-000000001002", T4Screen2.OrderBook.OrderBookGrid.OrderViewType.Filled))
         Dim loGrid As Object = Member(loForm, "obOrderBookGrid")
         Dim loRows As T4Grid.T4Grid = CType(Member(loGrid, "pgOrders"), T4Grid.T4Grid)
         Dim loShows = Function(peView As T4Screen2.OrderBook.OrderBookGrid.OrderViewType, poOrder As Order) FrontEndSession.OnUi(Function()
@@ -202,15 +202,15 @@ Public Class FrontEndOrderTests
     End Sub
 
     ''' <summary>
-    ''' The fill book of A1002 lists a market order's fill (one row per order and fill price, with
+    ''' The fill book of SI-1002 lists a market order's fill (one row per order and fill price, with
     ''' the filled volume); Details on the focused fill opens the order details with its trade.
     ''' </summary>
     <Fact>
     Public Sub FillBook_ListsTheFill_DetailsShowItsTrade()
         Dim loCore As Core = FrontEndSession.Core
-        Dim loAccount As Account = GetAccount(loCore, "A1002")
+        Dim loAccount As Account = GetAccount(loCore, "00000000-0000-0000-0000-000000001002")
         Dim loMarket As Market = GetES(loCore)
-        Dim loForm As Form = OpenWindow("frmFillBook", Sub() loCore.NewFillbookWindow(Nothing, "A1002"))
+        Dim loForm As Form = OpenWindow("frmFillBook", Sub() loCore.NewFillbookWindow(Nothing, "00000000-0000-0000-0000-000000001002"))
         Dim loGrid As Object = Member(loForm, "obFillBookGrid")
         Dim loRows As T4Grid.T4Grid = CType(Member(loGrid, "pgFills"), T4Grid.T4Grid)
         Dim loOrder As Order = SendES(loCore, loAccount, loMarket, 2, Nothing)
@@ -259,10 +259,10 @@ Public Class FrontEndOrderTests
     <Fact>
     Public Sub FillBook_DayFilterKeepsTodaysFillsUnderCurrentOnly()
         Dim loCore As Core = FrontEndSession.Core
-        Dim loAccount As Account = GetAccount(loCore, "A1002")
+        Dim loAccount As Account = GetAccount(loCore, "00000000-0000-0000-0000-000000001002")
         Dim loMarket As Market = GetES(loCore)
         Dim loOrder As Order = SendES(loCore, loAccount, loMarket, 1, Nothing)
-        Dim loForm As Form = OpenWindow("frmFillBook", Sub() loCore.NewFillbookWindow(Nothing, "A1002"))
+        Dim loForm As Form = OpenWindow("frmFillBook", Sub() loCore.NewFillbookWindow(Nothing, "00000000-0000-0000-0000-000000001002"))
         Dim loGrid As Object = Member(loForm, "obFillBookGrid")
         Dim loRows As T4Grid.T4Grid = CType(Member(loGrid, "pgFills"), T4Grid.T4Grid)
         Dim loDay As DropDownLabelCheckBox = CType(Member(loGrid, "ddcbDay"), DropDownLabelCheckBox)
@@ -287,10 +287,10 @@ Public Class FrontEndOrderTests
     <Fact>
     Public Sub FillBook_SaveToExcelWritesTheFills()
         Dim loCore As Core = FrontEndSession.Core
-        Dim loAccount As Account = GetAccount(loCore, "A1002")
+        Dim loAccount As Account = GetAccount(loCore, "00000000-0000-0000-0000-000000001002")
         Dim loMarket As Market = GetES(loCore)
         Dim loOrder As Order = SendES(loCore, loAccount, loMarket, 1, Nothing)
-        Dim loForm As Form = OpenWindow("frmFillBook", Sub() loCore.NewFillbookWindow(Nothing, "A1002"))
+        Dim loForm As Form = OpenWindow("frmFillBook", Sub() loCore.NewFillbookWindow(Nothing, "00000000-0000-0000-0000-000000001002"))
         Dim loGrid As Object = Member(loForm, "obFillBookGrid")
         Dim loRows As T4Grid.T4Grid = CType(Member(loGrid, "pgFills"), T4Grid.T4Grid)
         Dim lsFile As String = IO.Path.Combine(IO.Path.GetTempPath(), "FrontEndOrderTests_" & Guid.NewGuid().ToString("N") & ".xlsx")
@@ -339,7 +339,7 @@ Public Class FrontEndOrderTests
     <Fact>
     Public Sub OrderTicket_SubmitsTheNewOrderAndRevisesIt()
         Dim loCore As Core = FrontEndSession.Core
-        Dim loAccount As Account = GetAccount(loCore, "A1001")
+        Dim loAccount As Account = GetAccount(loCore, "00000000-0000-0000-0000-000000001001")
         Dim loMarket As Market = GetES(loCore)
         Dim loOrder As Order = Nothing
         ' The tickets open through the main window's thread, once it is shown (Application.Run).
@@ -385,7 +385,7 @@ Public Class FrontEndOrderTests
     <Fact>
     Public Sub OCOTicket_SubmitsTheLimitAndStopAsOneOCO()
         Dim loCore As Core = FrontEndSession.Core
-        Dim loAccount As Account = GetAccount(loCore, "A1001")
+        Dim loAccount As Account = GetAccount(loCore, "00000000-0000-0000-0000-000000001001")
         Dim loMarket As Market = GetES(loCore)
         FrontEndSession.OnUi(Sub() loCore.Forms.MainForm.Show())
         Dim loForm As frmOCOOrderTicket = CType(Member(loCore, "moOCOOrderTicket"), frmOCOOrderTicket)
@@ -441,7 +441,7 @@ Public Class FrontEndOrderTests
     <Fact>
     Public Sub QueuedOrderTicket_ListsTheOrdersAndPullPullsThem()
         Dim loCore As Core = FrontEndSession.Core
-        Dim loAccount As Account = GetAccount(loCore, "A1002")
+        Dim loAccount As Account = GetAccount(loCore, "00000000-0000-0000-0000-000000001002")
         Dim loMarket As Market = GetES(loCore)
         Dim loOrder As Order = SendES(loCore, loAccount, loMarket, 1, 35)
         Dim loForm As frmQueuedOrderTicket = Nothing
@@ -473,7 +473,7 @@ Public Class FrontEndOrderTests
     <Fact>
     Public Sub PriceConfirm_ClickedRowSendsTheOrderAtItsPrice()
         Dim loCore As Core = FrontEndSession.Core
-        Dim loAccount As Account = GetAccount(loCore, "A1002")
+        Dim loAccount As Account = GetAccount(loCore, "00000000-0000-0000-0000-000000001002")
         Dim loMarket As Market = GetES(loCore)
         FrontEndSession.OnUi(Sub() loCore.Forms.MainForm.Show())
         Dim loPrice As Price = NearMarket(loMarket, -30)

@@ -83,7 +83,7 @@ Public Class FrontEndTradingTests
     End Sub
 
     ''' <summary>
-    ''' The contract window against the stand-in (account A1002, ES Jun27): a left click on the
+    ''' The contract window against the stand-in (account SI-1002, ES Jun27): a left click on the
     ''' ladder's bid side sends a limit buy for the pad's left volume at the clicked price, a right
     ''' click on the offer side a sell for its right volume; with stop-limit picked the click price
     ''' is the stop and the limit lies the stop-limit bar's distance beyond it; the pad's Pull pulls
@@ -93,8 +93,8 @@ Public Class FrontEndTradingTests
     Public Sub ContractWindow_LadderClicksSendThePadsOrdersAndPullPullsThem()
         Const ES As String = "XCME_Eq ES (M27)"
         Dim loCore As Core = FrontEndSession.Core
-        Assert.True(FrontEndSession.WaitFor(Function() loCore.Host.AccountData.Accounts("A1002") IsNot Nothing AndAlso loCore.Host.MarketData.GetContract("CME_Eq", "ES") IsNot Nothing), "no A1002 or ES")
-        Dim loAccount As DALLEDEX.APIPlus.Account = loCore.Host.AccountData.Accounts("A1002")
+        Assert.True(FrontEndSession.WaitFor(Function() loCore.Host.AccountData.Accounts("00000000-0000-0000-0000-000000001002") IsNot Nothing AndAlso loCore.Host.MarketData.GetContract("CME_Eq", "ES") IsNot Nothing), "no SI-1002 or ES")
+        Dim loAccount As DALLEDEX.APIPlus.Account = loCore.Host.AccountData.Accounts("00000000-0000-0000-0000-000000001002")
         Dim loOrders As New List(Of DALLEDEX.APIPlus.Order)
         Dim loOnAdded = Sub(a As DALLEDEX.APIPlus.Account, p As DALLEDEX.APIPlus.Position, o As DALLEDEX.APIPlus.OrderList.UpdateList)
                             SyncLock loOrders
@@ -108,7 +108,7 @@ Public Class FrontEndTradingTests
         For Each loOld As Form In FrontEndSession.OpenForms("frmContract")
             FrontEndSession.OnUi(Sub() loOld.Close())
         Next
-        FrontEndSession.OnUi(Sub() loCore.NewContractWindow(Nothing, loCore.Host.MarketData.GetContract("CME_Eq", "ES"), ES, "A1002"))
+        FrontEndSession.OnUi(Sub() loCore.NewContractWindow(Nothing, loCore.Host.MarketData.GetContract("CME_Eq", "ES"), ES, "00000000-0000-0000-0000-000000001002"))
         Dim loForm As ContractWindow.frmContract = Nothing
         Assert.True(FrontEndSession.WaitFor(Function()
                                                 loForm = Application.OpenForms.OfType(Of ContractWindow.frmContract).FirstOrDefault(Function(f) f.Visible)

@@ -140,7 +140,7 @@ Public Class TradingServerTests
         Return poClient.Get(Of MsgMarketDepthD)(Function(m) m.MarketID = psMarketID)
     End Function
 
-    Private Shared Function Submit(poClient As Client, psUniqueID As String, penSide As BuySell, piVolume As Integer, penType As PriceType, Optional pdLimit As Decimal? = Nothing, Optional penTime As TimeType = TimeType.Day, Optional psAccountID As String = "A1001") As String
+    Private Shared Function Submit(poClient As Client, psUniqueID As String, penSide As BuySell, piVolume As Integer, penType As PriceType, Optional pdLimit As Decimal? = Nothing, Optional penTime As TimeType = TimeType.Day, Optional psAccountID As String = "00000000-0000-0000-0000-000000001001") As String
         Dim oMsg As New MsgOrderSubmission2 With {.AccountID = psAccountID, .ExchangeID = "CME_Eq", .MarketID = ES}
         oMsg.Orders.Add(New MsgOrderSubmission2.Order With {.UniqueID = psUniqueID, .BuySell = penSide, .Volume = piVolume, .PriceType = penType, .TimeType = penTime,
             .LimitPrice = If(pdLimit.HasValue, New Price(pdLimit.Value), CType(Nothing, Price?))})
@@ -163,8 +163,8 @@ Public Class TradingServerTests
         Assert.Equal("STANDIN", oLogin.Firm)
         Assert.Contains(oLogin.Exchanges, Function(e) e.ExchangeID = "CME_Eq")
         Assert.Equal(ContractType.Option, oClient.Get(Of MsgContractDetails2)(Function(c) c.ExchangeID = "CME_EqOp").ContractType)
-        Assert.Equal({"A1001", "A1002"}, oClient.Get(Of MsgUserAccounts)().Accounts.ToArray)
-        Assert.Equal(250000D, oClient.Get(Of MsgAccountSnapshot)(Function(m) m.AccountID = "A1001").List.OfType(Of MsgAccountUpdate2).Single.Balance)
+        Assert.Equal({"00000000-0000-0000-0000-000000001001", "00000000-0000-0000-0000-000000001002"}, oClient.Get(Of MsgUserAccounts)().Accounts.ToArray)
+        Assert.Equal(250000D, oClient.Get(Of MsgAccountSnapshot)(Function(m) m.AccountID = "00000000-0000-0000-0000-000000001001").List.OfType(Of MsgAccountUpdate2).Single.Balance)
 
         oClient.Connection.SendMessage(New MsgMarketFilterRequest With {.ExchangeID = "CME_Eq", .ContractID = "ES"})
         Dim oMarkets = oClient.Get(Of MsgMarketDetailsMulti)()
@@ -193,7 +193,7 @@ Public Class TradingServerTests
 
         ' A later login is told the position's market before the account snapshot that holds the position.
         Dim oNext = LoggedIn()
-        Dim oSnapshot = oNext.Get(Of MsgAccountSnapshot)(Function(m) m.AccountID = "A1001")
+        Dim oSnapshot = oNext.Get(Of MsgAccountSnapshot)(Function(m) m.AccountID = "00000000-0000-0000-0000-000000001001")
         Dim oReceived = oNext.Received.ToList
         Dim iDetails As Integer = oReceived.FindIndex(Function(m) TypeOf m Is MsgMarketDetails AndAlso CType(m, MsgMarketDetails).MarketID = ES)
         Assert.InRange(iDetails, 0, oReceived.IndexOf(oSnapshot) - 1)
@@ -237,7 +237,7 @@ Public Class TradingServerTests
         oClient.Connection.SendMessage(New Msg2FactorAuthentication With {.Username = "secure", .RequestType = oAsk.RequestType, .DeliveryMethod = oAsk.DeliveryMethod, .AuthorizationToken = "246810"})
         Dim oLogin = oClient.Get(Of MsgLoginResponse2)()
         Assert.Equal(LoginResult.Success, oLogin.Result)
-        Assert.Equal({"A1003"}, oClient.Get(Of MsgUserAccounts)().Accounts.ToArray)
+        Assert.Equal({"00000000-0000-0000-0000-000000001003"}, oClient.Get(Of MsgUserAccounts)().Accounts.ToArray)
     End Sub
 
     <Fact>
@@ -314,9 +314,9 @@ Public Class TradingServerTests
         Assert.Equal(2, oAck.WorkingVolume)
         ' Its volume shows in the depth at its price, and the position counts it as working.
         Assert.True(WaitFor(Function() oClient.Received.OfType(Of MsgMarketDepthD).Any(Function(d) d.GetDepth.Bids.Any(Function(b) b.Price.Value = dBid - 1D AndAlso b.Volume = iOthers + 2))))
-        Position(oClient, "A1001", Function(p) p.WorkingBuys = 2)
+        Position(oClient, "00000000-0000-0000-0000-000000001001", Function(p) p.WorkingBuys = 2)
 
-        Dim oPull As New MsgOrderPull2 With {.AccountID = "A1001", .MarketID = ES}
+        Dim oPull As New MsgOrderPull2 With {.AccountID = "00000000-0000-0000-0000-000000001001", .MarketID = ES}
         oPull.Add().UniqueID = "REST-1"
         oClient.Connection.SendMessage(oPull)
         Dim oPulled = oClient.WaitUpdate(Of MsgOrderUpdateD)("REST-1", Function(u) u.Change = OrderChange.DeleteSuccess)
@@ -332,7 +332,7 @@ Public Class TradingServerTests
         ' Revised up to the offer, a resting order becomes marketable and fills.
         Submit(oClient, "REST-2", BuySell.Buy, 1, PriceType.Limit, dBid - 1D)
         oClient.WaitUpdate(Of MsgOrderUpdateD)("REST-2")
-        Dim oRevise As New MsgOrderRevision2 With {.AccountID = "A1001", .MarketID = ES}
+        Dim oRevise As New MsgOrderRevision2 With {.AccountID = "00000000-0000-0000-0000-000000001001", .MarketID = ES}
         oRevise.Orders.Add(New MsgOrderRevision2.Order With {.UniqueID = "REST-2", .Volume = 1, .LimitPrice = New Price(dOffer)})
         oClient.Connection.SendMessage(oRevise)
         Assert.Equal(New Price(dOffer), oClient.WaitUpdate(Of MsgOrderUpdateD)("REST-2", Function(u) u.Change = OrderChange.RevisionSuccess).CurrentLimitPrice.Value)
@@ -375,7 +375,7 @@ Public Class TradingServerTests
     Public Sub StopOrderWaitsUntilTheMarketReachesItsStop()
         Dim oClient = LoggedIn()
         Dim oOffer = Depth(oClient, ES).GetDepth.Offers(0)
-        Dim oMsg As New MsgOrderSubmission2 With {.AccountID = "A1001", .ExchangeID = "CME_Eq", .MarketID = ES}
+        Dim oMsg As New MsgOrderSubmission2 With {.AccountID = "00000000-0000-0000-0000-000000001001", .ExchangeID = "CME_Eq", .MarketID = ES}
         oMsg.Orders.Add(New MsgOrderSubmission2.Order With {.UniqueID = "STOP-ABOVE", .BuySell = BuySell.Buy, .Volume = 1, .PriceType = PriceType.StopMarket, .StopPrice = New Price(oOffer.Price.Value + 0.5D)})
         oMsg.Orders.Add(New MsgOrderSubmission2.Order With {.UniqueID = "STOP-AT", .BuySell = BuySell.Buy, .Volume = 1, .PriceType = PriceType.StopMarket, .StopPrice = oOffer.Price})
         oClient.Connection.SendMessage(oMsg)
@@ -386,7 +386,7 @@ Public Class TradingServerTests
         Thread.Sleep(300)
         Assert.Empty(oClient.Updates(Of MsgOrderUpdateTradeD)("STOP-ABOVE"))
         ' Revised down to the offer, it triggers.
-        Dim oRevise As New MsgOrderRevision2 With {.AccountID = "A1001", .MarketID = ES}
+        Dim oRevise As New MsgOrderRevision2 With {.AccountID = "00000000-0000-0000-0000-000000001001", .MarketID = ES}
         oRevise.Orders.Add(New MsgOrderRevision2.Order With {.UniqueID = "STOP-ABOVE", .Volume = 1, .StopPrice = oOffer.Price})
         oClient.Connection.SendMessage(oRevise)
         oClient.WaitUpdate(Of MsgOrderUpdateTradeD)("STOP-ABOVE")
@@ -399,7 +399,7 @@ Public Class TradingServerTests
         Submit(oClient, "BAD-TICK", BuySell.Buy, 1, PriceType.Limit, dBid - 0.1D)
         Submit(oClient, "NO-PRICE", BuySell.Buy, 1, PriceType.Limit)
         Submit(oClient, "NO-VOLUME", BuySell.Sell, 0, PriceType.Market)
-        Submit(oClient, "NOT-MINE", BuySell.Buy, 1, PriceType.Market, psAccountID:="A1003")
+        Submit(oClient, "NOT-MINE", BuySell.Buy, 1, PriceType.Market, psAccountID:="00000000-0000-0000-0000-000000001003")
         For Each sID In {"BAD-TICK", "NO-PRICE", "NO-VOLUME", "NOT-MINE"}
             Dim oReject = oClient.WaitUpdate(Of MsgOrderUpdateD)(sID)
             Assert.Equal(OrderChange.SubmitReject, oReject.Change)
@@ -430,13 +430,13 @@ Public Class TradingServerTests
         Dim dBid As Decimal = Depth(oClient, ES).GetDepth.Bids(0).Price.Value
         Submit(oClient, "PASSIVE", BuySell.Buy, 2, PriceType.Limit, dBid)
         oClient.WaitUpdate(Of MsgOrderUpdateD)("PASSIVE")
-        Submit(oClient, "AGGRESSOR", BuySell.Sell, 1, PriceType.Market, psAccountID:="A1002")
+        Submit(oClient, "AGGRESSOR", BuySell.Sell, 1, PriceType.Market, psAccountID:="00000000-0000-0000-0000-000000001002")
         Assert.Equal(dBid, oClient.WaitUpdate(Of MsgOrderUpdateTradeD)("AGGRESSOR").Price.Value)
         Dim oPassive = oClient.WaitUpdate(Of MsgOrderUpdateTradeD)("PASSIVE")
         Assert.Equal(dBid, oPassive.Price.Value)
         Assert.Equal(1, oPassive.WorkingVolume)
-        Position(oClient, "A1001", Function(p) p.Buys = 1 AndAlso p.WorkingBuys = 1)
-        Position(oClient, "A1002", Function(p) p.Sells = 1)
+        Position(oClient, "00000000-0000-0000-0000-000000001001", Function(p) p.Buys = 1 AndAlso p.WorkingBuys = 1)
+        Position(oClient, "00000000-0000-0000-0000-000000001002", Function(p) p.Sells = 1)
         ' One trade in the market, not one for each side.
         Assert.True(WaitFor(Function() oClient.Received.OfType(Of MsgMarketDepthTradeD).Any))
         Thread.Sleep(200)
@@ -449,16 +449,16 @@ Public Class TradingServerTests
         Depth(oClient, ES)
         Submit(oClient, "OPEN", BuySell.Buy, 2, PriceType.Market)
         Dim dBuy As Decimal = oClient.WaitUpdate(Of MsgOrderUpdateTradeD)("OPEN").Price.Value
-        Position(oClient, "A1001", Function(p) p.Buys = 2)
+        Position(oClient, "00000000-0000-0000-0000-000000001001", Function(p) p.Buys = 2)
         Submit(oClient, "CLOSE", BuySell.Sell, 3, PriceType.Market)
         Dim dSell As Decimal = oClient.WaitUpdate(Of MsgOrderUpdateTradeD)("CLOSE").Price.Value
-        Dim oPosition = Position(oClient, "A1001", Function(p) p.Sells = 3)
+        Dim oPosition = Position(oClient, "00000000-0000-0000-0000-000000001001", Function(p) p.Sells = 3)
         ' ES: 12.50 a 0.25 tick, 50 a point. Two lots closed; the third sell opens a short at its price.
         Dim dRealised As Decimal = 2 * (dSell - dBuy) * 50D
         Assert.Equal(CDbl(dRealised), oPosition.RPL)
         Assert.Equal(1, oPosition.TotalOpenVolume)
         Assert.Equal(dSell, oPosition.AverageOpenPrice(Nothing).Value)
-        Assert.True(WaitFor(Function() oClient.Received.OfType(Of MsgAccountUpdate2).Any(Function(a) a.AccountID = "A1001" AndAlso a.RPL = dRealised AndAlso a.Balance = 250000D + dRealised)))
+        Assert.True(WaitFor(Function() oClient.Received.OfType(Of MsgAccountUpdate2).Any(Function(a) a.AccountID = "00000000-0000-0000-0000-000000001001" AndAlso a.RPL = dRealised AndAlso a.Balance = 250000D + dRealised)))
 
         oClient.Connection.SendMessage(New MsgOrderTradeHistoryRequest With {.AccountID = "", .TradeDate = Date.UtcNow.Date})
         Dim oHistory = oClient.Get(Of MsgOrderTradeHistoryResponse)()
@@ -500,7 +500,7 @@ Public Class TradingServerTests
         Dim dBid As Decimal = oBook.BestBid
         Dim oOrder = Activator.CreateInstance(moAssembly.GetType("TradingServer.ServerOrder"))
         oOrder.UniqueID = "CROSS"
-        oOrder.AccountID = "A1001"
+        oOrder.AccountID = "00000000-0000-0000-0000-000000001001"
         oOrder.Market = oMarket
         oOrder.BuySell = BuySell.Buy
         oOrder.PriceType = PriceType.Limit
