@@ -134,6 +134,10 @@ Partial Public Class ClientSession
                 ProcessNewsSubscribe(CType(poMessage, MsgNewsSubscribe))
             Case MessageType.ContractSkewSubscribe
                 ProcessSkewSubscribe(CType(poMessage, MsgContractSkewSubscribe))
+            Case MessageType.AutomationSubmission
+                ProcessAutomationSubmission(CType(poMessage, MsgAutomationSubmission))
+            Case MessageType.AutomationControl
+                ProcessAutomationControl(CType(poMessage, MsgAutomationControl))
             Case Else
                 ProcessOrderMessage(poMessage)
         End Select
@@ -529,6 +533,7 @@ Partial Public Class ClientSession
 
     ''' <summary>The trades, then the new depth, of a subscribed market. Called under the server's lock.</summary>
     Friend Sub SendMarketUpdate(poBook As MarketBook, poTrades As List(Of BookTrade))
+        If mbLoggedIn Then CheckAlerts(poBook)
         Dim iMBOSent As Integer
         If mbLoggedIn AndAlso moMBO.TryGetValue(poBook.Market.MarketID, iMBOSent) AndAlso iMBOSent <> poBook.ChangeCount Then SendMBO(poBook)
         Dim iQuoteSent As Integer

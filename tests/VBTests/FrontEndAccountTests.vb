@@ -225,25 +225,42 @@ Public Class FrontEndAccountTests
         FrontEndSession.OnUi(Sub() loForm.Close())
     End Sub
 
-    ''' <summary>The alert manager lists a market alert submitted from the alert editor, as an active task.</summary>
+    ''' <summary>
+    ''' The alert manager lists a market alert submitted from the alert editor, running (not flashing),
+    ''' and flashes it once the stand-in's book meets the target (a bid above 1), not before (above 1,000,000).
+    ''' </summary>
     <Fact>
-    Public Sub AlertManager_ListsASubmittedMarketAlert()
+    Public Sub AlertManager_ListsASubmittedMarketAlertAndFlashesItWhenTriggered()
         Dim loCore As Core = FrontEndSession.Core
         Dim loMarket As Market = GetES(loCore)
         Dim loForm As Form = OpenWindow("frmAlertManagement", Sub() loCore.NewAlertManagerWindow(Nothing))
         Dim loGrid As DALLEDEX.T4Grid.T4Grid = Find(Of DALLEDEX.T4Grid.T4Grid)(loForm, "pgTasks")
-        Dim liBefore As Integer = FrontEndSession.OnUi(Function() loGrid.Rows.Count)
-        FrontEndSession.OnUi(Sub()
-                                 Dim loArgs As New Automation.SubmitMarketAlertEventArgs(loMarket, DALLEDEX.Automation.Alerts.MarketAlertConfig.MarketValue.LastTradePrice)
-                                 loArgs.Config.TargetPrice = New Price(6000D)
-                                 Dim loEditor As New Automation.frmMarketAlert(loArgs)
-                                 loEditor.Show()
-                                 Click(loEditor.Controls.Find("btnSubmit", True)(0))
-                             End Sub)
-        Assert.True(FrontEndSession.WaitFor(Function() loGrid.Rows.Count > liBefore), "no task listed")
-        ' The description (slot 5) names the market.
-        Assert.True(FrontEndSession.OnUi(Function() loGrid.Rows.Cast(Of DALLEDEX.T4Grid.GridRow).Any(Function(r) CStr(r(5)).StartsWith(loMarket.Display.Description(True)))), String.Join(vbLf, FrontEndSession.OnUi(Function() loGrid.Rows.Cast(Of DALLEDEX.T4Grid.GridRow).Select(Function(r) CStr(r(5))).ToList())))
-        FrontEndSession.OnUi(Sub() loForm.Close())
+        Dim Submit = Function(pdTarget As Decimal) As String
+                         Dim liBefore As Integer = loCore.Host.AlertData.AlertTasks.Count
+                         FrontEndSession.OnUi(Sub()
+                                                  Dim loArgs As New Automation.SubmitMarketAlertEventArgs(loMarket, DALLEDEX.Automation.Alerts.MarketAlertConfig.MarketValue.BestBidPrice)
+                                                  loArgs.Config.PriceComparison = DALLEDEX.Automation.Alerts.MarketAlertConfig.PriceCompare.RisesAbove
+                                                  loArgs.Config.TargetPrice = New Price(pdTarget)
+                                                  Dim loEditor As New Automation.frmMarketAlert(loArgs)
+                                                  loEditor.Show()
+                                                  Click(loEditor.Controls.Find("btnSubmit", True)(0))
+                                              End Sub)
+                         Assert.True(FrontEndSession.WaitFor(Function() loCore.Host.AlertData.AlertTasks.Count > liBefore), "no task")
+                         Return loCore.Host.AlertData.AlertTasks.OrderBy(Function(t) t.SubmitTime).Last().AutomationID
+                     End Function
+        Dim Task = Function(psID As String) loCore.Host.AlertData.AlertTasks.First(Function(t) t.AutomationID = psID)
+        Try
+            Dim lsFar As String = Submit(1000000D)
+            ' The grid lists it; its description (slot 5) names the market.
+            Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.OnUi(Function() loGrid.Rows.Cast(Of DALLEDEX.T4Grid.GridRow).Any(Function(r) CStr(r(0)) = lsFar AndAlso CStr(r(5)).StartsWith(loMarket.Display.Description(True))))), "not listed")
+            Assert.False(Task(lsFar).Flash, "a submitted alert flashes")
+            Dim lsNear As String = Submit(1D)
+            Assert.True(FrontEndSession.WaitFor(Function() Task(lsNear).Flash), "not triggered: " & Task(lsNear).UpdateMessage.StatusDetail)
+            Assert.StartsWith("Triggered", Task(lsNear).UpdateMessage.StatusDetail)
+            Assert.False(Task(lsFar).Flash)
+        Finally
+            FrontEndSession.OnUi(Sub() loForm.Close())
+        End Try
     End Sub
 
     ''' <summary>

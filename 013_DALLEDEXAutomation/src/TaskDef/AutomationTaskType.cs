@@ -20,13 +20,14 @@ namespace DALLEDEX.Automation.TaskDef
 	}
 
 	/// <summary>
-	/// The state of a task as the server reports it (MsgAutomationUpdate.State).
+	/// The state of a task as the server reports it (MsgAutomationUpdate.State). A task just submitted
+	/// (state not set) is Running; Active is a triggered alert, flashing until dismissed.
 	/// </summary>
 	public enum AutomationTaskState
 	{
-		Active,
-
 		Running,
+
+		Active,
 
 		Paused,
 
