@@ -257,6 +257,16 @@ Public Class FrontEndOptionTests
             Assert.True(FrontEndSession.OnUi(Function() loGrid.Visible), "the sheet's grid is hidden")
             Assert.True(FrontEndSession.WaitFor(Function() SheetLine(loGrid, "bidprice_c").Where(Function(v) IsPrice(v)).Count() = 3 AndAlso SheetLine(loGrid, "offerprice_c").Where(Function(v) IsPrice(v)).Count() = 3), "no call quotes on the sheet")
             Assert.Contains("E-mini S&P 500 Options", FrontEndSession.OnUi(Function() loForm.Text))
+            ' The series' default hedge method (the model's delta): a call's delta falls from 1 to 0 as the strike
+            ' rises, the put's is the call's less 1.
+            Dim lfDeltas = Function(psLine As String) SheetLine(loGrid, psLine).Where(Function(v) v <> "").Select(Function(v) Double.Parse(v, Globalization.CultureInfo.InvariantCulture)).ToList()
+            Assert.True(FrontEndSession.WaitFor(Function() lfDeltas("delta_c").Count = 3 AndAlso lfDeltas("delta_p").Count = 3), "no deltas on the sheet")
+            Dim loCalls = lfDeltas("delta_c")
+            Dim loPuts = lfDeltas("delta_p")
+            Assert.True(loCalls(0) > loCalls(1) AndAlso loCalls(1) > loCalls(2) AndAlso loCalls(2) > 0 AndAlso loCalls(0) < 1, String.Join(" ", loCalls))
+            For i As Integer = 0 To 2
+                Assert.InRange(loPuts(i), loCalls(i) - 1 - 0.02, loCalls(i) - 1 + 0.02)
+            Next
         Finally
             CloseAll("frmOptionSheet")
         End Try

@@ -188,13 +188,15 @@ Public Enum FuturesPriceCalculationType
 End Enum
 
 Public Enum HedgeDeltaType
-    [Hedge_Delta]
-    [Iterative_Delta]
-    [IterativeDelta]
-    [BlackScholes_Delta]
-    [Float]
-    [Delta]
-    [Iterative]
+    ' Two hedge methods under the names the parts use: the model's own (Black-Scholes) delta, the
+    ' series' default (1 in its save), and the iterative delta (priced at the underlying moved each way).
+    [Iterative_Delta] = 0
+    [Hedge_Delta] = 1
+    [BlackScholes_Delta] = [Hedge_Delta]
+    [Delta] = [Hedge_Delta]
+    [IterativeDelta] = [Iterative_Delta]
+    [Iterative] = [Iterative_Delta]
+    [Float] = [Iterative_Delta]
 End Enum
 
 Public Enum SkewExpiryType
