@@ -86,8 +86,8 @@ Public Class FrontEndTradingTests
     ''' The contract window against the stand-in (account SI-1002, ES Jun27): a left click on the
     ''' ladder's bid side sends a limit buy for the pad's left volume at the clicked price, a right
     ''' click on the offer side a sell for its right volume; with stop-limit picked the click price
-    ''' is the stop and the limit lies the stop-limit bar's distance beyond it; the pad's Pull pulls
-    ''' the window's working orders.
+    ''' is the stop and the limit lies the stop-limit bar's distance beyond it; the ladder shows the
+    ''' working orders and keeps the whole book; the pad's Pull pulls the window's working orders.
     ''' </summary>
     <Fact>
     Public Sub ContractWindow_LadderClicksSendThePadsOrdersAndPullPullsThem()
@@ -141,6 +141,13 @@ Public Class FrontEndTradingTests
             Assert.Equal(BuySell.Buy, loOrders(0).BuySell)
             Assert.Equal(2, loOrders(0).CurrentVolume)
             Assert.Equal(CType(loBid, Price?), loOrders(0).CurrentLimitPrice)
+            ' The ladder's Buy column shows the new order at its price, and the order leaves the ladder its whole book.
+            Dim loWorkingAt = Function(poPrice As Price) FrontEndSession.OnUi(Function()
+                                                                                  Dim loLevel As Object = FrontEndSession.Member(FrontEndSession.Member(loLadder, "mWorking"), "GetWorkingBids").Invoke(FrontEndSession.Member(loLadder, "mWorking"), New Object() {poPrice})
+                                                                                  Return If(loLevel Is Nothing, 0, CInt(loLevel.GetType().GetField("Volume").GetValue(loLevel)))
+                                                                              End Function)
+            Assert.True(FrontEndSession.WaitFor(Function() loWorkingAt(loBid) = 2), "the ladder does not show the working order")
+            Assert.Equal(DepthLevels.All, loMarket.DepthLevels)
 
             loClick(BuySell.Sell, loOffer, MouseButtons.Right)
             Assert.True(FrontEndSession.WaitFor(Function() loOrders.Count = 2 AndAlso loOrders(1).Status = OrderStatus.Working), "right click: no working order")

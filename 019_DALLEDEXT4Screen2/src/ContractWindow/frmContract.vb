@@ -39,6 +39,7 @@ Namespace ContractWindow
                 moPosition = New ContractPosition()
                 vbPad.Init(moPosition)
                 apPosition.Init(moPosition)
+                moPosition.DepthSubscribe(DepthLevels.All)
                 If StartupParams.Contract IsNot Nothing Then
                     moPosition.Init(StartupParams.Contract.ExchangeID, StartupParams.Contract.ContractID, StartupParams.MarketID, "",
                                     StartupParams.AccountID, True, StartupParams.ExpiryMonth)
@@ -108,7 +109,7 @@ Namespace ContractWindow
             End If
         End Sub
 
-        Private Sub moPosition_Loaded() Handles moPosition.Loaded, moPosition.AccountChanged
+        Private Sub moPosition_Loaded() Handles moPosition.Loaded, moPosition.AccountChanged, moPosition.WorkingRefresh, moPosition.WorkingUpdate
             moPosition_MarketChanged(Nothing)
         End Sub
 
@@ -211,7 +212,6 @@ Namespace ContractWindow
 
         Public Overrides Sub LoadSettings(Optional ByVal poNode As System.Xml.XmlNode = Nothing)
             MyBase.LoadSettings(poNode)
-            If poNode Is Nothing Then Return
             Try
                 vbPad.LoadSettings(poNode)
                 apPosition.LoadSettings(poNode)
