@@ -90,7 +90,7 @@ namespace DALLEDEX.T4Grid
 
         /// <summary>
         /// Takes pending cell invalidations and drops the cached row buffers of the affected rows.
-        /// Returns true only if some buffer was removed, so a repaint is needed.
+        /// Returns true when a shown row was invalidated, so a repaint is needed.
         /// </summary>
         private bool ProcessCellInvalidations()
         {
@@ -129,11 +129,8 @@ namespace DALLEDEX.T4Grid
             {
                 var dataRow = ((GridData.SortedCollection.TreeSet)mDataMgr.GridRows)[rowIdx];
 
-                if (mRowBuffers.Contains(dataRow))
-                {
-                    mRowBuffers.Remove(dataRow);
-                    refresh = true;
-                }
+                mRowBuffers.Remove(dataRow);
+                refresh = true;
             }
             return refresh;
         }

@@ -286,6 +286,28 @@ Public Class FrontEndMarketTests
     End Sub
 
     ''' <summary>
+    ''' Forward curves on CL lists each expiry's quotes in its grid and repaints them as the
+    ''' stand-in's books move (each quote cell invalidates itself; no resize or refit needed).
+    ''' </summary>
+    <Fact>
+    Public Sub ForwardCurves_GridRepaintsTheQuotesAsTheBooksMove()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loLoader As MarketLoader = FrontEndSession.OnUi(Function() loCore.Host.MarketData.GetMarket("NYMEX", "CL", "XNYMEX CL (N27)", False))
+        Assert.True(FrontEndSession.WaitFor(Function() loLoader.Complete AndAlso loLoader.Market IsNot Nothing), "CL not loaded")
+        Dim loForm As Form = OpenWindow("frmForwardCurves", Sub() loCore.NewForwardCurvesWindow(Nothing, loLoader.Market.Contract, Nothing))
+        Dim loGrid As DALLEDEX.T4Grid.T4Grid = Find(Of DALLEDEX.T4Grid.T4Grid)(loForm, "CurveGrid")
+        Try
+            Assert.True(FrontEndSession.WaitFor(Function() loGrid.Rows.Count > 2), "no quotes")
+            Threading.Thread.Sleep(2000)
+            Dim liPaints As Integer = 0
+            AddHandler loGrid.PostPaint, Sub(s, e) liPaints += 1
+            Assert.True(FrontEndSession.WaitFor(Function() liPaints >= 3, 10000), "the grid did not repaint")
+        Finally
+            FrontEndSession.OnUi(Sub() loForm.Close())
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' The main window's DDE server answers the link the program copies for a market (as a
     ''' spreadsheet's DDE formula asks it) with the market's best bid, and its advise loop pushes
     ''' the bid again as the book moves; an account's link gives its balance.
