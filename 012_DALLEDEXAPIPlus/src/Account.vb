@@ -1038,7 +1038,7 @@ Public MustInherit Class Account
             Next
 
             ' buys and sells
-            If moPosition.Market.Type = MarketType.Future Then
+            If moPosition.Market.ContractType = ContractType.Future Then
                 piTotalDayBuys += moPosition.DayBuys
                 piTotalDaySells += moPosition.DaySells
             End If

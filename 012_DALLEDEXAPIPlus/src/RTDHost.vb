@@ -729,6 +729,7 @@ Public Class RTDHost
                 ' The displayed last-trade values are sent, not raw fields.
                 loTradeData.LastTradePrice = loTrade.DisplayLastTradePrice
                 loTradeData.LastTradeVolume = loTrade.DisplayLastTradeVolume
+                loTradeData.NetChange = loTrade.NetChange
                 loTradeData.TotalTradedVolume = loTrade.TotalTradedVolume
                 loTradeData.Time = loTrade.Time
 
