@@ -124,6 +124,15 @@ Partial Public Class ClientSession
             Case MessageType.ContractTradeSubscribe
                 Dim oTradeSub = CType(poMessage, MsgContractTradeSubscribe)
                 If oTradeSub.Subscribe Then moContractTrades.Add(oTradeSub.ExchangeID & "|" & oTradeSub.ContractID) Else moContractTrades.Remove(oTradeSub.ExchangeID & "|" & oTradeSub.ContractID)
+                ' The feed starts with each market's mode (the client takes a quoted market's mode from here).
+                Dim oModeContract = moServer.Data.GetContract(oTradeSub.ExchangeID, oTradeSub.ContractID)
+                If oTradeSub.Subscribe AndAlso oModeContract IsNot Nothing Then
+                    Dim oModes As New MsgContractTradeD2 With {.ExchangeID = oTradeSub.ExchangeID, .ContractID = oTradeSub.ContractID, .Mode = MarketMode.Open}
+                    For Each oMarket In oModeContract.Markets
+                        oModes.Items.Add(New MsgContractTradeD2.ExpiryMode With {.MarketID = oMarket.MarketID, .Time = Date.UtcNow, .Mode = moServer.Books(oMarket.MarketID).Mode})
+                    Next
+                    Send(oModes)
+                End If
             Case MessageType.changePassword
                 ProcessChangePassword(CType(poMessage, MsgChangePassword))
             Case MessageType.OrderTradeHistoryRequest

@@ -286,6 +286,25 @@ Public Class FrontEndMarketTests
     End Sub
 
     ''' <summary>
+    ''' The spread matrix on CL, fed by the contract's quotes and trades alone, shows its markets in
+    ''' the mode the stand-in gives them (Open), not an unknown one.
+    ''' </summary>
+    <Fact>
+    Public Sub SpreadMatrix_ShowsTheQuotedMarketsInTheirMode()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loLoader As MarketLoader = FrontEndSession.OnUi(Function() loCore.Host.MarketData.GetMarket("NYMEX", "CL", "XNYMEX CL (Q27)", False))
+        Assert.True(FrontEndSession.WaitFor(Function() loLoader.Complete AndAlso loLoader.Market IsNot Nothing), "CL not loaded")
+        Dim loForm As Form = OpenWindow("frmSpreadMatrix", Sub() loCore.NewSpreadMatrixWindow(Nothing, loLoader.Market.Contract, Nothing))
+        Dim loGrid As DALLEDEX.T4Grid.T4Grid = Find(Of DALLEDEX.T4Grid.T4Grid)(loForm, "grdMatrix")
+        Try
+            Assert.True(FrontEndSession.WaitFor(Function() loGrid.Rows.Count > 2), "no matrix")
+            Assert.True(FrontEndSession.WaitFor(Function() loLoader.Market.GetDepth().Mode = MarketMode.Open), "mode " & loLoader.Market.GetDepth().Mode.ToString())
+        Finally
+            FrontEndSession.OnUi(Sub() loForm.Close())
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Forward curves on CL lists each expiry's quotes in its grid and repaints them as the
     ''' stand-in's books move (each quote cell invalidates itself; no resize or refit needed).
     ''' </summary>
