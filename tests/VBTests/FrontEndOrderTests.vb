@@ -123,9 +123,9 @@ Public Class FrontEndOrderTests
 
     ''' <summary>
     ''' The order book, opened as the main window's menu opens it (no view asked for: the All view),
-    ''' lists the working ES order SI-1001 has; its revise ticket, opened on the focused row, revises the
-    ''' volume; in the Working view, Pull on the toolbar pulls what the view shows and the order
-    ''' leaves the view.
+    ''' lists the working ES order SI-1001 has; its context menu offers details, revise and pull; its
+    ''' revise ticket, opened on the focused row, revises the volume; in the Working view, Pull on
+    ''' the toolbar pulls what the view shows and the order leaves the view.
     ''' </summary>
     <Fact>
     Public Sub OrderBook_ListsWorkingOrders_ReviseTicketRevises_PullPulls()
@@ -141,6 +141,9 @@ Public Class FrontEndOrderTests
             Assert.True(FrontEndSession.WaitFor(Function() loRows.FindRow(loOrder.UniqueID) IsNot Nothing), "working order not listed")
 
             FrontEndSession.OnUi(Sub() loRows.FocusRow(loRows.FindRow(loOrder.UniqueID)))
+            ' The context menu on a working order offers its details, revise and pull.
+            Invoke(loGrid, "mnuContext_Opening", Nothing, New System.ComponentModel.CancelEventArgs())
+            Assert.True(FrontEndSession.OnUi(Function() {"mnuDetails", "mnuRevise", "mnuPull"}.All(Function(n) CType(Member(loGrid, n), ToolStripItem).Available)), "the context menu hides the order's commands")
             Invoke(loGrid, "OpenReviseTicket")
             Assert.True(FrontEndSession.OnUi(Function() CType(Member(loGrid, "pnlTicket"), Control).Visible), "revise ticket not open")
             FrontEndSession.OnUi(Sub() CType(Member(loGrid, "numVol"), NumPicker2).Value = 5)

@@ -207,9 +207,11 @@ Namespace OrderBook
                                                                           mnuAccountReport, mnuAccountContract, mnuContract, mnuChart, mnuQuoteBoardFromOrders, mnuQuoteBoardFromAccount}
                     loItem.Enabled = lbOrder
                 Next
-                mnuRevise.Enabled = lbWorking
-                mnuReviseToMarket.Enabled = lbWorking
-                mnuPull.Enabled = lbWorking
+                mnuDetails.Visible = lbOrder
+                mnuContract.Visible = lbOrder
+                mnuRevise.Visible = lbWorking
+                mnuReviseToMarket.Visible = lbWorking
+                mnuPull.Visible = lbWorking
                 mnuActivateQueuedOrder.Visible = False
                 mnuManageQueuedOrder.Visible = False
                 mnuWorkingToQueued.Visible = False
