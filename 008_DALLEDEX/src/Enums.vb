@@ -115,7 +115,8 @@ Public Enum ContractType
     EuropeanCall = 30
     FlexOptions = 31
     QuantoOption = 32
-    Any = 33
+    ' A market list's wildcard (012 MarketList), under the name the contracts make their lists with.
+    Any = Undefined
     Standard = 34
     Expired = 35
     BlockFutureOption = 36
