@@ -53,6 +53,8 @@ Friend Class SnapshotManager
 	Private ReadOnly moSnapshotRowData As New Dictionary(Of String, SnapshotRowData)
 	Private ReadOnly moSnapshotQueue As EventQueueLockFreeThread(Of Object)
 	Private ReadOnly moCalculationTimer As New DALLEDEX.T4Screen2.OptionSheet.CalculationTimer(-1)
+	' Each contract's underlying futures books and volatility skew, which its rows' theos are priced from (as the option history holds them).
+	Private ReadOnly moUnderlyings As New Dictionary(Of Contract, ContractHistory.StrategySnapshotItemManager)
 
 	''' <summary>
 	''' Flag that we've been disposed
@@ -462,6 +464,7 @@ Friend Class SnapshotManager
 			RemoveHandler poRC.Contract.Markets.MarketListComplete, AddressOf Contract_MarketListComplete
 
 			poRC.Contract.Unsubscribe()
+			If moUnderlyings.ContainsKey(poRC.Contract) Then moUnderlyings(poRC.Contract).Dispose() : moUnderlyings.Remove(poRC.Contract)
 
 			' Matches are gathered first because the dictionary cannot be changed while it is
 			' enumerated.
@@ -512,6 +515,8 @@ Friend Class SnapshotManager
 
 			' Quotes and trades are both requested, matching Contract_ContractSubscriptionNeeded.
 			poContract.Subscribe(True, True)
+			moUnderlyings(poContract) = New ContractHistory.StrategySnapshotItemManager
+			moUnderlyings(poContract).Init(poContract)
 
 		Catch ex As Exception
 			TraceException(TraceLevel.Error, ex, "", "")

@@ -137,10 +137,11 @@ Namespace FastBoard.Snapshot
             If oTrade IsNot Nothing Then UpdateTradeTotals(oTrade)
         End Sub
 
-        ''' <summary>The best bid and offer from the market's depth.</summary>
+        ''' <summary>The best bid and offer from the market's depth, and the strategy item priced again at the underlying's price now.</summary>
         Public Sub UpdateMarketQuote(market As Market, pbRaise As Boolean)
             Dim oDepth As MarketDepth = market.GetDepth()
             If oDepth Is Nothing Then Exit Sub
+            If moStrategyItem IsNot Nothing Then moStrategyItem.Init(Nothing, True)
             Dim oBid As PriceVolume = oDepth.BestBid
             Dim oOffer As PriceVolume = oDepth.BestOffer
             If oBid IsNot Nothing AndAlso Not oBid.IsEmpty Then
