@@ -138,6 +138,15 @@ Public Class FrontEndOptionTests
             Assert.True(FrontEndSession.WaitFor(Function() Shown(loGrid).Count = 5 AndAlso Shown(loGrid).All(Function(r) IsPrice(r("Bid")) AndAlso IsPrice(r("Offer")))), "no quoted snapshot rows")
             Assert.Equal({"M27 5000C", "M27 5000P", "M27 5250C", "M27 5250P", "M27 5600C"}, Shown(loGrid).Select(Function(r) r("MarketDescription").Substring(r("MarketDescription").IndexOf("M27"))).OrderBy(Function(s) s).ToArray())
             Assert.All(Shown(loGrid), Sub(r) Assert.True(CDec(r("Bid")) < CDec(r("Offer"))))
+            ' Each option priced from the underlying future's book and the contract's skew, which the board holds
+            ' itself: a positive theo, the calls' falling as the strike rises, a call's delta between 0 and 1, a put's below 0.
+            Assert.True(FrontEndSession.WaitFor(Function() Shown(loGrid).All(Function(r) r("Theo") <> "" AndAlso r("Delta") <> "")), "no theoretical values")
+            Dim loRows = Shown(loGrid).OrderBy(Function(r) r("MarketDescription")).ToList()
+            Assert.All(loRows, Sub(r) Assert.True(CDec(r("Theo")) > 0, r("MarketDescription") & " theo " & r("Theo")))
+            Dim loCalls = loRows.Where(Function(r) r("MarketDescription").EndsWith("C")).ToList()
+            Assert.True(CDec(loCalls(0)("Theo")) > CDec(loCalls(1)("Theo")) AndAlso CDec(loCalls(1)("Theo")) > CDec(loCalls(2)("Theo")))
+            Assert.All(loCalls, Sub(r) Assert.InRange(CDec(r("Delta")), 0D, 1D))
+            Assert.All(loRows.Except(loCalls), Sub(r) Assert.InRange(CDec(r("Delta")), -1D, 0D))
         Finally
             CloseAll("frmFastBoard")
         End Try
@@ -224,7 +233,7 @@ Public Class FrontEndOptionTests
             Assert.True(FrontEndSession.WaitFor(Function() Shown(loGrid).Count = 5 AndAlso Shown(loGrid).All(Function(r) r("Theo") <> "" AndAlso IsPrice(r("Bid")))), "no theoretical values")
             For Each loRow In Shown(loGrid)
                 Dim ldMid As Decimal = (CDec(loRow("Bid")) + CDec(loRow("Offer"))) / 2
-                Assert.InRange(Math.Abs(CDec(loRow("Theo"))), ldMid * 0.8D - 1, ldMid * 1.2D + 1)
+                Assert.InRange(CDec(loRow("Theo")), ldMid * 0.8D - 1, ldMid * 1.2D + 1)
             Next
             ' The options sheet's volatility line is the fitted curve at each strike.
             Dim loSheet As Form = Nothing

@@ -571,9 +571,9 @@ Namespace OptionStrategies
                             ' Count > 0 was checked above.
                             Dim objMarket = If(moStrategyMarket, moLegs(0).Market)
 
-                            ' Theo comes from the credit/debit total after the bias correction,
-                            ' not from dblTheoPrice.
-                            mpriceTheo = Price.FromCash(objMarket, dblTotalCreditDebit)
+                            ' Theo is the credit/debit total after the bias correction, with the
+                            ' price's sign (a bought option's theo is its positive value).
+                            mpriceTheo = Price.FromCash(objMarket, -dblTotalCreditDebit)
                             mpriceVega = Price.FromCash(objMarket, dblTotalVega)
                             mpriceTheta = Price.FromCash(objMarket, dblTotalTheta)
                             ' VegaDollars keeps the raw cash total, while Vega is the same total
