@@ -11,7 +11,8 @@ Public Class FrontEndTests
     ''' <summary>
     ''' The start as Client.Main runs it: a wrong password is refused with the server's answer, the right one
     ''' logs in; the workspace opens the main window, whose Tools menu opens the Window Manager; closing the
-    ''' main window keeps the workspace, and the next start brings the Window Manager back.
+    ''' main window keeps the workspace, and the next start brings the Window Manager back, and the theme
+    ''' chosen, on the main window as well.
     ''' </summary>
     <Fact>
     Public Sub Start_RefusesAWrongPassword_LogsIn_AndTheNextStartRestoresTheWorkspaceKeptOnExit()
@@ -35,6 +36,10 @@ Public Class FrontEndTests
                              End Sub)
         Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.OpenForms("frmWindowManagement").Count = 1), "no Window Manager")
 
+        ' The Dark theme (Properties > Display Themes' Apply), kept with the workspace.
+        Dim loThemes As Type = GetType(Core).Assembly.GetType("DALLEDEX.T4Screen2.Settings.SharedSettingsHost")
+        Dim SetTheme = Sub(psTheme As String) FrontEndSession.OnUi(Sub() loThemes.GetMethod("SetTheme").Invoke(loThemes.GetField("Instance").GetValue(Nothing), {psTheme}))
+        SetTheme("Dark")
         ' Closing the main window, then what Client.Main does when its loop ends.
         FrontEndSession.OnUi(Sub() loMain.Close())
         FrontEndSession.OnUi(Sub() loCore.SaveAutoSharedUserSettings())
@@ -48,7 +53,13 @@ Public Class FrontEndTests
             ' Application.Run shows the main window.
             FrontEndSession.OnUi(Sub() loNext.Forms.MainForm.Show())
             Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.OpenForms("frmWindowManagement").Any(Function(f) f.Visible)), "the Window Manager was not restored: " & FrontEndSession.OnUi(Function() String.Join(";", FrontEndSession.OpenForms("frmWindowManagement").Select(Function(f) f.Visible & " " & f.WindowState.ToString & " " & f.Bounds.ToString & " owner " & (f.Owner IsNot Nothing) & " created " & f.IsHandleCreated))))
+            ' The main window, made after the theme loaded, wears it too (its status bar fills it).
+            Assert.Equal("Dark", DALLEDEX.APIPlus.Theme.Instance.Config.ThemeName)
+            Dim loBar As Control = CType(FrontEndSession.Member(loNext.Forms.MainForm, "mctlStatusBar"), Control)
+            Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.OnUi(Function() loBar.BackColor) = DALLEDEX.APIPlus.Theme.Instance.Styles.FormDisplay.BackColor), "status bar " & loBar.BackColor.ToString())
         Finally
+            SetTheme("")
+            FrontEndSession.OnUi(Sub() loNext.SaveAutoSharedUserSettings())
             FrontEndSession.Close(loNext)
         End Try
     End Sub

@@ -190,6 +190,8 @@ Partial Public Class frmMain
     ''' </summary>
     Protected Overrides Sub OnLoad(e As EventArgs)
         MyBase.OnLoad(e)
+        ' The saved theme was loaded before this window and its status bar existed.
+        Theme.Instance.RaiseThemeChanged()
         If GlobalCore IsNot Nothing Then StartDDE()
     End Sub
 
