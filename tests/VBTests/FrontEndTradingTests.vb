@@ -83,8 +83,9 @@ Public Class FrontEndTradingTests
     End Sub
 
     ''' <summary>
-    ''' The contract window against the stand-in (account SI-1002, ES Jun27): a left click on the
-    ''' ladder's bid side sends a limit buy for the pad's left volume at the clicked price, a right
+    ''' The contract window against the stand-in (account SI-1002, ES Jun27), its position panel
+    ''' showing the Net and UPL rows: a left click on the ladder's bid side sends a limit buy for
+    ''' the pad's left volume at the clicked price, a right
     ''' click on the offer side a sell for its right volume; with stop-limit picked the click price
     ''' is the stop and the limit lies the stop-limit bar's distance beyond it; the ladder shows the
     ''' working orders and keeps the whole book; the pad's Pull pulls the window's working orders.
@@ -116,6 +117,8 @@ Public Class FrontEndTradingTests
                                             End Function), "contract window without its market")
         Const Hidden As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
         Dim loPad As VolumeButtons = CType(GetType(ContractWindow.frmContract).GetProperty("vbPad", Hidden).GetValue(loForm), VolumeButtons)
+        ' A new window's position panel shows its default rows, Net and UPL.
+        Assert.Equal(2, FrontEndSession.OnUi(Function() CType(FrontEndSession.Member(FrontEndSession.Member(loForm, "apPosition"), "moAccountPositionItemList"), ICollection).Count))
         Dim loLadder As Object = GetType(ContractWindow.frmContract).GetProperty("ladMarket", Hidden).GetValue(loForm)
         Dim loMarket As DALLEDEX.APIPlus.Market = loForm.Market
         Dim loClick = Sub(peSide As BuySell, poPrice As Price, peButton As MouseButtons)
