@@ -518,6 +518,10 @@ namespace T4RTDExcelDNA
 				this.msNumber = oMsg.AccountNumber;
 				// This text stays until the next details message clears it.
 				this.msLastDetailsRequestResponse = oMsg.Text;
+				foreach (TopicAccount x in this.moTopicList.Values)
+				{
+					x.TryRaiseNewValue(this);
+				}
 			}
 		}
 
