@@ -13,17 +13,21 @@ Public Module modGlobal
 
     ''' <summary>
     ''' Runs the method on the control's GUI thread: at once when already on it, otherwise through
-    ''' Invoke (pbWait True, the caller waits) or BeginInvoke. A disposed control is skipped.
+    ''' Invoke (pbWait True, the caller waits) or BeginInvoke. A control whose window is not made yet
+    ''' answers InvokeRequired False on any thread, so it goes through the main window (same thread).
+    ''' A disposed control is skipped.
     ''' </summary>
     Public Sub GUIInvoke(ByVal poControl As Control, ByVal poMethod As [Delegate], ByVal poArgs() As Object, ByVal pbWait As Boolean)
         If poControl Is Nothing OrElse poMethod Is Nothing Then Exit Sub
         Try
             If poControl.IsDisposed OrElse poControl.Disposing Then Exit Sub
-            If poControl.InvokeRequired Then
+            Dim loTarget As Control = poControl
+            If Not poControl.IsHandleCreated AndAlso GlobalCore IsNot Nothing AndAlso GlobalCore.Forms.MainForm IsNot Nothing AndAlso GlobalCore.Forms.MainForm.IsHandleCreated Then loTarget = GlobalCore.Forms.MainForm
+            If loTarget.InvokeRequired Then
                 If pbWait Then
-                    poControl.Invoke(poMethod, poArgs)
+                    loTarget.Invoke(poMethod, poArgs)
                 Else
-                    poControl.BeginInvoke(poMethod, poArgs)
+                    loTarget.BeginInvoke(poMethod, poArgs)
                 End If
             Else
                 poMethod.DynamicInvoke(poArgs)
