@@ -245,9 +245,9 @@ Public Class ForwardCurveDisplay
 
     Private Sub moGridController_MarketModeUpdated(sender As Object, e As ForwardCurveGridController.MarketModeUpdatedEventArgs) Handles moGridController.MarketModeUpdated
 
-        ' BeginInvoke posts the image change to this control's UI thread instead of setting the
-        ' label inside the event handler.
-        Me.BeginInvoke(New MethodInvoker(Sub() Me.ContractTitleLabel.Image = GetMarketModeImage(e.Mode)))
+        ' Posted to the UI thread instead of setting the label inside the event handler (the first
+        ' mode can come before this control has its window).
+        GUIInvoke(Me, New MethodInvoker(Sub() Me.ContractTitleLabel.Image = GetMarketModeImage(e.Mode)), Nothing, False)
 
     End Sub
 
