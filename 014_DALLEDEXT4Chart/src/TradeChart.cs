@@ -1248,8 +1248,13 @@ namespace DALLEDEX.T4Chart
 
                 using (var gc = new GraphicsCache())
                 {
+                    // the buffered layers (grid, scales, completed bars), then the live ones (the last
+                    // bar, orders, fills) over them
                     foreach (var entry in rects)
+                    {
                         entry.Key.Paint(g, gc, false, entry.Value, plotrange, mTrackTime, BarInterval, lastbar);
+                        entry.Key.Paint(g, gc, true, entry.Value, plotrange, mTrackTime, BarInterval, lastbar);
+                    }
                 }
                 if (bars == null || bars.Count == 0)
                     PaintNoData(g, bounds);

@@ -139,7 +139,7 @@ Public Class FrontEndMarketTests
 
     ''' <summary>
     ''' A chart opened on a contract and market charts that market: the trades the stand-in's book makes
-    ''' build its bars, and the window names the market.
+    ''' build its bars, which it draws, and the window names the market.
     ''' </summary>
     <Fact>
     Public Sub Chart_BuildsBarsFromTheMarketsTrades()
@@ -160,6 +160,28 @@ Public Class FrontEndMarketTests
                                      Dim ldLow As Double = loChart.PrimaryMarket.DisplayToPrice(loGrid.Rows(0).GetCellDisplayValue("Low"))
                                      Assert.True(ldHigh >= ldLow)
                                  End Sub)
+            ' The chart draws each of its bars, the newest (live) one too: one dark vertical line each at the right of the plot.
+            Dim liBars As Integer, liDrawn As Integer
+            Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.OnUi(Function()
+                                                                                    Dim loBars As Object = FrontEndSession.Member(loChart, "mPrimaryBars")
+                                                                                    liBars = CType(loBars.GetType().GetProperty("BarData", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance).GetValue(loBars), Object).Count
+                                                                                    Dim loPlot As System.Drawing.RectangleF = CType(FrontEndSession.Member(FrontEndSession.Member(loChart, "mMainPanel"), "mLayout"), Object).PlotAreaRect
+                                                                                    liDrawn = 0
+                                                                                    Using loBmp As New System.Drawing.Bitmap(loChart.Width, loChart.Height)
+                                                                                        loChart.DrawToBitmap(loBmp, New System.Drawing.Rectangle(0, 0, loChart.Width, loChart.Height))
+                                                                                        Dim lbInBar As Boolean = False
+                                                                                        For x As Integer = CInt(loPlot.Right) - 150 To CInt(loPlot.Right) - 3
+                                                                                            Dim liDark As Integer = 0
+                                                                                            For y As Integer = CInt(loPlot.Top) + 80 To CInt(loPlot.Bottom) - 3
+                                                                                                Dim loPixel As System.Drawing.Color = loBmp.GetPixel(x, y)
+                                                                                                If loPixel.R < 100 AndAlso loPixel.G < 100 AndAlso loPixel.B < 100 Then liDark += 1
+                                                                                            Next
+                                                                                            If liDark >= 3 AndAlso Not lbInBar Then liDrawn += 1
+                                                                                            lbInBar = liDark >= 3
+                                                                                        Next
+                                                                                    End Using
+                                                                                    Return liBars > 0 AndAlso liDrawn = liBars
+                                                                                End Function), 5000), "bars " & liBars & ", drawn " & liDrawn)
         Finally
             FrontEndSession.OnUi(Sub() loForm.Close())
         End Try
