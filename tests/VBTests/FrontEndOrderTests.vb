@@ -372,9 +372,14 @@ Public Class FrontEndOrderTests
                                  End Sub)
             loTicket = WaitForTicket("Revise Orders")
             loBody = Member(loTicket, "otTicket")
-            FrontEndSession.OnUi(Sub() CType(Member(loBody, "numVolume"), NumericUpDown).Value = 6)
+            ' The limit's up arrow moves it one tick.
+            FrontEndSession.OnUi(Sub()
+                                     CType(Member(loBody, "numVolume"), NumericUpDown).Value = 6
+                                     CType(Member(loBody, "numLimit"), NumericUpDown).UpButton()
+                                 End Sub)
             Click(Member(loBody, "btnSubmit"))
             Assert.True(FrontEndSession.WaitFor(Function() loOrder.CurrentVolume = 6), "order not revised")
+            Assert.Equal(CType(loPrice.AddIncrements(loMarket, 1), Price?), loOrder.CurrentLimitPrice)
         Finally
             PullIfWorking(loCore, loOrder)
         End Try
@@ -382,8 +387,8 @@ Public Class FrontEndOrderTests
 
     ''' <summary>
     ''' The OCO ticket (the one the workspace load makes): an OCO from a clicked buy becomes a buy
-    ''' limit under the market and a buy stop over it, sent as one OCO by Submit (the stand-in keeps
-    ''' no link, so the ticket's revise and pull of a linked pair, which need it, are not reached).
+    ''' limit under the market and a buy stop over it, sent as one OCO by Submit; the limit's fill
+    ''' cancels the stop.
     ''' </summary>
     <Fact>
     Public Sub OCOTicket_SubmitsTheLimitAndStopAsOneOCO()

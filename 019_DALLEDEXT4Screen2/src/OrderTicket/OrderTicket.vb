@@ -162,6 +162,11 @@ Namespace OrderTicket
                 numLimit.Enabled = loAction IsNot Nothing AndAlso loAction.LimitPrice.HasValue
                 numStop.Enabled = loAction IsNot Nothing AndAlso loAction.StopPrice.HasValue
                 If loAction IsNot Nothing Then
+                    ' The prices step by the market's tick.
+                    If loAction.Market IsNot Nothing AndAlso loAction.Market.MinPriceIncrement.Value > 0 Then
+                        numLimit.Increment = loAction.Market.MinPriceIncrement.Value
+                        numStop.Increment = numLimit.Increment
+                    End If
                     numVolume.Value = Math.Max(0, Math.Min(numVolume.Maximum, loAction.Volume))
                     If loAction.LimitPrice.HasValue Then numLimit.Value = loAction.LimitPrice.Value.Value
                     If loAction.StopPrice.HasValue Then numStop.Value = loAction.StopPrice.Value.Value
