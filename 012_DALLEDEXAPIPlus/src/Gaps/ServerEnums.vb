@@ -33,27 +33,6 @@ Public Enum DriverMode
     ChartDataConnection = 5
 End Enum
 
-''' <summary>Which parts of a market a snapshot carries.</summary>
-<Flags>
-Public Enum SnapshotInclude
-    None = 0
-    Trades = 1
-    Bids = 2
-    Asks = 4
-    BidOffer = Bids Or Asks
-    Implieds = 8
-    Implied = Implieds
-    Settlement = 16
-    OpenInterest = 32
-    HighLow = 64
-    Volume = 128
-    Cleared = 256
-    Depth = 512
-    DepthMode = 1024
-    Mode = DepthMode
-    LastTrade = 2048
-End Enum
-
 <Flags>
 Public Enum ChartDataResponseMessageFlags
     None = 0
