@@ -121,6 +121,10 @@ Partial Public Class ClientSession
                 ProcessMBOSubscribe(CType(poMessage, MsgMarketByOrderSubscribe))
             Case MessageType.ContractQuoteSubscribe
                 ProcessContractQuoteSubscribe(CType(poMessage, MsgContractQuoteSubscribe))
+            Case MessageType.ContractSnapshotRequest
+                Dim oSnapshotRequest = CType(poMessage, MsgContractSnapshotRequest)
+                Dim oSnapshotContract = moServer.Data.GetContract(oSnapshotRequest.ExchangeID, oSnapshotRequest.ContractID)
+                If oSnapshotContract IsNot Nothing Then Send(ContractSnapshot(oSnapshotContract, oSnapshotRequest.RequestID, oSnapshotRequest.Group, oSnapshotRequest.Include))
             Case MessageType.ContractTradeSubscribe
                 Dim oTradeSub = CType(poMessage, MsgContractTradeSubscribe)
                 If oTradeSub.Subscribe Then moContractTrades.Add(oTradeSub.ExchangeID & "|" & oTradeSub.ContractID) Else moContractTrades.Remove(oTradeSub.ExchangeID & "|" & oTradeSub.ContractID)
@@ -480,7 +484,33 @@ Partial Public Class ClientSession
             moQuotes(oMarket.MarketID) = oBook.ChangeCount
         Next
         Send(oMsg)
+        ' The quotes carry no settlements: a snapshot of the contract's markets brings them.
+        Send(ContractSnapshot(oContract, "", poMsg.Group, SnapshotInclude.Settlement))
     End Sub
+
+    ''' <summary>
+    ''' A contract's markets as a snapshot (an answer to a request, or pushed with the quote feed):
+    ''' each market's top of book and last trade, and always its settlement.
+    ''' </summary>
+    Private Function ContractSnapshot(poContract As DataContract, psRequestID As String, psGroup As String, penInclude As SnapshotInclude) As MsgContractSnapshotResponseD
+        Dim oMsg As New MsgContractSnapshotResponseD With {
+            .ExchangeID = poContract.ExchangeID, .ContractID = poContract.ContractID, .RequestID = psRequestID, .Group = psGroup, .StrategyType = CType(-1, StrategyType),
+            .Include = penInclude Or SnapshotInclude.Settlement, .Mode = MarketMode.Open, .Result = 2, .Time = Date.UtcNow} ' Result 2: the client's SnapshotResult.Success
+        For Each oMarket In poContract.Markets
+            Dim oBook = moServer.Books(oMarket.MarketID)
+            Dim oQuote = Quote(oBook)
+            oMsg.Markets(oMarket.MarketID) = New MsgContractSnapshotResponseD.Market With {
+                .MarketID = oMarket.MarketID, .Time = oQuote.Time, .Mode = oBook.Mode,
+                .BidPrice = oQuote.BidPrice, .BidVolume = oQuote.BidVolume, .BidRealPrice = oQuote.BidRealPrice, .BidRealVolume = oQuote.BidRealVolume,
+                .BestBidPrice = oQuote.BestBidPrice, .BestBidVolume = oQuote.BestBidVolume,
+                .OfferPrice = oQuote.OfferPrice, .OfferVolume = oQuote.OfferVolume, .OfferRealPrice = oQuote.OfferRealPrice, .OfferRealVolume = oQuote.OfferRealVolume,
+                .BestOfferPrice = oQuote.BestOfferPrice, .BestOfferVolume = oQuote.BestOfferVolume,
+                .LastTradeTime = oQuote.LastTradeTime, .LastTradePrice = If(oBook.LastTradePrice.HasValue, New Price(oBook.LastTradePrice.Value), CType(Nothing, Price?)),
+                .LastTradeVolume = oBook.LastTradeVolume, .TotalTradedVolume = oBook.TotalTradedVolume,
+                .SettlementTime = Date.UtcNow.Date, .SettlementPrice = New Price(oBook.Settlement), .SettlementTradeDate = Date.UtcNow.Date.AddDays(-1)}
+        Next
+        Return oMsg
+    End Function
 
     Private Shared Function Quote(poBook As MarketBook) As MsgContractQuoteD.Quote
         Dim oBid = poBook.GetDepth(BuySell.Buy, 1).FirstOrDefault

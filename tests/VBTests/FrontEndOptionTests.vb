@@ -75,7 +75,7 @@ Public Class FrontEndOptionTests
 
     ''' <summary>
     ''' The call/put board shows one row a strike of the expiry, the call and the put of a strike side by side
-    ''' with the quotes of the contract's quote feed, and the underlying future's quote above.
+    ''' with the quotes of the contract's quote feed and their settlements, and the underlying future's quote above.
     ''' </summary>
     <Fact>
     Public Sub CallPutBoard_PairsEachStrikesCallAndPutWithTheirQuotes()
@@ -93,6 +93,8 @@ Public Class FrontEndOptionTests
             Assert.True(FrontEndSession.WaitFor(Function() IsPrice(Shown(loGrid).Single(Function(r) r("WordWrap") = "5250")("PutBestBidPrice"))), "no put quote at 5250")
             Assert.Equal("", loRows(2)("PutBestBidPrice"))
             Assert.True(CDec(loRows(0)("CallBestBidPrice")) > CDec(loRows(1)("CallBestBidPrice")) AndAlso CDec(loRows(1)("CallBestBidPrice")) > CDec(loRows(2)("CallBestBidPrice")), "a lower strike's call is worth more")
+            ' The quoted markets have their settlements (what their net change is counted from).
+            Assert.True(FrontEndSession.WaitFor(Function() loES.Markets.Item("XCME_EqOp ES (M27) C 5000").GetSettlement.DisplaySettlement.HasValue), "no settlement for the quoted call")
         Finally
             CloseAll("frmOptionBoardCallPut")
         End Try
