@@ -272,6 +272,8 @@ namespace DALLEDEX.T4Grid
             }
 
             SelectRow(hit.Row.DataRow, hit.Column, false);
+            mMouseDownRow = hit.Row.DataRow;
+            mMouseDownColumn = hit.Column;
             mMouseState = MouseState.SelectingRows;
         }
 
@@ -340,6 +342,15 @@ namespace DALLEDEX.T4Grid
             {
                 mMouseState = MouseState.None;
                 EndSelectRows();
+                // With EditOnInput, an edit starts when press and release hit the focused cell.
+                HitInfo up = ComputeHitInfo(e.Location);
+                if (up.Row != null && up.Row.DataRow == mMouseDownRow && up.Column == mMouseDownColumn &&
+                    mEditMode == EditMode.EditOnInput && mFocusedRow == mMouseDownRow && mFocusedColumn == mMouseDownColumn)
+                {
+                    BeginEditCell();
+                }
+                mMouseDownRow = null;
+                mMouseDownColumn = null;
                 return;
             }
 

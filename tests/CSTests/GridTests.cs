@@ -139,6 +139,9 @@ public class GridTests
         [PropertyConfig("Refresh", "Refresh interval.")]
         public TimeSpanValue Refresh { get; set; } = new TimeSpanValue(0, 0, 5);
 
+        [PropertyConfig("Flash", "Flash on a trade.")]
+        public bool Flash { get; set; }
+
         public string ObjectName => "Quote Board";
         public string ObjectId => "QB";
         public string Category => "Board";
@@ -407,6 +410,16 @@ public class GridTests
             rows.UpdateValue(40);
             Assert.Equal(40, host.Settings.RowLimit);
             Assert.Equal(75, host.Posted.Single().OldValue);
+
+            // One mouse click on a Boolean's box toggles it.
+            GridRow flash = grid.Rows.VisibleRows.First(r => (string)r.GetCellDisplayValue("Parameter") == "Flash");
+            Rectangle box = grid.GetCellRect(flash, grid.Columns["Value"]);
+            var flags = System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic;
+            var click = new MouseEventArgs(MouseButtons.Left, 1, box.Left + box.Width / 2, box.Top + box.Height / 2, 0);
+            typeof(Control).GetMethod("OnMouseDown", flags).Invoke(grid, new object[] { click });
+            typeof(Control).GetMethod("OnMouseUp", flags).Invoke(grid, new object[] { click });
+            Pump(() => host.Settings.Flash);
+            Assert.True(host.Settings.Flash);
         }
         finally
         {
