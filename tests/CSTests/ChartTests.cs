@@ -195,6 +195,10 @@ public class ChartTests
                         drawn++;
                 Assert.True(drawn >= (bottom - top) / 2, string.Format("{0} of {1} pixels drawn", drawn, bottom - top + 1));
             }
+            // times before the first bar lie left of it (a chart of few bars labels the times before them)
+            var timescale = chart.GetTimeScale();
+            var first = bars.GetFirstBar().Time;
+            Assert.True(timescale.GetTimePosition(first.AddDays(-30)) < timescale.GetTimePosition(first));
             form.Close();
         }
     }

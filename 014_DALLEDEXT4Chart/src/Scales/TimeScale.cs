@@ -966,7 +966,7 @@ namespace DALLEDEX.T4Chart.Scales
             float cnt = mArgs.IntervalsBetweenF(time, fnorm.Start);
 
             Range<DateTime> upper;
-            float lretval = ((float)mTimePoints.IndexOf(fnorm.Start, out upper)) - cnt;
+            float lretval = ((float)mTimePoints.IndexOf(fnorm.Start, out upper)) + cnt;
 
             return lretval;
           }
