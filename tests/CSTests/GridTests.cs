@@ -420,6 +420,21 @@ public class GridTests
             typeof(Control).GetMethod("OnMouseUp", flags).Invoke(grid, new object[] { click });
             Pump(() => host.Settings.Flash);
             Assert.True(host.Settings.Flash);
+
+            // A colour value's popup reads its layout from its .resx: it shows with every control inside it.
+            var popup = (Form)Activator.CreateInstance(typeof(T4Grid).Assembly.GetType("DALLEDEX.T4Grid.UserEdit.Editors.ColorEditPopupForm"), true);
+            popup.Show();
+            try
+            {
+                Control[] bars = { popup.Controls["trackBarRed"], popup.Controls["trackBarGreen"], popup.Controls["trackBarBlue"] };
+                Assert.True(popup.Controls["buttonOk"].Visible);
+                Assert.True(popup.Controls.Cast<Control>().All(c => popup.ClientRectangle.Contains(c.Bounds)));
+                Assert.False(bars[0].Bounds.IntersectsWith(bars[1].Bounds) || bars[1].Bounds.IntersectsWith(bars[2].Bounds));
+            }
+            finally
+            {
+                popup.Close();
+            }
         }
         finally
         {
