@@ -446,7 +446,7 @@ Public Class Log
       If LogType <> FileType.Connection Then
          MessageBox.Show(Text:="Export is only supported for .T4ConnectionLog at the moment (feel free to add more support.)", Caption:="Not Supported")
       Else
-         Dim sPathFile As String = PathFile.Replace(".T4Zip", "")
+         Dim sPathFile As String = If(PathFile.EndsWith(".T4Zip", StringComparison.OrdinalIgnoreCase), PathFile.Substring(0, PathFile.Length - 6), PathFile)
          Dim sDir As String = IO.Path.GetDirectoryName(sPathFile)
          Dim sExt As String = IO.Path.GetExtension(sPathFile)
 
