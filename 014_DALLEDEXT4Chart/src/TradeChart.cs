@@ -601,9 +601,9 @@ namespace DALLEDEX.T4Chart
             if (interval == null) return;
             mBarInterval = interval;
             if (mPrimaryBars != null && !mPrimaryBars.BarInterval.Equals(interval))
-                mPrimaryBars.BarInterval = interval;
+                mPrimaryBars.SetInterval(interval);
             if (mSecondaryBars != null && !mSecondaryBars.BarInterval.Equals(interval))
-                mSecondaryBars.BarInterval = interval;
+                mSecondaryBars.SetInterval(interval);
             mTimeScale.Reset(DataLoadArgs, HighResolutionDateTime.Now);
             ReloadChart("Interval changed.");
         }

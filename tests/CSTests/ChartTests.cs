@@ -199,6 +199,11 @@ public class ChartTests
             var timescale = chart.GetTimeScale();
             var first = bars.GetFirstBar().Time;
             Assert.True(timescale.GetTimePosition(first.AddDays(-30)) < timescale.GetTimePosition(first));
+            // the bars' own properties (the chart window's Properties grid) change the interval and the type
+            chart.PrimaryBars.BarInterval = new BarInterval(ChartType.Bar, ChartInterval.Minute, 5, 0d);
+            Assert.Equal(new BarInterval(ChartType.Bar, ChartInterval.Minute, 5, 0d), chart.BarInterval);
+            chart.PrimaryBars.BarType = BarChartType.Renko;
+            Assert.Equal(ChartInterval.Renko, chart.BarInterval.Interval);
             form.Close();
         }
     }
