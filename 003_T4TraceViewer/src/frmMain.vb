@@ -236,8 +236,8 @@ Public Class frmMain
                 End If
                 T4Grid1.Focus()
 
-                ' Setting the text raises TextChanged, which runs Find First over whatever rows
-                ' are visible at that moment.
+                ' Setting the text raises TextChanged; the rows come in later, so the first
+                ' load's completion runs Find First again.
                 If Not String.IsNullOrEmpty(moCommandLineArgs.SearchText) Then
                     SearchTextBox.Text = moCommandLineArgs.SearchText
                     ToolStrip2.Visible = True
@@ -289,6 +289,7 @@ Public Class frmMain
 
         If mbInitialLoad Then
             mbInitialLoad = False
+            FindFirstButton_Click(FindFirstButton, EventArgs.Empty)
             ' Only the first file loaded selects the command-line sequence. Files reached with
             ' Prev and Next do not.
             If moCommandLineArgs.SelectItemSequence.HasValue Then
