@@ -305,6 +305,16 @@ Public Class FrontEndStrategyTests
         Assert.True(FrontEndSession.WaitFor(Function() loList.Items.ContainsKey(loDefinition.SyntheticID)), "definition not listed")
         Assert.Equal("2", FrontEndSession.OnUi(Function() loList.Items(loDefinition.SyntheticID).SubItems(2).Text))
 
+        ' The strategies go with the shared settings (saved at exit) and come back from them at login.
+        FrontEndSession.OnUi(Sub() loCore.SaveUserSettings(SharedUserSettingsType.ClientSpreader, True))
+        Dim loShared As New Xml.XmlDocument
+        loShared.LoadXml(IO.File.ReadAllText(loCore.Host.GetDataPath() & "\UserSettings\" & loCore.Host.UserData.Username & "_SharedSettings.xml"))
+        Assert.NotNull(loShared.SelectSingleNode("//ClientSpreader/Spread[@id='" & loDefinition.SyntheticID & "']"))
+        T4Spreader.Spreader.DeleteSpread(loDefinition, True)
+        Assert.True(FrontEndSession.WaitFor(Function() Not loList.Items.ContainsKey(loDefinition.SyntheticID)), "definition still listed")
+        FrontEndSession.OnUi(Sub() GetType(Core).GetMethod("LoadSharedUserSettings", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(loCore, Nothing))
+        Assert.True(FrontEndSession.WaitFor(Function() loList.Items.ContainsKey(loDefinition.SyntheticID)), "definition not restored")
+
         FrontEndSession.OnUi(Sub()
                                  loList.Items(loDefinition.SyntheticID).Selected = True
                                  CType(Member(loForm, "bbDelete"), Button).PerformClick()

@@ -602,12 +602,13 @@ Partial Public Class Core
         Return loResult
     End Function
 
-    ''' <summary>The shared settings (themes, views, account groups): saved locally and on the server.</summary>
+    ''' <summary>The shared settings (themes, views, account groups, the spreader's strategies): saved locally and on the server.</summary>
     Private Sub LoadSharedUserSettings()
         Dim loDoc As XmlDocument = ReadXmlFile(GetAutoSaveFile(cstrSHAREDSETTINGS))
         If loDoc Is Nothing Then loDoc = GetServerSettings(cstrSHAREDSETTINGS)
         Dim loNode As XmlNode = If(loDoc IsNot Nothing, loDoc.DocumentElement, New XmlDocument().CreateElement(cstrSHAREDSETTINGS))
         T4Screen2.Settings.SharedSettingsHost.Instance.LoadSettings(loNode)
+        T4Spreader.Spreader.InitializeSpreader(moHost, loNode, False)
         If loNode IsNot Nothing Then
             Dim loGroups As XmlNode = loNode.SelectSingleNode("AGL")
             If loGroups IsNot Nothing Then moAccounts.GroupsFromXML(loGroups)
@@ -664,6 +665,7 @@ Partial Public Class Core
         loDoc.ReplaceChild(loRoot, loDoc.DocumentElement)
         T4Screen2.Settings.SharedSettingsHost.Instance.SaveSettings(loRoot)
         moAccounts.SaveSettings(loRoot)
+        T4Spreader.Spreader.SaveSpreaderSettings(loRoot)
         Return loDoc
     End Function
 
