@@ -158,7 +158,7 @@ namespace DALLEDEX.T4Chart
                 if (mPrimaryBars == null)
                     return new DataLoadArgs(mBarInterval.ChartType, mBarInterval, BarRange.Dynamic, false, SessionTimeRange.Empty, false, false, mBarInterval.ExConfg);
                 var interval = mPrimaryBars.BarInterval;
-                return new DataLoadArgs(interval.ChartType, interval, BarRange.Dynamic, mPrimaryBars.CloseWithSettlement,
+                return new DataLoadArgs(mPrimaryBars.ChartType, interval, BarRange.Dynamic, mPrimaryBars.CloseWithSettlement,
                                         mPrimaryBars.SessionTimeRange ?? SessionTimeRange.Empty, mPrimaryBars.AlignToSession,
                                         mPrimaryBars.BreakOnTradingDay, interval.ExConfg);
             }

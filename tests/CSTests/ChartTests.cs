@@ -204,6 +204,17 @@ public class ChartTests
             Assert.Equal(new BarInterval(ChartType.Bar, ChartInterval.Minute, 5, 0d), chart.BarInterval);
             chart.PrimaryBars.BarType = BarChartType.Renko;
             Assert.Equal(ChartInterval.Renko, chart.BarInterval.Interval);
+            chart.PrimaryBars.BarType = BarChartType.CandleStick;
+            chart.PrimaryBars.BarType = BarChartType.HeikenAshi;
+            Assert.Equal(ChartType.HeikenAshi, chart.DataLoadArgs.ChartType);
+            until = DateTime.Now.AddSeconds(10);
+            while (DateTime.Now < until && (chart.PrimaryBars.BarData == null || chart.PrimaryBars.BarData.Count == 0))
+            {
+                Application.DoEvents();
+                System.Threading.Thread.Sleep(20);
+            }
+            Assert.Equal(ChartType.HeikenAshi, chart.PrimaryBars.BarData.Args.ChartType);
+            Assert.True(chart.PrimaryBars.BarData.Count > 0);
             form.Close();
         }
     }
