@@ -322,6 +322,7 @@ Public Class FrontEndStrategyTests
         ' (The spreader keeps a deleted definition disabled, so its ID stays taken.)
         Assert.DoesNotContain(T4Spreader.Spreader.SpreadDefinitions, Function(d) d.SyntheticID = loDefinition.SyntheticID)
         Assert.False(FrontEndSession.OnUi(Function() loList.Items.ContainsKey(loDefinition.SyntheticID)))
+        FrontEndSession.OnUi(Sub() loCore.SaveUserSettings(SharedUserSettingsType.ClientSpreader, True))
         FrontEndSession.OnUi(Sub() loForm.Close())
     End Sub
 
