@@ -16,6 +16,9 @@ namespace DALLEDEX.T4Chart
             ScriptRegistry.Instance.ScriptAdded += (s, e) => OnSharedSettingsChanged();
             ScriptRegistry.Instance.ScriptUpdated += (s, e) => OnSharedSettingsChanged();
             ScriptRegistry.Instance.ScriptDeleted += (s, e) => OnSharedSettingsChanged();
+            // a Bar Interval (of the bars or of a study) is edited with the chart's interval editor
+            mConfigContext.RegisterEditor(typeof(BarInterval), () => new Configuration.GridEditors.IntervalEditor(),
+                                          v => v is BarInterval ? ((BarInterval)v).ToString(false) : v.ToString());
         }
 
         private static void OnSharedSettingsChanged()
