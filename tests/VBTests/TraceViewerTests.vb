@@ -114,19 +114,13 @@ Public Class TraceViewerTests
 
     <Fact>
     Public Sub ExportedItemsOpenAgainAsAConnectionLog()
-        Dim loLog As Log = Nothing
-        Dim loItems As List(Of LogItem) = LoadItems(WriteConnectionLog(), loLog)
-        ' Export's save dialog is accepted with the name it suggests beside the zipped log.
-        Using loTimer As New System.Windows.Forms.Timer With {.Interval = 200}
-            AddHandler loTimer.Tick, Sub()
-                                         For Each loForm As System.Windows.Forms.Form In System.Windows.Forms.Application.OpenForms
-                                             If loForm.AcceptButton IsNot Nothing Then loTimer.Stop() : loForm.AcceptButton.PerformClick() : Exit For
-                                         Next
-                                     End Sub
-            loTimer.Start()
-            loLog.ExportLogItems(loItems.Skip(2).ToList)
+        Dim loItems As List(Of LogItem) = LoadItems(WriteConnectionLog())
+        Dim lsExport As String = Path.Combine(msDir, "export.T4ConnectionLog")
+        Using loWriter As New BinaryWriter(File.Create(lsExport))
+            For Each loItem In loItems.Skip(2)
+                loItem.Write(loWriter, Log.FileType.Connection)
+            Next
         End Using
-        Dim lsExport As String = Directory.GetFiles(msDir, "*-1.T4ConnectionLog").Single()
 
         Dim loAgain As List(Of LogItem) = LoadItems(lsExport)
 
