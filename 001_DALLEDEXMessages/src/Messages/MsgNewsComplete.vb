@@ -1,10 +1,7 @@
-Imports System.IO
-Imports System.Text
-Imports System.Xml
-
 ''' <summary>
 ''' The end of the news a subscription starts with (categories and stories): from here on the client
-''' raises an event for each change (012 NewsData). It carries no fields.
+''' raises an event for each change (012 NewsData). It carries no fields, so Message's empty body and
+''' bare XML element serve it.
 ''' </summary>
 Public Class MsgNewsComplete
   Inherits Message
@@ -18,22 +15,5 @@ Public Class MsgNewsComplete
   Public Sub New(ByVal piMessageVersion As Short, ByVal pbData() As Byte)
     MyBase.New(MessageType.eMsgNewsComplete, MessageCategory.Misc, piMessageVersion, mciMessageVersion, pbData)
   End Sub
-
-  Protected Overrides Sub InitMessageData()
-  End Sub
-
-  Protected Overrides Function BuildMessageBytes() As Byte()
-    Return New Byte() {}
-  End Function
-
-  Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
-  End Sub
-
-  Protected Overrides Function BuildMessageXML() As String
-    Dim xml As New XmlDocument
-    Dim node As XmlNode = xml.CreateNode(XmlNodeType.Element, Me.MessageType.ToString, "")
-    xml.AppendChild(node)
-    Return node.OuterXml
-  End Function
 
 End Class
