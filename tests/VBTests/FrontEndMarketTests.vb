@@ -160,7 +160,8 @@ Public Class FrontEndMarketTests
                                      Dim ldLow As Double = loChart.PrimaryMarket.DisplayToPrice(loGrid.Rows(0).GetCellDisplayValue("Low"))
                                      Assert.True(ldHigh >= ldLow)
                                  End Sub)
-            ' The chart draws each of its bars, the newest (live) one too: one dark vertical line each at the right of the plot.
+            ' The chart draws each of its bars, the newest (live) one too: one dark vertical line each at the right of the plot
+            ' (a bar of one trade, or of trades at one price, has no line yet: the wait gives it time for a second price).
             Dim liBars As Integer, liDrawn As Integer
             Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.OnUi(Function()
                                                                                     Dim loBars As Object = FrontEndSession.Member(loChart, "mPrimaryBars")
@@ -181,7 +182,7 @@ Public Class FrontEndMarketTests
                                                                                         Next
                                                                                     End Using
                                                                                     Return liBars > 0 AndAlso liDrawn = liBars
-                                                                                End Function), 5000), "bars " & liBars & ", drawn " & liDrawn)
+                                                                                End Function)), "bars " & liBars & ", drawn " & liDrawn)
         Finally
             FrontEndSession.OnUi(Sub() loForm.Close())
         End Try
