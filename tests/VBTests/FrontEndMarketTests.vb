@@ -161,11 +161,12 @@ Public Class FrontEndMarketTests
                                      Assert.True(ldHigh >= ldLow)
                                  End Sub)
             ' The chart draws each of its bars, the newest (live) one too: one dark vertical line each at the right of the plot
-            ' (a bar of one trade, or of trades at one price, has no line yet: the wait gives it time for a second price).
+            ' for each bar of more than one price (a bar of one price is a dash; a new live bar gets time for a second price).
             Dim liBars As Integer, liDrawn As Integer
             Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.OnUi(Function()
                                                                                     Dim loBars As Object = FrontEndSession.Member(loChart, "mPrimaryBars")
-                                                                                    liBars = CType(loBars.GetType().GetProperty("BarData", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance).GetValue(loBars), Object).Count
+                                                                                    Dim loData As Object = loBars.GetType().GetProperty("BarData", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance).GetValue(loBars)
+                                                                                    liBars = Enumerable.Range(0, CInt(loData.Count)).Count(Function(i) loData(i).High > loData(i).Low)
                                                                                     Dim loPlot As System.Drawing.RectangleF = CType(FrontEndSession.Member(FrontEndSession.Member(loChart, "mMainPanel"), "mLayout"), Object).PlotAreaRect
                                                                                     liDrawn = 0
                                                                                     Using loBmp As New System.Drawing.Bitmap(loChart.Width, loChart.Height)

@@ -283,14 +283,16 @@ Public Class TraceListenerTests
             loProvider.CreateLogger("Orders").LogCritical("server down")
             loProvider.CreateLogger(GetType(TraceListenerTests).AssemblyQualifiedName).LogDebug("typed")
 
-            Dim loLines = Entries(WaitForText(lsDir, "bridge_*.T4TraceLog", "typed")).Skip(8).ToList()
+            ' (this thread's lines: other tests' background threads may trace meanwhile)
+            Dim lsThread As String = Thread.CurrentThread.ManagedThreadId.ToString()
+            Dim loLines = Entries(WaitForText(lsDir, "bridge_*.T4TraceLog", "typed")).Skip(8).Where(Function(e) e.@t = lsThread).ToList()
             Assert.Equal({"Orders", "Error", "Email", "VBTests"}, loLines.Select(Function(e) e.@c))
             Assert.Equal("placed order 7", loLines(0).@m)
             Assert.StartsWith("order 8 failed\n\rException: {\n\r", loLines(1).@m)
             Assert.Contains("Message: boom", loLines(1).@m)
 
             Dim lsErrors = WaitForText(lsDir, "bridge_*.T4TraceErrorLog", "server down")
-            Assert.Equal({"Error", "Email"}, Entries(lsErrors).Skip(8).Select(Function(e) e.@c))
+            Assert.Equal({"Error", "Email"}, Entries(lsErrors).Skip(8).Where(Function(e) e.@t = lsThread).Select(Function(e) e.@c))
         Finally
             loProvider.Dispose()
         End Try
