@@ -226,8 +226,16 @@ public class ControlsTests
                 var depth = market.GetDepth();
                 Price bid = depth.DisplayBestBid.Price.Value;
                 Price offer = depth.DisplayBestOffer.Price.Value;
-                ladder.CenterDisplay(bid);
-                Assert.True(WaitFor(() => { form.Refresh(); return recorder.Cells.ContainsKey(Tuple.Create(ColumnType.Bid, bid.DecimalValue)) && recorder.Cells[Tuple.Create(ColumnType.Bid, bid.DecimalValue)] != ""; }), "best bid not painted");
+                // (the book moves meanwhile: the ladder is read until it shows the market's best bid of that moment)
+                Assert.True(WaitFor(() =>
+                {
+                    depth = market.GetDepth();
+                    bid = depth.DisplayBestBid.Price.Value;
+                    offer = depth.DisplayBestOffer.Price.Value;
+                    ladder.CenterDisplay(bid);
+                    form.Refresh();
+                    return recorder.Cells.TryGetValue(Tuple.Create(ColumnType.Bid, bid.DecimalValue), out string bidText) && bidText == depth.DisplayBestBid.Volume.ToString();
+                }), "best bid not painted");
 
                 Assert.Equal(depth.DisplayBestBid.Volume.ToString(), recorder.Cells[Tuple.Create(ColumnType.Bid, bid.DecimalValue)]);
                 Assert.Equal(Price.ToDisplay(market, bid), recorder.Cells[Tuple.Create(ColumnType.Price, bid.DecimalValue)]);
@@ -283,8 +291,10 @@ public class ControlsTests
                 var depth = market.GetDepth();
                 var bids = new List<Price>();
                 var offers = new List<Price>();
+                // (the book moves meanwhile: the control is read until it shows the market's best bid and offer of that moment)
                 Assert.True(WaitFor(() =>
                 {
+                    depth = market.GetDepth();
                     form.Refresh();
                     bids.Clear();
                     offers.Clear();
@@ -297,7 +307,8 @@ public class ControlsTests
                             if (hit.IsOfferPRice) offers.Add(hit.Price);
                         }
                     }
-                    return bids.Count > 0 && offers.Count > 0;
+                    return bids.Count > 0 && offers.Count > 0 &&
+                           bids.Max() == depth.DisplayBestBid.Price.Value && offers.Min() == depth.DisplayBestOffer.Price.Value;
                 }), "no bid or offer shown");
 
                 Assert.Equal(depth.DisplayBestBid.Price.Value, bids.Max());

@@ -160,8 +160,8 @@ Public Class FrontEndMarketTests
                                      Dim ldLow As Double = loChart.PrimaryMarket.DisplayToPrice(loGrid.Rows(0).GetCellDisplayValue("Low"))
                                      Assert.True(ldHigh >= ldLow)
                                  End Sub)
-            ' The chart draws each of its bars, the newest (live) one too: one dark vertical line each at the right of the plot
-            ' for each bar of more than one price (a bar of one price is a dash; a new live bar gets time for a second price).
+            ' The chart draws each of its bars, the newest (live) one too: one vertical line each at the right of the plot, dark
+            ' or (a bar that closed down) red, for each bar of more than one price (a bar of one price is a dash).
             Dim liBars As Integer, liDrawn As Integer
             Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.OnUi(Function()
                                                                                     Dim loBars As Object = FrontEndSession.Member(loChart, "mPrimaryBars")
@@ -176,7 +176,7 @@ Public Class FrontEndMarketTests
                                                                                             Dim liDark As Integer = 0
                                                                                             For y As Integer = CInt(loPlot.Top) + 80 To CInt(loPlot.Bottom) - 3
                                                                                                 Dim loPixel As System.Drawing.Color = loBmp.GetPixel(x, y)
-                                                                                                If loPixel.R < 100 AndAlso loPixel.G < 100 AndAlso loPixel.B < 100 Then liDark += 1
+                                                                                                If loPixel.GetBrightness() < 0.6 Then liDark += 1
                                                                                             Next
                                                                                             If liDark >= 3 AndAlso Not lbInBar Then liDrawn += 1
                                                                                             lbInBar = liDark >= 3
