@@ -223,7 +223,13 @@ Public Class FrontEndOrderTests
         Try
             Assert.True(FrontEndSession.WaitFor(Function() RowValues(loRows, 15).Contains(loOrder.UniqueID)), "fill not listed")
             Dim liRow As Integer = RowValues(loRows, 15).IndexOf(loOrder.UniqueID)
-            Assert.Equal(2, CInt(FrontEndSession.OnUi(Function() loRows.Rows(liRow)(10))))
+            ' (the two lots can fill at two prices, one row each)
+            Dim liFilled As Integer
+            Assert.True(FrontEndSession.WaitFor(Function()
+                                                    Dim loIds As List(Of Object) = RowValues(loRows, 15), loVolumes As List(Of Object) = RowValues(loRows, 10)
+                                                    liFilled = Enumerable.Range(0, Math.Min(loIds.Count, loVolumes.Count)).Where(Function(i) Equals(loIds(i), loOrder.UniqueID)).Sum(Function(i) CInt(loVolumes(i)))
+                                                    Return liFilled = 2
+                                                End Function), "filled volume listed: " & liFilled)
             ' The order's fills are grouped under its group row, and the count shows the groups.
             Assert.Equal(0, CInt(FrontEndSession.OnUi(Function() loRows.Rows(liRow).StartsGroup)))
             Assert.True(FrontEndSession.WaitFor(Function() CStr(FrontEndSession.OnUi(Function() CType(Member(loGrid, "lblCount"), Control).Text)) <> "0"), "count reads 0")
