@@ -83,6 +83,34 @@ Public Class FrontEndTradingTests
     End Sub
 
     ''' <summary>
+    ''' The workspace keeps a contract window with its market: the window's element from the saved workspace
+    ''' opens the window again on ES M27.
+    ''' </summary>
+    <Fact>
+    Public Sub ContractWindow_TheWorkspaceBringsItBackOnItsMarket()
+        Const ES As String = "XCME_Eq ES (M27)"
+        Dim loCore As Core = FrontEndSession.Core
+        Assert.True(FrontEndSession.WaitFor(Function() loCore.Host.MarketData.GetContract("CME_Eq", "ES") IsNot Nothing), "no ES")
+        For Each loOld As Form In FrontEndSession.OpenForms("frmContract")
+            FrontEndSession.OnUi(Sub() loOld.Close())
+        Next
+        Dim loForm As ContractWindow.frmContract = Nothing
+        Dim WaitForWindow = Sub() Assert.True(FrontEndSession.WaitFor(Function()
+                                                                          loForm = Application.OpenForms.OfType(Of ContractWindow.frmContract).FirstOrDefault(Function(f) f.Visible)
+                                                                          Return loForm IsNot Nothing AndAlso loForm.Market IsNot Nothing
+                                                                      End Function), "contract window without its market")
+        FrontEndSession.OnUi(Sub() loCore.NewContractWindow(Nothing, loCore.Host.MarketData.GetContract("CME_Eq", "ES"), ES))
+        WaitForWindow()
+        Dim loNode As Xml.XmlNode = FrontEndSession.OnUi(Function() loCore.CreateUserSettings().DocumentElement.SelectSingleNode("Contract"))
+        FrontEndSession.OnUi(Sub() loForm.Close())
+
+        FrontEndSession.OnUi(Sub() loCore.NewContractWindow(loNode, Nothing))
+        WaitForWindow()
+        Assert.Equal(ES, loForm.Market.MarketID)
+        FrontEndSession.OnUi(Sub() loForm.Close())
+    End Sub
+
+    ''' <summary>
     ''' The contract window against the stand-in (account SI-1002, ES Jun27), its position panel
     ''' showing the Net and UPL rows: a left click on the ladder's bid side sends a limit buy for
     ''' the pad's left volume at the clicked price, a right

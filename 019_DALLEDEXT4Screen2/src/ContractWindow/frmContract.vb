@@ -43,6 +43,10 @@ Namespace ContractWindow
                 If StartupParams.Contract IsNot Nothing Then
                     moPosition.Init(StartupParams.Contract.ExchangeID, StartupParams.Contract.ContractID, StartupParams.MarketID, "",
                                     StartupParams.AccountID, True, StartupParams.ExpiryMonth)
+                ElseIf GetAttribute(StartupParams.Settings, "ContractID") <> "" Then
+                    ' A window the workspace brings back: the market SaveSettings kept.
+                    moPosition.Init(GetAttribute(StartupParams.Settings, "ExchangeID"), GetAttribute(StartupParams.Settings, "ContractID"),
+                                    GetAttribute(StartupParams.Settings, "MarketID"), "", StartupParams.AccountID, True, "")
                 End If
             Catch ex As Exception
                 TraceException(TraceLevel.Error, ex, "", "")
