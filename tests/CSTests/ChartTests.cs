@@ -461,7 +461,7 @@ public class ChartTests
             var states = new List<ChartState>();
             chart.ChartStateChanged += (s, e) => states.Add(chart.ChartState);
             chart.LoadMarket(market);
-            Assert.Equal(ChartState.LoadingData, chart.ChartState);
+            Assert.Equal(ChartState.LoadingData, states.First());
 
             // the profile data are computed (with the high-resolution timer, which must work
             // without kernel32) once the dummy market's days arrive

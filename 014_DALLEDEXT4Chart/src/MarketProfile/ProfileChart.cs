@@ -517,8 +517,11 @@ namespace DALLEDEX.T4Chart.MarketProfile
 			// Load the market handler.
 			mMarketHandler = new HostMarketHandler(mHostData, mMarket, ChartDataRequestApplication.Profile);
 			// The handler is attached after the handler is created. Data that arrives before
-			// MarketDataLoaded fires is flushed inside that handler.
+			// MarketDataLoaded fires is flushed inside that handler; a load that ended before the
+			// handler was attached raised its event unheard, so it is flushed here.
 			mMarketHandler.MarketDataLoaded += new EventHandler(mMarketHandler_MarketDataLoaded);
+			if (!mMarketHandler.DataPending)
+				mMarketHandler_MarketDataLoaded(mMarketHandler, EventArgs.Empty);
 
 			// Trigger update to show loading animation.
 			DoRefresh(false);
