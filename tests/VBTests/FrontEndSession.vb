@@ -200,7 +200,25 @@ Public NotInheritable Class FrontEndSession
             loThread.IsBackground = True
             loThread.Start()
             loReady.WaitOne()
+            AddHandler AppDomain.CurrentDomain.DomainUnload, AddressOf EndAtUnload
         End SyncLock
+    End Sub
+
+    ''' <summary>
+    ''' When the test run unloads its domain, the session's windows are disposed and its UI thread leaves its loop:
+    ''' windows left to the finalizers after the X connection has gone threw there and ended the runner.
+    ''' </summary>
+    Private Shared Sub EndAtUnload(ByVal sender As Object, ByVal e As EventArgs)
+        Dim loEnded As IAsyncResult = moInvoker.BeginInvoke(New Action(Sub()
+                                                                          Try
+                                                                              Shutdown()
+                                                                          Catch ex As Exception
+                                                                              ' (the run is ending: what is left goes with the domain)
+                                                                          End Try
+                                                                          moInvoker.Dispose()
+                                                                          Application.ExitThread()
+                                                                      End Sub))
+        loEnded.AsyncWaitHandle.WaitOne(10000)
     End Sub
 
     ''' <summary>The stand-in trading server on 8088, unless one listens there already.</summary>
