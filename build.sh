@@ -18,9 +18,10 @@ python3 - tests/*/bin/Debug/*Tests.dll.xml <<'PY'
 import sys, xml.etree.ElementTree as ET
 p = f = s = 0
 for x in sys.argv[1:]:
-    for a in ET.parse(x).getroot().iter('assembly'):
+    root = ET.parse(x).getroot()
+    for a in root.iter('assembly'):
         p += int(a.get('passed', 0)); f += int(a.get('failed', 0)) + int(a.get('errors', 0)); s += int(a.get('skipped', 0))
-    for t in ET.parse(x).getroot().iter('test'):
+    for t in root.iter('test'):
         if t.get('result') == 'Fail':
             print('FAILED', t.get('name'), '--', (t.findtext('failure/message') or '').strip()[:400])
 print(f'{p} passed, {f} failed, {s} skipped')

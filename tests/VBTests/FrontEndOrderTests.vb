@@ -226,8 +226,7 @@ Public Class FrontEndOrderTests
             ' (the two lots can fill at two prices, one row each)
             Dim liFilled As Integer
             Assert.True(FrontEndSession.WaitFor(Function()
-                                                    Dim loIds As List(Of Object) = RowValues(loRows, 15), loVolumes As List(Of Object) = RowValues(loRows, 10)
-                                                    liFilled = Enumerable.Range(0, Math.Min(loIds.Count, loVolumes.Count)).Where(Function(i) Equals(loIds(i), loOrder.UniqueID)).Sum(Function(i) CInt(loVolumes(i)))
+                                                    liFilled = FrontEndSession.OnUi(Function() Enumerable.Range(0, loRows.Rows.Count).Where(Function(i) Equals(loRows.Rows(i)(15), loOrder.UniqueID)).Sum(Function(i) CInt(loRows.Rows(i)(10))))
                                                     Return liFilled = 2
                                                 End Function), "filled volume listed: " & liFilled)
             ' The order's fills are grouped under its group row, and the count shows the groups.

@@ -82,6 +82,16 @@ Public Class FrontEndTradingTests
                              End Sub)
     End Sub
 
+    ''' <summary>The visible contract window, once it has its market (waits for it).</summary>
+    Private Shared Function WaitForContractWindow() As ContractWindow.frmContract
+        Dim loForm As ContractWindow.frmContract = Nothing
+        Assert.True(FrontEndSession.WaitFor(Function()
+                                                loForm = Application.OpenForms.OfType(Of ContractWindow.frmContract).FirstOrDefault(Function(f) f.Visible)
+                                                Return loForm IsNot Nothing AndAlso loForm.Market IsNot Nothing
+                                            End Function), "contract window without its market")
+        Return loForm
+    End Function
+
     ''' <summary>
     ''' The workspace keeps a contract window with its market: the window's element from the saved workspace
     ''' opens the window again on ES M27.
@@ -94,18 +104,13 @@ Public Class FrontEndTradingTests
         For Each loOld As Form In FrontEndSession.OpenForms("frmContract")
             FrontEndSession.OnUi(Sub() loOld.Close())
         Next
-        Dim loForm As ContractWindow.frmContract = Nothing
-        Dim WaitForWindow = Sub() Assert.True(FrontEndSession.WaitFor(Function()
-                                                                          loForm = Application.OpenForms.OfType(Of ContractWindow.frmContract).FirstOrDefault(Function(f) f.Visible)
-                                                                          Return loForm IsNot Nothing AndAlso loForm.Market IsNot Nothing
-                                                                      End Function), "contract window without its market")
         FrontEndSession.OnUi(Sub() loCore.NewContractWindow(Nothing, loCore.Host.MarketData.GetContract("CME_Eq", "ES"), ES))
-        WaitForWindow()
+        Dim loForm As ContractWindow.frmContract = WaitForContractWindow()
         Dim loNode As Xml.XmlNode = FrontEndSession.OnUi(Function() loCore.CreateUserSettings().DocumentElement.SelectSingleNode("Contract"))
         FrontEndSession.OnUi(Sub() loForm.Close())
 
         FrontEndSession.OnUi(Sub() loCore.NewContractWindow(loNode, Nothing))
-        WaitForWindow()
+        loForm = WaitForContractWindow()
         Assert.Equal(ES, loForm.Market.MarketID)
         FrontEndSession.OnUi(Sub() loForm.Close())
     End Sub
@@ -138,11 +143,7 @@ Public Class FrontEndTradingTests
             FrontEndSession.OnUi(Sub() loOld.Close())
         Next
         FrontEndSession.OnUi(Sub() loCore.NewContractWindow(Nothing, loCore.Host.MarketData.GetContract("CME_Eq", "ES"), ES, "00000000-0000-0000-0000-000000001002"))
-        Dim loForm As ContractWindow.frmContract = Nothing
-        Assert.True(FrontEndSession.WaitFor(Function()
-                                                loForm = Application.OpenForms.OfType(Of ContractWindow.frmContract).FirstOrDefault(Function(f) f.Visible)
-                                                Return loForm IsNot Nothing AndAlso loForm.Market IsNot Nothing
-                                            End Function), "contract window without its market")
+        Dim loForm As ContractWindow.frmContract = WaitForContractWindow()
         Const Hidden As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
         Dim loPad As VolumeButtons = CType(GetType(ContractWindow.frmContract).GetProperty("vbPad", Hidden).GetValue(loForm), VolumeButtons)
         ' A new window's position panel shows its default rows, Net and UPL.
