@@ -184,9 +184,12 @@ Public Class ConnectionsTests
         Dim loServer As New Side, loClient As New Side
         StartLink(loServer, loClient, New Hashtable From {{"Log", "True"}, {"LogPath", msDir}, {"LogMisc", "True"}})
 
-        loClient.Connection.SendMessage(Settings("out-1"))
+        Dim loOut1 As MsgConnectionSettings = Settings("out-1")
+        loClient.Connection.SendMessage(loOut1)
         loClient.Connection.SendMessage(Settings("out-2"))
-        Assert.True(WaitFor(Function() loServer.SettingsReceived.Count = 2))
+        loClient.Connection.SendMessage(New MsgLogin With {.Firm = "STANDIN", .Username = "trader", .Password = "trade123"})
+        Assert.True(WaitFor(Function() loServer.SettingsReceived.Count = 2 AndAlso loServer.Received.OfType(Of MsgLogin).Any))
+        Assert.Equal("trade123", loServer.Received.OfType(Of MsgLogin).Single.Password)
         loServer.Connection.SendMessage(Settings("in-1"))
         Assert.True(WaitFor(Function() loClient.SettingsReceived.Count = 1))
         Dim lsSessionID As String = loClient.Connection.SessionID
@@ -204,6 +207,11 @@ Public Class ConnectionsTests
         Dim loSettings = loRecords.Where(Function(r) r.MessageType = CShort(MessageType.ConnectionSettings)).ToList
         Assert.Equal({LogMessageType.Send, LogMessageType.Send, LogMessageType.Receive}, loSettings.Select(Function(r) r.Type).ToArray)
         Assert.Equal({"out-1", "out-2", "in-1"}, loSettings.Select(Function(r) CType(r.GetMessage(), MsgConnectionSettings).ServerName).ToArray)
+        Assert.Equal(loOut1.Bytes, loSettings(0).Data)
+        ' The login goes into the log with its password hidden, as its own GetScrubbedBytes does.
+        Dim loLogged As MsgLogin = CType(loRecords.Single(Function(r) r.MessageType = CShort(MessageType.Login)).GetMessage(), MsgLogin)
+        Assert.Equal("***", loLogged.Password)
+        Assert.Equal("trader", loLogged.Username)
         ' The peer's settings are also logged as its identity.
         Dim loPeer As ConnectionLogRecord = loRecords.Single(Function(r) r.Type = LogMessageType.PeerIdentity)
         Assert.Equal(loServer.Connection.SessionID, loPeer.RemoteSessionID)

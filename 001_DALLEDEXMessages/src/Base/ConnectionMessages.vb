@@ -258,6 +258,14 @@ Public Class MsgBinaryClone
     If Original IsNot Nothing Then Return Original.ToXML
     Return MyBase.BuildMessageXML
   End Function
+
+  ''' <summary>
+  ''' The log hides what the original message hides (a login's password).
+  ''' </summary>
+  Public Overrides Function GetScrubbedBytes(ByVal pbData() As Byte) As Byte()
+    If Original IsNot Nothing Then Return Original.GetScrubbedBytes(pbData)
+    Return MyBase.GetScrubbedBytes(pbData)
+  End Function
 End Class
 
 ''' <summary>
