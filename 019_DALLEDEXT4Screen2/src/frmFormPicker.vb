@@ -14,6 +14,10 @@ Public Class frmFormPicker
     ''' only while it is True.
     ''' </summary>
     Private mblnFormSelected As Boolean
+    ''' <summary>
+    ''' The window picked when OK closed the dialog: the tree gives up its selection as the dialog closes.
+    ''' </summary>
+    Private mfrmSelected As frmCore
 #End Region
 
 #Region "Constructors"
@@ -147,6 +151,7 @@ Public Class frmFormPicker
         Try
             If Me.tvForms.SelectedNode IsNot Nothing AndAlso Me.tvForms.SelectedNode.Tag IsNot Nothing Then
                 mblnFormSelected = True
+                mfrmSelected = CType(Me.tvForms.SelectedNode.Tag, frmCore)
                 Me.Close()
             End If
         Catch oEx As Exception
@@ -237,9 +242,7 @@ Public Class frmFormPicker
 
     Public ReadOnly Property Form() As frmCore
         Get
-            If mblnFormSelected AndAlso Me.tvForms.SelectedNode IsNot Nothing AndAlso Me.tvForms.SelectedNode.Tag IsNot Nothing Then
-                Return CType(Me.tvForms.SelectedNode.Tag, frmCore)
-            End If
+            If mblnFormSelected Then Return mfrmSelected
             Return Nothing
         End Get
     End Property

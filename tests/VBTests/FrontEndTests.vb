@@ -167,4 +167,66 @@ Public Class FrontEndTests
         End Using
     End Sub
 
+    ''' <summary>A click on a button as the mouse gives it (the program's buttons take no focus, so PerformClick skips them).</summary>
+    Private Shared Sub Click(ByVal poButton As Control)
+        GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(poButton, {EventArgs.Empty})
+    End Sub
+
+    ''' <summary>
+    ''' The Window Manager's Add Window, on its Saved tab: the open window picked in the picker and described
+    ''' there is kept as a saved template, listed, written with the workspace, and Open New opens one of its kind.
+    ''' </summary>
+    <Fact>
+    Public Sub WindowManager_AddWindowKeepsThePickedWindowAsASavedTemplateThatOpensAgain()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loBoard As Form = FrontEndSession.OpenWindow("frmQuoteBoard", Sub() loCore.NewQuoteBoardWindow(Nothing))
+        Dim loManager As Form = FrontEndSession.OpenWindow("frmWindowManagement",
+            Sub()
+                Dim loTools = loCore.Forms.MainForm.MainMenuStrip.Items.OfType(Of ToolStripMenuItem).First(Function(i) i.Text.Contains("Tools"))
+                loTools.DropDownItems("mnuWindowManagement").PerformClick()
+            End Sub)
+        Dim loGrid As Object = FrontEndSession.Member(loManager, "DW")
+        Dim loWindows = CType(FrontEndSession.Member(loGrid, "pgWindows"), DALLEDEX.T4Grid.T4Grid)
+        Dim loSaved As SavedWindow = Nothing
+        Try
+            FrontEndSession.OnUi(Sub()
+                                     FrontEndSession.Member(loGrid, "ddTabs").SelectItem("Saved", True)
+                                     ' The picker is modal: pick the board and describe it once it shows.
+                                     Dim loTimer As New Timer With {.Interval = 200}
+                                     AddHandler loTimer.Tick, Sub()
+                                                                  Dim loPicker As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.GetType().Name = "frmFormPicker" AndAlso f.Visible)
+                                                                  If loPicker Is Nothing Then Exit Sub
+                                                                  loTimer.Stop()
+                                                                  Dim loTree = CType(loPicker.Controls.Find("tvForms", True)(0), TreeView)
+                                                                  loTree.SelectedNode = loTree.Nodes.Cast(Of TreeNode).SelectMany(Function(n) n.Nodes.Cast(Of TreeNode)).First(Function(n) n.Tag Is loBoard)
+                                                                  loPicker.Controls.Find("txtName", True)(0).Text = "ES Board"
+                                                                  Click(loPicker.Controls.Find("bbOk", True)(0))
+                                                              End Sub
+                                     loTimer.Start()
+                                     Click(CType(FrontEndSession.Member(loGrid, "bbAdd"), Control))
+                                 End Sub)
+            loSaved = FrontEndSession.OnUi(Function() loCore.Settings.SavedWindows.FirstOrDefault(Function(w) w.Text = "ES Board"))
+            Assert.NotNull(loSaved)
+            Assert.Equal(T4ClientWindow.QuoteBoard, loSaved.Window)
+            Assert.Equal(SavedWindowStateType.Saved, loSaved.SavedWindowState)
+            Dim loRow As DALLEDEX.T4Grid.GridRow = FrontEndSession.OnUi(Function() loWindows.Rows.Cast(Of DALLEDEX.T4Grid.GridRow).FirstOrDefault(Function(r) r.Item(5) Is loSaved))
+            Assert.NotNull(loRow)
+            ' The workspace keeps it.
+            Dim loDoc As New Xml.XmlDocument
+            loDoc.AppendChild(loDoc.CreateElement("Global"))
+            FrontEndSession.OnUi(Sub() loCore.Settings.SaveSettings(loDoc.DocumentElement))
+            Assert.NotNull(loDoc.SelectSingleNode("Global/SavedWindows/SW[@Text='ES Board']"))
+            ' Open New opens a quote board from it.
+            Dim liBoards As Integer = FrontEndSession.OpenForms("frmQuoteBoard").Count
+            FrontEndSession.OnUi(Sub() CType(FrontEndSession.Member(loGrid, "pgWindows_MouseAction"), Reflection.MethodInfo).Invoke(loGrid, {loRow, loWindows.Columns("New"), True, MouseButtons.Left, Nothing}))
+            Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.OpenForms("frmQuoteBoard").Count = liBoards + 1), "Open New opened no quote board")
+        Finally
+            If loSaved IsNot Nothing Then FrontEndSession.OnUi(Sub() loCore.Settings.SavedWindows.Remove(loSaved.UniqueID))
+            FrontEndSession.OnUi(Sub()
+                                     loManager.Close()
+                                     FrontEndSession.OpenForms("frmQuoteBoard").ForEach(Sub(f) f.Close())
+                                 End Sub)
+        End Try
+    End Sub
+
 End Class
