@@ -223,7 +223,7 @@ Public Class MarketBook
         Dim iDir As Integer = moRandom.Next(10)
         If iDir < 3 Then
             BuildLadder(StepPrice(dBid, 1))
-        ElseIf iDir < 6 AndAlso StepPrice(dBid, -1) > 0 Then
+        ElseIf iDir < 6 AndAlso (StepPrice(dBid, -1) > 0 OrElse Market.Legs.Count > 0) Then
             BuildLadder(StepPrice(dBid, -1))
         End If
         If moRandom.Next(2) = 0 Then

@@ -187,23 +187,25 @@ Public Class FrontEndStrategyTests
     End Sub
 
     ''' <summary>
-    ''' The spread matrix of CL lays out its months (N27, Q27) along both sides with the calendar spread
-    ''' between them, each cell with its market's book.
+    ''' The spread matrix of a contract (CL, ES) opened from the Windows menu lays out its months along both
+    ''' sides with the calendar spread between them, each cell with its market's book.
     ''' </summary>
-    <Fact>
-    Public Sub SpreadMatrix_LaysOutTheCLCalendarSpreads()
+    <Theory>
+    <InlineData("NYMEX", "CL", "N27", "Q27")>
+    <InlineData("CME_Eq", "ES", "M27", "U27")>
+    Public Sub SpreadMatrix_LaysOutTheContractsCalendarSpreads(ByVal psExchange As String, ByVal psContract As String, ByVal psNear As String, ByVal psFar As String)
         Dim loCore As Core = FrontEndSession.Core
-        Dim loCL As Contract = loCore.Host.MarketData.GetContract("NYMEX", "CL")
-        Assert.NotNull(loCL)
-        FrontEndSession.OnUi(Sub() loCore.NewSpreadMatrixWindow(Nothing, loCL, ""))
+        Dim loContract As Contract = loCore.Host.MarketData.GetContract(psExchange, psContract)
+        Assert.NotNull(loContract)
+        FrontEndSession.OnUi(Sub() loCore.NewSpreadMatrixWindow(Nothing, loContract, ""))
         Dim loForm As Form = WaitForForm("frmSpreadMatrix")
         Dim loGrid = CType(Member(loForm, "grdMatrix"), DALLEDEX.T4Grid.T4Grid)
         Assert.True(FrontEndSession.WaitFor(Function() GridTexts(loGrid).Any(Function(r) r.Any(Function(c) c IsNot Nothing AndAlso c.Contains("@")))), "no prices in the matrix")
         Dim loCells As List(Of String) = FrontEndSession.OnUi(Function() GridTexts(loGrid).SelectMany(Function(r) r).ToList())
-        Assert.Contains("N27", loCells)
-        Assert.Contains("Q27", loCells)
+        Assert.Contains(psNear, loCells)
+        Assert.Contains(psFar, loCells)
 
-        ' The spread's cell: the market under it is the N27-Q27 calendar spread.
+        ' The spread's cell: the market under it is the near-far calendar spread.
         Dim loController = Member(loForm, "moController")
         Dim loMarkets As List(Of Market) = FrontEndSession.OnUi(Function()
                                                                      Dim loFound As New List(Of Market)
@@ -215,7 +217,7 @@ Public Class FrontEndStrategyTests
                                                                      Next
                                                                      Return loFound
                                                                  End Function)
-        Assert.Contains(loMarkets, Function(m) m.StrategyType = StrategyType.CalendarSpread AndAlso m.Contract Is loCL)
+        Assert.Contains(loMarkets, Function(m) m.StrategyType = StrategyType.CalendarSpread AndAlso m.Contract Is loContract)
         FrontEndSession.OnUi(Sub() loForm.Close())
     End Sub
 

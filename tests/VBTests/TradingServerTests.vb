@@ -169,7 +169,7 @@ Public Class TradingServerTests
         oClient.Connection.SendMessage(New MsgMarketFilterRequest With {.ExchangeID = "CME_Eq", .ContractID = "ES"})
         Dim oMarkets = oClient.Get(Of MsgMarketDetailsMulti)()
         Dim oDetails = oMarkets.List.OfType(Of MsgMarketDetails).ToList
-        Assert.Equal({"XCME_Eq ES (M27)", "XCME_Eq ES (U27)"}, oDetails.Select(Function(d) d.MarketID).ToArray)
+        Assert.Equal({"XCME_Eq ES (M27)", "XCME_Eq ES (U27)", "XCME_Eq ES (M27-U27)"}, oDetails.Select(Function(d) d.MarketID).ToArray)
         Assert.Equal(0.25D, oDetails(0).MinPriceIncrement.Value)
 
         Dim oDepth = Depth(oClient, ES).GetDepth
@@ -347,7 +347,7 @@ Public Class TradingServerTests
         Dim oClient = LoggedIn()
         oClient.Connection.SendMessage(New MsgContractQuoteSubscribe With {.ExchangeID = "CME_Eq", .ContractID = "ES", .Subscribe = True})
         Dim oFirst = oClient.Get(Of MsgContractQuoteD)()
-        Assert.Equal({"XCME_Eq ES (M27)", "XCME_Eq ES (U27)"}, oFirst.Quotes.Select(Function(q) q.MarketID).ToArray)
+        Assert.Equal({"XCME_Eq ES (M27)", "XCME_Eq ES (U27)", "XCME_Eq ES (M27-U27)"}, oFirst.Quotes.Select(Function(q) q.MarketID).ToArray)
         Dim oES = oFirst.Quotes(0)
         Assert.True(oES.BidPrice.Value < oES.OfferPrice.Value)
         Submit(oClient, "QUOTE-1", BuySell.Buy, 2, PriceType.Limit, oES.BidPrice.Value.Value)
@@ -527,6 +527,20 @@ Public Class TradingServerTests
         Assert.Equal(OrderStatus.Finished, CType(oOrder.Status, OrderStatus))
         Assert.True(iTrades > 0, "no trades of other traders")
         Assert.True(oPrices.Count > 1, "the book did not move")
+    End Sub
+
+    ''' <summary>A calendar spread priced below zero (ES M27-U27, near - far) moves down as well as up.</summary>
+    <Fact>
+    Public Sub SpreadBookMovesBothWaysBelowZero()
+        Dim oBook = Activator.CreateInstance(moAssembly.GetType("TradingServer.MarketBook"), moData.Markets("XCME_Eq ES (M27-U27)"), 7)
+        Dim dStart As Decimal = oBook.BestBid
+        Assert.True(dStart < 0)
+        Dim dLowest As Decimal = dStart
+        For i As Integer = 1 To 200
+            oBook.Move()
+            dLowest = Math.Min(dLowest, CDec(oBook.BestBid))
+        Next
+        Assert.True(dLowest < dStart, "the spread never moved down from " & dStart)
     End Sub
 
 End Class
