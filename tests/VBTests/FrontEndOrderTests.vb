@@ -578,4 +578,157 @@ Public Class FrontEndOrderTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' A contract ticket on a form, as a trading window holds it: bound to a position of the account
+    ''' on ES, its pickers once they track the best bid and offer of the book.
+    ''' </summary>
+    Private Shared Function HostTicket(ByVal poMarket As Market, ByVal psAccountID As String) As ContractTicket
+        Dim loTicket As ContractTicket = FrontEndSession.OnUi(Function()
+                                                                  Dim loForm As New Form With {.StartPosition = FormStartPosition.Manual, .Location = New Drawing.Point(100, 100), .ClientSize = New Drawing.Size(116, 517)}
+                                                                  Dim loNew As New ContractTicket With {.Dock = DockStyle.Fill}
+                                                                  loForm.Controls.Add(loNew)
+                                                                  loForm.Show()
+                                                                  Dim loPosition As New ContractPosition()
+                                                                  loPosition.DepthSubscribe(DepthLevels.All)
+                                                                  loPosition.Init("CME_Eq", "ES", ES, "", psAccountID, True, "")
+                                                                  loNew.Init(loPosition)
+                                                                  Return loNew
+                                                              End Function)
+        Assert.True(FrontEndSession.WaitFor(Function()
+                                                Dim loDepth As MarketDepth = poMarket.GetDepth()
+                                                Return loDepth IsNot Nothing AndAlso Not loDepth.BestBid.IsEmpty AndAlso Not loDepth.BestOffer.IsEmpty AndAlso
+                                                       CType(Member(loTicket, "npBuyPrice"), NumPicker2).ValueAsPrice.Equals(loDepth.BestBid.Price) AndAlso
+                                                       CType(Member(loTicket, "npSellPrice"), NumPicker2).ValueAsPrice.Equals(loDepth.BestOffer.Price)
+                                            End Function), "the ticket's pickers do not track the best bid and offer")
+        Return loTicket
+    End Function
+
+    ''' <summary>A press (Down) or release (Up) of the mouse button on the control, at the point.</summary>
+    Private Shared Sub Mouse(ByVal poControl As Object, ByVal psUpDown As String, ByVal peButton As MouseButtons, Optional ByVal poAt As Drawing.Point = Nothing)
+        FrontEndSession.OnUi(Sub() GetType(Control).GetMethod("OnMouse" & psUpDown, Hidden).Invoke(poControl, New Object() {New MouseEventArgs(peButton, 1, poAt.X, poAt.Y, 0)}))
+    End Sub
+
+    ''' <summary>
+    ''' The contract ticket's pickers track the best bid and offer as the book moves; a price put in a
+    ''' picker is told as the bid / offer price. Its trade buttons ask the window for their order as
+    ''' they come up, or as they go down with mouse-down trading on, once a press either way: a preset
+    ''' volume at the picker's price, a pull of the side's orders.
+    ''' </summary>
+    <Fact>
+    Public Sub ContractTicket_PickersTrackAndTellTheirPrice_ButtonsAskOnReleaseOrOnPress()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loMarket As Market = GetES(loCore)
+        Dim loTicket As ContractTicket = HostTicket(loMarket, "00000000-0000-0000-0000-000000001002")
+        Dim loAsked As New List(Of String)
+        Dim loTold As New List(Of String)
+        AddHandler loTicket.SubmitOrder, Sub(s As BuySell, p As Price?, b As MouseButtons, v As Integer) loAsked.Add(s.ToString() & " " & p.ToString() & " " & b.ToString() & " " & v)
+        AddHandler loTicket.PullAllOrders, Sub(s As BuySell, b As MouseButtons) loAsked.Add("Pull " & s.ToString() & " " & b.ToString())
+        AddHandler loTicket.BidPriceChanged, Sub(p As Price?) loTold.Add("Bid " & p.ToString())
+        AddHandler loTicket.OfferPriceChanged, Sub(p As Price?) loTold.Add("Offer " & p.ToString())
+        Dim lbMouseDownTrading As Boolean = APIPlus.Settings.MouseDownTrading
+        Try
+            ' Tracking follows the book: the buy picker takes the next best bid, and tells it.
+            Dim loFirst As Price? = FrontEndSession.OnUi(Function() CType(Member(loTicket, "npBuyPrice"), NumPicker2).ValueAsPrice)
+            Dim loNext As Price? = Nothing
+            Assert.True(FrontEndSession.WaitFor(Function()
+                                                    loNext = loMarket.GetDepth().BestBid.Price
+                                                    Return Not loNext.Equals(loFirst) AndAlso CType(Member(loTicket, "npBuyPrice"), NumPicker2).ValueAsPrice.Equals(loNext)
+                                                End Function), "the buy picker does not follow the best bid")
+            Assert.True(FrontEndSession.OnUi(Function() loTold.Contains("Bid " & loNext.ToString())), "the followed bid is not told")
+
+            Dim loBid As Price = NearMarket(loMarket, -10)
+            Dim loOffer As Price = loBid.AddIncrements(loMarket, 30)
+            FrontEndSession.OnUi(Sub()
+                                     CType(Member(loTicket, "bcbBuyTrack"), BetterCheckboxButton2).Checked = False
+                                     CType(Member(loTicket, "bcbSellTrack"), BetterCheckboxButton2).Checked = False
+                                     loTold.Clear()
+                                     CType(Member(loTicket, "npBuyPrice"), NumPicker2).ValueAsPrice = loBid
+                                     CType(Member(loTicket, "npSellPrice"), NumPicker2).ValueAsPrice = loOffer
+                                 End Sub)
+            Assert.Equal({"Bid " & loBid.ToString(), "Offer " & loOffer.ToString()}, loTold)
+
+            APIPlus.Settings.MouseDownTrading = False
+            Mouse(Member(loTicket, "bbBuy3"), "Down", MouseButtons.Left)
+            Assert.Empty(loAsked)
+            Mouse(Member(loTicket, "bbBuy3"), "Up", MouseButtons.Left)
+            Assert.Equal({"Buy " & loBid.ToString() & " Left 5"}, loAsked)
+
+            APIPlus.Settings.MouseDownTrading = True
+            loAsked.Clear()
+            Mouse(Member(loTicket, "bbSellPull2"), "Down", MouseButtons.Right)
+            Mouse(Member(loTicket, "bbSell6"), "Down", MouseButtons.Left)
+            Assert.Equal({"Pull Sell Right", "Sell " & loOffer.ToString() & " Left 20"}, loAsked)
+            Mouse(Member(loTicket, "bbSellPull2"), "Up", MouseButtons.Right)
+            Mouse(Member(loTicket, "bbSell6"), "Up", MouseButtons.Left)
+            Assert.Equal(2, loAsked.Count)
+        Finally
+            APIPlus.Settings.MouseDownTrading = lbMouseDownTrading
+            FrontEndSession.OnUi(Sub() loTicket.FindForm().Dispose())
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The contract ticket's working grids list the position's working orders, buys in the buy
+    ''' colour; a click on an order's row asks the window for that order (which starts its revise
+    ''' here, as a window would), a click below the rows for all the side's orders, and each click
+    ''' goes on as the ticket's MouseUp; Revise sends the order at the picker's price, X leaves a
+    ''' revise and tracks the best bid again.
+    ''' </summary>
+    <Fact>
+    Public Sub ContractTicket_WorkingGridsListTheOrders_ClickedOrderIsRevised()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loAccount As Account = GetAccount(loCore, "00000000-0000-0000-0000-000000001002")
+        Dim loMarket As Market = GetES(loCore)
+        Dim loTicket As ContractTicket = HostTicket(loMarket, loAccount.AccountID)
+        Dim loOrder As Order = SendES(loCore, loAccount, loMarket, 2, 30)
+        Dim loBuys As T4Grid.T4Grid = CType(Member(loTicket, "flxBuyWorking"), T4Grid.T4Grid)
+        Dim loAsked As New List(Of String)
+        AddHandler loTicket.WorkingOrder, Sub(id As String, b As MouseButtons, r As Drawing.Rectangle)
+                                              loAsked.Add(id & " " & b.ToString() & " " & r.IsEmpty)
+                                              If id = loOrder.UniqueID Then loTicket.BeginRevise(loOrder)
+                                          End Sub
+        AddHandler loTicket.WorkingOrders, Sub(s As BuySell, p As Price?, b As MouseButtons) loAsked.Add(s.ToString() & " " & p.HasValue & " " & b.ToString())
+        AddHandler loTicket.MouseUp, Sub(sender As Object, e As MouseEventArgs) loAsked.Add("MouseUp " & CType(sender, Control).Name)
+        Try
+            Assert.True(FrontEndSession.WaitFor(Function() loBuys.FindRow(loOrder.UniqueID) IsNot Nothing), "working order not listed")
+            ' Its row is drawn in the buy colour (once the grid has taken it in).
+            Assert.True(FrontEndSession.WaitFor(Function()
+                                                    Using loBmp As New Drawing.Bitmap(loBuys.Width, loBuys.Height)
+                                                        loBuys.DrawToBitmap(loBmp, New Drawing.Rectangle(0, 0, loBuys.Width, loBuys.Height))
+                                                        Return Enumerable.Range(0, loBmp.Width * loBmp.Height).Any(Function(i)
+                                                                                                                       Dim loPixel As Drawing.Color = loBmp.GetPixel(i Mod loBmp.Width, i \ loBmp.Width)
+                                                                                                                       Return loPixel.B > 160 AndAlso loPixel.R < 90 AndAlso loPixel.G < 90
+                                                                                                                   End Function)
+                                                    End Using
+                                                End Function), "the working buy is not drawn in the buy colour")
+
+            Dim loCell As Drawing.Rectangle = FrontEndSession.OnUi(Function() loBuys.GetCellRect(loBuys.FindRow(loOrder.UniqueID), loBuys.Columns("Price")))
+            Dim loCentre As New Drawing.Point(loCell.X + loCell.Width \ 2, loCell.Y + loCell.Height \ 2)
+            Mouse(loBuys, "Down", MouseButtons.Left, loCentre)
+            Mouse(loBuys, "Up", MouseButtons.Left, loCentre)
+            Assert.Equal({loOrder.UniqueID & " Left False", "MouseUp flxBuyWorking"}, loAsked)
+            Assert.True(FrontEndSession.OnUi(Function() CType(Member(loTicket, "bbBuyRevise"), Control).Visible AndAlso Not CType(Member(loTicket, "bbBuy"), Control).Visible), "no revise in Buy's place for the clicked order")
+
+            Dim loRevised As Price = loOrder.CurrentLimitPrice.Value.AddIncrements(loMarket, -1)
+            FrontEndSession.OnUi(Sub() CType(Member(loTicket, "npBuyPrice"), NumPicker2).ValueAsPrice = loRevised)
+            Mouse(Member(loTicket, "bbBuyRevise"), "Up", MouseButtons.Left)
+            Assert.True(FrontEndSession.WaitFor(Function() loOrder.CurrentLimitPrice.Equals(CType(loRevised, Price?))), "order not revised to the picker's price")
+            Assert.False(FrontEndSession.OnUi(Function() CType(Member(loTicket, "bbBuyRevise"), Control).Visible OrElse Not CType(Member(loTicket, "bbBuy"), Control).Visible), "revise still offered once sent")
+
+            loAsked.Clear()
+            Dim loBelow As New Drawing.Point(5, FrontEndSession.OnUi(Function() loBuys.Height) - 3)
+            Mouse(loBuys, "Down", MouseButtons.Right, loBelow)
+            Mouse(loBuys, "Up", MouseButtons.Right, loBelow)
+            Assert.Equal({"Buy False Right", "MouseUp flxBuyWorking"}, loAsked)
+
+            FrontEndSession.OnUi(Sub() loTicket.BeginRevise(loOrder))
+            Mouse(Member(loTicket, "bbBuyReviseCancel"), "Up", MouseButtons.Left)
+            Assert.False(FrontEndSession.OnUi(Function() CType(Member(loTicket, "bbBuyRevise"), Control).Visible), "revise still offered after X")
+            Assert.True(FrontEndSession.OnUi(Function() CType(Member(loTicket, "bcbBuyTrack"), BetterCheckboxButton2).Checked), "X does not track the best bid again")
+        Finally
+            PullIfWorking(loCore, loOrder)
+            FrontEndSession.OnUi(Sub() loTicket.FindForm().Dispose())
+        End Try
+    End Sub
+
 End Class
