@@ -237,13 +237,16 @@ Public Class FrontEndOptionTests
                 Dim ldMid As Decimal = (CDec(loRow("Bid")) + CDec(loRow("Offer"))) / 2
                 Assert.InRange(CDec(loRow("Theo")), ldMid * 0.8D - 1, ldMid * 1.2D + 1)
             Next
-            ' The options sheet's volatility line is the fitted curve at each strike.
+            ' The options sheet's theoretical values (its view for a user with the ANTS1 role) come from the fitted curve too.
             Dim loSheet As Form = Nothing
             FrontEndSession.OnUi(Sub() loCore.NewOptionSheetWindow(Nothing, loES.Expiries.ToList()))
             Dim loSheetGrid = OpenedGrid("frmOptionSheet", "OptionsGrid", loSheet)
-            Assert.True(FrontEndSession.WaitFor(Function() Shown(loSheetGrid).Any(Function(r) r("0") = "vol") AndAlso SheetLine(loSheetGrid, "vol").Where(Function(v) v <> "").Count() = 3), "no volatility on the sheet")
-            For Each lsVol As String In SheetLine(loSheetGrid, "vol").Where(Function(v) v <> "")
-                Assert.InRange(Double.Parse(lsVol, Globalization.CultureInfo.InvariantCulture), 0.01, 1.0)
+            Assert.True(FrontEndSession.WaitFor(Function() Shown(loSheetGrid).Any(Function(r) r("0") = "theo_c") AndAlso SheetLine(loSheetGrid, "theo_c").Where(Function(v) v <> "").Count() = 3 AndAlso
+                                                           SheetLine(loSheetGrid, "bidprice_c").Where(Function(v) IsPrice(v)).Count() = 3), "no theoretical values on the sheet")
+            Dim loTheos = SheetLine(loSheetGrid, "theo_c").Where(Function(v) v <> "").ToList()
+            Dim loBids = SheetLine(loSheetGrid, "bidprice_c").Where(Function(v) IsPrice(v)).ToList()
+            For i As Integer = 0 To 2
+                Assert.InRange(CDec(loTheos(i)), CDec(loBids(i)) * 0.8D - 1, CDec(loBids(i)) * 1.2D + 1)
             Next
         Finally
             CloseAll("frmOptionSheet")

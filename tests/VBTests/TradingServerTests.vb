@@ -241,6 +241,20 @@ Public Class TradingServerTests
     End Sub
 
     <Fact>
+    Public Sub LoginGrantsTraderTheRolesTheFrontEndChecksAndSecureNone()
+        Dim sTrader As String = LoggedIn().Get(Of MsgLoginResponse2)().Roles
+        Dim oSecure = Login("secure", "secure123")
+        Dim oAsk = oSecure.Get(Of Msg2FactorAuthentication)()
+        oSecure.Connection.SendMessage(New Msg2FactorAuthentication With {.Username = "secure", .RequestType = oAsk.RequestType, .DeliveryMethod = oAsk.DeliveryMethod, .AuthorizationToken = "246810"})
+        Dim sSecure As String = oSecure.Get(Of MsgLoginResponse2)().Roles
+        ' As 012's User.IsInRole reads them: each role between pipes.
+        For Each sRole In {"ANTS1", "ANTSEditor", "Strategy", "StrategyQuotes", "QueueOrders"}
+            Assert.Contains("|" & sRole & "|", sTrader)
+            Assert.DoesNotContain("|" & sRole & "|", sSecure)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub PasswordChangeNeedsTheOldPasswordAndHoldsForTheNextLogin()
         Dim oClient = LoggedIn()
         oClient.Connection.SendMessage(New MsgChangePassword With {.Password = "wrong", .NewPassword = "fresh456"})
