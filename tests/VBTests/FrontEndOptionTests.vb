@@ -1,7 +1,9 @@
 Imports System.Windows.Forms
+Imports DALLEDEX
 Imports DALLEDEX.APIPlus
 Imports DALLEDEX.T4Screen2
 Imports Xunit
+Imports VBTests.FrontEndSession
 
 ''' <summary>
 ''' 019 (the front-end), option windows: the option strategy board, the call/put option board, the option
@@ -281,6 +283,163 @@ Public Class FrontEndOptionTests
             For i As Integer = 0 To 2
                 Assert.InRange(loPuts(i), loCalls(i) - 1 - 0.02, loCalls(i) - 1 + 0.02)
             Next
+        Finally
+            CloseAll("frmOptionSheet")
+        End Try
+    End Sub
+
+    ''' <summary>The program's shared settings host (Friend to the program), for the settings a test changes.</summary>
+    Private Shared Function SettingsHost() As Object
+        Return GetType(Core).Assembly.GetType("DALLEDEX.T4Screen2.Settings.SharedSettingsHost").GetField("Instance").GetValue(Nothing)
+    End Function
+
+    ''' <summary>The options sheet of ES opened, with its grid showing the calls' offers.</summary>
+    Private Shared Function OpenESSheet(ByVal poCore As Core) As DALLEDEX.T4Grid.T4Grid
+        Dim loES As Contract = Contract(poCore, "CME_EqOp", "ES")
+        FrontEndSession.OnUi(Sub() poCore.NewOptionSheetWindow(Nothing, loES.Expiries.ToList()))
+        Dim loForm As Form = Nothing
+        Dim loGrid = OpenedGrid("frmOptionSheet", "OptionsGrid", loForm)
+        Assert.True(FrontEndSession.WaitFor(Function() Shown(loGrid).Any(Function(r) r("0") = "offerprice_c") AndAlso SheetLine(loGrid, "offerprice_c").Where(Function(v) IsPrice(v)).Count() = 3), "no call quotes on the sheet")
+        Return loGrid
+    End Function
+
+    ''' <summary>The sheet's row of a line and its column of a strike.</summary>
+    Private Shared Function SheetCell(ByVal poGrid As DALLEDEX.T4Grid.T4Grid, ByVal psLine As String, ByVal psStrike As String) As Tuple(Of DALLEDEX.T4Grid.GridRow, DALLEDEX.T4Grid.GridColumn)
+        Return FrontEndSession.OnUi(Function()
+                                        Dim loRows = poGrid.Rows.VisibleRows.Cast(Of DALLEDEX.T4Grid.GridRow).ToList()
+                                        Dim loStrikes = loRows.Single(Function(r) r.GetCellDisplayValue(poGrid.Columns(0)) = "strike")
+                                        Dim loColumn = poGrid.Columns.Cast(Of DALLEDEX.T4Grid.GridColumn).First(Function(c) loStrikes.GetCellDisplayValue(c) = psStrike)
+                                        Return Tuple.Create(loRows.Single(Function(r) r.GetCellDisplayValue(poGrid.Columns(0)) = psLine), loColumn)
+                                    End Function)
+    End Function
+
+    ''' <summary>A left click (press and release) in the middle of a cell of the sheet.</summary>
+    Private Shared Sub ClickCell(ByVal poGrid As DALLEDEX.T4Grid.T4Grid, ByVal poCell As Tuple(Of DALLEDEX.T4Grid.GridRow, DALLEDEX.T4Grid.GridColumn))
+        Dim loRect As Drawing.Rectangle = FrontEndSession.OnUi(Function() poGrid.GetCellRect(poCell.Item1, poCell.Item2))
+        Dim loArgs As New MouseEventArgs(MouseButtons.Left, 1, loRect.X + loRect.Width \ 2, loRect.Y + loRect.Height \ 2, 0)
+        FrontEndSession.Raise(poGrid, "OnMouseDown", loArgs)
+        FrontEndSession.Raise(poGrid, "OnMouseUp", loArgs)
+    End Sub
+
+    ''' <summary>
+    ''' The options sheet's futures strip: the sheet price asks for a price, which the sheet then calculates from (the
+    ''' underlying's static price); the market mode label tells the future's mode in words.
+    ''' </summary>
+    <Fact>
+    Public Sub OptionsSheet_SheetPriceTakesATypedPriceAndModeLabelTellsTheMode()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loGrid = OpenESSheet(loCore)
+        Dim loSheet As Control = FrontEndSession.OnUi(Function() loGrid.Parent)
+        Dim loFuture As Market = CType(Member(loSheet, "ContractExpiry"), ContractExpiry).UnderlyingMarket
+        Try
+            FrontEndSession.Raise(Member(loSheet, "btnSheetPrice"), "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 2, 2, 0))
+            Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.OpenForms("frmInput").Any(Function(f) f.Visible)), "no price asked for")
+            Dim loInput As Form = FrontEndSession.OpenForms("frmInput").Single(Function(f) f.Visible)
+            FrontEndSession.OnUi(Sub()
+                                     CType(Member(loInput, "txtInput"), Control).Text = "5300"
+                                     CType(Member(loInput, "bbOK_Click"), Reflection.MethodInfo).Invoke(loInput, {Nothing, EventArgs.Empty})
+                                 End Sub)
+            Assert.Equal(CType(Price.FromDisplay(loFuture, "5300"), Price?), loFuture.UserStaticPrice)
+
+            FrontEndSession.Raise(Member(loSheet, "lblFutMode"), "OnClick", EventArgs.Empty)
+            Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.OpenForms("frmTip").Any()), "no mode told")
+            Dim lsMode As String = FrontEndSession.OnUi(Function() CType(Member(loSheet, "lblFutMode"), ToolStripItem).Text)
+            Assert.Equal(loFuture.GetDepth().Mode.ToString(), lsMode)
+            Assert.Contains(FrontEndSession.OpenForms("frmTip"), Function(f) CStr(Member(f, "mstrText")) = loFuture.ToString() & ": " & lsMode)
+        Finally
+            FrontEndSession.OnUi(Sub() loFuture.UserStaticPrice = Nothing)
+            CloseAll("frmOptionSheet")
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A click on a cell of the options sheet: on an offer it trades that option (a left click joins the offer: a sell
+    ''' there, of the global option quantity, sent at once when trades are not confirmed); on a delta it adds the option
+    ''' to the strategy solver as a bought leg.
+    ''' </summary>
+    <Fact>
+    Public Sub OptionsSheet_ClickOnAnOfferTradesItAndOnADeltaAddsItToTheSolver()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loClickTrading As Object = SettingsHost().OptionsGlobalClickTradingConfig
+        Dim liQuantity As Integer = loClickTrading.OptionQuantity
+        Dim loOrderEntry As Object = loCore.Settings.OrderEntrySettings
+        Dim leConfirm As TradeConfirm = loOrderEntry.TradeConfirmations
+        Dim loAccount As Account = loCore.Account
+        Dim loCall As Market = Contract(loCore, "CME_EqOp", "ES").Markets.Item("XCME_EqOp ES (M27) C 5250")
+        Dim loOrders As New List(Of Order)
+        Dim loAdded As Account.OrderAddedEventHandler = Sub(a, p, u)
+                                                            For i As Integer = 0 To u.Count - 1
+                                                                If u(i).Market Is loCall Then loOrders.Add(u(i))
+                                                            Next
+                                                        End Sub
+        AddHandler loAccount.OrderAdded, loAdded
+        Try
+            FrontEndSession.OnUi(Sub()
+                                     loClickTrading.OptionQuantity = 1
+                                     loOrderEntry.TradeConfirmations = TradeConfirm.None
+                                 End Sub)
+            Dim loGrid = OpenESSheet(loCore)
+            ClickCell(loGrid, SheetCell(loGrid, "offerprice_c", "5250"))
+            Assert.True(FrontEndSession.WaitFor(Function() loOrders.Count = 1), "no order on the 5250 call")
+            Assert.Equal(BuySell.Sell, loOrders(0).BuySell)
+            Assert.Equal(1, loOrders(0).CurrentVolume)
+            Assert.Equal(PriceType.Limit, loOrders(0).PriceType)
+
+            CloseAll("frmOptionStrategySolver")
+            ClickCell(loGrid, SheetCell(loGrid, "delta_c", "5250"))
+            Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.OpenForms("frmOptionStrategySolver").Count = 1), "no solver")
+            Dim loLegs = CType(Member(FrontEndSession.OpenForms("frmOptionStrategySolver").Single(), "moLegEditors"), IList)
+            Assert.Equal(1, FrontEndSession.OnUi(Function() loLegs.Count))
+            Dim loLeg As Object = FrontEndSession.OnUi(Function() Member(loLegs(0), "Leg"))
+            Assert.Same(loCall, Member(loLeg, "Market"))
+            Assert.Equal(BuySell.Buy, CType(Member(loLeg, "BuySell"), BuySell))
+        Finally
+            RemoveHandler loAccount.OrderAdded, loAdded
+            FrontEndSession.OnUi(Sub()
+                                     loClickTrading.OptionQuantity = liQuantity
+                                     loOrderEntry.TradeConfirmations = leConfirm
+                                     Dim loRevise As OrderRevise = loCore.Host.AccountData.OrderRevise()
+                                     For Each loOrder As Order In loOrders.Where(Function(o) o.IsWorking)
+                                         loRevise.Add(loOrder)
+                                     Next
+                                     If loRevise.Count > 0 Then loRevise.Pull()
+                                 End Sub)
+            CloseAll("frmOptionStrategySolver")
+            CloseAll("frmOptionSheet")
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The sheet's cells calculate only while shown: a cell that comes into view as the sheet scrolls, or stays in
+    ''' view as it is resized, is started again (it takes the data handler's ticks).
+    ''' </summary>
+    <Fact>
+    Public Sub OptionsSheet_CellsShownByAScrollOrAResizeStartCalculating()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loGrid = OpenESSheet(loCore)
+        Try
+            Dim loController As Object = Member(FrontEndSession.OnUi(Function() loGrid.Parent), "moGridController")
+            Dim loHandler As Object = Member(loController, "DynamicDataHandler")
+            Dim loBid = SheetCell(loGrid, "bidprice_c", "5250")
+            Dim loItem As Object = FrontEndSession.OnUi(Function() loBid.Item1(loBid.Item2.DataIndex))
+            Dim lfStarted = Function() FrontEndSession.OnUi(Function()
+                                                                 Dim loTick = CType(Member(loHandler, "TickEvent"), [Delegate])
+                                                                 Return loTick IsNot Nothing AndAlso loTick.GetInvocationList().Any(Function(d) d.Target Is loItem)
+                                                             End Function)
+            ' The check timer starts the shown cells once after each change (then stands at Date.MaxValue).
+            Dim lfChecked = Function() CDate(Member(loController, "mdtLastSubscriptionCheckTime")) = Date.MaxValue
+            Assert.True(FrontEndSession.WaitFor(Function() lfStarted() AndAlso lfChecked()), "the shown cell does not calculate")
+            ' A short sheet (its grid fills it): the bid line is stopped and scrolled into view.
+            FrontEndSession.OnUi(Sub() loGrid.Parent.Height -= loGrid.Height - loGrid.Rows(0).Height * 3)
+            Assert.True(FrontEndSession.WaitFor(lfChecked))
+            FrontEndSession.OnUi(Sub() loItem.Stop())
+            Assert.False(lfStarted())
+            FrontEndSession.OnUi(Sub() loGrid.ScrollToRow(loBid.Item1, DALLEDEX.T4Grid.ScrollToRowMethod.Middle))
+            Assert.True(FrontEndSession.WaitFor(lfStarted, 5000), "a cell scrolled into view does not calculate")
+            Assert.True(FrontEndSession.WaitFor(lfChecked))
+            FrontEndSession.OnUi(Sub() loItem.Stop())
+            FrontEndSession.OnUi(Sub() loGrid.Parent.Height += 1)
+            Assert.True(FrontEndSession.WaitFor(lfStarted, 5000), "a cell in view after a resize does not calculate")
         Finally
             CloseAll("frmOptionSheet")
         End Try

@@ -181,6 +181,11 @@ Public NotInheritable Class FrontEndSession
         Throw New MissingMemberException(poObject.GetType().Name, psName)
     End Function
 
+    ''' <summary>Raises an event of a control or tool strip item through its own On… method (as a click of the user does), on the UI thread.</summary>
+    Public Shared Sub Raise(ByVal poTarget As Object, ByVal psOnMethod As String, ByVal poArgs As EventArgs)
+        OnUi(Sub() CType(Member(poTarget, psOnMethod), Reflection.MethodInfo).Invoke(poTarget, New Object() {poArgs}))
+    End Sub
+
     Private Shared Function AllTexts(ByVal poControl As Control) As IEnumerable(Of String)
         Return {poControl.Text}.Concat(poControl.Controls.Cast(Of Control).SelectMany(Function(c) AllTexts(c)))
     End Function

@@ -1055,6 +1055,12 @@ Partial Public Class Core
         lfrm.AddStrategyItem(poItem)
         OptionStrategySolverShow(True)
     End Sub
+
+    ''' <summary>An option (pressed on a sheet) added to the one strategy solver as a leg on the side given.</summary>
+    Friend Sub OptionStrategySolverAddLeg(ByVal poMarket As Market, ByVal peBuySell As BuySell)
+        GetOptionStrategySolver().AddLeg(poMarket, Nothing, "", peBuySell)
+        OptionStrategySolverShow(True)
+    End Sub
 #End Region
 
 #Region " Menu items "

@@ -269,6 +269,28 @@ Namespace OptionSheet
             SetProfileFuturesToLive()
         End Sub
 
+        ''' <summary>
+        ''' The sheet price asks for a price of the underlying: the sheet then calculates from it
+        ''' (its static price, until the price type button goes back to live futures).
+        ''' </summary>
+        Private Sub btnSheetPrice_MouseUp(ByVal sender As Object, ByVal e As MouseEventArgs) Handles btnSheetPrice.MouseUp
+            Try
+                If moContractExpiry Is Nothing OrElse moContractExpiry.UnderlyingMarket Is Nothing Then Return
+                Dim loInput As New frmInput
+                loInput.Display(ParentForm, tsOptionSheetControls.PointToScreen(New Point(btnSheetPrice.Bounds.Left, btnSheetPrice.Bounds.Bottom)),
+                                ResourceManager.GetResourceString(Me.GetType(), "Sheet Price"), moContractExpiry.UnderlyingMarket.ToString(),
+                                Sub(s) StaticFuturesPriceText = s)
+            Catch ex As Exception
+                TraceException(TraceLevel.Error, ex, "", "")
+            End Try
+        End Sub
+
+        ''' <summary>The futures mode label shows the mode as an image: a click tells it in words.</summary>
+        Private Sub lblFutMode_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lblFutMode.Click
+            If moContractExpiry Is Nothing OrElse moContractExpiry.UnderlyingMarket Is Nothing Then Return
+            Dialogs.Tip(ParentForm, String.Format("{0}: {1}", moContractExpiry.UnderlyingMarket, lblFutMode.Text), 2000)
+        End Sub
+
         Private Sub wsbNew_WindowClick(ByVal sender As Object, ByVal e As WindowSplitButtonEventArgs) Handles wsbNew.WindowClick
             If moContractExpiry Is Nothing Then Return
             Dim loMarket As Market = If(e.Market, moContractExpiry.UnderlyingMarket)
