@@ -328,4 +328,102 @@ Public Class FrontEndStrategyTests
         FrontEndSession.OnUi(Sub() loForm.Close())
     End Sub
 
+    ''' <summary>The one solver, opened by Send to Solver on the ES call of the strike, once it shows the strategy's delta.</summary>
+    Private Shared Function SolverOn(ByVal poCore As Core, ByVal psStrike As String) As Form
+        Dim loOption As Market = GetMarket(poCore, "CME_EqOp", "ES", "XCME_EqOp ES (M27) C " & psStrike)
+        FrontEndSession.OnUi(Sub() poCore.OptionStrategySolverDialog(loOption))
+        Dim loSolver As Form = WaitForForm("frmOptionStrategySolver")
+        Assert.True(FrontEndSession.WaitFor(Function() CType(Member(loSolver, "btnTheoDelta"), ToolStripItem).Text.Trim() <> ""), "no delta")
+        Return loSolver
+    End Function
+
+    ''' <summary>
+    ''' The solver's market and delta buttons: a click on the offer opens the strategy's trade card; one on the delta
+    ''' covers the call with the future (a leg of the ES future, sold against the call's delta).
+    ''' </summary>
+    <Fact>
+    Public Sub Solver_OfferOpensTheTradeCardAndDeltaCoversWithTheFuture()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loFuture As Market = GetMarket(loCore, "CME_Eq", "ES", "XCME_Eq ES (M27)")
+        Dim loSolver As Form = SolverOn(loCore, "5250")
+        Dim loConfig As Object = Member(loSolver, "moConfig")
+        Dim lbConfirms As Boolean = loConfig.DisableConfirms
+        Dim liCards As Integer = FrontEndSession.OpenForms("frmTradeCard").Count
+        Try
+            Raise(Member(loSolver, "btnOfferPrice"), "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 2, 2, 0))
+            Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.OpenForms("frmTradeCard").Count = liCards + 1), "no trade card")
+            FrontEndSession.OnUi(Sub() loConfig.DisableConfirms = True)
+            Raise(Member(loSolver, "btnTheoDelta"), "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 2, 2, 0))
+            Dim loEditors As IList = CType(Member(loSolver, "moLegEditors"), IList)
+            Assert.True(FrontEndSession.WaitFor(Function() loEditors.Count = 2), "no future leg")
+            Dim loLeg As Object = FrontEndSession.OnUi(Function() Member(loEditors(1), "Leg"))
+            Assert.Equal(loFuture.MarketID, CType(Member(loLeg, "Market"), Market).MarketID)
+            Assert.Equal(BuySell.Sell, CType(Member(loLeg, "BuySell"), BuySell))
+        Finally
+            FrontEndSession.OnUi(Sub() loConfig.DisableConfirms = lbConfirms)
+            For Each loCard As Form In FrontEndSession.OpenForms("frmTradeCard")
+                FrontEndSession.OnUi(Sub() loCard.Close())
+            Next
+            FrontEndSession.OnUi(Sub() loSolver.Close())
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The solver's template buttons: with a second call of the expiry the legs have two templates, one in force;
+    ''' checking the other button applies its template to the legs.
+    ''' </summary>
+    <Fact>
+    Public Sub Solver_CheckingATemplateButtonAppliesItsTemplate()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loSolver As Form = SolverOn(loCore, "5000")
+        Dim loSecond As Market = GetMarket(loCore, "CME_EqOp", "ES", "XCME_EqOp ES (M27) C 5250")
+        Dim loButtons = {CType(Member(loSolver, "btnStrategyTemplate1"), ToolStripButton), CType(Member(loSolver, "btnStrategyTemplate2"), ToolStripButton)}
+        Dim lfTemplate = Function() FrontEndSession.OnUi(Function() Member(Member(loSolver, "moStrategyItem"), "Template"))
+        Try
+            FrontEndSession.OnUi(Sub() CType(Member(loSolver, "AddLeg"), Reflection.MethodInfo).Invoke(loSolver, {loSecond, Nothing, "", BuySell.Buy}))
+            Assert.True(FrontEndSession.WaitFor(Function() loButtons.All(Function(b) b.Tag IsNot Nothing) AndAlso loButtons.Any(Function(b) b.Tag Is lfTemplate())),
+                        "templates " & FrontEndSession.OnUi(Function() String.Join(", ", loButtons.Select(Function(b) b.Text))))
+            Dim loOther As ToolStripButton = FrontEndSession.OnUi(Function() loButtons.First(Function(b) b.Tag IsNot lfTemplate()))
+            FrontEndSession.OnUi(Sub() loOther.PerformClick())
+            Assert.True(FrontEndSession.WaitFor(Function() lfTemplate() Is loOther.Tag), "the checked template is not applied")
+        Finally
+            FrontEndSession.OnUi(Sub() loSolver.Close())
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The solver's layout: a larger tool strip font makes the top panel keep room for the taller strips; a closed
+    ''' solver leaves its size in the solver settings, for the next one.
+    ''' </summary>
+    <Fact>
+    Public Sub Solver_TopPanelFollowsTheToolStripAndClosingKeepsTheSize()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loSolver As Form = SolverOn(loCore, "5250")
+        Dim loConfig As Object = Member(loSolver, "moConfig")
+        Dim loSize As New Drawing.Size(loConfig.OrginalWidth, loConfig.OrginalHeight)
+        Dim liSplitter As Integer = loConfig.OrginalSplitterDistance
+        Dim loSplitter = CType(Member(loSolver, "scSplitter"), SplitContainer)
+        Dim loStrips = {"tsTools", "tsSolvedName", "tsResults", "tsMarket"}.Select(Function(n) CType(Member(loSolver, n), ToolStrip)).ToList()
+        Try
+            Dim liBefore As Integer = FrontEndSession.OnUi(Function() loSplitter.Panel1MinSize)
+            FrontEndSession.OnUi(Sub() loStrips(0).Font = New Drawing.Font(loStrips(0).Font.FontFamily, 20))
+            Assert.True(FrontEndSession.WaitFor(Function() loSplitter.Panel1MinSize > liBefore AndAlso loSplitter.Panel1MinSize = loStrips.Sum(Function(s) s.Height)),
+                        "top panel's least size " & FrontEndSession.OnUi(Function() loSplitter.Panel1MinSize & " for strips of " & loStrips.Sum(Function(s) s.Height)))
+            Dim loClosed As Drawing.Size = FrontEndSession.OnUi(Function()
+                                                                    loSolver.Size = New Drawing.Size(loSolver.Width + 37, loSolver.Height + 23)
+                                                                    Dim loAt As Drawing.Size = loSolver.Size
+                                                                    loSolver.Close()
+                                                                    Return loAt
+                                                                End Function)
+            Assert.Equal(loClosed, New Drawing.Size(loConfig.OrginalWidth, loConfig.OrginalHeight))
+        Finally
+            FrontEndSession.OnUi(Sub()
+                                     If Not loSolver.IsDisposed Then loSolver.Close()
+                                     loConfig.OrginalWidth = loSize.Width
+                                     loConfig.OrginalHeight = loSize.Height
+                                     loConfig.OrginalSplitterDistance = liSplitter
+                                 End Sub)
+        End Try
+    End Sub
+
 End Class

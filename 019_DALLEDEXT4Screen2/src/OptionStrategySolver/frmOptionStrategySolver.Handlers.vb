@@ -176,12 +176,14 @@ Partial Public Class frmOptionStrategySolver
 
 #Region " Button handlers "
 
-    Private Sub btnStrategyTemplate1_Click(sender As Object, e As EventArgs) Handles btnStrategyTemplate1.Click
-        ApplyTemplateInButton1()
-    End Sub
-
-    Private Sub btnStrategyTemplate2_Click(sender As Object, e As EventArgs) Handles btnStrategyTemplate2.Click
-        ApplyTemplateInButton2()
+    ''' <summary>
+    ''' A template button checked (a click: the buttons check on click) applies its template, unless
+    ''' the strategy has it already (the buttons are checked for the template in force, too).
+    ''' </summary>
+    Private Sub btnStrategyTemplate_CheckedChanged(sender As Object, e As EventArgs) Handles btnStrategyTemplate1.CheckedChanged, btnStrategyTemplate2.CheckedChanged
+        Dim loButton = CType(sender, ToolStripButton)
+        If Not loButton.Checked OrElse moStrategyItem Is Nothing OrElse moStrategyItem.Template Is loButton.Tag Then Exit Sub
+        If loButton Is btnStrategyTemplate1 Then ApplyTemplateInButton1() Else ApplyTemplateInButton2()
     End Sub
 
     ''' <summary>Reverses the strategy: the template in force is applied again with the other bias.</summary>
@@ -288,18 +290,31 @@ Partial Public Class frmOptionStrategySolver
         End Try
     End Sub
 
-    ''' <summary>A price, size or edge of the strategy: the trade card opens under it.</summary>
-    Private Sub PriceButton_Click(sender As Object, e As EventArgs) Handles btnBidSize.Click, btnBidPrice.Click, btnBidEdge.Click, btnTheoPrice.Click, btnOfferPrice.Click, btnOfferSize.Click, btnOfferEdge.Click
+    ''' <summary>The strategy's theo, or a price, size or edge of its market: the trade card opens under it.</summary>
+    Private Sub PriceButton_Click(sender As Object, e As EventArgs) Handles btnTheoPrice.Click, btnBidSize.MouseUp, btnBidPrice.MouseUp, btnBidEdge.MouseUp, btnOfferPrice.MouseUp, btnOfferSize.MouseUp, btnOfferEdge.MouseUp
         TradeStrategy(TryCast(sender, ToolStripItem))
     End Sub
 
     ''' <summary>The strategy's delta: a future leg covering it is added.</summary>
-    Private Sub DeltaButton_Click(sender As Object, e As EventArgs) Handles btnTheoDelta.Click, btnTheoWeightedDelta.Click
+    Private Sub DeltaButton_MouseUp(sender As Object, e As EventArgs) Handles btnTheoDelta.MouseUp, btnTheoWeightedDelta.MouseUp
         Try
             CoverStrategy()
         Catch ex As Exception
             modTrace.TraceException(TraceLevel.Error, ex, "", "")
         End Try
+    End Sub
+
+    ''' <summary>The tool strip's height changes with its font: the top panel keeps room for the strips.</summary>
+    Private Sub tsTools_SizeChanged(sender As Object, e As EventArgs) Handles tsTools.SizeChanged
+        SetPanelOneMinSize()
+    End Sub
+
+    ''' <summary>A closing solver leaves its size and splitter in the solver settings, where the next solver window opens with them.</summary>
+    Private Sub frmOptionStrategySolver_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
+        If e.Cancel Then Exit Sub
+        moConfig.OrginalHeight = Height
+        moConfig.OrginalWidth = Width
+        moConfig.OrginalSplitterDistance = scSplitter.SplitterDistance
     End Sub
 
 #End Region
