@@ -131,6 +131,29 @@ Public Class FrontEndStrategyTests
         FrontEndSession.OnUi(Sub() loForm.Close())
     End Sub
 
+    ''' <summary>The ES future with its book kept, after a buy of one at its offer has filled on the session's account.</summary>
+    Private Shared Function BuyOneES(ByVal poCore As Core) As Market
+        Dim loFuture As Market = GetMarket(poCore, "CME_Eq", "ES", "XCME_Eq ES (M27)")
+        Dim loDepth As MarketDepth = Nothing
+        AddHandler loFuture.MarketDepthUpdate, Sub(m, d) loDepth = d
+        loFuture.DepthSubscribe(DepthBuffer.Book_Trades, DepthLevels.All)
+        Assert.True(FrontEndSession.WaitFor(Function() loDepth IsNot Nothing AndAlso loDepth.Offers.Count > 0 AndAlso loDepth.Bids.Count > 0), "no book")
+
+        Dim loAccount As Account = poCore.Account
+        Dim lbFilled As Boolean = False
+        Dim loFill As Account.OrderFillEventHandler = Sub(a, p, o, t) lbFilled = True
+        AddHandler loAccount.OrderFill, loFill
+        Try
+            Dim loSubmit As OrderSubmit = poCore.Host.AccountData.OrderSubmit(OrderSource.Unknown)
+            loSubmit.Add(loAccount, loFuture, BuySell.Buy, PriceType.Limit, TimeType.Normal, 1, loDepth.Offers.GetByIndex(0).Price.Value)
+            Assert.Equal(OrderSendResult.Success, FrontEndSession.OnUi(Function() loSubmit.Submit()))
+            Assert.True(FrontEndSession.WaitFor(Function() lbFilled), "no fill")
+        Finally
+            RemoveHandler loAccount.OrderFill, loFill
+        End Try
+        Return loFuture
+    End Function
+
     ''' <summary>
     ''' A fill on ES makes a position that the portfolio analyzer's slide report shows: the month's rows with
     ''' the underlying's price slid by the steps around the mid of the book and the theo P&amp;L at each step
@@ -139,27 +162,11 @@ Public Class FrontEndStrategyTests
     <Fact>
     Public Sub PortfolioAnalyzer_PositionFromAFillShowsInTheSlideReport()
         Dim loCore As Core = FrontEndSession.Core
-        Dim loFuture As Market = GetMarket(loCore, "CME_Eq", "ES", "XCME_Eq ES (M27)")
+        Dim loFuture As Market = BuyOneES(loCore)
         ' The ES contract's futures price by the contract's default ATM price method (Strategy, the mid of
         ' the book), which the user has not changed.
         Assert.Equal(FuturesPriceCalculationType.Strategy, loFuture.Contract.UserData.ATMPriceMethod)
-        Dim loDepth As MarketDepth = Nothing
-        AddHandler loFuture.MarketDepthUpdate, Sub(m, d) loDepth = d
-        loFuture.DepthSubscribe(DepthBuffer.Book_Trades, DepthLevels.All)
-        Assert.True(FrontEndSession.WaitFor(Function() loDepth IsNot Nothing AndAlso loDepth.Offers.Count > 0 AndAlso loDepth.Bids.Count > 0), "no book")
-
         Dim loAccount As Account = loCore.Account
-        Dim lbFilled As Boolean = False
-        Dim loFill As Account.OrderFillEventHandler = Sub(a, p, o, t) lbFilled = True
-        AddHandler loAccount.OrderFill, loFill
-        Try
-            Dim loSubmit As OrderSubmit = loCore.Host.AccountData.OrderSubmit(OrderSource.Unknown)
-            loSubmit.Add(loAccount, loFuture, BuySell.Buy, PriceType.Limit, TimeType.Normal, 1, loDepth.Offers.GetByIndex(0).Price.Value)
-            Assert.Equal(OrderSendResult.Success, FrontEndSession.OnUi(Function() loSubmit.Submit()))
-            Assert.True(FrontEndSession.WaitFor(Function() lbFilled), "no fill")
-        Finally
-            RemoveHandler loAccount.OrderFill, loFill
-        End Try
 
         FrontEndSession.OnUi(Sub() loCore.NewPortfolioAnalyzerWindow(Nothing, loAccount))
         Dim loForm As Form = WaitForForm("frmOptionsAnalyzer")
@@ -174,7 +181,7 @@ Public Class FrontEndStrategyTests
         Assert.True(liLow >= 0)
 
         Dim lsPrices() As String = loRows.First(Function(r) r.Any(Function(c) c IsNot Nothing AndAlso c.StartsWith("Price__" & lsMonth)))
-        Dim ldMid As Double = Price.ToCash(loFuture, Price.Midpoint(loDepth.DisplayBestBid.Price, loDepth.DisplayBestOffer.Price)).Value / loFuture.PointValue
+        Dim ldMid As Double = Price.ToCash(loFuture, Price.Midpoint(loFuture.GetDepth().DisplayBestBid.Price, loFuture.GetDepth().DisplayBestOffer.Price)).Value / loFuture.PointValue
         ' (The book moves on the stand-in's ticks meanwhile.)
         Assert.InRange(Double.Parse(lsPrices(liCenter), Globalization.CultureInfo.InvariantCulture), ldMid - 10, ldMid + 10)
         Dim ldCenter As Double = Double.Parse(lsPrices(liCenter), Globalization.CultureInfo.InvariantCulture)
@@ -423,6 +430,66 @@ Public Class FrontEndStrategyTests
                                      loConfig.OrginalHeight = loSize.Height
                                      loConfig.OrginalSplitterDistance = liSplitter
                                  End Sub)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The analyzer's menus are for the cell pressed: on the ES month's row of the month slide, trading the contract,
+    ''' no model management or solver leg (a future); the exclusions' menu does not open without an excluded market.
+    ''' </summary>
+    <Fact>
+    Public Sub PortfolioAnalyzer_MenusOfferWhatThePressedRowHolds()
+        Dim loCore As Core = FrontEndSession.Core
+        BuyOneES(loCore)
+        FrontEndSession.OnUi(Sub() loCore.NewPortfolioAnalyzerWindow(Nothing, loCore.Account))
+        Dim loForm As Form = WaitForForm("frmOptionsAnalyzer")
+        Try
+            Dim loGrid = CType(Member(loForm, "grdReport"), DALLEDEX.T4Grid.T4Grid)
+            FrontEndSession.OnUi(Sub() Member(loForm, "ddTabs").SelectItem("SlideMonth"))
+            Dim loRow As DALLEDEX.T4Grid.GridRow = Nothing
+            Assert.True(FrontEndSession.WaitFor(Function()
+                                                    loGrid.ExpandAllGroups()
+                                                    loRow = loGrid.Rows.VisibleRows.Cast(Of DALLEDEX.T4Grid.GridRow).FirstOrDefault(Function(r) r.RowData(0) IsNot Nothing AndAlso r.RowData(0).ContractID = "ES" AndAlso r.RowData(0).FutureOption.ToString() = "Future")
+                                                    Return loRow IsNot Nothing
+                                                End Function), "no row of the ES future")
+            Dim loAt As Drawing.Point = FrontEndSession.OnUi(Function()
+                                                                 loGrid.ScrollToRow(loRow, DALLEDEX.T4Grid.ScrollToRowMethod.Middle)
+                                                                 Dim loRect = loGrid.GetCellRect(loRow, loGrid.Columns.Cast(Of DALLEDEX.T4Grid.GridColumn).First(Function(c) c.Visible))
+                                                                 Return New Drawing.Point(loRect.X + loRect.Width \ 2, loRect.Y + loRect.Height \ 2)
+                                                             End Function)
+            Raise(loGrid, "OnMouseDown", New MouseEventArgs(MouseButtons.Right, 1, loAt.X, loAt.Y, 0))
+            Dim loMenu = CType(Member(loForm, "mnuContext"), ContextMenuStrip)
+            FrontEndSession.OnUi(Sub() loMenu.Show(loGrid, loAt))
+            Dim lfShown = Function(psItem As String) FrontEndSession.OnUi(Function() CType(Member(loForm, psItem), ToolStripItem).Available)
+            Assert.True(lfShown("mnuTradeContract"), "no Trade Contract")
+            Assert.False(lfShown("mnuModelManagement"), "Model Management for a future")
+            Assert.False(lfShown("mnuAddToSolver"), "Add Leg to Solver for a future")
+            FrontEndSession.OnUi(Sub() loMenu.Close())
+
+            Dim loExclusions = CType(Member(loForm, "grdExclusions"), DALLEDEX.T4Grid.T4Grid)
+            Raise(loExclusions, "OnMouseDown", New MouseEventArgs(MouseButtons.Right, 1, 2, 2, 0))
+            Dim loMenuEx = CType(Member(loForm, "mnuContextEx"), ContextMenuStrip)
+            FrontEndSession.OnUi(Sub() loMenuEx.Show(loExclusions, New Drawing.Point(2, 2)))
+            Assert.False(FrontEndSession.OnUi(Function() loMenuEx.Visible), "the exclusions' menu opened on no excluded market")
+        Finally
+            FrontEndSession.OnUi(Sub() loForm.Close())
+        End Try
+    End Sub
+
+    ''' <summary>The analyzer's header grows with its tab strip (a larger tab font), so the tabs are not cut off.</summary>
+    <Fact>
+    Public Sub PortfolioAnalyzer_HeaderGrowsWithTheTabStrip()
+        Dim loCore As Core = FrontEndSession.Core
+        FrontEndSession.OnUi(Sub() loCore.NewPortfolioAnalyzerWindow(Nothing, loCore.Account))
+        Dim loForm As Form = WaitForForm("frmOptionsAnalyzer")
+        Try
+            Dim loTabs = CType(Member(loForm, "ddTabs"), Control)
+            Dim loHeader = CType(Member(loForm, "pnlHeader"), Control)
+            FrontEndSession.OnUi(Sub() loTabs.Font = New Drawing.Font(loTabs.Font.FontFamily, 18))
+            Assert.True(FrontEndSession.WaitFor(Function() loTabs.Height > 30 AndAlso loHeader.Height = loTabs.Height),
+                        "header " & FrontEndSession.OnUi(Function() loHeader.Height & " for tabs of " & loTabs.Height))
+        Finally
+            FrontEndSession.OnUi(Sub() loForm.Close())
         End Try
     End Sub
 

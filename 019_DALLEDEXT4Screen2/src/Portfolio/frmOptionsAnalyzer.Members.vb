@@ -53,6 +53,9 @@ Namespace Portfolio
 
             moAnalysis.Load(grdReport, grdExclusions, moConfig)
             CombineText = True
+            ' Each grid's menu acts on the cell pressed last (moHitInfo).
+            grdReport.ContextMenuStrip = mnuContext
+            grdExclusions.ContextMenuStrip = mnuContextEx
         End Sub
 
         Private Sub CreateTabs()
@@ -249,6 +252,48 @@ Namespace Portfolio
 #End Region
 
 #Region " Menu items "
+        Private Sub grdReport_MouseDown(ByVal sender As Object, ByVal e As MouseEventArgs) Handles grdReport.MouseDown
+            moHitInfo = grdReport.ComputeHitInfo(e.Location)
+        End Sub
+
+        ''' <summary>The header grows with the tab strip (its tabs' font), so the tabs are not cut off.</summary>
+        Private Sub ddTabs_SizeChanged(ByVal sender As Object, ByVal e As EventArgs) Handles ddTabs.SizeChanged
+            If pnlHeader.Height <> ddTabs.Height Then pnlHeader.Height = ddTabs.Height
+        End Sub
+
+        ''' <summary>The report's menu: the pressed row's market items, the solver leg of its option; the risk settings need an account.</summary>
+        Private Sub mnuContext_Opening(ByVal sender As Object, ByVal e As ComponentModel.CancelEventArgs) Handles mnuContext.Opening
+            ShowMarketItems(mnuTradeContract, mnuTradeUnderlying, mnuModelManagement, False)
+            mnuAddToSolver.Visible = HitText("MarketID_Solver", False) <> ""
+            mnuAccountRiskSettings.Visible = moAccountComboController.TryGetAccount(Nothing)
+        End Sub
+
+        ''' <summary>The exclusions' menu, for the excluded market pressed; none without one.</summary>
+        Private Sub mnuContextEx_Opening(ByVal sender As Object, ByVal e As ComponentModel.CancelEventArgs) Handles mnuContextEx.Opening
+            e.Cancel = Not ShowMarketItems(mnuTradeContractEx, mnuTradeUnderlyingEx, mnuModelManagementEx, True)
+        End Sub
+
+        ''' <summary>
+        ''' Shows a menu's items for what the pressed row has a market for: trading its contract and its underlying
+        ''' (unless the analyzer is view only), its model. True when one shows.
+        ''' </summary>
+        Private Function ShowMarketItems(ByVal poTrade As ToolStripItem, ByVal poUnderlying As ToolStripItem, ByVal poModel As ToolStripItem, ByVal pbExclusions As Boolean) As Boolean
+            Dim lbTrade As Boolean = Not Settings.SharedSettingsHost.Instance.OptionsGlobalClickTradingConfig.ViewOnlyAnalyzer
+            Dim lbShown = {lbTrade AndAlso HitText("ContractID_ContractWindow", pbExclusions) <> "", lbTrade AndAlso HitText("UndContractID_ContractWindow", pbExclusions) <> "", HitText("ContractID_ModelBuilder", pbExclusions) <> ""}
+            poTrade.Visible = lbShown(0)
+            poUnderlying.Visible = lbShown(1)
+            poModel.Visible = lbShown(2)
+            Return lbShown.Contains(True)
+        End Function
+
+        ''' <summary>A named text of the pressed row (of the exclusions grid with pbExclusions), "" when it has none.</summary>
+        Private Function HitText(ByVal psName As String, ByVal pbExclusions As Boolean) As String
+            Dim lsValue As String = ""
+            If moHitInfo Is Nothing OrElse moHitInfo.Row Is Nothing Then Return ""
+            If pbExclusions Then moAnalysis.TryGetHitTestValuesEx(moHitInfo.Row, moHitInfo.Column, psName, lsValue) Else moAnalysis.TryGetHitTestValues(moHitInfo.Row, moHitInfo.Column, psName, lsValue)
+            Return If(lsValue, "")
+        End Function
+
         Private Sub mnuResizeColumns_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuResizeColumns.Click
             Try
                 For Each col As GridColumn In grdReport.Columns
