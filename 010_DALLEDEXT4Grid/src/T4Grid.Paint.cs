@@ -381,6 +381,9 @@ namespace DALLEDEX.T4Grid
             return base.IsInputKey(keyData);
         }
 
+        /// <summary>A cell has the focus: the editor opens there.</summary>
+        private bool HasFocusedCell => mFocusedRow != null && mFocusedColumn != null;
+
         protected override void OnKeyDown(KeyEventArgs e)
         {
             base.OnKeyDown(e);
@@ -398,7 +401,7 @@ namespace DALLEDEX.T4Grid
                 case Keys.Left: MoveToPreviousColumn(); break;
                 case Keys.F2:
                 case Keys.Enter:
-                    if (mEditMode != EditMode.EditOff) BeginEditCell();
+                    if (mEditMode != EditMode.EditOff && HasFocusedCell) BeginEditCell();
                     break;
                 default:
                     return;
@@ -408,12 +411,13 @@ namespace DALLEDEX.T4Grid
 
         /// <summary>
         /// In EditOnInput mode a typed character opens the focused cell's editor; a text editor
-        /// starts with that character.
+        /// starts with that character. With no cell focused (a grid given the keyboard before any
+        /// click) there is nothing to edit.
         /// </summary>
         protected override void OnKeyPress(KeyPressEventArgs e)
         {
             base.OnKeyPress(e);
-            if (e.Handled || IsEditing || mEditMode != EditMode.EditOnInput || char.IsControl(e.KeyChar))
+            if (e.Handled || IsEditing || mEditMode != EditMode.EditOnInput || char.IsControl(e.KeyChar) || !HasFocusedCell)
             {
                 return;
             }

@@ -109,6 +109,29 @@ Public Class FrontEndAccountTests
         FrontEndSession.OnUi(Sub() loForm.Close())
     End Sub
 
+    ''' <summary>
+    ''' A key typed into a new account contract window, whose grid has the keyboard before any cell is
+    ''' clicked, edits nothing and leaves the window open (it ended the front-end); once a cell is
+    ''' focused, typing goes by the grid's edit mode (its columns have no editor).
+    ''' </summary>
+    <Fact>
+    Public Sub AccountContract_TypingBeforeACellIsFocusedEditsNothing()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loMarket As Market = GetES(loCore)
+        Dim loForm As Form = OpenWindow("frmAccountContract", Sub() loCore.NewAccountContractWindow(Nothing, loMarket.Contract, Nothing))
+        Dim loGrid As DALLEDEX.T4Grid.T4Grid = Find(Of DALLEDEX.T4Grid.T4Grid)(loForm, "pgAC")
+        Dim TypeFive = Sub() GetType(Control).GetMethod("OnKeyPress", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(loGrid, {New KeyPressEventArgs("5"c)})
+        FrontEndSession.OnUi(TypeFive)
+        Assert.False(FrontEndSession.OnUi(Function() loGrid.IsEditing))
+        FrontEndSession.OnUi(Sub()
+                                 loGrid.FocusCell(loGrid.Rows(0), loGrid.Columns("Buys"))
+                                 TypeFive()
+                             End Sub)
+        Assert.False(FrontEndSession.OnUi(Function() loGrid.IsEditing))
+        Assert.False(FrontEndSession.OnUi(Function() loForm.IsDisposed))
+        FrontEndSession.OnUi(Sub() loForm.Close())
+    End Sub
+
     ''' <summary>The account activity window lists an order of the account and its fill as they happen.</summary>
     <Fact>
     Public Sub AccountActivity_ListsTheOrderAndItsFill()
