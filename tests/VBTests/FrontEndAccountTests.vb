@@ -149,6 +149,48 @@ Public Class FrontEndAccountTests
     End Sub
 
     ''' <summary>
+    ''' The account activity window opens on the day so far (an order filled before it opened, and its
+    ''' fill), and lists each order once, in its latest state: a new resting order shows as working,
+    ''' with its details, in one row.
+    ''' </summary>
+    <Fact>
+    Public Sub AccountActivity_OpensOnTheDaysOrders_EachOrderOnceWithItsDetails()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loAccount As Account = loCore.Host.AccountData.Accounts("00000000-0000-0000-0000-000000001001")
+        Dim loMarket As Market = BuyOneES(loCore, loAccount.AccountID)
+        Dim loForm As Form = OpenWindow("frmAccountActivity", Sub() loCore.NewAccountActivityWindow(Nothing, loAccount, AccountActivity.AccountActivityGrid.ActivityViewType.All))
+        Dim loGrid As DALLEDEX.T4Grid.T4Grid = Find(Of DALLEDEX.T4Grid.T4Grid)(loForm, "pgActivity")
+        ' Each row: its status, its text, and the order's ID for an order row.
+        Dim lfRows As Func(Of List(Of String())) = Function() FrontEndSession.OnUi(Function() loGrid.Rows.Cast(Of DALLEDEX.T4Grid.GridRow).Select(Function(r)
+                                                                                                                                     Dim loItem As AccountActivity.AccountActivity.AccountActivityItem = CType(r(1), AccountActivity.AccountActivity.AccountActivityItem)
+                                                                                                                                     Return {CStr(r(2)), CStr(r(3)), If(loItem.Order IsNot Nothing AndAlso loItem.ActivityType = AccountActivity.AccountActivityType.Order, loItem.Order.UniqueID, "")}
+                                                                                                                                 End Function).ToList())
+        Try
+            Assert.Contains(lfRows(), Function(r) r(0) = "Fill")
+            Assert.Contains(lfRows(), Function(r) r(2) <> "" AndAlso r(1).Contains("Fills:"))
+            FrontEndSession.OnUi(Sub()
+                                     Dim loSubmit As OrderSubmit = loCore.Host.AccountData.OrderSubmit(OrderSource.Unknown)
+                                     loSubmit.Add(loAccount, loMarket, BuySell.Buy, PriceType.Limit, TimeType.Normal, 2, New Price(4000D))
+                                     Assert.Equal(OrderSendResult.Success, loSubmit.Submit())
+                                 End Sub)
+            Assert.True(FrontEndSession.WaitFor(Function() lfRows().Any(Function(r) r(0).StartsWith("Working") AndAlso r(1).Contains("L:4000.00"))), String.Join(vbLf, lfRows().Select(Function(r) String.Join("|", r))))
+            ' One row for the order (its first, empty state is replaced), none without its details.
+            Dim lsID As String = lfRows().First(Function(r) r(1).Contains("L:4000.00"))(2)
+            Assert.Single(lfRows(), Function(r) r(2) = lsID)
+            Assert.DoesNotContain(lfRows(), Function(r) r(1).Contains("Vol:0/0"))
+        Finally
+            FrontEndSession.OnUi(Sub()
+                                     loForm.Close()
+                                     Dim loRevise As OrderRevise = loCore.Host.AccountData.OrderRevise()
+                                     For Each loOrder As Order In loAccount.Positions(loMarket).Orders.Clone.Values.Where(Function(o) o.IsWorking)
+                                         loRevise.Add(loOrder)
+                                     Next
+                                     If loRevise.Count > 0 Then loRevise.Pull()
+                                 End Sub)
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' The account report's position report has a row for each market the account traded; a round
     ''' trip (a buy, then a sell) in ES counts as a trade there, with its average loss or win.
     ''' </summary>

@@ -526,29 +526,61 @@ Namespace AccountActivity
                 modTrace.TraceException(TraceLevel.Error, ex, "", "")
             End Try
         End Sub
+        ''' <summary>
+        ''' Activity on the global account and on account groups is not logged: they pass on their
+        ''' members' orders and fills, which their own accounts log.
+        ''' </summary>
+        Private Shared Function IsLogged(ByVal poAccount As Account) As Boolean
+            Return poAccount.Type <> Account.AccountType.Global AndAlso poAccount.Type <> Account.AccountType.Group
+        End Function
         Private Sub OnOrderUpdate(ByVal sender As Object, ByVal e As OrderUpdateEventArgs) Handles moAccounts.OrderUpdate
-            ' Activity on the global account is not logged.
-            If e.Account.Type <> Account.AccountType.Global Then
+            If IsLogged(e.Account) Then
                 If Not e.UpdateList Is Nothing Then
                     AddOrderActivity(e.Account, e.UpdateList)
                 End If
             End If
         End Sub
         Private Sub OnOrderAdded(ByVal poAccount As Account, ByVal poPosition As Position, ByVal poOrders As OrderList.UpdateList) Handles moAccounts.OrderAdded
-            ' Added orders follow the same path as updates, and the global account is skipped here
+            ' Added orders follow the same path as updates, and the same accounts are skipped here
             ' too.
-            If poAccount.Type <> Account.AccountType.Global Then
+            If IsLogged(poAccount) Then
                 If poOrders IsNot Nothing Then
                     AddOrderActivity(poAccount, poOrders)
                 End If
             End If
         End Sub
         Private Sub OnOrderFill(ByVal poAccount As Account, ByVal poPosition As Position, ByVal poOrder As Order, ByVal poTrade As Trade) Handles moAccounts.OrderFill
-            If poAccount.Type <> Account.AccountType.Global Then
+            If IsLogged(poAccount) Then
                 If (Not poOrder Is Nothing) Then
                     AddOrderFillActivity(poOrder)
                 End If
             End If
+        End Sub
+        ''' <summary>
+        ''' Logs the orders the accounts already hold, and the fill of each filled one, so a window
+        ''' opened during the day lists the day so far.
+        ''' </summary>
+        Friend Sub AddExistingActivity()
+            If moAccounts Is Nothing Then Exit Sub
+            modMain.GlobalCore.Host.EnterReadLock("AccountActivity::AddExistingActivity", -1)
+            Try
+                For Each loAccount As Account In moAccounts
+                    If Not IsLogged(loAccount) Then Continue For
+                    For Each loPosition As Position In loAccount.Positions
+                        Dim loOrders As New OrderList.UpdateList(loAccount, loPosition.Market)
+                        For Each loOrder As Order In loPosition.Orders.Clone.Values
+                            loOrders.Add(loOrder)
+                        Next
+                        If loOrders.Count = 0 Then Continue For
+                        AddOrderActivity(loAccount, loOrders)
+                        For Each loOrder As Order In loOrders
+                            If loOrder.Trades.Trades.Count > 0 Then AddOrderFillActivity(loOrder)
+                        Next
+                    Next
+                Next
+            Finally
+                modMain.GlobalCore.Host.ExitLock("AccountActivity::AddExistingActivity")
+            End Try
         End Sub
         Private Sub OnCoreNotification(ByVal psText As String, ByVal pbImportant As Boolean)
             AddTextActivity(psText, pbImportant)

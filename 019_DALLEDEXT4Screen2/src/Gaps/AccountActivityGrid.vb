@@ -61,13 +61,19 @@ Namespace AccountActivity
             pgActivity = New T4Grid.T4Grid()
             pgActivity.Dock = DockStyle.Fill
             pgActivity.Name = "pgActivity"
+            ' Rows go in at once, so an order's new state finds the row of its last one.
+            pgActivity.AsyncMode = T4Grid.AsyncMode.Disabled
             Controls.Add(pgActivity)
             CreateColumns()
             ' The model exists only in the running program (it listens to the core's accounts).
             If GlobalCore IsNot Nothing Then
-                moActivity = New AccountActivity()
+                ' It starts from what the accounts already hold, then follows their events.
+                Dim loActivity As New AccountActivity()
+                loActivity.AddExistingActivity()
+                moActivity = loActivity
                 If mblnShowSelectedAccount Then moAccount = GlobalCore.Account
                 ThemeController.ApplyThemeToGrid(pgActivity)
+                RefreshRows()
             End If
         End Sub
 
@@ -174,6 +180,19 @@ Namespace AccountActivity
             Return True
         End Function
 
+        ''' <summary>
+        ''' An order has one row, its latest state: the row of an earlier item of the same order, or
+        ''' Nothing. Fills and messages each keep their own row.
+        ''' </summary>
+        Private Function FindOrderRow(ByVal poItem As AccountActivity.AccountActivityItem) As T4Grid.GridRow
+            If poItem.ActivityType <> AccountActivityType.Order OrElse poItem.Order Is Nothing Then Return Nothing
+            For Each loRow As T4Grid.GridRow In pgActivity.Rows
+                Dim loItem As AccountActivity.AccountActivityItem = TryCast(loRow(ActivityDataIndex.Item), AccountActivity.AccountActivityItem)
+                If loItem IsNot Nothing AndAlso loItem.ActivityType = AccountActivityType.Order AndAlso loItem.Order.UniqueID = poItem.Order.UniqueID Then Return loRow
+            Next
+            Return Nothing
+        End Function
+
         ''' <summary>Rebuilds the list from the model's items and tells the window what it shows.</summary>
         Private Sub RefreshRows()
             If moActivity IsNot Nothing Then
@@ -186,9 +205,10 @@ Namespace AccountActivity
                     loItems.AddRange(moActivity.GetMessageItems())
                     loItems.AddRange(moActivity.GetSpreaderItems())
                     ' Newest first: the later time (or, without times, the later sequence) on top.
-                    loItems.Sort(Function(a, b) b.SeqTime.CompareTo(a.SeqTime))
+                    ' An order's items of the same time go by their sequence, so its first item is its latest state.
+                    loItems.Sort(Function(a, b) If(b.SeqTime.CompareTo(a.SeqTime) <> 0, b.SeqTime.CompareTo(a.SeqTime), b.SeqTime.SeqID.CompareTo(a.SeqTime.SeqID)))
                     For Each loItem In loItems
-                        If IsShown(loItem) Then pgActivity.AddRow(loItem.ToArray())
+                        If IsShown(loItem) AndAlso FindOrderRow(loItem) Is Nothing Then pgActivity.AddRow(loItem.ToArray())
                     Next
                 Finally
                     pgActivity.EndUpdate()
@@ -207,7 +227,10 @@ Namespace AccountActivity
         Private Sub AddItems(ByVal poItems As IEnumerable)
             GUIInvoke(Me, Sub()
                               For Each loItem As AccountActivity.AccountActivityItem In poItems
-                                  If IsShown(loItem) Then pgActivity.AddRow(loItem.ToArray())
+                                  If Not IsShown(loItem) Then Continue For
+                                  Dim loOld As T4Grid.GridRow = FindOrderRow(loItem)
+                                  If loOld IsNot Nothing Then pgActivity.RemoveRow(loOld)
+                                  pgActivity.AddRow(loItem.ToArray())
                               Next
                           End Sub)
         End Sub
