@@ -621,4 +621,48 @@ public class ChartTests
             form.Close();
         }
     }
+
+    [Fact]
+    public void IntervalEditorTakesATypedPeriodAndAPickedUnit()
+    {
+        using (var form = new Form())
+        {
+            var editor = new DALLEDEX.T4Chart.Configuration.GridEditors.IntervalEditor();
+            var events = (DALLEDEX.T4Grid.UserEdit.IGridEditorEvents)editor;
+            form.Controls.Add(editor.Control);
+            form.Show();
+            editor.SetEditorValue(new BarInterval(ChartType.HeikenAshi, ChartInterval.Minute, 1, 0d));
+            var period = editor.Control.Controls.OfType<NumericUpDown>().Single();
+            var units = editor.Control.Controls.OfType<ComboBox>().Single();
+
+            // the grid focuses the editor's control and ends the edit when that control loses the
+            // focus: the period takes it, and moving on to the unit list keeps the edit going
+            editor.Control.Focus();
+            bool lost = false, committed = false;
+            editor.Control.LostFocus += (s, e) => lost = true;
+            events.CommitEditor += (s, e) => committed = true;
+            Assert.True(period.ContainsFocus);
+            units.Focus();
+            Assert.False(lost);
+
+            // a period typed and Enter commit the edit
+            period.Focus();
+            period.Text = "5";
+            typeof(Control).GetMethod("OnKeyDown", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)
+                .Invoke(period, new object[] { new KeyEventArgs(Keys.Enter) });
+            Assert.True(committed);
+            Assert.Equal(new BarInterval(ChartType.Bar, ChartInterval.Minute, 5, 0d), editor.GetEditorValue());
+
+            // a unit picked from the list commits the edit too, and the chart type stays
+            committed = false;
+            units.SelectedItem = ChartInterval.Second;
+            typeof(ComboBox).GetMethod("OnSelectionChangeCommitted", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)
+                .Invoke(units, new object[] { EventArgs.Empty });
+            Assert.True(committed);
+            var value = (BarInterval)editor.GetEditorValue();
+            Assert.Equal(new BarInterval(ChartType.Bar, ChartInterval.Second, 5, 0d), value);
+            Assert.Equal(ChartType.HeikenAshi, value.ChartType);
+            form.Close();
+        }
+    }
 }
