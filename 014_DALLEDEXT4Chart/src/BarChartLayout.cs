@@ -56,8 +56,9 @@ namespace DALLEDEX.T4Chart
 
         private static RectangleF Move(RectangleF r, float dx, float dy)
         {
-            // an empty rectangle (a hidden scale or margin) stays empty
-            if (r.IsEmpty) return r;
+            // an empty rectangle (a hidden time scale or margin) stays empty; a hidden value scale
+            // (no width) keeps its height and moves, as its scale's pixel range follows it
+            if (r == RectangleF.Empty) return r;
             r.Offset(dx, dy);
             return r;
         }

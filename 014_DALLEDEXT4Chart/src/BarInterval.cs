@@ -55,9 +55,9 @@ namespace DALLEDEX.T4Chart
 
         /// <summary>
         /// The measured average bar length, set by the time scale for intervals that are not
-        /// time-based.
+        /// time-based (until then one minute, the time scale's own fallback).
         /// </summary>
-        public TimeSpan AverageInterval { get; set; }
+        public TimeSpan AverageInterval { get; set; } = TimeSpan.FromMinutes(1);
 
         public bool IsTimeBased
         {

@@ -16,6 +16,7 @@ using DALLEDEX.T4Chart.Orders.ProfitLoss;
 using DALLEDEX.T4Chart.Printing;
 using DALLEDEX.T4Chart.Scales;
 using DALLEDEX.T4Chart.Studies;
+using DALLEDEX.T4Chart.Studies.Definitions;
 using DALLEDEX.T4Chart.UserObjects;
 using DALLEDEX.T4Chart.Util;
 using DALLEDEX.T4Grid.Configuration;
@@ -74,6 +75,7 @@ namespace DALLEDEX.T4Chart
             mStudyCollection = new StudyCollection(this);
             mTimeScale = new TimeScale(this);
             mDataMgr.DataLoadComplete += DataMgr_DataLoadComplete;
+            Scripting.ScriptRegistry.Instance.ScriptUpdated += ScriptRegistry_ScriptUpdated;
 
             mFlushTimer = new Timer();
             mFlushTimer.Interval = FlushInterval;
@@ -91,6 +93,7 @@ namespace DALLEDEX.T4Chart
                     mFlushTimer = null;
                 }
                 SetOrderInterface(null);
+                Scripting.ScriptRegistry.Instance.ScriptUpdated -= ScriptRegistry_ScriptUpdated;
                 ClearStudies();
                 if (mDataMgr != null)
                 {
@@ -507,37 +510,66 @@ namespace DALLEDEX.T4Chart
         /// </summary>
         public MarketStudy AddStudy(string studyId)
         {
-            var study = CreateStudy(studyId, null);
-            return study == null ? null : new MarketStudy(this, study);
-        }
-
-        /// <summary>
-        /// Creates a built-in study in the given panel (null: the main panel for an overlay, a
-        /// new one otherwise) and adds it.
-        /// </summary>
-        private Study CreateStudy(string studyId, ChartPanel panel)
-        {
-            if (mMainPanel == null)
-                throw new InvalidOperationException("The chart has no primary market.");
             var def = StudyFactory.GetStudyDefinition(studyId);
             if (def == null)
             {
-                Tracing.WarnTrace("TradeChart.CreateStudy(), No study with the id {0}.", studyId);
+                Tracing.WarnTrace("TradeChart.AddStudy(), No study with the id {0}.", studyId);
                 return null;
             }
-            bool newPanel = false;
-            if (panel == null)
-            {
-                newPanel = def.StudyType != StudyType.Overlay;
-                panel = newPanel ? new ChartPanel(this) : mMainPanel;
-            }
-            var study = StudyFactory.CreateStudy(studyId, Guid.NewGuid().ToString(), panel, BarInterval, mPrimaryMarket, ChartSettings.UserRole);
+            return CreateStudy(studyId, def.StudyType, Guid.NewGuid().ToString());
+        }
+
+        /// <summary>
+        /// Adds a custom study computed by a script of the ScriptRegistry: an overlay script in
+        /// the main panel, an indicator in a panel of its own.
+        /// </summary>
+        public MarketStudy AddStudy(ScriptedStudyDefinition script)
+        {
+            bool overlay = script.StudyType == StudyType.Overlay;
+            // the custom studies take the script's id where the built-in ones take their own
+            return CreateStudy(overlay ? "CUS" : "CUSind", script.StudyType, script.StudyID);
+        }
+
+        /// <summary>
+        /// The built-in studies of the chart's study list (the StudyAttribute metadata) that the
+        /// chart's user role allows.
+        /// </summary>
+        public static IEnumerable<IStudyDefinition> AvailableStudies
+        {
+            get { return StudyFactory.GetAvailableStudies().Where(d => d.BuiltIn && d.UserRole <= ChartSettings.UserRole); }
+        }
+
+        /// <summary>
+        /// Creates a study of the factory's id (an overlay in the main panel, another type in a
+        /// new panel) and adds it; id is the study's own id, or a custom study's script id.
+        /// </summary>
+        private MarketStudy CreateStudy(string studyId, StudyType type, string id)
+        {
+            if (mMainPanel == null)
+                throw new InvalidOperationException("The chart has no primary market.");
+            bool newPanel = type != StudyType.Overlay;
+            var panel = newPanel ? new ChartPanel(this) : mMainPanel;
+            var study = StudyFactory.CreateStudy(studyId, id, panel, BarInterval, mPrimaryMarket, ChartSettings.UserRole);
             if (study == null)
                 return null;
             if (newPanel)
                 mPanels.Add(panel);
             AddStudy(study);
-            return study;
+            return new MarketStudy(this, study);
+        }
+
+        /// <summary>
+        /// A script changed in the registry takes a new id: the chart's custom studies of the old
+        /// id follow it and are computed again.
+        /// </summary>
+        private void ScriptRegistry_ScriptUpdated(object sender, Scripting.ScriptChangedEventArgs e)
+        {
+            foreach (var study in mStudies.OfType<CustomStudy>().Where(s => s.ScriptID == e.ScriptDefinition.StudyID).ToList())
+            {
+                study.ScriptID = e.UpdatedScriptDefinition.StudyID;
+                study.RecomputeStudy();
+            }
+            Invalidate();
         }
 
         /// <summary>

@@ -1,16 +1,22 @@
 Imports System.IO
 Imports System.Windows.Forms
+Imports DALLEDEX.APIPlus
 Imports DALLEDEX.T4Chart
 Imports DALLEDEX.T4Chart.ChartData
 Imports DALLEDEX.T4Chart.ChartData.DataInspection
 Imports DALLEDEX.T4Chart.MarketData.Dummy
+Imports DALLEDEX.T4Chart.Scripting
 Imports DALLEDEX.T4Screen2
 Imports Xunit
+Imports VBTests.FrontEndSession
 
 ''' <summary>
 ''' 019 (the front-end): the chart window's Chart control and its data window.
 ''' </summary>
 Public Class FrontEndChartTests
+
+    Private Const ES As String = "XCME_Eq ES (M27)"
+    Private Const Flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
 
     ''' <summary>
     ''' The data window lists the chart's bars, writes prices as prices, ticks or cash, and exports
@@ -85,6 +91,98 @@ Public Class FrontEndChartTests
             loRestored.LoadSettings(loDoc.DocumentElement)
             Assert.Equal(5, loRestored.OrderVolume)
         End Using
+    End Sub
+
+    ''' <summary>
+    ''' A chart window's studies, drawing and custom study come back with the window (as the workspace brings it back):
+    ''' the moving average is computed at once (its restore, made before the market's bars were asked for, threw), follows
+    ''' the new bars, and the trend line stays when the chart turns to Renko bars (it threw while they loaded).
+    ''' </summary>
+    <Fact>
+    Public Sub ChartWindow_StudiesDrawingsAndCustomStudiesComeBackAndFollowTheBars()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loMarket As Market = GetES(loCore)
+        Dim loScript As Studies.Definitions.ScriptedStudyDefinition = ScriptRegistry.Instance.CreateScript(StudyType.Indicator, "Restored Study", "RS", "", "M = CLOSE - CLOSE[-1];", StudyCategory.Other)
+        Dim loForm As Form = OpenWindow("frmChart", Sub() loCore.NewChartWindow(Nothing, loMarket.Contract, ES))
+        Dim loNode As Xml.XmlElement = New Xml.XmlDocument().CreateElement("Chart")
+        Dim loErrors As New ErrorLines
+        Try
+            Dim loChart As TradeChart = OpenChart(loForm)
+            OnUi(Sub()
+                     loChart.BarInterval = New BarInterval(ChartType.Bar, ChartInterval.Second, 1, 0D)
+                     CallByName(Member(loChart.AddStudy("SMA"), "Study"), "Periods", CallType.Let, 2)
+                     loChart.AddStudy("RSI")
+                     loChart.AddStudy(loScript)
+                     loChart.GetImage().Dispose()
+                     loChart.ChartTool = ChartTool.TrendLine
+                     DrawLine(loChart, Member(loChart, "mMainPanel"))
+                     CType(loForm, frmCore).SaveSettings(loNode)
+                     loForm.Close()
+                 End Sub)
+
+            Trace.Listeners.Add(loErrors)
+            loForm = OpenWindow("frmChart", Sub() loCore.NewChartWindow(loNode, Nothing, ""))
+            loChart = OpenChart(loForm)
+            Dim loSma As Object = OnUi(Function() StudyOf(loChart, "SMAStudy"))
+            Assert.Equal(2, OnUi(Function() CInt(CallByName(loSma, "Periods", CallType.Get))))
+            Assert.Equal(loScript.StudyID, OnUi(Function() CStr(CallByName(StudyOf(loChart, "CustomIndicator"), "ScriptID", CallType.Get))))
+            OnUi(Function() StudyOf(loChart, "RSIStudy"))
+            Dim liCount As Integer
+            Assert.True(WaitFor(Function()
+                                    liCount = CInt(loSma.Data.Count)
+                                    Return liCount > 0
+                                End Function, 30000), "no moving average")
+            Assert.True(WaitFor(Function() CInt(loSma.Data.Count) > liCount, 30000), "the moving average did not follow the bars")
+
+            OnUi(Sub()
+                     CallByName(Member(loChart, "mPrimaryBars"), "BarType", CallType.Let, BarChartType.Renko)
+                     loChart.GetImage().Dispose()
+                     Assert.Equal("TrendLine", CType(Member(loChart, "mMainPanel").GetUserObjects(), IEnumerable).Cast(Of Object).Single().GetType().Name)
+                 End Sub)
+            Assert.Empty(loErrors.Lines)
+        Finally
+            Trace.Listeners.Remove(loErrors)
+            OnUi(Sub() loForm.Close())
+            ScriptRegistry.Instance.RemoveScript(loScript)
+        End Try
+    End Sub
+
+    ''' <summary>The chart library's errors traced while it listens.</summary>
+    Private Class ErrorLines
+        Inherits TraceListener
+
+        Public ReadOnly Lines As New Concurrent.ConcurrentQueue(Of String)
+
+        Public Overrides Sub Write(ByVal message As String)
+        End Sub
+
+        Public Overrides Sub WriteLine(ByVal message As String, ByVal category As String)
+            If category = "Error" AndAlso message.Contains("T4Chart") Then Lines.Enqueue(message)
+        End Sub
+
+        Public Overrides Sub WriteLine(ByVal message As String)
+        End Sub
+    End Class
+
+    ''' <summary>The chart of a chart window, once it shows its market.</summary>
+    Private Shared Function OpenChart(ByVal poForm As Form) As TradeChart
+        Dim loChart As TradeChart = Find(Of ChartControls.Chart)(poForm, "Chart").ChartControl
+        Assert.True(WaitFor(Function() loChart.PrimaryMarket IsNot Nothing), "no market")
+        Return loChart
+    End Function
+
+    ''' <summary>The chart's study of the class (most study classes are internal to the chart library).</summary>
+    Private Shared Function StudyOf(ByVal poChart As TradeChart, ByVal psClass As String) As Object
+        Return poChart.Studies.Cast(Of MarketStudy).Select(Function(s) Member(s, "Study")).Single(Function(s) s.GetType().Name = psClass)
+    End Function
+
+    ''' <summary>Drags the mouse across the panel's plot, as the user draws the chart's drawing tool.</summary>
+    Private Shared Sub DrawLine(ByVal poChart As TradeChart, ByVal poPanel As Object)
+        Dim loPlot As Drawing.RectangleF = CType(poPanel.PlotRectangle, Drawing.RectangleF)
+        For Each loStep In {("OnMouseDown", 0.2F), ("OnMouseMove", 0.5F), ("OnMouseMove", 0.8F), ("OnMouseUp", 0.8F)}
+            Dim loArgs As New MouseEventArgs(MouseButtons.Left, 1, CInt(loPlot.Left + loPlot.Width * loStep.Item2), CInt(loPlot.Top + loPlot.Height * loStep.Item2), 0)
+            GetType(Control).GetMethod(loStep.Item1, Flags).Invoke(poChart, {loArgs})
+        Next
     End Sub
 
 End Class

@@ -444,7 +444,9 @@ namespace DALLEDEX.T4Chart.Studies
 			               	mDataProvider.DataSourceUpdated += mDataProvider_DataSeriesUpdated;
 		            	}
 		            }
-				return mDataProvider;
+				// Reading the series can start its loader, whose market raises MarketReady: the
+				// study is then reset and its provider gone, so a new one is made.
+				return mDataProvider ?? BarDataProvider;
         		}
         		else return null;
         	}
