@@ -94,20 +94,51 @@ Public Class FrontEndChartTests
     End Sub
 
     ''' <summary>
+    ''' The chart window's menu puts the studies of its study list on the chart, an overlay over the bars and an
+    ''' oscillator in a panel of its own, drawn on a scale of its own (RSI: 0 to 100 within its panel), and picks a
+    ''' drawing tool that the next drag in the plot draws.
+    ''' </summary>
+    <Fact>
+    Public Sub ChartWindow_MenuPutsStudiesAndDrawingToolsOnTheChart()
+        Dim loChart As TradeChart = Nothing
+        Dim loForm As Form = OpenChartWindow(loChart)
+        Try
+            OnUi(Sub()
+                     MenuItem(loChart, "Add Study", "Overlay", "Simple Moving Average (SMA)").PerformClick()
+                     MenuItem(loChart, "Add Study", "Oscillator", "Relative Strength Index (RSI)").PerformClick()
+                     MenuItem(loChart, "Drawing Tools", "TrendLine").PerformClick()
+                     Assert.Equal(ChartTool.TrendLine, loChart.ChartTool)
+                     loChart.GetImage().Dispose()
+                     Dim loMain As Object = Member(loChart, "mMainPanel")
+                     Assert.Same(loMain, Member(StudyOf(loChart, "SMAStudy"), "Panel"))
+                     Dim loPanel As Object = Member(StudyOf(loChart, "RSIStudy"), "Panel")
+                     Assert.NotSame(loMain, loPanel)
+                     Assert.True(loPanel.PlotRectangle.Top >= loMain.BoundingRectangle.Bottom, CStr(loPanel.PlotRectangle.ToString()))
+                     For Each ldValue As Double In {0, 100}
+                         Assert.InRange(CSng(loPanel.ValueScale.ValuePosition(ldValue)), CSng(loPanel.PlotRectangle.Top), CSng(loPanel.PlotRectangle.Bottom))
+                     Next
+                     DrawLine(loChart, loMain)
+                     Assert.Equal("TrendLine", CType(loMain.GetUserObjects(), IEnumerable).Cast(Of Object).Single().GetType().Name)
+                     Assert.Equal(ChartTool.Pointer, loChart.ChartTool)
+                 End Sub)
+        Finally
+            OnUi(Sub() loForm.Close())
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' A chart window's studies, drawing and custom study come back with the window (as the workspace brings it back):
     ''' the moving average is computed at once (its restore, made before the market's bars were asked for, threw), follows
     ''' the new bars, and the trend line stays when the chart turns to Renko bars (it threw while they loaded).
     ''' </summary>
     <Fact>
     Public Sub ChartWindow_StudiesDrawingsAndCustomStudiesComeBackAndFollowTheBars()
-        Dim loCore As Core = FrontEndSession.Core
-        Dim loMarket As Market = GetES(loCore)
         Dim loScript As Studies.Definitions.ScriptedStudyDefinition = ScriptRegistry.Instance.CreateScript(StudyType.Indicator, "Restored Study", "RS", "", "M = CLOSE - CLOSE[-1];", StudyCategory.Other)
-        Dim loForm As Form = OpenWindow("frmChart", Sub() loCore.NewChartWindow(Nothing, loMarket.Contract, ES))
+        Dim loChart As TradeChart = Nothing
+        Dim loForm As Form = OpenChartWindow(loChart)
         Dim loNode As Xml.XmlElement = New Xml.XmlDocument().CreateElement("Chart")
         Dim loErrors As New ErrorLines
         Try
-            Dim loChart As TradeChart = OpenChart(loForm)
             OnUi(Sub()
                      loChart.BarInterval = New BarInterval(ChartType.Bar, ChartInterval.Second, 1, 0D)
                      CallByName(Member(loChart.AddStudy("SMA"), "Study"), "Periods", CallType.Let, 2)
@@ -121,7 +152,7 @@ Public Class FrontEndChartTests
                  End Sub)
 
             Trace.Listeners.Add(loErrors)
-            loForm = OpenWindow("frmChart", Sub() loCore.NewChartWindow(loNode, Nothing, ""))
+            loForm = OpenWindow("frmChart", Sub() FrontEndSession.Core.NewChartWindow(loNode, Nothing, ""))
             loChart = OpenChart(loForm)
             Dim loSma As Object = OnUi(Function() StudyOf(loChart, "SMAStudy"))
             Assert.Equal(2, OnUi(Function() CInt(CallByName(loSma, "Periods", CallType.Get))))
@@ -164,11 +195,84 @@ Public Class FrontEndChartTests
         End Sub
     End Class
 
+    ''' <summary>
+    ''' A custom study typed in the script editor that the chart window's menu opens: a syntax error is reported there
+    ''' and selected; a good script is drawn as a study of its own and kept with the shared settings, and the menu opens
+    ''' the one editor of the saved script again, whose change the chart's study follows.
+    ''' </summary>
+    <Fact>
+    Public Sub ChartWindow_CustomStudyFromTheScriptEditorIsDrawnAndKept()
+        Dim loChart As TradeChart = Nothing
+        Dim loForm As Form = OpenChartWindow(loChart)
+        Dim loScript As Studies.Definitions.ScriptedStudyDefinition = Nothing
+        Try
+            Dim loEditor As Form = OpenWindow("ScriptEditor", Sub() MenuItem(loChart, "Custom Studies", "New Custom Study...").PerformClick())
+            Dim loText As TextBox = Find(Of TextBox)(loEditor, "txtScript")
+            Dim loErrors As ListBox = Find(Of ListBox)(loEditor, "lstErrors")
+            OnUi(Sub()
+                     Find(Of TextBox)(loEditor, "txtName").Text = "Editor Study"
+                     loText.Text = "M = CLOSE - (CLOSE[-1] + ;"
+                     Find(Of Button)(loEditor, "btnOK").PerformClick()
+                     Assert.NotEmpty(loErrors.Items)
+                     Assert.Equal(loText.Text.IndexOf(";"c), loText.SelectionStart)
+                     Assert.False(loEditor.IsDisposed)
+                     Assert.Equal(1, loChart.Studies.Count)
+
+                     loText.Text = "M = CLOSE - CLOSE[-1];" & vbCrLf & "PLOT_LINE(M);"
+                     Find(Of Button)(loEditor, "btnOK").PerformClick()
+                     Assert.Empty(loErrors.Items)
+                     Assert.True(loEditor.IsDisposed)
+                 End Sub)
+            loScript = ScriptRegistry.Instance.AllScripts.Single(Function(d) d.StudyName = "Editor Study")
+            Dim loStudy As Object = OnUi(Function() StudyOf(loChart, "CustomIndicator"))
+            Assert.True(WaitFor(Function() CInt(loStudy.Data.Count) > 0, 30000), "the custom study computed nothing")
+            Dim loShared As Xml.XmlDocument = OnUi(Function() CType(CType(Member(FrontEndSession.Core, "CreateSharedUserSettings"), Reflection.MethodInfo).Invoke(FrontEndSession.Core, Nothing), Xml.XmlDocument))
+            Assert.Contains("CLOSE[-1]", loShared.SelectSingleNode("//ChartScripts/Script[@id='" & loScript.StudyID & "']").InnerText)
+
+            loEditor = OpenWindow("ScriptEditor", Sub() MenuItem(loChart, "Custom Studies", "Editor Study").PerformClick())
+            Assert.Equal(loScript.Script, OnUi(Function() Find(Of TextBox)(loEditor, "txtScript").Text))
+            OnUi(Sub()
+                     MenuItem(loChart, "Custom Studies", "Editor Study").PerformClick()
+                     Assert.Single(Application.OpenForms.Cast(Of Form).Where(Function(f) f.GetType().Name = "ScriptEditor"))
+                     ' a changed script is kept under a new id: the study on the chart follows it, another is added
+                     Find(Of TextBox)(loEditor, "txtScript").Text = "M = CLOSE - CLOSE[-2];"
+                     Find(Of Button)(loEditor, "btnOK").PerformClick()
+                 End Sub)
+            loScript = ScriptRegistry.Instance.AllScripts.Single(Function(d) d.StudyName = "Editor Study")
+            Assert.Equal({loScript.StudyID, loScript.StudyID}, OnUi(Function() loChart.Studies.Cast(Of MarketStudy).Select(Function(m) Member(m, "Study")).
+                                                                        Where(Function(t) t.GetType().Name = "CustomIndicator").Select(Function(t) CStr(t.ScriptID)).ToArray()))
+        Finally
+            OnUi(Sub() loForm.Close())
+            If loScript IsNot Nothing Then ScriptRegistry.Instance.RemoveScript(loScript)
+        End Try
+    End Sub
+
+    ''' <summary>A chart window opened on ES as the main window opens it, and its chart once that shows the market.</summary>
+    Private Shared Function OpenChartWindow(ByRef poChart As TradeChart) As Form
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loMarket As Market = GetES(loCore)
+        Dim loForm As Form = OpenWindow("frmChart", Sub() loCore.NewChartWindow(Nothing, loMarket.Contract, ES))
+        poChart = OpenChart(loForm)
+        Return loForm
+    End Function
+
     ''' <summary>The chart of a chart window, once it shows its market.</summary>
     Private Shared Function OpenChart(ByVal poForm As Form) As TradeChart
         Dim loChart As TradeChart = Find(Of ChartControls.Chart)(poForm, "Chart").ChartControl
         Assert.True(WaitFor(Function() loChart.PrimaryMarket IsNot Nothing), "no market")
         Return loChart
+    End Function
+
+    ''' <summary>The item of the chart's menu at the path of texts, the menu filled as it is when it opens.</summary>
+    Private Shared Function MenuItem(ByVal poChart As TradeChart, ByVal ParamArray pasPath() As String) As ToolStripMenuItem
+        GetType(ToolStripDropDown).GetMethod("OnOpening", Flags).Invoke(poChart.ContextMenuStrip, {New System.ComponentModel.CancelEventArgs})
+        Dim loItems As ToolStripItemCollection = poChart.ContextMenuStrip.Items
+        Dim loItem As ToolStripMenuItem = Nothing
+        For Each lsText As String In pasPath
+            loItem = loItems.OfType(Of ToolStripMenuItem).Single(Function(i) i.Text = lsText)
+            loItems = loItem.DropDownItems
+        Next
+        Return loItem
     End Function
 
     ''' <summary>The chart's study of the class (most study classes are internal to the chart library).</summary>

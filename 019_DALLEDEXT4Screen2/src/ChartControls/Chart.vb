@@ -2,6 +2,8 @@ Imports System.Xml
 Imports DALLEDEX.APIPlus
 Imports DALLEDEX.T4Chart
 Imports DALLEDEX.T4Chart.MarketData
+Imports DALLEDEX.T4Chart.Scripting
+Imports DALLEDEX.T4Chart.Studies.Definitions
 Imports DALLEDEX.T4Grid.Configuration
 Imports DALLEDEX.T4Controls.Chart.Markets
 
@@ -10,7 +12,8 @@ Namespace ChartControls
     ''' <summary>
     ''' The chart window's control: 014's TradeChart (ChartControl) showing a contract (as a
     ''' continuation of its expiries) or one market, plus a second market, with the order volume
-    ''' the chart's orders use. The chart's events are passed on to the window.
+    ''' the chart's orders use. The chart's events are passed on to the window. Its menu puts
+    ''' studies, drawing tools and custom (scripted) studies on the chart.
     ''' </summary>
     Public Class Chart
         Inherits UserControl
@@ -34,11 +37,17 @@ Namespace ChartControls
         Private moPrimaryContract As Contract
         Private mintOrderVolume As Integer = 1
         Private mblnAlertSubmit As Boolean
+        Private WithEvents moMenu As New ContextMenuStrip
+        Private ReadOnly mnuStudies As New ToolStripMenuItem(GetResourceString(GetType(Chart), "Add Study"))
+        Private ReadOnly mnuTools As New ToolStripMenuItem(GetResourceString(GetType(Chart), "Drawing Tools"))
+        Private ReadOnly mnuCustom As New ToolStripMenuItem(GetResourceString(GetType(Chart), "Custom Studies"))
 
         Public Sub New()
             MyBase.New()
             moChart = New TradeChart
             moChart.Dock = DockStyle.Fill
+            moMenu.Items.AddRange(New ToolStripItem() {mnuStudies, mnuTools, mnuCustom})
+            moChart.ContextMenuStrip = moMenu
             Me.Controls.Add(moChart)
         End Sub
 
@@ -192,6 +201,57 @@ Namespace ChartControls
         Public Sub ClearStudies()
             moChart.ClearStudies()
         End Sub
+
+#End Region
+
+#Region " Studies, drawing tools and custom studies "
+
+        ''' <summary>
+        ''' Fills the menu as it opens: the built-in studies by category (their StudyAttribute
+        ''' metadata), the drawing tools (the next click in a panel draws one), the custom studies
+        ''' kept in the ScriptRegistry and a new one, each opened in the script editor.
+        ''' </summary>
+        Private Sub moMenu_Opening(sender As Object, e As ComponentModel.CancelEventArgs) Handles moMenu.Opening
+            mnuStudies.DropDownItems.Clear()
+            For Each loGroup In TradeChart.AvailableStudies.GroupBy(Function(d) d.GroupName).OrderBy(Function(g) g.Key)
+                Dim loGroupItem As New ToolStripMenuItem(loGroup.Key)
+                For Each loDefinition As IStudyDefinition In loGroup.OrderBy(Function(d) d.StudyName)
+                    Dim lsStudyID As String = loDefinition.StudyID
+                    loGroupItem.DropDownItems.Add(loDefinition.StudyName, Nothing, Sub() moChart.AddStudy(lsStudyID))
+                Next
+                mnuStudies.DropDownItems.Add(loGroupItem)
+            Next
+
+            mnuTools.DropDownItems.Clear()
+            For Each leTool As ChartTool In [Enum].GetValues(GetType(ChartTool))
+                Dim leChosen As ChartTool = leTool
+                Dim loItem As New ToolStripMenuItem(GetEnumValueDescription(leTool), Nothing, Sub() moChart.ChartTool = leChosen)
+                loItem.Checked = moChart.ChartTool = leTool
+                mnuTools.DropDownItems.Add(loItem)
+            Next
+
+            mnuCustom.DropDownItems.Clear()
+            For Each loScript As ScriptedStudyDefinition In ScriptRegistry.Instance.AllScripts.OrderBy(Function(d) d.StudyName)
+                Dim loChosen As ScriptedStudyDefinition = loScript
+                mnuCustom.DropDownItems.Add(loScript.StudyName, Nothing, Sub() ShowScriptEditor(loChosen))
+            Next
+            mnuCustom.DropDownItems.Add(GetResourceString(GetType(Chart), "New Custom Study..."), Nothing, Sub() ShowScriptEditor(Nothing))
+        End Sub
+
+        ''' <summary>
+        ''' Opens the script editor of a custom study (Nothing: a new one); a saved script's editor
+        ''' already open (ScriptEditorWindowManager) comes to the front instead.
+        ''' </summary>
+        Public Function ShowScriptEditor(ByVal poScript As ScriptedStudyDefinition) As ScriptEditor
+            Dim loEditor As ScriptEditor = Nothing
+            If poScript IsNot Nothing Then loEditor = TryCast(T4Controls.Chart.Scripting.ScriptEditorWindowManager.Instance.GetEditorWindow(poScript), ScriptEditor)
+            If loEditor Is Nothing Then
+                loEditor = New ScriptEditor(moChart, poScript)
+                loEditor.Show(FindForm())
+            End If
+            loEditor.Activate()
+            Return loEditor
+        End Function
 
 #End Region
 

@@ -602,13 +602,14 @@ Partial Public Class Core
         Return loResult
     End Function
 
-    ''' <summary>The shared settings (themes, views, account groups, the spreader's strategies): saved locally and on the server.</summary>
+    ''' <summary>The shared settings (themes, views, account groups, the spreader's strategies, the charts' custom study scripts): saved locally and on the server.</summary>
     Private Sub LoadSharedUserSettings()
         Dim loDoc As XmlDocument = ReadXmlFile(GetAutoSaveFile(cstrSHAREDSETTINGS))
         If loDoc Is Nothing Then loDoc = GetServerSettings(cstrSHAREDSETTINGS)
         Dim loNode As XmlNode = If(loDoc IsNot Nothing, loDoc.DocumentElement, New XmlDocument().CreateElement(cstrSHAREDSETTINGS))
         T4Screen2.Settings.SharedSettingsHost.Instance.LoadSettings(loNode)
         T4Spreader.Spreader.InitializeSpreader(moHost, loNode, False)
+        T4Chart.Scripting.ScriptRegistry.Instance.LoadFromXML(loNode)
         If loNode IsNot Nothing Then
             Dim loGroups As XmlNode = loNode.SelectSingleNode("AGL")
             If loGroups IsNot Nothing Then moAccounts.GroupsFromXML(loGroups)
@@ -666,6 +667,7 @@ Partial Public Class Core
         T4Screen2.Settings.SharedSettingsHost.Instance.SaveSettings(loRoot)
         moAccounts.SaveSettings(loRoot)
         T4Spreader.Spreader.SaveSpreaderSettings(loRoot)
+        T4Chart.Scripting.ScriptRegistry.Instance.SaveToXML(loRoot, False)
         Return loDoc
     End Function
 
