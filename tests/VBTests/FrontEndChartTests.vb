@@ -247,6 +247,31 @@ Public Class FrontEndChartTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The chart window's tools offer Print and Copy to Clipboard, and Copy reaches the window's copy of the chart's
+    ''' picture (Print is not clicked: it asks for a printer).
+    ''' </summary>
+    <Fact>
+    Public Sub ChartWindow_ToolsOfferPrintAndCopy()
+        Dim loChart As TradeChart = Nothing
+        Dim loForm As Form = OpenChartWindow(loChart)
+        Try
+            Dim loCopied As Boolean
+            OnUi(Sub()
+                     Dim loTab As ContractTab = Find(Of ContractTab)(loForm, "CT")
+                     Dim loTools As ToolStripDropDownButton = CType(Member(loTab, "ddTools"), ToolStripDropDownButton)
+                     Assert.True(loTools.Visible)
+                     Dim loItems = loTools.DropDownItems.Cast(Of ToolStripItem).ToDictionary(Function(i) i.Text)
+                     Assert.Contains("Print...", loItems.Keys)
+                     AddHandler loTab.CopyToClipboard, Sub() loCopied = True
+                     loItems("Copy to Clipboard").PerformClick()
+                 End Sub)
+            Assert.True(loCopied)
+        Finally
+            OnUi(Sub() loForm.Close())
+        End Try
+    End Sub
+
     ''' <summary>A chart window opened on ES as the main window opens it, and its chart once that shows the market.</summary>
     Private Shared Function OpenChartWindow(ByRef poChart As TradeChart) As Form
         Dim loCore As Core = FrontEndSession.Core

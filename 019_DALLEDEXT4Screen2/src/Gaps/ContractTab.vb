@@ -132,7 +132,8 @@ Public Class ContractTab
 #Region " Menus "
     ''' <summary>
     ''' The window kinds of the flags go to the "New window" button (the default one opens on a
-    ''' click); PrintChart, CopyChart, Properties and Exit go to the tools menu.
+    ''' click); PrintChart, CopyChart, Properties and Exit go to the tools menu, and so do Print and
+    ''' Copy to Clipboard for a window that handles them.
     ''' </summary>
     Public Sub ShowWindowMenus(ByVal peMenus As T4ClientWindow, Optional ByVal peDefault As T4ClientWindow = T4ClientWindow.Undefined)
         meMenus = peMenus
@@ -141,8 +142,8 @@ Public Class ContractTab
         wsbNew.Visible = mblnShowNewItem AndAlso wsbNew.DropDownItems.Count > 0
 
         ddTools.DropDownItems.Clear()
-        If (peMenus And T4ClientWindow.PrintChart) = T4ClientWindow.PrintChart Then AddTool("Print...", Sub() RaiseEvent Print())
-        If (peMenus And T4ClientWindow.CopyChart) = T4ClientWindow.CopyChart Then AddTool("Copy to Clipboard", Sub() RaiseEvent CopyToClipboard())
+        If (peMenus And T4ClientWindow.PrintChart) = T4ClientWindow.PrintChart OrElse PrintEvent IsNot Nothing Then AddTool("Print...", Sub() RaiseEvent Print())
+        If (peMenus And T4ClientWindow.CopyChart) = T4ClientWindow.CopyChart OrElse CopyToClipboardEvent IsNot Nothing Then AddTool("Copy to Clipboard", Sub() RaiseEvent CopyToClipboard())
         If (peMenus And T4ClientWindow.Properties) = T4ClientWindow.Properties Then AddTool("Properties...", Sub() RaiseEvent Properties())
         If (peMenus And T4ClientWindow.Exit) = T4ClientWindow.Exit Then
             AddTool("Close", Sub()
