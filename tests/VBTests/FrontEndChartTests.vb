@@ -129,7 +129,8 @@ Public Class FrontEndChartTests
     ''' <summary>
     ''' A chart window's studies, drawing and custom study come back with the window (as the workspace brings it back):
     ''' the moving average is computed at once (its restore, made before the market's bars were asked for, threw), follows
-    ''' the new bars, and the trend line stays when the chart turns to Renko bars (it threw while they loaded).
+    ''' the new bars, and the trend line stays when the chart turns to Renko bars (it threw while they loaded) and when
+    ''' the Renko chart comes back (the bars' type threw as it was put back).
     ''' </summary>
     <Fact>
     Public Sub ChartWindow_StudiesDrawingsAndCustomStudiesComeBackAndFollowTheBars()
@@ -168,8 +169,15 @@ Public Class FrontEndChartTests
             OnUi(Sub()
                      CallByName(Member(loChart, "mPrimaryBars"), "BarType", CallType.Let, BarChartType.Renko)
                      loChart.GetImage().Dispose()
-                     Assert.Equal("TrendLine", CType(Member(loChart, "mMainPanel").GetUserObjects(), IEnumerable).Cast(Of Object).Single().GetType().Name)
+                     loNode.RemoveAll()
+                     CType(loForm, frmCore).SaveSettings(loNode)
+                     loForm.Close()
                  End Sub)
+            ' (and the Renko chart comes back too)
+            loForm = OpenWindow("frmChart", Sub() FrontEndSession.Core.NewChartWindow(loNode, Nothing, ""))
+            loChart = OpenChart(loForm)
+            OnUi(Sub() Assert.Equal("TrendLine", CType(Member(loChart, "mMainPanel").GetUserObjects(), IEnumerable).Cast(Of Object).Single().GetType().Name))
+            Assert.Equal(ChartInterval.Renko, OnUi(Function() loChart.BarInterval.Interval))
             Assert.Empty(loErrors.Lines)
         Finally
             Trace.Listeners.Remove(loErrors)

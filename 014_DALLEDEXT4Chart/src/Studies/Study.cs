@@ -433,8 +433,11 @@ namespace DALLEDEX.T4Chart.Studies
 		            	// A cached provider is replaced when it has no series, follows another
 		            	// market, or was loaded with Args that no longer match, for example after
 		            	// the chart interval or chart type changed.
-		            	if ((null == dataSeries || dataSeries.Market.MarketID != mMarket.MarketID) ||
-		            	    !dataSeries.Args.Equals (this.Args))
+		            	// (Reading the series can start its loader, whose market raises MarketReady:
+		            	// the study is then reset and its provider gone; a new one is made below.)
+		            	if (this.mDataProvider != null &&
+		            	    ((null == dataSeries || dataSeries.Market.MarketID != mMarket.MarketID) ||
+		            	    !dataSeries.Args.Equals (this.Args)))
 		            	{
 			            	this.mDataProvider.DataSourceUpdated -= mDataProvider_DataSeriesUpdated;
 		            		this.mDataProvider.Dispose ();
@@ -444,8 +447,6 @@ namespace DALLEDEX.T4Chart.Studies
 			               	mDataProvider.DataSourceUpdated += mDataProvider_DataSeriesUpdated;
 		            	}
 		            }
-				// Reading the series can start its loader, whose market raises MarketReady: the
-				// study is then reset and its provider gone, so a new one is made.
 				return mDataProvider ?? BarDataProvider;
         		}
         		else return null;
