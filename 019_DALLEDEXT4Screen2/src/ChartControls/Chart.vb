@@ -242,7 +242,7 @@ Namespace ChartControls
         ''' Opens the script editor of a custom study (Nothing: a new one); a saved script's editor
         ''' already open (ScriptEditorWindowManager) comes to the front instead.
         ''' </summary>
-        Public Function ShowScriptEditor(ByVal poScript As ScriptedStudyDefinition) As ScriptEditor
+        Private Sub ShowScriptEditor(ByVal poScript As ScriptedStudyDefinition)
             Dim loEditor As ScriptEditor = Nothing
             If poScript IsNot Nothing Then loEditor = TryCast(T4Controls.Chart.Scripting.ScriptEditorWindowManager.Instance.GetEditorWindow(poScript), ScriptEditor)
             If loEditor Is Nothing Then
@@ -250,8 +250,7 @@ Namespace ChartControls
                 loEditor.Show(FindForm())
             End If
             loEditor.Activate()
-            Return loEditor
-        End Function
+        End Sub
 
 #End Region
 
