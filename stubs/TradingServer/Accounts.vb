@@ -17,6 +17,8 @@ Public Class ServerOrder
     Public MaxShow As Integer
     Public OpenClose As OpenClose
     Public Tag As String = ""
+    ''' <summary>As the client sent them; "{}" holds the order out of the market (queued, Inactive).</summary>
+    Public ActivationDetails As String = ""
     Public Username As String = ""
     Public UserID As String = ""
     Public Status As OrderStatus = OrderStatus.Working
@@ -37,7 +39,7 @@ Public Class ServerOrder
 
     Public ReadOnly Property WorkingVolume As Integer
         Get
-            If Status = OrderStatus.Finished Then Return 0
+            If Status = OrderStatus.Finished OrElse Status = OrderStatus.Inactive Then Return 0
             Return Volume - FilledVolume
         End Get
     End Property

@@ -192,6 +192,8 @@ Partial Public Class ClientSession
                 .LimitPrice = If(oItem.LimitPrice.HasValue, oItem.LimitPrice.Value.Value, CType(Nothing, Decimal?)),
                 .StopPrice = If(oItem.StopPrice.HasValue, oItem.StopPrice.Value.Value, CType(Nothing, Decimal?)),
                 .Tag = oItem.Tag,
+                .ActivationDetails = oItem.ActivationDetails,
+                .Status = If(HoldsOrder(oItem.ActivationDetails), OrderStatus.Inactive, OrderStatus.Working),
                 .Username = moUser.Username,
                 .UserID = moUser.UserID,
                 .Session = Me,
@@ -214,6 +216,7 @@ Partial Public Class ClientSession
             If oOco IsNot Nothing Then oOco.Add(oOrder) : oOrder.OcoGroup = oOco
             RecordHistory(oOrder, OrderChange.SubmitSuccess, "")
             SendOrderUpdate(oAccount, OrderUpdate(oOrder, OrderChange.SubmitSuccess, ""))
+            If oOrder.Status = OrderStatus.Inactive Then Continue For
             Dim oTrades = oBook.Submit(oOrder)
             moServer.PublishMarket(oBook, oTrades)
             If oOrder.CancelledByServer Then
@@ -227,6 +230,7 @@ Partial Public Class ClientSession
     Private Sub ProcessRevision(poMsg As MsgOrderRevision2)
         Dim oAccount = OwnAccount(poMsg.AccountID)
         For Each oItem As MsgOrderRevision2.Order In poMsg.Orders
+            If ReviseQueued(oAccount, oItem) Then Continue For
             Dim oOrder As ServerOrder = Nothing
             Dim sFail As String = ""
             If oAccount Is Nothing OrElse Not oAccount.Orders.TryGetValue(oItem.UniqueID, oOrder) Then
@@ -261,7 +265,7 @@ Partial Public Class ClientSession
         For i As Integer = 0 To poMsg.Count - 1
             Dim oItem As MsgOrderPull2.Order = poMsg.Item(i)
             Dim oOrder As ServerOrder = Nothing
-            If oAccount Is Nothing OrElse Not oAccount.Orders.TryGetValue(oItem.UniqueID, oOrder) OrElse oOrder.WorkingVolume = 0 Then
+            If oAccount Is Nothing OrElse Not oAccount.Orders.TryGetValue(oItem.UniqueID, oOrder) OrElse (oOrder.WorkingVolume = 0 AndAlso oOrder.Status <> OrderStatus.Inactive) Then
                 SendFailed(poMsg.AccountID, poMsg.MarketID, oItem.UniqueID, OrderChange.DeleteFailed, "Order is not working")
                 Continue For
             End If
@@ -298,7 +302,7 @@ Partial Public Class ClientSession
                 .CurrentStopPrice = ToPrice(oOrder.StopPrice), .NewStopPrice = ToPrice(oOrder.StopPrice),
                 .PriceType = oOrder.PriceType, .TimeType = oOrder.TimeType,
                 .ExchangeOrderID = oOrder.ExchangeOrderID, .UserID = moUser.UserID, .UserName = oOrder.Username,
-                .Tag = oOrder.Tag, .SequenceOrder = oOrder.Revision}
+                .Tag = oOrder.Tag, .SequenceOrder = oOrder.Revision, .ActivationType = ActivationOf(oOrder), .ActivationDetails = oOrder.ActivationDetails}
             SendOrderUpdate(oAccount, oStatus)
         Next
     End Sub
@@ -424,6 +428,8 @@ Partial Public Class ClientSession
             .UserID = moUser.UserID,
             .UserName = poOrder.Username,
             .Tag = poOrder.Tag,
+            .ActivationType = ActivationOf(poOrder),
+            .ActivationDetails = poOrder.ActivationDetails,
             .SequenceOrder = poOrder.Revision}
         Dim iSeq As Integer = 0
         Dim iFilled As Integer = 0
