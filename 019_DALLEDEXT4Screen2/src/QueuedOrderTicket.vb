@@ -74,7 +74,7 @@ Public Class QueuedOrderTicket
             loItem.SubItems.Add(loOrder.BuySell.ToString())
             loItem.SubItems.Add(loOrder.CurrentVolume.ToString())
             loItem.SubItems.Add(loAction.GetOrderTypeSummary())
-            loItem.SubItems.Add(If(loOrder.Activation Is Nothing, "", loOrder.Activation.ToString()))
+            loItem.SubItems.Add(If(loOrder.Activation Is Nothing, "", ResourceManager.GetResourceEnumString(loOrder.Activation.Type)))
             loItem.SubItems.Add(loOrder.Status.ToString())
             lvOrders.Items.Add(loItem)
         Next

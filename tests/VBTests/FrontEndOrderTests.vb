@@ -205,6 +205,100 @@ Public Class FrontEndOrderTests
     End Sub
 
     ''' <summary>
+    ''' Runs the check on the order book of SI-1002 (All view: its grid control and the grid) with a
+    ''' working ES buy of the volume, pulled when the check is done, and closes the order book.
+    ''' </summary>
+    Private Shared Sub OnOrderBook(ByVal piVolume As Integer, ByVal poCheck As Action(Of Core, Order, Object, T4Grid.T4Grid))
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loOrder As Order = SendES(loCore, GetAccount(loCore, "00000000-0000-0000-0000-000000001002"), GetES(loCore), piVolume, 30)
+        Dim loForm As Form = OpenWindow("frmOrderBook", Sub() loCore.NewOrderbookWindow(Nothing, "00000000-0000-0000-0000-000000001002", T4Screen2.OrderBook.OrderBookGrid.OrderViewType.All))
+        Dim loGrid As Object = Member(loForm, "obOrderBookGrid")
+        Try
+            poCheck(loCore, loOrder, loGrid, CType(Member(loGrid, "pgOrders"), T4Grid.T4Grid))
+        Finally
+            PullIfWorking(loCore, loOrder)
+            FrontEndSession.OnUi(Sub() loForm.Close())
+        End Try
+    End Sub
+
+    ''' <summary>Focuses the order's row once it is listed and lets the context menu set its items for it.</summary>
+    Private Shared Sub MenuOn(ByVal poGrid As Object, ByVal poRows As T4Grid.T4Grid, ByVal poOrder As Order)
+        Assert.True(FrontEndSession.WaitFor(Function() poRows.FindRow(poOrder.UniqueID) IsNot Nothing), "order not listed")
+        FrontEndSession.OnUi(Sub() poRows.FocusRow(poRows.FindRow(poOrder.UniqueID)))
+        Invoke(poGrid, "mnuContext_Opening", Nothing, New System.ComponentModel.CancelEventArgs())
+    End Sub
+
+    Private Shared Function Offered(ByVal poGrid As Object, ByVal psItem As String) As Boolean
+        Return FrontEndSession.OnUi(Function() CType(Member(poGrid, psItem), ToolStripItem).Available)
+    End Function
+
+    ''' <summary>Answered by the stand-in (no response pending) and queued there: held out of the market by a Queue activation.</summary>
+    Private Shared Function Queued(ByVal poOrder As Order) As Boolean
+        Return poOrder.ResponsePending = Messages.ResponsePending.None AndAlso poOrder.Status = OrderStatus.Inactive AndAlso poOrder.Activation.Type = ActivationType.Queue
+    End Function
+
+    ''' <summary>
+    ''' The order book's queued-order commands against the stand-in's queue: Working to Queued takes
+    ''' a partly filled order out of the market (Inactive, a Queue activation, its fill kept); on it
+    ''' Manage Queued Order lists it in the queued order ticket and Bust Filled Queued hands it to the
+    ''' ticket's Bust, which ends it; a working order queued and activated is working again.
+    ''' </summary>
+    <Fact>
+    Public Sub OrderBook_QueuedOrderCommands_QueueManageBustAndActivate()
+        OnOrderBook(1, Sub(poCore, poOrder, poGrid, poRows)
+                           Dim loAccount As Account = GetAccount(poCore, "00000000-0000-0000-0000-000000001002")
+                           Dim loMarket As Market = GetES(poCore)
+                           Dim loFilled As Order = Nothing
+                           ' A buy of 60 at the best offer (a level holds 50 at most) is partly filled and the rest
+                           ' works until the book comes down to it: it is queued at once, again when the book was quicker.
+                           For liTry As Integer = 1 To 8
+                               Dim loOffer As Price = FrontEndSession.OnUi(Function() loMarket.GetDepth().Offers.GetByIndex(0).Price.Value)
+                               Dim loTry As Order = FrontEndSession.OnUi(Function()
+                                                                             Dim loSubmit As OrderSubmit = poCore.Host.AccountData.OrderSubmit(OrderSource.Unknown)
+                                                                             loSubmit.Add(loAccount, loMarket, BuySell.Buy, PriceType.Limit, TimeType.Normal, 60, loOffer)
+                                                                             loSubmit.Submit()
+                                                                             Return loSubmit.SubmittedOrders(0)
+                                                                         End Function)
+                               FrontEndSession.WaitFor(Function() loTry.TotalFillVolume > 0 AndAlso poRows.FindRow(loTry.UniqueID) IsNot Nothing, 3000)
+                               If loTry.IsWorking AndAlso loTry.TotalFillVolume > 0 Then
+                                   MenuOn(poGrid, poRows, loTry)
+                                   Click(Member(poGrid, "mnuWorkingToQueued"))
+                                   FrontEndSession.WaitFor(Function() loTry.ResponsePending = Messages.ResponsePending.None AndAlso Not loTry.IsWorking, 5000)
+                                   If Queued(loTry) Then loFilled = loTry : Exit For
+                               End If
+                               PullIfWorking(poCore, loTry)
+                           Next
+                           Assert.True(loFilled IsNot Nothing, "no partly filled order queued")
+                           Assert.Equal(0, loFilled.WorkingVolume)
+                           Assert.True(loFilled.TotalFillVolume > 0, "the queued order's fill is gone")
+
+                           MenuOn(poGrid, poRows, loFilled)
+                           Assert.True({"mnuActivateQueuedOrder", "mnuManageQueuedOrder", "mnuBustFilledQueued"}.All(Function(n) Offered(poGrid, n)), "queued commands not offered")
+                           Assert.False(Offered(poGrid, "mnuWorkingToQueued"), "Working to Queued offered on a queued order")
+                           Click(Member(poGrid, "mnuManageQueuedOrder"))
+                           Dim loTicket As Form = CType(Member(poGrid, "mfrmQueuedOrderTicket"), Form)
+                           Dim loBody As Object = Member(loTicket, "qotTicket")
+                           Dim loListed = Function() FrontEndSession.OnUi(Function() loTicket.Visible AndAlso CType(Member(loBody, "lvOrders"), ListView).Items.Count = 1)
+                           Dim loRelease = Function() FrontEndSession.OnUi(Function() CType(Member(loBody, "btnRelease"), Control).Visible)
+                           Assert.True(loListed() AndAlso loRelease(), "queued order not in the ticket to release")
+                           Click(Member(loBody, "btnClose"))
+                           Click(Member(poGrid, "mnuBustFilledQueued"))
+                           Assert.True(loListed() AndAlso Not loRelease(), "filled queued order not in the ticket to bust")
+                           Click(Member(loBody, "btnPull"))
+                           Assert.True(FrontEndSession.WaitFor(Function() loFilled.Status = OrderStatus.Finished), "busted order not ended")
+
+                           MenuOn(poGrid, poRows, poOrder)
+                           Assert.False(Offered(poGrid, "mnuActivateQueuedOrder") OrElse Offered(poGrid, "mnuBustFilledQueued"), "queued commands offered on a working order")
+                           Click(Member(poGrid, "mnuWorkingToQueued"))
+                           Assert.True(FrontEndSession.WaitFor(Function() Queued(poOrder)), "order not queued")
+                           MenuOn(poGrid, poRows, poOrder)
+                           Assert.False(Offered(poGrid, "mnuBustFilledQueued"), "Bust offered on a queued order without fills")
+                           Click(Member(poGrid, "mnuActivateQueuedOrder"))
+                           Assert.True(FrontEndSession.WaitFor(Function() poOrder.IsWorking AndAlso poOrder.WorkingVolume = 1), "queued order not activated")
+                       End Sub)
+    End Sub
+
+    ''' <summary>
     ''' The fill book of SI-1002 lists a market order's fill (one row per order and fill price, with
     ''' the filled volume); Details on the focused fill opens the order details with its trade.
     ''' </summary>

@@ -74,11 +74,16 @@ Namespace OrderBook
 
         ''' <summary>The selected (or focused) orders that are working, as one revise.</summary>
         Private Function GetWorkingSelection() As OrderRevise
+            Return GetSelection(Function(o) o.IsWorking)
+        End Function
+
+        ''' <summary>The selected (or focused) orders that pass the test, as one revise.</summary>
+        Private Function GetSelection(ByVal poTest As Func(Of Order, Boolean)) As OrderRevise
             Dim loOrders As New List(Of Order)
             Dim loRevise As OrderRevise = GlobalCore.Host.AccountData.OrderRevise
             If TryGetSelectedOrders(loOrders) Then
                 For Each loOrder As Order In loOrders
-                    If loOrder.IsWorking Then loRevise.Add(loOrder)
+                    If poTest(loOrder) Then loRevise.Add(loOrder)
                 Next
             End If
             Return loRevise
@@ -118,12 +123,16 @@ Namespace OrderBook
 
         ''' <summary>Revises the selected working orders to market orders.</summary>
         Private Sub mnuReviseToMarket_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuReviseToMarket.Click
+            ReviseEach(GetWorkingSelection(), Sub(a) a.ReviseToMarket = True, True)
+        End Sub
+
+        ''' <summary>Revises the orders, each changed first (pbConfirm: as the revise's confirmation asks).</summary>
+        Private Sub ReviseEach(ByVal poRevise As OrderRevise, ByVal poChange As Action(Of OrderReviseAction), ByVal pbConfirm As Boolean)
             Try
-                Dim loRevise As OrderRevise = GetWorkingSelection()
-                For Each loAction As OrderReviseAction In loRevise
-                    loAction.ReviseToMarket = True
+                For Each loAction As OrderReviseAction In poRevise
+                    poChange(loAction)
                 Next
-                If loRevise.Count > 0 Then GlobalCore.ReviseOrder(ParentForm, loRevise, Rectangle.Empty, Nothing, Font, False, True, TradeConfirm.None)
+                If poRevise.Count > 0 Then GlobalCore.ReviseOrder(ParentForm, poRevise, Rectangle.Empty, Nothing, Font, False, pbConfirm, TradeConfirm.None)
             Catch ex As Exception
                 TraceException(TraceLevel.Error, ex, "", "")
             End Try
@@ -146,6 +155,44 @@ Namespace OrderBook
             Catch ex As Exception
                 TraceException(TraceLevel.Error, ex, "", "")
             End Try
+        End Sub
+
+        ''' <summary>A queued order: held on the server by its Queue activation until it is released.</summary>
+        Private Shared Function IsQueued(ByVal poOrder As Order) As Boolean
+            Return poOrder.Status = OrderStatus.Inactive AndAlso poOrder.Activation.Type = ActivationType.Queue
+        End Function
+
+        ''' <summary>The selected queued orders' activation becomes immediate: they go to the market.</summary>
+        Private Sub mnuActivateQueuedOrder_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuActivateQueuedOrder.Click
+            ReviseEach(GetSelection(AddressOf IsQueued), Sub(a) a.Activation = New Activation(a.Market, ActivationType.Immediate), False)
+        End Sub
+
+        ''' <summary>The selected working orders take a Queue activation: they leave the market, held on the server.</summary>
+        Private Sub mnuWorkingToQueued_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWorkingToQueued.Click
+            ReviseEach(GetWorkingSelection(), Sub(a) a.Activation = New Activation(a.Market, ActivationType.Queue), False)
+        End Sub
+
+        Private mfrmQueuedOrderTicket As frmQueuedOrderTicket
+
+        ''' <summary>The queued order ticket (made on first use, hidden between uses), reset for this window.</summary>
+        Private Function QueuedOrderTicket() As frmQueuedOrderTicket
+            If mfrmQueuedOrderTicket Is Nothing OrElse mfrmQueuedOrderTicket.IsDisposed Then
+                mfrmQueuedOrderTicket = New frmQueuedOrderTicket(New WindowStartupParams(T4ClientWindow.Undefined, Nothing))
+                components.Add(mfrmQueuedOrderTicket)
+            End If
+            mfrmQueuedOrderTicket.Reset(ParentForm)
+            Return mfrmQueuedOrderTicket
+        End Function
+
+        Private Sub mnuManageQueuedOrder_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuManageQueuedOrder.Click
+            Dim loRevise As OrderRevise = GetSelection(AddressOf IsQueued)
+            If loRevise.Count > 0 Then QueuedOrderTicket().ReviseOrder(loRevise)
+        End Sub
+
+        ''' <summary>The selected queued orders that have fills go to the queued order ticket, to bust.</summary>
+        Private Sub mnuBustFilledQueued_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuBustFilledQueued.Click
+            Dim loRevise As OrderRevise = GetSelection(Function(o) IsQueued(o) AndAlso o.TotalFillVolume > 0)
+            If loRevise.Count > 0 Then QueuedOrderTicket().BustManualFills(loRevise)
         End Sub
 
         Private Sub mnuDetails_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuDetails.Click
@@ -197,7 +244,10 @@ Namespace OrderBook
             If TryGetFocusedOrder(loOrder) Then GlobalCore.NewAccountActivityWindow(Nothing, loOrder.Account, AccountActivity.AccountActivityGrid.ActivityViewType.Orders)
         End Sub
 
-        ''' <summary>Order commands show only on an order row; revise and pull only for working orders.</summary>
+        ''' <summary>
+        ''' Order commands show only on an order row; revise, pull and (with the queue-orders role)
+        ''' working to queued only for working orders; activate, manage and (with fills) bust only for queued ones.
+        ''' </summary>
         Private Sub mnuContext_Opening(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles mnuContext.Opening
             Try
                 Dim loOrder As Order = Nothing
@@ -212,10 +262,11 @@ Namespace OrderBook
                 mnuRevise.Visible = lbWorking
                 mnuReviseToMarket.Visible = lbWorking
                 mnuPull.Visible = lbWorking
-                mnuActivateQueuedOrder.Visible = False
-                mnuManageQueuedOrder.Visible = False
-                mnuWorkingToQueued.Visible = False
-                mnuBustFilledQueued.Visible = False
+                Dim lbQueued As Boolean = lbOrder AndAlso IsQueued(loOrder)
+                mnuActivateQueuedOrder.Visible = lbQueued
+                mnuManageQueuedOrder.Visible = lbQueued
+                mnuWorkingToQueued.Visible = lbWorking AndAlso GlobalCore.Host.UserData.InRoleQueueOrders
+                mnuBustFilledQueued.Visible = lbQueued AndAlso loOrder.TotalFillVolume > 0
                 GlobalCore.SetupChartMenuitem(mnuChart)
             Catch ex As Exception
                 TraceException(TraceLevel.Error, ex, "", "")
