@@ -299,6 +299,41 @@ Public Class FrontEndOrderTests
     End Sub
 
     ''' <summary>
+    ''' The keyboard in the order book follows the focus: with the revise ticket open, a digit typed
+    ''' while its price has the focus stays there, one typed while the grid has it goes to the
+    ''' ticket's volume (the next one after it); the focus given to the order book goes on to that volume.
+    ''' </summary>
+    <Fact>
+    Public Sub OrderBook_KeyboardFollowsTheFocus()
+        OnOrderBook(2, Sub(poCore, poOrder, poGrid, poRows)
+                           Dim loVol As NumPicker2 = CType(Member(poGrid, "numVol"), NumPicker2)
+                           ' (the form passes each key typed to the grid's TicketOnKeyPress: True lets the key go on)
+                           Dim loKey = Function(pcKey As Char) FrontEndSession.OnUi(Function() CBool(poGrid.GetType().GetMethod("TicketOnKeyPress", Hidden).Invoke(poGrid, {New KeyPressEventArgs(pcKey)})))
+                           MenuOn(poGrid, poRows, poOrder)
+                           Invoke(poGrid, "OpenReviseTicket")
+                           Assert.Equal(2D, FrontEndSession.OnUi(Function() loVol.Value))
+                           FrontEndSession.OnUi(Sub()
+                                                    poRows.Focus()
+                                                    CType(Member(poGrid, "numPrice"), Control).Focus()
+                                                End Sub)
+                           Assert.True(loKey("7"c), "a digit typed in the price was taken from it")
+                           Assert.Equal(2D, FrontEndSession.OnUi(Function() loVol.Value))
+                           FrontEndSession.OnUi(Sub() poRows.Focus())
+                           Assert.False(loKey("7"c), "a digit typed in the grid did not go to the ticket")
+                           Assert.Equal(7D, FrontEndSession.OnUi(Function() loVol.Value))
+                           Assert.Equal(1, FrontEndSession.OnUi(Function() CType(Member(loVol, "txtValue"), TextBox).SelectionStart))
+                           Assert.True(loKey("5"c), "the next digit did not go on into the volume")
+                           Assert.Equal(7D, FrontEndSession.OnUi(Function() loVol.Value))
+                           ' (the grid has the focus, then the order book control itself is given it)
+                           FrontEndSession.OnUi(Sub()
+                                                    poRows.Focus()
+                                                    GetType(Control).GetMethod("OnGotFocus", Hidden).Invoke(poGrid, {EventArgs.Empty})
+                                                End Sub)
+                           Assert.True(FrontEndSession.OnUi(Function() loVol.ContainsFocus), "the order book's focus not on the ticket's volume")
+                       End Sub)
+    End Sub
+
+    ''' <summary>
     ''' The fill book of SI-1002 lists a market order's fill (one row per order and fill price, with
     ''' the filled volume); Details on the focused fill opens the order details with its trade.
     ''' </summary>

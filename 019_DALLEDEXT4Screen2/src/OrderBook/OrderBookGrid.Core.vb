@@ -652,6 +652,26 @@ Namespace OrderBook
             Return False
         End Function
 
+        ''' <summary>The revise ticket's field that has the keyboard (Nothing: the grid has it).</summary>
+        Private moTicketField As NumPicker2
+
+        Private Sub numVol_GotFocus(ByVal sender As Object, ByVal e As EventArgs) Handles numVol.GotFocus
+            moTicketField = numVol
+        End Sub
+
+        Private Sub numPrice_GotFocus(ByVal sender As Object, ByVal e As EventArgs) Handles numPrice.GotFocus
+            moTicketField = numPrice
+        End Sub
+
+        Private Sub pgOrders_GotFocus(ByVal sender As Object, ByVal e As EventArgs) Handles pgOrders.GotFocus
+            moTicketField = Nothing
+        End Sub
+
+        ''' <summary>The order book's focus goes on to the open revise ticket's volume, else to the grid.</summary>
+        Private Sub OrderBookGrid_GotFocus(ByVal sender As Object, ByVal e As EventArgs) Handles Me.GotFocus
+            SetFocus()
+        End Sub
+
         Public Sub SetFocus()
             Try
                 If pnlTicket.Visible AndAlso pnlTicket.Enabled Then
@@ -697,11 +717,13 @@ Namespace OrderBook
             Return Not e.Handled
         End Function
 
-        ''' <summary>Digits typed while the revise ticket is open go to its volume.</summary>
+        ''' <summary>Digits typed while the revise ticket is open go to its volume, unless one of its fields has the keyboard.</summary>
         Friend Function TicketOnKeyPress(ByVal e As KeyPressEventArgs) As Boolean
-            If pnlTicket.Visible AndAlso Char.IsDigit(e.KeyChar) AndAlso Not numVol.Focused Then
+            If pnlTicket.Visible AndAlso Char.IsDigit(e.KeyChar) AndAlso moTicketField Is Nothing Then
                 numVol.Focus()
                 numVol.Text = e.KeyChar
+                ' (the caret after it, so the digits typed next follow it)
+                numVol.SelectNothing()
                 e.Handled = True
             End If
             Return Not e.Handled
