@@ -334,6 +334,38 @@ Public Class FrontEndOrderTests
     End Sub
 
     ''' <summary>
+    ''' The order book's tabs and cells: a click on the tabs clears the grid's selection, the header
+    ''' grows with the tabs' font; the time shows the time of day (no fill yet: no first-fill time)
+    ''' and the expiry a date.
+    ''' </summary>
+    <Fact>
+    Public Sub OrderBook_TabsClearTheSelectionAndSizeTheHeader_CellsFormatTimesAndExpiry()
+        OnOrderBook(1, Sub(poCore, poOrder, poGrid, poRows)
+                           Dim loTabs As Control = CType(Member(poGrid, "ddTabs"), Control)
+                           Dim loHeader As Control = CType(Member(poGrid, "pnlHeader"), Control)
+                           Dim loText = Function(peColumn As T4Screen2.OrderBook.OrderBookGrid.OColDataIndex) FrontEndSession.OnUi(Function()
+                                                                                                                                       Dim loData As Object = GetType(T4Grid.GridRow).GetProperty("DataRow", Hidden).GetValue(poRows.FindRow(poOrder.UniqueID))
+                                                                                                                                       Return CStr(GetType(T4Grid.T4Grid).GetMethod("FormattedCellValue", Hidden).Invoke(poRows, {loData, poRows.Columns(peColumn.ToString)}))
+                                                                                                                                   End Function)
+                           Assert.True(FrontEndSession.WaitFor(Function() poRows.FindRow(poOrder.UniqueID) IsNot Nothing), "order not listed")
+                           FrontEndSession.OnUi(Sub() poRows.SelectRows(poRows.FindRow(poOrder.UniqueID)))
+                           Assert.Single(FrontEndSession.OnUi(Function() poRows.SelectedRows()))
+                           ' (the mouse let go over a tab's button: the strip raises its MouseUp)
+                           FrontEndSession.OnUi(Sub()
+                                                    Dim loTab As Control = CType(Member(loTabs, "pnlContainer"), Control).Controls.Cast(Of Control).First(Function(c) c.GetType().Name = "DropDownTab")
+                                                    GetType(Control).GetMethod("OnMouseUp", Hidden).Invoke(Member(loTab, "brbRadio"), {New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0)})
+                                                End Sub)
+                           Assert.Empty(FrontEndSession.OnUi(Function() poRows.SelectedRows()))
+                           FrontEndSession.OnUi(Sub() loTabs.Font = New Drawing.Font(loTabs.Font.FontFamily, 18))
+                           Assert.True(FrontEndSession.WaitFor(Function() loTabs.Height > 20 AndAlso loHeader.Height = loTabs.Height), "header " & loHeader.Height & " for tabs " & loTabs.Height)
+
+                           Assert.Equal(poOrder.Time.ToString("h:mm:ss.fff tt"), loText(T4Screen2.OrderBook.OrderBookGrid.OColDataIndex.Time))
+                           Assert.Equal("", loText(T4Screen2.OrderBook.OrderBookGrid.OColDataIndex.FirstFillTime))
+                           Assert.Equal("18 Jun 2027", loText(T4Screen2.OrderBook.OrderBookGrid.OColDataIndex.ExpiryDate))
+                       End Sub)
+    End Sub
+
+    ''' <summary>
     ''' The fill book of SI-1002 lists a market order's fill (one row per order and fill price, with
     ''' the filled volume); Details on the focused fill opens the order details with its trade.
     ''' </summary>

@@ -143,6 +143,16 @@ Namespace OrderBook
             If poDropDownItem IsNot Nothing AndAlso TypeOf poDropDownItem.Tag Is OrderViewType Then OrderView = CType(poDropDownItem.Tag, OrderViewType)
         End Sub
 
+        ''' <summary>A click on the tabs clears the grid's selection, so no command acts on rows picked in another view.</summary>
+        Private Sub ddTabs_MouseUp(ByVal sender As Object, ByVal e As MouseEventArgs) Handles ddTabs.MouseUp
+            ClearSelection()
+        End Sub
+
+        ''' <summary>The header is as tall as the tab strip (its tabs grow with their font).</summary>
+        Private Sub ddTabs_SizeChanged(ByVal sender As Object, ByVal e As EventArgs) Handles ddTabs.SizeChanged
+            If pnlHeader.Height <> ddTabs.Height Then pnlHeader.Height = ddTabs.Height
+        End Sub
+
         Public Sub InitTools()
             Try
                 tsTools.Renderer = StandardRenderer.DefaultRenderer()
@@ -579,6 +589,32 @@ Namespace OrderBook
             End Try
             Return laValues
         End Function
+
+        ''' <summary>
+        ''' Times show the time of day, with the date when it is not today (no time: empty); the
+        ''' expiry (yyyymmdd, day 00 for a month) shows as a date.
+        ''' </summary>
+        Private Sub pgOrders_CustomFormatCellDisplayText(ByVal sender As Object, ByVal e As CustomFormatTextEventArgs) Handles pgOrders.CustomFormatCellDisplayText
+            Try
+                Select Case e.Column.DataIndex
+                    Case OColDataIndex.Time, OColDataIndex.SubmitTime, OColDataIndex.ExchangeTime, OColDataIndex.FirstFillTime, OColDataIndex.LastFillTime
+                        If Not TypeOf e.Value Is Date Then Return
+                        Dim ldTime As Date = CDate(e.Value)
+                        If ldTime = Date.MinValue Then
+                            e.FormattedValue = ""
+                        Else
+                            e.FormattedValue = ldTime.ToString(If(ldTime.Date = Now.Date, "h:mm:ss.fff tt", "h:mm:ss.fff tt - dd MMM yyyy"))
+                        End If
+                    Case OColDataIndex.ExpiryDate
+                        If Not TypeOf e.Value Is Integer OrElse CInt(e.Value) < 10000 Then Return
+                        Dim liExpiry As Integer = CInt(e.Value)
+                        Dim ldMonth As New Date(liExpiry \ 10000, liExpiry \ 100 Mod 100, 1)
+                        e.FormattedValue = If(liExpiry Mod 100 = 0, ldMonth.ToString("MMM yyyy"), ldMonth.AddDays(liExpiry Mod 100 - 1).ToString("d MMM yyyy"))
+                End Select
+            Catch ex As Exception
+                TraceException(TraceLevel.Error, ex, "", "")
+            End Try
+        End Sub
 
         ''' <summary>Splits "text|user|firm"; a Tag without the delimiter is all order text.</summary>
         Private Shared Function TryParseDelimitedTag(ByVal psTag As String, ByRef psText As String, ByRef psUser As String, ByRef psFirm As String) As Boolean
