@@ -292,7 +292,7 @@ Partial Public Class VolumeButtons
 
     ''' <summary>
     ''' Height is the bottom of the switches panel, raised to the tallest visible parameter bar,
-    ''' plus the activation panel and bottom padding. Example: switches bottom 30; StopLimitBar
+    ''' plus the activation panel, the alert bar and bottom padding. Example: switches bottom 30; StopLimitBar
     ''' Top 0 with min height 60, params panel Top 30 and padding 2 + 2 give 94; an activation
     ''' panel of 20 and bottom padding 3 give 117. On an exception this returns 0.
     ''' </summary>
@@ -333,6 +333,8 @@ Partial Public Class VolumeButtons
             End If
 
             intHeight += pnlActivation.Height
+            ' The alert bar (Alert on) docks below the switches too.
+            If bcbAlert.Checked Then intHeight += pnlAlert.Height
             Return intHeight + Me.DockPadding.Bottom
 
         Catch ex As Exception

@@ -63,8 +63,9 @@ namespace DALLEDEX.T4Controls.MarketLadder
         OfferPIQ = 13,
         // The front-end's name for the custom (user defined) columns.
         CustomPrice = Custom,
+        // The front-end's alert tickets' name for the offer column.
+        Ask = Offer,
         // Price columns the front-end's alert tickets name beside the ladder's own.
-        Ask = 14,
         BestBidPrice = 15,
         BestAskPrice = 16,
         Last = 17,

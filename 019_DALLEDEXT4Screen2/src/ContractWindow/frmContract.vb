@@ -131,6 +131,12 @@ Namespace ContractWindow
         Private Sub ladMarket_OrderRequest(ByVal sender As Object, ByVal e As LadderOrderRequestEventArgs) Handles ladMarket.OrderRequest
             Try
                 If moPosition Is Nothing OrElse moPosition.Account Is Nothing OrElse e.Market Is Nothing Then Return
+                If vbPad.bcbAlert.Checked Then
+                    ' With the pad's Alert on, the click sets a market alert at the price (its form) instead of an order.
+                    Dim loAlertForm As New Automation.frmMarketAlert(New Automation.SubmitMarketAlertEventArgs(e.Market, e.Price, e.ColumnType, e.Button))
+                    loAlertForm.Show()
+                    Return
+                End If
                 Dim liVolume As Integer = If(e.Button = MouseButtons.Right, vbPad.RightVolume, vbPad.LeftVolume)
                 If liVolume <= 0 Then Return
 
