@@ -416,6 +416,14 @@ Friend Class frmChart
       Return
     End If
 
+    If Me.Chart.AlertSubmit Then
+      ' Alert mode (T): the click sets a market alert on the last trade at the price (its form) instead of an order.
+      If e.LimitPrice Is Nothing Then Return
+      Dim loAlertForm As New Automation.frmMarketAlert(New Automation.SubmitMarketAlertEventArgs(loMarket, e.LimitPrice.Value, T4Controls.MarketLadder.ColumnType.Last, MouseButtons.Left))
+      loAlertForm.Show()
+      Return
+    End If
+
     Dim loSubmit As OrderSubmit = GlobalCore.Host.AccountData.OrderSubmit(OrderSource.Chart, OrderSourceMethod.Unknown)
 
     ' Adds one limit order, and only when both the side and the limit price are known. Otherwise
