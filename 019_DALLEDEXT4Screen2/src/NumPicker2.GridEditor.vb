@@ -12,11 +12,15 @@ Partial Public Class NumPicker2
     End Property
 
     Private Function GetEditorValue() As Object Implements T4Grid.UserEdit.IGridEditor.GetEditorValue
+        ' With a market the picker edits a price (the alert forms' target price).
+        If moMarket IsNot Nothing Then Return ValueAsPrice
         Return Value
     End Function
 
     Private Sub SetEditorValue(ByVal val As Object) Implements T4Grid.UserEdit.IGridEditor.SetEditorValue
-        If val Is Nothing OrElse TypeOf val Is DBNull OrElse Not IsNumeric(val) Then
+        If TypeOf val Is Price Then
+            ValueAsPrice = CType(val, Price)
+        ElseIf val Is Nothing OrElse TypeOf val Is DBNull OrElse Not IsNumeric(val) Then
             Value = Nothing
         Else
             Value = CDec(val)

@@ -101,11 +101,13 @@ Partial Public Class frmMarketAlert
     Private Sub btnSubmit_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnSubmit.Click
         Try
             Dim loSubmit = New AlertSubmit(moArgs, GlobalCore.Host)
-            ' When a prompt is needed nothing is submitted and the form stays open.
+            ' When a prompt is needed nothing is submitted and the form stays open with what is missing.
             If Not loSubmit.NeedsPrompt Then
                 Dim res = loSubmit.Submit()
                 Tracing.InfoTrace("frmPriceAlert.btnSubmit_Click(), Submitted alert task with result: {0}", res)
                 Me.Close()
+            Else
+                MessageBox.Show(Me, String.Join(Environment.NewLine, loSubmit.ValidationErrors), Text, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             End If
         Catch ex As Exception
             ' Any failure is only traced and the form stays open.
