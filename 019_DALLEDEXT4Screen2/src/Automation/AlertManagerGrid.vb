@@ -144,6 +144,11 @@ Partial Public Class AlertManagerGrid
 #Region " Updates "
 
     Private Sub AlertData_AlertTaskUpdate(poAlertTask As AlertTask) Handles moAlertData.AlertTaskUpdate
+        ' The host tells of task updates on its receive thread: the grid takes them on its own.
+        If InvokeRequired Then
+            BeginInvoke(New Action(Of AlertTask)(AddressOf AlertData_AlertTaskUpdate), poAlertTask)
+            Exit Sub
+        End If
         Try
             Dim laData() As Object = GetAlertGridData(poAlertTask)
 
@@ -570,6 +575,12 @@ Partial Public Class AlertManagerGrid
         End Try
     End Sub
 
+    ''' <summary>The alert settings the manager flashes and sounds with; a new alarm file is taken at once.</summary>
+    Private Sub tsbProperties_Click(sender As Object, e As EventArgs) Handles tsbProperties.Click
+        Dim loForm As frmCore = TryCast(ParentForm, frmCore)
+        If loForm IsNot Nothing Then loForm.DisplayProperties(Sub(a) InitAlarmSound(), tsTools.PointToScreen(tsbProperties.Bounds.Location), tsbProperties.Bounds.Size, pgTasks, GlobalCore.Settings.AlertSettings)
+    End Sub
+
 #End Region
 
 #Region " Views "
@@ -744,6 +755,8 @@ Partial Public Class AlertManagerGrid
     Private Sub StartAlarmSound()
         If mSoundPlayer IsNot Nothing Then
             Try
+                ' Loaded here: a missing file throws in this call (PlayLooping would load it on another thread).
+                mSoundPlayer.Load()
                 mSoundPlayer.PlayLooping()
             Catch ex As Exception
                 Tracing.ErrorTrace("AlertManagerGrid.StartAlarmSound(), Error: {0}", ex)
