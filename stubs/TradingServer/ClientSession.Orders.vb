@@ -169,14 +169,16 @@ Partial Public Class ClientSession
     End Function
 
     ''' <summary>
-    ''' Each order is acknowledged (or rejected) with a full order update, then matched against the
-    ''' book: what it fills is sent as trades with the new position and account balance.
+    ''' Each order is acknowledged (or rejected) with a full order update; once all are registered
+    ''' (so that a fill of an OCO order cancels every other order of the submission), each is matched
+    ''' against the book: what it fills is sent as trades with the new position and account balance.
     ''' </summary>
     Private Sub ProcessSubmission(poMsg As MsgOrderSubmission2)
         Dim oAccount = OwnAccount(poMsg.AccountID)
         Dim oBook As MarketBook = Nothing
         moServer.Books.TryGetValue(poMsg.MarketID, oBook)
         Dim oOco As List(Of ServerOrder) = If(poMsg.OrderLink = OrderLink.OCO, New List(Of ServerOrder), Nothing)
+        Dim oAccepted As New List(Of ServerOrder)
         For Each oItem As MsgOrderSubmission2.Order In poMsg.Orders
             Dim oOrder As New ServerOrder With {
                 .UniqueID = oItem.UniqueID,
@@ -216,7 +218,11 @@ Partial Public Class ClientSession
             If oOco IsNot Nothing Then oOco.Add(oOrder) : oOrder.OcoGroup = oOco
             RecordHistory(oOrder, OrderChange.SubmitSuccess, "")
             SendOrderUpdate(oAccount, OrderUpdate(oOrder, OrderChange.SubmitSuccess, ""))
-            If oOrder.Status = OrderStatus.Inactive Then Continue For
+            oAccepted.Add(oOrder)
+        Next
+        For Each oOrder In oAccepted
+            ' A queued order stays out of the book, and an OCO order that another's fill on arrival cancelled is not matched.
+            If oOrder.Status = OrderStatus.Inactive OrElse oOrder.Status = OrderStatus.Finished Then Continue For
             Dim oTrades = oBook.Submit(oOrder)
             moServer.PublishMarket(oBook, oTrades)
             If oOrder.CancelledByServer Then

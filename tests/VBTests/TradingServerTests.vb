@@ -458,6 +458,20 @@ Public Class TradingServerTests
     End Sub
 
     <Fact>
+    Public Sub OCOLegThatFillsOnArrivalCancelsTheLegsAfterIt()
+        Dim oClient = LoggedIn()
+        Dim oDepth = Depth(oClient, ES).GetDepth
+        Dim oMsg As New MsgOrderSubmission2 With {.AccountID = "00000000-0000-0000-0000-000000001001", .ExchangeID = "CME_Eq", .MarketID = ES, .OrderLink = OrderLink.OCO}
+        oMsg.Orders.Add(New MsgOrderSubmission2.Order With {.UniqueID = "OCO-LIMIT", .BuySell = BuySell.Buy, .Volume = 1, .PriceType = PriceType.Limit, .TimeType = TimeType.Day, .LimitPrice = oDepth.Offers(0).Price})
+        oMsg.Orders.Add(New MsgOrderSubmission2.Order With {.UniqueID = "OCO-STOP", .BuySell = BuySell.Sell, .Volume = 1, .PriceType = PriceType.StopMarket, .TimeType = TimeType.Day, .StopPrice = New Price(oDepth.Bids(0).Price.Value - 10D)})
+        oClient.Connection.SendMessage(oMsg)
+        oClient.WaitUpdate(Of MsgOrderUpdateTradeD)("OCO-LIMIT")
+        Dim oCancel = oClient.WaitUpdate(Of MsgOrderUpdateD)("OCO-STOP", Function(u) u.Change = OrderChange.Cancelled)
+        Assert.Equal(OrderStatus.Finished, oCancel.Status)
+        Assert.Empty(oClient.Updates(Of MsgOrderUpdateTradeD)("OCO-STOP"))
+    End Sub
+
+    <Fact>
     Public Sub ClosingFillsRealiseProfitAndLossIntoTheBalance()
         Dim oClient = LoggedIn()
         Depth(oClient, ES)
