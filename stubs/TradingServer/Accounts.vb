@@ -160,13 +160,6 @@ Public Class AccountState
         End Get
     End Property
 
-    ''' <summary>Cash: the starting balance plus what has been realised.</summary>
-    Public ReadOnly Property Balance As Decimal
-        Get
-            Return Data.Balance + RealisedPL
-        End Get
-    End Property
-
     Public Function WorkingVolume(psMarketID As String, penSide As BuySell) As Integer
         Return Orders.Values.Where(Function(o) o.Market.MarketID = psMarketID AndAlso o.BuySell = penSide).Sum(Function(o) o.WorkingVolume)
     End Function

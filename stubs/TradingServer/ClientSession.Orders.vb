@@ -96,7 +96,7 @@ Partial Public Class ClientSession
         Return New MsgAccountUpdate2 With {
             .AccountID = poAccount.Data.AccountID,
             .Status = AccountStatus.Unrestricted,
-            .Balance = poAccount.Balance,
+            .Balance = poAccount.Data.Balance,
             .Margin = poAccount.Margin,
             .MarginTime = Date.UtcNow,
             .RPL = poAccount.RealisedPL}

@@ -472,7 +472,7 @@ Public Class TradingServerTests
     End Sub
 
     <Fact>
-    Public Sub ClosingFillsRealiseProfitAndLossIntoTheBalance()
+    Public Sub ClosingFillsRealiseProfitAndLossBesideTheDaysStartingBalance()
         Dim oClient = LoggedIn()
         Depth(oClient, ES)
         Submit(oClient, "OPEN", BuySell.Buy, 2, PriceType.Market)
@@ -486,7 +486,9 @@ Public Class TradingServerTests
         Assert.Equal(CDbl(dRealised), oPosition.RPL)
         Assert.Equal(1, oPosition.TotalOpenVolume)
         Assert.Equal(dSell, oPosition.AverageOpenPrice(Nothing).Value)
-        Assert.True(WaitFor(Function() oClient.Received.OfType(Of MsgAccountUpdate2).Any(Function(a) a.AccountID = "00000000-0000-0000-0000-000000001001" AndAlso a.RPL = dRealised AndAlso a.Balance = 250000D + dRealised)))
+        Assert.True(WaitFor(Function() oClient.Received.OfType(Of MsgAccountUpdate2).Any(Function(a) a.AccountID = "00000000-0000-0000-0000-000000001001" AndAlso a.RPL = dRealised)))
+        ' The client adds the P&L to the balance itself (Net Equity): the balance stays the day's starting one.
+        Assert.All(oClient.Received.OfType(Of MsgAccountUpdate2).Where(Function(a) a.AccountID = "00000000-0000-0000-0000-000000001001"), Sub(a) Assert.Equal(250000D, a.Balance))
 
         oClient.Connection.SendMessage(New MsgOrderTradeHistoryRequest With {.AccountID = "", .TradeDate = Date.UtcNow.Date})
         Dim oHistory = oClient.Get(Of MsgOrderTradeHistoryResponse)()
