@@ -701,7 +701,7 @@ Public Enum ChartDataRequestStatus
     Complete = 2
     Processing = 3
     NotComplete = 4
-    ErrorFinished = 5
+    ErrorFinished = Failed
     Success = Complete
     [Error] = Failed
     Completed = Complete
@@ -734,7 +734,7 @@ Public Enum ChartDataChange
     CompleteDay = 22
     TradeDate = 23
     TimeSlice = 24
-    TimeAndSales = 25
+    TimeAndSales = Trade
     RFQ = 26
 End Enum
 

@@ -143,6 +143,10 @@ Partial Public Class ClientSession
                 ProcessTradeHistory(CType(poMessage, MsgOrderTradeHistoryRequest))
             Case MessageType.ChartDataBatchRequest
                 ProcessChartDataBatch(CType(poMessage, MsgChartDataBatchRequest))
+            Case MessageType.ChartConsolidatedDataRequest
+                ProcessChartConsolidatedData(CType(poMessage, MsgChartConsolidatedDataRequest))
+            Case MessageType.ChartContractDataRequest
+                ProcessChartContractData(CType(poMessage, MsgChartContractDataRequest))
             Case MessageType.NewsSubscribe
                 ProcessNewsSubscribe(CType(poMessage, MsgNewsSubscribe))
             Case MessageType.ContractSkewSubscribe

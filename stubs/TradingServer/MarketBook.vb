@@ -26,6 +26,8 @@ Public Class MarketBook
     Public ReadOnly Offers As New SortedDictionary(Of Decimal, Integer)
     ''' <summary>Client orders working in this market.</summary>
     Public ReadOnly Orders As New List(Of ServerOrder)
+    ''' <summary>The market's trades since the server started (the chart data it answers).</summary>
+    Public ReadOnly Trades As New List(Of BookTrade)
     Public LastTradePrice As Decimal?
     Public LastTradeVolume As Integer
     Public TotalTradedVolume As Integer
@@ -209,8 +211,10 @@ Public Class MarketBook
         If Not High.HasValue OrElse pdPrice > High Then High = pdPrice
         If Not Low.HasValue OrElse pdPrice < Low Then Low = pdPrice
         ChangeCount += 1
-        Return New BookTrade With {.Price = pdPrice, .Volume = piVolume, .Aggressor = penAggressor, .Time = Date.UtcNow, .TotalTradedVolume = TotalTradedVolume,
+        Dim oTrade As New BookTrade With {.Price = pdPrice, .Volume = piVolume, .Aggressor = penAggressor, .Time = Date.UtcNow, .TotalTradedVolume = TotalTradedVolume,
             .TradeID = Market.MarketID & ":" & miTradeID}
+        Trades.Add(oTrade)
+        Return oTrade
     End Function
 
     ''' <summary>

@@ -15,6 +15,8 @@ Public Class Server
     Public SettingsFolder As String
     ''' <summary>One lock for all of the server's state.</summary>
     Public ReadOnly SyncRoot As New Object
+    ''' <summary>When the server started: its trade record (the chart data it answers) holds nothing before.</summary>
+    Public ReadOnly Started As Date = Date.UtcNow
 
     Private moHttp As ServerListHttp
     Private WithEvents moListener As ConnectionSvr

@@ -496,6 +496,56 @@ Public Class TradingServerTests
         Assert.Equal(ES, Assert.Single(oHistory.Markets).MarketID)
     End Sub
 
+    ''' <summary>
+    ''' Chart data as 012 asks for it on its chart connection: a market's day holds the server's trades of the day
+    ''' as the chart's market (017 SingleMarket) reads them, a day before the server started fails as that market
+    ''' reads a failure (the market profile stops loading earlier days), and the option history's consolidated
+    ''' request holds the contract's trades.
+    ''' </summary>
+    <Fact>
+    Public Sub ChartDataHoldsTheDaysTradesAndFailsBeforeTheServerStarted()
+        Dim oServer = APIPlusTests.StartStandInServer()
+        Dim oHost As APIPlus.Host = Nothing
+        Try
+            Dim bLoggedIn As Boolean = False
+            oHost = New APIPlus.Host(APIPlus.APIServerType.Simulator, "TradingServerTests", Guid.NewGuid().ToString(), "STANDIN", "trader", "trade123")
+            AddHandler oHost.LoginSuccess, Sub() bLoggedIn = True
+            Assert.True(WaitFor(Function() bLoggedIn AndAlso oHost.MarketData.GetContract("CME_Eq", "ES") IsNot Nothing, 20000), "no login")
+            Dim oLoader = oHost.MarketData.GetMarket("CME_Eq", "ES", ES, False)
+            Assert.True(WaitFor(Function() oLoader.Complete AndAlso oLoader.Market IsNot Nothing), "market not loaded")
+            ' The books move every half second: the first trade of ES is in the server's record.
+            Assert.True(WaitFor(Function() CInt(oServer.Books(ES).Trades.Count) > 0, 20000), "no trade")
+            Dim oFirst = oServer.Books(ES).Trades(0)
+            Dim oExpected = Tuple.Create(ES, CDate(oFirst.Time), CDec(oFirst.Price), CInt(oFirst.Volume))
+            Dim dToday As Date = Date.UtcNow.Date
+            Dim fRequest = Function(pfBegin As Action(Of APIPlus.IChartDataRequest.ChartDataCompleteEventHandler)) As APIPlus.IChartDataRequest
+                               Dim oDone As APIPlus.IChartDataRequest = Nothing
+                               pfBegin(Sub(r) oDone = r)
+                               Assert.True(WaitFor(Function() oDone IsNot Nothing, 20000), "no chart data")
+                               Return oDone
+                           End Function
+            Dim fTrades = Function(poData As APIPlus.MarketChartData, penChange As ChartDataChange)
+                              Dim oTrades As New List(Of Tuple(Of String, Date, Decimal, Integer))
+                              While poData.Read
+                                  If poData.Change = penChange Then oTrades.Add(Tuple.Create(poData.MarketID, poData.Time, poData.TradePrice.Value, poData.TradeVolume))
+                              End While
+                              Return oTrades
+                          End Function
+
+            Dim oDay = fRequest(Sub(cb) oLoader.Market.BeginRequestChartData(dToday, dToday, ChartDataType.Profile, ChartDataRequestApplication.Profile, cb))
+            Assert.Equal(ChartDataRequestStatus.Complete, oDay.Status)
+            Assert.Contains(oExpected, fTrades(oDay.Data, ChartDataChange.TimeAndSales))
+            Dim oBefore = fRequest(Sub(cb) oLoader.Market.BeginRequestChartData(dToday.AddDays(-3), dToday.AddDays(-1), ChartDataType.Profile, ChartDataRequestApplication.Profile, cb))
+            Assert.Equal(ChartDataRequestStatus.ErrorFinished, oBefore.Status)
+            Dim oHistory = fRequest(Sub(cb) oLoader.Market.Contract.BeginRequestConsolidatedChartData(dToday, ChartDataRequestApplication.OptionHistory, cb))
+            Assert.Equal(ChartDataRequestStatus.Completed, oHistory.Status)
+            Assert.Contains(oExpected, fTrades(oHistory.Data, ChartDataChange.Trade))
+        Finally
+            If oHost IsNot Nothing Then oHost.Dispose()
+            oServer.Dispose()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub SubscribersGetTheBookAndTradesAsTheMarketMoves()
         ' A second server whose books move every 50 ms.
