@@ -382,7 +382,8 @@ Public Class FrontEndOptionTests
             ClickCell(loGrid, SheetCell(loGrid, "offerprice_c", "5250"))
             Assert.True(FrontEndSession.WaitFor(Function() loOrders.Count = 1), "no order on the 5250 call")
             Assert.Equal(BuySell.Sell, loOrders(0).BuySell)
-            Assert.Equal(1, loOrders(0).CurrentVolume)
+            ' The order is added as it is sent; its volume comes with the server's answer.
+            Assert.True(FrontEndSession.WaitFor(Function() loOrders(0).CurrentVolume = 1), "volume " & loOrders(0).CurrentVolume)
             Assert.Equal(PriceType.Limit, loOrders(0).PriceType)
 
             CloseAll("frmOptionStrategySolver")
