@@ -159,9 +159,10 @@ Public Class NumPicker2
 
     Private Sub txtValue_KeyPress(sender As Object, e As KeyPressEventArgs) Handles txtValue.KeyPress
 
-        ' A key is kept only if IsNumeric accepts the character or it is Backspace; everything
-        ' else is swallowed.
-        If Not IsNumeric(e.KeyChar) AndAlso e.KeyChar <> Chr(Keys.Back) Then
+        ' A key is kept only if IsNumeric accepts the character, it is Backspace, or it is the
+        ' decimal separator in a picker with decimals (a price picker); everything else is swallowed.
+        If Not IsNumeric(e.KeyChar) AndAlso e.KeyChar <> Chr(Keys.Back) AndAlso
+            Not (miDecimals > 0 AndAlso e.KeyChar.ToString() = Globalization.NumberFormatInfo.CurrentInfo.NumberDecimalSeparator) Then
             e.Handled = True
         End If
 

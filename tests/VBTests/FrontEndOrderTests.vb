@@ -124,7 +124,8 @@ Public Class FrontEndOrderTests
     ''' <summary>
     ''' The order book, opened as the main window's menu opens it (no view asked for: the All view),
     ''' lists the working ES order SI-1001 has; its context menu offers details, revise and pull; its
-    ''' revise ticket, opened on the focused row, revises the volume; in the Working view, Pull on
+    ''' revise ticket, opened on the focused row, revises the volume and to the price typed (its
+    ''' picker takes the decimal separator); in the Working view, Pull on
     ''' the toolbar pulls what the view shows and the order leaves the view.
     ''' </summary>
     <Fact>
@@ -147,8 +148,12 @@ Public Class FrontEndOrderTests
             Invoke(loGrid, "OpenReviseTicket")
             Assert.True(FrontEndSession.OnUi(Function() CType(Member(loGrid, "pnlTicket"), Control).Visible), "revise ticket not open")
             FrontEndSession.OnUi(Sub() CType(Member(loGrid, "numVol"), NumPicker2).Value = 5)
+            ' A price typed with its decimal separator is the price sent.
+            Dim loTyped As Price = loOrder.CurrentLimitPrice.Value.AddIncrements(loMarket, -1)
+            FrontEndSession.TypeInto(CType(Member(Member(loGrid, "numPrice"), "txtValue"), TextBoxBase), loTyped.Value.ToString("F" & loMarket.Decimals))
             Invoke(loGrid, "ReviseFromTicket")
             Assert.True(FrontEndSession.WaitFor(Function() loOrder.CurrentVolume = 5), "volume not revised")
+            Assert.Equal(CType(loTyped, Price?), loOrder.CurrentLimitPrice)
 
             FrontEndSession.OnUi(Sub() loGrid.GetType().GetProperty("OrderView").SetValue(loGrid, T4Screen2.OrderBook.OrderBookGrid.OrderViewType.Working))
             Assert.True(FrontEndSession.WaitFor(Function() loRows.FindRow(loOrder.UniqueID) IsNot Nothing), "working order not in the Working view")

@@ -186,6 +186,21 @@ Public NotInheritable Class FrontEndSession
         OnUi(Sub() CType(Member(poTarget, psOnMethod), Reflection.MethodInfo).Invoke(poTarget, New Object() {poArgs}))
     End Sub
 
+    ''' <summary>
+    ''' Types the text into the box key by key over its whole text, as the keyboard does: each key goes to the box's
+    ''' KeyPress handlers and, unless they swallow it, in at the caret.
+    ''' </summary>
+    Public Shared Sub TypeInto(ByVal poBox As TextBoxBase, ByVal psText As String)
+        OnUi(Sub()
+                 poBox.SelectAll()
+                 For Each lcKey As Char In psText
+                     Dim loKey As New KeyPressEventArgs(lcKey)
+                     GetType(Control).GetMethod("OnKeyPress", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(poBox, New Object() {loKey})
+                     If Not loKey.Handled Then poBox.SelectedText = lcKey
+                 Next
+             End Sub)
+    End Sub
+
     Private Shared Function AllTexts(ByVal poControl As Control) As IEnumerable(Of String)
         Return {poControl.Text}.Concat(poControl.Controls.Cast(Of Control).SelectMany(Function(c) AllTexts(c)))
     End Function
