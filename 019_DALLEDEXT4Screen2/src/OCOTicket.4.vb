@@ -302,10 +302,13 @@ Partial Public Class OCOOrderTicket
         Return Nothing
     End Function
 
+    ''' <summary>The price pickers take the market (their text takes its decimals: no price change).</summary>
     Private Sub SetMarket()
+        mblnDisplaying = True
         For Each loPicker As NumPicker2 In {numLimitPrice, numStopStopPrice, numStopLimitPrice, numStopTrailPrice, numTriggerLimitPrice, numTriggerStopPrice, numTriggerTrailPrice}
             loPicker.Market = moMarket
         Next
+        mblnDisplaying = False
         mblnGTCSupported = True
     End Sub
 
@@ -419,9 +422,9 @@ Partial Public Class OCOOrderTicket
 #End Region
 
 #Region " Field changes into the actions "
-    Private Sub numVolume_ValueChanged(ByVal sender As Object, ByVal e As EventArgs) Handles numVolume.ValueChanged
+    Private Sub numVolume_TextChanged(ByVal sender As Object, ByVal e As EventArgs) Handles numVolume.TextChanged
         If mblnDisplaying Then Exit Sub
-        Dim liVolume As Integer = CInt(numVolume.Value)
+        Dim liVolume As Integer = CInt(numVolume.Value.GetValueOrDefault())
         For Each loAction As OrderAction In Actions()
             ' AutoOCO held orders keep zero volume: they take the trigger's fills.
             If IsAutoOCO() AndAlso loAction IsNot GetTriggerAction() Then Continue For
@@ -430,7 +433,8 @@ Partial Public Class OCOOrderTicket
         ValidateTicket()
     End Sub
 
-    Private Sub c1cBuySell_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles c1cBuySell.SelectedIndexChanged
+    ''' <summary>A pick changes the list's text; Mono's drop-down lists raise no TextChanged for a pick, so the index change is joined too (here and for open / close).</summary>
+    Private Sub c1cBuySell_TextChanged(ByVal sender As Object, ByVal e As EventArgs) Handles c1cBuySell.TextChanged, c1cBuySell.SelectedIndexChanged
         If mblnDisplaying OrElse moSubmit Is Nothing OrElse Not TypeOf c1cBuySell.SelectedItem Is BuySell Then Exit Sub
         Dim leSide As BuySell = CType(c1cBuySell.SelectedItem, BuySell)
         Dim leOther As BuySell = If(leSide = BuySell.Buy, BuySell.Sell, BuySell.Buy)
@@ -446,7 +450,7 @@ Partial Public Class OCOOrderTicket
         ValidateTicket()
     End Sub
 
-    Private Sub c1cOpenClose_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles c1cOpenClose.SelectedIndexChanged
+    Private Sub c1cOpenClose_TextChanged(ByVal sender As Object, ByVal e As EventArgs) Handles c1cOpenClose.TextChanged, c1cOpenClose.SelectedIndexChanged
         If mblnDisplaying OrElse moSubmit Is Nothing OrElse Not TypeOf c1cOpenClose.SelectedItem Is OpenClose Then Exit Sub
         For Each loAction As OrderSubmitAction In moSubmit.ToArray()
             loAction.OpenClose = CType(c1cOpenClose.SelectedItem, OpenClose)
@@ -470,19 +474,19 @@ Partial Public Class OCOOrderTicket
         ValidateTicket()
     End Sub
 
-    Private Sub Prices_ValueChanged(ByVal sender As Object, ByVal e As EventArgs) Handles numLimitPrice.ValueChanged, numStopStopPrice.ValueChanged, numStopLimitPrice.ValueChanged, numStopTrailPrice.ValueChanged, numTriggerLimitPrice.ValueChanged, numTriggerStopPrice.ValueChanged, numTriggerTrailPrice.ValueChanged
+    Private Sub Prices_TextChanged(ByVal sender As Object, ByVal e As EventArgs) Handles numLimitPrice.TextChanged, numStopStopPrice.TextChanged, numStopLimitPrice.TextChanged, numStopTrailPrice.TextChanged, numTriggerLimitPrice.TextChanged, numTriggerStopPrice.TextChanged, numTriggerTrailPrice.TextChanged
         If mblnDisplaying Then Exit Sub
         Dim loLimit As OrderAction = GetLimitAction()
         Dim loStop As OrderAction = GetStopAction()
         Dim loTrigger As OrderAction = GetTriggerAction()
-        If sender Is numLimitPrice AndAlso loLimit IsNot Nothing Then loLimit.LimitPrice = New Price(numLimitPrice.Value)
-        If sender Is numStopStopPrice AndAlso loStop IsNot Nothing Then loStop.StopPrice = New Price(numStopStopPrice.Value)
-        If sender Is numStopLimitPrice AndAlso loStop IsNot Nothing AndAlso loStop.IsLimit Then loStop.LimitPrice = New Price(numStopLimitPrice.Value)
-        If sender Is numStopTrailPrice AndAlso loStop IsNot Nothing Then loStop.TrailPrice = New Price(numStopTrailPrice.Value)
+        If sender Is numLimitPrice AndAlso loLimit IsNot Nothing Then loLimit.LimitPrice = numLimitPrice.ValueAsPrice
+        If sender Is numStopStopPrice AndAlso loStop IsNot Nothing Then loStop.StopPrice = numStopStopPrice.ValueAsPrice
+        If sender Is numStopLimitPrice AndAlso loStop IsNot Nothing AndAlso loStop.IsLimit Then loStop.LimitPrice = numStopLimitPrice.ValueAsPrice
+        If sender Is numStopTrailPrice AndAlso loStop IsNot Nothing Then loStop.TrailPrice = numStopTrailPrice.ValueAsPrice
         If loTrigger IsNot Nothing Then
-            If sender Is numTriggerLimitPrice AndAlso loTrigger.IsLimit Then loTrigger.LimitPrice = New Price(numTriggerLimitPrice.Value)
-            If sender Is numTriggerStopPrice AndAlso loTrigger.IsStop Then loTrigger.StopPrice = New Price(numTriggerStopPrice.Value)
-            If sender Is numTriggerTrailPrice Then loTrigger.TrailPrice = New Price(numTriggerTrailPrice.Value)
+            If sender Is numTriggerLimitPrice AndAlso loTrigger.IsLimit Then loTrigger.LimitPrice = numTriggerLimitPrice.ValueAsPrice
+            If sender Is numTriggerStopPrice AndAlso loTrigger.IsStop Then loTrigger.StopPrice = numTriggerStopPrice.ValueAsPrice
+            If sender Is numTriggerTrailPrice Then loTrigger.TrailPrice = numTriggerTrailPrice.ValueAsPrice
             lblTriggerSummary.Text = loTrigger.GetOrderTypeSummary()
         End If
         If loLimit IsNot Nothing Then lblLimitSummary.Text = loLimit.GetOrderTypeSummary()
@@ -490,7 +494,7 @@ Partial Public Class OCOOrderTicket
         ValidateTicket()
     End Sub
 
-    Private Sub ddStopPriceType_DropDownItemChanged(ByVal poDropDownItem As DropDownItem) Handles ddStopPriceType.DropDownItemChanged
+    Private Sub ddStopPriceType_CheckedChanged(ByVal sender As Object, ByVal poDropDownItem As DropDownItem) Handles ddStopPriceType.CheckedChanged
         If mblnDisplaying OrElse moSubmit Is Nothing OrElse poDropDownItem Is Nothing Then Exit Sub
         Dim loStop As OrderSubmitAction = TryCast(GetStopAction(), OrderSubmitAction)
         If loStop Is Nothing Then Exit Sub
@@ -506,7 +510,7 @@ Partial Public Class OCOOrderTicket
         ValidateTicket()
     End Sub
 
-    Private Sub ddTriggerPriceType_DropDownItemChanged(ByVal poDropDownItem As DropDownItem) Handles ddTriggerPriceType.DropDownItemChanged
+    Private Sub ddTriggerPriceType_CheckedChanged(ByVal sender As Object, ByVal poDropDownItem As DropDownItem) Handles ddTriggerPriceType.CheckedChanged
         If mblnDisplaying OrElse moSubmit Is Nothing OrElse poDropDownItem Is Nothing Then Exit Sub
         Dim loTrigger As OrderSubmitAction = TryCast(GetTriggerAction(), OrderSubmitAction)
         If loTrigger Is Nothing Then Exit Sub

@@ -613,6 +613,104 @@ Public Class FrontEndOrderTests
     End Sub
 
     ''' <summary>
+    ''' The OCO ticket the workspace load makes (the main window shown) and its body, with a clicked
+    ''' order to start from: a buy of one ES lot for SI-1001, 20 ticks under the market.
+    ''' </summary>
+    Private Shared Function OCOTicket(ByRef poBody As Object, ByRef poClicked As OrderSubmit) As frmOCOOrderTicket
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loAccount As Account = GetAccount(loCore, "00000000-0000-0000-0000-000000001001")
+        Dim loMarket As Market = GetES(loCore)
+        Dim loPrice As Price = NearMarket(loMarket, -20)
+        poClicked = FrontEndSession.OnUi(Function()
+                                             Dim loSubmit As OrderSubmit = loCore.Host.AccountData.OrderSubmit(OrderSource.Screen)
+                                             loSubmit.Add(loAccount, loMarket, BuySell.Buy, PriceType.Limit, TimeType.Day, 1, loPrice)
+                                             loCore.Forms.MainForm.Show()
+                                             Return loSubmit
+                                         End Function)
+        Dim loForm As frmOCOOrderTicket = CType(Member(loCore, "moOCOOrderTicket"), frmOCOOrderTicket)
+        poBody = Member(loForm, "lotTicket")
+        Return loForm
+    End Function
+
+    ''' <summary>The orders of the OCO ticket's new OCO or AutoOCO.</summary>
+    Private Shared Function TicketOrders(ByVal poBody As Object) As OrderSubmitAction()
+        Return FrontEndSession.OnUi(Function() CType(Member(poBody, "moSubmit"), OrderSubmit).Cast(Of OrderSubmitAction).ToArray())
+    End Function
+
+    ''' <summary>
+    ''' The OCO ticket's fields go into its orders as they change: a volume typed into its box (no
+    ''' Enter, the box not left) sets every order's volume, a price stepped in a price box its
+    ''' order's price; on an AutoOCO the trigger's price goes into the trigger order, and the held
+    ''' orders keep no volume of their own.
+    ''' </summary>
+    <Fact>
+    Public Sub OCOTicket_TypedVolumeAndPricesGoIntoItsOrders()
+        Dim loBody As Object = Nothing, loClicked As OrderSubmit = Nothing
+        Dim loForm As frmOCOOrderTicket = OCOTicket(loBody, loClicked)
+        Dim loMarket As Market = loClicked(0).Market
+        Dim loPrice As Price = loClicked(0).LimitPrice.Value
+        Dim loVolume As TextBoxBase = CType(Member(Member(loBody, "numVolume"), "txtValue"), TextBoxBase)
+        Try
+            FrontEndSession.OnUi(Sub() loForm.NewOCO(loClicked))
+            FrontEndSession.TypeInto(loVolume, "3")
+            FrontEndSession.OnUi(Sub()
+                                     CType(Member(loBody, "numLimitPrice"), NumPicker2).ValueAsPrice = loPrice.AddIncrements(loMarket, -2)
+                                     CType(Member(loBody, "numStopStopPrice"), NumPicker2).ValueAsPrice = loPrice.AddIncrements(loMarket, 30)
+                                 End Sub)
+            Dim laOCO As OrderSubmitAction() = TicketOrders(loBody)
+            Assert.True(laOCO.All(Function(a) a.Volume = 3), "typed volume not in the orders")
+            Assert.Equal(CType(loPrice.AddIncrements(loMarket, -2), Price?), laOCO.Single(Function(a) a.PriceType = PriceType.Limit).LimitPrice)
+            Assert.Equal(CType(loPrice.AddIncrements(loMarket, 30), Price?), laOCO.Single(Function(a) a.PriceType = PriceType.StopMarket).StopPrice)
+
+            FrontEndSession.OnUi(Sub() loForm.NewAutoOCO(loClicked))
+            FrontEndSession.TypeInto(loVolume, "2")
+            FrontEndSession.OnUi(Sub() CType(Member(loBody, "numTriggerLimitPrice"), NumPicker2).ValueAsPrice = loPrice.AddIncrements(loMarket, -4))
+            Dim laAuto As OrderSubmitAction() = TicketOrders(loBody)
+            Dim loTrigger As OrderSubmitAction = laAuto.Single(Function(a) a.Activation.Type <> ActivationType.Hold)
+            Assert.Equal(2, loTrigger.Volume)
+            Assert.Equal(CType(loPrice.AddIncrements(loMarket, -4), Price?), loTrigger.LimitPrice)
+            Assert.True(laAuto.Where(Function(a) a IsNot loTrigger).All(Function(a) a.Volume = 0), "held orders took the volume")
+        Finally
+            FrontEndSession.OnUi(Sub() loForm.Hide())
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The OCO ticket's choices change its orders: side and open / close go into every order, the
+    ''' stop type makes the stop a stop limit; on an AutoOCO the trigger's type changes the trigger,
+    ''' and a side change puts the held orders on the other side.
+    ''' </summary>
+    <Fact>
+    Public Sub OCOTicket_SideOpenCloseAndPriceTypesChangeItsOrders()
+        Dim loBody As Object = Nothing, loClicked As OrderSubmit = Nothing
+        Dim loForm As frmOCOOrderTicket = OCOTicket(loBody, loClicked)
+        Try
+            FrontEndSession.OnUi(Sub()
+                                     loForm.NewOCO(loClicked)
+                                     CType(Member(loBody, "c1cBuySell"), ComboBox).SelectedItem = BuySell.Sell
+                                     CType(Member(loBody, "c1cOpenClose"), ComboBox).SelectedItem = OpenClose.IsNotApplicable
+                                     CType(Member(loBody, "ddStopPriceType"), DropDownTabStrip2).SelectItem("Stop Limit")
+                                 End Sub)
+            Dim laOCO As OrderSubmitAction() = TicketOrders(loBody)
+            Assert.True(laOCO.All(Function(a) a.BuySell = BuySell.Sell AndAlso a.OpenClose = OpenClose.IsNotApplicable), "side or open / close not in the orders")
+            Assert.Equal(PriceType.StopLimit, laOCO.Single(Function(a) a.IsStop).PriceType)
+
+            FrontEndSession.OnUi(Sub()
+                                     loForm.NewAutoOCO(loClicked)
+                                     CType(Member(loBody, "ddTriggerPriceType"), DropDownTabStrip2).SelectItem("Stop")
+                                     CType(Member(loBody, "c1cBuySell"), ComboBox).SelectedItem = BuySell.Sell
+                                 End Sub)
+            Dim laAuto As OrderSubmitAction() = TicketOrders(loBody)
+            Dim loTrigger As OrderSubmitAction = laAuto.Single(Function(a) a.Activation.Type <> ActivationType.Hold)
+            Assert.Equal(PriceType.StopMarket, loTrigger.PriceType)
+            Assert.Equal(BuySell.Sell, loTrigger.BuySell)
+            Assert.True(laAuto.Where(Function(a) a IsNot loTrigger).All(Function(a) a.BuySell = BuySell.Buy), "held orders not on the other side")
+        Finally
+            FrontEndSession.OnUi(Sub() loForm.Hide())
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' The queued order ticket lists the orders handed to it, each ticked, and Pull pulls the
     ''' ticked ones and hides the ticket (the stand-in holds no queued orders, so Release, which
     ''' sends held orders to the market, is not reached).
