@@ -261,8 +261,7 @@ Partial Public Class OCOOrderTicket
             TraceException(TraceLevel.Warning, ex, "", "")
         End Try
         If loPosition IsNot Nothing AndAlso Not String.IsNullOrEmpty(poOrder.OrdersLinked) Then
-            For liIndex As Integer = 0 To loPosition.Orders.Count - 1
-                Dim loOrder As Order = loPosition.Orders(liIndex)
+            For Each loOrder As Order In loPosition.Orders
                 If loOrder IsNot poOrder AndAlso loOrder.IsWorking AndAlso loOrder.OrderLink = poOrder.OrderLink AndAlso loOrder.OrdersLinked = poOrder.OrdersLinked Then
                     loList.Add(loOrder)
                 End If

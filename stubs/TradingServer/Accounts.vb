@@ -34,6 +34,9 @@ Public Class ServerOrder
     Public Revision As Integer
     ''' <summary>The orders of its OCO submission, itself among them: a fill of one cancels the others.</summary>
     Public OcoGroup As List(Of ServerOrder)
+    ''' <summary>The link of its submission and the submission's linked-orders ID, sent back in its updates.</summary>
+    Public OrderLink As OrderLink
+    Public OrdersLinked As String = ""
     ''' <summary>The session that submitted it (it sends the cancel of the order's OCO group).</summary>
     Public Session As ClientSession
 

@@ -196,6 +196,8 @@ Partial Public Class ClientSession
                 .Tag = oItem.Tag,
                 .ActivationDetails = oItem.ActivationDetails,
                 .Status = If(HoldsOrder(oItem.ActivationDetails), OrderStatus.Inactive, OrderStatus.Working),
+                .OrderLink = poMsg.OrderLink,
+                .OrdersLinked = poMsg.OrdersLinked,
                 .Username = moUser.Username,
                 .UserID = moUser.UserID,
                 .Session = Me,
@@ -436,6 +438,8 @@ Partial Public Class ClientSession
             .Tag = poOrder.Tag,
             .ActivationType = ActivationOf(poOrder),
             .ActivationDetails = poOrder.ActivationDetails,
+            .OrderLink = poOrder.OrderLink,
+            .OrdersLinked = poOrder.OrdersLinked,
             .SequenceOrder = poOrder.Revision}
         Dim iSeq As Integer = 0
         Dim iFilled As Integer = 0

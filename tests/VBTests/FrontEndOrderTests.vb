@@ -711,6 +711,45 @@ Public Class FrontEndOrderTests
     End Sub
 
     ''' <summary>
+    ''' A revise of an order of an OCO (Core.ReviseOrderDialog, as the order book's Revise does)
+    ''' opens the OCO ticket on it and the order linked with it; a volume typed there and Submit
+    ''' revise both.
+    ''' </summary>
+    <Fact>
+    Public Sub OCOTicket_OpensOnTheReviseOfAnOCOOrderAndRevisesBothOrders()
+        Dim loBody As Object = Nothing, loClicked As OrderSubmit = Nothing
+        Dim loForm As frmOCOOrderTicket = OCOTicket(loBody, loClicked)
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loMarket As Market = loClicked(0).Market
+        Dim loStop As Price = NearMarket(loMarket, 40)
+        Dim loOrders As List(Of Order) = FrontEndSession.OnUi(Function()
+                                                                  Dim loSubmit As OrderSubmit = loCore.Host.AccountData.OrderSubmit(OrderSource.Screen)
+                                                                  loSubmit.OrderLink = OrderLink.OCO
+                                                                  loSubmit.Add(loClicked(0).Account, loMarket, BuySell.Buy, PriceType.Limit, TimeType.Day, 1, loClicked(0).LimitPrice)
+                                                                  loSubmit.Add(loClicked(0).Account, loMarket, BuySell.Buy, PriceType.StopMarket, TimeType.Day, 1, Nothing, loStop)
+                                                                  Assert.Equal(OrderSendResult.Success, loSubmit.Submit())
+                                                                  Return loSubmit.SubmittedOrders.Cast(Of Order).ToList()
+                                                              End Function)
+        Try
+            Assert.True(FrontEndSession.WaitFor(Function() loOrders.All(Function(o) o.IsWorking AndAlso o.OrderLink = OrderLink.OCO)), "the OCO pair not working")
+            ' Begun, not waited for: a revise the ticket refuses tells so in a modal message.
+            FrontEndSession.OnUi(Sub()
+                                     Dim loRevise As OrderRevise = loCore.Host.AccountData.OrderRevise()
+                                     loRevise.Add(loOrders(0))
+                                     loCore.Forms.MainForm.BeginInvoke(New Action(Sub() loCore.ReviseOrderDialog(loRevise)))
+                                 End Sub)
+            Assert.True(FrontEndSession.WaitFor(Function() loForm.Visible AndAlso loForm.Mode = OrderTicketMode.ReviseOrders), "OCO ticket not shown")
+            Assert.Equal(CType(loStop, Price?), FrontEndSession.OnUi(Function() CType(Member(loBody, "numStopStopPrice"), NumPicker2).ValueAsPrice))
+            FrontEndSession.TypeInto(CType(Member(Member(loBody, "numVolume"), "txtValue"), TextBoxBase), "2")
+            Click(Member(loBody, "btnSubmit"))
+            Assert.True(FrontEndSession.WaitFor(Function() loOrders.All(Function(o) o.CurrentVolume = 2)), "the OCO pair not revised")
+        Finally
+            loOrders.ForEach(Sub(o) PullIfWorking(loCore, o))
+            FrontEndSession.OnUi(Sub() loForm.Hide())
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' The queued order ticket lists the orders handed to it, each ticked, and Pull pulls the
     ''' ticked ones and hides the ticket (the stand-in holds no queued orders, so Release, which
     ''' sends held orders to the market, is not reached).

@@ -999,7 +999,13 @@ Partial Public Class Core
         moOrderTicketControler.NewOrderDialog(poOrderSubmit, pbForceNew)
     End Sub
 
+    ''' <summary>Linked orders (OCO, AutoOCO) are revised in the OCO ticket with the orders linked to them; others in the order ticket.</summary>
     Public Sub ReviseOrderDialog(ByVal poOrderRevise As OrderRevise)
+        If poOrderRevise IsNot Nothing AndAlso poOrderRevise.Count > 0 AndAlso poOrderRevise(0).Order.OrderLink <> OrderLink.None AndAlso
+            moOCOOrderTicket IsNot Nothing AndAlso Not moOCOOrderTicket.IsDisposed Then
+            moOCOOrderTicket.ReviseOrder(poOrderRevise)
+            Return
+        End If
         moOrderTicketControler.ReviseOrderDialog(poOrderRevise)
     End Sub
 
