@@ -184,6 +184,17 @@ Partial Public Class VolumeButtons
     Private Sub mfrmMOC_MOCChanged(ByVal poMOC As MarketOnClose) Handles mfrmMOC.MOCChanged
         MOC = poMOC
     End Sub
+
+    ''' <summary>
+    ''' The activation switch was checked to open the popup: once it closes without an activation
+    ''' or a market on close (Cancel, None; the MOC popup's Cancel only disables the pad's MOC), the
+    ''' switch is unchecked, which clears both.
+    ''' </summary>
+    Private Sub Popup_Closed(ByVal sender As Object, ByVal e As EventArgs) Handles mfrmActivation.Closed, mfrmMOC.Closed
+        If ddcbActivation.Checked AndAlso Not IsActivation(moActivation.Type) AndAlso Not (moMOC IsNot Nothing AndAlso moMOC.Enabled) Then
+            ddcbActivation.Checked = False
+        End If
+    End Sub
 #End Region
 
 #Region "Control Click Events"

@@ -206,4 +206,66 @@ Public Class FrontEndTradingTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The pads' activation switch opens the activation popup; the popup closed without an activation
+    ''' (Cancel) leaves the switch unchecked: on the contract window's pad, and on the parameter-button
+    ''' pad (VolumeButtons2), whose button stays checked while the popup is open.
+    ''' </summary>
+    <Fact>
+    Public Sub VolumePads_TheActivationSwitchFollowsItsPopupsClosing()
+        Const ES As String = "XCME_Eq ES (M27)"
+        Const Hidden As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        Dim loCore As Core = FrontEndSession.Core
+        Dim lsAccount As String = "00000000-0000-0000-0000-000000001002"
+        Assert.True(FrontEndSession.WaitFor(Function() loCore.Host.AccountData.Accounts(lsAccount) IsNot Nothing AndAlso loCore.Host.MarketData.GetContract("CME_Eq", "ES") IsNot Nothing), "no SI-1002 or ES")
+        Dim Cancel = Sub(poPad As Object)
+                         Dim loPopup As Form = Nothing
+                         Assert.True(FrontEndSession.WaitFor(Function()
+                                                                 loPopup = CType(FrontEndSession.Member(poPad, "mfrmActivation"), Form)
+                                                                 Return loPopup IsNot Nothing AndAlso loPopup.Visible
+                                                             End Function), "activation popup not open")
+                         FrontEndSession.OnUi(Sub() GetType(Control).GetMethod("OnClick", Hidden).Invoke(FrontEndSession.Member(loPopup, "bbCancel"), New Object() {EventArgs.Empty}))
+                     End Sub
+
+        For Each loOld As Form In FrontEndSession.OpenForms("frmContract")
+            FrontEndSession.OnUi(Sub() loOld.Close())
+        Next
+        FrontEndSession.OnUi(Sub() loCore.NewContractWindow(Nothing, loCore.Host.MarketData.GetContract("CME_Eq", "ES"), ES, lsAccount))
+        Dim loForm As ContractWindow.frmContract = WaitForContractWindow()
+        Dim loHost As Form = Nothing
+        Try
+            Dim loPad As VolumeButtons = CType(GetType(ContractWindow.frmContract).GetProperty("vbPad", Hidden).GetValue(loForm), VolumeButtons)
+            Dim loSwitch As DropDownCheckBox = CType(FrontEndSession.Member(loPad, "ddcbActivation"), DropDownCheckBox)
+            Assert.True(FrontEndSession.WaitFor(Function() loSwitch.Count() > 0), "the pad has no activation switch")
+            FrontEndSession.OnUi(Sub() loSwitch.Checked = True)
+            Cancel(loPad)
+            Assert.True(FrontEndSession.WaitFor(Function() Not loSwitch.Checked), "the pad's switch still checked after Cancel")
+
+            Dim loPad2 As VolumeButtons2 = Nothing
+            FrontEndSession.OnUi(Sub()
+                                     loHost = New Form With {.Size = New Drawing.Size(500, 300)}
+                                     loPad2 = New VolumeButtons2 With {.Dock = DockStyle.Fill}
+                                     loHost.Controls.Add(loPad2)
+                                     loHost.Show()
+                                     Dim loPosition As New ContractPosition
+                                     loPad2.Init(loPosition)
+                                     loPosition.Init("CME_Eq", "ES", ES, "", lsAccount, True, "")
+                                 End Sub)
+            Dim loConfig As OrderParameterConfig = loPad2.OrderParameters
+            Assert.True(FrontEndSession.WaitFor(Function() loConfig.Market IsNot Nothing), "the second pad not loaded")
+            FrontEndSession.OnUi(Sub()
+                                     loConfig.ActivationCatagory = ActivationCatagoryType.Time
+                                     loConfig.ActivationChecked = True
+                                 End Sub)
+            Assert.True(FrontEndSession.OnUi(Function() loConfig.ActivationChecked), "the button dropped while its popup is open")
+            Cancel(loPad2)
+            Assert.True(FrontEndSession.WaitFor(Function() Not loConfig.ActivationChecked), "the second pad's button still checked after Cancel")
+        Finally
+            FrontEndSession.OnUi(Sub()
+                                     loForm.Close()
+                                     If loHost IsNot Nothing Then loHost.Dispose()
+                                 End Sub)
+        End Try
+    End Sub
+
 End Class

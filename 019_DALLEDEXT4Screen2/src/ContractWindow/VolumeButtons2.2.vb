@@ -226,6 +226,21 @@ Partial Public Class VolumeButtons2
         MOC = poMOC
     End Sub
 
+    ''' <summary>
+    ''' The popup is gone: the pad's activation is applied again, which settles the activation button
+    ''' (kept checked while the popup was open) on what the pad holds.
+    ''' </summary>
+    Private Sub mfrmActivation_Closed(ByVal sender As Object, ByVal e As System.EventArgs) Handles mfrmActivation.Closed
+        mfrmActivation = Nothing
+        Activation = moActivation
+    End Sub
+
+    ''' <summary>As for the activation popup; the MOC popup's Cancel disables the pad's MOC without telling.</summary>
+    Private Sub mfrmMOC_Closed(ByVal sender As Object, ByVal e As System.EventArgs) Handles mfrmMOC.Closed
+        mfrmMOC = Nothing
+        MOC = moMOC
+    End Sub
+
     ''' <summary>Writes the settled order type back to the config the parameter buttons show.</summary>
     Private Sub PushOrderParameters(ByVal pblnIsAlert As Boolean)
         mblnOrderParametersChanging = True
@@ -241,7 +256,9 @@ Partial Public Class VolumeButtons2
                 .OrderLinkChecked = (meOrderlink <> OrderLink.None)
                 If .OrderLinkChecked Then .OrderLinkDisplayed = If(meOrderlink = OrderLink.AutoOCO, OrderLink.ASO, meOrderlink)
                 Dim lblnMOC As Boolean = moMOC IsNot Nothing AndAlso moMOC.Enabled
-                .ActivationChecked = lblnMOC OrElse (moActivation IsNot Nothing AndAlso IsActivation(moActivation.Type))
+                ' The button that opened a popup stays checked until the popup closes.
+                .ActivationChecked = lblnMOC OrElse (moActivation IsNot Nothing AndAlso IsActivation(moActivation.Type)) OrElse
+                    mfrmActivation IsNot Nothing OrElse mfrmMOC IsNot Nothing
                 If lblnMOC Then
                     .ActivationCatagory = ActivationCatagoryType.MarketOnClose
                 ElseIf moActivation IsNot Nothing AndAlso moActivation.Type = ActivationType.Queue Then
