@@ -388,13 +388,14 @@ Public Class FrontEndOrderTests
         Next
         Try
             Assert.True(FrontEndSession.WaitFor(Function() RowValues(loRows, 15).Contains(loOrder.UniqueID)), "fill not listed")
-            Dim liRow As Integer = RowValues(loRows, 15).IndexOf(loOrder.UniqueID)
             ' (the two lots can fill at two prices, one row each)
             Dim liFilled As Integer
             Assert.True(FrontEndSession.WaitFor(Function()
                                                     liFilled = FrontEndSession.OnUi(Function() Enumerable.Range(0, loRows.Rows.Count).Where(Function(i) Equals(loRows.Rows(i)(15), loOrder.UniqueID)).Sum(Function(i) CInt(loRows.Rows(i)(10))))
                                                     Return liFilled = 2
                                                 End Function), "filled volume listed: " & liFilled)
+            ' The order's first row once all its fills are in (a later fill's row moves the rows).
+            Dim liRow As Integer = RowValues(loRows, 15).IndexOf(loOrder.UniqueID)
             ' The order's fills are grouped under its group row, and the count shows the groups.
             Assert.Equal(0, CInt(FrontEndSession.OnUi(Function() loRows.Rows(liRow).StartsGroup)))
             Assert.True(FrontEndSession.WaitFor(Function() CStr(FrontEndSession.OnUi(Function() CType(Member(loGrid, "lblCount"), Control).Text)) <> "0"), "count reads 0")
