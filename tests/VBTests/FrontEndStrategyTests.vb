@@ -253,6 +253,68 @@ Public Class FrontEndStrategyTests
     End Sub
 
     ''' <summary>
+    ''' A CL spread defined from the forward curves: Add/Edit in Custom Strategies on the N27 outright opens the
+    ''' strategy definition on its template (legs on CL without markets, which the spreader refuses until they have
+    ''' them); its grid lists each leg with its fixed market in the market picker, and OK with Q27 sold and N27
+    ''' bought saves the spread into the spreader.
+    ''' </summary>
+    <Fact>
+    Public Sub ForwardCurves_AddEditDefinesACLSpreadInTheDefinitionWindow()
+        Const Hidden As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loCL As Contract = loCore.Host.MarketData.GetContract("NYMEX", "CL")
+        Dim loForm As Form = OpenWindow("frmForwardCurves", Sub() loCore.NewForwardCurvesWindow(Nothing, loCL, ""))
+        Dim loCurve = CType(Member(Member(loForm, "moDisplay"), "CurveGrid"), DALLEDEX.T4Grid.T4Grid)
+        Dim loController = Member(Member(loForm, "moDisplay"), "moGridController")
+        Dim loN27 As Drawing.Point = Nothing
+        Assert.True(FrontEndSession.WaitFor(Function()
+                                                For x As Integer = 2 To loCurve.Width - 2 Step 10
+                                                    For y As Integer = 2 To loCurve.Height - 2 Step 6
+                                                        Dim loMarket As Market = CType(loController.GetMarketAtPoint(x, y), Market)
+                                                        If loMarket IsNot Nothing AndAlso loMarket.MarketID = "XNYMEX CL (N27)" Then loN27 = New Drawing.Point(x, y) : Return True
+                                                    Next
+                                                Next
+                                                Return False
+                                            End Function), "N27 not on the curve")
+        Dim loItem As ToolStripItem = FrontEndSession.OnUi(Function()
+                                                               Cursor.Position = loCurve.PointToScreen(loN27)
+                                                               GetType(ToolStripDropDown).GetMethod("OnOpening", Hidden).Invoke(loCurve.ContextMenuStrip, {New System.ComponentModel.CancelEventArgs})
+                                                               Return loCurve.ContextMenuStrip.Items.Cast(Of ToolStripItem).SingleOrDefault(Function(i) i.Text = "Add/Edit in Custom Strategies")
+                                                           End Function)
+        Assert.NotNull(loItem)
+        FrontEndSession.OnUi(Sub() loForm.BeginInvoke(New Action(Sub() GetType(ToolStripItem).GetMethod("OnClick", Hidden).Invoke(loItem, {EventArgs.Empty}))))
+        Dim loEditor As Form = WaitForForm("frmSpreadDefinition2")
+        Dim loGrid = CType(Member(loEditor, "SettingsGrid"), DALLEDEX.T4Grid.T4Grid)
+        Dim loLegs = FrontEndSession.OnUi(Function() loGrid.Rows.Cast(Of DALLEDEX.T4Grid.GridRow).Where(Function(r) CStr(r(4)) = "Fixed Market (optional)").ToList())
+        Assert.Equal(2, loLegs.Count)
+        Assert.True(FrontEndSession.OnUi(Function() loGrid.Columns("Value").Width > loGrid.Columns("Parameter").Width), "no room for the values")
+        Dim loCell As Drawing.Rectangle = FrontEndSession.OnUi(Function() loGrid.GetCellRect(loLegs(0), loGrid.Columns("Value")))
+        Dim loClick As New MouseEventArgs(MouseButtons.Left, 1, loCell.X + loCell.Width \ 2, loCell.Y + loCell.Height \ 2, 0)
+        FrontEndSession.Raise(loGrid, "OnMouseDown", loClick)
+        FrontEndSession.Raise(loGrid, "OnMouseUp", loClick)
+        Assert.IsType(Of T4Spreader.Configuration.Editors.MarketPickerEditor)(FrontEndSession.OnUi(Function() loGrid.ActiveEditor))
+
+        ' The picks as the picker commits them: the first leg (sold) Q27, the second (bought) N27; then OK.
+        FrontEndSession.OnUi(Sub()
+                                 loGrid.EndGridEdit(True)
+                                 For i As Integer = 0 To 1
+                                     CType(loLegs(i)(2), DALLEDEX.T4Grid.Configuration.ConfigParameter).UpdateValue(New T4Spreader.Configuration.Editors.MarketPickerEditor.MarketPickerValue("NYMEX", "CL", If(i = 0, "XNYMEX CL (Q27)", "XNYMEX CL (N27)")))
+                                 Next
+                                 loEditor.BeginInvoke(New Action(Sub() GetType(Control).GetMethod("OnClick", Hidden).Invoke(Member(loEditor, "btnOK"), {EventArgs.Empty})))
+                             End Sub)
+        Dim loSpread As T4Spreader.Defintion.SpreadDefinition = Nothing
+        Assert.True(FrontEndSession.WaitFor(Function()
+                                                loSpread = T4Spreader.Spreader.SpreadDefinitions.FirstOrDefault(Function(d) d.SyntheticID = "SM_NYMEX_CL")
+                                                Return loSpread IsNot Nothing
+                                            End Function), "spread not saved")
+        Assert.Equal({"XNYMEX CL (Q27)", "XNYMEX CL (N27)"}, loSpread.Legs.Select(Function(l) l.MarketID).ToArray())
+        Assert.Equal("-L1 + L2", loSpread.StrategyFormula)
+        Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.OpenForms("frmSpreadDefinition2").Count = 0), "definition window still open")
+        T4Spreader.Spreader.DeleteSpread(loSpread, True)
+        FrontEndSession.OnUi(Sub() loForm.Close())
+    End Sub
+
+    ''' <summary>
     ''' The workspace keeps the spread matrix and the forward curves with their contract: each window's element
     ''' from the saved workspace opens the window again on CL.
     ''' </summary>

@@ -429,12 +429,12 @@ Public Class ForwardCurveDisplay
             ' exchanges whose description contains "eurex" in any case.
             If poMarket.ContractType <> ContractType.FutureOption AndAlso poMarket.Exchange.Description.ToLower.IndexOf("eurex") = -1 Then
                 ' Custom strategies are offered for spreads, butterflies, cracks, crushes, and
-                ' outright futures only.
+                ' outright futures only (an outright comes with StrategyType None, as CurveLink reads it).
                 If poMarket.StrategyType = StrategyType.Spread Or
                         poMarket.StrategyType = StrategyType.Butterflies Or
                         poMarket.StrategyType = StrategyType.Crack Or
                         poMarket.StrategyType = StrategyType.Crush Or
-                        (poMarket.StrategyType = StrategyType.Outright And poMarket.ContractType = ContractType.Future) Then
+                        ((poMarket.StrategyType = StrategyType.Outright Or poMarket.StrategyType = StrategyType.None) And poMarket.ContractType = ContractType.Future) Then
 
                     ' Strategy-role users get the trade entries. Quote-role users get a quotes
                     ' entry in its place. Users in neither role get no custom-strategy items.
@@ -800,11 +800,13 @@ Public Class ForwardCurveDisplay
                         End If
                     Else
                         ' The add handler shows its own confirmation. The definition is then
-                        ' looked up again, and the editor opens only if the add left one under the
-                        ' key.
+                        ' looked up again; one the spreader refused (an outright's legs have no
+                        ' markets yet) opens as its template, whose legs are picked in the editor,
+                        ' and its OK validates it.
                         CustomStrategiesAddStrategy_ToolStripItem_Click(sender, e)
 
                         Dim loDefinition As T4Spreader.Defintion.SpreadDefinition = T4Spreader.Spreader.GetStrategy(lsKey)
+                        If loDefinition Is Nothing Then loDefinition = CreateStrategy(loMarket, lsKey, "CustomStrategyMatrix_" & lsID)
                         If loDefinition IsNot Nothing Then
                             Dim loSpreadForm As New frmSpreadDefinition2(loDefinition, False, False)
                             loSpreadForm.StartPosition = FormStartPosition.Manual

@@ -2,7 +2,8 @@ Imports DALLEDEX.T4Grid.Configuration
 Imports DALLEDEX.T4Spreader
 
 ''' <summary>
-''' The strategy definition editor: the definition's settings in a configuration grid. The edits go
+''' The strategy definition editor: the definition's settings, its market generation and its legs
+''' (each with its fixed market, in the spreader's market picker) in a configuration grid. The edits go
 ''' to a copy; OK checks it and hands it to the spreader (which replaces the strategy, or adds it),
 ''' Cancel leaves the strategy as it was.
 ''' </summary>
@@ -10,8 +11,9 @@ Public Class frmSpreadDefinition2
     Inherits frmTheme
     Implements IConfigHost
 
-    Private ReadOnly moContext As New ConfigContext
+    Private ReadOnly moContext As ConfigContext = Spreader.CContext
     Private ReadOnly moDefinition As Defintion.SpreadDefinition
+    Private ReadOnly moMarketCreation As MarketCreationParamWrapper
     Private moConfigGridController As ConfigurationGridController
 
     Friend WithEvents SettingsGrid As T4Grid.T4Grid
@@ -25,6 +27,7 @@ Public Class frmSpreadDefinition2
     Public Sub New(ByVal poDefinition As Defintion.SpreadDefinition, ByVal pbNewStrategy As Boolean, ByVal pbReadOnly As Boolean)
         MyBase.New()
         moDefinition = poDefinition.Copy(poDefinition.SyntheticID)
+        moMarketCreation = New MarketCreationParamWrapper(moDefinition)
         InitializeComponent()
         btnOK.Visible = Not pbReadOnly
         Text = String.Format("{0} - {1}", ResourceManager.GetResourceString(Me.GetType(), If(pbNewStrategy, "New Strategy", "Edit Strategy")), poDefinition.Description)
@@ -44,6 +47,7 @@ Public Class frmSpreadDefinition2
         SuspendLayout()
 
         SettingsGrid.Dock = DockStyle.Fill
+        SettingsGrid.Size = New Size(442, 374)
         SettingsGrid.Name = "SettingsGrid"
         SettingsGrid.TabIndex = 0
 
@@ -118,6 +122,10 @@ Public Class frmSpreadDefinition2
     Public Function GetConfigurationParameters() As IEnumerable(Of ConfigParameter) Implements IConfigHost.GetConfigurationParameters
         Dim loBuild = New ConfigBuilder(Me, ConfigContext)
         loBuild.AddComponent(moDefinition)
+        loBuild.AddComponent(moMarketCreation)
+        For Each loLeg As Defintion.SpreadLegDefinition In moDefinition.Legs
+            loBuild.AddComponent(loLeg)
+        Next
         Return loBuild
     End Function
 End Class
