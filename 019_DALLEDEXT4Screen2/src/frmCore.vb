@@ -620,6 +620,9 @@ Public Class frmCore
 			' owner only in moOwner, not as the real Win32 owner. With OwnerFormEnabled off, the
 			' form has no owner at all.
 			If Not Me Is GlobalCore.Forms.MainForm AndAlso Not MyBase.IsMdiChild Then
+				' The owner it has already is kept: under Mono a shown window taken from its owner
+				' (MyBase.Owner = Nothing) is parked under a hidden parent and never shows again.
+				If Value Is If(moOwner, MyBase.Owner) Then Exit Property
 				moOwner = Nothing
 				MyBase.Owner = Nothing
 

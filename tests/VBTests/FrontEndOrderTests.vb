@@ -417,14 +417,24 @@ Public Class FrontEndOrderTests
         End Try
     End Sub
 
-    ''' <summary>The visible order ticket (frmOrderTicket) once the call has put its orders in it.</summary>
+    ''' <summary>The visible order ticket (frmOrderTicket) once the call has put its orders in it and it shows.</summary>
     Private Shared Function WaitForTicket(ByVal psMode As String) As Form
         Dim loTicket As Form = Nothing
         Assert.True(FrontEndSession.WaitFor(Function()
                                                 loTicket = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.GetType().Name = "frmOrderTicket" AndAlso f.Visible AndAlso f.Text.StartsWith(psMode))
                                                 Return loTicket IsNot Nothing AndAlso CType(Member(Member(loTicket, "otTicket"), "lvOrders"), ListView).Items.Count > 0
                                             End Function), "no " & psMode & " ticket with the order")
+        Assert.True(FrontEndSession.WaitFor(Function() IsViewable(loTicket)), psMode & " ticket visible but not on the screen")
         Return loTicket
+    End Function
+
+    ''' <summary>Whether the X server shows the window (Mono's X11 driver: the window and each of its parents mapped).</summary>
+    Private Shared Function IsViewable(ByVal poForm As Form) As Boolean
+        Dim loX11 As Type = GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUIX11")
+        Dim laArgs() As Object = {loX11.GetField("DisplayHandle", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), poForm.Handle,
+                                  Activator.CreateInstance(GetType(Form).Assembly.GetType("System.Windows.Forms.XWindowAttributes"))}
+        loX11.GetMethod("XGetWindowAttributes", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, laArgs)
+        Return laArgs(2).GetType().GetField("map_state", Hidden).GetValue(laArgs(2)).ToString() = "IsViewable"
     End Function
 
     ''' <summary>
@@ -509,7 +519,8 @@ Public Class FrontEndOrderTests
     ''' <summary>
     ''' The order ticket: a new order handed to it (Core.NewOrderDialog, as the boards do) is shown,
     ''' its volume edited and Submit sends it; the working order handed back for revision
-    ''' (Core.ReviseOrderDialog, as the order book's Revise does) is revised by Submit.
+    ''' (Core.ReviseOrderDialog, as the order book's Revise does) shows the same ticket again on the
+    ''' screen, and is revised by Submit.
     ''' </summary>
     <Fact>
     Public Sub OrderTicket_SubmitsTheNewOrderAndRevisesIt()
