@@ -202,6 +202,7 @@ Partial Public Class ClientSession
                 .UserID = moUser.UserID,
                 .Session = Me,
                 .Triggered = Not (oItem.PriceType = PriceType.StopMarket OrElse oItem.PriceType = PriceType.StopLimit)}
+            If HoldsExit(poMsg, oAccount, oOrder) Then Continue For
             Dim sReject As String = CheckOrder(oAccount, oBook, oItem)
             ' A valid order on a market the data file marks RejectOrders is rejected by the exchange:
             ' that answer keeps the Rejected status, the server's own checks finish the order.
@@ -290,6 +291,7 @@ Partial Public Class ClientSession
         RecordHistory(poOrder, penChange, psDetail)
         SendOrderUpdate(poAccount, OrderUpdate(poOrder, penChange, psDetail))
         moServer.PublishMarket(oBook, New List(Of BookTrade))
+        poOrder.Session.FollowEntry(poAccount, poOrder)
     End Sub
 
     Private Sub ProcessStatusRequest(poMsg As MsgOrderStatusRequest)

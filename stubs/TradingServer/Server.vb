@@ -164,6 +164,8 @@ Public Class Server
             For Each oOther In oOrders.Where(Function(o) o.OcoGroup IsNot Nothing).SelectMany(Function(o) o.OcoGroup).Where(Function(o) o.WorkingVolume > 0 AndAlso Not oOrders.Contains(o)).ToList
                 oOther.Session.PullOrder(oAccount, oOther, OrderChange.Cancelled, "OCO: another order of the group filled")
             Next
+            ' A fill of an Auto OCO entry sets its exits working.
+            oOrders.ForEach(Sub(o) o.Session.FollowEntry(oAccount, o))
         Next
     End Sub
 

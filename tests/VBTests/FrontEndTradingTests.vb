@@ -268,4 +268,58 @@ Public Class FrontEndTradingTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The pad's Auto OCO (SI-1001, ES Jun27): a ladder click sends the entry with its two exits of
+    ''' the other side, held; once the entry fills they work for its volume, the limit the pad's
+    ''' profit distance above the fill price, the stop its loss distance below it.
+    ''' </summary>
+    <Fact>
+    Public Sub ContractWindow_AutoOCOExitsFollowTheEntrysFill()
+        Const ES As String = "XCME_Eq ES (M27)"
+        Const Hidden As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        Dim loCore As Core = FrontEndSession.Core
+        Assert.True(FrontEndSession.WaitFor(Function() loCore.Host.AccountData.Accounts("00000000-0000-0000-0000-000000001001") IsNot Nothing AndAlso loCore.Host.MarketData.GetContract("CME_Eq", "ES") IsNot Nothing), "no SI-1001 or ES")
+        Dim loAccount As DALLEDEX.APIPlus.Account = loCore.Host.AccountData.Accounts("00000000-0000-0000-0000-000000001001")
+        For Each loOld As Form In FrontEndSession.OpenForms("frmContract")
+            FrontEndSession.OnUi(Sub() loOld.Close())
+        Next
+        FrontEndSession.OnUi(Sub() loCore.NewContractWindow(Nothing, loCore.Host.MarketData.GetContract("CME_Eq", "ES"), ES, "00000000-0000-0000-0000-000000001001"))
+        Dim loForm As ContractWindow.frmContract = WaitForContractWindow()
+        Dim loPad As VolumeButtons = CType(GetType(ContractWindow.frmContract).GetProperty("vbPad", Hidden).GetValue(loForm), VolumeButtons)
+        Dim loMarket As DALLEDEX.APIPlus.Market = loForm.Market
+        Dim loTick As Price = loMarket.MinPriceIncrement
+        Dim loNew As New List(Of DALLEDEX.APIPlus.Order)
+        Try
+            Assert.True(FrontEndSession.WaitFor(Function() loMarket.GetDepth() IsNot Nothing AndAlso loMarket.GetDepth().Offers.Count > 0 AndAlso loPad.PriceType = DALLEDEX.PriceType.Market), "no book, or the pad not loaded")
+            FrontEndSession.OnUi(Sub()
+                                     loPad.LeftVolume = 1
+                                     loPad.SetOrderType(DALLEDEX.PriceType.Market, False, OrderLink.AutoOCO, False, Nothing, False, Nothing, False)
+                                     Dim loBar As AutoOCOBar = CType(GetType(VolumeButtons).GetProperty("AutoOCOBar", Hidden).GetValue(loPad), AutoOCOBar)
+                                     loBar.LimitDistance = loTick * 4D
+                                     loBar.StopDistance = loTick * 6D
+                                 End Sub)
+            Dim loBefore As HashSet(Of String) = FrontEndSession.OnUi(Function() New HashSet(Of String)(loAccount.Positions(loMarket).Orders.Cast(Of DALLEDEX.APIPlus.Order).Select(Function(o) o.UniqueID)))
+            ' A buy two ticks over the best offer fills at once.
+            FrontEndSession.OnUi(Sub() GetType(ContractWindow.frmContract).GetMethod("ladMarket_OrderRequest", Hidden).Invoke(loForm, New Object() {FrontEndSession.Member(loForm, "ladMarket"),
+                                     New DALLEDEX.T4Controls.MarketLadder.LadderOrderRequestEventArgs(loMarket, BuySell.Buy, loMarket.GetDepth().Offers.GetByIndex(0).Price.Value.AddIncrements(loMarket, 2), Nothing, MouseButtons.Left)}))
+            Assert.True(FrontEndSession.WaitFor(Function()
+                                                    loNew = loAccount.Positions(loMarket).Orders.Cast(Of DALLEDEX.APIPlus.Order).Where(Function(o) Not loBefore.Contains(o.UniqueID)).ToList()
+                                                    Return loNew.Count = 3 AndAlso loNew.Where(Function(o) o.BuySell = BuySell.Sell AndAlso o.Status = OrderStatus.Working).Count() = 2
+                                                End Function), "no entry with its two exits working: " & loNew.Count & " orders")
+            Dim loFill As Price = loNew.Single(Function(o) o.BuySell = BuySell.Buy).Trades.AverageFillPrice.Value
+            Dim loLimit As DALLEDEX.APIPlus.Order = loNew.Single(Function(o) o.PriceType = DALLEDEX.PriceType.Limit AndAlso o.BuySell = BuySell.Sell)
+            Dim loStop As DALLEDEX.APIPlus.Order = loNew.Single(Function(o) o.PriceType = DALLEDEX.PriceType.StopMarket)
+            Assert.Equal(CType(loFill + loTick * 4D, Price?), loLimit.CurrentLimitPrice)
+            Assert.Equal(CType(loFill - loTick * 6D, Price?), loStop.CurrentStopPrice)
+            Assert.True(loLimit.CurrentVolume = 1 AndAlso loStop.CurrentVolume = 1, "exit volumes " & loLimit.CurrentVolume & ", " & loStop.CurrentVolume)
+        Finally
+            FrontEndSession.OnUi(Sub()
+                                     Dim loRevise As DALLEDEX.APIPlus.OrderRevise = loCore.Host.AccountData.OrderRevise()
+                                     loNew.Where(Function(o) o.IsWorking).ToList().ForEach(Sub(o) loRevise.Add(o))
+                                     If loRevise.Count > 0 Then loRevise.Pull()
+                                     loForm.Close()
+                                 End Sub)
+        End Try
+    End Sub
+
 End Class

@@ -170,10 +170,27 @@ Namespace ContractWindow
                 loSubmit.Add(moPosition.Account, e.Market, e.BuySell, lePriceType, leTime, liVolume, loLimit, loStop,
                              OpenClose.IsNotApplicable, "", Nothing, vbPad.Activation, GlobalCore.IsPrimaryUser,
                              If(vbPad.IsMaxShow, vbPad.MaxShow, 0))
+                If vbPad.Orderlink = OrderLink.AutoOCO Then AddAutoOCOExits(loSubmit, e, leTime)
                 GlobalCore.SubmitOrder(Me, loSubmit)
             Catch ex As Exception
                 TraceException(TraceLevel.Error, ex, "", "")
             End Try
+        End Sub
+
+        ''' <summary>
+        ''' The pad's Auto OCO: the clicked order is the trigger, and a held limit (profit) and a held
+        ''' stop (loss) of the other side follow its fill. As 012 carries them (OrderLink.AutoOCO, the
+        ''' held orders of zero volume), their prices are the pad's distances from the fill price:
+        ''' above it for the limit after a buy, below it for the stop.
+        ''' </summary>
+        Private Sub AddAutoOCOExits(ByVal poSubmit As APIPlus.OrderSubmit, ByVal e As LadderOrderRequestEventArgs, ByVal peTime As TimeType)
+            Dim liSide As Integer = If(e.BuySell = BuySell.Buy, 1, -1)
+            Dim leExit As BuySell = If(e.BuySell = BuySell.Buy, BuySell.Sell, BuySell.Buy)
+            poSubmit.OrderLink = OrderLink.AutoOCO
+            poSubmit.Add(moPosition.Account, e.Market, leExit, PriceType.Limit, peTime, 0, liSide * vbPad.AOCOLimitDistance.GetValueOrDefault(),
+                         poActivation:=New Activation(e.Market, ActivationType.Hold))
+            poSubmit.Add(moPosition.Account, e.Market, leExit, PriceType.StopMarket, peTime, 0, poStopPrice:=-liSide * vbPad.AOCOStopDistance.GetValueOrDefault(),
+                         poTrailPrice:=vbPad.AOCOTrailDistance, poActivation:=New Activation(e.Market, ActivationType.Hold))
         End Sub
 
         Private Sub vbPad_PullOrders() Handles vbPad.PullOrders
