@@ -137,6 +137,12 @@ Public Class FrontEndTradingTests
                                 Next
                             End SyncLock
                         End Sub
+        ' The orders added so far (they are added on the API's thread).
+        Dim Taken = Function()
+                        SyncLock loOrders
+                            Return loOrders.ToArray()
+                        End SyncLock
+                    End Function
         AddHandler loAccount.OrderAdded, loOnAdded
 
         For Each loOld As Form In FrontEndSession.OpenForms("frmContract")
@@ -168,7 +174,7 @@ Public Class FrontEndTradingTests
                                  End Sub)
 
             loClick(BuySell.Buy, loBid, MouseButtons.Left)
-            Assert.True(FrontEndSession.WaitFor(Function() loOrders.Count = 1 AndAlso loOrders(0).Status = OrderStatus.Working), "left click: no working order")
+            Assert.True(FrontEndSession.WaitFor(Function() Taken().Length = 1 AndAlso Taken()(0).Status = OrderStatus.Working), "left click: no working order")
             Assert.Equal(DALLEDEX.PriceType.Limit, loOrders(0).PriceType)
             Assert.Equal(BuySell.Buy, loOrders(0).BuySell)
             Assert.Equal(2, loOrders(0).CurrentVolume)
@@ -182,7 +188,7 @@ Public Class FrontEndTradingTests
             Assert.Equal(DepthLevels.All, loMarket.DepthLevels)
 
             loClick(BuySell.Sell, loOffer, MouseButtons.Right)
-            Assert.True(FrontEndSession.WaitFor(Function() loOrders.Count = 2 AndAlso loOrders(1).Status = OrderStatus.Working), "right click: no working order")
+            Assert.True(FrontEndSession.WaitFor(Function() Taken().Length = 2 AndAlso Taken()(1).Status = OrderStatus.Working), "right click: no working order")
             Assert.Equal(5, loOrders(1).CurrentVolume)
             Assert.Equal(BuySell.Sell, loOrders(1).BuySell)
 
@@ -193,13 +199,13 @@ Public Class FrontEndTradingTests
             Assert.Equal(DALLEDEX.PriceType.StopLimit, loPad.PriceType)
             Dim loStop As Price = loOffer.AddIncrements(loMarket, 8)
             loClick(BuySell.Buy, loStop, MouseButtons.Left)
-            Assert.True(FrontEndSession.WaitFor(Function() loOrders.Count = 3 AndAlso loOrders(2).Status = OrderStatus.Working AndAlso loOrders(2).CurrentStopPrice.HasValue), "stop-limit click: no working order")
+            Assert.True(FrontEndSession.WaitFor(Function() Taken().Length = 3 AndAlso Taken()(2).Status = OrderStatus.Working AndAlso Taken()(2).CurrentStopPrice.HasValue), "stop-limit click: no working order")
             Assert.Equal(DALLEDEX.PriceType.StopLimit, loOrders(2).PriceType)
             Assert.Equal(CType(loStop, Price?), loOrders(2).CurrentStopPrice)
             Assert.Equal(CType(loStop.AddIncrements(loMarket, 4), Price?), loOrders(2).CurrentLimitPrice)
 
             FrontEndSession.OnUi(Sub() GetType(Control).GetMethod("OnClick", Hidden).Invoke(GetType(VolumeButtons).GetProperty("bbPull", Hidden).GetValue(loPad), New Object() {EventArgs.Empty}))
-            Assert.True(FrontEndSession.WaitFor(Function() loOrders.All(Function(o) o.Status <> OrderStatus.Working)), "orders still working after Pull")
+            Assert.True(FrontEndSession.WaitFor(Function() Taken().All(Function(o) o.Status <> OrderStatus.Working)), "orders still working after Pull")
         Finally
             RemoveHandler loAccount.OrderAdded, loOnAdded
             FrontEndSession.OnUi(Sub() loForm.Close())
