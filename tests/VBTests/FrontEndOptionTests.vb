@@ -446,4 +446,27 @@ Public Class FrontEndOptionTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Windows > Options Sheet: OK in the expiry picker with no expiry chosen opens no sheet (the next sheet,
+    ''' on the ES expiries, is the only one).
+    ''' </summary>
+    <Fact>
+    Public Sub OptionsSheet_ExpiryPickerLeftEmptyOpensNoSheet()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loES As Contract = Contract(loCore, "CME_EqOp", "ES")
+        CloseAll("frmOptionSheet")
+        Try
+            FrontEndSession.OnUi(Sub()
+                                     FrontEndSession.ClickOKWhenShown("frmContractExpiryPicker2")
+                                     loCore.Forms.MainForm.OpenWindow(T4ClientWindow.OptionsSheet)
+                                     loCore.NewOptionSheetWindow(Nothing, loES.Expiries.ToList())
+                                 End Sub)
+            Dim loForm As Form = Nothing
+            OpenedGrid("frmOptionSheet", "OptionsGrid", loForm)
+            Assert.Contains("E-mini S&P 500 Options", FrontEndSession.OnUi(Function() loForm.Text))
+        Finally
+            CloseAll("frmOptionSheet")
+        End Try
+    End Sub
+
 End Class

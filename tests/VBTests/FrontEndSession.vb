@@ -160,6 +160,21 @@ Public NotInheritable Class FrontEndSession
         Return loForm
     End Function
 
+    ''' <summary>
+    ''' Clicks OK (cmdOK) of the window of the class once it shows: call on the UI thread before the call that
+    ''' opens it (a modal picker).
+    ''' </summary>
+    Public Shared Sub ClickOKWhenShown(ByVal psClassName As String)
+        Dim loTimer As New Timer With {.Interval = 200}
+        AddHandler loTimer.Tick, Sub()
+                                     Dim loPicker As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.GetType().Name = psClassName AndAlso f.Visible)
+                                     If loPicker Is Nothing Then Exit Sub
+                                     loTimer.Stop()
+                                     CType(loPicker.Controls.Find("cmdOK", True)(0), Button).PerformClick()
+                                 End Sub
+        loTimer.Start()
+    End Sub
+
     ''' <summary>The control of the name inside the parent.</summary>
     Public Shared Function Find(Of T As Control)(ByVal poParent As Control, ByVal psName As String) As T
         Return FrontEndSession.OnUi(Function() CType(poParent.Controls.Find(psName, True).First(), T))

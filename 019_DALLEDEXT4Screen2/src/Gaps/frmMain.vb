@@ -146,7 +146,7 @@ Partial Public Class frmMain
                 If loContract IsNot Nothing Then GlobalCore.NewAdvancedOptionBoardWindow(Nothing, loContract, "", "")
             Case T4ClientWindow.OptionsSheet
                 Dim loList As List(Of APIPlus.ContractExpiry) = Nothing
-                If GlobalCore.Host.MarketData.ContractExpiryPicker(loList, lsTitle, GetResourceString(Me.GetType, "Please select the contract expiry months", ResourceStringFormatType.ucfirst), Nothing, Nothing) AndAlso loList IsNot Nothing Then
+                If GlobalCore.Host.MarketData.ContractExpiryPicker(loList, lsTitle, GetResourceString(Me.GetType, "Please select the contract expiry months", ResourceStringFormatType.ucfirst), Nothing, Nothing) AndAlso loList IsNot Nothing AndAlso loList.Count > 0 Then
                     GlobalCore.NewOptionSheetWindow(Nothing, loList)
                 End If
             Case T4ClientWindow.QuoteBoard : GlobalCore.NewQuoteBoardWindow(Nothing)
