@@ -41,8 +41,8 @@ Public Class TIY
         Try
             Dim days As Double? = GetTimeInDays(market, expirydatetype, adjustdte, dtecalctype, usepriortradedate)
             If days.HasValue Then
-                ' Unlike the overload taking days, any type other than Calendar divides by 261
-                ' here.
+                ' Unlike the overload taking days, any type other than Calendar or Default
+                ' divides by 261 here.
                 tid = days.Value / GetDaysInAYear(dtecalctype)
             End If
             tiy = Math.Max(tid, 0.00000001)
@@ -120,7 +120,7 @@ Public Class TIY
         Dim numdays As Integer = 0
         Try
             Select Case dtecalctype
-                Case DaysToExpiryCalculationType.Calendar
+                Case DaysToExpiryCalculationType.Calendar, DaysToExpiryCalculationType.Default
                     numdays = 365
                 Case Else
                     numdays = 261

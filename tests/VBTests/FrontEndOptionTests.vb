@@ -447,6 +447,22 @@ Public Class FrontEndOptionTests
     End Sub
 
     ''' <summary>
+    ''' The series' default day count (DaysToExpiryCalculationType.Default) means one thing: calendar days over
+    ''' a 365-day year, as the models take them (the ES expiry's time is its days to expiry / 365, not / 261).
+    ''' </summary>
+    <Fact>
+    Public Sub SeriesDefaultTimeToExpiry_IsCalendarDaysOverA365DayYear()
+        Dim loES As Contract = Contract(FrontEndSession.Core, "CME_EqOp", "ES")
+        Dim loExpiry As ContractExpiry = Nothing
+        Dim loProfile As VolatilityProfileBase = Nothing
+        Assert.True(loES.Expiries.TryGetFirstExpiry(loExpiry) AndAlso loES.AutoSeries.TryGetProfile(loExpiry.ExpiryDate, loProfile))
+        Assert.Equal(DaysToExpiryCalculationType.Default, loProfile.Series.Config.DTECalcType)
+        Dim ldDays As Double = loProfile.Model.GetTimeInDays().Value
+        Assert.InRange(ldDays, 1, 1000)
+        Assert.Equal(ldDays / 365, loProfile.Model.GetTimeInYears().Value, 9)
+    End Sub
+
+    ''' <summary>
     ''' Windows > Options Sheet: OK in the expiry picker with no expiry chosen opens no sheet (the next sheet,
     ''' on the ES expiries, is the only one).
     ''' </summary>
