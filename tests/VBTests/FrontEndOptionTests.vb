@@ -44,6 +44,13 @@ Public Class FrontEndOptionTests
         Return Shown(poGrid).Single(Function(r) r("0") = psLine).Where(Function(c) c.Key <> "0" AndAlso c.Key <> "1").Select(Function(c) c.Value).ToList()
     End Function
 
+    ''' <summary>The grid of a new options sheet on the ES expiries.</summary>
+    Private Shared Function OpenedSheet(ByVal poCore As Core, ByRef poForm As Form) As DALLEDEX.T4Grid.T4Grid
+        Dim loES As Contract = Contract(poCore, "CME_EqOp", "ES")
+        FrontEndSession.OnUi(Sub() poCore.NewOptionSheetWindow(Nothing, loES.Expiries.ToList()))
+        Return OpenedGrid("frmOptionSheet", "OptionsGrid", poForm)
+    End Function
+
     Private Shared Function IsPrice(ByVal psText As String) As Boolean
         Dim ld As Decimal
         Return Decimal.TryParse(psText, Globalization.NumberStyles.Number, Globalization.CultureInfo.InvariantCulture, ld) AndAlso ld > 0
@@ -442,6 +449,50 @@ Public Class FrontEndOptionTests
             FrontEndSession.OnUi(Sub() loGrid.Parent.Height += 1)
             Assert.True(FrontEndSession.WaitFor(lfStarted, 5000), "a cell in view after a resize does not calculate")
         Finally
+            CloseAll("frmOptionSheet")
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Every profile carries the option windows' settings of it: the sheet's futures steps move the underlying's
+    ''' sheet price from the live one by the profile's futures increment, its volatility steps move the curve
+    ''' by the volatility increment, and model management's right panel edits the profile's skew and increments.
+    ''' </summary>
+    <Fact>
+    Public Sub OptionsSheet_FuturesAndVolatilityStepsActOnTheProfilesSettings()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loES As Contract = Contract(loCore, "CME_EqOp", "ES")
+        Dim loForm As Form = Nothing
+        Dim loGrid = OpenedSheet(loCore, loForm)
+        Dim loSheet As Control = FrontEndSession.OnUi(Function() loGrid.Parent)
+        Dim loController As Object = FrontEndSession.Member(loSheet, "moGridController")
+        Dim loUnderlying As Market = loES.Expiries.First().UnderlyingMarket
+        Try
+            Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.Member(loController, "Profile") IsNot Nothing AndAlso CType(FrontEndSession.Member(FrontEndSession.Member(loController, "DynamicDataHandler"), "AtTheMoneyCash"), Double?).HasValue), "no live price on the sheet")
+            Dim loProfile = CType(FrontEndSession.Member(loController, "Profile"), VolatilityProfileBase)
+            Dim lfStep = Sub(psButton As String) FrontEndSession.OnUi(Sub() CType(FrontEndSession.Member(loSheet, psButton), Reflection.MethodInfo).Invoke(loSheet, {Nothing, EventArgs.Empty}))
+            Dim lfFutures = Sub(pbUp As Boolean) FrontEndSession.OnUi(Sub() CType(FrontEndSession.Member(loSheet, "IncrementFuturesPrice"), Reflection.MethodInfo).Invoke(loSheet, {pbUp}))
+            lfFutures(True)
+            Dim loUp As DALLEDEX.Price? = loUnderlying.UserStaticPrice
+            Assert.True(loUp.HasValue, "no sheet price after the futures step up")
+            lfFutures(False)
+            Assert.True(loUnderlying.UserStaticPrice.Value < loUp.Value, "the futures step down did not lower the sheet price")
+
+            Dim ldVol As Double = loProfile.Config.Knots.Values(0).Volatility
+            lfStep("btnVolByIncrTickUp_Click")
+            ' One increment (0.001) up, then down, the curve kept to 4 places.
+            Assert.InRange(loProfile.Config.Knots.Values(0).Volatility, ldVol + 0.0005, ldVol + 0.0015)
+            lfStep("btnVolByIncrTickDown_Click")
+            Assert.InRange(loProfile.Config.Knots.Values(0).Volatility, ldVol - 0.0005, ldVol + 0.0005)
+
+            FrontEndSession.OnUi(Sub() loCore.NewModelBuilder(loES, Nothing, ProfileUseType.ModelBuilder))
+            Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.OpenForms("frmModelBuilder2").Count = 1), "no model management window")
+            Dim loBuilder As Form = FrontEndSession.OpenForms("frmModelBuilder2").Single()
+            ' The builder itself, the skew, its increments and the advanced settings.
+            Assert.Equal(4, FrontEndSession.OnUi(Function() CType(CType(FrontEndSession.Member(loBuilder, "GetRightComponents"), Reflection.MethodInfo).Invoke(loBuilder, Nothing), IEnumerable(Of Object)).Count()))
+        Finally
+            loUnderlying.UserStaticPrice = Nothing
+            CloseAll("frmModelBuilder2")
             CloseAll("frmOptionSheet")
         End Try
     End Sub

@@ -142,6 +142,9 @@ Partial Public Class Core
         End If
         Dim lsLicense As String = Trim(ConfigurationManager.AppSettings("AppLicense"))
 
+        ' The option windows' settings of each series and profile go with them wherever 012 makes them.
+        Contract.AttachSeriesConfigEx = AddressOf AttachSeriesConfigEx
+        Contract.AttachProfileConfigEx = AddressOf AttachProfileConfigEx
         moHost = APIPlus.Host.Login(leServer, mcsAppName, lsLicense)
         If moHost Is Nothing Then Return False
         ' The spreader (020) serves the synthetic exchange of this login.
@@ -158,6 +161,26 @@ Partial Public Class Core
         moOrderTicketControler = New OrderTicketControler
         Return True
     End Function
+
+    ''' <summary>The series' option settings (made once), loaded from the node when one is given.</summary>
+    Private Shared Sub AttachSeriesConfigEx(ByVal poContract As Contract, ByVal poSeries As ModelSeriesBase, ByVal poNode As XmlNode)
+        Dim loConfig As OptionSheet.Config.SeriesConfig = Nothing
+        If Not poSeries.Config.TryGetConfigEx(loConfig) Then
+            loConfig = New OptionSheet.Config.SeriesConfig(poSeries.Config)
+            poSeries.Config.SetConfigEx(loConfig)
+        End If
+        If poNode IsNot Nothing Then loConfig.LoadSettings(poNode)
+    End Sub
+
+    ''' <summary>The profile's option settings (made once), loaded from the node when one is given.</summary>
+    Private Shared Sub AttachProfileConfigEx(ByVal poContract As Contract, ByVal poProfile As VolatilityProfileBase, ByVal poNode As XmlNode)
+        Dim loConfig As OptionSheet.Config.ProfileConfig = Nothing
+        If Not poProfile.Config.TryGetConfigEx(loConfig) Then
+            loConfig = New OptionSheet.Config.ProfileConfig(poProfile)
+            poProfile.Config.SetConfigEx(loConfig)
+        End If
+        If poNode IsNot Nothing Then loConfig.LoadSettings(poNode)
+    End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If mbDisposed Then Exit Sub
