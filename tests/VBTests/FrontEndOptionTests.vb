@@ -454,6 +454,35 @@ Public Class FrontEndOptionTests
     End Sub
 
     ''' <summary>
+    ''' The options sheet repaints a cell when it changes (its cell raises Updated on the sheet's calculation
+    ''' ticks): a call's bid, offer or theo drawn once is drawn again with the book's next value.
+    ''' </summary>
+    <Fact>
+    Public Sub OptionsSheet_RepaintsACellWhenItChanges()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loForm As Form = Nothing
+        Dim loGrid = OpenedSheet(loCore, loForm)
+        ' The price last drawn in each cell of those lines (by line and strike column).
+        Dim loDrawn As New Dictionary(Of String, String)
+        Dim loPaint As DALLEDEX.T4Grid.T4Grid.CustomDrawGridCellEventHandler =
+            Sub(sender, e)
+                If {"bidprice_c", "offerprice_c", "theo_c"}.Contains(TryCast(e.Row(0), String)) AndAlso IsPrice(e.FormattedCellValue) Then loDrawn(CStr(e.Row(0)) & e.Column.Name) = e.FormattedCellValue
+            End Sub
+        FrontEndSession.OnUi(Sub() AddHandler loGrid.CustomDrawGridCell, loPaint)
+        Try
+            Dim loFirst As Dictionary(Of String, String) = Nothing
+            Assert.True(FrontEndSession.WaitFor(Function()
+                                                    loFirst = New Dictionary(Of String, String)(loDrawn)
+                                                    Return loFirst.Count > 0
+                                                End Function), "no price drawn")
+            Assert.True(FrontEndSession.WaitFor(Function() loFirst.Any(Function(c) loDrawn(c.Key) <> c.Value), 60000), "no cell drawn again with a new price")
+        Finally
+            FrontEndSession.OnUi(Sub() RemoveHandler loGrid.CustomDrawGridCell, loPaint)
+            CloseAll("frmOptionSheet")
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Every profile carries the option windows' settings of it: the sheet's futures steps move the underlying's
     ''' sheet price from the live one by the profile's futures increment, its volatility steps move the curve
     ''' by the volatility increment, and model management's right panel edits the profile's skew and increments.

@@ -29,6 +29,22 @@ Namespace OptionSheet
         Public Overridable Sub [Stop]()
         End Sub
 
+        ''' <summary>
+        ''' Raises Updated, and the grid repaints the cell's row on its next update: the index is the
+        ''' row's place in the grid's order (the sheet's view order), not the cell's Row.
+        ''' </summary>
+        Public Overrides Sub OnUpdated()
+            MyBase.OnUpdated()
+            Dim liRow As Integer = 0
+            For Each loRow As T4Grid.GridRow In moGrid.Rows
+                If loRow(Column) Is Me Then
+                    moGrid.InvalidateCell(liRow, Column)
+                    Exit For
+                End If
+                liRow += 1
+            Next
+        End Sub
+
         ''' <summary>The grid the cell belongs to.</summary>
         Public ReadOnly Property Grid As T4Grid.T4Grid
             Get
