@@ -25,6 +25,15 @@ Public Class FrontEndStrategyTests
         Return FrontEndSession.OpenForms(psClassName).Last()
     End Function
 
+    ''' <summary>A new Solver 2 window, with the ES future and its 5250 call (poCall) loaded.</summary>
+    Private Shared Function OpenSolver2(ByRef poCall As Market) As Form
+        Dim loCore As Core = FrontEndSession.Core
+        GetMarket(loCore, "CME_Eq", "ES", "XCME_Eq ES (M27)")
+        poCall = GetMarket(loCore, "CME_EqOp", "ES", "XCME_EqOp ES (M27) C 5250")
+        FrontEndSession.OnUi(Sub() loCore.NewOptionStrategySolver2(Nothing))
+        Return WaitForForm("frmOptionStrategySolver2")
+    End Function
+
     ''' <summary>Every cell text of the grid, row by row.</summary>
     Private Shared Function GridTexts(ByVal poGrid As DALLEDEX.T4Grid.T4Grid) As List(Of String())
         Dim loRows As New List(Of String())
@@ -78,6 +87,47 @@ Public Class FrontEndStrategyTests
         FrontEndSession.OnUi(Sub() loSolver.Close())
     End Sub
 
+    ''' <summary>Whether the window shows on the display: Mono keeps Visible True for a window it moved off the screen.</summary>
+    Private Shared Function IsViewable(ByVal poForm As Form) As Boolean
+        Const Flags As Reflection.BindingFlags = Reflection.BindingFlags.Static Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic
+        Dim loX11 As Type = GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUIX11")
+        Dim loHwnd As Type = GetType(Form).Assembly.GetType("System.Windows.Forms.Hwnd")
+        Dim loWindow As Object = loHwnd.GetMethod("ObjectFromHandle", Flags).Invoke(Nothing, {poForm.Handle})
+        Dim loArgs As Object() = {loX11.GetField("DisplayHandle", Flags).GetValue(Nothing), loHwnd.GetProperty("WholeWindow", Flags).GetValue(loWindow), Activator.CreateInstance(GetType(Form).Assembly.GetType("System.Windows.Forms.XWindowAttributes"))}
+        loX11.GetMethod("XGetWindowAttributes", Flags).Invoke(Nothing, loArgs)
+        ' X's map state: 2 is IsViewable (1, IsUnviewable, is mapped under a window that is not).
+        Return CInt(loArgs(2).GetType().GetField("map_state", Flags).GetValue(loArgs(2))) = 2
+    End Function
+
+    ''' <summary>
+    ''' Send To Solver on a FaST board row (its right-click menu) shows the solver window on the screen with the
+    ''' row's option as the strategy (the window was owned again when shown a second time, which Mono answers by
+    ''' moving it off the screen).
+    ''' </summary>
+    <Fact>
+    Public Sub Solver_SendToSolverFromTheFastBoardShowsTheSolver()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loES As Contract = GetMarket(loCore, "CME_EqOp", "ES", "XCME_EqOp ES (M27) C 5250").Contract
+        Dim loBoard As Form = FrontEndSession.OpenWindow("frmFastBoard", Sub() loCore.NewFastBoardWindow(Nothing, loES))
+        Dim loFast As Object = Member(loBoard, "FG")
+        Dim loGrid = CType(Member(loFast, "pgRanking"), DALLEDEX.T4Grid.T4Grid)
+        Try
+            Assert.True(FrontEndSession.WaitFor(Function() loGrid.RowCount = 5), "no snapshot rows")
+            Dim loMarket As Market = FrontEndSession.OnUi(Function()
+                                                              loGrid.SelectRows(loGrid.Rows(0))
+                                                              CType(Member(loFast, "mnuSendToSolver"), ToolStripItem).PerformClick()
+                                                              Return CType(Member(loGrid.Rows(0).RowData(1), "Market"), Market)
+                                                          End Function)
+            Dim loSolver As Form = WaitForForm("frmOptionStrategySolver")
+            Assert.True(FrontEndSession.WaitFor(Function() IsViewable(loSolver)), "the solver is not on the screen")
+            Dim loEditors As IList = CType(Member(loSolver, "moLegEditors"), IList)
+            Assert.Same(loMarket, FrontEndSession.OnUi(Function() Member(Member(loEditors(0), "Leg"), "Market")))
+            FrontEndSession.OnUi(Sub() loSolver.Close())
+        Finally
+            FrontEndSession.OnUi(Sub() loBoard.Close())
+        End Try
+    End Sub
+
     ''' <summary>
     ''' Solver 2: a leg on the ES options contract (as the contract picker of its first Add Leg gives it)
     ''' starts at an option of the first expiry, bought once; the next Add Leg adds the next strike up of
@@ -85,11 +135,8 @@ Public Class FrontEndStrategyTests
     ''' </summary>
     <Fact>
     Public Sub Solver2_AddLegBuildsTheLegsFromTheESOptions()
-        Dim loCore As Core = FrontEndSession.Core
-        GetMarket(loCore, "CME_Eq", "ES", "XCME_Eq ES (M27)")
-        Dim loCall As Market = GetMarket(loCore, "CME_EqOp", "ES", "XCME_EqOp ES (M27) C 5250")
-        FrontEndSession.OnUi(Sub() loCore.NewOptionStrategySolver2(Nothing))
-        Dim loSolver As Form = WaitForForm("frmOptionStrategySolver2")
+        Dim loCall As Market = Nothing
+        Dim loSolver As Form = OpenSolver2(loCall)
         Dim loGrid = CType(Member(loSolver, "pgStrategies"), DALLEDEX.T4Grid.T4Grid)
         Assert.Equal(3, FrontEndSession.OnUi(Function() loGrid.RowCount))
 
@@ -109,6 +156,47 @@ Public Class FrontEndStrategyTests
         Assert.Equal(BuySell.Buy, CType(Member(Member(loRows(1), "moStrategyLeg"), "BuySell"), BuySell))
         Assert.True(FrontEndSession.WaitFor(Function() loGrid.RowCount = 5, 5000), "grid rows " & FrontEndSession.OnUi(Function() loGrid.RowCount))
         FrontEndSession.OnUi(Sub() loSolver.Close())
+    End Sub
+
+    ''' <summary>
+    ''' Solver 2 follows its strategy: Add Leg with nothing picked in its contract picker adds no leg (and throws
+    ''' nothing); with two ES options as legs, the summary row and the legs' rows show the strategy's theoretical
+    ''' values and days to expiry once it is calculated; the Buy/Sell editor lists each side once (BuySell's
+    ''' aliases are one value).
+    ''' </summary>
+    <Fact>
+    Public Sub Solver2_RowsFollowTheStrategy()
+        Dim loCall As Market = Nothing
+        Dim loSolver As Form = OpenSolver2(loCall)
+        Dim loGrid = CType(Member(loSolver, "pgStrategies"), DALLEDEX.T4Grid.T4Grid)
+        Dim loRows As IList = CType(Member(loSolver, "moStrategyLegGridRows"), IList)
+        Dim loOnAddLeg = CType(Member(loSolver, "OnAddLeg"), Reflection.MethodInfo)
+        Dim loTraces As New IO.StringWriter
+        Dim loListener As New TextWriterTraceListener(loTraces)
+        Trace.Listeners.Add(loListener)
+        Try
+            FrontEndSession.OnUi(Sub()
+                                     FrontEndSession.ClickOKWhenShown("frmContractMultiPicker2")
+                                     loOnAddLeg.Invoke(loSolver, New Object() {Nothing})
+                                 End Sub)
+            Assert.Equal(0, FrontEndSession.OnUi(Function() loRows.Count))
+            Assert.DoesNotContain("OnAddLeg", loTraces.ToString())
+
+            FrontEndSession.OnUi(Sub()
+                                     loRows.Add(Activator.CreateInstance(loRows.GetType().GetGenericArguments()(0), loCall.Contract, Member(loSolver, "moCalculationTimer")))
+                                     loOnAddLeg.Invoke(loSolver, New Object() {Nothing})
+                                 End Sub)
+            Dim loIDs As List(Of Object) = {Member(Member(loSolver, "moStrategyItemGridRow"), "ID")}.Concat(loRows.Cast(Of Object).Select(Function(r) Member(r, "ID"))).ToList()
+            Assert.True(FrontEndSession.WaitFor(Function() loIDs.All(Function(id) loGrid.FindRow(id) IsNot Nothing AndAlso loGrid.FindRow(id).GetCellDisplayValue("Theo") <> "")),
+                        "theos: " & String.Join(" | ", FrontEndSession.OnUi(Function() loIDs.Select(Function(id) If(loGrid.FindRow(id)?.GetCellDisplayValue("Theo"), "no row")).ToList())))
+            Assert.True(FrontEndSession.OnUi(Function() CDbl(Member(Member(loSolver, "moStrategyItemGridRow"), "DTE"))) > 0)
+
+            Dim loSides = FrontEndSession.OnUi(Function() New DALLEDEX.T4Grid.UserEdit.Editors.EnumEditor(Of BuySell)().Items.Cast(Of DALLEDEX.T4Grid.Configuration.EnumValue).Select(Function(v) CType(v.Value, BuySell)).ToArray())
+            Assert.Equal({BuySell.Undefined, BuySell.Buy, BuySell.Sell}, loSides)
+        Finally
+            Trace.Listeners.Remove(loListener)
+            FrontEndSession.OnUi(Sub() loSolver.Close())
+        End Try
     End Sub
 
     ''' <summary>

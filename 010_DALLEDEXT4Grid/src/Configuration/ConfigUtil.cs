@@ -86,7 +86,7 @@ namespace DALLEDEX.T4Grid.Configuration
 
             List<EnumValue> configVals = new List<EnumValue>();
 
-            foreach(object val in Enum.GetValues(enumtype))
+            foreach(object val in Enum.GetValues(enumtype).Cast<object>().Distinct())
             {
                 MemberInfo mi = enumtype.GetField(val.ToString());
                 if(EvaluateMemberFilter(context.MemberFilter, mi, FilterReason.ConfigBuilding) == ConfigFilter.NoFilter)
@@ -244,7 +244,7 @@ namespace DALLEDEX.T4Grid.Configuration
 
             List<EnumValue> configVals = new List<EnumValue>();
 
-            foreach(object val in Enum.GetValues(enumtype))
+            foreach(object val in Enum.GetValues(enumtype).Cast<object>().Distinct())
             {
                 FieldInfo fi = enumtype.GetField(val.ToString());
                 if(EvaluateMemberFilter(context.MemberFilter, fi, FilterReason.ConfigBuilding) == ConfigFilter.NoFilter)
@@ -321,7 +321,7 @@ namespace DALLEDEX.T4Grid.Configuration
             if(!typeof(T).IsEnum)
                 yield break;
 
-            Array rawvalues = Enum.GetValues(typeof(T));
+            object[] rawvalues = Enum.GetValues(typeof(T)).Cast<object>().Distinct().ToArray();
             foreach(object ov in rawvalues)
             {
                 T val = (T)ov;

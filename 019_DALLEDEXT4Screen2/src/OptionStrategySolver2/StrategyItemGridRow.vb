@@ -156,8 +156,21 @@ Public Class StrategyItemGridRow
         Return oItems
     End Function
 
+    ''' <summary>
+    ''' Raised (on the calculation timer's or the market's thread) when the strategy's data changed: its legs
+    ''' loaded, its market, its depth or a calculation; the row's cells (ToArray) are to be shown again.
+    ''' </summary>
+    Public Event Updated As EventHandler
+
+    ''' <summary>The row takes the strategy's days to expiry (its nearest leg's) and raises Updated.</summary>
+    Private Sub RaiseUpdated()
+        DTE = moStrategyItem.DTE.GetValueOrDefault()
+        RaiseEvent Updated(Me, System.EventArgs.Empty)
+    End Sub
+
     Private Sub moStrategyItem_CalculationUpdate(sender As Object, e As System.EventArgs)
         Try
+            RaiseUpdated()
         Catch ex As Exception
             TraceException(TraceLevel.Error, ex, "", "")
         End Try
@@ -165,6 +178,7 @@ Public Class StrategyItemGridRow
 
     Private Sub moStrategyItem_Loaded(sender As Object, e As System.EventArgs)
         Try
+            RaiseUpdated()
         Catch ex As Exception
             TraceException(TraceLevel.Error, ex, "", "")
         End Try
@@ -172,6 +186,7 @@ Public Class StrategyItemGridRow
 
     Private Sub moStrategyItem_NewMarketDetails(sender As Object, e As System.EventArgs)
         Try
+            RaiseUpdated()
         Catch ex As Exception
             TraceException(TraceLevel.Error, ex, "", "")
         End Try
@@ -179,6 +194,7 @@ Public Class StrategyItemGridRow
 
     Private Sub moStrategyItem_StrategyMarketDepthUpdate(sender As Object, poDepth As MarketDepth)
         Try
+            RaiseUpdated()
         Catch ex As Exception
             TraceException(TraceLevel.Error, ex, "", "")
         End Try

@@ -535,6 +535,7 @@ Namespace OptionStrategySolver2
             Try
 
                 moStrategyItemGridRow = New StrategyItemGridRow(moCalculationTimer)
+                AddHandler moStrategyItemGridRow.Updated, AddressOf StrategyItemGridRow_Updated
                 pgStrategies.SetRowData(moStrategyItemGridRow.ToArray)
                 pgStrategies.SetRowData(New Object() {"Blank Row", Nothing})
                 pgStrategies.SetRowData(New Object() {"Add Leg", New DALLEDEX.T4Grid.ButtonValue(" + Add Leg", New DALLEDEX.T4Grid.ButtonValue.ButtonClickEventHandler(AddressOf OnAddLeg), Me)})
@@ -664,8 +665,23 @@ Namespace OptionStrategySolver2
         End Sub
 
         ''' <summary>
+        ''' The strategy's data changed: on the window's thread, the summary row and the legs still in the grid
+        ''' show their data again.
+        ''' </summary>
+        Private Sub StrategyItemGridRow_Updated(ByVal sender As Object, ByVal e As System.EventArgs)
+            If mbIsDisposed OrElse IsDisposed OrElse Not IsHandleCreated Then Return
+            BeginInvoke(New Action(Sub()
+                                       If mbIsDisposed OrElse IsDisposed Then Return
+                                       pgStrategies.SetRowData(moStrategyItemGridRow.ToArray)
+                                       For Each loRow As StrategyLegGridRow In moStrategyLegGridRows.Where(Function(r) pgStrategies.FindRow(r.ID) IsNot Nothing).ToList()
+                                           pgStrategies.SetRowData(loRow.ToArray)
+                                       Next
+                                   End Sub))
+        End Sub
+
+        ''' <summary>
         ''' The first Add Leg opens the contract picker, and each picked contract becomes a leg. If
-        ''' nothing is picked, no leg is added and the summary is recomputed from an empty list.
+        ''' nothing is picked, nothing is added.
         ''' Later clicks build one new leg from the last leg's NextMarket, so the list order decides
         ''' what gets added.
         ''' </summary>
@@ -684,7 +700,7 @@ Namespace OptionStrategySolver2
 
                     Dim oNewMarketList As New List(Of Contract)
 
-                    GlobalCore.Host.MarketData.ContractMultiPicker(oNewMarketList, ResourceManager.GetResourceString(Me.GetType, "Add Contract"), ResourceManager.GetResourceString(Me.GetType, "Select contract(s)"), Nothing, oTypes, Nothing)
+                    If Not GlobalCore.Host.MarketData.ContractMultiPicker(oNewMarketList, ResourceManager.GetResourceString(Me.GetType, "Add Contract"), ResourceManager.GetResourceString(Me.GetType, "Select contract(s)"), Nothing, oTypes, Nothing) Then Exit Sub
 
                     oNewMarketList.ForEach(Sub(ByVal oContract As Contract)
                                                moStrategyLegGridRows.Add(New StrategyLegGridRow(oContract, moCalculationTimer))
