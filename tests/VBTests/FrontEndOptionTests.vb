@@ -265,6 +265,55 @@ Public Class FrontEndOptionTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Model Management's + (add series) makes a series of the user's own, which the user may edit (the auto
+    ''' series is read-only): "Fit All - Live" fits it, Trade Series and Apply make it the contract's trade
+    ''' series, and the options sheet open on the contract takes it, its theoretical values near the market.
+    ''' </summary>
+    <Fact>
+    Public Sub ModelManagement_AddsASeriesThatIsFittedAndTradedOnTheSheet()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loES As Contract = Contract(loCore, "CME_EqOp", "ES")
+        Dim loForm As Form = Nothing
+        Dim loSheetGrid = OpenedSheet(loCore, loForm)
+        Dim loController As Object = FrontEndSession.Member(FrontEndSession.OnUi(Function() loSheetGrid.Parent), "moGridController")
+        Dim loSeries As ModelSeriesBase = Nothing
+        Try
+            Assert.True(FrontEndSession.WaitFor(Function() SheetLine(loSheetGrid, "bidprice_c").Where(Function(v) IsPrice(v)).Count() = 3 AndAlso
+                                                           loES.Expiries.First().UnderlyingMarket.GetDepth.DisplayBestBid.Price.HasValue), "no quotes")
+            FrontEndSession.OnUi(Sub() loCore.NewModelBuilder(loES, Nothing, ProfileUseType.ModelBuilder))
+            Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.OpenForms("frmModelBuilder2").Count = 1), "no model management window")
+            Dim loBuilder As Form = FrontEndSession.OpenForms("frmModelBuilder2").Single()
+            FrontEndSession.OnUi(Sub() CType(FrontEndSession.Member(loBuilder, "btnSeriesAdd"), ToolStripItem).PerformClick())
+            loSeries = FrontEndSession.OnUi(Function() CType(FrontEndSession.Member(loBuilder, "SelectSeries"), ModelSeriesBase))
+            Assert.IsType(Of ModelSeriesManual)(loSeries)
+            Assert.Equal(loCore.Host.UserData.MasterUser.Firm, loSeries.Firm)
+            Assert.False(FrontEndSession.OnUi(Function() CBool(CType(FrontEndSession.Member(loBuilder, "IsSeriesReadOnly"), Reflection.MethodInfo).Invoke(loBuilder, {loSeries}))))
+
+            Dim loFit = CType(FrontEndSession.Member(FrontEndSession.Member(loBuilder, "FitAllElectronicButton"), "ButtonEditor").GetType().GetField("mAction", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(FrontEndSession.Member(FrontEndSession.Member(loBuilder, "FitAllElectronicButton"), "ButtonEditor")), Action)
+            FrontEndSession.OnUi(Sub()
+                                     loFit()
+                                     loBuilder.GetType().GetProperty("TradeSeries").SetValue(loBuilder, True)
+                                     GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(loBuilder.Controls.Find("bbApply", True).Single(), {EventArgs.Empty})
+                                 End Sub)
+            Assert.Equal(loSeries.SeriesID, loES.TradeSeries.SeriesID)
+            Assert.True(FrontEndSession.WaitFor(Function() CType(FrontEndSession.Member(loController, "Profile"), VolatilityProfileBase).Series.SeriesID = loSeries.SeriesID), "the sheet keeps its series")
+            Assert.Equal(3, CType(FrontEndSession.Member(loController, "Profile"), VolatilityProfileBase).Config.Knots.Count)
+            ' Its theos near the market: the puts (the strikes below the future, which the fit reads) by their bids.
+            Assert.True(FrontEndSession.WaitFor(Function()
+                                                    Dim loTheo = Shown(loSheetGrid).Single(Function(r) r("0") = "theo_p")
+                                                    Dim loBid = Shown(loSheetGrid).Single(Function(r) r("0") = "bidprice_p")
+                                                    Dim loStrikes = loBid.Keys.Where(Function(k) k <> "1" AndAlso IsPrice(loBid(k))).ToList()
+                                                    Return loStrikes.Count = 2 AndAlso loStrikes.All(Function(k) IsPrice(loTheo(k)) AndAlso Math.Abs(CDec(loTheo(k)) - CDec(loBid(k))) <= CDec(loBid(k)) * 0.2D + 1)
+                                                End Function), "the sheet's put theos: " & String.Join(" ", SheetLine(loSheetGrid, "theo_p")) & " / bids " & String.Join(" ", SheetLine(loSheetGrid, "bidprice_p")))
+        Finally
+            loES.SetTradeSeries(loES.AutoSeries)
+            If loSeries IsNot Nothing Then loES.SeriesList.RemoveSeries(loSeries.SeriesID)
+            CloseAll("frmModelBuilder2")
+            CloseAll("frmOptionSheet")
+        End Try
+    End Sub
+
     ''' <summary>The options sheet builds the expiry's sheet: the strike line holds each strike of the chain, in order, with the calls' quotes.</summary>
     <Fact>
     Public Sub OptionsSheet_BuildsTheExpirysSheetWithEveryStrike()

@@ -267,7 +267,9 @@ Namespace ModelManagement
                 For Each loCopy As ModelSeriesBase In moWorkingSeriesCopies.Values
                     Dim loStored As ModelSeriesBase = moContract.SeriesList(loCopy.SeriesID)
                     If loStored Is Nothing OrElse Not loStored.UpdateFromSeries(loCopy) Then
-                        loStored = moContract.SeriesList.UpdateSeries(loCopy)
+                        ' The contract keeps a copy of its own where it can: the builder goes on editing this one.
+                        If Not loCopy.TryCopySeries(loStored) Then loStored = loCopy
+                        loStored = moContract.SeriesList.UpdateSeries(loStored)
                     End If
                     If Not loStored.Deleted.Equals(loCopy.Deleted) Then loStored.SetDeleted(loCopy.Deleted)
                     loStored.Save()
@@ -366,6 +368,32 @@ Namespace ModelManagement
             moWorkingSeriesCopies(loCopy.SeriesID) = loCopy
             SetProfile(loCopy, moProfile.ExpiryDate)
             SetChanged()
+        End Sub
+
+        ''' <summary>+ adds a series of the user's own, Add Public one public to the user's firm: edited from then on, Apply adds it to the contract.</summary>
+        Private Sub btnSeriesAdd_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnSeriesAdd.Click, btnPublicSeriesAdd.Click
+            If moContract Is Nothing Then Return
+            Dim lbPublic As Boolean = sender Is btnPublicSeriesAdd
+            Dim loSeries As New ModelSeriesManual(moContract, GlobalCore.Host.UserData.MasterUser.Firm, If(lbPublic, MarketDataStorageType.FirmDB, MarketDataStorageType.UserDB))
+            loSeries.Config.Name = ResourceManager.GetResourceString(Me.GetType(), If(lbPublic, "New Public Series", "New Series"))
+            moWorkingSeriesCopies(loSeries.SeriesID) = loSeries
+            SelectSeries = loSeries
+            SetChanged()
+        End Sub
+
+        Private Sub btnSeriesRemove_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnSeriesRemove.Click
+            SetSeriesDeleted(Deleted.Yes)
+        End Sub
+
+        Private Sub btnExportSeriesToExcel_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnExportSeriesToExcel.Click
+            If moProfile IsNot Nothing AndAlso Not moProfile.Series.IsEmpty Then Call New ImportExport.SeriesExcelExport(moProfile.Series, Me).Export()
+        End Sub
+
+        Private Sub btnImportSeriesFromExcel_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnImportSeriesFromExcel.Click
+            If moProfile Is Nothing OrElse moProfile.Series.IsEmpty OrElse IsSeriesReadOnly(moProfile.Series) Then Return
+            Call New ImportExport.SeriesExcelImport(moProfile.Series, Me).Import()
+            SetChanged()
+            DisplayRefresh()
         End Sub
 
         <PropertyConfig("Remove", "<h4>REMOVE SERIES</h4><hr><p>Mark the selected series deleted (on Apply).</p>", Restorable:=False, CustomGroup:="Series")>
