@@ -642,12 +642,8 @@ Public Class frmCore
 		End Set
 	End Property
 
-	''' <summary>
-	''' Owns the window by the main window, once: Owner reads only the owner kept for a dedicated thread, and
-	''' owning a shown window again moves it off the screen under Mono (the solver shown a second time).
-	''' </summary>
 	Public Shadows Sub Show()
-		If Owner Is Nothing AndAlso MyBase.Owner Is Nothing Then
+		If Owner Is Nothing Then
 			Owner = GlobalCore.Forms.MainForm
 		End If
 
