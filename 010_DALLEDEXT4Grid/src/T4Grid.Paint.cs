@@ -268,6 +268,16 @@ namespace DALLEDEX.T4Grid
 
             if (hit.InGroupHeader)
             {
+                // A left click elsewhere on a group header goes to the grid's owner, with the
+                // header's bounds as PaintGroupRow draws them.
+                if (e.Button == MouseButtons.Left)
+                {
+                    int level = hit.GroupHeaderLevel;
+                    int indent = mIndentGroups ? level * mGroupRowHeight : 0;
+                    int top = ClientRectangle.Y + (mColumnHeaderVisible ? mColumnHeaderHeight : 0) + hit.RowTop - VerticalScrollPosition + (level - hit.Row.StartsGroup) * mGroupRowHeight;
+                    OnGroupHeaderRowClick(new GroupHeaderRowClickEventArgs(mDataMgr, hit.Row, level, e.Location,
+                                                                           new Rectangle(ClientRectangle.X + indent, top, ClientRectangle.Width - indent, mGroupRowHeight)));
+                }
                 return;
             }
 
