@@ -65,7 +65,7 @@ Namespace QuoteBoard
             Me.ttTips.SetToolTip(Me.cboAccount, ResourceManager.GetResourceString(Me.GetType(), "Account"))
             Me.ttTips.SetToolTip(Me.cboAccount, ResourceManager.GetResourceString(Me.GetType(), "Account"))
             Me.ttTips.SetToolTip(Me.bcbGTC, ResourceManager.GetResourceString(Me.GetType(), "Submit Order As Good Til Canceled"))
-            Me.ttTips.SetToolTip(Me.bcbGTC, ResourceManager.GetResourceString(Me.GetType(), "Submit Order As Queued"))
+            Me.ttTips.SetToolTip(Me.bcbQueued, ResourceManager.GetResourceString(Me.GetType(), "Submit Order As Queued"))
         End Sub
 
         Public Sub ClearSelection()
@@ -401,6 +401,9 @@ Namespace QuoteBoard
                             RemoveHandler ttb.LostFocus, AddressOf OnStripTextBoxLostFocus
                         End If
                         tsTabs.Items.Remove(poTSI)
+                        ' A tab's edit box goes with its text box (under Mono, a paint of a box left
+                        ' off its strip threw and ended the program).
+                        If TypeOf poTSI Is ToolStripTextBox Then poTSI.Dispose()
                     End If
                 End If
             Catch ex As Exception

@@ -175,10 +175,12 @@ Namespace QuoteBoard
 
         ''' <summary>
         ''' Numbers the rows of the current tab in the order they are shown (other tabs keep theirs),
-        ''' so Index reproduces the user's order; pbUpdateGrid writes the new numbers into the grid.
+        ''' so Index reproduces the user's order; pbUpdateGrid writes the new numbers into the grid,
+        ''' after the grid's pending changes (a row just removed must not be written back).
         ''' </summary>
         Private Sub ReindexRows(Optional ByVal pbUpdateGrid As Boolean = False)
             Try
+                If pbUpdateGrid Then pgMarkets.CommitChanges()
                 Dim liIndex As Integer = 0
                 For Each loGridRow As GridRow In pgMarkets.Rows.VisibleRows
                     Dim loRow As MarketGridRow = TryCast(loGridRow(MColDataIndex.Row), MarketGridRow)
