@@ -34,6 +34,7 @@ Namespace QuoteBoard
         Private moPullButton As T4Grid.ButtonValue
         Private moFlattenButton As T4Grid.ButtonValue
         Private mbDisposed As Boolean
+        Private mbSubscribed As Boolean
 
         Public Property Index As Integer
         Public Property GroupIndex As Integer
@@ -128,6 +129,27 @@ Namespace QuoteBoard
             End Get
         End Property
 
+        ''' <summary>
+        ''' Whether the row keeps its market's depth and trade history subscriptions (the board keeps
+        ''' them to the rows it shows).
+        ''' </summary>
+        Public Property Subscribed As Boolean
+            Get
+                Return mbSubscribed
+            End Get
+            Set(ByVal value As Boolean)
+                If value = mbSubscribed OrElse moMarket Is Nothing Then Return
+                mbSubscribed = value
+                If value Then
+                    moTradeHistory = moMarket.CreateTradeHistory()
+                ElseIf moTradeHistory IsNot Nothing Then
+                    moTradeHistory.Dispose()
+                    moTradeHistory = Nothing
+                End If
+                moMarket.DepthSubscribe(If(value, DepthBuffer.SmartTrade, DepthBuffer.None), DepthLevels.BestOnly)
+            End Set
+        End Property
+
         ''' <summary>The account whose position the row shows; changing it re-reads the position.</summary>
         Public Property Account As Account
             Get
@@ -210,6 +232,7 @@ Namespace QuoteBoard
             msMarketID = poMarket.MarketID
             moContract = poMarket.Contract
             meDepthBuffer = GlobalCore.Settings.ContractSettings.QBDepthBuffer
+            mbSubscribed = True
             moMarket.DepthSubscribe(DepthBuffer.SmartTrade, DepthLevels.BestOnly)
             moTradeHistory = moMarket.CreateTradeHistory()
             UpdatePosition()
@@ -226,6 +249,7 @@ Namespace QuoteBoard
         End Sub
 
         Private Sub moMarket_MarketCheckSubscription(ByVal poMarket As Market, ByRef penDepthBuffer As DepthBuffer, ByRef penDepthLevels As DepthLevels) Handles moMarket.MarketCheckSubscription
+            If Not mbSubscribed Then Return
             penDepthBuffer = poMarket.DepthSubscribeAtLeast(DepthBuffer.SmartTrade, penDepthBuffer)
             penDepthLevels = poMarket.DepthSubscribeAtLeast(DepthLevels.BestOnly, penDepthLevels)
         End Sub

@@ -37,6 +37,35 @@ Namespace QuoteBoard
             If loRow IsNot Nothing AndAlso loTab IsNot Nothing AndAlso loRow.TabID <> loTab.Name Then e.Filtered = True
         End Sub
 
+        ''' <summary>
+        ''' A selected row keeps the colours of its price, trade and settlement columns, highlighted
+        ''' (SetGridStyles works the highlights out from the theme), where the grid's selected-row
+        ''' style would cover them. The net change columns show the trade's net-change colour.
+        ''' </summary>
+        Private Sub pgMarkets_CustomCellStyle(ByVal sender As Object, ByVal e As T4Grid.CustomCellStyleEventArgs) Handles pgMarkets.CustomCellStyle
+            Try
+                If e.IsSelected AndAlso Not e.IsFocused Then
+                    Select Case CType(e.Column.DataIndex, MColDataIndex)
+                        Case MColDataIndex.BestBidPrice : e.Style.BackColor = moBidPriceHighlightBackground
+                        Case MColDataIndex.BestBidVolume : e.Style.BackColor = moBidVolumeHighlightBackground
+                        Case MColDataIndex.BestOfferPrice : e.Style.BackColor = moOfferPriceHighlightBackground
+                        Case MColDataIndex.BestOfferVolume : e.Style.BackColor = moOfferVolumeHighlightBackground
+                        Case MColDataIndex.LastTradePrice, MColDataIndex.LastTradeVolume, MColDataIndex.TotalTradedVolume
+                            e.Style.BackColor = moTradeHighlightBackground
+                        Case MColDataIndex.LastSettlement, MColDataIndex.LastSettlementDecimal, MColDataIndex.LastSettlementTicks, MColDataIndex.HeldSettlement, MColDataIndex.HeldSettlementTicks,
+                             MColDataIndex.HeldSettlementDecimal, MColDataIndex.SessionSettlement, MColDataIndex.SessionSettlementTicks, MColDataIndex.SessionSettlementDecimal
+                            e.Style.BackColor = moSettlementHighlightBackground
+                    End Select
+                End If
+                If e.Column.DataIndex = MColDataIndex.NetChange OrElse e.Column.DataIndex = MColDataIndex.NetChangePercent Then
+                    Dim loRow As MarketGridRow = TryCast(e.Row(MColDataIndex.Row), MarketGridRow)
+                    If loRow IsNot Nothing AndAlso loRow.Market IsNot Nothing Then e.Style.ForeColor = loRow.Market.GetTrade.NetChangeColor
+                End If
+            Catch ex As Exception
+                TraceException(TraceLevel.Error, ex, "", "")
+            End Try
+        End Sub
+
         ''' <summary>The row and column under the mouse, read by the context menu commands.</summary>
         Private Sub pgMarkets_MouseAction(ByVal poRow As GridRow, ByVal poCol As GridColumn, ByVal pblnMouseUp As Boolean, ByVal pMouseButton As MouseButtons, ByVal poHitInfo As HitInfo) Handles pgMarkets.MouseAction
             moMouseRow = poRow
@@ -210,6 +239,67 @@ Namespace QuoteBoard
             End Try
         End Sub
 
+        ''' <summary>
+        ''' Keeps the market subscriptions to the rows the board shows: a row scrolled out of sight,
+        ''' on another tab, in a collapsed group or in a minimized window lets its market go until it
+        ''' shows again.
+        ''' </summary>
+        Private Sub UpdateSubscriptions()
+            Try
+                If mbIsDisposed Then Return
+                Dim loShown As New HashSet(Of MarketGridRow)
+                If ParentForm Is Nothing OrElse ParentForm.WindowState <> FormWindowState.Minimized Then
+                    For Each loGridRow As GridRow In pgMarkets.GetDisplayedRows()
+                        Dim loRow As MarketGridRow = TryCast(loGridRow(MColDataIndex.Row), MarketGridRow)
+                        ' A row of a collapsed group is displayed as its group's header alone.
+                        Dim liHeaders As Integer = If(loGridRow.StartsGroup >= 0, (pgMarkets.GroupedColumns().Length - loGridRow.StartsGroup) * pgMarkets.GroupRowHeight, 0)
+                        If loRow IsNot Nothing AndAlso CInt(loGridRow(T4Grid.GridData.GridDataIndex.GroupedHeight)) > liHeaders Then loShown.Add(loRow)
+                    Next
+                End If
+                For Each loGridRow As GridRow In pgMarkets.Rows
+                    Dim loRow As MarketGridRow = TryCast(loGridRow(MColDataIndex.Row), MarketGridRow)
+                    If loRow IsNot Nothing Then loRow.Subscribed = loShown.Contains(loRow)
+                Next
+            Catch ex As Exception
+                TraceException(TraceLevel.Error, ex, "", "")
+            End Try
+        End Sub
+
+        ''' <summary>
+        ''' Rows added or removed and another tab's rows filtered in change the rows shown at once;
+        ''' scrolling, resizing and minimizing are caught by the timer, every second.
+        ''' </summary>
+        Private Sub pgMarkets_RowsShownChanged(ByVal sender As Object, ByVal e As Object) Handles tmrUpdateSubscriptions.Tick, pgMarkets.EndAddRow, pgMarkets.EndRemoveRow, pgMarkets.FilterSortChanged
+            UpdateSubscriptions()
+        End Sub
+
+        ''' <summary>
+        ''' With the keyboard ticket a row is always focused: the first when rows come, the focused
+        ''' one goes or the grid takes the focus.
+        ''' </summary>
+        Private Sub pgMarkets_FocusDefaultRow(ByVal sender As Object, ByVal e As EventArgs) Handles pgMarkets.RowCountChanged, pgMarkets.GotFocus
+            SelectDefaultRow()
+        End Sub
+
+        ''' <summary>Focus given to the board goes to the ticket while it holds an order, else to the grid.</summary>
+        Private Sub QuoteBoardGrid_GotFocus(ByVal sender As Object, ByVal e As EventArgs) Handles Me.GotFocus
+            If pnlTicket.Visible AndAlso pnlTicket.Enabled Then
+                numVol.Focus()
+            Else
+                pgMarkets.Focus()
+            End If
+        End Sub
+
+        ''' <summary>The window-share button shows the board's share group (and hides while sharing is off).</summary>
+        Private Sub QuoteBoardGrid_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
+            tsbWindowInfoShare.SetWindowInfoShareConfig(moWindowInfoShareConfig)
+        End Sub
+
+        ''' <summary>The header strips take the tab strip's height once it is measured on the board's window.</summary>
+        Private Sub QuoteBoardGrid_HandleCreated(ByVal sender As Object, ByVal e As EventArgs) Handles Me.HandleCreated
+            UpdateToolDisplay()
+        End Sub
+
         ''' <summary>The related contract's markets are in: its option sheet opens.</summary>
         Private Sub ReceivedContractMarkets(ByVal poContract As Contract)
             Try
@@ -260,6 +350,24 @@ Namespace QuoteBoard
             Next
             Return Nothing
         End Function
+
+        ''' <summary>
+        ''' The tab menu acts on the tab under the mouse, which it checks first; Remove is offered
+        ''' while another tab would remain. Off a tab the menu stays closed.
+        ''' </summary>
+        Private Sub cmsTabs_Opening(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles cmsTabs.Opening
+            Try
+                Dim loTab As ToolStripBetterButton = TryCast(tsTabs.GetItemAt(tsTabs.PointToClient(Cursor.Position)), ToolStripBetterButton)
+                If loTab Is Nothing OrElse loTab Is tsbAddTab Then
+                    e.Cancel = True
+                    Return
+                End If
+                loTab.Checked = True
+                mnuRemoveTab.Enabled = tsTabs.Items.Count > 2
+            Catch ex As Exception
+                TraceException(TraceLevel.Error, ex, "", "")
+            End Try
+        End Sub
 
         ''' <summary>Keeps the grid's grouping, group definitions and sorts in the tab's TabState.</summary>
         Private Sub UpdateTabState(ByVal poTab As ToolStripBetterButton)

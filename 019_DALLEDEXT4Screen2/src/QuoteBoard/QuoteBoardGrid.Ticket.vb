@@ -11,12 +11,24 @@ Namespace QuoteBoard
 
 #Region "Ticket"
 
-        ''' <summary>A left click on a bid or offer cell opens an order on it (ticket or order dialog).</summary>
+        ''' <summary>The row pressed on: a click counts only when the button comes up on the same row.</summary>
+        Private Sub pgMarkets_MouseDown(ByVal sender As Object, ByVal e As MouseEventArgs) Handles pgMarkets.MouseDown
+            Dim loHit As HitInfo = pgMarkets.ComputeHitInfo(e.X, e.Y)
+            If loHit IsNot Nothing Then moMouseDownRow = loHit.Row
+        End Sub
+
+        ''' <summary>
+        ''' A left click on a bid or offer cell opens an order on it (ticket or order dialog); a right
+        ''' click on a row or a group header opens the row menu there.
+        ''' </summary>
         Private Sub pgMarkets_MouseUp(ByVal sender As Object, ByVal e As MouseEventArgs) Handles pgMarkets.MouseUp
             Try
-                If e.Button <> MouseButtons.Left Then Return
                 Dim loHit As HitInfo = pgMarkets.ComputeHitInfo(e.X, e.Y)
-                If loHit Is Nothing OrElse loHit.Row Is Nothing OrElse loHit.Column Is Nothing OrElse loHit.InGroupHeader Then Return
+                Dim loDownRow As GridRow = moMouseDownRow
+                moMouseDownRow = Nothing
+                If loHit Is Nothing OrElse loHit.Row Is Nothing OrElse Not loHit.Row.Equals(loDownRow) Then Return
+                If e.Button = MouseButtons.Right Then mnuContext.Show(pgMarkets, e.Location)
+                If e.Button <> MouseButtons.Left OrElse loHit.Column Is Nothing OrElse loHit.InGroupHeader Then Return
                 Dim loRow As MarketGridRow = TryCast(loHit.Row(MColDataIndex.Row), MarketGridRow)
                 If loRow Is Nothing OrElse loRow.Market Is Nothing Then Return
                 Dim loDepth As MarketDepth = loRow.Market.GetDepth
@@ -113,6 +125,28 @@ Namespace QuoteBoard
             Dim loSubmit As OrderSubmit = moOrderTicketSubmit
             DisableTicket()
             GlobalCore.NewOrderDialog(loSubmit, False)
+        End Sub
+
+        ''' <summary>The order in the ticket is good till cancelled while GTC is checked, a day order otherwise.</summary>
+        Private Sub bcbGTC_CheckedChanged(ByVal sender As Object, ByVal e As EventArgs) Handles bcbGTC.CheckedChanged
+            If moOrderTicketSubmit Is Nothing OrElse moOrderTicketSubmit.Count = 0 Then Return
+            moOrderTicketSubmit(0).TimeType = If(bcbGTC.Checked, TimeType.GoodTillCancel, TimeType.Day)
+        End Sub
+
+        ''' <summary>While Queued is checked the order in the ticket is queued (held until activated), not sent to work.</summary>
+        Private Sub bcbQueued_CheckedChanged(ByVal sender As Object, ByVal e As EventArgs) Handles bcbQueued.CheckedChanged
+            If moOrderTicketSubmit Is Nothing OrElse moOrderTicketSubmit.Count = 0 Then Return
+            Dim loAction As OrderSubmitAction = moOrderTicketSubmit(0)
+            loAction.Activation = If(bcbQueued.Checked, New Activation(loAction.Market, ActivationType.Queue) With {.QueueSubmit = False}, New Activation(loAction.Market))
+        End Sub
+
+        ''' <summary>Selecting all lets a typed value replace the one the ticket shows.</summary>
+        Private Sub numVol_GotFocus(ByVal sender As Object, ByVal e As EventArgs) Handles numVol.GotFocus
+            numVol.SelectAll()
+        End Sub
+
+        Private Sub numPrice_GotFocus(ByVal sender As Object, ByVal e As EventArgs) Handles numPrice.GotFocus
+            numPrice.SelectAll()
         End Sub
 
 #End Region
@@ -246,7 +280,7 @@ Namespace QuoteBoard
             GroupRows(VisibleMarketRows(), Function(r) r.Market.Display.ExpiryDate)
         End Sub
 
-        ''' <summary>Renames the group whose header was clicked (its Tag holds the group index).</summary>
+        ''' <summary>Edits the name and colour of the group whose header was clicked (its Tag holds the group index).</summary>
         Private Sub mnuRenameGroup_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuRenameGroup.Click
             Try
                 If Not TypeOf mnuRenameGroup.Tag Is Integer Then Return
@@ -256,12 +290,15 @@ Namespace QuoteBoard
                     loGroup = New RowGroup
                     moGroupDefinitions(liIndex) = loGroup
                 End If
-                Dim loInput As New frmInput
-                loInput.Display(ParentForm, Cursor.Position, ResourceManager.GetResourceString(Me.GetType, "Group name"), ResourceManager.GetResourceString(Me.GetType, "Edit Group"),
-                                Sub(s)
-                                    loGroup.Name = s
-                                    pgMarkets.Invalidate()
-                                End Sub)
+                Using loDialog As New frmCustomizeGroup
+                    loDialog.GroupName = loGroup.Name
+                    loDialog.GroupColor = loGroup.Color
+                    If loDialog.ShowDialog(ParentForm) = DialogResult.OK Then
+                        loGroup.Name = loDialog.GroupName
+                        loGroup.Color = loDialog.GroupColor
+                        pgMarkets.Invalidate()
+                    End If
+                End Using
             Catch ex As Exception
                 TraceException(TraceLevel.Error, ex, "", "")
             End Try
@@ -279,6 +316,63 @@ Namespace QuoteBoard
             If TypeOf e.GroupRow(MColDataIndex.GroupIndex) Is Integer AndAlso moGroupDefinitions.TryGetValue(CInt(e.GroupRow(MColDataIndex.GroupIndex)), loGroup) AndAlso Not String.IsNullOrEmpty(loGroup.Name) Then
                 e.FormattedValue = loGroup.Name
             End If
+        End Sub
+
+        ''' <summary>The definition of the group whose header row this is (Nothing for a group without one).</summary>
+        Private Function GroupDefinition(ByVal poGroupRow As GridRow) As RowGroup
+            Dim loGroup As RowGroup = Nothing
+            If poGroupRow IsNot Nothing AndAlso TypeOf poGroupRow(MColDataIndex.GroupIndex) Is Integer Then moGroupDefinitions.TryGetValue(CInt(poGroupRow(MColDataIndex.GroupIndex)), loGroup)
+            Return loGroup
+        End Function
+
+        ''' <summary>A group header takes its group's colour, its text in black or white, whichever reads.</summary>
+        Private Sub pgMarkets_CustomGroupRowStyle(ByVal sender As Object, ByVal e As CustomGroupRowStyleEventArgs) Handles pgMarkets.CustomGroupRowStyle
+            Dim loGroup As RowGroup = GroupDefinition(e.GroupRow)
+            If loGroup Is Nothing OrElse loGroup.Color.IsEmpty OrElse loGroup.Color.A = 0 Then Return
+            e.Style.BackColor = loGroup.Color
+            e.Style.ForeColor = If(loGroup.Color.GetBrightness() > 0.5F, Color.Black, Color.White)
+        End Sub
+
+        ''' <summary>A group header shows its name cut with an ellipsis to the header, then how many markets it holds.</summary>
+        Private Sub pgMarkets_CustomDrawGroupRow(ByVal sender As Object, ByVal e As CustomDrawGroupRowEventArgs) Handles pgMarkets.CustomDrawGroupRow
+            Try
+                e.DrawGroupRowBackgroundAndBorders()
+                e.DrawExpandCollapseGlyph()
+                Using loFormat As New StringFormat(StringFormatFlags.NoWrap)
+                    loFormat.Trimming = StringTrimming.EllipsisCharacter
+                    loFormat.LineAlignment = StringAlignment.Center
+                    Using loBrush As New SolidBrush(e.Style.ForeColor)
+                        e.Graphics.DrawString(String.Format("{0} ({1})", e.FormattedGroupRowValue, e.GetGroupRows().Length), e.GraphicsCache.GetFont(e.Style, pgMarkets.Font), loBrush, e.GroupTextRect, loFormat)
+                    End Using
+                End Using
+                e.Handled = True
+            Catch ex As Exception
+                TraceException(TraceLevel.Error, ex, "", "")
+            End Try
+        End Sub
+
+        ''' <summary>A click on a group header collapses or expands the group; its definition keeps the state for the tab and the workspace.</summary>
+        Private Sub pgMarkets_GroupHeaderRowClick(ByVal sender As Object, ByVal e As GroupHeaderRowClickEventArgs) Handles pgMarkets.GroupHeaderRowClick
+            Try
+                If Not TypeOf e.GroupRow(MColDataIndex.GroupIndex) Is Integer Then Return
+                Dim liIndex As Integer = CInt(e.GroupRow(MColDataIndex.GroupIndex))
+                Dim loGroup As RowGroup = GroupDefinition(e.GroupRow)
+                If loGroup Is Nothing Then
+                    loGroup = New RowGroup
+                    moGroupDefinitions(liIndex) = loGroup
+                End If
+                loGroup.Collapsed = Not e.GroupCollapsed
+                pgMarkets.BeginUpdate()
+                For Each loGridGroup As T4Grid.Group In pgMarkets.Groups
+                    If TypeOf loGridGroup.GroupRow(MColDataIndex.GroupIndex) Is Integer AndAlso CInt(loGridGroup.GroupRow(MColDataIndex.GroupIndex)) = liIndex Then
+                        loGridGroup.GroupState = If(loGroup.Collapsed, GroupState.Collapsed, GroupState.Expanded)
+                    End If
+                Next
+                pgMarkets.EndUpdate()
+                e.Handled = True
+            Catch ex As Exception
+                TraceException(TraceLevel.Error, ex, "", "")
+            End Try
         End Sub
 
 #End Region

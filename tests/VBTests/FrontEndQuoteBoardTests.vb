@@ -1,0 +1,233 @@
+Imports System.Windows.Forms
+Imports DALLEDEX
+Imports DALLEDEX.APIPlus
+Imports DALLEDEX.T4Grid
+Imports DALLEDEX.T4Screen2
+Imports Xunit
+Imports VBTests.FrontEndSession
+
+''' <summary>
+''' 019 (the front-end), the quote board's own events: its market subscriptions, its row menu, the
+''' styles and clicks of its rows and groups, its tab menu and its keyboard ticket, against the stand-in.
+''' </summary>
+Public Class FrontEndQuoteBoardTests
+
+    Private Const ES As String = "XCME_Eq ES (M27)"
+    Private Const NQ As String = "XCME_Eq NQ (M27)"
+
+    ''' <summary>Runs the check on a quote board open on the markets (a priced row each), closed after.</summary>
+    Private Shared Sub WithBoard(ByVal psMarketIDs As String(), ByVal poCheck As Action(Of Form, Control, DALLEDEX.T4Grid.T4Grid))
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loMarkets As New List(Of Market)
+        For Each lsID As String In psMarketIDs
+            Dim loLoader As MarketLoader = OnUi(Function() loCore.Host.MarketData.GetMarket("CME_Eq", lsID.Split(" "c)(1), lsID, False))
+            Assert.True(WaitFor(Function() loLoader.Complete AndAlso loLoader.Market IsNot Nothing), lsID & " not loaded")
+            loMarkets.Add(loLoader.Market)
+        Next
+        Dim loForm As Form = OpenWindow("frmQuoteBoard", Sub() loCore.NewQuoteBoardWindow(loMarkets, Nothing))
+        Try
+            OnUi(Sub() loForm.Size = New System.Drawing.Size(900, 400))
+            Dim loBoard As Control = Find(Of Control)(loForm, "qbGrid")
+            Dim loGrid As DALLEDEX.T4Grid.T4Grid = CType(Member(loBoard, "pgMarkets"), DALLEDEX.T4Grid.T4Grid)
+            Assert.True(WaitFor(Function() loGrid.Rows.Count = psMarketIDs.Length AndAlso loGrid.Rows.Cast(Of GridRow).All(Function(r) Not String.IsNullOrEmpty(r.GetCellDisplayValue("BestBidPrice")))), "rows without prices")
+            poCheck(loForm, loBoard, loGrid)
+        Finally
+            OnUi(Sub() loForm.Close())
+        End Try
+    End Sub
+
+    ''' <summary>The grid row of the market.</summary>
+    Private Shared Function RowOf(ByVal poGrid As DALLEDEX.T4Grid.T4Grid, ByVal psMarketID As String) As GridRow
+        Return OnUi(Function() poGrid.Rows.Cast(Of GridRow).First(Function(r) CStr(r(39)) = psMarketID))
+    End Function
+
+    ''' <summary>A press and release of the button on the cell, as the grid gets them from the mouse (the pointer put there first).</summary>
+    Private Shared Sub ClickCell(ByVal poGrid As DALLEDEX.T4Grid.T4Grid, ByVal poRow As GridRow, ByVal psColumn As String, ByVal peButton As MouseButtons)
+        OnUi(Sub()
+                 Dim loRect As System.Drawing.Rectangle = poGrid.GetCellRect(poRow, poGrid.Columns(psColumn))
+                 Click(poGrid, New System.Drawing.Point(loRect.X + loRect.Width \ 2, loRect.Y + loRect.Height \ 2), peButton)
+             End Sub)
+    End Sub
+
+    Private Shared Sub Click(ByVal poGrid As DALLEDEX.T4Grid.T4Grid, ByVal poAt As System.Drawing.Point, ByVal peButton As MouseButtons)
+        Const Flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        Cursor.Position = poGrid.PointToScreen(poAt)
+        Dim loArgs As New MouseEventArgs(peButton, 1, poAt.X, poAt.Y, 0)
+        GetType(Control).GetMethod("OnMouseDown", Flags).Invoke(poGrid, {loArgs})
+        GetType(Control).GetMethod("OnMouseUp", Flags).Invoke(poGrid, {loArgs})
+    End Sub
+
+    ''' <summary>A second tab, checked (the first tab's rows hide).</summary>
+    Private Shared Sub AddTab(ByVal poBoard As Control)
+        OnUi(Sub() CType(Member(poBoard, "CreateTab"), Reflection.MethodInfo).Invoke(poBoard, {"second", "Tab 2", True}))
+    End Sub
+
+    ''' <summary>
+    ''' The board holds the depth of the markets its rows show: a row hidden on another tab lets its
+    ''' market go, and takes it again when its tab shows.
+    ''' </summary>
+    <Fact>
+    Public Sub QuoteBoard_SubscribesOnlyTheMarketsOfTheRowsItShows()
+        WithBoard({NQ}, Sub(poForm, poBoard, poGrid)
+                            Dim loMarket As Market = OnUi(Function() CType(RowOf(poGrid, NQ)(2), QuoteBoard.MarketGridRow).Market)
+                            Assert.True(WaitFor(Function() loMarket.DepthBuffer <> DepthBuffer.None), "not subscribed")
+                            Dim loFirstTab As ToolStripButton = OnUi(Function() CType(CType(Member(poBoard, "tsTabs"), ToolStrip).Items(0), ToolStripButton))
+                            AddTab(poBoard)
+                            Assert.True(WaitFor(Function() loMarket.DepthBuffer = DepthBuffer.None), "hidden row still subscribed")
+                            OnUi(Sub() loFirstTab.Checked = True)
+                            Assert.True(WaitFor(Function() loMarket.DepthBuffer <> DepthBuffer.None), "shown row not subscribed again")
+                        End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' A right click on a row opens the row menu; its items act on that row: Trade Contract opens the
+    ''' row's market, Remove takes the row off the board (and no later price brings it back).
+    ''' </summary>
+    <Fact>
+    Public Sub QuoteBoard_RightClickOpensTheRowMenuWhoseItemsActOnThatRow()
+        WithBoard({ES, NQ}, Sub(poForm, poBoard, poGrid)
+                                Dim loMenu As ContextMenuStrip = OnUi(Function() CType(Member(poBoard, "mnuContext"), ContextMenuStrip))
+                                ClickCell(poGrid, RowOf(poGrid, NQ), "Contract", MouseButtons.Right)
+                                Assert.True(WaitFor(Function() loMenu.Visible), "no row menu")
+                                Dim loContract As Form = OpenWindow("frmContract", Sub() CType(Member(poBoard, "mnuTradeMarket"), ToolStripItem).PerformClick())
+                                Assert.Contains("Nasdaq", OnUi(Function() loContract.Text))
+                                OnUi(Sub()
+                                         loContract.Close()
+                                         loMenu.Close()
+                                     End Sub)
+
+                                ClickCell(poGrid, RowOf(poGrid, NQ), "Contract", MouseButtons.Right)
+                                Assert.True(WaitFor(Function() loMenu.Visible), "no row menu")
+                                OnUi(Sub() CType(Member(poBoard, "mnuRemove"), ToolStripItem).PerformClick())
+                                Assert.True(WaitFor(Function() poGrid.Rows.Count = 1), "row not removed")
+                                Dim lsTrades As String = OnUi(Function() poGrid.Rows(0).GetCellDisplayValue("TotalTradedVolume"))
+                                Assert.True(WaitFor(Function() poGrid.Rows(0).GetCellDisplayValue("TotalTradedVolume") <> lsTrades), "no trade")
+                                Assert.Equal({ES}, OnUi(Function() poGrid.Rows.Cast(Of GridRow).Select(Function(r) CStr(r(39))).ToArray()))
+                            End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' A selected row keeps its bid colour, highlighted, where the grid's selected-row style would
+    ''' cover it; the net change shows in the trade's net-change colour.
+    ''' </summary>
+    <Fact>
+    Public Sub QuoteBoard_SelectedRowKeepsItsPriceColoursAndNetChangeItsColour()
+        WithBoard({NQ}, Sub(poForm, poBoard, poGrid)
+                            ClickCell(poGrid, RowOf(poGrid, NQ), "Contract", MouseButtons.Left)
+                            Assert.True(WaitFor(Function() RowOf(poGrid, NQ).IsSelected), "not selected")
+                            OnUi(Sub()
+                                     Dim loRow As GridRow = RowOf(poGrid, NQ)
+                                     Assert.Equal(CType(Member(poBoard, "moBidPriceHighlightBackground"), System.Drawing.Color), loRow.GetCellDisplayStyle("BestBidPrice").BackColor)
+                                     Dim loMarket As Market = CType(loRow(2), QuoteBoard.MarketGridRow).Market
+                                     Assert.Equal(loMarket.GetTrade.NetChangeColor, loRow.GetCellDisplayStyle("NetChange").ForeColor)
+                                 End Sub)
+                        End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' Grouped by contract, a group header is drawn in its group's colour; a click on it collapses the
+    ''' group, the workspace keeps it collapsed, and a second click expands it.
+    ''' </summary>
+    <Fact>
+    Public Sub QuoteBoard_GroupHeaderShowsItsColourAndAClickCollapsesIt()
+        WithBoard({ES, NQ}, Sub(poForm, poBoard, poGrid)
+                                OnUi(Sub() CType(Member(poBoard, "mnuGroupContract"), ToolStripItem).PerformClick())
+                                Assert.True(WaitFor(Function() poGrid.Groups.Count() = 2), "not grouped")
+                                ' The header above NQ's row, past its glyph and text.
+                                Dim loHeader As System.Drawing.Point = OnUi(Function()
+                                                                                Dim loRect As System.Drawing.Rectangle = poGrid.GetCellRect(RowOf(poGrid, NQ), poGrid.Columns("BestBidPrice"))
+                                                                                Return New System.Drawing.Point(loRect.X + 5, loRect.Y - poGrid.GroupRowHeight \ 2)
+                                                                            End Function)
+                                OnUi(Sub()
+                                         CType(Member(poBoard, "moGroupDefinitions"), Dictionary(Of Integer, RowGroup))(CInt(RowOf(poGrid, NQ)(42))).Color = System.Drawing.Color.Gold
+                                         Assert.True(poGrid.ComputeHitInfo(loHeader).InGroupHeader)
+                                         Using loBmp As New System.Drawing.Bitmap(poGrid.Width, poGrid.Height)
+                                             poGrid.DrawToBitmap(loBmp, New System.Drawing.Rectangle(0, 0, poGrid.Width, poGrid.Height))
+                                             Assert.Equal(System.Drawing.Color.Gold.ToArgb(), loBmp.GetPixel(loHeader.X, loHeader.Y).ToArgb())
+                                         End Using
+                                         Click(poGrid, loHeader, MouseButtons.Left)
+                                     End Sub)
+                                Dim loNQGroup As Func(Of Group) = Function() poGrid.Groups.First(Function(g) CStr(g.GroupRow(39)) = NQ)
+                                Assert.True(WaitFor(Function() loNQGroup().GroupState = GroupState.Collapsed), "not collapsed")
+                                Dim loDoc As New Xml.XmlDocument
+                                Dim loNode As Xml.XmlNode = loDoc.AppendChild(loDoc.CreateElement("QuoteBoard"))
+                                OnUi(Sub() CType(poForm, frmCore).SaveSettings(loNode))
+                                Assert.NotNull(loNode.SelectSingleNode("Tab/Groups/Group[@collapsed='True']"))
+                                OnUi(Sub() Click(poGrid, loHeader, MouseButtons.Left))
+                                Assert.True(WaitFor(Function() loNQGroup().GroupState = GroupState.Expanded), "not expanded")
+                            End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' The tab menu acts on the tab under the mouse (it is checked; Remove is offered while another
+    ''' tab remains) and stays closed off the tabs; the share button shows only while sharing is on.
+    ''' </summary>
+    <Fact>
+    Public Sub QuoteBoard_TabMenuActsOnTheTabUnderTheMouseAndShareButtonFollowsSharing()
+        WithBoard({NQ}, Sub(poForm, poBoard, poGrid)
+                            Dim loShare As ToolStripItem = OnUi(Function() CType(Member(poBoard, "tsbWindowInfoShare"), ToolStripItem))
+                            Assert.False(OnUi(Function() loShare.Available))
+                            OnUi(Sub() CType(Member(poBoard, "moWindowInfoShareConfig"), WindowInfoShare.WindowInfoShareConfig).Enabled = True)
+                            Assert.True(OnUi(Function() loShare.Available))
+
+                            Dim loTabs As ToolStrip = OnUi(Function() CType(Member(poBoard, "tsTabs"), ToolStrip))
+                            Dim loMenu As ContextMenuStrip = OnUi(Function() CType(Member(poBoard, "cmsTabs"), ContextMenuStrip))
+                            AddTab(poBoard)
+                            Dim loFirst As ToolStripButton = OnUi(Function() CType(loTabs.Items(0), ToolStripButton))
+                            Assert.False(OnUi(Function() loFirst.Checked))
+                            For Each loItem As ToolStripItem In {loFirst, OnUi(Function() loTabs.Items(loTabs.Items.Count - 1))}
+                                OnUi(Sub()
+                                         Dim loAt As New System.Drawing.Point(loItem.Bounds.X + loItem.Bounds.Width \ 2, loItem.Bounds.Y + loItem.Bounds.Height \ 2)
+                                         Cursor.Position = loTabs.PointToScreen(loAt)
+                                         loMenu.Show(loTabs, loAt)
+                                     End Sub)
+                                If loItem Is loFirst Then
+                                    Assert.True(OnUi(Function() loMenu.Visible AndAlso loFirst.Checked AndAlso CType(Member(poBoard, "mnuRemoveTab"), ToolStripItem).Enabled))
+                                    OnUi(Sub() loMenu.Close())
+                                Else
+                                    Assert.False(OnUi(Function() loMenu.Visible), "menu on the Add button")
+                                End If
+                            Next
+                        End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' With the keyboard ticket on, the board always has a focused row: the first as the rows come,
+    ''' and again when the board takes the focus; a price click fills the ticket, whose GTC and Queued
+    ''' buttons make its order good till cancelled and queued.
+    ''' </summary>
+    <Fact>
+    Public Sub QuoteBoard_KeyboardTicketKeepsARowFocusedAndTakesGTCAndQueued()
+        Dim loSettings As DALLEDEX.T4Screen2.Settings.Config.OrderTicketSettings = OnUi(Function() FrontEndSession.Core.Settings.OrderTicketSettings)
+        Dim lbKeyboardTicket As Boolean = OnUi(Function() loSettings.KeyboardTicket)
+        OnUi(Sub() loSettings.KeyboardTicket = True)
+        Try
+            WithBoard({ES, NQ}, Sub(poForm, poBoard, poGrid)
+                                    Assert.True(WaitFor(Function() poGrid.FocusedRow IsNot Nothing), "no row focused as the rows came")
+                                    OnUi(Sub()
+                                             poGrid.ClearFocus()
+                                             CType(poBoard, ContainerControl).ActiveControl = Nothing
+                                             GetType(Control).GetMethod("OnGotFocus", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(poBoard, {EventArgs.Empty})
+                                         End Sub)
+                                    Assert.True(WaitFor(Function() poGrid.Focused AndAlso poGrid.FocusedRow IsNot Nothing), "no row focused with the board")
+
+                                    ClickCell(poGrid, RowOf(poGrid, NQ), "BestBidPrice", MouseButtons.Left)
+                                    Dim loSubmit As OrderSubmit = Nothing
+                                    Assert.True(WaitFor(Function()
+                                                            loSubmit = CType(Member(poBoard, "moOrderTicketSubmit"), OrderSubmit)
+                                                            Return loSubmit IsNot Nothing
+                                                        End Function), "ticket not filled")
+                                    OnUi(Sub()
+                                             CType(Member(poBoard, "bcbGTC"), CheckBox).Checked = True
+                                             CType(Member(poBoard, "bcbQueued"), CheckBox).Checked = True
+                                             Assert.Equal(TimeType.GoodTillCancel, loSubmit(0).TimeType)
+                                             Assert.Equal(ActivationType.Queue, loSubmit(0).Activation.Type)
+                                             CType(Member(poBoard, "bbCancel"), Button).PerformClick()
+                                         End Sub)
+                                End Sub)
+        Finally
+            OnUi(Sub() loSettings.KeyboardTicket = lbKeyboardTicket)
+        End Try
+    End Sub
+
+End Class
