@@ -167,11 +167,6 @@ Public Class FrontEndTests
         End Using
     End Sub
 
-    ''' <summary>A click on a button as the mouse gives it (the program's buttons take no focus, so PerformClick skips them).</summary>
-    Private Shared Sub Click(ByVal poButton As Control)
-        GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(poButton, {EventArgs.Empty})
-    End Sub
-
     ''' <summary>
     ''' The Window Manager's Add Window, on its Saved tab: the open window picked in the picker and described
     ''' there is kept as a saved template, listed, written with the workspace, and Open New opens one of its kind.
@@ -200,10 +195,10 @@ Public Class FrontEndTests
                                                                   Dim loTree = CType(loPicker.Controls.Find("tvForms", True)(0), TreeView)
                                                                   loTree.SelectedNode = loTree.Nodes.Cast(Of TreeNode).SelectMany(Function(n) n.Nodes.Cast(Of TreeNode)).First(Function(n) n.Tag Is loBoard)
                                                                   loPicker.Controls.Find("txtName", True)(0).Text = "ES Board"
-                                                                  Click(loPicker.Controls.Find("bbOk", True)(0))
+                                                                  FrontEndSession.Raise(loPicker.Controls.Find("bbOk", True)(0), "OnClick", EventArgs.Empty)
                                                               End Sub
                                      loTimer.Start()
-                                     Click(CType(FrontEndSession.Member(loGrid, "bbAdd"), Control))
+                                     FrontEndSession.Raise(FrontEndSession.Member(loGrid, "bbAdd"), "OnClick", EventArgs.Empty)
                                  End Sub)
             loSaved = FrontEndSession.OnUi(Function() loCore.Settings.SavedWindows.FirstOrDefault(Function(w) w.Text = "ES Board"))
             Assert.NotNull(loSaved)
