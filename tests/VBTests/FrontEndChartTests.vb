@@ -247,8 +247,11 @@ Public Class FrontEndChartTests
                      Find(Of Button)(loEditor, "btnOK").PerformClick()
                  End Sub)
             loScript = ScriptRegistry.Instance.AllScripts.Single(Function(d) d.StudyName = "Editor Study")
-            Assert.Equal({loScript.StudyID, loScript.StudyID}, OnUi(Function() loChart.Studies.Cast(Of MarketStudy).Select(Function(m) Member(m, "Study")).
-                                                                        Where(Function(t) t.GetType().Name = "CustomIndicator").Select(Function(t) CStr(t.ScriptID)).ToArray()))
+            Dim lfIDs As Func(Of String()) = Function() OnUi(Function() loChart.Studies.Cast(Of MarketStudy).Select(Function(m) Member(m, "Study")).
+                                                                  Where(Function(t) t.GetType().Name = "CustomIndicator").Select(Function(t) CStr(t.ScriptID)).ToArray())
+            ' The study on the chart takes the new script as the registry tells it of the change.
+            WaitFor(Function() lfIDs().All(Function(i) i = loScript.StudyID))
+            Assert.Equal({loScript.StudyID, loScript.StudyID}, lfIDs())
         Finally
             OnUi(Sub() loForm.Close())
             If loScript IsNot Nothing Then ScriptRegistry.Instance.RemoveScript(loScript)
