@@ -226,13 +226,17 @@ Partial Public Class ClientSession
         For Each oOrder In oAccepted
             ' A queued order stays out of the book, and an OCO order that another's fill on arrival cancelled is not matched.
             If oOrder.Status = OrderStatus.Inactive OrElse oOrder.Status = OrderStatus.Finished Then Continue For
-            Dim oTrades = oBook.Submit(oOrder)
-            moServer.PublishMarket(oBook, oTrades)
-            If oOrder.CancelledByServer Then
-                RecordHistory(oOrder, OrderChange.Cancelled, "Remainder of an immediate order cancelled")
-                SendOrderUpdate(oAccount, OrderUpdate(oOrder, OrderChange.Cancelled, "Remainder of an immediate order cancelled"))
-            End If
+            MatchOrder(oAccount, oBook, oOrder)
         Next
+    End Sub
+
+    ''' <summary>Puts the order into its book, where it fills what it can; what an immediate order leaves is cancelled.</summary>
+    Private Sub MatchOrder(poAccount As AccountState, poBook As MarketBook, poOrder As ServerOrder)
+        moServer.PublishMarket(poBook, poBook.Submit(poOrder))
+        If poOrder.CancelledByServer Then
+            RecordHistory(poOrder, OrderChange.Cancelled, "Remainder of an immediate order cancelled")
+            SendOrderUpdate(poAccount, OrderUpdate(poOrder, OrderChange.Cancelled, "Remainder of an immediate order cancelled"))
+        End If
     End Sub
 
     ''' <summary>A working order takes a new volume, limit, stop or show volume; a finished one cannot be revised.</summary>

@@ -37,11 +37,7 @@ Partial Public Class ClientSession
             moServer.PublishMarket(oBook, New List(Of BookTrade))
             Return True
         End If
-        moServer.PublishMarket(oBook, oBook.Submit(oOrder))
-        If oOrder.CancelledByServer Then
-            RecordHistory(oOrder, OrderChange.Cancelled, "Remainder of an immediate order cancelled")
-            SendOrderUpdate(poAccount, OrderUpdate(oOrder, OrderChange.Cancelled, "Remainder of an immediate order cancelled"))
-        End If
+        MatchOrder(poAccount, oBook, oOrder)
         Return True
     End Function
 
