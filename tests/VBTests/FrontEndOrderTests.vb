@@ -428,15 +428,6 @@ Public Class FrontEndOrderTests
         Return loTicket
     End Function
 
-    ''' <summary>Whether the X server shows the window (Mono's X11 driver: the window and each of its parents mapped).</summary>
-    Private Shared Function IsViewable(ByVal poForm As Form) As Boolean
-        Dim loX11 As Type = GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUIX11")
-        Dim laArgs() As Object = {loX11.GetField("DisplayHandle", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), poForm.Handle,
-                                  Activator.CreateInstance(GetType(Form).Assembly.GetType("System.Windows.Forms.XWindowAttributes"))}
-        loX11.GetMethod("XGetWindowAttributes", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, laArgs)
-        Return laArgs(2).GetType().GetField("map_state", Hidden).GetValue(laArgs(2)).ToString() = "IsViewable"
-    End Function
-
     ''' <summary>
     ''' The fill book's day filter: a fill of today stays under Current and leaves under Previous;
     ''' unchecking the filter shows every day again.

@@ -161,6 +161,19 @@ Public NotInheritable Class FrontEndSession
     End Function
 
     ''' <summary>
+    ''' Whether the X server shows the window (Mono's X11 driver: the window and each of its parents mapped); Mono keeps
+    ''' Visible True for a window it moved off the screen.
+    ''' </summary>
+    Public Shared Function IsViewable(ByVal poForm As Form) As Boolean
+        Const Flags As Reflection.BindingFlags = Reflection.BindingFlags.Static Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic
+        Dim loX11 As Type = GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUIX11")
+        Dim laArgs() As Object = {loX11.GetField("DisplayHandle", Flags).GetValue(Nothing), poForm.Handle,
+                                  Activator.CreateInstance(GetType(Form).Assembly.GetType("System.Windows.Forms.XWindowAttributes"))}
+        loX11.GetMethod("XGetWindowAttributes", Flags).Invoke(Nothing, laArgs)
+        Return laArgs(2).GetType().GetField("map_state", Flags).GetValue(laArgs(2)).ToString() = "IsViewable"
+    End Function
+
+    ''' <summary>
     ''' Clicks OK (cmdOK) of the window of the class once it shows: call on the UI thread before the call that
     ''' opens it (a modal picker).
     ''' </summary>

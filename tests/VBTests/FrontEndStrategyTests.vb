@@ -87,18 +87,6 @@ Public Class FrontEndStrategyTests
         FrontEndSession.OnUi(Sub() loSolver.Close())
     End Sub
 
-    ''' <summary>Whether the window shows on the display: Mono keeps Visible True for a window it moved off the screen.</summary>
-    Private Shared Function IsViewable(ByVal poForm As Form) As Boolean
-        Const Flags As Reflection.BindingFlags = Reflection.BindingFlags.Static Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic
-        Dim loX11 As Type = GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUIX11")
-        Dim loHwnd As Type = GetType(Form).Assembly.GetType("System.Windows.Forms.Hwnd")
-        Dim loWindow As Object = loHwnd.GetMethod("ObjectFromHandle", Flags).Invoke(Nothing, {poForm.Handle})
-        Dim loArgs As Object() = {loX11.GetField("DisplayHandle", Flags).GetValue(Nothing), loHwnd.GetProperty("WholeWindow", Flags).GetValue(loWindow), Activator.CreateInstance(GetType(Form).Assembly.GetType("System.Windows.Forms.XWindowAttributes"))}
-        loX11.GetMethod("XGetWindowAttributes", Flags).Invoke(Nothing, loArgs)
-        ' X's map state: 2 is IsViewable (1, IsUnviewable, is mapped under a window that is not).
-        Return CInt(loArgs(2).GetType().GetField("map_state", Flags).GetValue(loArgs(2))) = 2
-    End Function
-
     ''' <summary>
     ''' Send To Solver on a FaST board row (its right-click menu) shows the solver window on the screen with the
     ''' row's option as the strategy (the window was owned again when shown a second time, which Mono answers by
