@@ -120,7 +120,7 @@ Public Class FrontEndAccountTests
         Dim loMarket As Market = GetES(loCore)
         Dim loForm As Form = OpenWindow("frmAccountContract", Sub() loCore.NewAccountContractWindow(Nothing, loMarket.Contract, Nothing))
         Dim loGrid As DALLEDEX.T4Grid.T4Grid = Find(Of DALLEDEX.T4Grid.T4Grid)(loForm, "pgAC")
-        Dim TypeFive = Sub() GetType(Control).GetMethod("OnKeyPress", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(loGrid, {New KeyPressEventArgs("5"c)})
+        Dim TypeFive = Sub() Raise(loGrid, "OnKeyPress", New KeyPressEventArgs("5"c))
         FrontEndSession.OnUi(TypeFive)
         Assert.False(FrontEndSession.OnUi(Function() loGrid.IsEditing))
         FrontEndSession.OnUi(Sub()
@@ -213,11 +213,6 @@ Public Class FrontEndAccountTests
         FrontEndSession.OnUi(Sub() loForm.Close())
     End Sub
 
-    ''' <summary>A mouse click on the button (the program's buttons take no focus, so PerformClick does nothing).</summary>
-    Private Shared Sub Click(ByVal poButton As Control)
-        GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(poButton, {EventArgs.Empty})
-    End Sub
-
     ''' <summary>Runs the work once on the first open window of the class that a modal call shows (from a timer on the UI thread).</summary>
     Private Shared Function OnDialog(ByVal psClassName As String, ByVal poWork As Action(Of Form)) As Timer
         Dim loTimer As New Timer With {.Interval = 200}
@@ -242,7 +237,7 @@ Public Class FrontEndAccountTests
         FrontEndSession.OnUi(Sub()
                                  OnDialog("frmUserSettings", Sub(f)
                                                                  CType(f.Controls.Find("brbSecondary", True)(0), RadioButton).Checked = True
-                                                                 Click(f.Controls.Find("bbOK", True)(0))
+                                                                 Raise(f.Controls.Find("bbOK", True)(0), "OnClick", EventArgs.Empty)
                                                              End Sub)
                                  loCore.SaveUserSettings(loCore.Forms.MainForm)
                              End Sub)
@@ -308,7 +303,7 @@ Public Class FrontEndAccountTests
                                                   loArgs.Config.TargetPrice = New Price(pdTarget)
                                                   Dim loEditor As New Automation.frmMarketAlert(loArgs)
                                                   loEditor.Show()
-                                                  Click(loEditor.Controls.Find("btnSubmit", True)(0))
+                                                  Raise(loEditor.Controls.Find("btnSubmit", True)(0), "OnClick", EventArgs.Empty)
                                               End Sub)
                          Assert.True(FrontEndSession.WaitFor(Function() loCore.Host.AlertData.AlertTasks.Count > liBefore), "no task")
                          Return loCore.Host.AlertData.AlertTasks.OrderBy(Function(t) t.SubmitTime).Last().AutomationID
@@ -346,7 +341,7 @@ Public Class FrontEndAccountTests
                                                               Dim loRows As List(Of String) = CType(loSetup.Controls.Find("grdAccounts", True)(0), DALLEDEX.T4Grid.T4Grid).Rows.VisibleRows.Cast(Of DALLEDEX.T4Grid.GridRow).Select(Function(r) CStr(r(0))).ToList()
                                                               Select Case liStep
                                                                   Case 0
-                                                                      Click(loSetup.Controls.Find("bbAdd", True)(0))
+                                                                      Raise(loSetup.Controls.Find("bbAdd", True)(0), "OnClick", EventArgs.Empty)
                                                                       loSetup.Controls.Find("txtGroupName", True)(0).Text = lsName
                                                                       liStep = 1
                                                                   Case 1, 2
@@ -358,7 +353,7 @@ Public Class FrontEndAccountTests
                                                                   Case 3
                                                                       If loRows.Where(Function(r) r <> "").Count() = 2 Then
                                                                           loTimer.Stop()
-                                                                          Click(loSetup.Controls.Find("bbApply", True)(0))
+                                                                          Raise(loSetup.Controls.Find("bbApply", True)(0), "OnClick", EventArgs.Empty)
                                                                       End If
                                                               End Select
                                                           End Sub

@@ -16,7 +16,6 @@ Imports VBTests.FrontEndSession
 Public Class FrontEndChartTests
 
     Private Const ES As String = "XCME_Eq ES (M27)"
-    Private Const Flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
 
     ''' <summary>
     ''' The data window lists the chart's bars, writes prices as prices, ticks or cash, and exports
@@ -301,7 +300,7 @@ Public Class FrontEndChartTests
 
     ''' <summary>The item of the chart's menu at the path of texts, the menu filled as it is when it opens.</summary>
     Private Shared Function MenuItem(ByVal poChart As TradeChart, ByVal ParamArray pasPath() As String) As ToolStripMenuItem
-        GetType(ToolStripDropDown).GetMethod("OnOpening", Flags).Invoke(poChart.ContextMenuStrip, {New System.ComponentModel.CancelEventArgs})
+        Raise(poChart.ContextMenuStrip, "OnOpening", New System.ComponentModel.CancelEventArgs)
         Dim loItems As ToolStripItemCollection = poChart.ContextMenuStrip.Items
         Dim loItem As ToolStripMenuItem = Nothing
         For Each lsText As String In pasPath
@@ -321,7 +320,7 @@ Public Class FrontEndChartTests
         Dim loPlot As Drawing.RectangleF = CType(poPanel.PlotRectangle, Drawing.RectangleF)
         For Each loStep In {("OnMouseDown", 0.2F), ("OnMouseMove", 0.5F), ("OnMouseMove", 0.8F), ("OnMouseUp", 0.8F)}
             Dim loArgs As New MouseEventArgs(MouseButtons.Left, 1, CInt(loPlot.Left + loPlot.Width * loStep.Item2), CInt(loPlot.Top + loPlot.Height * loStep.Item2), 0)
-            GetType(Control).GetMethod(loStep.Item1, Flags).Invoke(poChart, {loArgs})
+            Raise(poChart, loStep.Item1, loArgs)
         Next
     End Sub
 

@@ -911,7 +911,7 @@ Public Class FrontEndOrderTests
 
     ''' <summary>A press (Down) or release (Up) of the mouse button on the control, at the point.</summary>
     Private Shared Sub Mouse(ByVal poControl As Object, ByVal psUpDown As String, ByVal peButton As MouseButtons, Optional ByVal poAt As Drawing.Point = Nothing)
-        FrontEndSession.OnUi(Sub() GetType(Control).GetMethod("OnMouse" & psUpDown, Hidden).Invoke(poControl, New Object() {New MouseEventArgs(peButton, 1, poAt.X, poAt.Y, 0)}))
+        FrontEndSession.Raise(poControl, "OnMouse" & psUpDown, New MouseEventArgs(peButton, 1, poAt.X, poAt.Y, 0))
     End Sub
 
     ''' <summary>

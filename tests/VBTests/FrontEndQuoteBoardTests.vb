@@ -50,11 +50,10 @@ Public Class FrontEndQuoteBoardTests
     End Sub
 
     Private Shared Sub Click(ByVal poGrid As DALLEDEX.T4Grid.T4Grid, ByVal poAt As System.Drawing.Point, ByVal peButton As MouseButtons)
-        Const Flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
         Cursor.Position = poGrid.PointToScreen(poAt)
         Dim loArgs As New MouseEventArgs(peButton, 1, poAt.X, poAt.Y, 0)
-        GetType(Control).GetMethod("OnMouseDown", Flags).Invoke(poGrid, {loArgs})
-        GetType(Control).GetMethod("OnMouseUp", Flags).Invoke(poGrid, {loArgs})
+        Raise(poGrid, "OnMouseDown", loArgs)
+        Raise(poGrid, "OnMouseUp", loArgs)
     End Sub
 
     ''' <summary>A second tab, checked (the first tab's rows hide).</summary>

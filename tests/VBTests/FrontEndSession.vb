@@ -223,7 +223,7 @@ Public NotInheritable Class FrontEndSession
                  poBox.SelectAll()
                  For Each lcKey As Char In psText
                      Dim loKey As New KeyPressEventArgs(lcKey)
-                     GetType(Control).GetMethod("OnKeyPress", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(poBox, New Object() {loKey})
+                     Raise(poBox, "OnKeyPress", loKey)
                      If Not loKey.Handled Then poBox.SelectedText = lcKey
                  Next
              End Sub)
