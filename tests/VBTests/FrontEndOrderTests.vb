@@ -754,8 +754,8 @@ Public Class FrontEndOrderTests
 
     ''' <summary>
     ''' The queued order ticket lists the orders handed to it, each ticked, and Pull pulls the
-    ''' ticked ones and hides the ticket (the stand-in holds no queued orders, so Release, which
-    ''' sends held orders to the market, is not reached).
+    ''' ticked ones and hides the ticket (Release, which sends queued orders to the market, is not
+    ''' clicked here: the order handed to it is a working one).
     ''' </summary>
     <Fact>
     Public Sub QueuedOrderTicket_ListsTheOrdersAndPullPullsThem()
