@@ -25,9 +25,10 @@ Partial Public Class ClientSession
         Dim bNoRecord As Boolean = poMsg.TradeDateEnd.Date < moServer.Started.Date
         Dim dDay As Date = poMsg.TradeDateStart.Date
         Do While Not bNoRecord AndAlso dDay <= poMsg.TradeDateEnd.Date AndAlso dDay <= Date.UtcNow.Date
+            Dim oTrades = DayTrades(oBooks, dDay)
             oDays.Add(New MsgChartDataBatch.MarketData With {
-                .MarketID = poMsg.MarketID, .TradeDate = dDay, .TTV = DayTrades(oBooks, dDay).Sum(Function(t) t.Value.Volume),
-                .DataFormat = ChartDataFormat.T4ConsolidatedChartData, .BinData = ChartData(oBooks, dDay)})
+                .MarketID = poMsg.MarketID, .TradeDate = dDay, .TTV = oTrades.Sum(Function(t) t.Value.Volume),
+                .DataFormat = ChartDataFormat.T4ConsolidatedChartData, .BinData = ChartData(oTrades, dDay)})
             dDay = dDay.AddDays(1)
         Loop
         Send(New MsgChartDataBatch With {
@@ -42,7 +43,7 @@ Partial Public Class ClientSession
     Private Sub ProcessChartConsolidatedData(poMsg As MsgChartConsolidatedDataRequest)
         Send(New MsgChartConsolidatedData With {
             .RequestID = poMsg.RequestID, .ExchangeID = poMsg.ExchangeID, .ContractID = poMsg.ContractID, .TradeDate = poMsg.TradeDate,
-            .Status = ChartStatusSuccess, .ConsolidatedChartData = ChartData(ChartBooks(poMsg.ExchangeID, poMsg.ContractID, ""), poMsg.TradeDate.Date)})
+            .Status = ChartStatusSuccess, .ConsolidatedChartData = ChartData(DayTrades(ChartBooks(poMsg.ExchangeID, poMsg.ContractID, ""), poMsg.TradeDate.Date), poMsg.TradeDate.Date)})
     End Sub
 
     ''' <summary>The volume each market of the contract traded on the trade date asked for (Complete: what 012's ActiveMarketRequest takes as done).</summary>
@@ -69,10 +70,10 @@ Partial Public Class ClientSession
     End Function
 
     ''' <summary>A trade date's trades as chart data: the trade date, then each trade under its market's id and definition.</summary>
-    Private Shared Function ChartData(poBooks As IEnumerable(Of MarketBook), pdDay As Date) As Byte()
+    Private Shared Function ChartData(poTrades As List(Of KeyValuePair(Of MarketBook, BookTrade)), pdDay As Date) As Byte()
         Using oStream As New MemoryStream
             Using oWriter = ChartDataWriter.CreateChartDataWriter(oStream, pdDay, "", ChartDataFormat.T4ConsolidatedChartData, ChartDataType.Trade, ChartFormat.Options.All)
-                For Each oPair In DayTrades(poBooks, pdDay)
+                For Each oPair In poTrades
                     Dim oCon = oPair.Key.Market.Contract
                     oWriter.SaveTrade(oPair.Key.Market.MarketID, oPair.Value.Time.Ticks, oPair.Value.Volume, New Price(oPair.Value.Price), oPair.Value.TotalTradedVolume,
                                       New Price(oCon.MinPriceIncrement), oCon.Decimals, "", oCon.TickValue, oCon.VTT, Nothing, False,
