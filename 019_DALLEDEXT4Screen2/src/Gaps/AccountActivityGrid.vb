@@ -207,8 +207,12 @@ Namespace AccountActivity
                     ' Newest first: the later time (or, without times, the later sequence) on top.
                     ' An order's items of the same time go by their sequence, so its first item is its latest state.
                     loItems.Sort(Function(a, b) If(b.SeqTime.CompareTo(a.SeqTime) <> 0, b.SeqTime.CompareTo(a.SeqTime), b.SeqTime.SeqID.CompareTo(a.SeqTime.SeqID)))
+                    Dim loListed As New HashSet(Of String)
                     For Each loItem In loItems
-                        If IsShown(loItem) AndAlso FindOrderRow(loItem) Is Nothing Then pgActivity.AddRow(loItem.ToArray())
+                        If Not IsShown(loItem) Then Continue For
+                        ' An order's later items come first: the rest of its items are left out.
+                        If loItem.ActivityType = AccountActivityType.Order AndAlso loItem.Order IsNot Nothing AndAlso Not loListed.Add(loItem.Order.UniqueID) Then Continue For
+                        pgActivity.AddRow(loItem.ToArray())
                     Next
                 Finally
                     pgActivity.EndUpdate()
