@@ -7,17 +7,19 @@ export MONO_IOMAP=all
 dotnet build DALLEDEX.sln -nologo -v q -clp:NoSummary
 [ "${1:-}" = test ] || exit 0
 runner=$(ls -d "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
-xvfb=()
-# One X server for both test assemblies: a second xvfb-run -a can take the display number of the first one while that
-# server is still going away, and lose its socket to the old server's clean-up.
-if [ -z "${DISPLAY:-}" ]; then xvfb=(xvfb-run -a -e /dev/stderr -s "-screen 0 1280x1024x24"); fi
+# One X server of its own for both test assemblies, even where DISPLAY is set (a DISPLAY that named no server left
+# VBTests without results and CSTests without windows). One server: a second xvfb-run -a can take the display number
+# of the first one while that server is still going away, and lose its socket to the old server's clean-up.
 status=0
-"${xvfb[@]}" bash -c 'for t in "${@:2}"; do mono "$1" "$t" -parallel none -noshadow -xml "$t.xml" || s=1; done; exit ${s:-0}' \
+rm -f tests/*/bin/Debug/*Tests.dll.xml
+xvfb-run -a -e /dev/stderr -s "-screen 0 1280x1024x24" bash -c 'for t in "${@:2}"; do mono "$1" "$t" -parallel none -noshadow -xml "$t.xml" || s=1; done; exit ${s:-0}' \
   - "$runner" tests/VBTests/bin/Debug/VBTests.dll tests/CSTests/bin/Debug/CSTests.dll || status=1
-python3 - tests/*/bin/Debug/*Tests.dll.xml <<'PY'
-import sys, xml.etree.ElementTree as ET
+python3 - tests/VBTests/bin/Debug/VBTests.dll.xml tests/CSTests/bin/Debug/CSTests.dll.xml <<'PY'
+import os, sys, xml.etree.ElementTree as ET
 p = f = s = 0
 for x in sys.argv[1:]:
+    if not os.path.exists(x):
+        print('NO RESULTS', x, '-- its runner ended before writing them'); f += 1; continue
     root = ET.parse(x).getroot()
     for a in root.iter('assembly'):
         p += int(a.get('passed', 0)); f += int(a.get('failed', 0)) + int(a.get('errors', 0)); s += int(a.get('skipped', 0))
