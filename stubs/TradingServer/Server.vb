@@ -53,18 +53,24 @@ Public Class Server
 
     ''' <summary>Starts both listeners on 127.0.0.1; a port of 0 takes a free one.</summary>
     Public Sub Start(piHttpPort As Integer, piTcpPort As Integer)
-        miTcpPort = If(piTcpPort = 0, FreePort(), piTcpPort)
+        ' A port found free can be taken by another socket before the listener binds it: a free port is looked for
+        ' again when that happens.
+        For iTry As Integer = 1 To If(piTcpPort = 0, 5, 1)
+            miTcpPort = If(piTcpPort = 0, FreePort(), piTcpPort)
+            Dim oConfig As New Hashtable From {
+                {"Type", "SocketConnectionSvr"},
+                {"HostAddress", "127.0.0.1:" & miTcpPort},
+                {"Timer", "30000"},
+                {"MaxPendingHeartbeats", "3"}}
+            moListener = ConnectionSvr.CreateConnectionSvr(New ConnectionSvrConfiguration.ConnectionServer(oConfig))
+            If moListener.StartListening() Then Exit For
+            moListener.Dispose()
+            moListener = Nothing
+        Next
+        If moListener Is Nothing Then Throw New InvalidOperationException("Cannot listen on 127.0.0.1:" & miTcpPort)
         moHttp = New ServerListHttp(piHttpPort, miTcpPort, Data)
         moHttp.Start()
         miHttpPort = moHttp.Port
-
-        Dim oConfig As New Hashtable From {
-            {"Type", "SocketConnectionSvr"},
-            {"HostAddress", "127.0.0.1:" & miTcpPort},
-            {"Timer", "30000"},
-            {"MaxPendingHeartbeats", "3"}}
-        moListener = ConnectionSvr.CreateConnectionSvr(New ConnectionSvrConfiguration.ConnectionServer(oConfig))
-        If Not moListener.StartListening() Then Throw New InvalidOperationException("Cannot listen on 127.0.0.1:" & miTcpPort)
         If SettingsFolder IsNot Nothing AndAlso Directory.Exists(SettingsFolder) Then
             For Each sUserFolder In Directory.GetDirectories(SettingsFolder)
                 For Each sFile In Directory.GetFiles(sUserFolder)
