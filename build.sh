@@ -7,12 +7,13 @@ export MONO_IOMAP=all
 dotnet build DALLEDEX.sln -nologo -v q -clp:NoSummary
 [ "${1:-}" = test ] || exit 0
 runner=$(ls -d "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
-# One X server of its own for both test assemblies, even where DISPLAY is set (a DISPLAY that named no server left
-# VBTests without results and CSTests without windows). One server: a second xvfb-run -a can take the display number
-# of the first one while that server is still going away, and lose its socket to the old server's clean-up.
+# One X server of its own for both test assemblies. One server: a second xvfb-run -a can take the display number of
+# the first one while that server is still going away, and lose its socket to the old server's clean-up. -noreset: Mono
+# opens the display, closes it and opens it again, and Xvfb resets when its last client leaves; under load the second
+# open landed in the reset and failed, and with it every window test of that assembly.
 status=0
 rm -f tests/*/bin/Debug/*Tests.dll.xml
-xvfb-run -a -e /dev/stderr -s "-screen 0 1280x1024x24" bash -c 'for t in "${@:2}"; do mono "$1" "$t" -parallel none -noshadow -xml "$t.xml" || s=1; done; exit ${s:-0}' \
+xvfb-run -a -e /dev/stderr -s "-screen 0 1280x1024x24 -noreset" bash -c 'for t in "${@:2}"; do mono "$1" "$t" -parallel none -noshadow -xml "$t.xml" || s=1; done; exit ${s:-0}' \
   - "$runner" tests/VBTests/bin/Debug/VBTests.dll tests/CSTests/bin/Debug/CSTests.dll || status=1
 python3 - tests/VBTests/bin/Debug/VBTests.dll.xml tests/CSTests/bin/Debug/CSTests.dll.xml <<'PY'
 import os, sys, xml.etree.ElementTree as ET
