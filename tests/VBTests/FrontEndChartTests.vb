@@ -23,51 +23,54 @@ Public Class FrontEndChartTests
     ''' </summary>
     <Fact>
     Public Sub ChartData_ListsTheBarsInEachPriceFormAndExportsThem()
-        Dim loMarket As New DummyMarket("XCME_DI", "Dummy Mar26", New DALLEDEX.Price(0.25D), 100, 50D)
-        Using loForm As New Form With {.Width = 800, .Height = 500}
-            Dim loChart As New TradeChart With {.Dock = DockStyle.Fill}
-            loForm.Controls.Add(loChart)
-            loForm.Show()
-            loChart.BarInterval = New BarInterval(ChartType.Bar, ChartInterval.Minute, 30, 0D)
-            loChart.LoadChart(loMarket)
+        ' On the session's UI thread: a second thread drawing text beside it can corrupt libgdiplus's heap.
+        FrontEndSession.OnUi(Sub()
+                                 Dim loMarket As New DummyMarket("XCME_DI", "Dummy Mar26", New DALLEDEX.Price(0.25D), 100, 50D)
+                                 Using loForm As New Form With {.Width = 800, .Height = 500}
+                                     Dim loChart As New TradeChart With {.Dock = DockStyle.Fill}
+                                     loForm.Controls.Add(loChart)
+                                     loForm.Show()
+                                     loChart.BarInterval = New BarInterval(ChartType.Bar, ChartInterval.Minute, 30, 0D)
+                                     loChart.LoadChart(loMarket)
 
-            Dim loGrid As New DALLEDEX.T4Grid.T4Grid
-            Dim loController As DataInspectionGridController = loChart.GetDataInspectionGridController(loGrid)
-            ' The dummy market's history arrives on a pool thread and reaches the chart on its timer.
-            Dim ldUntil As DateTime = DateTime.Now.AddSeconds(20)
-            Do While DateTime.Now < ldUntil AndAlso loGrid.RowCount < 10
-                Application.DoEvents()
-                Threading.Thread.Sleep(50)
-                loController.Refresh()
-            Loop
-            Assert.True(loGrid.RowCount >= 10, "rows: " & loGrid.RowCount)
-            Assert.Equal(New String() {"Time", "Open", "High", "Low", "Close", "Volume"}, loGrid.Columns.Select(Function(c) c.Caption).ToArray())
+                                     Dim loGrid As New DALLEDEX.T4Grid.T4Grid
+                                     Dim loController As DataInspectionGridController = loChart.GetDataInspectionGridController(loGrid)
+                                     ' The dummy market's history arrives on a pool thread and reaches the chart on its timer.
+                                     Dim ldUntil As DateTime = DateTime.Now.AddSeconds(20)
+                                     Do While DateTime.Now < ldUntil AndAlso loGrid.RowCount < 10
+                                         Application.DoEvents()
+                                         Threading.Thread.Sleep(50)
+                                         loController.Refresh()
+                                     Loop
+                                     Assert.True(loGrid.RowCount >= 10, "rows: " & loGrid.RowCount)
+                                     Assert.Equal(New String() {"Time", "Open", "High", "Low", "Close", "Volume"}, loGrid.Columns.Select(Function(c) c.Caption).ToArray())
 
-            Dim lsClose As String = loGrid.Rows(0).GetCellDisplayValue("Close")
-            Dim ldPrice As Double = loMarket.DisplayToPrice(lsClose)
-            ' (The dummy market shows whole prices and values a point at one dollar.)
-            loController.PriceFormat = DataGridPriceDisplayType.Ticks
-            Assert.Equal(loMarket.PriceFromPrice(ldPrice).Increments, CInt(loGrid.Rows(0).GetCellDisplayValue("Close")))
-            loController.PriceFormat = DataGridPriceDisplayType.Cash
-            Dim lsCash As String = loGrid.Rows(0).GetCellDisplayValue("Close")
-            Assert.NotEqual(lsClose, lsCash)
-            Assert.Equal(loMarket.PriceToCash(ldPrice), Double.Parse(lsCash, Globalization.CultureInfo.InvariantCulture), 2)
+                                     Dim lsClose As String = loGrid.Rows(0).GetCellDisplayValue("Close")
+                                     Dim ldPrice As Double = loMarket.DisplayToPrice(lsClose)
+                                     ' (The dummy market shows whole prices and values a point at one dollar.)
+                                     loController.PriceFormat = DataGridPriceDisplayType.Ticks
+                                     Assert.Equal(loMarket.PriceFromPrice(ldPrice).Increments, CInt(loGrid.Rows(0).GetCellDisplayValue("Close")))
+                                     loController.PriceFormat = DataGridPriceDisplayType.Cash
+                                     Dim lsCash As String = loGrid.Rows(0).GetCellDisplayValue("Close")
+                                     Assert.NotEqual(lsClose, lsCash)
+                                     Assert.Equal(loMarket.PriceToCash(ldPrice), Double.Parse(lsCash, Globalization.CultureInfo.InvariantCulture), 2)
 
-            ' A .csv file is comma-separated with a header line; with no row selected, only the header.
-            Dim lsFile As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".csv")
-            Try
-                loController.ExportToFile(lsFile, False)
-                Dim lsLines() As String = File.ReadAllLines(lsFile)
-                Assert.Equal("Time,Open,High,Low,Close,Volume", lsLines(0))
-                Assert.Equal(loGrid.RowCount + 1, lsLines.Length)
-                Assert.Equal(6, lsLines(1).Split(","c).Length)
-                loController.ExportToFile(lsFile, True)
-                Assert.Single(File.ReadAllLines(lsFile))
-            Finally
-                File.Delete(lsFile)
-            End Try
-            loForm.Close()
-        End Using
+                                     ' A .csv file is comma-separated with a header line; with no row selected, only the header.
+                                     Dim lsFile As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".csv")
+                                     Try
+                                         loController.ExportToFile(lsFile, False)
+                                         Dim lsLines() As String = File.ReadAllLines(lsFile)
+                                         Assert.Equal("Time,Open,High,Low,Close,Volume", lsLines(0))
+                                         Assert.Equal(loGrid.RowCount + 1, lsLines.Length)
+                                         Assert.Equal(6, lsLines(1).Split(","c).Length)
+                                         loController.ExportToFile(lsFile, True)
+                                         Assert.Single(File.ReadAllLines(lsFile))
+                                     Finally
+                                         File.Delete(lsFile)
+                                     End Try
+                                     loForm.Close()
+                                 End Using
+                             End Sub)
     End Sub
 
     ''' <summary>

@@ -130,41 +130,44 @@ Public Class FrontEndTests
     ''' <summary>Window hot keys: Ctrl and Alt keys reach the window; plain keys do, but not while a text field has the focus.</summary>
     <Fact>
     Public Sub HotKeys_ModifiedKeysGoToTheWindowAndPlainKeysSkipTextFields()
-        Using loForm As New Form
-            Dim loBox As New TextBox
-            Dim loButton As New Button
-            loForm.Controls.Add(loBox)
-            loForm.Controls.Add(loButton)
-            Dim loHits As New List(Of String)
-            Dim loKeys As New HotKeyController(loForm)
-            loKeys.OnKey = Function(k)
-                                           loHits.Add("key " & k.ToString)
-                                           Return True
-                                       End Function
-            loKeys.OnControlAndKey = Function(k)
-                                           loHits.Add("ctrl " & k.ToString)
-                                           Return True
-                                       End Function
-            loKeys.OnAltAndKey = Function(k)
-                                           loHits.Add("alt " & k.ToString)
-                                           Return True
-                                       End Function
+        ' On the session's UI thread: a second thread measuring text beside it can corrupt libgdiplus's heap.
+        FrontEndSession.OnUi(Sub()
+                                 Using loForm As New Form
+                                     Dim loBox As New TextBox
+                                     Dim loButton As New Button
+                                     loForm.Controls.Add(loBox)
+                                     loForm.Controls.Add(loButton)
+                                     Dim loHits As New List(Of String)
+                                     Dim loKeys As New HotKeyController(loForm)
+                                     loKeys.OnKey = Function(k)
+                                                                    loHits.Add("key " & k.ToString)
+                                                                    Return True
+                                                                End Function
+                                     loKeys.OnControlAndKey = Function(k)
+                                                                    loHits.Add("ctrl " & k.ToString)
+                                                                    Return True
+                                                                End Function
+                                     loKeys.OnAltAndKey = Function(k)
+                                                                    loHits.Add("alt " & k.ToString)
+                                                                    Return True
+                                                                End Function
 
-            loForm.ActiveControl = loButton
-            Assert.True(loKeys.ProcessCmdKey(Keys.Control Or Keys.X))
-            Assert.True(loKeys.ProcessCmdKey(Keys.Alt Or Keys.T))
-            ' The modifier key alone and a shifted key are no hot keys.
-            Assert.False(loKeys.ProcessCmdKey(Keys.ControlKey Or Keys.Control))
-            Assert.False(loKeys.ProcessCmdKey(Keys.Shift Or Keys.A))
-            Assert.True(loKeys.ProcessKeyDown(Keys.R, Keys.None))
-            Assert.False(loKeys.ProcessKeyDown(Keys.R, Keys.Shift))
+                                     loForm.ActiveControl = loButton
+                                     Assert.True(loKeys.ProcessCmdKey(Keys.Control Or Keys.X))
+                                     Assert.True(loKeys.ProcessCmdKey(Keys.Alt Or Keys.T))
+                                     ' The modifier key alone and a shifted key are no hot keys.
+                                     Assert.False(loKeys.ProcessCmdKey(Keys.ControlKey Or Keys.Control))
+                                     Assert.False(loKeys.ProcessCmdKey(Keys.Shift Or Keys.A))
+                                     Assert.True(loKeys.ProcessKeyDown(Keys.R, Keys.None))
+                                     Assert.False(loKeys.ProcessKeyDown(Keys.R, Keys.Shift))
 
-            loForm.ActiveControl = loBox
-            Assert.False(loKeys.ProcessKeyDown(Keys.R, Keys.None))
-            Assert.True(loKeys.ProcessCmdKey(Keys.Control Or Keys.S))
+                                     loForm.ActiveControl = loBox
+                                     Assert.False(loKeys.ProcessKeyDown(Keys.R, Keys.None))
+                                     Assert.True(loKeys.ProcessCmdKey(Keys.Control Or Keys.S))
 
-            Assert.Equal(New String() {"ctrl X", "alt T", "key R", "ctrl S"}, loHits.ToArray())
-        End Using
+                                     Assert.Equal(New String() {"ctrl X", "alt T", "key R", "ctrl S"}, loHits.ToArray())
+                                 End Using
+                             End Sub)
     End Sub
 
     ''' <summary>
