@@ -11,6 +11,9 @@ runner=$(ls -d "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/2
 # the first one while that server is still going away, and lose its socket to the old server's clean-up. -noreset: Mono
 # opens the display, closes it and opens it again, and Xvfb resets when its last client leaves; under load the second
 # open landed in the reset and failed, and with it every window test of that assembly.
+# no-gdb-backtrace: a native crash of the runtime ends the runner at once (its crash handler's fork for gdb could hang
+# on the heap lock the crash left taken), so the summary names the assembly that wrote no results.
+export MONO_DEBUG=no-gdb-backtrace
 status=0
 rm -f tests/*/bin/Debug/*Tests.dll.xml
 xvfb-run -a -e /dev/stderr -s "-screen 0 1280x1024x24 -noreset" bash -c 'for t in "${@:2}"; do mono "$1" "$t" -parallel none -noshadow -xml "$t.xml" || s=1; done; exit ${s:-0}' \
