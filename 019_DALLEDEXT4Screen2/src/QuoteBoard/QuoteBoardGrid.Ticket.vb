@@ -356,8 +356,8 @@ Namespace QuoteBoard
             Try
                 If Not TypeOf e.GroupRow(MColDataIndex.GroupIndex) Is Integer Then Return
                 Dim liIndex As Integer = CInt(e.GroupRow(MColDataIndex.GroupIndex))
-                Dim loGroup As RowGroup = GroupDefinition(e.GroupRow)
-                If loGroup Is Nothing Then
+                Dim loGroup As RowGroup = Nothing
+                If Not moGroupDefinitions.TryGetValue(liIndex, loGroup) Then
                     loGroup = New RowGroup
                     moGroupDefinitions(liIndex) = loGroup
                 End If
