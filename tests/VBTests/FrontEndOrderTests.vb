@@ -83,20 +83,6 @@ Public Class FrontEndOrderTests
         Return loOrder
     End Function
 
-    ''' <summary>The one open window of the class that the call opens (a window already open is closed first).</summary>
-    Private Shared Function OpenWindow(ByVal psClassName As String, ByVal poOpen As Action) As Form
-        For Each loOld As Form In FrontEndSession.OpenForms(psClassName)
-            FrontEndSession.OnUi(Sub() loOld.Close())
-        Next
-        FrontEndSession.OnUi(poOpen)
-        Dim loForm As Form = Nothing
-        Assert.True(FrontEndSession.WaitFor(Function()
-                                                loForm = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.GetType().Name = psClassName AndAlso f.Visible AndAlso Not f.IsDisposed)
-                                                Return loForm IsNot Nothing
-                                            End Function), psClassName & " not open")
-        Return loForm
-    End Function
-
 
     Private Shared Sub Invoke(ByVal poObject As Object, ByVal psMethod As String, ParamArray paArgs() As Object)
         FrontEndSession.OnUi(Sub() poObject.GetType().GetMethod(psMethod, Hidden).Invoke(poObject, paArgs))

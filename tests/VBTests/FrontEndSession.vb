@@ -154,7 +154,7 @@ Public NotInheritable Class FrontEndSession
         FrontEndSession.OnUi(poOpen)
         Dim loForm As Form = Nothing
         Assert.True(FrontEndSession.WaitFor(Function()
-                                                loForm = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.GetType().Name = psClassName AndAlso f.Visible)
+                                                loForm = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.GetType().Name = psClassName AndAlso f.Visible AndAlso Not f.IsDisposed)
                                                 Return loForm IsNot Nothing
                                             End Function), psClassName & " not open")
         Return loForm
