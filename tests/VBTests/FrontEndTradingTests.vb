@@ -275,6 +275,57 @@ Public Class FrontEndTradingTests
     End Sub
 
     ''' <summary>
+    ''' The pad places its buttons by the contract settings of File > Properties, as the properties grid sets
+    ''' them: with Reverse Position and Flatten Position ticked and GTC's not, an open contract window's pad
+    ''' (ES) and a new one's (NQ) show Reverse and Flatten and no GTC switch; a Separate Order Type (Stop
+    ''' Limit) gets its own tab beside the other order types.
+    ''' </summary>
+    <Fact>
+    Public Sub VolumePad_FollowsTheOrderToolbarOfTheProperties()
+        Const Hidden As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        Dim loCore As Core = FrontEndSession.Core
+        Assert.True(FrontEndSession.WaitFor(Function() loCore.Host.MarketData.GetContract("CME_Eq", "NQ") IsNot Nothing), "no NQ")
+        Dim loSettings As Settings.Config.ContractSettings = loCore.Settings.ContractSettings
+        Dim leToolbar As OrderToolbarType = loSettings.OrderToolbar
+        Dim leSeparate As ScreenOrderType = loSettings.ScreenOrderType
+        Dim loHost As Object = GetType(Core).Assembly.GetType("DALLEDEX.T4Screen2.Settings.SharedSettingsHost").GetField("Instance").GetValue(Nothing)
+        Dim Tick = Sub(psName As String, pblnValue As Boolean)
+                       FrontEndSession.OnUi(Sub() CType(loHost.GetConfigurationParameters(), IEnumerable(Of DALLEDEX.T4Grid.Configuration.ConfigParameter)).
+                                                      First(Function(p) p.Owner Is loSettings AndAlso p.ParamName = psName).UpdateValue(pblnValue))
+                   End Sub
+        Dim PadShows = Function(poForm As ContractWindow.frmContract) As Boolean
+                           Dim loPad As VolumeButtons = CType(GetType(ContractWindow.frmContract).GetProperty("vbPad", Hidden).GetValue(poForm), VolumeButtons)
+                           Return FrontEndSession.WaitFor(Function() CType(FrontEndSession.Member(loPad, "bbReverse"), Control).Visible AndAlso CType(FrontEndSession.Member(loPad, "bbFlatten"), Control).Visible AndAlso
+                                                                     Not CType(FrontEndSession.Member(loPad, "bcbGTC"), Control).Visible AndAlso FrontEndSession.Member(loPad, "ddOrderTypes").Count() = 2)
+                       End Function
+        Dim loOpen As Form = FrontEndSession.OpenWindow("frmContract", Sub() loCore.NewContractWindow(Nothing, loCore.Host.MarketData.GetContract("CME_Eq", "ES"), "XCME_Eq ES (M27)"))
+        Dim loNew As Form = Nothing
+        Try
+            Assert.True(FrontEndSession.WaitFor(Function() CType(loOpen, ContractWindow.frmContract).Market IsNot Nothing), "ES window without its market")
+            Tick("Reverse Position", True)
+            Tick("Flatten Position", True)
+            Tick("GTC's", False)
+            Tick("Stop Limit", True)
+            Assert.True(PadShows(CType(loOpen, ContractWindow.frmContract)), "the open window's pad does not follow the settings")
+
+            FrontEndSession.OnUi(Sub() loCore.NewContractWindow(Nothing, loCore.Host.MarketData.GetContract("CME_Eq", "NQ"), "XCME_Eq NQ (M27)"))
+            Assert.True(FrontEndSession.WaitFor(Function()
+                                                    loNew = Application.OpenForms.OfType(Of ContractWindow.frmContract).FirstOrDefault(Function(f) f.Visible AndAlso f.Market IsNot Nothing AndAlso f.Market.MarketID = "XCME_Eq NQ (M27)")
+                                                    Return loNew IsNot Nothing
+                                                End Function), "NQ window without its market")
+            Assert.True(PadShows(CType(loNew, ContractWindow.frmContract)), "a new window's pad does not take the settings")
+        Finally
+            FrontEndSession.OnUi(Sub()
+                                     loSettings.OrderToolbar = leToolbar
+                                     loSettings.ScreenOrderType = leSeparate
+                                     loCore.Settings.RaiseSettingsChanged(Settings.DefaultSettings.SettingType.All)
+                                     loOpen.Close()
+                                     If loNew IsNot Nothing Then loNew.Close()
+                                 End Sub)
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' The pad's Auto OCO (SI-1001, ES Jun27): a ladder click sends the entry with its two exits of
     ''' the other side, held; once the entry fills they work for its volume, the limit the pad's
     ''' profit distance above the fill price, the stop its loss distance below it.

@@ -271,6 +271,17 @@ Partial Public Class VolumeButtons
         Return (meOrderToolbar And peButton) = peButton
     End Function
 
+    ''' <summary>
+    ''' The contract settings' Order Toolbar and Separate Order Type choices (File > Properties) place the
+    ''' switches and the order-type tabs: taken when the pad is made and whenever the settings change.
+    ''' </summary>
+    Protected Overrides Sub OnCoreSettingsChanged(ByVal SettingType As Settings.DefaultSettings.SettingType)
+        MyBase.OnCoreSettingsChanged(SettingType)
+        If GlobalCore Is Nothing OrElse (SettingType And Settings.DefaultSettings.SettingType.Contract_Global) = 0 Then Exit Sub
+        OrderToolbar = GlobalCore.Settings.ContractSettings.OrderToolbar
+        SeparateOrderTypes = GlobalCore.Settings.ContractSettings.ScreenOrderType
+    End Sub
+
     ''' <summary>One tab per saved order template (named by its unique ID).</summary>
     Private Sub CreateTemplateTabs()
         ddTemplates.Clear()

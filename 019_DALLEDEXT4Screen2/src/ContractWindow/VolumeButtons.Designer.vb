@@ -32,6 +32,7 @@ Partial Public Class VolumeButtons
         moResizeTimer.Interval = 50
         moResizeTimer.Enabled = True
         mblnInitialized = True
+        OnCoreSettingsChanged(Settings.DefaultSettings.SettingType.Contract_Global)
     End Sub
 
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
