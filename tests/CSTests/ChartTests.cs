@@ -665,4 +665,30 @@ public class ChartTests
             form.Close();
         }
     }
+
+    [Fact]
+    public void PriorityLockIsTakenAndReleasedByManyThreadsInTurn()
+    {
+        // the chart data loader's UI and receive threads share this lock: a waiter woken by an
+        // Unlock before it waited hung every later Lock (here within 75,000 of the 400,000 turns,
+        // ten runs of ten; four threads keep the queue short, so a waiter just queued is often the
+        // next one woken). The whole takes seconds, loaded or not; the bound is far beyond that.
+        var sync = new PriorityLock();
+        int inside = 0, overlaps = 0;
+        var workers = Enumerable.Range(0, 4).Select(n => new System.Threading.Thread(() =>
+        {
+            var random = new Random(n);
+            for (int i = 0; i < 100000; i++)
+            {
+                sync.Lock(random.Next(3));
+                if (System.Threading.Interlocked.Increment(ref inside) != 1) System.Threading.Interlocked.Increment(ref overlaps);
+                System.Threading.Interlocked.Decrement(ref inside);
+                sync.Unlock();
+            }
+        }) { IsBackground = true }).ToList();
+        workers.ForEach(t => t.Start());
+        var deadline = DateTime.UtcNow.AddSeconds(120);
+        Assert.True(workers.All(t => t.Join(TimeSpan.FromTicks(Math.Max(0, (deadline - DateTime.UtcNow).Ticks)))), "threads still waiting for the lock");
+        Assert.Equal(0, overlaps);
+    }
 }

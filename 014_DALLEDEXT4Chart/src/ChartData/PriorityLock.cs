@@ -81,14 +81,15 @@ namespace DALLEDEX.T4Chart.ChartData
                     // Enqueued while mQueueLock is held, so Unlock cannot pick this waiter before
                     // it is in the queue.
                     mQueue.Enqueue(monitor, priority);
+                    Monitor.Enter(monitor);
                 }
             }
             if (needToWait)
             {
-                // The waiter takes its monitor before it waits. The pulse in Unlock is sent under
-                // the same monitor, so it is not lost unless it fires before this thread reaches
-                // the monitor.
-                lock (monitor)
+                // The waiter took its monitor before it released mQueueLock, and holds it until
+                // it waits. The pulse in Unlock is sent under the same monitor, so it cannot fire
+                // before this thread waits, and is not lost.
+                try
                 {
                     Monitor.Wait(monitor);
 
@@ -99,6 +100,10 @@ namespace DALLEDEX.T4Chart.ChartData
                         mThreadScheduled = false;	// Done with scheduling.
                         AcquireLock();
                     }
+                }
+                finally
+                {
+                    Monitor.Exit(monitor);
                 }
             }
         }
