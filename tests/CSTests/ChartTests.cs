@@ -648,8 +648,8 @@ public class ChartTests
             // a period typed and Enter commit the edit
             period.Focus();
             period.Text = "5";
-            typeof(Control).GetMethod("OnKeyDown", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)
-                .Invoke(period, new object[] { new KeyEventArgs(Keys.Enter) });
+            var keyDown = typeof(Control).GetMethod("OnKeyDown", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance);
+            keyDown.Invoke(period, new object[] { new KeyEventArgs(Keys.Enter) });
             Assert.True(committed);
             Assert.Equal(new BarInterval(ChartType.Bar, ChartInterval.Minute, 5, 0d), editor.GetEditorValue());
 
@@ -662,6 +662,17 @@ public class ChartTests
             var value = (BarInterval)editor.GetEditorValue();
             Assert.Equal(new BarInterval(ChartType.Bar, ChartInterval.Second, 5, 0d), value);
             Assert.Equal(ChartType.HeikenAshi, value.ChartType);
+
+            // the next openings take each typed period too (under Mono every second one kept the
+            // period before it); a typed 0 gives the least period, 1
+            foreach (var typed in new[] { 7, 4, 0 })
+            {
+                editor.SetEditorValue(value);
+                period.Text = typed.ToString();
+                keyDown.Invoke(period, new object[] { new KeyEventArgs(Keys.Enter) });
+                value = (BarInterval)editor.GetEditorValue();
+                Assert.Equal(Math.Max(1, typed), value.Period);
+            }
             form.Close();
         }
     }
