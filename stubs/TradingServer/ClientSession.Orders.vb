@@ -50,6 +50,11 @@ Partial Public Class ClientSession
                 oMsg.Relations.Add(New MsgContractDetails2.Relation With {.Priority = 5, .ExchangeID = oUnderlying.ExchangeID, .ContractID = oUnderlying.ContractID,
                                    .ContractType = ContractType.InterCommodityEFP, .StartDate = Date.UtcNow.AddYears(-1), .EndDate = Date.UtcNow.AddYears(10)})
             End If
+            ' A future names the option contracts on its markets as the client finds a future's options: option relations of priority 5 and up (one a priority, the client keys them by it).
+            For Each oOptions In moServer.Data.Contracts.Where(Function(c) oContract.Markets.Any(Function(m) m.MarketID = c.Underlying))
+                oMsg.Relations.Add(New MsgContractDetails2.Relation With {.Priority = 5 + oMsg.Relations.Count, .ExchangeID = oOptions.ExchangeID, .ContractID = oOptions.ContractID,
+                                   .ContractType = ContractType.Option, .StartDate = Date.UtcNow.AddYears(-1), .EndDate = Date.UtcNow.AddYears(10)})
+            Next
             Send(oMsg)
         Next
     End Sub

@@ -14,13 +14,14 @@ Public Class FrontEndQuoteBoardTests
 
     Private Const ES As String = "XCME_Eq ES (M27)"
     Private Const NQ As String = "XCME_Eq NQ (M27)"
+    Private Const ESCall As String = "XCME_EqOp ES (M27) C 5250"
 
     ''' <summary>Runs the check on a quote board open on the markets (a priced row each), closed after.</summary>
     Private Shared Sub WithBoard(ByVal psMarketIDs As String(), ByVal poCheck As Action(Of Form, Control, DALLEDEX.T4Grid.T4Grid))
         Dim loCore As Core = FrontEndSession.Core
         Dim loMarkets As New List(Of Market)
         For Each lsID As String In psMarketIDs
-            Dim loLoader As MarketLoader = OnUi(Function() loCore.Host.MarketData.GetMarket("CME_Eq", lsID.Split(" "c)(1), lsID, False))
+            Dim loLoader As MarketLoader = OnUi(Function() loCore.Host.MarketData.GetMarket(lsID.Split(" "c)(0).Substring(1), lsID.Split(" "c)(1), lsID, False))
             Assert.True(WaitFor(Function() loLoader.Complete AndAlso loLoader.Market IsNot Nothing), lsID & " not loaded")
             loMarkets.Add(loLoader.Market)
         Next
@@ -80,12 +81,28 @@ Public Class FrontEndQuoteBoardTests
 
     ''' <summary>
     ''' A right click on a row opens the row menu; its items act on that row: Trade Contract opens the
-    ''' row's market, Remove takes the row off the board (and no later price brings it back).
+    ''' row's market, Option Board the call/put board of the future's options (its strikes listed) and of
+    ''' an option's own contract, Remove takes the row off the board (and no later price brings it back).
     ''' </summary>
     <Fact>
     Public Sub QuoteBoard_RightClickOpensTheRowMenuWhoseItemsActOnThatRow()
-        WithBoard({ES, NQ}, Sub(poForm, poBoard, poGrid)
+        WithBoard({ES, NQ, ESCall}, Sub(poForm, poBoard, poGrid)
                                 Dim loMenu As ContextMenuStrip = OnUi(Function() CType(Member(poBoard, "mnuContext"), ContextMenuStrip))
+                                For Each lsRow As String In {ES, ESCall}
+                                    ClickCell(poGrid, RowOf(poGrid, lsRow), "Contract", MouseButtons.Right)
+                                    Assert.True(WaitFor(Function() loMenu.Visible), "no row menu")
+                                    Dim loItem As ToolStripItem = OnUi(Function() CType(Member(poBoard, "mnuOptionBoard2"), ToolStripItem))
+                                    Assert.True(OnUi(Function() loItem.Available), "no Option Board on " & lsRow)
+                                    Dim loOptions As Form = OpenWindow("frmOptionBoardCallPut", Sub() loItem.PerformClick())
+                                    Dim loStrikes As DALLEDEX.T4Grid.T4Grid = Find(Of DALLEDEX.T4Grid.T4Grid)(loOptions, "pgMarkets")
+                                    Assert.True(WaitFor(Function() loStrikes.Rows.Count = 3), "no strikes on the board from " & lsRow)
+                                    Assert.Contains("Options", OnUi(Function() loOptions.Text))
+                                    OnUi(Sub()
+                                             loOptions.Close()
+                                             loMenu.Close()
+                                         End Sub)
+                                Next
+
                                 ClickCell(poGrid, RowOf(poGrid, NQ), "Contract", MouseButtons.Right)
                                 Assert.True(WaitFor(Function() loMenu.Visible), "no row menu")
                                 Dim loContract As Form = OpenWindow("frmContract", Sub() CType(Member(poBoard, "mnuTradeMarket"), ToolStripItem).PerformClick())
@@ -98,10 +115,10 @@ Public Class FrontEndQuoteBoardTests
                                 ClickCell(poGrid, RowOf(poGrid, NQ), "Contract", MouseButtons.Right)
                                 Assert.True(WaitFor(Function() loMenu.Visible), "no row menu")
                                 OnUi(Sub() CType(Member(poBoard, "mnuRemove"), ToolStripItem).PerformClick())
-                                Assert.True(WaitFor(Function() poGrid.Rows.Count = 1), "row not removed")
-                                Dim lsTrades As String = OnUi(Function() poGrid.Rows(0).GetCellDisplayValue("TotalTradedVolume"))
-                                Assert.True(WaitFor(Function() poGrid.Rows(0).GetCellDisplayValue("TotalTradedVolume") <> lsTrades), "no trade")
-                                Assert.Equal({ES}, OnUi(Function() poGrid.Rows.Cast(Of GridRow).Select(Function(r) CStr(r(39))).ToArray()))
+                                Assert.True(WaitFor(Function() poGrid.Rows.Count = 2), "row not removed")
+                                Dim lsTrades As String = OnUi(Function() RowOf(poGrid, ES).GetCellDisplayValue("TotalTradedVolume"))
+                                Assert.True(WaitFor(Function() RowOf(poGrid, ES).GetCellDisplayValue("TotalTradedVolume") <> lsTrades), "no trade")
+                                Assert.Equal({ES, ESCall}, OnUi(Function() poGrid.Rows.Cast(Of GridRow).Select(Function(r) CStr(r(39))).OrderBy(Function(m) m, StringComparer.Ordinal).ToArray()))
                             End Sub)
     End Sub
 

@@ -90,7 +90,8 @@ Namespace QuoteBoard
                                 ' visible state from the show-all loop above.
                                 If loGridRow.Position IsNot Nothing Then
                                     Select Case loGridRow.Market.ContractType
-                                        Case ContractType.FUTURE, ContractType.OPTION, ContractType.STRATEGY
+                                        ' An option's market is a call or a put.
+                                        Case ContractType.FUTURE, ContractType.OPTION, ContractType.Call, ContractType.Put, ContractType.STRATEGY
                                             mnuOptionBoard.Visible = True
                                             mnuOptionBoard2.Text = ResourceManager.GetResourceString(Me.GetType(), "Option Board")
                                             mnuOptionBoard2.Enabled = True

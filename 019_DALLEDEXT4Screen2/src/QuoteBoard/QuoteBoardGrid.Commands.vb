@@ -47,9 +47,18 @@ Namespace QuoteBoard
             If loMarket IsNot Nothing Then GlobalCore.NewOptionBoardWindow(Nothing, loMarket.Contract)
         End Sub
 
+        ''' <summary>
+        ''' The call/put board on the row's expiry: an option row's own contract, a future's options
+        ''' (its first option relation that resolves, as the contract history's window opens it).
+        ''' </summary>
         Private Sub mnuOptionBoard2_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuOptionBoard2.Click
             Dim loMarket As APIPlus.Market = MouseMarket()
-            If loMarket IsNot Nothing Then GlobalCore.NewAdvancedOptionBoardWindow(Nothing, loMarket.Contract, String.Empty, loMarket.ExpiryDate.ToString())
+            If loMarket Is Nothing Then Return
+            Dim loContract As APIPlus.Contract = loMarket.Contract
+            If loContract.ContractType <> ContractType.Options Then
+                loContract = loContract.Relations.GetOptionsRelations().Select(Function(r) GlobalCore.Host.MarketData.GetContract(r.ExchangeID, r.ContractID)).FirstOrDefault(Function(c) c IsNot Nothing)
+            End If
+            If loContract IsNot Nothing Then GlobalCore.NewAdvancedOptionBoardWindow(Nothing, loContract, String.Empty, loMarket.ExpiryDate.ToString())
         End Sub
 
         Private Sub mnuPullOrders_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuPullOrders.Click
