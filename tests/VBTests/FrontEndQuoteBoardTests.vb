@@ -142,7 +142,8 @@ Public Class FrontEndQuoteBoardTests
 
     ''' <summary>
     ''' Grouped by contract, a group header is drawn in its group's colour; a click on it collapses the
-    ''' group, the workspace keeps it collapsed, and a second click expands it.
+    ''' group, the workspace keeps it collapsed, and a second click expands it. After Clear Groups, a
+    ''' group for one row holds that row alone.
     ''' </summary>
     <Fact>
     Public Sub QuoteBoard_GroupHeaderShowsItsColourAndAClickCollapsesIt()
@@ -171,6 +172,18 @@ Public Class FrontEndQuoteBoardTests
                                 Assert.NotNull(loNode.SelectSingleNode("Tab/Groups/Group[@collapsed='True']"))
                                 OnUi(Sub() Click(poGrid, loHeader, MouseButtons.Left))
                                 Assert.True(WaitFor(Function() loNQGroup().GroupState = GroupState.Expanded), "not expanded")
+
+                                Dim loMenu As ContextMenuStrip = OnUi(Function() CType(Member(poBoard, "mnuContext"), ContextMenuStrip))
+                                For Each lsItem As String In {"mnuRemoveGroups", "mnuGroupThisRow"}
+                                    ClickCell(poGrid, RowOf(poGrid, NQ), "Contract", MouseButtons.Right)
+                                    Assert.True(WaitFor(Function() loMenu.Visible), "no row menu")
+                                    OnUi(Sub()
+                                             CType(Member(poBoard, lsItem), ToolStripItem).PerformClick()
+                                             loMenu.Close()
+                                         End Sub)
+                                    Assert.True(WaitFor(Function() If(lsItem = "mnuRemoveGroups", poGrid.GroupedColumns().Length = 0, poGrid.Groups.Count() = 2)), lsItem & " left " & OnUi(Function() poGrid.Groups.Count()) & " groups")
+                                Next
+                                Assert.Equal(1, OnUi(Function() loNQGroup().Rows.Count()))
                             End Sub)
     End Sub
 

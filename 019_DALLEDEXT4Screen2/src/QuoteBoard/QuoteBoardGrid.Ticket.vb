@@ -304,9 +304,16 @@ Namespace QuoteBoard
             End Try
         End Sub
 
+        ''' <summary>Ungroups the tab: its rows leave their groups (the index a new row has), so later groups number afresh.</summary>
         Private Sub mnuRemoveGroups_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuRemoveGroups.Click
             pgMarkets.ClearGrouping()
             moGroupDefinitions = New Dictionary(Of Integer, RowGroup)
+            Dim loTab As ToolStripBetterButton = GetCurrentTab()
+            For Each loRow As MarketGridRow In pgMarkets.Rows.Cast(Of GridRow).Select(Function(r) TryCast(r(MColDataIndex.Row), MarketGridRow)).ToList()
+                If loRow Is Nothing OrElse loTab Is Nothing OrElse loRow.TabID <> loTab.Name Then Continue For
+                loRow.GroupIndex = Integer.MaxValue
+                pgMarkets.AddRow(loRow.ToArray())
+            Next
             UpdateTabState(GetCurrentTab())
         End Sub
 
