@@ -223,7 +223,8 @@ Public Class FrontEndQuoteBoardTests
     ''' <summary>
     ''' With the keyboard ticket on, the board always has a focused row: the first as the rows come,
     ''' and again when the board takes the focus; a price click fills the ticket, whose GTC and Queued
-    ''' buttons make its order good till cancelled and queued.
+    ''' buttons make its order good till cancelled and queued, and whose account box shows the
+    ''' alternate account picked on the board (SI-1002), the account the order goes to.
     ''' </summary>
     <Fact>
     Public Sub QuoteBoard_KeyboardTicketKeepsARowFocusedAndTakesGTCAndQueued()
@@ -239,6 +240,13 @@ Public Class FrontEndQuoteBoardTests
                                              GetType(Control).GetMethod("OnGotFocus", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(poBoard, {EventArgs.Empty})
                                          End Sub)
                                     Assert.True(WaitFor(Function() poGrid.Focused AndAlso poGrid.FocusedRow IsNot Nothing), "no row focused with the board")
+                                    Dim loAlternate As Account = OnUi(Function() FrontEndSession.Core.Host.AccountData.Accounts("00000000-0000-0000-0000-000000001002"))
+                                    OnUi(Sub()
+                                             CType(Member(poBoard, "moQuoteboardConfig"), QuoteBoard.Config.AccountsConfig).AlternateAccount = True
+                                             CType(poBoard, QuoteBoard.QuoteBoardGrid).ApplyAccountsConfig()
+                                             CType(Member(poBoard, "aaAltAccountPicker"), AltAccount).SelectAccount(loAlternate)
+                                         End Sub)
+                                    Assert.True(WaitFor(Function() CType(RowOf(poGrid, NQ)(2), QuoteBoard.MarketGridRow).Account Is loAlternate), "rows not on the alternate account")
 
                                     ClickCell(poGrid, RowOf(poGrid, NQ), "BestBidPrice", MouseButtons.Left)
                                     Dim loSubmit As OrderSubmit = Nothing
@@ -246,6 +254,8 @@ Public Class FrontEndQuoteBoardTests
                                                             loSubmit = CType(Member(poBoard, "moOrderTicketSubmit"), OrderSubmit)
                                                             Return loSubmit IsNot Nothing
                                                         End Function), "ticket not filled")
+                                    Assert.StartsWith("SI-1002", OnUi(Function() CType(Member(poBoard, "cboAccount"), Control).Text))
+                                    Assert.Same(loAlternate, OnUi(Function() CType(Member(poBoard, "GetTicketAccount"), Reflection.MethodInfo).Invoke(poBoard, Nothing)))
                                     OnUi(Sub()
                                              CType(Member(poBoard, "bcbGTC"), CheckBox).Checked = True
                                              CType(Member(poBoard, "bcbQueued"), CheckBox).Checked = True

@@ -492,6 +492,7 @@ Namespace QuoteBoard
 
         Private Sub aaAltAccountPicker_AccountChanged(ByVal poAccount As Account) Handles aaAltAccountPicker.AccountChanged
             SetRowsAccount()
+            ShowAlternateAccountInTicket()
         End Sub
 
         Protected Overrides Sub OnCoreAccountChanged()

@@ -49,6 +49,7 @@ Namespace QuoteBoard
         ''' </summary>
         Private Sub OpenTicket(ByVal poRow As MarketGridRow, ByVal peBuySell As BuySell, ByVal poPrice As Price?)
             Dim liVolume As Integer = If(poRow.Volume > 0, poRow.Volume, 1)
+            ShowAlternateAccountInTicket()
             moOrderTicketSubmit = GlobalCore.Host.AccountData.OrderSubmit(OrderSource.T4Screen, OrderSourceMethod.MouseClick)
             moOrderTicketSubmit.Add(GetTicketAccount(), poRow.Market, peBuySell, PriceType.Limit, If(bcbGTC.Checked, TimeType.GoodTillCancel, TimeType.Day),
                                     liVolume, poPrice, Nothing, OpenClose.Undefined, "", Nothing, Nothing, GlobalCore.IsPrimaryUser)
@@ -67,13 +68,19 @@ Namespace QuoteBoard
             numVol.Focus()
         End Sub
 
-        ''' <summary>The alternate account when one is in use, else the ticket's account, else the current one.</summary>
+        ''' <summary>The account the ticket shows (the alternate account when one is in use, unless picked over), else the current one.</summary>
         Private Function GetTicketAccount() As Account
             Dim loAccount As Account = Nothing
-            If mblnHasAlternateAccount AndAlso aaAltAccountPicker.TryGetAccount(loAccount) Then Return loAccount
             If moTktAccountComboController IsNot Nothing AndAlso moTktAccountComboController.TryGetAccount(loAccount) Then Return loAccount
+            If mblnHasAlternateAccount AndAlso aaAltAccountPicker.TryGetAccount(loAccount) Then Return loAccount
             Return GlobalCore.Account
         End Function
+
+        ''' <summary>The ticket's account box shows the alternate account, when one is in use.</summary>
+        Private Sub ShowAlternateAccountInTicket()
+            Dim loAccount As Account = Nothing
+            If mblnHasAlternateAccount AndAlso moTktAccountComboController IsNot Nothing AndAlso aaAltAccountPicker.TryGetAccount(loAccount) Then moTktAccountComboController.SelectAccount(loAccount)
+        End Sub
 
         ''' <summary>Sends the ticket with the price, volume, account and GTC the ticket now shows.</summary>
         Private Sub SubmitTicket()
