@@ -495,9 +495,9 @@ Public Class FrontEndOrderTests
 
     ''' <summary>
     ''' The order ticket: a new order handed to it (Core.NewOrderDialog, as the boards do) is shown,
-    ''' its volume edited and Submit sends it; the working order handed back for revision
+    ''' a volume typed into its box and Submit sends it; the working order handed back for revision
     ''' (Core.ReviseOrderDialog, as the order book's Revise does) shows the same ticket again on the
-    ''' screen, and is revised by Submit.
+    ''' screen, and is revised by Submit to the volume typed there too.
     ''' </summary>
     <Fact>
     Public Sub OrderTicket_SubmitsTheNewOrderAndRevisesIt()
@@ -516,7 +516,7 @@ Public Class FrontEndOrderTests
                                  End Sub)
             Dim loTicket As Form = WaitForTicket("New Orders")
             Dim loBody As Object = Member(loTicket, "otTicket")
-            FrontEndSession.OnUi(Sub() CType(Member(loBody, "numVolume"), NumericUpDown).Value = 4)
+            TypeVolume(loBody, "4")
             Dim loBefore As HashSet(Of String) = FrontEndSession.OnUi(Function() New HashSet(Of String)(loAccount.Positions(loMarket).Orders.Cast(Of Order).Select(Function(o) o.UniqueID)))
             Click(Member(loBody, "btnSubmit"))
             Assert.True(FrontEndSession.WaitFor(Function()
@@ -533,16 +533,21 @@ Public Class FrontEndOrderTests
             loTicket = WaitForTicket("Revise Orders")
             loBody = Member(loTicket, "otTicket")
             ' The limit's up arrow moves it one tick.
-            FrontEndSession.OnUi(Sub()
-                                     CType(Member(loBody, "numVolume"), NumericUpDown).Value = 6
-                                     CType(Member(loBody, "numLimit"), NumericUpDown).UpButton()
-                                 End Sub)
+            TypeVolume(loBody, "6")
+            FrontEndSession.OnUi(Sub() CType(Member(loBody, "numLimit"), NumericUpDown).UpButton())
             Click(Member(loBody, "btnSubmit"))
             Assert.True(FrontEndSession.WaitFor(Function() loOrder.CurrentVolume = 6), "order not revised")
             Assert.Equal(CType(loPrice.AddIncrements(loMarket, 1), Price?), loOrder.CurrentLimitPrice)
         Finally
             PullIfWorking(loCore, loOrder)
         End Try
+    End Sub
+
+    ''' <summary>Types the volume into the order ticket's volume box, then leaves the box (as a click on Submit does).</summary>
+    Private Shared Sub TypeVolume(ByVal poBody As Object, ByVal psVolume As String)
+        Dim loBox As TextBoxBase = FrontEndSession.OnUi(Function() CType(Member(poBody, "numVolume"), NumericUpDown).Controls.OfType(Of TextBoxBase).Single())
+        FrontEndSession.TypeInto(loBox, psVolume)
+        FrontEndSession.Raise(loBox, "OnLostFocus", EventArgs.Empty)
     End Sub
 
     ''' <summary>

@@ -38,9 +38,9 @@ Namespace OrderTicket
                 lvOrders.Columns.Add(ResourceManager.GetResourceString(Me.GetType(), lsColumn), If(lsColumn = "Market", 150, 70))
             Next
             Dim loBar As New FlowLayoutPanel With {.Dock = DockStyle.Bottom, .Height = 30, .FlowDirection = FlowDirection.LeftToRight, .WrapContents = False}
-            numVolume = New NumericUpDown With {.Maximum = 99999, .Width = 70}
-            numLimit = New NumericUpDown With {.Maximum = 99999999D, .Minimum = -99999999D, .DecimalPlaces = 4, .Width = 90}
-            numStop = New NumericUpDown With {.Maximum = 99999999D, .Minimum = -99999999D, .DecimalPlaces = 4, .Width = 90}
+            numVolume = New TypedUpDown With {.Maximum = 99999, .Width = 70}
+            numLimit = New TypedUpDown With {.Maximum = 99999999D, .Minimum = -99999999D, .DecimalPlaces = 4, .Width = 90}
+            numStop = New TypedUpDown With {.Maximum = 99999999D, .Minimum = -99999999D, .DecimalPlaces = 4, .Width = 90}
             chkPin = New CheckBox With {.Text = ResourceManager.GetResourceString(Me.GetType(), "Pin"), .AutoSize = True}
             btnSubmit = New Button With {.Text = ResourceManager.GetResourceString(Me.GetType(), "Submit"), .Enabled = False}
             btnCancel = New Button With {.Text = ResourceManager.GetResourceString(Me.GetType(), "Cancel")}
@@ -249,6 +249,20 @@ Namespace OrderTicket
         Public Sub UnsubscribeMBO()
         End Sub
 #End Region
+
+        ''' <summary>
+        ''' An editor whose every typed change counts. Mono's NumericUpDown marks the text it writes, to tell it from
+        ''' typing, and clears the mark on the text's change; writing the text the box already shows (a typed value
+        ''' taken back) leaves the mark set, the next key typed then passes for its own write and Value never takes it.
+        ''' </summary>
+        Private Class TypedUpDown
+            Inherits NumericUpDown
+
+            Protected Overrides Sub UpdateEditText()
+                MyBase.UpdateEditText()
+                ChangingText = False
+            End Sub
+        End Class
 
 #Region " Settings "
         Public Sub LoadSettings(Optional ByVal poNode As XmlNode = Nothing) Implements ISettings.LoadSettings
