@@ -58,21 +58,38 @@ Partial Public Class OCOOrderTicket
         End Get
     End Property
 
-    ''' <summary>The size the ticket needs for its link and mode (panels, top bar and buttons).</summary>
+    ''' <summary>
+    ''' The size the ticket needs for its link and mode: the top bar, the panels (at least the mode's
+    ''' height, and as tall as the rows and summary the tallest of them shows) and the buttons.
+    ''' </summary>
     Public ReadOnly Property TicketSize() As Size
         Get
             Dim liHeight As Integer
             Dim liWidth As Integer
+            Dim laPanels As Control()
             If IsAutoOCO() Then
                 liHeight = If(meMode = OrderTicketMode.ReviseOrders, DEF_AOCORevisePullHeight, DEF_AOCOFullHeight)
                 liWidth = Math.Max(DEF_AOCOMinWidth, pnlTrigger.Width + pnlLimit.Width + pnlStop.Width)
+                laPanels = {pnlTrigger, pnlLimit, pnlStop}
             Else
                 liHeight = If(meMode = OrderTicketMode.ReviseOrders, DEF_OCORevisePullHeight, DEF_OCOFullHeight)
                 liWidth = Math.Max(DEF_OCOMinWidth, pnlLimit.Width + pnlStop.Width)
+                laPanels = {pnlLimit, pnlStop}
             End If
+            liHeight = Math.Max(liHeight, laPanels.Max(Function(p) ShownHeight(p)))
             Return New Size(liWidth, pnlTop.Height + liHeight + ciButtonsHeight)
         End Get
     End Property
+
+    ''' <summary>The height of a panel's rows (docked at its top) and of its summary's text under them, with the panel's padding.</summary>
+    Private Shared Function ShownHeight(ByVal poPanel As Control) As Integer
+        Dim liHeight As Integer = poPanel.Padding.Vertical
+        For Each loControl As Control In poPanel.Controls
+            If loControl.Dock = DockStyle.Top Then liHeight += loControl.Height
+            If loControl.Dock = DockStyle.Fill Then liHeight += Math.Max(loControl.Font.Height, loControl.GetPreferredSize(New Size(loControl.Width, 0)).Height)
+        Next
+        Return liHeight
+    End Function
 #End Region
 
 #Region " Init "

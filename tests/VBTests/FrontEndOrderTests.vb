@@ -706,8 +706,8 @@ Public Class FrontEndOrderTests
 
     ''' <summary>
     ''' A revise of an order of an OCO (Core.ReviseOrderDialog, as the order book's Revise does)
-    ''' opens the OCO ticket on it and the order linked with it; a volume typed there and Submit
-    ''' revise both.
+    ''' opens the OCO ticket on it and the order linked with it, sized to show both price rows above
+    ''' its buttons; a volume typed there and Submit revise both.
     ''' </summary>
     <Fact>
     Public Sub OCOTicket_OpensOnTheReviseOfAnOCOOrderAndRevisesBothOrders()
@@ -734,6 +734,11 @@ Public Class FrontEndOrderTests
                                  End Sub)
             Assert.True(FrontEndSession.WaitFor(Function() loForm.Visible AndAlso loForm.Mode = OrderTicketMode.ReviseOrders), "OCO ticket not shown")
             Assert.Equal(CType(loStop, Price?), FrontEndSession.OnUi(Function() CType(Member(loBody, "numStopStopPrice"), NumPicker2).ValueAsPrice))
+            For Each lsPrice As String In {"numLimitPrice", "numStopStopPrice"}
+                Dim loPrice As Control = CType(Member(loBody, lsPrice), Control)
+                Dim loButtons As Control = CType(Member(loBody, "pnlButtons"), Control)
+                Assert.True(FrontEndSession.OnUi(Function() loPrice.RectangleToScreen(loPrice.ClientRectangle).Bottom <= loButtons.RectangleToScreen(loButtons.ClientRectangle).Top), lsPrice & " under the buttons: form " & FrontEndSession.OnUi(Function() loForm.Size.ToString()))
+            Next
             FrontEndSession.TypeInto(CType(Member(Member(loBody, "numVolume"), "txtValue"), TextBoxBase), "2")
             Click(Member(loBody, "btnSubmit"))
             Assert.True(FrontEndSession.WaitFor(Function() loOrders.All(Function(o) o.CurrentVolume = 2)), "the OCO pair not revised")
