@@ -159,9 +159,9 @@ Partial Public Class ConnectionLog
                 Dim servertype As String = Trim(ConfigurationManager.AppSettings("ServerType"))
                 datapath = datapath.Replace("%ServerType%", servertype)
 
-                ' Off Windows, only the presence of DataPath matters. The path becomes "/Trace".
+                ' Off Windows the path is DataPath's Trace folder too, with "/" separators.
                 If ((Not OSUtil.IsWindows())) Then
-                    lsLogPath = IO.Path.Combine("/Trace")
+                    lsLogPath = IO.Path.Combine(datapath.Replace("\"c, "/"c), "Trace")
                 Else
                     lsLogPath = datapath.TrimEnd("\"c) & "\Trace" & "\"
                 End If

@@ -104,11 +104,13 @@ Public Class ServerListHttp
 
     ''' <summary>
     ''' The server list: this web server's URL, today's date, the version element the client checks,
-    ''' and one plain-socket connection (trading and chart data) to this server's TCP port.
+    ''' and one plain-socket connection (trading and chart data) to this server's TCP port. Its log
+    ''' categories are what a client's connection log records once the client's Connection Logs
+    ''' switch gives the connection a log (Log=True).
     ''' </summary>
     Public Function GetServersXml() As String
         Dim oNow As Date = Date.UtcNow
-        Dim sConnection As String = "<Main Type=""SocketConnection"" HostAddress=""127.0.0.1:" & miTcpPort & """ InternetProvider="""" Timer=""30000"" MaxPendingHeartbeats=""3"" />"
+        Dim sConnection As String = "<Main Type=""SocketConnection"" HostAddress=""127.0.0.1:" & miTcpPort & """ InternetProvider="""" Timer=""30000"" MaxPendingHeartbeats=""3"" LogOrders=""True"" LogAccounts=""True"" LogDepth=""True"" LogMisc=""True"" />"
         Return "<?xml version=""1.0"" encoding=""utf-8""?>" &
             "<T4API URL=""" & BaseUrl & """ UTCDate=""" & oNow.Year & " " & oNow.Month & " " & oNow.Day & """>" &
             "<NewVersion Version=""0.0.0"" MinVersion=""0.0.0"" LatestVersion=""0.0.0"" BetaLatestVersion=""0.0.0"" URL="""" BetaURL="""" UpgradeURL="""" />" &

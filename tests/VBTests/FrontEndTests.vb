@@ -64,6 +64,49 @@ Public Class FrontEndTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Properties' "Connection Logs (restart required)": the next start with it on writes its connection's log in
+    ''' the data path's Trace folder (the login with its password hidden, the account snapshot); a start with it
+    ''' off writes none.
+    ''' </summary>
+    <Fact>
+    Public Sub ConnectionLogs_AStartWithTheSwitchOnLogsItsConnectionInTheDataPathsTrace_AndWithItOffNone()
+        Dim SetSwitch = Sub(pbOn As Boolean) FrontEndSession.OnUi(Sub() Client.GlobalCore.Settings.GlobalSettings.ConnectionLogsEnabled = pbOn)
+        ' The log file of the Core's connection, by the connection's session id in its name.
+        Dim LogFiles = Function(poCore As Core) As String()
+                           Dim loConnection As Object = FrontEndSession.Member(FrontEndSession.Member(poCore.Host, "moConMain"), "moConnection")
+                           Dim lsTrace As String = IO.Path.Combine(poCore.Host.GetDataPath().Replace("\"c, "/"c), "Trace")
+                           Return If(IO.Directory.Exists(lsTrace), IO.Directory.GetFiles(lsTrace, "*" & CStr(FrontEndSession.Member(loConnection, "SessionID")) & ".T4ConnectionLog*"), New String() {})
+                       End Function
+        ' Switched on in the session's Core; read at the next start (a start of its own).
+        Dim loCore As Core = FrontEndSession.Core
+        SetSwitch(True)
+        FrontEndSession.Shutdown()
+        loCore = FrontEndSession.Login("trader", {"trade123"}, Nothing)
+        Try
+            Dim loRecords As List(Of DALLEDEX.Connections.ConnectionLogRecord) = Nothing
+            Assert.True(FrontEndSession.WaitFor(Function()
+                                                    Dim lsFiles() As String = LogFiles(loCore)
+                                                    If lsFiles.Length <> 1 Then Return False
+                                                    loRecords = DALLEDEX.Connections.ConnectionLogRecord.ReadFile(lsFiles(0))
+                                                    Return loRecords.Any(Function(r) r.MessageType = DALLEDEX.Messages.MessageType.AccountSnapshot)
+                                                End Function), "no connection log with the account snapshot")
+            Dim loLogin As DALLEDEX.Messages.Message = loRecords.First(Function(r) r.MessageType = DALLEDEX.Messages.MessageType.Login).GetMessage()
+            Assert.Contains("Password=""***""", loLogin.ToXML())
+        Finally
+            SetSwitch(False)
+            FrontEndSession.Close(loCore)
+        End Try
+
+        loCore = FrontEndSession.Login("trader", {"trade123"}, Nothing)
+        Try
+            Assert.True(FrontEndSession.WaitFor(Function() loCore.Host.AccountData.Accounts.Count > 0))
+            Assert.Empty(LogFiles(loCore))
+        Finally
+            FrontEndSession.Close(loCore)
+        End Try
+    End Sub
+
     ''' <summary>Every window the main window opens is saved under an element the restore reads back.</summary>
     <Fact>
     Public Sub Workspace_EveryWindowKindIsSavedUnderAnElementTheRestoreReads()

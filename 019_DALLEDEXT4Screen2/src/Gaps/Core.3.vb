@@ -145,6 +145,9 @@ Partial Public Class Core
         ' The option windows' settings of each series and profile go with them wherever 012 makes them.
         Contract.AttachSeriesConfigEx = AddressOf AttachSeriesConfigEx
         Contract.AttachProfileConfigEx = AddressOf AttachProfileConfigEx
+        ' A connection keeps a log only when File > Properties' Connection Logs switch (the host's
+        ' ConnectionLogsEnable) has put Log=True in its settings; the front-end writes such logs to files.
+        DALLEDEX.Connections.ConnectionLogging.FileLoggingEnabled = True
         moHost = APIPlus.Host.Login(leServer, mcsAppName, lsLicense)
         If moHost Is Nothing Then Return False
         ' The spreader (020) serves the synthetic exchange of this login.
