@@ -107,6 +107,30 @@ Public Class FrontEndTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' File > Print Screen leaves the screen's picture on the clipboard, and Print Screen in a window that window's:
+    ''' asked for the clipboard's image, the X server gets it from the front-end as another program's paste does
+    ''' (Mono reads the picture only then; a disposed one failed there and ended the front-end).
+    ''' </summary>
+    <Fact>
+    Public Sub PrintScreen_LeavesThePictureOnTheClipboardForAPaste()
+        Dim loMain As Form = FrontEndSession.Core.Forms.MainForm
+        FrontEndSession.OnUi(Sub()
+                                 Clipboard.Clear()
+                                 CType(loMain.MainMenuStrip.Items(0), ToolStripMenuItem).DropDownItems.Cast(Of ToolStripItem).
+                                     First(Function(i) i.Text.Replace("&", "") = "Print Screen").PerformClick()
+                             End Sub)
+        Assert.True(FrontEndSession.OnUi(Function() Clipboard.ContainsImage()))
+
+        FrontEndSession.OnUi(Sub()
+                                 Clipboard.Clear()
+                                 Using loForm As New Form
+                                     Assert.True(New HotKeyController(loForm).ProcessCmdKey(Keys.PrintScreen))
+                                 End Using
+                             End Sub)
+        Assert.True(FrontEndSession.OnUi(Function() Clipboard.ContainsImage()))
+    End Sub
+
     ''' <summary>Every window the main window opens is saved under an element the restore reads back.</summary>
     <Fact>
     Public Sub Workspace_EveryWindowKindIsSavedUnderAnElementTheRestoreReads()

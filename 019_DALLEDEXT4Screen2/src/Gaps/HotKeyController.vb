@@ -86,10 +86,10 @@ Public Class HotKeyController
     Private Function CopyFormImage() As Boolean
         If moForm Is Nothing OrElse moForm.Width <= 0 OrElse moForm.Height <= 0 Then Return False
         Try
-            Using loBitmap As New Bitmap(moForm.Width, moForm.Height)
-                moForm.DrawToBitmap(loBitmap, New Rectangle(0, 0, moForm.Width, moForm.Height))
-                Clipboard.SetImage(loBitmap)
-            End Using
+            ' Not disposed: Mono reads the image only when another program pastes it.
+            Dim loBitmap As New Bitmap(moForm.Width, moForm.Height)
+            moForm.DrawToBitmap(loBitmap, New Rectangle(0, 0, moForm.Width, moForm.Height))
+            Clipboard.SetImage(loBitmap)
             Return True
         Catch ex As Exception
             Trace.WriteLine("HotKeyController Error: " & ex.ToString, "Error")

@@ -173,15 +173,17 @@ Partial Public Class frmMain
         lfrm.Display()
     End Sub
 
-    ''' <summary>Copies the whole screen to the clipboard.</summary>
+    ''' <summary>
+    ''' Copies the whole screen to the clipboard. The bitmap stays undisposed: Mono reads the
+    ''' image only when another program pastes it.
+    ''' </summary>
     Private Sub PrintScreen()
         Dim loBounds As Rectangle = SystemInformation.VirtualScreen
-        Using loBitmap As New Bitmap(loBounds.Width, loBounds.Height)
-            Using loGraphics As Graphics = Graphics.FromImage(loBitmap)
-                loGraphics.CopyFromScreen(loBounds.Location, Point.Empty, loBounds.Size)
-            End Using
-            Clipboard.SetImage(loBitmap)
+        Dim loBitmap As New Bitmap(loBounds.Width, loBounds.Height)
+        Using loGraphics As Graphics = Graphics.FromImage(loBitmap)
+            loGraphics.CopyFromScreen(loBounds.Location, Point.Empty, loBounds.Size)
         End Using
+        Clipboard.SetImage(loBitmap)
     End Sub
 
     ''' <summary>
