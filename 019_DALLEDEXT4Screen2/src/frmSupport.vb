@@ -369,7 +369,7 @@ Public Class frmSupport
     Private Function TryZipConnectionLogs(path As String, lasthours As Integer) As Boolean
         Dim blnOk As Boolean = False
         Try
-            Dim traceFileName = String.Format("{0}_{1:yyyyMMdd}_ConnectionLogs.zip", GlobalCore.Host.UserData.Username, HighResolutionDateTime.Now)
+            Dim traceFileName = String.Format("{0}_{1:yyyyMMdd}_ConnectionLog.zip", GlobalCore.Host.UserData.Username, HighResolutionDateTime.Now)
             Dim traceZipFullName = path & "\Support\" & traceFileName
 
             Dim filePattern = New List(Of String)
