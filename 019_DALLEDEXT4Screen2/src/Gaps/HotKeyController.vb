@@ -86,9 +86,13 @@ Public Class HotKeyController
     Private Function CopyFormImage() As Boolean
         If moForm Is Nothing OrElse moForm.Width <= 0 OrElse moForm.Height <= 0 Then Return False
         Try
-            ' Not disposed: Mono reads the image only when another program pastes it.
+            ' Not disposed: Mono reads the image only when another program pastes it. Taken from the screen, as
+            ' File > Print Screen does: Mono's DrawToBitmap clips to the window's own bounds and so drew nothing of
+            ' a window away from the screen's corner.
             Dim loBitmap As New Bitmap(moForm.Width, moForm.Height)
-            moForm.DrawToBitmap(loBitmap, New Rectangle(0, 0, moForm.Width, moForm.Height))
+            Using loGraphics As Graphics = Graphics.FromImage(loBitmap)
+                loGraphics.CopyFromScreen(moForm.Location, Point.Empty, moForm.Size)
+            End Using
             Clipboard.SetImage(loBitmap)
             Return True
         Catch ex As Exception
