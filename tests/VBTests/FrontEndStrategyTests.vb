@@ -45,6 +45,40 @@ Public Class FrontEndStrategyTests
     End Function
 
     ''' <summary>
+    ''' Picks the item of the text in the drop-down list of a row's cell, as a user does: a click on the cell opens its
+    ''' editor with the list dropped down, the item is chosen and the list closes.
+    ''' </summary>
+    Private Shared Sub ChooseInCell(ByVal poGrid As DALLEDEX.T4Grid.T4Grid, ByVal poRowID As Object, ByVal psColumn As String, ByVal psItem As String)
+        Dim loEditor As ComboBox = FrontEndSession.OnUi(Function()
+                                                            poGrid.FocusCell(poGrid.FindRow(poRowID), poGrid.Columns(psColumn))
+                                                            Dim loCombo = CType(poGrid.Columns(psColumn).ColumnEditor, ComboBox)
+                                                            loCombo.SelectedIndex = loCombo.Items.Cast(Of Object).ToList().FindIndex(Function(i) loCombo.GetItemText(i) = psItem)
+                                                            Assert.NotEqual(-1, loCombo.SelectedIndex)
+                                                            Return loCombo
+                                                        End Function)
+        FrontEndSession.OnUi(Sub() loEditor.DroppedDown = False)
+    End Sub
+
+    ''' <summary>
+    ''' Picks the contract in the contract picker once it shows and lists it (its row selected, then OK), as a user
+    ''' does: call on the UI thread before the call that opens the picker.
+    ''' </summary>
+    Private Shared Sub PickContractWhenShown(ByVal poContract As Contract)
+        Dim loTimer As New Timer With {.Interval = 200}
+        AddHandler loTimer.Tick, Sub()
+                                     Dim loPicker As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.GetType().Name = "frmContractMultiPicker2" AndAlso f.Visible)
+                                     If loPicker Is Nothing Then Exit Sub
+                                     Dim loContracts = CType(Member(loPicker, "gContracts"), DALLEDEX.T4Grid.T4Grid)
+                                     Dim loRow = loContracts.Rows.Cast(Of DALLEDEX.T4Grid.GridRow).FirstOrDefault(Function(r) r.RowData IsNot Nothing AndAlso Member(r.RowData, "Contract") Is poContract)
+                                     If loRow Is Nothing Then Exit Sub
+                                     loTimer.Stop()
+                                     loContracts.SelectRows(loRow)
+                                     CType(loPicker.Controls.Find("cmdOK", True)(0), Button).PerformClick()
+                                 End Sub
+        loTimer.Start()
+    End Sub
+
+    ''' <summary>
     ''' Send to Solver on an ES option: the solver window shows the option as the strategy's one leg, bought
     ''' once, and prices the strategy from its market (the option's best bid and offer).
     ''' </summary>
@@ -179,10 +213,80 @@ Public Class FrontEndStrategyTests
                         "theos: " & String.Join(" | ", FrontEndSession.OnUi(Function() loIDs.Select(Function(id) If(loGrid.FindRow(id)?.GetCellDisplayValue("Theo"), "no row")).ToList())))
             Assert.True(FrontEndSession.OnUi(Function() CDbl(Member(Member(loSolver, "moStrategyItemGridRow"), "DTE"))) > 0)
 
+            ' The summary row shows the strategy as a leg row shows its leg: its side (two calls bought: Buy), its type
+            ' (the strategy's exchange name, where a leg shows call or put) and the theos in the theo precision.
+            Dim loSettings As Object = GetType(Core).Assembly.GetType("DALLEDEX.T4Screen2.Settings.SharedSettingsHost").GetField("Instance").GetValue(Nothing)
+            Dim liPrecision As Integer = CInt(Member(Member(loSettings, "OptionsGlobalSettings"), "PrecisionTheo"))
+            Dim Shown = Function() FrontEndSession.OnUi(Function()
+                                                            Dim loStrategy As Object = Member(Member(loSolver, "moStrategyItemGridRow"), "StrategyItem")
+                                                            Dim loSummary = loGrid.FindRow(loIDs(0))
+                                                            Dim loExpected As New List(Of String) From {"Buy", CStr(Member(loStrategy, "CMEName")), Price.ToDisplayRounded(CType(Member(loStrategy, "IMarketConversion"), Price.IMarketConversion), CType(Member(loStrategy, "Theo"), Price?), liPrecision)}
+                                                            Dim loCells As New List(Of String) From {loSummary.GetCellDisplayValue("BuySell"), loSummary.GetCellDisplayValue("CallPutFuture"), loSummary.GetCellDisplayValue("Theo")}
+                                                            For Each loRow As Object In loRows
+                                                                Dim loLeg As Object = Member(loRow, "Leg")
+                                                                loExpected.Add(Price.ToDisplayRounded(CType(Member(loLeg, "Market"), Market), CType(Member(loLeg, "TheoPrice"), Price?), liPrecision))
+                                                                loCells.Add(loGrid.FindRow(Member(loRow, "ID")).GetCellDisplayValue("Theo"))
+                                                            Next
+                                                            Return {String.Join(" | ", loExpected), String.Join(" | ", loCells)}
+                                                        End Function)
+            Assert.True(FrontEndSession.WaitFor(Function() Shown()(0) = Shown()(1)), "summary and theos " & Shown()(1) & ", expected " & Shown()(0))
+            Assert.DoesNotContain("noneselected", Shown()(1))
+
             Dim loSides = FrontEndSession.OnUi(Function() New DALLEDEX.T4Grid.UserEdit.Editors.EnumEditor(Of BuySell)().Items.Cast(Of DALLEDEX.T4Grid.Configuration.EnumValue).Select(Function(v) CType(v.Value, BuySell)).ToArray())
             Assert.Equal({BuySell.Undefined, BuySell.Buy, BuySell.Sell}, loSides)
         Finally
             Trace.Listeners.Remove(loListener)
+            FrontEndSession.OnUi(Sub() loSolver.Close())
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Solver 2's grid editors change a leg as a user picks in the leg row's drop-down lists: Sell in its Buy/Sell
+    ''' cell, the 5600 strike, the put in its Type cell (there is no 5600 put: the leg stays the call and its row
+    ''' shows it), the 5250 strike, the put. Each change builds the leg again on that side and market, the
+    ''' strategy (the summary row) takes it, and the one-leg strategy shows its market's bid and offer. The leg
+    ''' comes from the ES options picked in Add Leg's contract picker.
+    ''' </summary>
+    <Fact>
+    Public Sub Solver2_GridEditorsChangeTheLegAndTheStrategyFollows()
+        Dim loCall As Market = Nothing
+        Dim loSolver As Form = OpenSolver2(loCall)
+        Dim loGrid = CType(Member(loSolver, "pgStrategies"), DALLEDEX.T4Grid.T4Grid)
+        Dim loRows As IList = CType(Member(loSolver, "moStrategyLegGridRows"), IList)
+        Dim loPut As Market = GetMarket(FrontEndSession.Core, "CME_EqOp", "ES", "XCME_EqOp ES (M27) P 5250")
+        Try
+            FrontEndSession.OnUi(Sub()
+                                     PickContractWhenShown(loCall.Contract)
+                                     CType(Member(loSolver, "OnAddLeg"), Reflection.MethodInfo).Invoke(loSolver, New Object() {Nothing})
+                                 End Sub)
+            Assert.Equal(1, FrontEndSession.OnUi(Function() loRows.Count))
+            Dim loRow As Object = loRows(0)
+            Dim loRowID As Object = Member(loRow, "ID")
+            Dim loSummaryID As Object = Member(Member(loSolver, "moStrategyItemGridRow"), "ID")
+            ' The row's leg, then the strategy's legs, each as side and market.
+            Dim Legs = Function() FrontEndSession.OnUi(Function()
+                                                           Dim loLegs = CType(Member(Member(Member(loSolver, "moStrategyItemGridRow"), "StrategyItem"), "Legs"), IList).Cast(Of Object)
+                                                           Return String.Join(" | ", {Member(loRow, "Leg")}.Concat(loLegs).Where(Function(l) l IsNot Nothing).Select(Function(l) Member(l, "BuySell").ToString() & " " & CType(Member(l, "Market"), Market).MarketID))
+                                                       End Function)
+            Dim Follows = Function(psLeg As String) FrontEndSession.WaitFor(Function() Legs() = psLeg & " | " & psLeg)
+            Assert.True(FrontEndSession.WaitFor(Function() Legs() Like "Buy XCME_EqOp ES (M27) C * | Buy XCME_EqOp ES (M27) C *"), Legs())
+
+            ChooseInCell(loGrid, loRowID, "BuySell", "Sell")
+            Assert.True(FrontEndSession.WaitFor(Function() Legs() Like "Sell * | Sell *"), Legs())
+            ChooseInCell(loGrid, loRowID, "Strike", "5600")
+            Assert.True(Follows("Sell XCME_EqOp ES (M27) C 5600"), Legs())
+            ChooseInCell(loGrid, loRowID, "CallPutFuture", "Put")
+            Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.OnUi(Function() loGrid.FindRow(loRowID).GetCellDisplayValue("CallPutFuture")) = "Call"), "no 5600 put: the row shows the call again")
+            Assert.True(Follows("Sell XCME_EqOp ES (M27) C 5600"), Legs())
+            ChooseInCell(loGrid, loRowID, "Strike", "5250")
+            ChooseInCell(loGrid, loRowID, "CallPutFuture", "Put")
+            Assert.True(Follows("Sell XCME_EqOp ES (M27) P 5250"), Legs())
+
+            Dim Cells = Function(poID As Object) FrontEndSession.OnUi(Function() String.Join(" ", {"BuySell", "Strike", "CallPutFuture", "BidPrice", "OfferPrice"}.Select(Function(c) loGrid.FindRow(poID).GetCellDisplayValue(c))))
+            Dim Quote = Function() FrontEndSession.OnUi(Function() loPut.GetDepth().DisplayBestBid.Price.ToString() & " " & loPut.GetDepth().DisplayBestOffer.Price.ToString())
+            Assert.True(FrontEndSession.WaitFor(Function() Cells(loRowID).StartsWith("Sell 5250 Put ") AndAlso Cells(loSummaryID) = "Sell 5250 Outright " & Quote()),
+                        "leg " & Cells(loRowID) & ", summary " & Cells(loSummaryID) & ", quote " & Quote())
+        Finally
             FrontEndSession.OnUi(Sub() loSolver.Close())
         End Try
     End Sub

@@ -100,7 +100,8 @@ Public Class StrategyItemGridRow
         Try
             Dim oSplitItems(38) As Object
             oSplitItems(0) = ID
-            oSplitItems(1) = If(moStrategyItem Is Nothing, False, moStrategyItem.IsBuySideBias)
+            ' The strategy's side (its template's bias) as a leg shows its side; none before it has legs.
+            oSplitItems(1) = If(moStrategyItem Is Nothing OrElse moStrategyItem.Legs.Count = 0, Nothing, CObj(If(moStrategyItem.IsBuySideBias, BuySell.Buy, BuySell.Sell)))
             oSplitItems(2) = ""
             oSplitItems(3) = Quantity
             oSplitItems(4) = ""
@@ -112,14 +113,15 @@ Public Class StrategyItemGridRow
 
             oSplitItems(7) = DTE
             oSplitItems(8) = moStrategyItem.Market?.StrikeDetails.StrikePriceDisplay
-            oSplitItems(9) = If(moStrategyItem.Market Is Nothing, Nothing, moStrategyItem.Market.CallPut)
+            ' The strategy's type is its exchange name (Outright, Vertical, Generic...), where a leg shows call or put.
+            oSplitItems(9) = If(moStrategyItem.Legs.Count = 0, Nothing, moStrategyItem.CMEName)
             oSplitItems(10) = moStrategyItem.Market?.Display.ShortDescription(False)
             oSplitItems(11) = If(moStrategyItem.Market Is Nothing, 0, moStrategyItem.Market.GetDepth.DisplayBestBid.Volume)
             oSplitItems(12) = moStrategyItem.Market?.GetDepth.DisplayBestBid.Price
             oSplitItems(13) = moStrategyItem.Market?.GetDepth.DisplayBestOffer.Price
             oSplitItems(14) = If(moStrategyItem.Market Is Nothing, 0, moStrategyItem.Market.GetDepth.DisplayBestOffer.Volume)
             oSplitItems(15) = BidEdge
-            oSplitItems(16) = moStrategyItem?.Theo
+            oSplitItems(16) = Price.ToDisplayRounded(moStrategyItem.IMarketConversion, moStrategyItem.Theo, Settings.SharedSettingsHost.Instance.OptionsGlobalSettings.PrecisionTheo)
             oSplitItems(17) = OfferEdge
             oSplitItems(18) = NetEdge
             oSplitItems(19) = moStrategyItem?.Delta
@@ -139,8 +141,8 @@ Public Class StrategyItemGridRow
             oSplitItems(31) = TTV
             oSplitItems(32) = LastTradeTime
             oSplitItems(33) = moStrategyItem?.DebitCredit
-            oSplitItems(34) = ""
-            oSplitItems(35) = ""
+            oSplitItems(34) = If(moStrategyItem.Legs.Count = 0, "", moStrategyItem.Name)
+            oSplitItems(35) = If(moStrategyItem.Legs.Count = 0, "", moStrategyItem.CMEName)
             oSplitItems(36) = New ButtonValue(APIPlus.Resources.GetImage(PngResource.Chart), AddressOf OnClickContractWindow, Nothing)
             oSplitItems(37) = New ButtonValue("X", AddressOf OnRemoveLeg, Nothing)
 

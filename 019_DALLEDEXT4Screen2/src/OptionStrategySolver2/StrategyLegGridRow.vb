@@ -113,11 +113,39 @@ Namespace OptionStrategySolver2
          End If
          ' A new leg is always a buy with a ratio of 1. The quantity is held separately on this
          ' row.
-         moStrategyLeg = New OptionStrategies.StrategyOptionLeg(moMarket, BuySell.Buy, 1, FuturesPriceCalculationScopeType.FuturesAndOptions)
+         CreateLeg(BuySell.Buy)
+      End Sub
+
+
+      ''' <summary>
+      ''' Raised (on the thread that built it) when the row's leg is built: once the contract's
+      ''' markets are loaded, and again when ChangeLeg gives it another side or market.
+      ''' </summary>
+      Public Event LegChanged As EventHandler
+
+
+      ''' <summary>
+      ''' The leg takes the side and market chosen in the grid's editors: its StrategyOptionLeg is
+      ''' built again on them. No market (none fits the choice) or no change leaves the leg as it is.
+      ''' </summary>
+      Public Sub ChangeLeg(ByVal peBuySell As BuySell, ByVal poMarket As APIPlus.Market)
+         If moStrategyLeg Is Nothing OrElse poMarket Is Nothing Then Return
+         If peBuySell = moStrategyLeg.BuySell AndAlso poMarket Is moMarket Then Return
+         RemoveHandler moStrategyLeg.Loaded, AddressOf StrategyLeg_Loaded
+         RemoveHandler moStrategyLeg.CalculationComplete, AddressOf StrategyLeg_CalculationComplete
+         moStrategyLeg.Dispose()
+         moMarket = poMarket
+         CreateLeg(peBuySell)
+      End Sub
+
+
+      Private Sub CreateLeg(ByVal peBuySell As BuySell)
+         moStrategyLeg = New OptionStrategies.StrategyOptionLeg(moMarket, peBuySell, 1, FuturesPriceCalculationScopeType.FuturesAndOptions)
          ' These handlers are removed again in Dispose and must stay paired with it.
          AddHandler moStrategyLeg.Loaded, AddressOf StrategyLeg_Loaded
          AddHandler moStrategyLeg.CalculationComplete, AddressOf StrategyLeg_CalculationComplete
          moStrategyLeg.Init(moCalculationTimer)
+         RaiseEvent LegChanged(Me, System.EventArgs.Empty)
       End Sub
 
 
@@ -146,7 +174,7 @@ Namespace OptionStrategySolver2
                                  If(moMarket Is Nothing, Nothing, moMarket.GetDepth().DisplayBestOffer.Price),
                                  If(moMarket Is Nothing, 0, moMarket.GetDepth().DisplayBestOffer.Volume),
                                  BidEdge,
-                                 If(moStrategyLeg Is Nothing, Nothing, moStrategyLeg.TheoPrice),
+                                 If(moStrategyLeg Is Nothing, Nothing, Price.ToDisplayRounded(moMarket, moStrategyLeg.TheoPrice, Settings.SharedSettingsHost.Instance.OptionsGlobalSettings.PrecisionTheo)),
                                  OfferEdge,
                                  NetEdge,
                                  If(moStrategyLeg Is Nothing, Nothing, moStrategyLeg.Delta),

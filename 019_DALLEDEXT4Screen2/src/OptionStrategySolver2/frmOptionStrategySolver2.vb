@@ -680,6 +680,46 @@ Namespace OptionStrategySolver2
         End Sub
 
         ''' <summary>
+        ''' A leg row's leg was built (its contract's markets loaded, or the editors changed it): on the
+        ''' window's thread, the strategy takes the legs again and the row shows its leg.
+        ''' </summary>
+        Private Sub StrategyLegGridRow_LegChanged(ByVal sender As Object, ByVal e As System.EventArgs)
+            If mbIsDisposed OrElse IsDisposed OrElse Not IsHandleCreated Then Return
+            BeginInvoke(New Action(Sub()
+                                       If mbIsDisposed OrElse IsDisposed Then Return
+                                       UpdateStrategyItem()
+                                       If pgStrategies.FindRow(CType(sender, StrategyLegGridRow).ID) IsNot Nothing Then pgStrategies.SetRowData(CType(sender, StrategyLegGridRow).ToArray)
+                                   End Sub))
+        End Sub
+
+        ''' <summary>
+        ''' A leg's Buy/Sell, expiry, strike or type chosen in the grid's editors: the leg is built again
+        ''' on that side, or on the market of that choice (the same strike, expiry and type otherwise);
+        ''' a choice no market fits leaves the leg, and the row shows the leg again.
+        ''' </summary>
+        Private Sub pgStrategies_EditValueCommitted(ByVal sender As Object, ByVal e As GridEditorEventArgs) Handles pgStrategies.EditValueCommitted
+            Try
+                Dim loRow As StrategyLegGridRow = TryCast(e.Row(38), StrategyLegGridRow)
+                If loRow Is Nothing OrElse loRow.Leg Is Nothing Then Return
+                Dim loLeg As OptionStrategies.StrategyLegBase = loRow.Leg
+                Select Case e.Column.DataIndex
+                    Case ColumnConfig.DataIndex.BuySell
+                        loRow.ChangeLeg(CType(e.NewValue, BuySell), loLeg.Market)
+                    Case ColumnConfig.DataIndex.Expiration
+                        loRow.ChangeLeg(loLeg.BuySell, loRow.GetMarketsByExpiration().FirstOrDefault(Function(mkt) mkt.Display.ExpiryDate = CStr(e.NewValue)))
+                    Case ColumnConfig.DataIndex.Strike
+                        loRow.ChangeLeg(loLeg.BuySell, loRow.GetMarketsByStrike().FirstOrDefault(Function(mkt) Price.ToStrikeDisplay(mkt.GetUnderlyingOrSelf(), mkt.StrikePrice) = CStr(e.NewValue)))
+                    Case ColumnConfig.DataIndex.CallPutFuture
+                        loRow.ChangeLeg(loLeg.BuySell, loLeg.Market.Contract.Markets.FirstOrDefault(Function(mkt) mkt.StrategyType = loLeg.Market.StrategyType AndAlso mkt.ExpiryDate = loLeg.Market.ExpiryDate AndAlso
+                                                                                                            mkt.StrikePrice.GetValueOrDefault = loLeg.Market.StrikePrice.GetValueOrDefault AndAlso mkt.CallPut = CType(e.NewValue, OptionsMath.CallPutType)))
+                End Select
+                pgStrategies.SetRowData(loRow.ToArray)
+            Catch ex As Exception
+                TraceException(TraceLevel.Error, ex, "", "")
+            End Try
+        End Sub
+
+        ''' <summary>
         ''' The first Add Leg opens the contract picker, and each picked contract becomes a leg. If
         ''' nothing is picked, nothing is added.
         ''' Later clicks build one new leg from the last leg's NextMarket, so the list order decides
@@ -689,6 +729,7 @@ Namespace OptionStrategySolver2
             Try
 
                 moCalculationTimer.Start()
+                Dim liRowsBefore As Integer = moStrategyLegGridRows.Count
 
                 If moStrategyLegGridRows.Count = 0 Then
 
@@ -713,6 +754,10 @@ Namespace OptionStrategySolver2
                     moStrategyLegGridRows.Add(New StrategyLegGridRow(moStrategyLegGridRows.Last.NextMarket, moCalculationTimer))
 
                 End If
+
+                ' Each new row says when its leg is built: when its contract's markets load (later, if they
+                ' are still loading) and when the grid's editors change it.
+                moStrategyLegGridRows.Skip(liRowsBefore).ToList().ForEach(Sub(oSLGR) AddHandler oSLGR.LegChanged, AddressOf StrategyLegGridRow_LegChanged)
 
 
                 ' Every leg row is sent to the grid again, not just the new ones, so each click
