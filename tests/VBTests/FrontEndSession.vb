@@ -164,7 +164,7 @@ Public NotInheritable Class FrontEndSession
     ''' Whether the X server shows the window (Mono's X11 driver: the window and each of its parents mapped); Mono keeps
     ''' Visible True for a window it moved off the screen.
     ''' </summary>
-    Public Shared Function IsViewable(ByVal poForm As Form) As Boolean
+    Public Shared Function IsViewable(ByVal poForm As Control) As Boolean
         Const Flags As Reflection.BindingFlags = Reflection.BindingFlags.Static Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic
         Dim loX11 As Type = GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUIX11")
         Dim laArgs() As Object = {loX11.GetField("DisplayHandle", Flags).GetValue(Nothing), poForm.Handle,

@@ -59,6 +59,20 @@ Public Class FrontEndStrategyTests
         FrontEndSession.OnUi(Sub() loEditor.DroppedDown = False)
     End Sub
 
+    ''' <summary>Whether the button draws its text: a pixel inside its border that is not its background.</summary>
+    Private Shared Function ShowsText(ByVal poButton As Control) As Boolean
+        Using loBitmap As New Drawing.Bitmap(poButton.Width, poButton.Height)
+            poButton.DrawToBitmap(loBitmap, New Drawing.Rectangle(Drawing.Point.Empty, poButton.Size))
+            Dim loBack As Drawing.Color = loBitmap.GetPixel(3, 3)
+            For x As Integer = 3 To poButton.Width - 4
+                For y As Integer = 3 To poButton.Height - 4
+                    If loBitmap.GetPixel(x, y) <> loBack Then Return True
+                Next
+            Next
+        End Using
+        Return False
+    End Function
+
     ''' <summary>
     ''' Picks the contract in the contract picker once it shows and lists it (its row selected, then OK), as a user
     ''' does: call on the UI thread before the call that opens the picker.
@@ -124,7 +138,9 @@ Public Class FrontEndStrategyTests
     ''' <summary>
     ''' Send To Solver on a FaST board row (its right-click menu) shows the solver window on the screen with the
     ''' row's option as the strategy (the window was owned again when shown a second time, which Mono answers by
-    ''' moving it off the screen).
+    ''' moving it off the screen), all its strips in view (the bid and offer strip was cut off, and off the window: it
+    ''' was hidden before the window existed); a second leg keeps
+    ''' the legs' Buy/Sell buttons showing their side (blank in the display font).
     ''' </summary>
     <Fact>
     Public Sub Solver_SendToSolverFromTheFastBoardShowsTheSolver()
@@ -144,6 +160,21 @@ Public Class FrontEndStrategyTests
             Assert.True(FrontEndSession.WaitFor(Function() IsViewable(loSolver)), "the solver is not on the screen")
             Dim loEditors As IList = CType(Member(loSolver, "moLegEditors"), IList)
             Assert.Same(loMarket, FrontEndSession.OnUi(Function() Member(Member(loEditors(0), "Leg"), "Market")))
+
+            ' The window and its top panel show every strip, the strategy's bid and offer (the last) too.
+            Dim loSplitter = CType(Member(loSolver, "scSplitter"), SplitContainer)
+            Dim loQuotes = CType(Member(loSolver, "tsMarket"), ToolStrip)
+            Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.OnUi(Function() loQuotes.Visible AndAlso IsViewable(loQuotes) AndAlso loSplitter.Panel1.ClientSize.Height >= loQuotes.Bottom)),
+                        FrontEndSession.OnUi(Function() "bid and offer strip on the screen: " & IsViewable(loQuotes) & ", top panel " & loSplitter.Panel1.ClientSize.Height & " high, the strip's bottom at " & loQuotes.Bottom))
+            ' A second leg (an option pressed on a sheet) gives the legs the display font: their Buy/Sell buttons
+            ' still show their side.
+            Dim loOther As Market = {"C 5000", "C 5600"}.Select(Function(s) GetMarket(loCore, "CME_EqOp", "ES", "XCME_EqOp ES (M27) " & s)).First(Function(m) m IsNot loMarket)
+            FrontEndSession.OnUi(Sub() CType(Member(loCore, "OptionStrategySolverAddLeg"), Reflection.MethodInfo).Invoke(loCore, New Object() {loOther, BuySell.Buy}))
+            Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.OnUi(Function() loEditors.Count) = 2), "no second leg")
+            For Each loEditor As Control In FrontEndSession.OnUi(Function() loEditors.Cast(Of Control).ToList())
+                Dim loSide = CType(Member(loEditor, "btnBuySell"), Button)
+                Assert.True(FrontEndSession.OnUi(Function() ShowsText(loSide)), "blank " & loSide.Text & " button")
+            Next
             FrontEndSession.OnUi(Sub() loSolver.Close())
         Finally
             FrontEndSession.OnUi(Sub() loBoard.Close())

@@ -179,12 +179,12 @@ Namespace OptionStrategies
 		Public Property DTE() As Double?
 
 		''' <summary>
-		''' TheoPrice must have a value. It is read as cash and converted back to a Price for this
-		''' market before formatting.
+		''' TheoPrice must have a value. It is a price of this market already (the legs convert their
+		''' cash theo), shown in the market's format.
 		''' </summary>
 		Public ReadOnly Property DisplayTheo As String
 			Get
-				Dim temp As Price = Price.FromCash(Me.Market, CDec(Me.TheoPrice.Value))
+				Dim temp As Price = Me.TheoPrice.Value
 				Return Price.ToDisplay(moMarket, temp)
 			End Get
 		End Property

@@ -71,6 +71,16 @@ Namespace OptionStrategySolver
             RefreshLeg()
         End Sub
 
+        ''' <summary>
+        ''' The row grows with its font (the solver gives the legs the tab display font): a button whose
+        ''' text line does not fit draws no text, and the 10-point font in the 24-pixel row left the
+        ''' Buy/Sell and remove buttons blank.
+        ''' </summary>
+        Protected Overrides Sub OnFontChanged(e As System.EventArgs)
+            MyBase.OnFontChanged(e)
+            Height = Math.Max(24, Font.Height + 10)
+        End Sub
+
         Public Overrides Sub Refresh()
             RefreshLeg()
             MyBase.Refresh()

@@ -324,10 +324,12 @@ Partial Public Class frmOptionStrategySolver
 
     Friend Sub AddStrategyItem(strategyitem As StrategyItem)
         Try
-            ' ClearAll runs first, so the loaded strategy replaces any legs already shown instead
-            ' of adding to them.
-            Me.ClearAll()
+            ' ClearAll runs before the legs are added, so the loaded strategy replaces any legs already
+            ' shown instead of adding to them. The window is shown first: the strips' handles are made
+            ' early (their items measure text with them), and under Mono a strip that ClearAll hides before
+            ' the window exists stays off the window when it is shown again (the bid and offer strip).
             Me.Show()
+            Me.ClearAll()
             Me.BringToFront()
 
             Dim lbUpdateStrategyitem As Boolean = False
@@ -390,6 +392,9 @@ Partial Public Class frmOptionStrategySolver
             RefreshEditors()
             SetAllToolTips()
             UpdateStrategyControls()
+            ' The window grows to hold the strips and the legs (it opened at the settings' size, 110 high
+            ' unless a closed solver left another), then the top panel takes its strips.
+            SetFormSize()
             SetPanelOneMinSize()
             ' Nothing is passed here; the market depth display is refreshed with no depth data.
             UpdateStrategyMarketDepthDisplay(Nothing)

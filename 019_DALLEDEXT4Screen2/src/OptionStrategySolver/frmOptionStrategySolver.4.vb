@@ -202,6 +202,9 @@ Partial Public Class frmOptionStrategySolver
 
         End Select
         scSplitter.Panel1MinSize = llMin
+        ' The splitter moves to the new least size, as far as the window lets it (Mono's SplitContainer
+        ' keeps it where it was: the strips below it, the strategy's bid and offer first, were cut off).
+        If scSplitter.SplitterDistance < llMin Then scSplitter.SplitterDistance = llMin
         ' The limit is kept in the config so it is saved with the form.
         moConfig.OrginalPanel1MinSize = llMin
     End Sub
