@@ -440,7 +440,8 @@ Public Class FrontEndStrategyTests
     End Sub
 
     ''' <summary>
-    ''' The forward curves of CL show its months in order with each month's prices under it.
+    ''' The forward curves of CL show its months in order with each month's prices under it, and its calendar
+    ''' spread in the Spreads table.
     ''' </summary>
     <Fact>
     Public Sub ForwardCurves_ShowTheCLCurve()
@@ -459,6 +460,21 @@ Public Class FrontEndStrategyTests
         For i As Integer = 0 To 1
             Dim ldPrice As Double = Double.Parse(loCells(1)(i), Globalization.CultureInfo.InvariantCulture)
             Assert.InRange(ldPrice, 60.0, 85.0)
+        Next
+
+        ' Under them the Spreads table lists the N27/Q27 calendar spread with its offer and bid (it stayed empty:
+        ' the table asked for other spread types than the calendar spread's).
+        Dim liSpreads As Integer = -1
+        Assert.True(FrontEndSession.WaitFor(Function()
+                                                loCells = FrontEndSession.OnUi(Function() GridTexts(loGrid))
+                                                liSpreads = loCells.FindIndex(Function(r) r(0) = "Spreads")
+                                                Return liSpreads >= 0 AndAlso loCells.Count > liSpreads + 2 AndAlso loCells(liSpreads + 2)(1) <> ""
+                                            End Function), "spreads table: " & String.Join(" / ", loCells.Skip(Math.Max(liSpreads, 0)).Select(Function(r) String.Join("|", r))))
+        Assert.Contains("N27", loCells(liSpreads)(1))
+        Assert.Contains("Q27", loCells(liSpreads)(1))
+        For i As Integer = 1 To 2
+            Dim ldPrice As Double = Double.Parse(loCells(liSpreads + i)(1), Globalization.CultureInfo.InvariantCulture)
+            Assert.InRange(ldPrice, -5.0, 5.0)
         Next
         FrontEndSession.OnUi(Sub() loForm.Close())
     End Sub

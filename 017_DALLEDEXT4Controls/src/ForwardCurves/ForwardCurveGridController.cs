@@ -25,11 +25,13 @@ namespace DALLEDEX.T4Controls.ForwardCurves
     {
         /// <summary>
         /// Only these strategy types are requested from the market manager; the spread list later
-        /// asks for just the two spread types.
+        /// asks for just the spread types (calendar spreads come as CalendarSpread, the type the
+        /// spread matrix reads them under).
         /// </summary>
         private static readonly StrategyType[] SupportedStrategyTypes = new StrategyType[]
         {
             StrategyType.Outright,
+            StrategyType.CalendarSpread,
             StrategyType.DoubleCalendarSpread,
             StrategyType.Butterfly
         };
@@ -181,9 +183,9 @@ namespace DALLEDEX.T4Controls.ForwardCurves
         {
             get
             {
-                // Both double calendars and butterflies come back here, and both are treated as
+                // Calendars, double calendars and butterflies come back here, and all are treated as
                 // spreads in the grid.
-                List<Market> spreads = mMarkets.GetSpreadMarkets(StrategyType.DoubleCalendarSpread, StrategyType.Butterfly);
+                List<Market> spreads = mMarkets.GetSpreadMarkets(StrategyType.CalendarSpread, StrategyType.DoubleCalendarSpread, StrategyType.Butterfly);
                 FilterMarkets(spreads);
 
                 return spreads;

@@ -82,9 +82,10 @@ Public Class ForwardCurveDisplay
 
         moGridController = New ForwardCurveGridController(CurveGrid, moCurveLink, ContractSettings)
         moGridController.DisplayContract(poContract, GlobalCore.Account)
-        ' The outright chart plots outrights only. The spread chart plots spreads and butterflies.
+        ' The outright chart plots outrights only. The spread chart plots spreads (calendar spreads
+        ' come as CalendarSpread) and butterflies.
         OutrightsPriceChart.DisplayContract(poContract, New StrategyType() {StrategyType.Outright}, moCurveLink, ContractSettings)
-        SpreadsPriceChart.DisplayContract(poContract, New StrategyType() {StrategyType.Spread, StrategyType.Butterflies}, moCurveLink, ContractSettings)
+        SpreadsPriceChart.DisplayContract(poContract, New StrategyType() {StrategyType.CalendarSpread, StrategyType.Spread, StrategyType.Butterflies}, moCurveLink, ContractSettings)
 
         Try
             ' Theming failures are logged so that construction still completes.
@@ -428,9 +429,10 @@ Public Class ForwardCurveDisplay
             ' Custom-strategy and option-board items are skipped for future options and for
             ' exchanges whose description contains "eurex" in any case.
             If poMarket.ContractType <> ContractType.FutureOption AndAlso poMarket.Exchange.Description.ToLower.IndexOf("eurex") = -1 Then
-                ' Custom strategies are offered for spreads, butterflies, cracks, crushes, and
-                ' outright futures only (an outright comes with StrategyType None, as CurveLink reads it).
-                If poMarket.StrategyType = StrategyType.Spread Or
+                ' Custom strategies are offered for spreads (calendar ones too), butterflies, cracks,
+                ' crushes, and outright futures only (an outright comes with StrategyType None, as CurveLink reads it).
+                If poMarket.StrategyType = StrategyType.CalendarSpread Or
+                        poMarket.StrategyType = StrategyType.Spread Or
                         poMarket.StrategyType = StrategyType.Butterflies Or
                         poMarket.StrategyType = StrategyType.Crack Or
                         poMarket.StrategyType = StrategyType.Crush Or
