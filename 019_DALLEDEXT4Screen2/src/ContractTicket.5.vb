@@ -342,6 +342,21 @@ Partial Public Class ContractTicket
 
 #Region " Settings "
 
+    ''' <summary>The window's Ticket settings: the six preset volumes, the working grids shown or not, price tracking reset.</summary>
+    Public Sub ApplyConfig(ByVal poConfig As ContractWindow.Config.TicketConfig)
+        miTradeVolume1 = poConfig.TradeVolume1
+        miTradeVolume2 = poConfig.TradeVolume2
+        miTradeVolume3 = poConfig.TradeVolume3
+        miTradeVolume4 = poConfig.TradeVolume4
+        miTradeVolume5 = poConfig.TradeVolume5
+        miTradeVolume6 = poConfig.TradeVolume6
+        mbShowWorkingOrders = poConfig.ShowWorkingOrders
+        mbShowOrderSummary = poConfig.ShowOrderSummary
+        mbResetPriceTracking = poConfig.ResetPriceTracking
+        UpdateVolumeButtons()
+        InitializeGrids()
+    End Sub
+
     Public Sub SaveSettings(ByVal poNode As System.Xml.XmlNode, Optional ByVal pblnMinimum As Boolean = False) Implements ISettings.SaveSettings
         If poNode Is Nothing Then Return
         SaveAttribute(poNode, "TV1", miTradeVolume1.ToString())

@@ -881,27 +881,25 @@ Public Class FrontEndOrderTests
     End Sub
 
     ''' <summary>
-    ''' A contract ticket on a form, as a trading window holds it: bound to a position of the account
-    ''' on ES, its pickers once they track the best bid and offer of the book.
+    ''' The contract window on ES for the account, with its Trading settings' "Trading Enabled" and
+    ''' "Contract Ticket" on and its Ticket settings' third volume 4 (as the workspace keeps them), and
+    ''' the ticket it shows, once its pickers track the best bid and offer of the book.
     ''' </summary>
     Private Shared Function HostTicket(ByVal poMarket As Market, ByVal psAccountID As String) As ContractTicket
-        Dim loTicket As ContractTicket = FrontEndSession.OnUi(Function()
-                                                                  Dim loForm As New Form With {.StartPosition = FormStartPosition.Manual, .Location = New Drawing.Point(100, 100), .ClientSize = New Drawing.Size(116, 517)}
-                                                                  Dim loNew As New ContractTicket With {.Dock = DockStyle.Fill}
-                                                                  loForm.Controls.Add(loNew)
-                                                                  loForm.Show()
-                                                                  Dim loPosition As New ContractPosition()
-                                                                  loPosition.DepthSubscribe(DepthLevels.All)
-                                                                  loPosition.Init("CME_Eq", "ES", ES, "", psAccountID, True, "")
-                                                                  loNew.Init(loPosition)
-                                                                  Return loNew
-                                                              End Function)
+        Dim loNode As Xml.XmlElement = New Xml.XmlDocument().CreateElement("Contract")
+        loNode.SetAttribute("TradingEnabled", "True")
+        loNode.SetAttribute("ContractTicketEnabled", "True")
+        loNode.SetAttribute("TradeVolume3", "4")
+        Dim loForm As Form = FrontEndSession.OpenWindow("frmContract", Sub() FrontEndSession.Core.NewContractWindow(loNode, poMarket.Contract, ES, psAccountID))
+        Dim loTicket As ContractTicket = Nothing
         Assert.True(FrontEndSession.WaitFor(Function()
+                                                loTicket = CType(Member(loForm, "ctTicket"), ContractTicket)
                                                 Dim loDepth As MarketDepth = poMarket.GetDepth()
-                                                Return loDepth IsNot Nothing AndAlso Not loDepth.BestBid.IsEmpty AndAlso Not loDepth.BestOffer.IsEmpty AndAlso
+                                                Return loTicket IsNot Nothing AndAlso loTicket.Parent Is loForm AndAlso loDepth IsNot Nothing AndAlso
+                                                       Not loDepth.BestBid.IsEmpty AndAlso Not loDepth.BestOffer.IsEmpty AndAlso
                                                        CType(Member(loTicket, "npBuyPrice"), NumPicker2).ValueAsPrice.Equals(loDepth.BestBid.Price) AndAlso
                                                        CType(Member(loTicket, "npSellPrice"), NumPicker2).ValueAsPrice.Equals(loDepth.BestOffer.Price)
-                                            End Function), "the ticket's pickers do not track the best bid and offer")
+                                            End Function), "the window shows no ticket, or its pickers do not track the best bid and offer")
         Return loTicket
     End Function
 
@@ -911,22 +909,42 @@ Public Class FrontEndOrderTests
     End Sub
 
     ''' <summary>
-    ''' The contract ticket's pickers track the best bid and offer as the book moves; a price put in a
-    ''' picker is told as the bid / offer price. Its trade buttons ask the window for their order as
-    ''' they come up, or as they go down with mouse-down trading on, once a press either way: a preset
-    ''' volume at the picker's price, a pull of the side's orders.
+    ''' The contract window's ticket: its pickers track the best bid and offer as the book moves, and a
+    ''' price put in a picker is told as the bid / offer price. Its trade buttons act as they come up,
+    ''' or as they go down with mouse-down trading on, once a press either way, and the window sends
+    ''' what they ask: a limit at the picker's price for the button's volume (the third as the Ticket
+    ''' settings have it), a pull of the side's working orders, and for Buy, which gives no volume,
+    ''' the pad's volume (none for a volume of 0). With "Trading Enabled" off the ticket is gone.
     ''' </summary>
     <Fact>
-    Public Sub ContractTicket_PickersTrackAndTellTheirPrice_ButtonsAskOnReleaseOrOnPress()
+    Public Sub ContractTicket_PickersTrackTheBook_TheWindowSendsWhatItsButtonsAsk()
         Dim loCore As Core = FrontEndSession.Core
+        Dim loAccount As Account = GetAccount(loCore, "00000000-0000-0000-0000-000000001002")
         Dim loMarket As Market = GetES(loCore)
-        Dim loTicket As ContractTicket = HostTicket(loMarket, "00000000-0000-0000-0000-000000001002")
+        Dim loOrders As New List(Of Order)
+        Dim loOnAdded = Sub(a As Account, p As Position, o As OrderList.UpdateList)
+                            SyncLock loOrders
+                                For Each loOrder As Order In o
+                                    If loOrder.Market Is loMarket Then loOrders.Add(loOrder)
+                                Next
+                            End SyncLock
+                        End Sub
+        ' The orders sent so far (they are added on the API's thread).
+        Dim Sent = Function() As String()
+                       SyncLock loOrders
+                           Return loOrders.Select(Function(o) o.BuySell.ToString() & " " & o.PriceType.ToString() & " " & o.CurrentVolume & " " & o.CurrentLimitPrice.ToString()).ToArray()
+                       End SyncLock
+                   End Function
+        Dim loTicket As ContractTicket = HostTicket(loMarket, loAccount.AccountID)
+        Dim loForm As Form = FrontEndSession.OnUi(Function() loTicket.FindForm())
+        Dim loPad As VolumeButtons = CType(Member(loForm, "vbPad"), VolumeButtons)
         Dim loAsked As New List(Of String)
         Dim loTold As New List(Of String)
         AddHandler loTicket.SubmitOrder, Sub(s As BuySell, p As Price?, b As MouseButtons, v As Integer) loAsked.Add(s.ToString() & " " & p.ToString() & " " & b.ToString() & " " & v)
         AddHandler loTicket.PullAllOrders, Sub(s As BuySell, b As MouseButtons) loAsked.Add("Pull " & s.ToString() & " " & b.ToString())
         AddHandler loTicket.BidPriceChanged, Sub(p As Price?) loTold.Add("Bid " & p.ToString())
         AddHandler loTicket.OfferPriceChanged, Sub(p As Price?) loTold.Add("Offer " & p.ToString())
+        AddHandler loAccount.OrderAdded, loOnAdded
         Dim lbMouseDownTrading As Boolean = APIPlus.Settings.MouseDownTrading
         Try
             ' Tracking follows the book: the buy picker takes the next best bid, and tells it.
@@ -938,8 +956,9 @@ Public Class FrontEndOrderTests
                                                 End Function), "the buy picker does not follow the best bid")
             Assert.True(FrontEndSession.OnUi(Function() loTold.Contains("Bid " & loNext.ToString())), "the followed bid is not told")
 
-            Dim loBid As Price = NearMarket(loMarket, -10)
-            Dim loOffer As Price = loBid.AddIncrements(loMarket, 30)
+            ' Prices away from the book: the orders stay working.
+            Dim loBid As Price = NearMarket(loMarket, -20)
+            Dim loOffer As Price = loBid.AddIncrements(loMarket, 50)
             FrontEndSession.OnUi(Sub()
                                      CType(Member(loTicket, "bcbBuyTrack"), BetterCheckboxButton2).Checked = False
                                      CType(Member(loTicket, "bcbSellTrack"), BetterCheckboxButton2).Checked = False
@@ -953,7 +972,9 @@ Public Class FrontEndOrderTests
             Mouse(Member(loTicket, "bbBuy3"), "Down", MouseButtons.Left)
             Assert.Empty(loAsked)
             Mouse(Member(loTicket, "bbBuy3"), "Up", MouseButtons.Left)
-            Assert.Equal({"Buy " & loBid.ToString() & " Left 5"}, loAsked)
+            Assert.Equal({"Buy " & loBid.ToString() & " Left 4"}, loAsked)
+            Assert.True(FrontEndSession.WaitFor(Function() Sent().Length = 1 AndAlso loOrders(0).Status = OrderStatus.Working), "Buy 3 sent no working order")
+            Assert.Equal({"Buy Limit 4 " & loBid.ToString()}, Sent())
 
             APIPlus.Settings.MouseDownTrading = True
             loAsked.Clear()
@@ -963,21 +984,47 @@ Public Class FrontEndOrderTests
             Mouse(Member(loTicket, "bbSellPull2"), "Up", MouseButtons.Right)
             Mouse(Member(loTicket, "bbSell6"), "Up", MouseButtons.Left)
             Assert.Equal(2, loAsked.Count)
+            Assert.True(FrontEndSession.WaitFor(Function() Sent().Length = 2 AndAlso loOrders(1).Status = OrderStatus.Working), "Sell 6 sent no working order")
+            Assert.Equal("Sell Limit 20 " & loOffer.ToString(), Sent()(1))
+
+            ' The side's Pull pulls the sell; the buy stays.
+            Mouse(Member(loTicket, "bbSellPull"), "Down", MouseButtons.Left)
+            Assert.True(FrontEndSession.WaitFor(Function() loOrders(1).Status <> OrderStatus.Working), "Pull left the sell working")
+            Assert.Equal(OrderStatus.Working, loOrders(0).Status)
+
+            ' Buy gives no volume: the pad's left volume, none at 0, 3 at 3 (and nothing was sent before it).
+            FrontEndSession.OnUi(Sub() loPad.LeftVolume = 0)
+            Mouse(Member(loTicket, "bbBuy"), "Down", MouseButtons.Left)
+            FrontEndSession.OnUi(Sub() loPad.LeftVolume = 3)
+            Mouse(Member(loTicket, "bbBuy"), "Down", MouseButtons.Left)
+            Assert.True(FrontEndSession.WaitFor(Function() Sent().Length >= 3 AndAlso loOrders(2).Status = OrderStatus.Working), "Buy sent no working order")
+            Assert.Equal({"Buy Limit 3 " & loBid.ToString()}, Sent().Skip(2))
+
+            ' Trading off clears the ticket's switch: the ticket is gone.
+            FrontEndSession.OnUi(Sub()
+                                     CType(Member(loForm, "moTradingConfig"), ContractWindow.Config.TradingConfig).TradingEnabled = False
+                                     CType(Member(loForm, "ApplyTradingConfig"), Reflection.MethodInfo).Invoke(loForm, New Object() {True})
+                                 End Sub)
+            Assert.True(FrontEndSession.OnUi(Function() Member(loForm, "ctTicket") Is Nothing AndAlso loTicket.IsDisposed AndAlso Not loForm.Controls.OfType(Of ContractTicket).Any()), "the ticket stays with trading off")
         Finally
             APIPlus.Settings.MouseDownTrading = lbMouseDownTrading
-            FrontEndSession.OnUi(Sub() loTicket.FindForm().Dispose())
+            RemoveHandler loAccount.OrderAdded, loOnAdded
+            For Each loOrder As Order In loOrders.ToArray()
+                PullIfWorking(loCore, loOrder)
+            Next
+            FrontEndSession.OnUi(Sub() loForm.Close())
         End Try
     End Sub
 
     ''' <summary>
-    ''' The contract ticket's working grids list the position's working orders, buys in the buy
-    ''' colour; a click on an order's row asks the window for that order (which starts its revise
-    ''' here, as a window would), a click below the rows for all the side's orders, and each click
-    ''' goes on as the ticket's MouseUp; Revise sends the order at the picker's price, X leaves a
-    ''' revise and tracks the best bid again.
+    ''' The contract window's ticket lists the position's working orders in its grids, buys in the buy
+    ''' colour; a click on an order's row starts its revise (Revise in Buy's place) and Revise sends it
+    ''' at the picker's price; X leaves a revise and tracks the best bid again; a click below the
+    ''' orders opens them in the revise ticket; a right click on the order pulls it. Each click goes
+    ''' on as the ticket's MouseUp.
     ''' </summary>
     <Fact>
-    Public Sub ContractTicket_WorkingGridsListTheOrders_ClickedOrderIsRevised()
+    Public Sub ContractTicket_WorkingGridsListTheOrders_ClickRevisesOrPulls()
         Dim loCore As Core = FrontEndSession.Core
         Dim loAccount As Account = GetAccount(loCore, "00000000-0000-0000-0000-000000001002")
         Dim loMarket As Market = GetES(loCore)
@@ -985,11 +1032,7 @@ Public Class FrontEndOrderTests
         Dim loOrder As Order = SendES(loCore, loAccount, loMarket, 2, 30)
         Dim loBuys As T4Grid.T4Grid = CType(Member(loTicket, "flxBuyWorking"), T4Grid.T4Grid)
         Dim loAsked As New List(Of String)
-        AddHandler loTicket.WorkingOrder, Sub(id As String, b As MouseButtons, r As Drawing.Rectangle)
-                                              loAsked.Add(id & " " & b.ToString() & " " & r.IsEmpty)
-                                              If id = loOrder.UniqueID Then loTicket.BeginRevise(loOrder)
-                                          End Sub
-        AddHandler loTicket.WorkingOrders, Sub(s As BuySell, p As Price?, b As MouseButtons) loAsked.Add(s.ToString() & " " & p.HasValue & " " & b.ToString())
+        AddHandler loTicket.WorkingOrder, Sub(id As String, b As MouseButtons, r As Drawing.Rectangle) loAsked.Add(id & " " & b.ToString() & " " & r.IsEmpty)
         AddHandler loTicket.MouseUp, Sub(sender As Object, e As MouseEventArgs) loAsked.Add("MouseUp " & CType(sender, Control).Name)
         Try
             Assert.True(FrontEndSession.WaitFor(Function() loBuys.FindRow(loOrder.UniqueID) IsNot Nothing), "working order not listed")
@@ -1004,8 +1047,10 @@ Public Class FrontEndOrderTests
                                                     End Using
                                                 End Function), "the working buy is not drawn in the buy colour")
 
-            Dim loCell As Drawing.Rectangle = FrontEndSession.OnUi(Function() loBuys.GetCellRect(loBuys.FindRow(loOrder.UniqueID), loBuys.Columns("Price")))
-            Dim loCentre As New Drawing.Point(loCell.X + loCell.Width \ 2, loCell.Y + loCell.Height \ 2)
+            Dim loCentre As Drawing.Point = FrontEndSession.OnUi(Function()
+                                                                     Dim loCell As Drawing.Rectangle = loBuys.GetCellRect(loBuys.FindRow(loOrder.UniqueID), loBuys.Columns("Price"))
+                                                                     Return New Drawing.Point(loCell.X + loCell.Width \ 2, loCell.Y + loCell.Height \ 2)
+                                                                 End Function)
             Mouse(loBuys, "Down", MouseButtons.Left, loCentre)
             Mouse(loBuys, "Up", MouseButtons.Left, loCentre)
             Assert.Equal({loOrder.UniqueID & " Left False", "MouseUp flxBuyWorking"}, loAsked)
@@ -1017,19 +1062,28 @@ Public Class FrontEndOrderTests
             Assert.True(FrontEndSession.WaitFor(Function() loOrder.CurrentLimitPrice.Equals(CType(loRevised, Price?))), "order not revised to the picker's price")
             Assert.False(FrontEndSession.OnUi(Function() CType(Member(loTicket, "bbBuyRevise"), Control).Visible OrElse Not CType(Member(loTicket, "bbBuy"), Control).Visible), "revise still offered once sent")
 
-            loAsked.Clear()
-            Dim loBelow As New Drawing.Point(5, FrontEndSession.OnUi(Function() loBuys.Height) - 3)
-            Mouse(loBuys, "Down", MouseButtons.Right, loBelow)
-            Mouse(loBuys, "Up", MouseButtons.Right, loBelow)
-            Assert.Equal({"Buy False Right", "MouseUp flxBuyWorking"}, loAsked)
-
             FrontEndSession.OnUi(Sub() loTicket.BeginRevise(loOrder))
             Mouse(Member(loTicket, "bbBuyReviseCancel"), "Up", MouseButtons.Left)
             Assert.False(FrontEndSession.OnUi(Function() CType(Member(loTicket, "bbBuyRevise"), Control).Visible), "revise still offered after X")
             Assert.True(FrontEndSession.OnUi(Function() CType(Member(loTicket, "bcbBuyTrack"), BetterCheckboxButton2).Checked), "X does not track the best bid again")
+
+            ' A click below the orders opens the side's working orders in the revise ticket (through the main window's thread).
+            FrontEndSession.OnUi(Sub() loCore.Forms.MainForm.Show())
+            Dim loBelow As New Drawing.Point(5, FrontEndSession.OnUi(Function() loBuys.Height) - 3)
+            Mouse(loBuys, "Down", MouseButtons.Left, loBelow)
+            Mouse(loBuys, "Up", MouseButtons.Left, loBelow)
+            Dim loReviseTicket As Form = WaitForTicket("Revise Orders")
+            Assert.Equal(1, FrontEndSession.OnUi(Function() CType(Member(Member(loReviseTicket, "otTicket"), "lvOrders"), ListView).Items.Count))
+            Click(Member(Member(loReviseTicket, "otTicket"), "btnCancel"))
+
+            loAsked.Clear()
+            Mouse(loBuys, "Down", MouseButtons.Right, loCentre)
+            Mouse(loBuys, "Up", MouseButtons.Right, loCentre)
+            Assert.Equal({loOrder.UniqueID & " Right False", "MouseUp flxBuyWorking"}, loAsked)
+            Assert.True(FrontEndSession.WaitFor(Function() loOrder.Status <> OrderStatus.Working), "a right click left the order working")
         Finally
             PullIfWorking(loCore, loOrder)
-            FrontEndSession.OnUi(Sub() loTicket.FindForm().Dispose())
+            FrontEndSession.OnUi(Sub() loTicket.FindForm().Close())
         End Try
     End Sub
 

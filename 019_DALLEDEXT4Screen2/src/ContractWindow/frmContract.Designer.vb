@@ -17,6 +17,9 @@ Namespace ContractWindow
 
         <System.Diagnostics.DebuggerStepThrough()>
         Private Sub InitializeComponent()
+            Me.components = New System.ComponentModel.Container()
+            Me.mnuContext = New System.Windows.Forms.ContextMenuStrip(Me.components)
+            Me.mnuProperties = New System.Windows.Forms.ToolStripMenuItem()
             Me.apPosition = New DALLEDEX.T4Screen2.AccountPosition2()
             Me.ladMarket = New DALLEDEX.T4Controls.MarketLadder.LadderDisplay()
             Me.vbPad = New DALLEDEX.T4Screen2.VolumeButtons()
@@ -24,6 +27,7 @@ Namespace ContractWindow
             '
             'apPosition
             '
+            Me.apPosition.ContextMenuStrip = Me.mnuContext
             Me.apPosition.Dock = DockStyle.Top
             Me.apPosition.Name = "apPosition"
             Me.apPosition.Size = New System.Drawing.Size(220, 40)
@@ -42,6 +46,16 @@ Namespace ContractWindow
             Me.vbPad.Size = New System.Drawing.Size(220, 96)
             Me.vbPad.TabIndex = 2
             '
+            'mnuContext
+            '
+            Me.mnuContext.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuProperties})
+            Me.mnuContext.Name = "mnuContext"
+            '
+            'mnuProperties
+            '
+            Me.mnuProperties.Name = "mnuProperties"
+            Me.mnuProperties.Text = "Properties..."
+            '
             'frmContract
             '
             Me.AutoScaleMode = AutoScaleMode.None
@@ -58,6 +72,8 @@ Namespace ContractWindow
         Friend WithEvents apPosition As DALLEDEX.T4Screen2.AccountPosition2
         Friend WithEvents ladMarket As DALLEDEX.T4Controls.MarketLadder.LadderDisplay
         Friend WithEvents vbPad As DALLEDEX.T4Screen2.VolumeButtons
+        Friend WithEvents mnuContext As System.Windows.Forms.ContextMenuStrip
+        Friend WithEvents mnuProperties As System.Windows.Forms.ToolStripMenuItem
 
     End Class
 End Namespace

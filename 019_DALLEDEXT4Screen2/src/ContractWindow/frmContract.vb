@@ -7,11 +7,17 @@ Namespace ContractWindow
     ''' offer cell sends a limit order at that price (a stop or stop-limit when the pad's order type
     ''' says so; a leg of the pad's OCO batch while its OCO link is on) for the pad's left (left
     ''' button) or right (right button) volume through 012's OrderSubmit; the pad's Pull, Flatten
-    ''' and Reverse act on the window's position.
+    ''' and Reverse act on the window's position. With its Trading settings' "Trading Enabled" and
+    ''' "Contract Ticket" on, the contract ticket stands beside the ladder and its buttons and working
+    ''' grids send, revise and pull the window's orders; its Properties (a right click on the position
+    ''' panel) show the Trading and Ticket settings, kept with the window.
     ''' </summary>
     Public Class frmContract
 
         Private WithEvents moPosition As ContractPosition
+        Private WithEvents ctTicket As ContractTicket
+        Private ReadOnly moTradingConfig As New Config.TradingConfig
+        Private ReadOnly moTicketConfig As New Config.TicketConfig
 
         Public Sub New()
             MyBase.New()
@@ -39,6 +45,7 @@ Namespace ContractWindow
                 moPosition = New ContractPosition()
                 vbPad.Init(moPosition)
                 apPosition.Init(moPosition)
+                ApplyTradingConfig(False)
                 moPosition.DepthSubscribe(DepthLevels.All)
                 If StartupParams.Contract IsNot Nothing Then
                     moPosition.Init(StartupParams.Contract.ExchangeID, StartupParams.Contract.ContractID, StartupParams.MarketID, "",
@@ -58,6 +65,7 @@ Namespace ContractWindow
 
         Protected Overrides Sub OnFormClosed(ByVal e As FormClosedEventArgs)
             ladMarket.SetMarket(Nothing)
+            If ctTicket IsNot Nothing Then ctTicket.Init(Nothing)
             If moPosition IsNot Nothing Then moPosition.Dispose()
             moPosition = Nothing
             MyBase.OnFormClosed(e)
@@ -223,6 +231,103 @@ Namespace ContractWindow
 
 #End Region
 
+#Region " Contract ticket "
+
+        ''' <summary>
+        ''' Shows the ticket, bound to the window's position, while trading and the ticket are on
+        ''' (docked beside the ladder, between the position panel and the pad), and removes it
+        ''' otherwise; the ticket takes the Ticket settings. pbResize: the window widens or narrows
+        ''' by the ticket (a switch in the Properties; a restored window has its width already).
+        ''' </summary>
+        Private Sub ApplyTradingConfig(ByVal pbResize As Boolean)
+            If moTradingConfig.TradingEnabled AndAlso moTradingConfig.ContractTicketEnabled Then
+                If ctTicket Is Nothing Then
+                    ctTicket = New ContractTicket With {.Name = "ctTicket", .Dock = DockStyle.Right}
+                    Controls.Add(ctTicket)
+                    Controls.SetChildIndex(ctTicket, Controls.GetChildIndex(ladMarket) + 1)
+                    If pbResize Then
+                        ' Wider by the ticket, and tall enough for its sell and buy halves (docked top and bottom) to meet.
+                        ClientSize = New Size(ClientSize.Width + ctTicket.Width, ClientSize.Height)
+                        PerformLayout()
+                        Height += Math.Max(0, ctTicket.pnlSell.Height + ctTicket.pnlBuy.Height - ctTicket.Height)
+                    End If
+                    ctTicket.Init(moPosition)
+                End If
+                ctTicket.ApplyConfig(moTicketConfig)
+            ElseIf ctTicket IsNot Nothing Then
+                ' The ticket disposes the position it holds: it lets the window's go first. The window
+                ' narrows by its client width (its border can measure otherwise after a resize under
+                ' Mono: a width taken off the whole window left the pad under its minimum width, and
+                ' the pad resized against the window for good).
+                ctTicket.Init(Nothing)
+                Dim liWidth As Integer = ctTicket.Width
+                ctTicket.Dispose()
+                ctTicket = Nothing
+                If pbResize Then ClientSize = New Size(ClientSize.Width - liWidth, ClientSize.Height)
+            End If
+        End Sub
+
+        Private Sub mnuProperties_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuProperties.Click
+            DisplayProperties(Sub(a) ApplyTradingConfig(True), Cursor.Position, CType(Nothing, PerfGrid), moTradingConfig, moTicketConfig)
+        End Sub
+
+        ''' <summary>
+        ''' A ticket button: a limit at its price for its volume, or for the pad's volume of the mouse
+        ''' button where the ticket gives none (Buy / Sell, Hit / Join); no volume, no order.
+        ''' </summary>
+        Private Sub ctTicket_SubmitOrder(ByVal penBuySell As BuySell, ByVal poPrice As Price?, ByVal penButton As MouseButtons, ByVal piVolume As Integer) Handles ctTicket.SubmitOrder
+            Try
+                If piVolume = 0 Then piVolume = If(penButton = MouseButtons.Right, vbPad.RightVolume, vbPad.LeftVolume)
+                If moPosition Is Nothing OrElse moPosition.Account Is Nothing OrElse moPosition.Market Is Nothing OrElse Not poPrice.HasValue OrElse piVolume <= 0 Then Return
+                Dim loSubmit As APIPlus.OrderSubmit = GlobalCore.Host.AccountData.OrderSubmit(OrderSource.Screen, OrderSourceMethod.MouseClick)
+                loSubmit.Add(moPosition.Account, moPosition.Market, penBuySell, PriceType.Limit, If(vbPad.IsGTC, TimeType.GoodTillCancel, TimeType.Day), piVolume, poPrice, Nothing,
+                             OpenClose.IsNotApplicable, "", Nothing, vbPad.Activation, GlobalCore.IsPrimaryUser, If(vbPad.IsMaxShow, vbPad.MaxShow, 0))
+                GlobalCore.SubmitOrder(Me, loSubmit)
+            Catch ex As Exception
+                TraceException(TraceLevel.Error, ex, "", "")
+            End Try
+        End Sub
+
+        Private Sub ctTicket_PullAllOrders(ByVal penBuySell As BuySell, ByVal penButton As MouseButtons) Handles ctTicket.PullAllOrders
+            If moPosition Is Nothing OrElse moPosition.Position Is Nothing Then Return
+            GlobalCore.PullOrders(Me, moPosition.Position, Nothing, penBuySell, "")
+        End Sub
+
+        ''' <summary>
+        ''' An order clicked in the ticket's working grid: the left button revises it at the side's
+        ''' picker (the ticket's Revise), the right button pulls it.
+        ''' </summary>
+        Private Sub ctTicket_WorkingOrder(ByVal psUniqueID As String, ByVal penButton As MouseButtons, ByVal poPriceScrRect As Rectangle) Handles ctTicket.WorkingOrder
+            If moPosition Is Nothing OrElse moPosition.Position Is Nothing Then Return
+            Dim loOrder As APIPlus.Order = moPosition.Position.Orders(psUniqueID)
+            If loOrder Is Nothing OrElse Not loOrder.IsWorking Then Return
+            If penButton = MouseButtons.Right Then
+                Dim loRevise As APIPlus.OrderRevise = GlobalCore.Host.AccountData.OrderRevise()
+                loRevise.Add(loOrder)
+                GlobalCore.PullOrders(Me, loRevise, "")
+            Else
+                ctTicket.BeginRevise(loOrder)
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' A click in the working grid below its orders: the left button opens the side's working
+        ''' orders in the revise ticket, the right button pulls them.
+        ''' </summary>
+        Private Sub ctTicket_WorkingOrders(ByVal penBuySell As BuySell, ByVal poPrice As Price?, ByVal penButton As MouseButtons) Handles ctTicket.WorkingOrders
+            If penButton = MouseButtons.Right Then
+                ctTicket_PullAllOrders(penBuySell, penButton)
+            ElseIf moPosition IsNot Nothing AndAlso moPosition.Position IsNot Nothing Then
+                Dim loRevise As APIPlus.OrderRevise = GlobalCore.Host.AccountData.OrderRevise()
+                For Each loOrder As APIPlus.Order In moPosition.Position.Orders
+                    If loOrder.IsWorking AndAlso loOrder.BuySell = penBuySell Then loRevise.Add(loOrder)
+                Next
+                If loRevise.Count > 0 Then GlobalCore.ReviseOrderDialog(loRevise)
+            End If
+        End Sub
+
+#End Region
+
 #Region " Settings "
 
         Public Overrides Sub SaveSettings(ByVal poNode As System.Xml.XmlNode, Optional ByVal pblnMinimum As Boolean = False)
@@ -235,6 +340,8 @@ Namespace ContractWindow
             End If
             vbPad.SaveSettings(poNode, pblnMinimum)
             apPosition.SaveSettings(poNode, pblnMinimum)
+            SaveConfigSettings(moTradingConfig, poNode)
+            SaveConfigSettings(moTicketConfig, poNode)
         End Sub
 
         Public Overrides Sub LoadSettings(Optional ByVal poNode As System.Xml.XmlNode = Nothing)
@@ -242,6 +349,8 @@ Namespace ContractWindow
             Try
                 vbPad.LoadSettings(poNode)
                 apPosition.LoadSettings(poNode)
+                RestoreConfigSettings(moTradingConfig, poNode)
+                RestoreConfigSettings(moTicketConfig, poNode)
             Catch ex As Exception
                 TraceException(TraceLevel.Error, ex, "", "")
             End Try
