@@ -224,7 +224,7 @@ Public Class FrontEndQuoteBoardTests
     ''' With the keyboard ticket on, the board always has a focused row: the first as the rows come,
     ''' and again when the board takes the focus; a price click fills the ticket, whose GTC and Queued
     ''' buttons make its order good till cancelled and queued, and whose account box shows the
-    ''' alternate account picked on the board (SI-1002), the account the order goes to.
+    ''' alternate account picked on the board (SI-1002), the account its Submit sends the order to, clearing the ticket.
     ''' </summary>
     <Fact>
     Public Sub QuoteBoard_KeyboardTicketKeepsARowFocusedAndTakesGTCAndQueued()
@@ -261,7 +261,18 @@ Public Class FrontEndQuoteBoardTests
                                              CType(Member(poBoard, "bcbQueued"), CheckBox).Checked = True
                                              Assert.Equal(TimeType.GoodTillCancel, loSubmit(0).TimeType)
                                              Assert.Equal(ActivationType.Queue, loSubmit(0).Activation.Type)
-                                             CType(Member(poBoard, "bbCancel"), Button).PerformClick()
+                                         End Sub)
+                                    ' Submit sends it on the alternate account and clears the ticket (it stayed filled for a second send).
+                                    Dim loMarket As Market = loSubmit(0).Market
+                                    Dim lfOrders = Function() OnUi(Function() If(loAlternate.Positions(loMarket) Is Nothing, New List(Of Order), loAlternate.Positions(loMarket).Orders.Clone.Values.ToList()))
+                                    Dim liBefore As Integer = lfOrders().Count
+                                    Raise(Member(poBoard, "bbSubmit"), "OnClick", EventArgs.Empty)
+                                    Assert.True(WaitFor(Function() lfOrders().Count > liBefore), "no order on SI-1002")
+                                    Assert.Null(OnUi(Function() Member(poBoard, "moOrderTicketSubmit")))
+                                    OnUi(Sub()
+                                             Dim loRevise As OrderRevise = FrontEndSession.Core.Host.AccountData.OrderRevise()
+                                             lfOrders().Where(Function(o) o.IsWorking OrElse o.Status = OrderStatus.Inactive).ToList().ForEach(Sub(o) loRevise.Add(o))
+                                             If loRevise.Count > 0 Then loRevise.Pull()
                                          End Sub)
                                 End Sub)
         Finally

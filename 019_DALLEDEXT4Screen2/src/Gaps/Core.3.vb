@@ -1145,6 +1145,8 @@ Partial Public Class Core
         End If
         Dim leResult As OrderSendResult = poSubmit.Submit()
         ReportSendResult("Submit", leResult)
+        ' The API answers Successfull for orders sent; the windows read a sent order as Sent (the tickets clear on it).
+        If leResult = OrderSendResult.Success Then Return OrderSendResult.Sent
         Return leResult
     End Function
 
