@@ -116,6 +116,38 @@ Public Class FrontEndTradingTests
     End Sub
 
     ''' <summary>
+    ''' A contract window the X server makes narrower than its volume pad needs (as a user's drag of its edge does,
+    ''' with no window manager holding it to its least size) widens back to the pad's width, and the pad fills it.
+    ''' </summary>
+    <Fact>
+    Public Sub ContractWindow_MadeNarrowerThanItsPadWidensBackToIt()
+        Const Flags As Reflection.BindingFlags = Reflection.BindingFlags.Static Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic
+        Dim loCore As Core = FrontEndSession.Core
+        Assert.True(FrontEndSession.WaitFor(Function() loCore.Host.MarketData.GetContract("CME_Eq", "ES") IsNot Nothing), "no ES")
+        Dim loForm As ContractWindow.frmContract = CType(FrontEndSession.OpenWindow("frmContract", Sub() loCore.NewContractWindow(Nothing, loCore.Host.MarketData.GetContract("CME_Eq", "ES"), "XCME_Eq ES (M27)")), ContractWindow.frmContract)
+        Dim loPad As VolumeButtons = CType(FrontEndSession.Member(loForm, "vbPad"), VolumeButtons)
+        ' The window as the X server holds it (Mono's outer window of the form).
+        Dim loX11 As Type = GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUIX11")
+        Dim loDisplay As Object = loX11.GetField("DisplayHandle", Flags).GetValue(Nothing)
+        Dim loHwnd As Type = GetType(Form).Assembly.GetType("System.Windows.Forms.Hwnd")
+        Dim loWindow As Object = FrontEndSession.OnUi(Function() loHwnd.GetField("whole_window", Flags).GetValue(loHwnd.GetMethod("ObjectFromHandle", Flags).Invoke(Nothing, {loForm.Handle})))
+        Dim XWidth = Function() As Integer
+                         Dim laArgs() As Object = {loDisplay, loWindow, Activator.CreateInstance(GetType(Form).Assembly.GetType("System.Windows.Forms.XWindowAttributes"))}
+                         loX11.GetMethod("XGetWindowAttributes", Flags).Invoke(Nothing, laArgs)
+                         Return CInt(laArgs(2).GetType().GetField("width", Flags).GetValue(laArgs(2)))
+                     End Function
+        Try
+            Assert.True(FrontEndSession.WaitFor(Function() loForm.Market IsNot Nothing AndAlso loPad.Width >= loPad.MinWidth()), "contract window without its market")
+            Dim liMinWidth As Integer = FrontEndSession.OnUi(Function() loPad.MinWidth())
+            FrontEndSession.OnUi(Sub() loX11.GetMethod("XResizeWindow", Flags).Invoke(Nothing, {loDisplay, loWindow, liMinWidth - 40, loForm.ClientSize.Height}))
+            Assert.True(FrontEndSession.WaitFor(Function() XWidth() >= liMinWidth AndAlso loPad.Width = loForm.ClientSize.Width AndAlso loPad.Width >= liMinWidth),
+                        "the window stayed narrower than its pad (the pad and the window resized against each other)")
+        Finally
+            FrontEndSession.OnUi(Sub() loForm.Close())
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' The contract window against the stand-in (account SI-1002, ES Jun27), its position panel
     ''' showing the Net and UPL rows: a left click on the ladder's bid side sends a limit buy for
     ''' the pad's left volume at the clicked price, a right

@@ -73,12 +73,14 @@ Namespace ContractWindow
 
         ''' <summary>
         ''' The window is never narrower than the volume pad's minimum width: the pad sizes itself up
-        ''' to it, and a docked pad narrower than that would keep resizing against the window.
+        ''' to it, and a docked pad narrower than that would keep resizing against the window. A width
+        ''' the X server gives past MinimumSize (no window manager holds a drag to it) is taken back.
         ''' </summary>
         Protected Overrides Sub OnLayout(ByVal levent As LayoutEventArgs)
             If vbPad IsNot Nothing AndAlso Not IsDisposed Then
                 Dim liMinWidth As Integer = vbPad.MinWidth() + (Width - ClientSize.Width)
                 If MinimumSize.Width <> liMinWidth AndAlso liMinWidth > 0 Then MinimumSize = New Size(liMinWidth, MinimumSize.Height)
+                If ClientSize.Width < vbPad.MinWidth() AndAlso WindowState <> FormWindowState.Minimized Then ClientSize = New Size(vbPad.MinWidth(), ClientSize.Height)
             End If
             MyBase.OnLayout(levent)
         End Sub
@@ -256,9 +258,7 @@ Namespace ContractWindow
                 ctTicket.ApplyConfig(moTicketConfig)
             ElseIf ctTicket IsNot Nothing Then
                 ' The ticket disposes the position it holds: it lets the window's go first. The window
-                ' narrows by its client width (its border can measure otherwise after a resize under
-                ' Mono: a width taken off the whole window left the pad under its minimum width, and
-                ' the pad resized against the window for good).
+                ' narrows by its client width (its border can measure otherwise after a resize under Mono).
                 ctTicket.Init(Nothing)
                 Dim liWidth As Integer = ctTicket.Width
                 ctTicket.Dispose()
