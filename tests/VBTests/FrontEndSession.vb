@@ -63,6 +63,22 @@ Public NotInheritable Class FrontEndSession
     ''' </summary>
     Public Shared Function Login(ByVal psUser As String, ByVal pasPasswords() As String, ByVal poMessages As List(Of String)) As Core
         StartServer()
+        ' The front-end's data folder (its workspace, shared settings and logs) is the one its App.config names, under the
+        ' user's local application data: with no DataPath it is the machine's common one (/usr/share under Mono), which
+        ' every test run on the machine shares and reads back at its logins. The DataPath is in the configuration Mono has
+        ' read for the login only (the trace listener and connection tests write where their own settings say, which a
+        ' DataPath overrides); the Host keeps the folder it found.
+        Dim loSettings As Configuration.KeyValueConfigurationCollection = AppSettings()
+        Dim lbDataPath As Boolean = loSettings("DataPath") Is Nothing
+        If lbDataPath Then loSettings.Add("DataPath", "%LocalApplicationData%\T4\%ServerType%\")
+        Try
+            Return LoginCore(psUser, pasPasswords, poMessages)
+        Finally
+            If lbDataPath Then loSettings.Remove("DataPath")
+        End Try
+    End Function
+
+    Private Shared Function LoginCore(ByVal psUser As String, ByVal pasPasswords() As String, ByVal poMessages As List(Of String)) As Core
         Return OnUi(Function()
                         Dim loCore As New Core
                         GetType(Client).GetField("moCore", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, loCore)
@@ -104,6 +120,7 @@ Public NotInheritable Class FrontEndSession
                             loTimer.Stop()
                             loTimer.Dispose()
                         End Try
+                        loCore.Host.GetDataPath()
                         Return loCore
                     End Function)
     End Function
@@ -268,6 +285,13 @@ Public NotInheritable Class FrontEndSession
                                                                       End Sub))
         loEnded.AsyncWaitHandle.WaitOne(10000)
     End Sub
+
+    ''' <summary>The application settings Mono has read (its ConfigurationManager.AppSettings hands out a copy on each read).</summary>
+    Private Shared Function AppSettings() As Configuration.KeyValueConfigurationCollection
+        Const Flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Static Or Reflection.BindingFlags.Instance
+        Dim loSystem As Object = GetType(Configuration.ConfigurationManager).GetField("configSystem", Flags).GetValue(Nothing)
+        Return CType(loSystem.GetType().GetProperty("Configuration", Flags).GetValue(loSystem), Configuration.Configuration).AppSettings.Settings
+    End Function
 
     ''' <summary>The stand-in trading server on 8088, unless one listens there already.</summary>
     Private Shared Sub StartServer()

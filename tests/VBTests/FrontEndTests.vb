@@ -82,38 +82,29 @@ Public Class FrontEndTests
         Dim loCore As Core = FrontEndSession.Core
         SetSwitch(True)
         FrontEndSession.Shutdown()
-        ' The front-end's DataPath (its App.config) for these starts only, put in the configuration Mono has read: the
-        ' trace listener and connection tests write where their own settings say, which a DataPath overrides.
-        Const Flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Static Or Reflection.BindingFlags.Instance
-        Dim loSystem As Object = GetType(Configuration.ConfigurationManager).GetField("configSystem", Flags).GetValue(Nothing)
-        Dim loSettings As Configuration.KeyValueConfigurationCollection = CType(loSystem.GetType().GetProperty("Configuration", Flags).GetValue(loSystem), Configuration.Configuration).AppSettings.Settings
-        loSettings.Add("DataPath", "%LocalApplicationData%\T4\%ServerType%\")
+        ' (each start gets the front-end's DataPath, under which the connection log goes: FrontEndSession.Login)
+        loCore = FrontEndSession.Login("trader", {"trade123"}, Nothing)
         Try
-            loCore = FrontEndSession.Login("trader", {"trade123"}, Nothing)
-            Try
-                Dim loRecords As List(Of DALLEDEX.Connections.ConnectionLogRecord) = Nothing
-                Assert.True(FrontEndSession.WaitFor(Function()
-                                                        Dim lsFiles() As String = LogFiles(loCore)
-                                                        If lsFiles.Length <> 1 Then Return False
-                                                        loRecords = DALLEDEX.Connections.ConnectionLogRecord.ReadFile(lsFiles(0))
-                                                        Return loRecords.Any(Function(r) r.MessageType = DALLEDEX.Messages.MessageType.AccountSnapshot)
-                                                    End Function), "no connection log with the account snapshot")
-                Dim loLogin As DALLEDEX.Messages.Message = loRecords.First(Function(r) r.MessageType = DALLEDEX.Messages.MessageType.Login).GetMessage()
-                Assert.Contains("Password=""***""", loLogin.ToXML())
-            Finally
-                SetSwitch(False)
-                FrontEndSession.Close(loCore)
-            End Try
-
-            loCore = FrontEndSession.Login("trader", {"trade123"}, Nothing)
-            Try
-                Assert.True(FrontEndSession.WaitFor(Function() loCore.Host.AccountData.Accounts.Count > 0))
-                Assert.Empty(LogFiles(loCore))
-            Finally
-                FrontEndSession.Close(loCore)
-            End Try
+            Dim loRecords As List(Of DALLEDEX.Connections.ConnectionLogRecord) = Nothing
+            Assert.True(FrontEndSession.WaitFor(Function()
+                                                    Dim lsFiles() As String = LogFiles(loCore)
+                                                    If lsFiles.Length <> 1 Then Return False
+                                                    loRecords = DALLEDEX.Connections.ConnectionLogRecord.ReadFile(lsFiles(0))
+                                                    Return loRecords.Any(Function(r) r.MessageType = DALLEDEX.Messages.MessageType.AccountSnapshot)
+                                                End Function), "no connection log with the account snapshot")
+            Dim loLogin As DALLEDEX.Messages.Message = loRecords.First(Function(r) r.MessageType = DALLEDEX.Messages.MessageType.Login).GetMessage()
+            Assert.Contains("Password=""***""", loLogin.ToXML())
         Finally
-            loSettings.Remove("DataPath")
+            SetSwitch(False)
+            FrontEndSession.Close(loCore)
+        End Try
+
+        loCore = FrontEndSession.Login("trader", {"trade123"}, Nothing)
+        Try
+            Assert.True(FrontEndSession.WaitFor(Function() loCore.Host.AccountData.Accounts.Count > 0))
+            Assert.Empty(LogFiles(loCore))
+        Finally
+            FrontEndSession.Close(loCore)
         End Try
     End Sub
 
