@@ -215,6 +215,8 @@ Public Class FrontEndChartTests
         Dim loChart As TradeChart = Nothing
         Dim loForm As Form = OpenChartWindow(loChart)
         Dim loScript As Studies.Definitions.ScriptedStudyDefinition = Nothing
+        ' (the shared settings bring back the scripts an earlier run kept: this test's script is the one the editor adds)
+        Dim lasKept As String() = ScriptRegistry.Instance.AllScripts.Select(Function(d) d.StudyID).ToArray()
         Try
             Dim loEditor As Form = OpenWindow("ScriptEditor", Sub() MenuItem(loChart, "Custom Studies", "New Custom Study...").PerformClick())
             Dim loText As TextBox = Find(Of TextBox)(loEditor, "txtScript")
@@ -233,22 +235,23 @@ Public Class FrontEndChartTests
                      Assert.Empty(loErrors.Items)
                      Assert.True(loEditor.IsDisposed)
                  End Sub)
-            loScript = ScriptRegistry.Instance.AllScripts.Single(Function(d) d.StudyName = "Editor Study")
+            loScript = ScriptRegistry.Instance.AllScripts.Single(Function(d) Not lasKept.Contains(d.StudyID))
+            Assert.StartsWith("Editor Study", loScript.StudyName)
             Dim loStudy As Object = OnUi(Function() StudyOf(loChart, "CustomIndicator"))
             Assert.True(WaitFor(Function() CInt(loStudy.Data.Count) > 0, 30000), "the custom study computed nothing")
             Dim loShared As Xml.XmlDocument = OnUi(Function() CType(CType(Member(FrontEndSession.Core, "CreateSharedUserSettings"), Reflection.MethodInfo).Invoke(FrontEndSession.Core, Nothing), Xml.XmlDocument))
             Assert.Contains("CLOSE[-1]", loShared.SelectSingleNode("//ChartScripts/Script[@id='" & loScript.StudyID & "']").InnerText)
 
-            loEditor = OpenWindow("ScriptEditor", Sub() MenuItem(loChart, "Custom Studies", "Editor Study").PerformClick())
+            loEditor = OpenWindow("ScriptEditor", Sub() MenuItem(loChart, "Custom Studies", loScript.StudyName).PerformClick())
             Assert.Equal(loScript.Script, OnUi(Function() Find(Of TextBox)(loEditor, "txtScript").Text))
             OnUi(Sub()
-                     MenuItem(loChart, "Custom Studies", "Editor Study").PerformClick()
+                     MenuItem(loChart, "Custom Studies", loScript.StudyName).PerformClick()
                      Assert.Single(Application.OpenForms.Cast(Of Form).Where(Function(f) f.GetType().Name = "ScriptEditor"))
                      ' a changed script is kept under a new id: the study on the chart follows it, another is added
                      Find(Of TextBox)(loEditor, "txtScript").Text = "M = CLOSE - CLOSE[-2];"
                      Find(Of Button)(loEditor, "btnOK").PerformClick()
                  End Sub)
-            loScript = ScriptRegistry.Instance.AllScripts.Single(Function(d) d.StudyName = "Editor Study")
+            loScript = ScriptRegistry.Instance.AllScripts.Single(Function(d) Not lasKept.Contains(d.StudyID))
             Dim lfIDs As Func(Of String()) = Function() OnUi(Function() loChart.Studies.Cast(Of MarketStudy).Select(Function(m) Member(m, "Study")).
                                                                   Where(Function(t) t.GetType().Name = "CustomIndicator").Select(Function(t) CStr(t.ScriptID)).ToArray())
             ' The study on the chart takes the new script as the registry tells it of the change.
