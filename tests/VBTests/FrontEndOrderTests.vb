@@ -380,13 +380,14 @@ Public Class FrontEndOrderTests
                                                     liFilled = FrontEndSession.OnUi(Function() Enumerable.Range(0, loRows.Rows.Count).Where(Function(i) Equals(loRows.Rows(i)(15), loOrder.UniqueID)).Sum(Function(i) CInt(loRows.Rows(i)(10))))
                                                     Return liFilled = 2
                                                 End Function), "filled volume listed: " & liFilled)
-            ' The order's first row once all its fills are in (a later fill's row moves the rows).
-            Dim liRow As Integer = RowValues(loRows, 15).IndexOf(loOrder.UniqueID)
+            ' The order's first row once all its fills are in, found where it is at each use (a later fill's row, of this
+            ' order or another, moves the rows).
+            Dim lfFirstRow As Func(Of T4Grid.GridRow) = Function() loRows.Rows.Cast(Of T4Grid.GridRow).First(Function(r) Equals(r(15), loOrder.UniqueID))
             ' The order's fills are grouped under its group row, and the count shows the groups.
-            Assert.Equal(0, CInt(FrontEndSession.OnUi(Function() loRows.Rows(liRow).StartsGroup)))
+            Assert.True(FrontEndSession.WaitFor(Function() lfFirstRow().StartsGroup = 0), "the order's first row starts no group")
             Assert.True(FrontEndSession.WaitFor(Function() CStr(FrontEndSession.OnUi(Function() CType(Member(loGrid, "lblCount"), Control).Text)) <> "0"), "count reads 0")
 
-            FrontEndSession.OnUi(Sub() loRows.FocusRow(loRows.Rows(liRow)))
+            FrontEndSession.OnUi(Sub() loRows.FocusRow(lfFirstRow()))
             Click(Member(loGrid, "mnuDetails"))
             Dim loDetails As Form = Nothing
             Assert.True(FrontEndSession.WaitFor(Function()
