@@ -368,6 +368,7 @@ public class ControlsTests
     {
         WithHost(host =>
         {
+            Assert.True(WaitFor(() => host.MarketData.GetContract("CME_Eq", "ES") != null), "contract ES missing");
             var contract = host.MarketData.GetContract("CME_Eq", "ES");
             var chart = new ForwardCurvePriceChart();
             var link = new CurveLink(new ForwardCurvesSettings());
