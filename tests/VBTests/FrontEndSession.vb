@@ -15,6 +15,7 @@ Public NotInheritable Class FrontEndSession
     Private Shared moInvoker As Control
     Private Shared moServer As Object
     Private Shared moCore As Core
+    Private Shared mbDataEmptied As Boolean
 
     ''' <summary>The session's Core (user trader, firm STANDIN), logged in and with its workspace loaded at first use.</summary>
     Public Shared ReadOnly Property Core As Core
@@ -63,14 +64,20 @@ Public NotInheritable Class FrontEndSession
     ''' </summary>
     Public Shared Function Login(ByVal psUser As String, ByVal pasPasswords() As String, ByVal poMessages As List(Of String)) As Core
         StartServer()
-        ' The front-end's data folder (its workspace, shared settings and logs) is the one its App.config names, under the
-        ' user's local application data: with no DataPath it is the machine's common one (/usr/share under Mono), which
-        ' every test run on the machine shares and reads back at its logins. The DataPath is in the configuration Mono has
+        ' The front-end's data folder (its workspace, shared settings and logs) is one of this run's own, emptied at the
+        ' run's first start: with no DataPath it is the machine's common one (/usr/share under Mono), which every test
+        ' run on the machine shares, and the user's one its App.config names holds what a user's tries kept there (open
+        ' windows, the order toolbar, scripts); a start reads either back. The DataPath is in the configuration Mono has
         ' read for the login only (the trace listener and connection tests write where their own settings say, which a
         ' DataPath overrides); the Host keeps the folder it found.
+        Dim lsData As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "FrontEndData")
+        SyncLock moLock
+            If Not mbDataEmptied AndAlso IO.Directory.Exists(lsData) Then IO.Directory.Delete(lsData, True)
+            mbDataEmptied = True
+        End SyncLock
         Dim loSettings As Configuration.KeyValueConfigurationCollection = AppSettings()
         Dim lbDataPath As Boolean = loSettings("DataPath") Is Nothing
-        If lbDataPath Then loSettings.Add("DataPath", "%LocalApplicationData%\T4\%ServerType%\")
+        If lbDataPath Then loSettings.Add("DataPath", lsData)
         Try
             Return LoginCore(psUser, pasPasswords, poMessages)
         Finally
