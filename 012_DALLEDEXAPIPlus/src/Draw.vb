@@ -19,8 +19,9 @@ Public Class Draw
 
     ''' <summary>
     ''' Estimates an item's width as text plus square image plus gap, and its height as the larger
-    ''' of the two. A null item returns 20x20, and so does an exception. Example: text 40x15 and
-    ''' item height 22 give 40+22+3=65 by 22.
+    ''' of the two. The text's width counts with the 2 px border on each side of it. A null item
+    ''' returns 20x20, and so does an exception. Example: text 40x15 and item height 22 give
+    ''' 44+22+3=69 by 22.
     ''' </summary>
     Public Shared Function GetItemPreferredSize(ByVal item As ToolStripItem) As Size
         Dim loSize As Size = New Size(20, 20)
@@ -46,6 +47,8 @@ Public Class Draw
                             loSF.Trimming = StringTrimming.None
                             loSF.HotkeyPrefix = Drawing.Text.HotkeyPrefix.None
                             loTextSize = lo.MeasureString(item.Text, item.Font, New SizeF(10000, 10000), loSF)
+                            ' The item paints its text inside its ContentRectangle, its bounds less 2 px each side.
+                            loTextSize.Width += 4
                         End Using
                     End Using
                 End If

@@ -139,8 +139,8 @@ Public Class FrontEndStrategyTests
     ''' Send To Solver on a FaST board row (its right-click menu) shows the solver window on the screen with the
     ''' row's option as the strategy (the window was owned again when shown a second time, which Mono answers by
     ''' moving it off the screen), all its strips in view (the bid and offer strip was cut off, and off the window: it
-    ''' was hidden before the window existed); a second leg keeps
-    ''' the legs' Buy/Sell buttons showing their side (blank in the display font).
+    ''' was hidden before the window existed) with their buttons' whole text (the last digit of a price was cut off); a second
+    ''' leg keeps the legs' Buy/Sell buttons showing their side (blank in the display font).
     ''' </summary>
     <Fact>
     Public Sub Solver_SendToSolverFromTheFastBoardShowsTheSolver()
@@ -166,6 +166,19 @@ Public Class FrontEndStrategyTests
             Dim loQuotes = CType(Member(loSolver, "tsMarket"), ToolStrip)
             Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.OnUi(Function() loQuotes.Visible AndAlso IsViewable(loQuotes) AndAlso loSplitter.Panel1.ClientSize.Height >= loQuotes.Bottom)),
                         FrontEndSession.OnUi(Function() "bid and offer strip on the screen: " & IsViewable(loQuotes) & ", top panel " & loSplitter.Panel1.ClientSize.Height & " high, the strip's bottom at " & loQuotes.Bottom))
+            ' Each themed text button of its strips holds its whole text ("Spread", not "Spre"; a price's last digit):
+            ' the button paints its text inside its ContentRectangle.
+            FrontEndSession.OnUi(Sub()
+                                     For Each lsStrip As String In {"tsTools", "tsSolvedName", "tsResults", "tsMarket"}
+                                         Dim loStrip = CType(Member(loSolver, lsStrip), ToolStrip)
+                                         Using loGraphics As Drawing.Graphics = loStrip.CreateGraphics()
+                                             For Each loItem In loStrip.Items.OfType(Of ToolStripBetterButton)().Where(Function(i) i.Visible AndAlso i.DisplayStyle = ToolStripItemDisplayStyle.Text)
+                                                 Dim lnText As Single = loGraphics.MeasureString(loItem.Text, loItem.Font).Width
+                                                 Assert.True(loItem.ContentRectangle.Width + 1 > lnText, loItem.Name & " '" & loItem.Text & "' is " & loItem.ContentRectangle.Width & " wide inside for its text " & lnText & " wide")
+                                             Next
+                                         End Using
+                                     Next
+                                 End Sub)
             ' A second leg (an option pressed on a sheet) gives the legs the display font: their Buy/Sell buttons
             ' still show their side.
             Dim loOther As Market = {"C 5000", "C 5600"}.Select(Function(s) GetMarket(loCore, "CME_EqOp", "ES", "XCME_EqOp ES (M27) " & s)).First(Function(m) m IsNot loMarket)
