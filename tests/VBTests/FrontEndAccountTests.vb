@@ -179,10 +179,11 @@ Public Class FrontEndAccountTests
             Assert.Single(lfRows(), Function(r) r(2) = lsID)
             Assert.DoesNotContain(lfRows(), Function(r) r(1).Contains("Vol:0/0"))
         Finally
+            Dim loOrders As List(Of Order) = FrontEndSession.OrdersOf(loAccount, loMarket)
             FrontEndSession.OnUi(Sub()
                                      loForm.Close()
                                      Dim loRevise As OrderRevise = loCore.Host.AccountData.OrderRevise()
-                                     For Each loOrder As Order In loAccount.Positions(loMarket).Orders.Clone.Values.Where(Function(o) o.IsWorking)
+                                     For Each loOrder As Order In loOrders.Where(Function(o) o.IsWorking)
                                          loRevise.Add(loOrder)
                                      Next
                                      If loRevise.Count > 0 Then loRevise.Pull()

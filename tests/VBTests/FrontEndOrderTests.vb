@@ -518,10 +518,10 @@ Public Class FrontEndOrderTests
             Dim loTicket As Form = WaitForTicket("New Orders")
             Dim loBody As Object = Member(loTicket, "otTicket")
             TypeVolume(loBody, "4")
-            Dim loBefore As HashSet(Of String) = FrontEndSession.OnUi(Function() New HashSet(Of String)(loAccount.Positions(loMarket).Orders.Cast(Of Order).Select(Function(o) o.UniqueID)))
+            Dim loBefore As HashSet(Of String) = New HashSet(Of String)(FrontEndSession.OrdersOf(loAccount, loMarket).Select(Function(o) o.UniqueID))
             Click(Member(loBody, "btnSubmit"))
             Assert.True(FrontEndSession.WaitFor(Function()
-                                                    loOrder = loAccount.Positions(loMarket).Orders.Cast(Of Order).FirstOrDefault(Function(o) Not loBefore.Contains(o.UniqueID) AndAlso o.IsWorking AndAlso o.CurrentVolume = 4)
+                                                    loOrder = FrontEndSession.OrdersOf(loAccount, loMarket).FirstOrDefault(Function(o) Not loBefore.Contains(o.UniqueID) AndAlso o.IsWorking AndAlso o.CurrentVolume = 4)
                                                     Return loOrder IsNot Nothing
                                                 End Function), "ticket's order not working")
             Assert.False(FrontEndSession.OnUi(Function() loTicket.Visible), "ticket still open after Submit")
@@ -566,7 +566,7 @@ Public Class FrontEndOrderTests
         Assert.NotNull(loForm)
         Dim loBody As Object = Member(loForm, "lotTicket")
         Dim loLimit As Price = Nothing, loStop As Price = Nothing
-        Dim loBefore As HashSet(Of String) = FrontEndSession.OnUi(Function() New HashSet(Of String)(loAccount.Positions(loMarket).Orders.Cast(Of Order).Select(Function(o) o.UniqueID)))
+        Dim loBefore As HashSet(Of String) = New HashSet(Of String)(FrontEndSession.OrdersOf(loAccount, loMarket).Select(Function(o) o.UniqueID))
         loLimit = NearMarket(loMarket, -20)
         loStop = NearMarket(loMarket, 40)
         FrontEndSession.OnUi(Sub()
@@ -585,7 +585,7 @@ Public Class FrontEndOrderTests
             Assert.Equal(OrderLink.OCO, CType(Member(loBody, "moSubmit"), OrderSubmit).OrderLink)
             Click(Member(loBody, "btnSubmit"))
             Assert.True(FrontEndSession.WaitFor(Function()
-                                                    loNew = loAccount.Positions(loMarket).Orders.Cast(Of Order).Where(Function(o) Not loBefore.Contains(o.UniqueID) AndAlso o.IsWorking).ToList()
+                                                    loNew = FrontEndSession.OrdersOf(loAccount, loMarket).Where(Function(o) Not loBefore.Contains(o.UniqueID) AndAlso o.IsWorking).ToList()
                                                     Return loNew.Count = 2
                                                 End Function), "the OCO pair not working")
             Dim loLimitOrder As Order = loNew.Single(Function(o) o.PriceType = PriceType.Limit)

@@ -264,7 +264,7 @@ Public Class FrontEndQuoteBoardTests
                                          End Sub)
                                     ' Submit sends it on the alternate account and clears the ticket (it stayed filled for a second send).
                                     Dim loMarket As Market = loSubmit(0).Market
-                                    Dim lfOrders = Function() OnUi(Function() If(loAlternate.Positions(loMarket) Is Nothing, New List(Of Order), loAlternate.Positions(loMarket).Orders.Clone.Values.ToList()))
+                                    Dim lfOrders = Function() OrdersOf(loAlternate, loMarket)
                                     Dim liBefore As Integer = lfOrders().Count
                                     Raise(Member(poBoard, "bbSubmit"), "OnClick", EventArgs.Empty)
                                     Assert.True(WaitFor(Function() lfOrders().Count > liBefore), "no order on SI-1002")

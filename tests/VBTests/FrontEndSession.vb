@@ -293,6 +293,20 @@ Public NotInheritable Class FrontEndSession
         loEnded.AsyncWaitHandle.WaitOne(10000)
     End Sub
 
+    ''' <summary>
+    ''' The orders of an account's position in a market, read under the API's lock as the program's windows read them (its
+    ''' receive thread adds them under that lock). Not on the UI thread.
+    ''' </summary>
+    Public Shared Function OrdersOf(ByVal poAccount As DALLEDEX.APIPlus.Account, ByVal poMarket As DALLEDEX.APIPlus.Market) As List(Of DALLEDEX.APIPlus.Order)
+        poAccount.Host.EnterReadLock("FrontEndSession::OrdersOf")
+        Try
+            If poAccount.Positions(poMarket) Is Nothing Then Return New List(Of DALLEDEX.APIPlus.Order)
+            Return poAccount.Positions(poMarket).Orders.Cast(Of DALLEDEX.APIPlus.Order).ToList()
+        Finally
+            poAccount.Host.ExitLock("FrontEndSession::OrdersOf")
+        End Try
+    End Function
+
     ''' <summary>The application settings Mono has read (its ConfigurationManager.AppSettings hands out a copy on each read).</summary>
     Private Shared Function AppSettings() As Configuration.KeyValueConfigurationCollection
         Const Flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Static Or Reflection.BindingFlags.Instance

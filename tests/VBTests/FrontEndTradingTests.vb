@@ -387,12 +387,12 @@ Public Class FrontEndTradingTests
                                      loBar.LimitDistance = loTick * 4D
                                      loBar.StopDistance = loTick * 6D
                                  End Sub)
-            Dim loBefore As HashSet(Of String) = FrontEndSession.OnUi(Function() New HashSet(Of String)(loAccount.Positions(loMarket).Orders.Cast(Of DALLEDEX.APIPlus.Order).Select(Function(o) o.UniqueID)))
+            Dim loBefore As HashSet(Of String) = New HashSet(Of String)(FrontEndSession.OrdersOf(loAccount, loMarket).Select(Function(o) o.UniqueID))
             ' A buy two ticks over the best offer fills at once.
             FrontEndSession.OnUi(Sub() GetType(ContractWindow.frmContract).GetMethod("ladMarket_OrderRequest", Hidden).Invoke(loForm, New Object() {FrontEndSession.Member(loForm, "ladMarket"),
                                      New DALLEDEX.T4Controls.MarketLadder.LadderOrderRequestEventArgs(loMarket, BuySell.Buy, loMarket.GetDepth().Offers.GetByIndex(0).Price.Value.AddIncrements(loMarket, 2), Nothing, MouseButtons.Left)}))
             Assert.True(FrontEndSession.WaitFor(Function()
-                                                    loNew = loAccount.Positions(loMarket).Orders.Cast(Of DALLEDEX.APIPlus.Order).Where(Function(o) Not loBefore.Contains(o.UniqueID)).ToList()
+                                                    loNew = FrontEndSession.OrdersOf(loAccount, loMarket).Where(Function(o) Not loBefore.Contains(o.UniqueID)).ToList()
                                                     Return loNew.Count = 3 AndAlso loNew.Where(Function(o) o.BuySell = BuySell.Sell AndAlso o.Status = OrderStatus.Working).Count() = 2
                                                 End Function), "no entry with its two exits working: " & loNew.Count & " orders")
             Dim loFill As Price = loNew.Single(Function(o) o.BuySell = BuySell.Buy).Trades.AverageFillPrice.Value
