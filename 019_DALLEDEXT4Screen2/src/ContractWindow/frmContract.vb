@@ -318,10 +318,7 @@ Namespace ContractWindow
             If penButton = MouseButtons.Right Then
                 ctTicket_PullAllOrders(penBuySell, penButton)
             ElseIf moPosition IsNot Nothing AndAlso moPosition.Position IsNot Nothing Then
-                Dim loRevise As APIPlus.OrderRevise = GlobalCore.Host.AccountData.OrderRevise()
-                For Each loOrder As APIPlus.Order In moPosition.Position.Orders
-                    If loOrder.IsWorking AndAlso loOrder.BuySell = penBuySell Then loRevise.Add(loOrder)
-                Next
+                Dim loRevise As APIPlus.OrderRevise = GlobalCore.WorkingOrders(moPosition.Position, Nothing, penBuySell)
                 If loRevise.Count > 0 Then GlobalCore.ReviseOrderDialog(loRevise)
             End If
         End Sub

@@ -1167,6 +1167,11 @@ Partial Public Class Core
     ''' <summary>Pulls the position's working orders, only those at the price and on the side given.</summary>
     Public Function PullOrders(ByVal poOwner As Form, ByVal poPosition As Position, ByVal poPrice As Price?, ByVal peBuySell As BuySell, ByVal psText As String) As OrderSendResult
         If poPosition Is Nothing Then Return OrderSendResult.NoChanges
+        Return PullOrders(poOwner, WorkingOrders(poPosition, poPrice, peBuySell), psText)
+    End Function
+
+    ''' <summary>The position's working orders, only those at the price (if given) and on the side (if given), in a revise.</summary>
+    Public Function WorkingOrders(ByVal poPosition As Position, ByVal poPrice As Price?, ByVal peBuySell As BuySell) As OrderRevise
         Dim loRevise As OrderRevise = moHost.AccountData.OrderRevise()
         For Each loOrder As Order In poPosition.Orders
             If Not loOrder.IsWorking Then Continue For
@@ -1174,7 +1179,7 @@ Partial Public Class Core
             If poPrice.HasValue AndAlso Not (loOrder.CurrentLimitPrice.HasValue AndAlso loOrder.CurrentLimitPrice.Value = poPrice.Value) Then Continue For
             loRevise.Add(loOrder)
         Next
-        Return PullOrders(poOwner, loRevise, psText)
+        Return loRevise
     End Function
 
     Private Sub ReportSendResult(ByVal psAction As String, ByVal peResult As OrderSendResult)

@@ -86,18 +86,25 @@ Public Class HotKeyController
     Private Function CopyFormImage() As Boolean
         If moForm Is Nothing OrElse moForm.Width <= 0 OrElse moForm.Height <= 0 Then Return False
         Try
-            ' Not disposed: Mono reads the image only when another program pastes it. Taken from the screen, as
-            ' File > Print Screen does: Mono's DrawToBitmap clips to the window's own bounds and so drew nothing of
-            ' a window away from the screen's corner.
-            Dim loBitmap As New Bitmap(moForm.Width, moForm.Height)
-            Using loGraphics As Graphics = Graphics.FromImage(loBitmap)
-                loGraphics.CopyFromScreen(moForm.Location, Point.Empty, moForm.Size)
-            End Using
-            Clipboard.SetImage(loBitmap)
+            ' Taken from the screen, as File > Print Screen does: Mono's DrawToBitmap clips to the window's own
+            ' bounds and so drew nothing of a window away from the screen's corner.
+            CopyScreenToClipboard(moForm.Bounds)
             Return True
         Catch ex As Exception
             Trace.WriteLine("HotKeyController Error: " & ex.ToString, "Error")
             Return False
         End Try
     End Function
+
+    ''' <summary>
+    ''' Copies an area of the screen to the clipboard. The bitmap stays undisposed: Mono reads the
+    ''' image only when another program pastes it.
+    ''' </summary>
+    Friend Shared Sub CopyScreenToClipboard(ByVal poBounds As Rectangle)
+        Dim loBitmap As New Bitmap(poBounds.Width, poBounds.Height)
+        Using loGraphics As Graphics = Graphics.FromImage(loBitmap)
+            loGraphics.CopyFromScreen(poBounds.Location, Point.Empty, poBounds.Size)
+        End Using
+        Clipboard.SetImage(loBitmap)
+    End Sub
 End Class

@@ -173,17 +173,9 @@ Partial Public Class frmMain
         lfrm.Display()
     End Sub
 
-    ''' <summary>
-    ''' Copies the whole screen to the clipboard. The bitmap stays undisposed: Mono reads the
-    ''' image only when another program pastes it.
-    ''' </summary>
+    ''' <summary>Copies the whole screen to the clipboard.</summary>
     Private Sub PrintScreen()
-        Dim loBounds As Rectangle = SystemInformation.VirtualScreen
-        Dim loBitmap As New Bitmap(loBounds.Width, loBounds.Height)
-        Using loGraphics As Graphics = Graphics.FromImage(loBitmap)
-            loGraphics.CopyFromScreen(loBounds.Location, Point.Empty, loBounds.Size)
-        End Using
-        Clipboard.SetImage(loBitmap)
+        HotKeyController.CopyScreenToClipboard(SystemInformation.VirtualScreen)
     End Sub
 
     ''' <summary>
