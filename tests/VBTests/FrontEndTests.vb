@@ -65,6 +65,28 @@ Public Class FrontEndTests
     End Sub
 
     ''' <summary>
+    ''' A start whose saved workspace holds the order ticket's settings (an exit after a Revise keeps them) loads
+    ''' them into the ticket and ends with the main window's menus enabled.
+    ''' </summary>
+    <Fact>
+    Public Sub Start_AWorkspaceHoldingTheOrderTicketsSettingsEndsWithTheMenusEnabled()
+        FrontEndSession.Shutdown()
+        Dim loCore As Core = FrontEndSession.Login("trader", {"trade123"}, Nothing)
+        Dim lsFile As String = IO.Path.Combine(loCore.Host.GetDataPath().Replace("\"c, "/"c), "UserSettings", "trader_" & Core.cstrUSERSETTINGS & ".xml")
+        Dim lsKept As String = If(IO.File.Exists(lsFile), IO.File.ReadAllText(lsFile), Nothing)
+        Try
+            IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(lsFile))
+            IO.File.WriteAllText(lsFile, String.Format("<{0}><{1} W=""700"" H=""210"" /></{0}>", Core.cstrUSERSETTINGS, Core.cstrORDERTICKET))
+            FrontEndSession.OnUi(Sub() loCore.LoadUserSettings(UserSettingsType.Undefined, "", Nothing))
+            Assert.True(FrontEndSession.OnUi(Function() loCore.Forms.MainForm.EnableTools), "the menus stay greyed")
+            Assert.Equal(1, loCore.OrderTicketControler.Count)
+        Finally
+            If lsKept Is Nothing Then IO.File.Delete(lsFile) Else IO.File.WriteAllText(lsFile, lsKept)
+            FrontEndSession.Close(loCore)
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Properties' "Connection Logs (restart required)": the next start with it on writes its connection's log in
     ''' the data path's Trace folder (the login with its password hidden, the account snapshot); a start with it
     ''' off writes none.

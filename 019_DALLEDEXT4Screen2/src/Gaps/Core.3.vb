@@ -852,6 +852,8 @@ Partial Public Class Core
         Dim lfrm As New frmMain
         moForms.MainForm = lfrm
         lfrm.LoadNewSettings(poSettings)
+        ' Its handle now, before Application.Run shows it: the restore invokes on it at once (a saved order ticket).
+        Dim lhWnd As IntPtr = lfrm.Handle
     End Sub
 
     Private Sub NewWindowManager(ByVal poSettings As XmlNode)
