@@ -56,6 +56,8 @@ namespace T4RTDExcelDNA
 
         // Currently, RTDClient requests one contract list and that covers all contracts we are likely to see.  
         TopicContractList moContractListAllTopic = null;
+        // The full list's contracts by exchange: the front-end answers "%" with one list an exchange.
+        Dictionary<ExchangeID, List<ContractInfo>> moContractListAll = new Dictionary<ExchangeID, List<ContractInfo>>();
 
         // Save all Contract List topics in response to requests
         Dictionary<ExchangeID, TopicContractList> moContractListTopics = new Dictionary<ExchangeID, TopicContractList>();
@@ -197,6 +199,10 @@ namespace T4RTDExcelDNA
                     moRTDServer.SendMessage(message2);
                 }
             }
+            else if (moContractListAllTopic != null && moRTDServer.IsConnected) // We had the full contract list active earlier
+            {
+                moRTDServer.SendMessage(new MsgRTDContractListRequest("%"));
+            }
 
             // IsConnected is checked again before each group of requests.
             if (moRTDServer.IsConnected) // We had contract lists active earlier
@@ -280,6 +286,12 @@ namespace T4RTDExcelDNA
             else if (moExchangeListTopic != null && moExchangeListTopic.TopicID == topicid)
             {
                 moExchangeListTopic = null;
+                bRemoved = true;
+            }
+            else if (moContractListAllTopic != null && moContractListAllTopic.TopicID == topicid)
+            {
+                moContractListAllTopic = null;
+                moContractListAll.Clear();
                 bRemoved = true;
             }
             else
@@ -602,10 +614,11 @@ namespace T4RTDExcelDNA
             
             TopicContractList topicContractList = null;    // We got a message.  Do we still have an active topic?
             
-            // Only a topic registered under the exact ExchangeID of the reply receives it. Other
-            // replies are dropped. A null ExchangeID makes this lookup throw, which Message
-            // traces.
-            if (moContractListTopics.TryGetValue(poMsgContractList.ExchangeID, out topicContractList))
+            // A topic registered under the exact ExchangeID of the reply receives it, and the full
+            // contract list topic gathers every exchange's list. Other replies are dropped. A null
+            // ExchangeID makes this lookup throw, which Message traces.
+            moContractListTopics.TryGetValue(poMsgContractList.ExchangeID, out topicContractList);
+            if (topicContractList != null || moContractListAllTopic != null)
             {
                 // First convert the message to a JSON list for the contract list topic
                 List<ContractInfo> contractList = new List<ContractInfo>();
@@ -620,8 +633,18 @@ namespace T4RTDExcelDNA
                 string jsonList = JsonConvert.SerializeObject(contractList, Formatting.None);
 
 
-                UpdateData updateContractList = new UpdateData(topicContractList.TopicID, jsonList);
-                topicContractList.RaiseNewValue(updateContractList);
+                if (topicContractList != null)
+                {
+                    UpdateData updateContractList = new UpdateData(topicContractList.TopicID, jsonList);
+                    topicContractList.RaiseNewValue(updateContractList);
+                }
+
+                if (moContractListAllTopic != null)
+                {
+                    moContractListAll[poMsgContractList.ExchangeID] = contractList;
+                    jsonList = JsonConvert.SerializeObject(moContractListAll.Values.SelectMany(x => x).ToList(), Formatting.None);
+                    moContractListAllTopic.RaiseNewValue(new UpdateData(moContractListAllTopic.TopicID, jsonList));
+                }
             }
         }
 
