@@ -317,7 +317,7 @@ namespace T4RTDExcelDNA
 
         public int DayNet => DayBuys - DaySells;
 
-        public int PrevNet => DayNet - Net;
+        public int PrevNet => Net - DayNet;
 
 
         /// <summary>
