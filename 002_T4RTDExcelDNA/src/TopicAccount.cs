@@ -247,11 +247,15 @@ namespace T4RTDExcelDNA
         }
 
         /// <summary>
-        /// Pushes the empty marker without touching any cached value. The next real value is
-        /// compared against whatever was pushed before it.
+        /// Pushes the empty marker and clears the cached values, so the next real value is
+        /// always pushed.
         /// </summary>
         public void RaiseEmptyValue()
         {
+            mdecLastValue = null;
+            mstrLastValue = null;
+            mdblLastValue = null;
+            mblnLastValue = null;
             RaiseNewValue(new UpdateData(TopicID, EMPTYVALUE));
         }
      
