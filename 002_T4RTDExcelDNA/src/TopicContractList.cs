@@ -49,14 +49,14 @@ namespace T4RTDExcelDNA
         }
 
         /// <summary>
-        /// Returns the base field, which is not set in this class. Topics for different exchanges
-        /// can therefore share one id.
+        /// Returns the base field, which is not set in this class, joined with the exchange id, so
+        /// topics for different exchanges have different ids.
         /// </summary>
         public override string UniqueID
         {
             get
             {
-                return mstrField;
+                return mstrField + "|" + mstrExchangeID;
             }
         }
     }
