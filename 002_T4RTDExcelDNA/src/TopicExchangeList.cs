@@ -12,7 +12,7 @@ namespace T4RTDExcelDNA
         }
 
         /// <summary>
-        /// Always returns false, so this never initialises a topic.
+        /// Returns true when the request strings are accepted and the topic is initialised.
         /// </summary>
         internal protected override bool Init(Array strings)
         {
@@ -20,20 +20,28 @@ namespace T4RTDExcelDNA
             if (SetStrings(strings))
             {
                 var strTopicType = strings.GetValue(0).ToString();
+                mstrField = strTopicType;
+                bInit = true;
             }
 
             return bInit;
         }
 
         /// <summary>
-        /// Succeeds without calling Init, so the request strings are never parsed or stored.
+        /// Creates the topic and initialises it from the request strings.
         /// </summary>
         public static bool TryCreateTopic(ExcelTopic excelTopic,
                                           Array strings,
                                           out Topic topic)
         {
-            topic = new TopicExchangeList(excelTopic);
-            return true;
+            var newTopic = new TopicExchangeList(excelTopic);
+            if (newTopic.Init(strings))
+            {
+                topic = newTopic;
+                return true;
+            }
+            topic = null;
+            return false;
         }
 
         public override string UniqueID
