@@ -51,7 +51,7 @@ namespace DALLEDEX.T4Grid.Configuration
 
 					if (!remap.TryGetValue(param.GroupOrdinal, out group))
 					{
-						group = mGroupOrdinal++;
+						group = ++mGroupOrdinal;
 
 						remap.Add(param.GroupOrdinal, group);
 					}
