@@ -34,13 +34,14 @@ namespace DALLEDEX.T4Grid.Configuration
 		}
 
         /// <summary>
-        /// Builds a controller for a single host right away. The category and component arguments
-        /// are not used here, and the tabs are built only when the control loads.
+        /// Builds a controller for a single host right away and keeps the category for the load. The
+        /// component argument is not used here, and the tabs are built only when the control loads.
         /// </summary>
         public ConfigEditor(IConfigHost host, string selectedCategory, string selectedComponent, string filter)
 		{
 			InitializeComponent();
 
+            mInitialCategory = selectedCategory;
             mGridController = new ConfigurationGridController(host, ConfigGrid);
             mGridController.Filter = filter;
             mGridController.CategoriesChanged += new EventHandler<ConfigurationGridController.CategoriesChangedEventArgs>(mGridController_CategoriesChanged);
@@ -118,11 +119,12 @@ namespace DALLEDEX.T4Grid.Configuration
             mInitialCategory = selectedCategory;
 
             // Event handlers are detached from any earlier controller so it no longer rebuilds the
-            // tabs. The old controller is dropped without being disposed.
+            // tabs. The old controller is then disposed.
             if (mGridController != null)
             {
                 mGridController.CategoriesChanged -= new EventHandler<ConfigurationGridController.CategoriesChangedEventArgs>(mGridController_CategoriesChanged);
                 mGridController.CategoryChanged -= new ConfigurationGridController.CategoryChangedEventHandler(mGridController_CategoryChanged);
+                mGridController.Dispose();
                 mGridController = null;
             }
 
@@ -342,6 +344,7 @@ namespace DALLEDEX.T4Grid.Configuration
                     else
                     {
                         tabControl1.SelectTab(0);
+                        tabControl1_SelectedIndexChanged(this, EventArgs.Empty);
                     }
                 }
             }
@@ -367,10 +370,10 @@ namespace DALLEDEX.T4Grid.Configuration
                     // NOTE: tabControl1.SelectedTab.Name stores the category id, tabControl1.SelectedTab.Text stores the description
                     if (!mIgnoreCategories)
                     {
-                        // The category filter is set from the tab's Text (the description), not
-                        // its Name (the category id), so the controller must match on
-                        // descriptions.
-                        mGridController.CategoryFilter = tabControl1.SelectedTab.Text;
+                        // The category filter is set from the tab's Name (the category id), not
+                        // its Text (the description), so the controller matches on category
+                        // ids.
+                        mGridController.CategoryFilter = tabControl1.SelectedTab.Name;
                     }
                     else
                     {
