@@ -24,12 +24,13 @@ namespace DALLEDEX.T4Grid.Configuration
         }
 
         /// <summary>
-        /// This constructor wires a single host. It does not use selectedCategory or
+        /// This constructor wires a single host and keeps selectedCategory for Load. It does not use
         /// selectedComponent, and it does not build the tabs. CreateTabs runs on Load.
         /// </summary>
         public ConfigEditor2(IConfigHost host, string selectedCategory, string selectedComponent, string filter)
         {
             this.InitializeComponent();
+            this.mInitialCategory = selectedCategory;
             this.mGridController = new ConfigurationGridController(host, this.ConfigGrid);
             this.mGridController.Filter = filter;
             this.mGridController.CategoriesChanged += new EventHandler<ConfigurationGridController.CategoriesChangedEventArgs>(this.mGridController_CategoriesChanged);
@@ -98,11 +99,12 @@ namespace DALLEDEX.T4Grid.Configuration
         {
             this.mInitialCategory = selectedCategory;
             // Re-initialising drops the old controller's event hookups so that its events no
-            // longer rebuild the tabs. The old controller is not disposed here.
+            // longer rebuild the tabs. The old controller is then disposed.
             if (this.mGridController != null)
             {
                 this.mGridController.CategoriesChanged -= new EventHandler<ConfigurationGridController.CategoriesChangedEventArgs>(this.mGridController_CategoriesChanged);
                 this.mGridController.CategoryChanged -= new ConfigurationGridController.CategoryChangedEventHandler(this.mGridController_CategoryChanged);
+                this.mGridController.Dispose();
                 this.mGridController = null;
             }
             this.mGridController = new ConfigurationGridController(hosts, this.ConfigGrid);
