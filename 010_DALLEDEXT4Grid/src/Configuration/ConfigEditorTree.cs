@@ -35,6 +35,7 @@ namespace DALLEDEX.T4Grid.Configuration
         public ConfigEditorTree(IConfigHost host, string selectedCategory, string selectedComponent, string filter)
         {
             InitializeComponent();
+            mInitialCategory = selectedCategory;
             mGridController = new ConfigurationGridController(host, ConfigGrid);
             mGridController.Filter = filter;
             mGridController.CategoriesChanged += mGridController_CategoriesChanged;
@@ -388,7 +389,7 @@ namespace DALLEDEX.T4Grid.Configuration
                             // removing an empty parent would also drop the visible child.
                             while (node != null)
                             {
-                                nodeNames.Add(node.FullPath);
+                                nodeNames.Add(node.Name);
                                 node = node.Parent;    // walk up the tree
                             }
                             foreach (string nodeName in nodeNames)
@@ -404,9 +405,8 @@ namespace DALLEDEX.T4Grid.Configuration
                     // that do not have a corresponding visible parameter category
                     foreach (var nodeName in treeList)
                     {
-                        // treeList holds FullPaths, but Find matches node keys, which are dotted
-                        // category IDs. The two strings are equal only when node texts equal the
-                        // key segments.
+                        // treeList holds node keys, which are dotted category IDs, and Find
+                        // matches those keys.
                         foreach (TreeNode node in CategoryTree.Nodes.Find(nodeName,true))
                         {
                             if (node.Parent != null)
@@ -487,7 +487,7 @@ namespace DALLEDEX.T4Grid.Configuration
         }
         private void GetNodes(TreeNode node, List<string> categories)
         {
-            categories.Add(node.FullPath) ;
+            categories.Add(node.Name) ;
             foreach (TreeNode child in node.Nodes)
             {
                 GetNodes(child, categories);
