@@ -389,7 +389,9 @@ namespace DALLEDEX.T4Grid.Configuration
                         // member matches when all of its bits are set. For example, with A=1, B=2
                         // and AB=3, a value of 3 lists A, B and AB, and a value of 0 lists only
                         // the zero member.
-                        if((int)val == 0 && (int)enumvalue == 0 || (int)val != 0 && ((int)val & (int)enumvalue) == (int)val)
+                        ulong bits = ToUInt64Bits(val);
+                        ulong ebits = ToUInt64Bits(enumvalue);
+                        if(bits == 0 && ebits == 0 || bits != 0 && (bits & ebits) == bits)
                         {
                             object[] attribs = enumtype.GetField(val.ToString()).GetCustomAttributes(typeof(DescriptionAttribute), false);
                             if(attribs.Length == 1)
@@ -1147,6 +1149,13 @@ namespace DALLEDEX.T4Grid.Configuration
         #endregion
 
         #region -- Private Interface --
+
+        private static ulong ToUInt64Bits(object value)
+        {
+            if(Type.GetTypeCode(Enum.GetUnderlyingType(value.GetType())) == TypeCode.UInt64)
+                return Convert.ToUInt64(value);
+            return unchecked((ulong)Convert.ToInt64(value));
+        }
 
         /// <summary>
         /// The context encoder takes precedence for types it supports. Otherwise XmlUtil encodes
