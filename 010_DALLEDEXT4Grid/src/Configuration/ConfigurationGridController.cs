@@ -997,7 +997,8 @@ namespace DALLEDEX.T4Grid.Configuration
 		private void Grid_CustomFilterRow(object sender, CustomFilterEventArgs e)
 		{
 			if (this.mFilter == string.Empty &&
-				this.mCategoryID == string.Empty)
+				this.mCategoryID == string.Empty &&
+				string.IsNullOrWhiteSpace(mstrSearchText))
 			{
 				return;
 			}
@@ -1192,6 +1193,7 @@ namespace DALLEDEX.T4Grid.Configuration
 		{
 			Point ptMouse = this.Grid.PointToClient(Cursor.Position);
 			HitInfo info = this.Grid.ComputeHitInfo(ptMouse.X, ptMouse.Y);
+			this.Grid.ContextMenuStrip.Items.Clear();
 
 			if (info.Column != null && info.Row != null && !info.InGroupHeader)
 			{
@@ -1201,8 +1203,6 @@ namespace DALLEDEX.T4Grid.Configuration
 					ConfigParameter item = info.Row[GridData.ConfigParameter] as ConfigParameter;
 					if (item != null)
 					{
-						//Clear the context menu
-						this.Grid.ContextMenuStrip.Items.Clear();
 						// The menu is rebuilt on every opening. Tag is set only when a reset would
 						// change something, and ContextMenu_SetValueToDefault ignores an item
 						// without a ConfigParameter tag.
