@@ -52,10 +52,13 @@ namespace DALLEDEX.T4Grid.Configuration.GridEditors
                 IGridEditorEvents ev = mHostedEditor as IGridEditorEvents;
                 ev.CommitEditor += (s, e) =>
                 {
-                    // Forwarded without checking for subscribers; a raise with no handler throws
-                    // NullReferenceException. It also does not refresh mCommittedValue, unlike the
-                    // OK button and Enter paths.
-                    CommitEditor(this, new EventArgs());
+                    // Refreshes mCommittedValue like the OK button and Enter paths, then forwards
+                    // the commit to any subscribers.
+                    mCommittedValue = mHostedEditor.GetEditorValue();
+                    if (CommitEditor != null)
+                    {
+                        CommitEditor(this, new EventArgs());
+                    }
                 };
                 ev.CancelEditor += (s, e) =>
                 {
