@@ -370,6 +370,7 @@ namespace DALLEDEX.T4Grid.Configuration.GridEditors
             this.checkedListBox1.Name = "checkedListBox1";
             this.checkedListBox1.Size = new System.Drawing.Size(223, 258);
             this.checkedListBox1.TabIndex = 9;
+            this.checkedListBox1.Click += new System.EventHandler(this.checkedListBox1_Click);
             // 
             // panel1
             // 
