@@ -55,10 +55,11 @@ namespace DALLEDEX.T4Grid.Configuration.GridEditors
 			int nSecond = 0;
 
 			// A wrong length or non-numeric part returns early, leaving the span at zero and
-			// mIsEmpty at its default.
+			// marking the instance empty.
 			if(enc.Length != 6)
 			{
 				Tracing.ErrorTrace("TimeOfDay(), Encoding not valid: '{0}'", enc);
+				this.mIsEmpty = true;
 			    return;
 			}
 
@@ -71,6 +72,7 @@ namespace DALLEDEX.T4Grid.Configuration.GridEditors
 				!int.TryParse(ssecond, out nSecond))
 			{
                 Tracing.ErrorTrace("TimeOfDay(), Encoding not valid: '{0}'", enc);
+                this.mIsEmpty = true;
                 return;
             }
 
