@@ -80,10 +80,10 @@ namespace DALLEDEX.T4Grid.Configuration
 		/// <returns><c>true</c> if [successful]; otherwise, <c>false</c>.</returns>
 		public bool SetValue( object value )
 		{
-			// Only an exact type match is accepted. A subclass, or a value that would need
-			// conversion, returns false without writing. A list that refuses the write is traced
-			// and also reported as false.
-			if ( value.GetType() == ParameterType )
+			// Only an exact type match, or null for a reference type, is accepted. A subclass, or a
+			// value that would need conversion, returns false without writing. A list that refuses
+			// the write is traced and also reported as false.
+			if ( value == null ? !ParameterType.IsValueType : value.GetType() == ParameterType )
 			{
 				try
 				{
