@@ -68,7 +68,7 @@ namespace DALLEDEX.T4Grid.Configuration
 		/// <returns><c>true</c> if the specified <see cref="System.Object" /> is equal to this instance; otherwise, <c>false</c>.</returns>
 		public override bool Equals( object obj )
 		{
-			return mCategoryID.Equals( obj );
+			return Equals( obj as IConfigCategory );
 		}
 
 		/// <summary>
