@@ -34,8 +34,11 @@ namespace DALLEDEX.T4Grid.Configuration
 
       //	look for a default value attribute
       object[] attrs = pi.GetCustomAttributes(typeof(DefaultValueAttribute), true);
-      // ThemeDefaultValueAttribute derives from DefaultValueAttribute, so when it comes first its
-      // theme value can be returned here regardless of theme.
+      // ThemeDefaultValueAttribute derives from DefaultValueAttribute, so the plain attribute
+      // is preferred over any theme-specific one.
+      foreach (object attr in attrs)
+        if (attr.GetType() == typeof(DefaultValueAttribute))
+          return (attr as DefaultValueAttribute).Value;
       if (attrs.Length > 0)
         return (attrs[0] as DefaultValueAttribute).Value;
 
