@@ -400,9 +400,9 @@ namespace DALLEDEX.T4Grid.Configuration
                                             var v = ConfigUtil.GetSinglePropertyAttribute<DefaultValueAttribute>(info);
                                             // Only values that differ from the declared
                                             // DefaultValue are stored. A property without
-                                            // DefaultValueAttribute takes the else branch and is
-                                            // cleared, so it is never saved.
-                                            if (v != null && false == value.Equals(v.Value))
+                                            // DefaultValueAttribute always has its current value
+                                            // stored.
+                                            if (v == null || false == value.Equals(v.Value))
                                             {
                                                 td[info.Name] = value;
                                                 lookup.Remove(info.Name);
