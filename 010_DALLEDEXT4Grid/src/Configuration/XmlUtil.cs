@@ -47,7 +47,7 @@ namespace DALLEDEX.T4Grid.Configuration
                     // Color is written as "#" plus the ARGB value in hex, for example opaque red
                     // becomes #FFFF0000. An empty color is written as "", which decodes back to
                     // Color.Empty.
-                    strval = "#" + c.ToArgb().ToString("X");
+                    strval = "#" + c.ToArgb().ToString("X8");
                 }
             }
             else if (val is DateTime)
