@@ -236,7 +236,9 @@ namespace DALLEDEX.T4Grid.GridData {
 						// The index key has to be computed the same way AddRow stored it, either
 						// the key column value or the RowId.
 						object findvalue = mFindIndex >= 0 ? row[mFindIndex] : row.RowId;
-						mIndexedRows.Remove(findvalue);
+						lock (mIndexedRows.SyncRoot) {
+							mIndexedRows.Remove(findvalue);
+						}
 
 						// Removing the row here also drops it from mPendingRows, so a pruned row
 						// is not re-added to the display afterwards.
@@ -952,8 +954,8 @@ namespace DALLEDEX.T4Grid.GridData {
 		public IDataRow AddRow(IGridDataObject dataobject, int height, bool async, ref bool added) {
 
 			IDataRow row;
-			// This overload looks up and reads the find value outside the lock and takes the lock
-			// only for the insert.
+			// This overload looks up, assigns the RowId and inserts the find value under the lock.
+			lock (this.mIndexedRows.SyncRoot) {
 			if (this.mFindIndex >= 0) {
 				row = this.mIndexedRows[dataobject[mFindIndex]] as IDataRow;
 
@@ -985,7 +987,6 @@ namespace DALLEDEX.T4Grid.GridData {
 			object findvalue = mFindIndex >= 0 ? dataobject[mFindIndex] : row.RowId;
 			// The key is read from the data object when indexing is on, otherwise the new RowId is
 			// the key.
-			lock (this.mIndexedRows.SyncRoot) {
 				this.mIndexedRows[findvalue] = row;
 			}
 
@@ -1355,8 +1356,8 @@ namespace DALLEDEX.T4Grid.GridData {
 			List<RowSort> colorder = new List<RowSort>();
 
 			// Group columns lead the ordering so that rows of a group stay together. If the first
-			// group column has no direction, it is appended ascending so its groups still stay
-			// together.
+			// group column has no direction, it is added ascending: first in row grouping, so its
+			// groups stay together, and last in merge grouping.
 			if (mGrouping.Columns.Length > 0) {
 
 				GridColumn firstgroup = mGrouping.Columns[0];
@@ -1369,9 +1370,9 @@ namespace DALLEDEX.T4Grid.GridData {
 					}
 				}
 				
-				// For example, groups [A(None), B(Desc)] with sort [C(Asc)] give the ordering B
-				// desc, A asc, C asc.
-				if (firstgroup != null) colorder.Add( new RowSort(firstgroup.DataIndex, SortDirection.Ascending));
+				// For example, groups [A(None), B(Desc)] with sort [C(Asc)] give the ordering A
+				// asc, B desc, C asc in row grouping, and B desc, A asc, C asc in merge grouping.
+				if (firstgroup != null) colorder.Insert(mGrouping.GroupMode == GroupMode.RowGrouping ? 0 : colorder.Count, new RowSort(firstgroup.DataIndex, SortDirection.Ascending));
 			}
 
 			IComparer groupingcomparer = new RowComparer(colorder.ToArray(), new T4Grid.CustomCompareRowsHandler(mGrid.CustomCompareRows));
@@ -1400,8 +1401,8 @@ namespace DALLEDEX.T4Grid.GridData {
 
 					// Rows are re-filtered here even when ReSort(false) is called, because every
 					// row passes through AddDisplayRow.
-					AddDisplayRow(r);
 					if (!Grouping.IsEmpty) Grouping.AddRow(r);
+					AddDisplayRow(r);
 				}
 			}
 
