@@ -714,8 +714,8 @@ namespace DALLEDEX.T4Grid.GridData.SortedCollection
           cur = cur.Left;
         else
         {
-          // This start height adds plain Item.Height, not GroupedHeight, so it ignores collapsing.
-          height += cur.Item.Height + (cur.Left != null ? cur.Left.TotalHeight : 0);
+          // This start height adds GroupedHeight, so rows count the way they are drawn.
+          height += cur.Item.GroupedHeight + (cur.Left != null ? cur.Left.TotalHeight : 0);
           cur = cur.Right;
         }
       }
@@ -735,7 +735,7 @@ namespace DALLEDEX.T4Grid.GridData.SortedCollection
           break;
 
         rows.Add(cur.Item);
-        count += cur.Item.Height;
+        count += cur.Item.GroupedHeight;
 
         if (cur.Right != null)
         {
@@ -995,7 +995,7 @@ namespace DALLEDEX.T4Grid.GridData.SortedCollection
     {
       int oldheight = item.GroupedHeight;
       int diff = 0;
-      if (item.StartsGroup >= 0 && item.StartsGroup <= (grouplevel.Level + 1))
+      if (item.StartsGroup >= 0)
       {
         bool foundcollapsed = false;
         // For example, with 3 levels, expanding level 0 on a row with StartsGroup 0 adds the
@@ -1003,7 +1003,8 @@ namespace DALLEDEX.T4Grid.GridData.SortedCollection
         // collapsed.
         for (int i = grouplevel.Level + 1; i < mGrouping.Levels; i++)
         {
-          item.GroupedHeight += mGrouping.GroupRowHeight;
+          if (i >= item.StartsGroup)
+            item.GroupedHeight += mGrouping.GroupRowHeight;
           if (mGrouping.IsCollapsed(mGrouping.GetGroupLevelId(item, i)))
           {
             foundcollapsed = true;
@@ -1430,15 +1431,14 @@ namespace DALLEDEX.T4Grid.GridData.SortedCollection
     }
 
     /// <summary>
-    /// Removes the row. If it started a group, the next row takes over its StartsGroup and its
-    /// display height, unless that row is in another group that starts at the same or an outer
+    /// Removes the row. If it started a group, the next row takes over its StartsGroup and its own
+    /// display height is worked out again, unless that row is in another group that starts at the same or an outer
     /// level. The next row is found before removal because afterwards the row can no longer be
     /// located.
     /// </summary>
     public void Remove(IDataRow value)
     {
       IDataRow nextrow = null;
-      int originalheight = value.GroupedHeight;
       if (!mGrouping.IsEmpty)
         nextrow = GetNextItem(value, false);
       RemoveItem(value);
@@ -1451,7 +1451,8 @@ namespace DALLEDEX.T4Grid.GridData.SortedCollection
         {
           int oldheight = nextrow.GroupedHeight;
           nextrow.StartsGroup = value.StartsGroup;
-          nextrow.GroupedHeight = originalheight;
+          if (mGrouping.GroupMode == GroupMode.RowGrouping)
+            nextrow.GroupedHeight = this.ComputeGroupedHeight(nextrow);
 
           //recalculate the height
           AdjustNodeHeights(nextrow, nextrow.GroupedHeight - oldheight);
@@ -1759,6 +1760,8 @@ namespace DALLEDEX.T4Grid.GridData.SortedCollection
         RootNode = newnode;
       else
       {
+        if (Contains(value))
+          throw new ArgumentException("Attempted to add duplicate value to TreeSet.");
         Node parent = RootNode;
         while (parent != null)
         {
