@@ -48,7 +48,7 @@ public class Group
             // contiguous.
             GroupId prevgid = null;
 
-            foreach (IDataRow drow in Rows)
+            foreach (IDataRow drow in mDataMgr.GetGroupRows(mGroupRow, mGroupLevel))
             {
                 GroupId rgid = mDataMgr.Grouping.GetGroupLevelId(drow, mGroupLevel + 1);
 
