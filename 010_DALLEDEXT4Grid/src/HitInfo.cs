@@ -25,13 +25,13 @@ public class HitInfo
 
     static HitInfo()
     {
-        // Shared instance with no column or row and no flags. Its group header level is 0, not the
-        // -1 field default.
+        // Shared instance with no column or row and no flags. Its group header level is -1, the
+        // same as the field default.
         Empty = new HitInfo(
             System.Drawing.Point.Empty,
             null,
             null,
-            0, 0, // Rowtop and GroupHeaderLevel
+            0, -1, // Rowtop and GroupHeaderLevel
             Flags.Empty);
     }
 
