@@ -55,6 +55,27 @@ namespace DALLEDEX.T4Grid.TextRendering
 
         protected override void Dispose(bool disposing)
         {
+            if (disposing)
+            {
+                if (mPainter != null)
+                {
+                    mPainter.Dispose();
+                    mPainter = null;
+                }
+
+                if (mBackBufferGraphics != null)
+                {
+                    mBackBufferGraphics.Dispose();
+                    mBackBufferGraphics = null;
+                }
+
+                if (mBackBuffer != null)
+                {
+                    mBackBuffer.Dispose();
+                    mBackBuffer = null;
+                }
+            }
+
             base.Dispose(disposing);
         }
         #region Markup & Colors
@@ -264,6 +285,7 @@ namespace DALLEDEX.T4Grid.TextRendering
 
         protected override void OnMouseDown(MouseEventArgs e)
         {
+            base.OnMouseDown(e);
             Focus();
 
             if (mPainter != null)
@@ -292,7 +314,7 @@ namespace DALLEDEX.T4Grid.TextRendering
                 {
                     // A click counts only when the release lands on the same link rectangle as the
                     // press, which lets the user cancel by dragging off the link.
-                    if (upAnchor.BoundingRect.Equals(mMouseDownAnchor.BoundingRect))
+                    if (upAnchor != null && upAnchor.BoundingRect.Equals(mMouseDownAnchor.BoundingRect))
                     {
                         // Notify the AnchorClick event handler (if any)
                         if (AnchorClick != null)
@@ -385,10 +407,11 @@ namespace DALLEDEX.T4Grid.TextRendering
         {
             get
             {
-                // This measures at the full client size with no margin taken off, while painting
-                // uses the area inside the margin.
-                Size optimalSize = GetOptimalLabelSize(ClientRectangle.Size);
-                return optimalSize.Height;
+                // This measures the area inside the margin, the same area painting uses.
+                Size optimalSize = GetOptimalLabelSize(new Size(
+                    ClientRectangle.Width - (2 * mInternalMargin),
+                    ClientRectangle.Height - (2 * mInternalMargin)));
+                return optimalSize.Height + (2 * mInternalMargin);
             }
         }
 
@@ -448,10 +471,8 @@ namespace DALLEDEX.T4Grid.TextRendering
 
         protected override int GetVScrollPageDelta(ScrollDirection direction)
         {
-            Size optimalSize = GetOptimalLabelSize(ClientRectangle.Size);
-            // A page step is the entire measured content height, not the height of the visible
-            // area.
-            return optimalSize.Height;
+            // A page step is the height of the visible content area.
+            return ClientRectangle.Height - (2 * mInternalMargin);
         }
 
         protected override void OnScrollPositionUpdated()
