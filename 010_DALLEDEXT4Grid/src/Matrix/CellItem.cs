@@ -109,9 +109,12 @@ namespace DALLEDEX.T4Grid.Matrix
 			e.DrawCellBackground();
 			e.DrawCellContents();
 
-			// The bottom side is not drawn here; the cell below paints that edge as its own top
-			// border.
-			PaintCellBorders(e.Graphics, e.BoundingRect, e.Style.BackColor, BorderSide.Left | BorderSide.Right | BorderSide.Top);
+			// The bottom side is drawn here only when it has its own border; otherwise the cell
+			// below paints that edge as its own top border.
+			BorderSide sides = BorderSide.Left | BorderSide.Right | BorderSide.Top;
+			if (!mBorders.Bottom.IsEmpty)
+				sides = sides | BorderSide.Bottom;
+			PaintCellBorders(e.Graphics, e.BoundingRect, e.Style.BackColor, sides);
 			// Marks the paint as done so the grid skips its default drawing of this cell.
 			e.Handled = true;
 		}
