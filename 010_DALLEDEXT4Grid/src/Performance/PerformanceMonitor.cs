@@ -172,12 +172,17 @@ namespace DALLEDEX.T4Grid.Performance
 
         #region IEnumerator Implementation
         /// <summary>
-        /// The list is enumerated without the lock, so adding or removing metrics during
-        /// enumeration throws.
+        /// The list is copied under the lock, so enumeration walks a snapshot of the metrics.
         /// </summary>
         public IEnumerator<Metric> GetEnumerator()
         {
-            foreach (Metric m in mMetrics)
+            Metric[] snapshot;
+            lock (mSyncRoot)
+            {
+                snapshot = mMetrics.ToArray();
+            }
+
+            foreach (Metric m in snapshot)
             {
                 yield return m;
             }
@@ -185,7 +190,13 @@ namespace DALLEDEX.T4Grid.Performance
 
         System.Collections.IEnumerator IEnumerable.GetEnumerator()
         {
-            foreach (Metric m in mMetrics)
+            Metric[] snapshot;
+            lock (mSyncRoot)
+            {
+                snapshot = mMetrics.ToArray();
+            }
+
+            foreach (Metric m in snapshot)
             {
                 yield return m;
             }
