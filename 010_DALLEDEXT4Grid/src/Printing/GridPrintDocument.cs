@@ -205,11 +205,11 @@ namespace DALLEDEX.T4Grid.Printing
 
                     // The fit test looks at the row at mCurrentRow before it is taken, so a row
                     // taller than the remaining space waits for the next page. A single row taller
-                    // than a whole empty page is never taken, so HasMorePages stays true and the
-                    // same page repeats.
+                    // than a whole empty page is still taken as the first row of its page, and is
+                    // cut off at the page edge.
                     DataRow row = mRows[mCurrentRow] as DataRow;
 
-                    while ((mCurrentRow < mRows.Count) && (row.GroupedHeight <= bottom))
+                    while ((mCurrentRow < mRows.Count) && (row.GroupedHeight <= bottom || pagerows.Count == 0))
                     {
                         row = mRows[mCurrentRow] as DataRow;
 
