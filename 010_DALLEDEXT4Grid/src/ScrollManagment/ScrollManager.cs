@@ -243,13 +243,13 @@ namespace DALLEDEX.T4Grid.ScrollManagment
 
         /// <summary>
         /// Clamps to [min, max - page + 1]. If page exceeds max - min + 1 the upper bound falls
-        /// below min and Math.Min wins, giving a negative position. Example with defaults: 400
+        /// below min and the minimum wins. Example with defaults: 400
         /// becomes 301.
         /// </summary>
         public void SetHorizontalScrollPosition(int hpos)
         {
-            int newpos = Math.Max(mHMinValue, hpos);
-            newpos = Math.Min(mHMaxValue - mHPage + 1, newpos);
+            int newpos = Math.Min(mHMaxValue - mHPage + 1, hpos);
+            newpos = Math.Max(mHMinValue, newpos);
 
             // An unchanged position neither touches the window nor raises an event, so repeated
             // wheel ticks at the end are quiet.
@@ -330,8 +330,8 @@ namespace DALLEDEX.T4Grid.ScrollManagment
         public void SetVerticalScrollPosition(int vpos, bool norefresh)
         {
             // Same clamp as the horizontal axis: [min, max - page + 1], 301 with the defaults.
-            int newpos = Math.Max(mVMinValue, vpos);
-            newpos = Math.Min(mVMaxValue - mVPage + 1, newpos);
+            int newpos = Math.Min(mVMaxValue - mVPage + 1, vpos);
+            newpos = Math.Max(mVMinValue, newpos);
 
             if (newpos == mVPosition)
                 return;
