@@ -26,11 +26,12 @@ namespace DALLEDEX.T4Grid.StackedGrid
     {
 
         /// <summary>
-        /// The level and gutter arguments are not stored; Level stays 0 and Gutter stays 0 until
-        /// set.
+        /// Stores the level of hierarchy and the gutter for this collection.
         /// </summary>
         internal StackedGridColumnCollection(int level, int gutter)
         {
+            Level = level;
+            Gutter = gutter;
         }
 
         /// <summary>
