@@ -107,12 +107,12 @@ namespace DALLEDEX.T4Grid.StackedGrid.DataModel
                 var rowSpan = parentRow.ChildRows.GetSpanRange(row);
 
                 //actual span of the row's child row headers...
-                var rowHeaderSpan = Range.Of(ttop + rowSpan.Start, ttop + rowSpan.Start + row.Height + parentRow.ChildRowsHeaderHeight);
+                var rowHeaderSpan = Range.Of(ttop + rowSpan.Start, ttop + rowSpan.Start + row.Height + row.ChildRowsHeaderHeight);
                 renderRows[level].Add(new RenderRow() { Row = row, RowSpan = rowHeaderSpan });
 
                 if (level < renderRows.Count - 1 && row.Expanded)
                 {
-                    var childSpan = Range.Of(System.Math.Max(0, span.Start - rowHeaderSpan.End), System.Math.Max(0, span.End - rowHeaderSpan.End));
+                    var childSpan = Range.Of(System.Math.Max(0, span.Start - (rowHeaderSpan.End - ttop)), System.Math.Max(0, span.End - (rowHeaderSpan.End - ttop)));
                     GetRenderLevelRows(row, rowHeaderSpan.End, childSpan, renderRows, level + 1);
                 }
             }
@@ -683,7 +683,9 @@ namespace DALLEDEX.T4Grid.StackedGrid.DataModel
             var rowlist = new List<StackedGridRow>(rows);
             foreach (var r in rowlist)
             {
-                if (r.Expanded != expand)
+                // A no-rows placeholder has no children to build, as the view gives it no
+                // expand glyph.
+                if (r.Expanded != expand && !r.IsEmpty)
                 {
                     r.Expanded = expand;
                     UpdateOnExpand(r);
@@ -793,7 +795,13 @@ namespace DALLEDEX.T4Grid.StackedGrid.DataModel
                     }
                 }
                 else
+                {
+                    StackedGridRow mapped;
+                    if (mRowsByAddress.TryGetValue(row.RowAddress, out mapped) && ReferenceEquals(mapped, row))
+                        mRowsByAddress.Remove(row.RowAddress);
                     row.UpdateRowAddress(addr);
+                    mRowsByAddress[row.RowAddress] = row;
+                }
 
                 // RowData is reloaded for every row here, sized by the record count of its level.
                 row.RowData = new object[mAdapter.GetRecordCount(parentAddress.Length)];
@@ -825,6 +833,7 @@ namespace DALLEDEX.T4Grid.StackedGrid.DataModel
                     var row = new StackedGridRow("<empty>", addr, mRowHeights[parentAddress.Length]);
                     row.ChildRowsHeaderHeight = levelModel.Columns.ColumnHeaderHeight;
                     row.RowData = new object[]{emptyText};
+                    rows.Add(row);
                 }
             }
 
@@ -863,6 +872,14 @@ namespace DALLEDEX.T4Grid.StackedGrid.DataModel
             var rowData = new object[mAdapter.GetRecordCount(parentAddress.Length)];
 
             var rowCount = mAdapter.GetRowCount(parentAddress);
+
+            // The no-rows placeholder gives way once the level has rows.
+            if (rowCount > 0 && updateRows.Count == 1 && updateRows.GetFirstItem().IsEmpty)
+            {
+                updateRows.Clear();
+                hasChange = true;
+            }
+
             for (var ixRow = 0; ixRow < rowCount; ixRow++)
             {
                 addr[addr.Length - 1] = ixRow;
@@ -904,7 +921,7 @@ namespace DALLEDEX.T4Grid.StackedGrid.DataModel
                 {
                     bool rowChange = false;
 
-                    var newRowVersion = mAdapter.GetRowUpdateCounter(row.RowAddress);
+                    var newRowVersion = mAdapter.GetRowUpdateCounter(RowAddress.Of(addr));
 
                     /* Existing row... check the data for change... */
                     var rowVersionIndex = mAdapter.GetRowUpdateCounterIndex(parentAddress.Length);
@@ -939,19 +956,20 @@ namespace DALLEDEX.T4Grid.StackedGrid.DataModel
                          * mark this row as changed, so it can be removed if necessary from the parent update list in our recursive row update
                          * call...
                          */
-                        if (UpdateRows(row.RowAddress, row.ChildRows) && !rowChange)
+                        if (UpdateRows(RowAddress.Of(addr), row.ChildRows) && !rowChange)
                         {
                             updateRows.Remove(row);
                             rowChange = true;
                         }
 
-                        hasChange |= rowChange;
                     }
 
                     // Re-inserting with current data and span places the row correctly; filtered
                     // rows stay out.
                     if (!row.Filtered & rowChange)
                         updateRows.Add(row);
+
+                    hasChange |= rowChange;
                 }
             }
 
