@@ -754,24 +754,36 @@ namespace DALLEDEX.T4Grid.StackedGrid
             List<LevelViewModel> levels = mLevelModels;
             mUpdateQueue.Enqueue(() =>
             {
-                if (mWorkingModel == null)
+                try
                 {
-                    mWorkingModel = new WorkingDataModel(this.Metrics);
-                    mWorkingModel.InitializeModel(mDataAdapter, mLevelModels, mRowHeights);
-                }
-                else
-                {
-                    // Changed means rows were added, removed or reordered, so filter and sort are
-                    // applied again. Any other flag only refreshes values in place.
-                    if ((update & StackedGridDataAdapter.UpdateType.Changed) == StackedGridDataAdapter.UpdateType.Changed)
+                    if (mWorkingModel == null)
                     {
-                        mWorkingModel.UpdateOnDataChange(levels);
+                        mWorkingModel = new WorkingDataModel(this.Metrics);
+                        mWorkingModel.InitializeModel(mDataAdapter, mLevelModels, mRowHeights);
                     }
                     else
                     {
-                        //  Default to update data; updates rendered rows but maintains row order, filter and sort.
-                        mWorkingModel.UpdateOnDataUpdate(levels);
+                        // Changed means rows were added, removed or reordered, so filter and sort are
+                        // applied again. Any other flag only refreshes values in place.
+                        if ((update & StackedGridDataAdapter.UpdateType.Changed) == StackedGridDataAdapter.UpdateType.Changed)
+                        {
+                            mWorkingModel.UpdateOnDataChange(levels);
+                        }
+                        else
+                        {
+                            //  Default to update data; updates rendered rows but maintains row order, filter and sort.
+                            mWorkingModel.UpdateOnDataUpdate(levels);
+                        }
                     }
+                }
+                catch (Exception ex)
+                {
+                    Tracing.ErrorTrace("StackedGridView.BeginUpdateFromAdapterData(), Update action raised an unhandled exception: {0}", ex);
+                    if (onComplete != null)
+                    {
+                        this.BeginInvoke(onComplete);
+                    }
+                    return;
                 }
                 StackedGridDataModel newModel = mWorkingModel.GetModel();
                 this.BeginInvoke(() =>
@@ -839,7 +851,7 @@ namespace DALLEDEX.T4Grid.StackedGrid
             // first leaves levels 0 and 1 empty but present.
             while (mColumns.Count < level + 1)
             {
-                StackedGridColumnCollection col = new StackedGridColumnCollection(level, GetGutter(level));
+                StackedGridColumnCollection col = new StackedGridColumnCollection(mColumns.Count, GetGutter(mColumns.Count));
                 col.ColumnHeaderHeight = mDefaultColumnHeaderHeight;
                 mColumns.Add(col);
             }
@@ -1958,7 +1970,11 @@ namespace DALLEDEX.T4Grid.StackedGrid
                 // so stretch columns absorb the change.
                 if ((mColumns[mDragSizeColumnLevel].ColumnHeaderOptions & ColumnHeaderOptions.AllColumnsSameWidth) == ColumnHeaderOptions.AllColumnsSameWidth)
                 {
-                    SyncronizeColumnWidths(mDragSizeColumn.Width);
+                    foreach (StackedGridColumn col in mColumns[mDragSizeColumnLevel])
+                    {
+                        col.Width = mDragSizeColumn.Width;
+                    }
+                    DoRefresh(false);
                 }
                 else
                 {
@@ -2270,7 +2286,7 @@ namespace DALLEDEX.T4Grid.StackedGrid
 
                         if (setvalok && EditValueCommitted != null)
                         {
-                            var args = new StackedGridEditorEventArgs(new StackedGridViewRow(mFocus.Row, this), mFocus.Column, olddata, setchecked);
+                            var args = new StackedGridEditorEventArgs(new StackedGridViewRow(row, this), col, olddata, setchecked);
                             // The committed event is posted rather than raised inline, so handlers
                             // run after the whole toggle batch and its refresh.
                             this.BeginInvoke(EditValueCommitted, this, args);
@@ -2308,7 +2324,7 @@ namespace DALLEDEX.T4Grid.StackedGrid
 
                         if (EditValueCommitted != null)
                         {
-                            var args = new StackedGridEditorEventArgs(new StackedGridViewRow(mFocus.Row, this), mFocus.Column, olddata, setState);
+                            var args = new StackedGridEditorEventArgs(new StackedGridViewRow(row, this), col, olddata, setState);
                             this.BeginInvoke(EditValueCommitted, this, args);
                         }
                     }
@@ -2792,7 +2808,6 @@ namespace DALLEDEX.T4Grid.StackedGrid
                 {
                     ToggleSelectedBoolValues(GetCheckboxToggleRows(), cedit.Checked, mFocus.Column);
                 }
-                ToggleSelectedBoolValues(GetCheckboxToggleRows(), (bool)iedit.GetEditorValue(), mFocus.Column);
             }
             else
             {
@@ -2978,8 +2993,7 @@ namespace DALLEDEX.T4Grid.StackedGrid
                     vLineDelta = Math.Abs(VerticalScrollPosition - nextRowEnd);
 
                     StackedGridDataModel.RenderRow lastVisible = renderedRows[renderedRows.Count - 1];
-                    int lastVisibleEnd = lastVisible.RowSpan.Start + this.GetRowHeight(lastVisible.Row.RowAddress.Length);
-                    vPageDelta = vLineDelta + lastVisibleEnd;
+                    vPageDelta = Math.Max(vLineDelta, lastVisible.RowSpan.Start - this.VerticalScrollPosition);
                 }
                 else
                 {
@@ -3805,6 +3819,13 @@ namespace DALLEDEX.T4Grid.StackedGrid
             // sorting or the adapter change.
             BestFitColumnHeaderHeights();
 
+            while (mColumns.Count < mDataAdapter.GetLevelCount())
+            {
+                StackedGridColumnCollection emptycols = new StackedGridColumnCollection(mColumns.Count, GetGutter(mColumns.Count));
+                emptycols.ColumnHeaderHeight = mDefaultColumnHeaderHeight;
+                mColumns.Add(emptycols);
+            }
+
             var levelmodels = new List<LevelViewModel>();
             for (int i = 0; i < mDataAdapter.GetLevelCount(); i++)
             {
@@ -4126,11 +4147,11 @@ namespace DALLEDEX.T4Grid.StackedGrid
 
                 StackedGridHitInfo hit = this.ComputeHitInfo(e.X, e.Y);
                 // With EditOnInput, an edit starts only when both press and release hit the
-                // already focused cell. hit == mFocus compares the region objects from the last
-                // paint.
+                // already focused cell. The focused cell is matched by its row and column.
                 if (hit.Row != null && hit.Column != null &&
                     hit.Row.Equals(mMouseDownRow) && hit.Column == mMouseDownColumn &&
-                    this.EditMode == EditMode.EditOnInput && hit == mFocus)
+                    this.EditMode == EditMode.EditOnInput && mFocus != null &&
+                    hit.Row.Equals(mFocus.Row) && hit.Column == mFocus.Column)
                 {
                     BeginEditCell();
                 }
