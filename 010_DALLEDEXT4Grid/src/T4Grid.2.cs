@@ -117,10 +117,10 @@ namespace DALLEDEX.T4Grid
             foreach (var renderColumn in rendcolumns)
                 rendcolset.Add(renderColumn.Column.ColumnID);
 
-            // Only cells in columns currently being rendered count. Row 0 and negative rows are
+            // Only cells in columns currently being rendered count. Negative rows are
             // skipped. Each row is handled once, even if several of its cells were invalidated.
             var rowIndices = refreshcells
-                                      .Where(cell => cell.row > 0 &&  rendcolset.Contains(mColumns[cell.cell].ColumnID))
+                                      .Where(cell => cell.row >= 0 &&  rendcolset.Contains(mColumns[cell.cell].ColumnID))
                                       .Select(cell => cell.row)
                                       .Distinct()
                                       .ToList();
@@ -675,8 +675,8 @@ namespace DALLEDEX.T4Grid
                 // GetDisplayRows takes the offset by ref; after the call, scrolloffset is used as
                 // the row's top position (ypos).
                 IDataRow[] rows = mDataMgr.GetDisplayRows(ref scrolloffset, 1);
-                // The gap is added back twice, not once, before the value becomes ypos.
-                scrolloffset += topoffset + topoffset;
+                // The gap is added back once before the value becomes ypos.
+                scrolloffset += topoffset;
 
                 if (rows.Length > 0)
                 {
