@@ -122,7 +122,7 @@ namespace DALLEDEX.T4Grid
 
                     // frozen columns..
                     //
-                    else if (mDragMoveColumn.FixedLocation == ColumnFixedLocation.Left && mDragMoveColumn != dropcol.Column)
+                    else if (mDragMoveColumn.FixedLocation == ColumnFixedLocation.Left && mDragMoveColumn != dropcol.Column && mLeftFrozenColumns.Contains(dropcol.Column))
                     {
                         // The dragged column is removed before the target index is looked up, so
                         // the index reflects the list without it.
@@ -137,7 +137,7 @@ namespace DALLEDEX.T4Grid
 
                         mLeftFrozenColumns.Insert(movepos, mDragMoveColumn);
                     }
-                    else if (mDragMoveColumn.FixedLocation == ColumnFixedLocation.Right && mDragMoveColumn != dropcol.Column)
+                    else if (mDragMoveColumn.FixedLocation == ColumnFixedLocation.Right && mDragMoveColumn != dropcol.Column && mRightFrozenColumns.Contains(dropcol.Column))
                     {
                         mRightFrozenColumns.Remove(mDragMoveColumn);
 
@@ -786,7 +786,7 @@ namespace DALLEDEX.T4Grid
 
                         foreach (IDataRow r in mDataMgr.GetRowsBetween(row, mSelectionStartRow))
                         {
-                            mSelectedRows.Add(r);
+                            this.AddRowSelection(r);
                         }
                     }
                 }
