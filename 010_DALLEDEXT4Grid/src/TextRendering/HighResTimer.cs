@@ -57,7 +57,7 @@ namespace DALLEDEX.T4Grid.TextRendering
 		/// <summary>
 		/// Returns a <see cref="TimeSpan"/> structure for the total time elapsed.
 		/// </summary>
-		public TimeSpan ElapsedTimeSpan => new TimeSpan(ElapsedTicks);
+		public TimeSpan ElapsedTimeSpan => new TimeSpan((long)(ElapsedSeconds * TimeSpan.TicksPerSecond));
 
 		/// <summary>
 		/// Returns the number of ticks per second.
