@@ -231,7 +231,6 @@ namespace DALLEDEX.T4Grid.TextRendering
                 Gdi32.SetTextColor(hdc, foldcolor);
                 Gdi32.SelectObject(hdc, oldfont);
                 Gdi32.DeleteObject(hfont);
-                Gdi32.DeleteObject(hfont);
             }
         }
 
