@@ -96,6 +96,8 @@ public class CheckBoxEditor : Control, IGridEditor, IGridEditorEvents
 
         Graphics g = e.Graphics;
 
+        mIsDisabled = !Enabled;
+
         // Centred in the clip rectangle, which is the whole client area after Refresh.
         DrawItem(g, cliprect, CheckState, mIsDisabled);
 
