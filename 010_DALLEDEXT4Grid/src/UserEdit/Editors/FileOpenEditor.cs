@@ -280,7 +280,7 @@ namespace DALLEDEX.T4Grid.UserEdit.Editors
 			// A blank or whitespace filter falls back to the "All (*.*)" default.
 			if (string.IsNullOrWhiteSpace(filter) == true)
 			{
-				openFileDialog1.Filter = "All (*.*)";
+				openFileDialog1.Filter = "All (*.*)|*.*";
 			}
 			else
 			{
