@@ -143,7 +143,7 @@ namespace DALLEDEX.T4Grid.UserEdit.Editors
                 val is float)
                 val2 = Convert.ToDecimal(val);
 
-            else if (decimal.TryParse(val.ToString(), out val2) == false)
+            else if (decimal.TryParse(Convert.ToString(val), out val2) == false)
                 val2 = 0;
 
 
