@@ -282,6 +282,10 @@ namespace DALLEDEX.T4Grid.UserEdit.Editors
         /// </summary>
         private void mPopupHelper_PopupClosed(object sender, PopupHelper.PopupClosedEventArgs e)
         {
+            // Nothing more to do when f_FormClosing has already handled this close.
+            if (mPopupForm == null)
+                return;
+
             // Cleared first so a ClosePopup call made from a PopupClosed or CommitEditor handler
             // does nothing.
             mPopupForm = null;
@@ -327,6 +331,7 @@ namespace DALLEDEX.T4Grid.UserEdit.Editors
         /// </summary>
         private void f_FormClosing(object sender, FormClosingEventArgs e)
         {
+            mPopupForm = null;
             Form popup = sender as Form;
             if (popup != null)
             {
