@@ -245,6 +245,8 @@ namespace DALLEDEX.T4Grid.UserEdit.Editors
         {
             // Cleared before the events are raised, so ClosePopup called from a handler does
             // nothing.
+            if (mPopupForm == null)
+                return;
             mPopupForm = null;
 
             Form popup = e.Popup;
@@ -286,6 +288,10 @@ namespace DALLEDEX.T4Grid.UserEdit.Editors
         /// </summary>
         private void f_FormClosing(object sender, FormClosingEventArgs e)
         {
+            if (mPopupForm == null)
+                return;
+            mPopupForm = null;
+
             Form popup = sender as Form;
             if (popup != null)
             {
