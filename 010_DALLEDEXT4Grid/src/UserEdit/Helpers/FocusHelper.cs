@@ -42,6 +42,7 @@ namespace DALLEDEX.T4Grid.UserEdit.Helpers {
 				AssignHandle(parent.Handle);
 			}
 			filter.RegisterControl(editor);
+			Application.RemoveMessageFilter(filter);
 			Application.AddMessageFilter(filter);
 		}
 
