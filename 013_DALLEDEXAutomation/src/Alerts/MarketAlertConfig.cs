@@ -200,10 +200,11 @@ namespace DALLEDEX.Automation.Alerts
 		public bool ShouldSerializeTradedVolumePriceComparison() => AlertOn == MarketValue.TradedVolume;
 		public bool ShouldSerializeTotalTradedVolumeComparison() => AlertOn == MarketValue.TotalTradedVolume;
 		/// <summary>
-		/// Written for the four price values, and for High or Low only when the comparison is
-		/// Reaches.
+		/// Written for the four price values and TradedVolume, and for High or Low only when the
+		/// comparison is Reaches.
 		/// </summary>
 		public bool ShouldSerializeTargetPrice() => ShouldSerializePriceComparison() ||
+													AlertOn == MarketValue.TradedVolume ||
 													((AlertOn == MarketValue.HighPrice ||
 															AlertOn == MarketValue.LowPrice) &&
 															HighLowComparison == HighLowCompare.Reaches);
