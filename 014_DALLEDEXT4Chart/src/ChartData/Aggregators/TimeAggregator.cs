@@ -344,7 +344,7 @@ namespace DALLEDEX.T4Chart.ChartData.Aggregators
 				}
 				else if (mSeries.Args.BarInterval.Interval == ChartInterval.Tick)
 				{
-					interval = (mPreviousBar.Trades < mSeries.Args.BarInterval.Period);
+					interval = (mPreviousBar.Trades < mSeries.Args.BarInterval.Period) && (!mSeries.Args.BreakOnTradingDay || tradedate == mPreviousBar.TradeDate);
 				}
 				else if (mSeries.Args.BarInterval.Interval == ChartInterval.TickRange)
 				{
@@ -352,15 +352,13 @@ namespace DALLEDEX.T4Chart.ChartData.Aggregators
 					range = range.Expanded(high);
 					range = range.Expanded(low);
 					
-					// Unlike AddTrade, the span here is compared against Period directly, without
-					// multiplying by the price increment.
-					interval = Range.Diff(range) <= mSeries.Args.BarInterval.Period;
+					// As in AddTrade, the span here is compared against Period price increments.
+					interval = Range.Diff(range) <= mSeries.Args.BarInterval.Period * Convert.ToDouble(mSeries.Market.MinPriceIncrement);
 				}
 				else if (mSeries.Args.BarInterval.Interval == ChartInterval.Volume)
 				{
-					// Compared in decimal so that Period times the price increment is exact, with
-					// no floating-point rounding.
-					interval = (((decimal)mPreviousBar.Volume) < (decimal)mSeries.Args.BarInterval.Period * (decimal)mSeries.Market.MinPriceIncrement);
+					// Volume bars close once their volume reaches Period.
+					interval = (mPreviousBar.Volume < mSeries.Args.BarInterval.Period);
 				}
 				
 				if (interval) 
