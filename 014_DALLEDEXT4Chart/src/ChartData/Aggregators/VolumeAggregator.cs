@@ -189,7 +189,7 @@ namespace DALLEDEX.T4Chart.ChartData.Aggregators
         }
 
         /// <summary>
-        /// Same splitting as AddTrade but for whole bars, and it never breaks on trade date.
+        /// Same splitting as AddTrade but for whole bars, including the break on trade date.
         /// Overflow chunks carry a tradecount of 0 and a flat price at close.
         /// </summary>
         public void AddBar(DateTime time, DateTime closetime, double open, double high, double low, double close,
@@ -255,8 +255,9 @@ namespace DALLEDEX.T4Chart.ChartData.Aggregators
                 // update bar (open or next bar complete)
                 else
                 {
-                    // Unlike AddTrade, a change of trade date does not force a new bar here.
-                    var update = mPreviousBar.Volume < mBarInterval.Period;
+                    // As in AddTrade, with BreakOnTradingDay set a change of trade date forces a new bar.
+                    var update = mPreviousBar.Volume < mBarInterval.Period &&
+                                 (!mSeries.Args.BreakOnTradingDay || tradedate == mPreviousBar.TradeDate);
 
                     // don't allow back/forward in time after a new bar - force +1ms
                     if (time < mPreviousBar.Time)
