@@ -1209,9 +1209,9 @@ namespace DALLEDEX.T4Chart.ChartData
                 if (!removed_value_range.IsEmpty)
                 {
                     // Trimming only drops old bars, so the cached range and max volume are rebuilt
-                    // only when a removed bar reached past them. A full rescan of up to 100000
+                    // only when a removed bar reached their limits. A full rescan of up to 100000
                     // bars runs only in that case.
-                    if (removed_max_volume > mSeriesMaxVolume || removed_value_range.Start < mSeriesValueRange.Start || removed_value_range.End > mSeriesValueRange.End)
+                    if (removed_max_volume >= mSeriesMaxVolume || removed_value_range.Start <= mSeriesValueRange.Start || removed_value_range.End >= mSeriesValueRange.End)
                     {
                         int before_max_vol = mSeriesMaxVolume;
                         Range<double> before_value_range = mSeriesValueRange;
