@@ -438,11 +438,6 @@ namespace DALLEDEX.T4Chart.ChartData
          {
             return Range<double>.Empty;
          }
-         // This returns the cached range of Value whatever field is asked for.
-         if (range.Equals(SeriesTimeRange))
-         {
-            return mSeriesValueRange;
-         }
 
          bool initialised = false;
          double maxvalue = 0;
@@ -1234,11 +1229,6 @@ namespace DALLEDEX.T4Chart.ChartData
             mData.Count == 0)
          {
             return Range<double>.Empty;
-         }
-         // This returns the cached range of Value whatever field is asked for.
-         if (range.Equals(SeriesTimeRange))
-         {
-            return mSeriesValueRange;
          }
 
          bool initialised = false;
