@@ -91,9 +91,8 @@ namespace DALLEDEX.T4Chart.ChartData
 				mMarket = null;
 			}
 
-			// The second dispose, or one where no load thread is set, stops after detaching
-			// events; series are only disposed when a load thread is set.
-			if (mShutdown || mLoadThread == null)
+			// The second dispose stops after detaching events; series are only disposed once.
+			if (mShutdown)
 				return;
 
 			// Set under the lock so code holding mLock sees a consistent shutdown state.
