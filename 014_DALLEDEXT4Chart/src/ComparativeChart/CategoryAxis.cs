@@ -451,9 +451,9 @@ namespace DALLEDEX.T4Chart.ComparativeChart
 
                 if (this.mCategoryMode == AxisCategoryMode.Points)
                 {
-                    // Points sit on ticks, so subtracting half an interval before flooring splits
+                    // Points sit on ticks, so adding half an interval before flooring splits
                     // the space between neighbouring points.
-                    return (int)Math.Floor((pos - mPlotRange.Start + mScrollOffset - mIntervalSize / 2) / mIntervalSize);
+                    return (int)Math.Floor((pos - mPlotRange.Start + mScrollOffset + mIntervalSize / 2) / mIntervalSize);
                 }
                 else //bars
                 {
@@ -658,9 +658,10 @@ namespace DALLEDEX.T4Chart.ComparativeChart
                 if (zoomlvl != this.mIntervalSize)
                 {
                     // The offset is rescaled before the new interval size is stored, so the old
-                    // size is still in mIntervalSize here; e.g. startpos 200, old size 50, new
-                    // size 25 gives offset 400.
-                    this.mScrollOffset = startpos * mIntervalSize / zoomlvl;
+                    // size is still in mIntervalSize here; the content under startpos keeps its
+                    // place, e.g. plot start 0, offset 100, startpos 200, old size 50, new
+                    // size 100 gives offset 400.
+                    this.mScrollOffset = (startpos - mPlotRange.Start + mScrollOffset) * zoomlvl / mIntervalSize - (startpos - mPlotRange.Start);
                     this.mIntervalSize = zoomlvl;
                     // SetScrollOffset clamps the rescaled offset to the scrollable length and
                     // resets it to 0 when all categories fit; it only raises ScaleChanged if that
