@@ -66,7 +66,7 @@ namespace DALLEDEX.T4Chart.ComparativeChart.Chart
 		public bool RangeLocked
 		{
 			get { return mRangeLocked; }
-			set { mRangeLocked = true; }
+			set { mRangeLocked = value; }
 		}
 
 		/// <summary>
@@ -326,7 +326,9 @@ namespace DALLEDEX.T4Chart.ComparativeChart.Chart
 			// 10 is a default scale. It may appear, and then disappear during the first few charting operations.
 			// It can cause mal-alignment of the category axis label centers before it is updated permanently on
 			// the first data value.
-			Range<double> valrange = mValueRange;
+			Range<double> valrange = new Range<double>(
+				(mScaleOptions.FixedMinimum == null) ? mValueRange.Start : mScaleOptions.FixedMinimum.Value,
+				(mScaleOptions.FixedMaximum == null) ? mValueRange.End : mScaleOptions.FixedMaximum.Value);
 
 			// Compute major, minor units:
 			double maxdata = (Math.Abs(valrange.Start) > Math.Abs(valrange.End)) ? (Math.Abs(valrange.Start)) : (Math.Abs(valrange.End));
@@ -341,7 +343,7 @@ namespace DALLEDEX.T4Chart.ComparativeChart.Chart
 			int divid = 0;											// target division
 			// Below about 2 × pow the major unit is pow/5, up to 4 × pow it is pow/2, and above
 			// that it is pow.
-			if (Math.Floor(maxdata) > Math.Ceiling(2 * pow) && maxdata <= 4 * pow)
+			if (maxdata > 2 * pow && maxdata <= 4 * pow)
 				divid = 1;
 			else if (maxdata > 4 * pow)
 				divid = 2;
@@ -391,6 +393,9 @@ namespace DALLEDEX.T4Chart.ComparativeChart.Chart
 				}
 			}
 
+			if (mScaleOptions.FixedMinimum != null) limitmin = mScaleOptions.FixedMinimum.Value;
+			if (mScaleOptions.FixedMaximum != null) limitmax = mScaleOptions.FixedMaximum.Value;
+
 			mScaleRange = new Range<double>(limitmin, limitmax);
 
 			mScaleMinorUnit = mujuni;
@@ -403,7 +408,7 @@ namespace DALLEDEX.T4Chart.ComparativeChart.Chart
 		private void ComputeLogScale()
 		{
 			// Log needs positive ends. Otherwise a fixed 0.1..1 range is used.
-			if (mScaleRange.Start <= 0 || mScaleRange.End <= 0)
+			if (mValueRange.Start <= 0 || mValueRange.End <= 0)
 			{
 				mScaleRange = new Range<double>(0.1, 1);
 				mScaleMajorUnit = 10;
@@ -413,8 +418,8 @@ namespace DALLEDEX.T4Chart.ComparativeChart.Chart
 			{
 				// Always false here, because the branch above already rules out a start of 0 or
 				// less.
-				double start = (mScaleRange.Start == 0) ? (1) : (mScaleRange.Start);
-				double end = mScaleRange.End;
+				double start = (mValueRange.Start == 0) ? (1) : (mValueRange.Start);
+				double end = mValueRange.End;
 
 				// A fixed minimum is used only if it is positive, since a log scale cannot start
 				// at zero or below.
@@ -456,7 +461,7 @@ namespace DALLEDEX.T4Chart.ComparativeChart.Chart
 		private Range<float> mPixelRange = Range<float>.Empty;
 		private Range<double> mValueRange = new Range<double>(0,10);
 		/// <summary>
-		/// Starts locked. The RangeLocked setter always stores true.
+		/// Starts locked. The RangeLocked setter stores the given value.
 		/// </summary>
 		private bool mRangeLocked = true;
 		private double mRangeDelta = 0.25;
