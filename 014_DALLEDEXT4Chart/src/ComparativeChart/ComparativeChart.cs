@@ -267,7 +267,7 @@ namespace DALLEDEX.T4Chart.ComparativeChart
                 bool dirty = false;
                 for (int i = 0; i < markets.Count; i++)
                 {
-                    if (mMarkets[i].MarketID != markets[i].MarketID)
+                    if (mMarkets[i].MarketID != (markets[i] ?? EmptyMarket.Instance).MarketID)
                     {
                         dirty = true;
                         break;
@@ -1071,7 +1071,7 @@ namespace DALLEDEX.T4Chart.ComparativeChart
             // mMarketDetailsUpdate is incremented from market event threads (see
             // imkt_MarketDetailsUpdate), so it is read with Interlocked.
             long lastupdate = mMarketDetailsFlushed;
-            System.Threading.Interlocked.CompareExchange(ref mMarketDetailsFlushed, mMarketDetailsUpdate, mMarketDetailsUpdate);
+            System.Threading.Interlocked.Exchange(ref mMarketDetailsFlushed, System.Threading.Interlocked.Read(ref mMarketDetailsUpdate));
 
             // if there have been details updates since the last flush, the flush with force a repaint
             // to reflect new price and volume updates
