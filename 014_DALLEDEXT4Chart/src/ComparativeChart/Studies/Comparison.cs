@@ -17,10 +17,11 @@ namespace DALLEDEX.T4Chart.ComparativeChart.Studies {
    internal abstract class Comparison
    {
       /// <summary>
-      /// Built once from the executing assembly and cached for the process; later calls return this
-      /// list whatever histdataavail they pass.
+      /// Built from the executing assembly and cached for the process; rebuilt when a call passes a
+      /// different histdataavail than the one the cache was built for.
       /// </summary>
       private static List<ComparisonDef> mComparisons;
+      private static bool mComparisonsHistDataAvail;
 
       private Guid mId;
       private ChartPanel mPanel;
@@ -81,9 +82,8 @@ namespace DALLEDEX.T4Chart.ComparativeChart.Studies {
       /// </summary>
       public static ICollection<ComparisonDef> GetAvailableComparisons(bool histdataavail)
       {
-         // The first call's histdataavail decides the cached contents, so comparisons filtered out
-         // then stay hidden even if historical data becomes available later.
-         if (mComparisons != null)
+         // The cached contents are reused only for the same histdataavail they were built for.
+         if (mComparisons != null && mComparisonsHistDataAvail == histdataavail)
             return mComparisons;
 
          List<ComparisonDef> comparisons = new List<ComparisonDef>();
@@ -120,8 +120,9 @@ namespace DALLEDEX.T4Chart.ComparativeChart.Studies {
             Tracing.ErrorTrace("Comparison.GetAvailableComparisons(), Error: {0}", ex);
          }
 
+         mComparisonsHistDataAvail = histdataavail;
          mComparisons = comparisons;
-         return mComparisons;
+         return comparisons;
       }
 
       /// <summary>
@@ -130,10 +131,9 @@ namespace DALLEDEX.T4Chart.ComparativeChart.Studies {
       /// </summary>
       public static ComparisonDef GetComparisonDef(string id, bool histdataavail)
       {
-         if (mComparisons == null)
-            GetAvailableComparisons(histdataavail);
+         ICollection<ComparisonDef> comparisons = GetAvailableComparisons(histdataavail);
 
-         foreach (ComparisonDef c in mComparisons)
+         foreach (ComparisonDef c in comparisons)
             if (c.ID == id)
                return c;
 
@@ -500,7 +500,7 @@ namespace DALLEDEX.T4Chart.ComparativeChart.Studies {
             // scrolling.
             Chart.ValueScaleRangeLocked = true;
          }
-         else if (Panel.ComparisonType == ComparisonType.HistBars)
+         else if (Panel.ComparisonType == ComparisonType.HistBars || Panel.ComparisonType == ComparisonType.HistLine)
          {
             int depth = Panel.GlobalChartOptions.HistoryDepth;                 
             List<DateTime> dts = GetHistoryTimeIntervals();
