@@ -193,7 +193,8 @@ namespace DALLEDEX.T4Chart.ComparativeChart.Studies
 						DataField f = datamodel.DataDefinition["RSI"];
 						// Only the newest bar is shown, one bar per market labelled with its
 						// description.
-						var val = (double)f.GetFieldValue(datamodel.Data[datamodel.Data.Count - 1]);
+						var raw = f.GetFieldValue(datamodel.Data[datamodel.Data.Count - 1]);
+						var val = raw == null ? 0 : (double)raw;
 						data.Add(val, m.Description);
 					}
 					else
@@ -206,7 +207,7 @@ namespace DALLEDEX.T4Chart.ComparativeChart.Studies
 				// The value scale is locked after the bars are filled.
 				this.Chart.ValueScaleRangeLocked = true;
 			}
-			else if (Panel.ComparisonType == ComparisonType.HistBars)
+			else if (Panel.ComparisonType == ComparisonType.HistBars || Panel.ComparisonType == ComparisonType.HistLine)
 			{
 				//HistoryDepth is # of bars.
 				var depth = Panel.GlobalChartOptions.HistoryDepth;
