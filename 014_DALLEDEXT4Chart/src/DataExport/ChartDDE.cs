@@ -370,6 +370,7 @@ namespace DALLEDEX.T4Chart.DataExport
 
         private void UnSubscribeForChartDataUpdates()
         {
+            if (mChart == null) return;
 			// Grab what we care about.
             foreach (MarketStudy ms in mChart.Studies)
             {
