@@ -142,20 +142,20 @@ namespace DALLEDEX.T4Chart
                     fmt = "{0:MM/dd/yyyy}";
                     break;
                 case ChartInterval.Hour:
-                    fmt = (fmttyp == IntervalFormatType.Short ? "{0:hh:mm}" : "{0:MM/dd/yyyy hh:mm}");
+                    fmt = (fmttyp == IntervalFormatType.Short ? "{0:HH:mm}" : "{0:MM/dd/yyyy HH:mm}");
                     break;
                 case ChartInterval.Minute:
-                    fmt = (fmttyp == IntervalFormatType.Short ? "{0:hh:mm}" : "{0:MM/dd/yyyy hh:mm}");
+                    fmt = (fmttyp == IntervalFormatType.Short ? "{0:HH:mm}" : "{0:MM/dd/yyyy HH:mm}");
                     break;
                 case ChartInterval.Month:
                     fmt = "{0:MM/dd/yyyy}";
                     break;
                 case ChartInterval.Second:
-                    fmt = (fmttyp == IntervalFormatType.Short ? "{0:hh:mm:ss}" : "{0:MM/dd/yyyy hh:mm:ss}");
+                    fmt = (fmttyp == IntervalFormatType.Short ? "{0:HH:mm:ss}" : "{0:MM/dd/yyyy HH:mm:ss}");
                     break;
                 case ChartInterval.Tick:
                 case ChartInterval.TickRange:
-                    fmt = (fmttyp == IntervalFormatType.Short ? "{0:hh:mm:ss.fff}" : "{0:MM/dd/yyyy hh:mm:ss.fff}");
+                    fmt = (fmttyp == IntervalFormatType.Short ? "{0:HH:mm:ss.fff}" : "{0:MM/dd/yyyy HH:mm:ss.fff}");
                     break;
                 case ChartInterval.Week:
                     fmt = "{0:MM/dd/yyyy}";
@@ -508,7 +508,7 @@ namespace DALLEDEX.T4Chart
             if (BarInterval.Interval == ChartInterval.Year)
             {
                 n *= BarInterval.Period;
-                int years = (int)Math.Floor(n);
+                int years = (int)Math.Floor(Math.Abs(n)) * (n < 0 ? -1 : 1);
                 double frac = n % 1;
                 // The fractional year becomes whole days, truncated. Example: Period 1 and n = 1.5
                 // add one year plus 182 days.
@@ -526,7 +526,7 @@ namespace DALLEDEX.T4Chart
             {
                 var span = new TimeSpan(7, 0, 0, 0);
                 n *= BarInterval.Period;
-                int days = (int)Math.Floor(n);
+                int days = (int)Math.Floor(Math.Abs(n)) * (n < 0 ? -1 : 1);
                 double frac = n % 1;
                 return time.AddDays(7 * days).AddTicks((long)(frac * span.Ticks));
             }
