@@ -351,7 +351,8 @@ namespace DALLEDEX.T4Chart.MarketData.Dummy
          {
             int seed = (int)(HighResolutionDateTime.Now.Ticks % (int)int.MaxValue);
             mTradeRand = new System.Random(seed);
-            // Each call creates a new timer without disposing the old one.
+            // Each call replaces the timer, disposing the old one.
+            UnsubscribeMarketData();
             mTradeTimer = new Timer(mTradeTimer_Tick, null, 250, 250);
          }
       }
