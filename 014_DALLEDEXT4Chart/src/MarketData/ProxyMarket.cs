@@ -50,11 +50,11 @@ namespace DALLEDEX.T4Chart.MarketData
 
       public double CashToPrice(double cashvalue)
       {
-         return 1;
+         return Market.CashToPrice(cashvalue);
       }
       public double PriceToCash(double price)
       {
-         return price;
+         return Market.PriceToCash(price);
       }
 
       public IMarketPrice PriceFromPrice(double price)
