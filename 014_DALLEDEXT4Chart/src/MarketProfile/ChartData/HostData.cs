@@ -273,10 +273,10 @@ namespace DALLEDEX.T4Chart.MarketProfile.ChartData
 						mTradeDatesLoaded = mTradeDatesLoaded.Expanded(day.TradeDate);
 					}
 				}
-				else if (day.TPOData.Count == 0)
+				else if (day.TPOData.Count == 0 && day.ModeChanges.Count == 0)
 				{
-					// Days with no pending trades and an empty profile are dropped below; removing
-					// inside this loop would change the set being enumerated.
+					// Days with no pending trades, an empty profile and no mode changes are dropped
+					// below; removing inside this loop would change the set being enumerated.
 					expired.Add(day);
 				}
 			}
