@@ -94,6 +94,7 @@ namespace DALLEDEX.T4Chart.MarketProfile.ChartData
 
 				Monitor.PulseAll(mLock);
 			}
+			UnsubscribeMarket();
 			mLoadThread = null;
 		}
 
