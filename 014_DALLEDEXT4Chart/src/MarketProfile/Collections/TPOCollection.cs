@@ -897,7 +897,7 @@ namespace DALLEDEX.T4Chart.MarketProfile.Collections
 		}
 		
 		/// <summary>
-		/// Always returns 0; duplicates throw only after counts on the path have been raised.
+		/// Always returns 0; duplicates throw after the counts raised on the path are restored.
 		/// </summary>
 		public int Add(TPO value)
 		{
@@ -924,6 +924,8 @@ namespace DALLEDEX.T4Chart.MarketProfile.Collections
 					int cmp = ItemComparer.Compare(x.Item, n.Item);
 					if (cmp == 0)
 					{
+						for (Node m = n; m != null; m = m.Parent)
+							m.Count--;
 						throw new ArgumentException("Attempted to add duplicate value to TPOCollection.");
 					}
 					else if (cmp > 0)
