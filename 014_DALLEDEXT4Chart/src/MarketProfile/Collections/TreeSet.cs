@@ -334,10 +334,10 @@ namespace DALLEDEX.T4Chart.MarketProfile.Collections
 		// deleted above the view.
 		if(FirstNode == null)
 		   {
-			// An offset past the end falls back to the last node on the search path. Resetting
-			// ycord to 0 makes height2 negative (0 - offset), so extra rows are collected to fill
-			// the window.
-			if(PathStack.Count > 0) {FirstNode = (Node)(PathStack.Pop()); ycord = 0;}
+			// An offset past the end falls back to the last node on the search path. ycord is set
+			// to the first pixel of that node, so height2 is negative (ycord - offset) and extra
+			// rows are collected to fill the window.
+			if(PathStack.Count > 0) {FirstNode = (Node)(PathStack.Pop()); ycord = GetHeightToItem(FirstNode.Item);}
 			else return new object[0];
 		   }
 
