@@ -336,6 +336,14 @@ namespace DALLEDEX.T4Chart.MarketProfile
 					mFlushTimer = null;
 				}
 
+				// Release the loading animation timer.
+				if (mAnimationTimer != null)
+				{
+					mAnimationTimer.Stop();
+					mAnimationTimer.Tick -= new EventHandler(mAnimationTimer_Tick);
+					mAnimationTimer.Dispose();
+				}
+
 				// Release the chart live data subscription if it exists.
 				if (mMarketHandler != null)
 				{
@@ -806,6 +814,9 @@ namespace DALLEDEX.T4Chart.MarketProfile
 						}
 					}
 				}
+
+				// Rebuild the profiles from the restored settings.
+				ReBuildProfiles();
 			}
 			catch (Exception ex)
 			{
