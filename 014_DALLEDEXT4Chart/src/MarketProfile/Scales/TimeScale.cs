@@ -113,7 +113,7 @@ namespace DALLEDEX.T4Chart.MarketProfile.Scales
                         startpos += profile.Width;
                     }
                 }
-                return rval;
+                return rval.Where(p => p != null).ToArray();
             }
         }
 
