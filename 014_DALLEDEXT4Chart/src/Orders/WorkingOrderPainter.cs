@@ -102,7 +102,8 @@ namespace DALLEDEX.T4Chart.Orders
 							// Draw order details, if options are turned on.
 							//
 							if (options.OrderDetailDisplay == OrderDisplayOptions.OrderDetailDisplayType.Always ||
-								(options.OrderDetailDisplay == OrderDisplayOptions.OrderDetailDisplayType.OnMouseOver && highlight != OrderHandle.HandleType.ReviseHandle))
+								(options.OrderDetailDisplay == OrderDisplayOptions.OrderDetailDisplayType.OnMouseOver &&
+								 (highlight == OrderHandle.HandleType.ReviseHandle || highlight == OrderHandle.HandleType.Details || highlight == OrderHandle.HandleType.PullHandle)))
 							{
 								SizeF strSizeF = p.Graphics.MeasureString(orderPriceDetail.OrderTypeSummary, p.Font);
 								Size strSize = strSizeF.ToSize();
