@@ -67,8 +67,8 @@ namespace DALLEDEX.T4Chart.Printing
                         else
                             scalefactor = 1;
 
-                        // The paint arguments carry the original margin bounds, not outputbounds.
-                        PaintEventArgs pe = new PaintEventArgs(e.Graphics, e.MarginBounds);
+                        // The paint arguments carry outputbounds, in the translated and scaled space.
+                        PaintEventArgs pe = new PaintEventArgs(e.Graphics, outputbounds);
                         disposables.Add(pe);
                         mChart.RenderToDevice(pe);
                     }
