@@ -248,12 +248,12 @@ namespace DALLEDEX.T4Chart.Scales
                 if(mPixelRange.IsNormal)
                 {
                     // Inverse of the log mapping. The decade offset from the reference pixel is
-                    // turned back into a value with 10^x and added to the scale start.
-                    val = mScaleRange.Start + Math.Pow(10.0, (log_d/pixel_d) * (mPixelRange.End - position));
+                    // turned back into a value with 10^x and multiplied by the scale start.
+                    val = mScaleRange.Start * Math.Pow(10.0, (log_d/pixel_d) * (mPixelRange.End - position));
                 }
                 else
                 {
-                    val = mScaleRange.Start + Math.Pow(10.0, (log_d/pixel_d) * (mPixelRange.Start - position));
+                    val = mScaleRange.Start * Math.Pow(10.0, (log_d/pixel_d) * (mPixelRange.Start - position));
                 }
                 return val;
             }
@@ -543,7 +543,7 @@ namespace DALLEDEX.T4Chart.Scales
 
 						// Minor ticks are multiples 1..9 of the decade value. For example, at 100
 						// they fall at 100, 200, ... 900 and are drawn 1 px long.
-						if ( d < mScaleRange.End )
+						if ( d < scalerange_log_end )
 						{
 							// minor positions
 							for ( int ii=1; ii<10; ii++ )
@@ -762,9 +762,10 @@ namespace DALLEDEX.T4Chart.Scales
 			double minorscalebase = minorintervals[selectinterval];
 					
 			// make sure we don't compute a minor interval bigger than the scale base
+			if ( mScaleOptions.HasFixedMajorUnit )  scalebase = mScaleOptions.FixedMajorUnit;
 			if ( mScaleOptions.HasFixedMinorUnit )  minorscalebase = mScaleOptions.FixedMinorUnit;
 			if ( mScaleOptions.HasFixedMinorUnit && !mScaleOptions.HasFixedMajorUnit && mScaleOptions.FixedMinorUnit > scalebase ) scalebase = mScaleOptions.FixedMinorUnit;
-			if ( mScaleOptions.HasFixedMajorUnit && !mScaleOptions.HasFixedMinorUnit && mScaleOptions.FixedMajorUnit > minorscalebase ) minorscalebase = mScaleOptions.FixedMajorUnit;
+			if ( mScaleOptions.HasFixedMajorUnit && !mScaleOptions.HasFixedMinorUnit && mScaleOptions.FixedMajorUnit < minorscalebase ) minorscalebase = mScaleOptions.FixedMajorUnit;
 
 			// determines scale polarity
 			bool hasPositiveScale = maxrange.End >= 0;
@@ -824,7 +825,7 @@ namespace DALLEDEX.T4Chart.Scales
 				}
 				else
 				{
-					scalestart = (Math.Floor( (maxrange.Start + (scalebase/5))/scalebase) *scalebase);
+					scalestart = (Math.Floor( (maxrange.Start - (scalebase/5))/scalebase) *scalebase);
 				}
 			}
 
