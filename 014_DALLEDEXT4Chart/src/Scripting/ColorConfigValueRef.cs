@@ -61,7 +61,7 @@ namespace DALLEDEX.T4Chart.Scripting
 			{
 				return false;
 			}
-			else if (!mValue.Equals (value))
+			else if (mValue == null || !mValue.Equals (value))
 			{
 				mValue = value;
 				return true;
