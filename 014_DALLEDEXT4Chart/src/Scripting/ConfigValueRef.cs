@@ -55,7 +55,7 @@ namespace DALLEDEX.T4Chart.Scripting
 			{
 				return false;
 			}
-			else if (!mValue.Equals (value))
+			else if (!object.Equals (mValue, value))
 			{
 				mValue = value;
 				return true;
