@@ -243,7 +243,7 @@ namespace DALLEDEX.T4Chart.Scripting
 					provided[i] == null)
 				{
 					result = false;
-					errors.Add(new ArgumentValidationError(i, typeof(ValueRef), provided[i].Type));
+					errors.Add(new ArgumentValidationError(i, typeof(ValueRef), null));
 				}
 			}
 			return new ArgumentValidationResult(result, errors.ToArray());
