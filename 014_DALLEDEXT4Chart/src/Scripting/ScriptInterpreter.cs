@@ -1410,7 +1410,7 @@ namespace DALLEDEX.T4Chart.Scripting
         {
             if (!af.GetDoubleValue(0).HasValue || !maxaf.GetDoubleValue(0).HasValue)
             {
-                return null;
+                return NumValue.Empty;
             }
 
             // The "R" format round-trips the doubles, so different AF values never collapse into
@@ -1487,7 +1487,7 @@ namespace DALLEDEX.T4Chart.Scripting
         {
             if (!periods1.GetIntValue(0).HasValue || !periods2.GetIntValue(0).HasValue || !periods3.GetIntValue(0).HasValue)
             {
-                return null;
+                return NumValue.Empty;
             }
 
             int p1 = periods1.GetIntValue(0).Value;
