@@ -221,9 +221,9 @@ namespace DALLEDEX.T4Chart.Scripting
 					}
 				}
 			}
-			// The copy gets a fresh id and keeps the source's script type.
+			// The copy gets a fresh id and is always a user defined script.
 			ScriptedStudyDefinition newsdef = new ScriptedStudyDefinition(Guid.NewGuid().ToString(), sdef.StudyType, sdef.Script,
-				name, sdef.ScriptLabel, sdef.StudyDescription, sdef.ScriptType, sdef.StudyCategory);
+				name, sdef.ScriptLabel, sdef.StudyDescription, ChartScriptType.UserDefined, sdef.StudyCategory);
 
 			mScripts[newsdef.StudyID] = newsdef;
 			OnScriptAdded(newsdef);
