@@ -42,14 +42,13 @@ namespace DALLEDEX.T4Chart.Scripting
                     return null;
 
                 var a = mBars[j];
-                if (a != null)
+                // A bar whose tag is not a market has no tick value, as a missing bar has none.
+                if (a != null && a.Tag is IMarket)
                 {
-                    // The bar's tag is expected to be a market; any other tag gives null here,
-                    // which would throw on the next line.
                     IMarket m = a.Tag as IMarket;
-                    // For example, a point value of 50 with an increment of 0.25 gives 200 per
+                    // For example, a point value of 50 with an increment of 0.25 gives 12.5 per
                     // tick.
-                    return ((double)(m.PointValue)) / (Convert.ToDouble(m.MinPriceIncrement));
+                    return ((double)(m.PointValue)) * (Convert.ToDouble(m.MinPriceIncrement));
                 }
                 else
                     return null;
