@@ -78,9 +78,9 @@ namespace DALLEDEX.T4Chart.Scripting.commands
         #region Accessors
 
         /// <summary>
-        /// Returns no children, so the range series and style arguments are not reported here.
+        /// Returns the top and bottom series, then weight, style and the line and fill colours.
         /// </summary>
-        public override ValueRef[] Children { get { return new ValueRef[0]; } }
+        public override ValueRef[] Children { get { return new ValueRef[] { mTopVal, mBottVal, mPlotConfig.LineWeight, mPlotConfig.LineStyle, mPlotConfig.Colors[0], mPlotConfig.Colors[1] }; } }
         public PlotConfig PlotConfig { get { return mPlotConfig; } }
 
         public ValueRef[] ValRefs
@@ -108,11 +108,11 @@ namespace DALLEDEX.T4Chart.Scripting.commands
         }
 
         /// <summary>
-        /// Adds the two aggregations, unlike the other plots, which return that of a single series.
+        /// Returns the aggregation of the top series, like the other plots, which return that of a single series.
         /// </summary>
         public override int GetAggregation()
         {
-            return mTopVal.GetAggregation() + mBottVal.GetAggregation();
+            return mTopVal.GetAggregation();
         }
     }
 }
