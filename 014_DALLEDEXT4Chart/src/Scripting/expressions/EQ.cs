@@ -1182,7 +1182,7 @@ namespace DALLEDEX.T4Chart.Scripting.expressions
 
             // The cast uses as, so a Tag that is not an IMarket becomes null here.
             IMarket dataPointTag = dataPoint.Tag as IMarket;
-            return dataPointTag.Description;
+            return dataPointTag?.Description;
         }
     }
 
@@ -1229,7 +1229,7 @@ namespace DALLEDEX.T4Chart.Scripting.expressions
 
             // The cast uses as, so a Tag that is not an IMarket becomes null here.
             IMarket dataPointTag = dataPoint.Tag as IMarket;
-            return dataPointTag.MarketID;
+            return dataPointTag?.MarketID;
         }
     }
 
