@@ -113,7 +113,7 @@ namespace DALLEDEX.T4Chart
 			{ get { return IsEmpty ? (new SessionTime(0,0,0)) : mStartTime; } }
 		
 		public SessionTime EndTime
-			{ get { return mEndTime; } }
+			{ get { return IsEmpty ? (new SessionTime(0,0,0)) : mEndTime; } }
 			
 		public TimeSpan TimeSpan
 		{
@@ -130,7 +130,7 @@ namespace DALLEDEX.T4Chart
 
 		
 				// in the case of the overnight session, the start date will be one day higher.. this has to be established in order to create a conceptual calendar day in between
-				if(start <= end)
+				if(start < end)
 					return end.Subtract(start);
 
 				// overnight
@@ -202,7 +202,7 @@ namespace DALLEDEX.T4Chart
 				return false;
 			}
 			
-			return rng1.StartTime == rng2.mStartTime && rng1.mEndTime == rng2.mEndTime;
+			return rng1.mStartTime == rng2.mStartTime && rng1.mEndTime == rng2.mEndTime;
 		}
 		
 		public static bool operator != (SessionTimeRange rng1, SessionTimeRange rng2)
