@@ -687,9 +687,11 @@ namespace DALLEDEX.T4Chart.Studies
 
                                 // When the study interval differs from the chart's and chart bars
                                 // extend past the last point, flat lines are drawn at the last
-                                // values. The x positions are reused from the segment above.
+                                // values. The x positions run from the last point to the last chart bar.
                                 if( !BarInterval.Equals( p.ChartInterval ) && ( p.LastBarTime > lastVal.Time ) )
                                 {
+                                    x1 = x2;
+                                    x2 = ( int ) Math.Round( p.TimeScale.GetTimePosition( p.LastBarTime ), 0 );
                                     y1 = ( int ) Math.Round( p.ValueScale.ValuePosition( lastVal.NegDI ), 0 );
                                     y2 = ( int ) Math.Round( p.ValueScale.ValuePosition( lastVal.NegDI ), 0 );
                                     p.Graphics.DrawLine( dimPencil, x1, y1, x2, y2 );
@@ -813,6 +815,9 @@ namespace DALLEDEX.T4Chart.Studies
                     // DX is the spread between the two DIs as a percentage of their total. For
                     // example +DI 30 and -DI 10 give 100*20/40 = 50.
                     double dx = ( 100 * ( Math.Abs( posdi - negdi ) / ( posdi + negdi ) ) );
+                    // With no range or no directional movement there is no spread, so DX counts as 0.
+                    if( double.IsNaN( dx ) )
+                        dx = 0.0;
 
                     // The first ADX is the plain mean of ADXPeriods DX values, from bars DIPeriods
                     // to startIndex-1. After that Wilder smoothing is used: (prev*(n-1)+dx)/n. For
