@@ -427,6 +427,7 @@ namespace DALLEDEX.T4Chart.Studies
 
                                 // Draw the width line between the previous item and this one
                                 p.Graphics.DrawLine(smapen, x1, y1, x2, y2);
+                                RegisterObjectRegion( new LineRegion(x1, y1, x2, y2));
 
 
                                 prevbb = bb;
