@@ -143,9 +143,9 @@ namespace DALLEDEX.T4Chart.Studies
 		[DefaultValue(""), DefaultOverridable(false)]
 		public string Label
 		{
-			// Returns StudyName, so an empty custom label shows as the generated name, e.g.
-			// "CMF(21)".
-			get { return StudyName; }
+			// Returns the custom label only; an empty label leaves StudyName to show the
+			// generated name, e.g. "CMF(21)".
+			get { return CustomLabel; }
 			set { this.CustomLabel = value; }
 		}
         [PropertyConfig("Display Summary", "Whether to display the summary information for this study or not.", CustomGroup = "Summaries")]
@@ -471,8 +471,8 @@ namespace DALLEDEX.T4Chart.Studies
 
 		/// <summary>
 		/// Keeps running totals. sumADE is the cumulative accumulation/distribution line, sum adds
-		/// up its values over the window, and sumVol adds up the volume over the window. CMF is sum
-		/// / sumVol.
+		/// up each bar's money flow volume over the window, and sumVol adds up the volume over the
+		/// window. CMF is sum / sumVol.
 		/// </summary>
 		private void ComputeStudy(CMFValue startpt)
 		{
@@ -516,7 +516,7 @@ namespace DALLEDEX.T4Chart.Studies
 					// can resume here.
 					double prevADL = sumADE;
 					sumADE = sumADE + adl;
-					sum = sum + sumADE;
+					sum = sum + adl;
 					sumVol = sumVol + point.Volume;
 
 					// Don't compute until we have enough periods to compute the value.
@@ -526,10 +526,10 @@ namespace DALLEDEX.T4Chart.Studies
 						// NaN or Infinity instead of throwing.
 						double cmf = sum / sumVol;
 						mData.AddDataPoint(new CMFValue(point.Time, cmf, sumADE, prevADL, 
-							sum - sumADE, sumVol - point.Volume, i));
+							sum - adl, sumVol - point.Volume, i));
 
 						// Drop off the beginning
-						sum = sum - ((CMFValue) mData[i - mPeriods + 1]).ACCDist;
+						sum = sum - MoneyFlowVolume(BarData[i - mPeriods + 1]);
 						// Removes the oldest bar of the window so the next bar sees a window of
 						// mPeriods.
 						sumVol = sumVol - BarData[i - mPeriods + 1].Volume;
@@ -545,6 +545,19 @@ namespace DALLEDEX.T4Chart.Studies
 			{
 				mData.EndUpdate();
 			}
+		}
+
+		/// <summary>
+		/// Money flow volume of one bar, computed the same way as in ComputeStudy.
+		/// </summary>
+		private static double MoneyFlowVolume(IBarDataPoint point)
+		{
+			double multiplier = 0;
+			if (point.High != point.Low)
+			{
+				multiplier = ((point.Close - point.Low) - (point.High - point.Close)) / (point.High - point.Low);
+			}
+			return multiplier * point.Volume;
 		}
 
 		#endregion
