@@ -356,12 +356,12 @@ namespace DALLEDEX.T4Chart.Studies.Computations
                     }
                     else if (i > mPeriods - 1)
                     {
-                        IDataSourceValue vb = mProvider.Data[i - mPeriods + 1];
+                        IDataSourceValue vb = mProvider.Data[i - mPeriods];
                         double pb = GetBarPrice(vb);
 
-                        // Net price change across the window, from its oldest bar to the current
-                        // one.
-                        double direction = p - pb;
+                        // Absolute net price change across the window, from the bar before its
+                        // oldest bar to the current one, the same span as the volatility sum.
+                        double direction = Math.Abs(p - pb);
                         double volatility = 0;
                         // Sums the absolute bar-to-bar changes across the window. j - 1 reaches
                         // index i - mPeriods, which exists because i > mPeriods - 1 here.
@@ -409,10 +409,10 @@ namespace DALLEDEX.T4Chart.Studies.Computations
                 int equalIndexFrom = 0;
                 Double smalast = 0;
                 Double cumvalue = 0;
-                if (startpt != null && equalIndexFrom >= mPeriods)
+                if (startpt != null && startpt.DataIndex >= mPeriods)
                 {
-                    equalIndexFrom = startpt.DataIndex - 1;
-                    MAValue lastma = mData[equalIndexFrom] as MAValue;
+                    equalIndexFrom = startpt.DataIndex;
+                    MAValue lastma = mData[equalIndexFrom - mPeriods] as MAValue;
                     smalast = lastma.MA;
                     cumvalue = lastma.Accum;
                 }
@@ -687,9 +687,9 @@ namespace DALLEDEX.T4Chart.Studies.Computations
             mData.BeginUpdate();
             try
             {
-                // Half period, truncated before the cast. A period of 9 gives 4.5, which is passed
-                // to ChangeType; a period of 10 gives 5.
-                int sqrtP = (int)Convert.ChangeType((mPeriods / 2.0), typeof(int));
+                // Half period, truncated before the cast. A period of 9 gives 4.5, which is
+                // truncated to 4; a period of 10 gives 5.
+                int sqrtP = (int)Convert.ChangeType(Math.Truncate(mPeriods / 2.0), typeof(int));
                 
                 // The cached LWMA pair is reused only when resuming. A full compute creates a
                 // fresh pair.
