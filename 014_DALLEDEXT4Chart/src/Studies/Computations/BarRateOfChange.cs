@@ -146,8 +146,8 @@ namespace DALLEDEX.T4Chart.Studies.Computations
                     if (periods == 0) continue;
 
                     IDataSourceValue v = mProvider.Data[i];
-                    // A period larger than i gives a negative index. The resulting exception is
-                    // caught below and ends the computation.
+                    // A period larger than i has no earlier bar, so that bar is skipped.
+                    if (periods > i) continue;
                     IDataSourceValue pv = mProvider.Data[i - periods];
                     double p = GetBarPrice(v);
                     double pp = GetBarPrice(pv);
