@@ -181,7 +181,7 @@ namespace DALLEDEX.T4Chart.Studies.Computations
                         // always 0 and its stored totals are zero.
                         double vwap = price;
                         double stddev = price - vwap;
-                        mData.AddDataPoint(new VWAPValue(bar.Time, vwap, stddev, vwapIndex, 0.0, 0.0, 0.0, i));
+                        mData.AddDataPoint(new VWAPValue(bar.Time, vwap, stddev, 0, 0.0, 0.0, 0.0, i));
 
                         cummvoprc = price * bar.Volume;
                         cummvo = bar.Volume;
