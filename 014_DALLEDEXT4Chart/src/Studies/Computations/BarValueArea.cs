@@ -81,6 +81,14 @@ namespace DALLEDEX.T4Chart.Studies.Computations
             }
 
             public DateTime TradeDate { [DebuggerHidden] get { return mTradeDate; } }
+
+            /// <summary>
+            /// Start time of the TPO interval that holds the given time.
+            /// </summary>
+            public DateTime IntervalStart(DateTime time)
+            {
+                return TPOInterval.GetIntervalTime(mTPOInterval, this.mProfileSessions, time);
+            }
             public Price? POC { [DebuggerHidden] get => poc; [DebuggerHidden] private set => poc = value; }
             public Range<Price> VA { [DebuggerHidden] get; private set; } = Range<Price>.Empty;
             public Price? POCVo { [DebuggerHidden] get => pocVo; [DebuggerHidden] private set => pocVo = value; }
@@ -548,6 +556,12 @@ namespace DALLEDEX.T4Chart.Studies.Computations
             // Get the first bar.
             IBarDataPoint firstbar = barData[start];
 
+            // Stored TPOs carry their interval start time, so the roll-back begins at the start of
+            // the first bar's interval, and TPOs are fed again from there but never from before
+            // the first bar of the series.
+            DateTime rollbackTime = firstbar != null ? mProfile.IntervalStart(firstbar.Time) : DateTime.MinValue;
+            DateTime feedTime = rollbackTime < barData[0].Time ? barData[0].Time : rollbackTime;
+
             // Build a cumulative list of TPO's in time order to add to the profile.
             List<TPO> tpos = new List<TPO>();
             foreach (TradeDateDataPoint tradedate in barData.TradeDates)
@@ -564,7 +578,7 @@ namespace DALLEDEX.T4Chart.Studies.Computations
                         foreach (TPO tpo in data)
                         {
                             // Ignore TPO's that will be rolled back to.
-                            if (firstbar == null || tpo.Time >= firstbar.Time)
+                            if (firstbar == null || tpo.Time >= feedTime)
                             {
                                 tpos.Add(tpo);
                             }
@@ -576,7 +590,7 @@ namespace DALLEDEX.T4Chart.Studies.Computations
             // If the first bar was computed, then roll things back to recompute the bar.
             if (firstbar != null)
             {
-                mProfile.RollBackTo(firstbar.Time);
+                mProfile.RollBackTo(rollbackTime);
             }
 
             // Process the data, ignore the first index set.
@@ -585,9 +599,9 @@ namespace DALLEDEX.T4Chart.Studies.Computations
             {
                 // Ignore all tpo updates until the first bar.
                 int dataindex = 0;
-                // This also skips any TPOs earlier than the start bar that came through the filter
+                // This also skips any TPOs earlier than the feed time that came through the filter
                 // above.
-                while (dataindex < tpos.Count && tpos[dataindex].Time < barData[start].Time)
+                while (dataindex < tpos.Count && tpos[dataindex].Time < feedTime)
                 {
                     dataindex++;
                 }
