@@ -155,7 +155,7 @@ namespace DALLEDEX.T4Chart.Studies.Computations
                     bars = new Range<int>(0, bars.End);
 
                 // With a negative range start, indexes before the first bar are computed as well.
-                for (int i = startidx + bars.Start; i < mProvider.Data.Count; i++)
+                for (int i = startidx + bars.Start; i < mProvider.Data.Count + Math.Max(0, bars.End); i++)
                 {
                     DateTime tm = DateTime.MinValue;
                     if (i >= 0 && i < mProvider.Data.Count)
