@@ -80,12 +80,14 @@ namespace DALLEDEX.T4Chart.Studies.Computations
             : this(source, field, periods)
         {
             mData = storage;
+            mData.DataSourceUpdated += (sender, e) => this.OnDataSourceUpdated(e);
         }
 
         public EMA(IDataProvider provider, DataField field, int periods, DataSeries storage)
         : this(provider.Data, field, periods)
         {
             mData = storage;
+            mData.DataSourceUpdated += (sender, e) => this.OnDataSourceUpdated(e);
         }
 
         #region IDataProvider Members
@@ -865,7 +867,7 @@ namespace DALLEDEX.T4Chart.Studies.Computations
                     // This is the Garman-Klass term built from the bar's high, low and close,
                     // measured against the previous close. Removing a bar later must use the
                     // identical expression, or accum drifts.
-                    double v = 0.511 * Math.Pow(u, 2.0) - 0.019 * d * c - 2.0 * h * l;
+                    double v = 0.511 * Math.Pow(u, 2.0) - 0.019 * (d * c - 2.0 * h * l) - 0.383 * Math.Pow(d, 2.0);
                     accum += v;
 
                     if (i >= mPeriods) {
@@ -891,7 +893,7 @@ namespace DALLEDEX.T4Chart.Studies.Computations
                         double lh = Math.Log(lH / lprev);
                         double ll = Math.Log(lL / lprev);
 
-                        double lv = 0.511 * Math.Pow(lu, 2.0) - 0.019 * ld * lc - 2.0 * lh * ll;
+                        double lv = 0.511 * Math.Pow(lu, 2.0) - 0.019 * (ld * lc - 2.0 * lh * ll) - 0.383 * Math.Pow(ld, 2.0);
                         accum -= lv;
                     }
                 }
@@ -908,9 +910,9 @@ namespace DALLEDEX.T4Chart.Studies.Computations
         {
             int i0 = 1;
             double accum = 0.0;
-            // Unlike the other estimators, this one multiplies by mTP inside the square root, and
-            // mAF is then applied as well.
-            double v1 = mTP / mPeriods;
+            // As with the other estimators, annualization is applied by mAF after the square
+            // root.
+            double v1 = 1.0 / mPeriods;
 
             if (startpt != null) {
                 i0 = startpt.DataIndex;
