@@ -470,11 +470,11 @@ namespace DALLEDEX.T4Chart.Studies.Computations
                         }
                         else if (i > mPeriods - 1)
                         {
-                            var srcdp2 = mSrc[i - mPeriods + 1];
+                            var srcdp2 = mSrc[i - mPeriods];
                             double srcval2 = srcdp2.Value;
-                            // Net change across the window, from its first value to the current
-                            // one, is the numerator of the efficiency ratio.
-                            double avgDelta = srcval - srcval2;
+                            // Net change across the window, from the value before its first one to
+                            // the current one, is the numerator of the efficiency ratio.
+                            double avgDelta = Math.Abs(srcval - srcval2);
                             double AMAEFratio = 0;
                             double Sigma = 0;
 
@@ -536,13 +536,13 @@ namespace DALLEDEX.T4Chart.Studies.Computations
                 double lastma = 0;
 
                 
-                // startidx is still 0 here and mPeriods is at least 0, so this condition holds
-                // only when periods is 0. In every other case the loop restarts from the first
-                // source point.
-                if (startpt != null && startidx >= mPeriods)
+                // A resume takes its state from the point before the last one, which exists once
+                // the last point lies past the seed index. In every other case the loop restarts
+                // from the first source point.
+                if (startpt != null && startpt.DataIndex >= mPeriods)
                 {
-                    startidx = startpt.DataIndex - 1;
-                    var lastMAValue = mData[startidx] as MAValue;
+                    startidx = startpt.DataIndex;
+                    var lastMAValue = mData[mData.Count - 2] as MAValue;
                     lastma = lastMAValue.MA;
                     accum = lastMAValue.Accum;
                 }
@@ -850,10 +850,8 @@ namespace DALLEDEX.T4Chart.Studies.Computations
                 {
                     // initialize both LWMA - periods & periods/2
                     lwma = new MovingAverage(mSrc, MAType.LWMA, mPeriods);
-                    // The half-period is rounded, so with n 9 it uses 5, because Math.Round
-                    // defaults to banker's rounding and rounds 4.5 up only when 5 is the even
-                    // neighbor. With n 5, 2.5 rounds to 2.
-                    lwma_half = new MovingAverage(mSrc, MAType.LWMA, (int)(Math.Round((double)mPeriods / 2, 0)));
+                    // The half-period is truncated, so with n 9 it uses 4 and with n 11 it uses 5.
+                    lwma_half = new MovingAverage(mSrc, MAType.LWMA, mPeriods / 2);
 
                     mState = new MovingAverage[] { lwma, lwma_half };
 
@@ -868,10 +866,9 @@ namespace DALLEDEX.T4Chart.Studies.Computations
                 // index i maps to lwma.Data index i-(n-1). The half series is aligned the same way
                 // with its own offset.
                 int lwma_offset = mPeriods - 1;
-                // This is written as n - half - 1, which does not equal the half series' own lag
-                // of half - 1. The index read from lwma_half.Data depends on this arithmetic, so
-                // change the two together.
-                int lwma_half_offset = mPeriods - (int)(Math.Round((double)mPeriods / 2, 0)) - 1;
+                // This is the half series' own lag of half - 1. The index read from
+                // lwma_half.Data depends on this arithmetic, so change the two together.
+                int lwma_half_offset = mPeriods / 2 - 1;
                 // The final smoothing length is sqrt(n), rounded. With n 16 it is 4, giving
                 // weights 4,3,2,1 over a denominator of 10.
                 int periodForSQMA = (int)(Math.Round(Math.Sqrt(mPeriods), 0));
