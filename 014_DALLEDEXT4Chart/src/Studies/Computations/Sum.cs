@@ -58,12 +58,13 @@ namespace DALLEDEX.T4Chart.Studies.Computations
     }
     /// <summary>
     /// The chained constructor already subscribed to the default series. The storage series
-    /// assigned here has no subscription, so its updates are not forwarded to DataSourceUpdated.
+    /// assigned here is subscribed as well, so its updates are forwarded to DataSourceUpdated.
     /// </summary>
     public Sum(IDataProvider provider, DataField field, int periods, DataSeries storage) :
       this(provider, field, periods)
     {
       mData = storage;
+      mData.DataSourceUpdated += (sender, e) => OnDataSourceUpdated(e);
     }
 
     void OnDataSourceUpdated(DataSeriesUpdatedEventArgs e)
