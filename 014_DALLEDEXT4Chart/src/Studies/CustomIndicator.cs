@@ -172,11 +172,13 @@ namespace DALLEDEX.T4Chart.Studies
                 if (start is double && end is double)
                 {
                     // fixed min max range
-                    mValueScale.ScaleOptions.BehaviorOptions |= ScaleBehavior.ScaleTight;
+                    if (mValueScale != null)
+                        mValueScale.ScaleOptions.BehaviorOptions |= ScaleBehavior.ScaleTight;
                     return new Range<double>((double)start, (double)end);
                 }
 
-                mValueScale.ScaleOptions.BehaviorOptions &= ~ScaleBehavior.ScaleTight;
+                if (mValueScale != null)
+                    mValueScale.ScaleOptions.BehaviorOptions &= ~ScaleBehavior.ScaleTight;
                 // An empty visible range or an empty series yields a default range rather than
                 // Range<double>.Empty.
                 if (range.IsEmpty || CUSDataSeries.Count == 0)
@@ -396,11 +398,11 @@ namespace DALLEDEX.T4Chart.Studies
                             case ChartPlotType.LimitLine:
                                 {
                                     // A limit line takes only the last item's value of the field,
-                                    // so it is drawn at a single level. This plot reads Colors[0]
-                                    // directly, so it relies on the script giving at least one
-                                    // color.
+                                    // so it is drawn at a single level. The colour is Colors[0],
+                                    // falling back to black.
                                     NumValue limitValue = new NumValue((double?)indicatorfield.GetFieldValue(CUSDataSeries.GetLastItem()));
-                                    DrawLimitLine(p, limitValue, cfg.LineWeight, cfg.Colors[0], cfg.LineStyle);
+                                    ColorValueRef limitcolor = cfg.Colors.Count > 0 ? cfg.Colors[0] : new ColorValue(Color.Black);
+                                    DrawLimitLine(p, limitValue, cfg.LineWeight, limitcolor, cfg.LineStyle);
                                 }
                                 break;
                             case ChartPlotType.RangeMarkers:
