@@ -269,8 +269,9 @@ namespace DALLEDEX.T4Chart.Studies
                                 // Limit lines use only the value of the last item in the series,
                                 // so the line is horizontal at that value.
                                 var val = new NumValue((double?)datafield.GetFieldValue(CUSDataSeries.GetLastItem()));
-                                // The colour is taken from Colors[0] with no fallback.
-                                DrawLimitLine(p, val, plot.LineWeight, plot.Colors[0], plot.LineStyle);
+                                // The colour is taken from Colors[0], falling back to black.
+                                var color = plot.Colors.Count > 0 ? plot.Colors[0] : new ColorValue(Color.Black);
+                                DrawLimitLine(p, val, plot.LineWeight, color, plot.LineStyle);
                             } break;
 
                             case ChartPlotType.RangeMarkers:
