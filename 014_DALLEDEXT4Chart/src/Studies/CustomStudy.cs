@@ -222,15 +222,12 @@ namespace DALLEDEX.T4Chart.Studies
         /// </summary>
         protected override void OnUpdateStudy()
         {
-            if (CUS == null)
+            if (CUS == null || CUS.Interpreter.ConfigUpdated)
             {
                 OnRecomputeStudy();
                 return;
             }
             CUS.Update();
-            // The flag is cleared after the update so a parameter change does not trigger a
-            // recompute again.
-            CUS.Interpreter.ConfigUpdated = false;
         }
 
         protected override void OnRecomputeStudy()
@@ -692,7 +689,7 @@ namespace DALLEDEX.T4Chart.Studies
 
                     // When the study is on a coarser interval than the chart, its last value is
                     // held flat up to the chart's last bar.
-                    if (!BarInterval.Equals(p.ChartInterval) && p.LastBarTime > lastpoint.Time)
+                    if (!BarInterval.Equals(p.ChartInterval) && p.LastBarTime > lastpoint.Time && ((double?)field.GetFieldValue(lastpoint)).HasValue)
                     {
                         //enloarge last cus point to chart edge
                         int index = -1;
@@ -730,8 +727,8 @@ namespace DALLEDEX.T4Chart.Studies
                             pen = p.GC.GetPen(color.Value, weight, style);
                         int lpos = (int)Math.Round(p.TimeScale.GetTimePosition(lastpoint.Time), 0) + plotoffset;
                         int cpos = (int)Math.Round(p.TimeScale.GetTimePosition(p.LastBarTime), 0) + plotoffset;
-                        // A direct cast from the field value, so a null last value throws here.
-                        // This block has no try around it.
+                        // A direct cast from the field value. The enclosing check skips a null
+                        // last value, as this block has no try around it.
                         double value = (double)field.GetFieldValue(lastpoint);
                         int valpos = (int)Math.Round(p.ValueScale.ValuePosition(value), 0);
                         p.Graphics.DrawLine(pen, lpos, valpos, cpos, valpos);
@@ -831,7 +828,7 @@ namespace DALLEDEX.T4Chart.Studies
                 }
 
                 // Extends the last value flat to the chart's last bar, as in DrawLinePlot.
-                if (!BarInterval.Equals(p.ChartInterval) && p.LastBarTime > lastpt.Time)
+                if (!BarInterval.Equals(p.ChartInterval) && p.LastBarTime > lastpt.Time && ((double?)field.GetFieldValue(lastpt)).HasValue)
                 {
                     //enloarge last cus point to chart edge
                     int index = -1;
