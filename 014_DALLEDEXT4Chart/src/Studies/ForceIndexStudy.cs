@@ -69,13 +69,13 @@ namespace DALLEDEX.T4Chart.Studies
         public ForceIndexStudy(ChartPanel chart, BarInterval interval, IMarket market, string restoreID)
             : base(chart, interval, market, restoreID, "FORCE")
         {
-            // Changes to the raw force series are passed on to this provider's own listeners.
-            mData.DataSourceUpdated += (sender, e) => OnDataSourceUpdated(e);
+            // Changes to the smoothed force series are passed on to this provider's own listeners.
+            mEMAData.DataSourceUpdated += (sender, e) => OnDataSourceUpdated(e);
         }
 
         public ForceIndexStudy(BarDataSeries series) : base(series)
         {
-            mData.DataSourceUpdated += (sender, e) => OnDataSourceUpdated(e);
+            mEMAData.DataSourceUpdated += (sender, e) => OnDataSourceUpdated(e);
         }
 
         private void OnDataSourceUpdated(DataSeriesUpdatedEventArgs e)
