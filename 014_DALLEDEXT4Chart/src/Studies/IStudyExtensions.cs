@@ -325,6 +325,7 @@ namespace DALLEDEX.T4Chart.Studies
 				using (new DisposableCollection())
 				{
 					var lastitem = data.GetLastItem();
+					var xoffset = (int)Math.Round(offset * p.TimeScale.IntervalSize, 0);
 					if (p.IsBuffered)
 					{
 						foreach (IDataSourceValue dp in data.GetPointsBetween(p.PlotRange))
@@ -333,7 +334,7 @@ namespace DALLEDEX.T4Chart.Studies
 							// comparison in the line plot; the unbuffered pass draws it.
 							if (dp == lastitem)
 								break;
-							var xpos = (int)Math.Round(p.TimeScale.GetTimePosition(dp.Time), 0);
+							var xpos = (int)Math.Round(p.TimeScale.GetTimePosition(dp.Time), 0) + xoffset;
 							var val1 = field.GetFieldValue(dp);
 							if (val1 != null)
 							{
@@ -350,7 +351,7 @@ namespace DALLEDEX.T4Chart.Studies
 						var itemp = new TimeRange(lastitem.Time, lastitem.Time);
 						if (p.PlotRange.Intersects(itemp))
 						{
-							var xpos = (int)Math.Round(p.TimeScale.GetTimePosition(lastitem.Time), 0);
+							var xpos = (int)Math.Round(p.TimeScale.GetTimePosition(lastitem.Time), 0) + xoffset;
 							var val1 = field.GetFieldValue(lastitem);
 							if (val1 != null)
 							{
