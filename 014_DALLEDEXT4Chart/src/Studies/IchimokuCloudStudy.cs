@@ -135,10 +135,10 @@ namespace DALLEDEX.T4Chart.Studies {
         private Color mLeadSpanALineColor = Color.Green;
         private Color mLeadSpanBLineColor = Color.Red;
         /// <summary>
-        /// This colour is built by name from the string shown, and the same string is the declared
-        /// default for LagSpanLineColor.
+        /// This colour is built from the components of the string shown, and the same string is
+        /// the declared default for LagSpanLineColor.
         /// </summary>
-        private Color mLagSpanLineColor = Color.FromName("0x2E6900");
+        private Color mLagSpanLineColor = Color.FromArgb(0x2E, 0x69, 0x00);
         private int mLagSpanLineThickness = 2;
         /// <summary>
         /// Gets/Sets the number of periods to use for the conversion line calculation.
@@ -293,10 +293,10 @@ namespace DALLEDEX.T4Chart.Studies {
                 // Find the lead spans
                 var ts = Chart.GetTimeScale();
                 // The lead spans are plotted shifted forward by the base periods, so the hovered
-                // bar's time index is moved ahead by that many slots before looking up span A and
-                // span B; the result can lie past the last bar, which is why the time scale is
-                // used rather than the bar series.
-                var tidx = (int)Math.Round(ts.GetTimeIndex(time), 0) + mBasePeriods;
+                // bar's time index is moved back by that many slots before looking up span A and
+                // span B; the hovered time can lie past the last bar, which is why the time scale
+                // is used rather than the bar series.
+                var tidx = (int)Math.Round(ts.GetTimeIndex(time), 0) - mBasePeriods;
                 var timeB = ts.GetIndexTime(tidx);
                 leadBValue = mLeadB.Data.GetNearestItem(timeB) as HighLowAvg.HLAValue;
                 leadAValue = mData.GetNearestItem(timeB);
