@@ -281,9 +281,10 @@ namespace DALLEDEX.T4Chart.Studies
         }
         protected override void OnResetStudy()
         {
-            // Only the output series is cleared. The moving-average object is kept and is replaced
-            // on the next recompute.
+            // The output series is cleared and the moving-average object is dropped, so the next
+            // update rebuilds and fully computes it.
             mData.Clear();
+            mMA = null;
         }
         #endregion
 
