@@ -432,10 +432,10 @@ namespace DALLEDEX.T4Chart.Studies
 		#region IDataProvider Members
 
 		/// <summary>
-		/// Describes fields with the moving average's definition, although Data publishes mData,
-		/// the raw VWAP series.
+		/// Describes fields with the VWAP definition, matching mData, the raw VWAP series
+		/// published by Data.
 		/// </summary>
-		public DataDefinition DataDefinition => MovingAverage.DataDef;
+		public DataDefinition DataDefinition => BarVWAP.DataDef;
 
 		public IDataSource Data => mData;
 
