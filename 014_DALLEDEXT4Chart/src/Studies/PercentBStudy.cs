@@ -456,6 +456,7 @@ namespace DALLEDEX.T4Chart.Studies
 									int py1 = (int)System.Math.Round(p.ValueScale.ValuePosition(i.Value), 0);
 
 									p.Graphics.DrawLine(line, px0, py0, px1, py1);
+									this.RegisterObjectRegion(new LineRegion(px0, py0, px1, py1));
 									last = i;
 								}
 							}
