@@ -506,6 +506,8 @@ namespace DALLEDEX.T4Chart.Studies
                 this.mPctDiff.ReCompute();
                 this.mPPOEMA.ReCompute();
                 this.mPPOSigDiff.ReCompute();
+
+                this.BuildCombinedDataSource();
             }
             else
             {
@@ -541,6 +543,14 @@ namespace DALLEDEX.T4Chart.Studies
             this.mPPOEMA.ReCompute();
             this.mPPOSigDiff.ReCompute();
 
+            this.BuildCombinedDataSource();
+        }
+
+        /// <summary>
+        /// Builds the combined data source that DataDefinition and Data read from.
+        /// </summary>
+        private void BuildCombinedDataSource()
+        {
             DataDefinition ppodef = new DataDefinition("Difference", typeof(Difference.DiffValue));
             ppodef.AddDataField(new DataField<Difference.DiffValue, double>("Diff", val => val.Difference, isvisible: true, format: "{0:N2}"));
             DataDefinition emadef = new DataDefinition("Signal", typeof(DALLEDEX.T4Chart.Studies.Computations.EMA.EMAValue));
