@@ -470,6 +470,8 @@ namespace DALLEDEX.T4Chart.Studies
 				mPctDiff.ReCompute();
 				mPVOEMA.ReCompute();
 				mPVOSigDiff.ReCompute();
+
+				this.BuildCombinedDataSource();
 			}
 			else
 			{
@@ -505,6 +507,14 @@ namespace DALLEDEX.T4Chart.Studies
 			mPVOEMA.ReCompute();
 			mPVOSigDiff.ReCompute();
 
+			this.BuildCombinedDataSource();
+		}
+
+		/// <summary>
+		/// Builds the combined data source that DataDefinition and Data read from.
+		/// </summary>
+		private void BuildCombinedDataSource()
+		{
 			// create the PVO data definition
 			DataDefinition pvodef = new DataDefinition("Difference", typeof (PVO.DiffValue));
 			pvodef.AddDataField(new DataField<PVO.DiffValue, double>("Diff", (v) => v.Difference, true, "{0:N2}", false, true));
