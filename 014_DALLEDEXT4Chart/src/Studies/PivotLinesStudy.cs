@@ -252,7 +252,8 @@ namespace DALLEDEX.T4Chart.Studies
 
 					// first check data
 					if (pt.EndTime != null &&
-						(p.PlotRange.Contains(pt.Time) || p.PlotRange.Contains(pt.EndTime.Value)))
+						(p.PlotRange.Contains(pt.Time) || p.PlotRange.Contains(pt.EndTime.Value) ||
+						 (pt.Time < p.PlotRange.StartTime && pt.EndTime.Value > p.PlotRange.EndTime)))
 					{
 						var value = (int)Math.Round(p.ValueScale.ValuePosition((double) pt.Value), 0);
 						var stime = (int)Math.Round(p.TimeScale.GetTimePosition(pt.Time), 0);
@@ -360,7 +361,7 @@ namespace DALLEDEX.T4Chart.Studies
 					// Clear is only ever the starting state after two equal closes. Leaving it for
 					// a real direction records no pivot, because no direction was established
 					// before it.
-					if (dir != PivotDirection.Clear && dir != pivotDir)
+					if (pivotDir != PivotDirection.Clear && dir != PivotDirection.Clear && dir != pivotDir)
 					{
 						// A pivot sits at the previous close, pt1.Close, but starts at pt2.Time,
 						// the bar that showed the reversal. It keeps the direction that was
