@@ -514,14 +514,16 @@ namespace DALLEDEX.T4Chart.Studies
             set
             {
                 // Floor2 is never stored. It is turned into Floor with one level of 0.3 midpoints,
-                // so the getter never returns Floor2. This branch calls neither RecomputeStudy nor
-                // OnConfigChanged.
+                // so the getter never returns Floor2. This branch always recomputes and notifies
+                // the configuration.
                 if (value == ComputationMethod.Floor2)
                 {
                     mMethod = ComputationMethod.Floor;
                     mDisplayMidpoints = true;
                     mMidLevels = 1;
                     mMidMethod = MidComputationMethod.Mid03;
+                    RecomputeStudy();
+                    OnConfigChanged();
                 }
                 else
                 {
