@@ -439,6 +439,8 @@ namespace DALLEDEX.T4Chart.Studies
 			{
 				// Starts at the second bar so BarData[i - 1] always exists.
 				int startidx = 1;
+				while ((startidx < BarData.Count) && (BarData[startidx].Time < startpt))
+					startidx++;
 
 				// Update the data
 				for (int i = startidx; i < BarData.Count; i++)
@@ -554,6 +556,8 @@ namespace DALLEDEX.T4Chart.Studies
 						}
 					}
 				}
+
+				mLastUpdateBarTime = BarData[BarData.Count - 1].Time;
 			}
 			catch (Exception e)
 			{
