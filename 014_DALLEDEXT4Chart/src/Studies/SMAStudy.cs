@@ -240,7 +240,7 @@ namespace DALLEDEX.T4Chart.Studies
 				// bar is the one computed two bars earlier, so the loop steps back twice.
 				if (Offset > 0)
 				{
-					for (int ii = 0; ii < Offset; ii++)
+					for (int ii = 0; ii < Offset && mav != null; ii++)
 					{
 						mav = mMA.Data.GetPreceedingItem(mav.Time) as BarMovingAverage.MAValue;
 					}
@@ -249,7 +249,7 @@ namespace DALLEDEX.T4Chart.Studies
 				{
 					// A negative offset walks forward instead. With Offset = -3, the value comes
 					// from three bars later.
-					for (int ii = 0; ii > Offset; ii--)
+					for (int ii = 0; ii > Offset && mav != null; ii--)
 					{
 						mav = mMA.Data.GetNextItem(mav.Time) as BarMovingAverage.MAValue;
 					}
@@ -259,6 +259,11 @@ namespace DALLEDEX.T4Chart.Studies
 			{
 				mav = mMA.Data.GetLastItem() as BarMovingAverage.MAValue;
 			}
+
+            if (mav == null)
+            {
+                return new Summary(SummaryIcon.Line, StudyName, LineColor);
+            }
 
             if (DisplayMASummary)
             {
