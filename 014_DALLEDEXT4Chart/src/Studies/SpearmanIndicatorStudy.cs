@@ -75,7 +75,7 @@ namespace DALLEDEX.T4Chart.Studies
             }
         }
 
-        private int mPeriods = 10;
+        private int mPeriods = 14;
         private Color mLineColor = Color.Blue;
         private int mLineThickness = 1;
         private readonly DataSeries mData = new DataSeries();
