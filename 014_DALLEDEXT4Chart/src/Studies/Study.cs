@@ -726,13 +726,13 @@ namespace DALLEDEX.T4Chart.Studies
 				IBarDataPoint prev = this.BarData.GetPreceedingItem(pt.Time);
 				if (prev != null)
 				{
-					// Rising closes map to CandlestickType.Falling here, which is the reverse of
-					// GetRisingOrFallingColor; callers depend on this exact mapping.
-					return (pt.Close >= prev.Close) ? CandlestickType.Falling : CandlestickType.Rising;
+					// Rising closes map to CandlestickType.Rising here, matching
+					// GetRisingOrFallingColor.
+					return (pt.Close >= prev.Close) ? CandlestickType.Rising : CandlestickType.Falling;
 				}
-				else return (pt.Close >= pt.Open) ? CandlestickType.Falling : CandlestickType.Rising;
+				else return (pt.Close >= pt.Open) ? CandlestickType.Rising : CandlestickType.Falling;
         	}
-        	else return (pt.Close >= pt.Open) ? CandlestickType.Falling : CandlestickType.Rising;
+        	else return (pt.Close >= pt.Open) ? CandlestickType.Rising : CandlestickType.Falling;
         }
 
         /// <summary>
