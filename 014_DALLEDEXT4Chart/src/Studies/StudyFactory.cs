@@ -71,6 +71,8 @@ namespace DALLEDEX.T4Chart.Studies
             if (study != null) {
 				// Now set defaults.
 				MultiDefaultValueFilter mf = new MultiDefaultValueFilter(
+					panel == null ?
+					new DALLEDEX.T4Grid.Configuration.IDefaultValueFilter[] { new ChartTypeDefaultValueFilter(ChartType.BarChart) } :
 					new DALLEDEX.T4Grid.Configuration.IDefaultValueFilter[] {
 					                                                	new DALLEDEX.T4Grid.Configuration.DisplayThemeDefaultValueFilter(panel.Chart.ChartProperties.DisplayTheme),
 					                                                	new ChartTypeDefaultValueFilter(panel == null ? ChartType.BarChart : panel.Chart.BarInterval.ChartType)
