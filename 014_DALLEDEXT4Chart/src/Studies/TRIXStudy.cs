@@ -95,9 +95,9 @@ namespace DALLEDEX.T4Chart.Studies {
         [DefaultValue("")]
         [DefaultOverridable(false)]
         public string Label {
-            // Reads back the effective name, so an empty label shows the generated TRIX(n,m) name
-            // rather than an empty string.
-            get { return StudyName; }
+            // Reads back the custom label only; an empty label leaves StudyName to show the
+            // generated TRIX(n,m) name.
+            get { return CustomLabel; }
             set { 
                 CustomLabel = value;
             }
