@@ -321,9 +321,10 @@ namespace DALLEDEX.T4Chart.Studies
         /// <summary> Called to reset all cached elements for this study (Eg. on a chart data scroll) </summary>
         protected override void OnResetStudy()
         {
-            // Only the cached series is cleared; mVWAP is kept, so the next update calls Update on
-            // it rather than ReCompute.
+            // The cached series is cleared and mVWAP dropped, so the next update rebuilds it with
+            // ReCompute rather than calling Update.
             mData.Clear();
+            mVWAP = null;
         }
 
         #endregion Implemented Members
