@@ -535,7 +535,7 @@ namespace DALLEDEX.T4Chart.Studies
                     // The buffered pass draws only the confirmed segments and stops before the
                     // provisional last point; the unbuffered pass draws just the last segment,
                     // which can move as new bars arrive.
-                    if ( !p.IsBuffered )
+                    if ( p.IsBuffered )
                     {
                         foreach ( var end in mData.PointsBetween( p.PlotRange ) )
                         {
