@@ -136,10 +136,10 @@ namespace DALLEDEX.T4Chart
         /// </summary>
         public ChartRegion GetPointRegion(PointF pt)
         {
-            // Anything inside the bounding rectangle is classed here before the scale and button
-            // rectangles are tested, so a button placed inside that rectangle would never be
-            // reported.
-            if (mChartLayout.BoundingRect.Contains(pt))
+            // Points inside the bounding rectangle are classed here unless they fall on a scale
+            // button, which the later tests report.
+            if (mChartLayout.BoundingRect.Contains(pt) && !mChartLayout.ScaleResetButtonRect.Contains(pt)
+                && !mChartLayout.PriceScaleAutoToggleRect.Contains(pt))
             {
                 // The bid and offer margins are tested before the plot area because they lie
                 // inside the bounding rectangle; an empty margin rectangle is skipped so it cannot
