@@ -152,7 +152,7 @@ namespace DALLEDEX.T4Chart.UserObjects
         {
             // More data is needed when no VWAP exists yet, or when the loaded series starts after
             // the anchor time, since the average must begin at the anchor bar.
-            if (mVWAP == null || mVWAP.Data.GetFirstItem().Time > Points[0].Time)
+            if (mVWAP == null || (mVWAP.Data.Count > 0 && mVWAP.Data.GetFirstItem().Time > Points[0].Time))
                 return true;
             return false;
         }
