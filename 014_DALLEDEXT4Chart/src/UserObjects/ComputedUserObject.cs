@@ -54,10 +54,12 @@ internal abstract class ComputedUserObject : UserObject, IComputed
     public override void Dispose()
     {
         base.Dispose();
-        // Only the event is unhooked here; the provider itself is not disposed.
+        // The event is unhooked and the provider itself is disposed.
         if (mDataProvider != null)
         {
             mDataProvider.DataSourceUpdated -= mDataProvider_DataSeriesUpdated;
+            mDataProvider.Dispose();
+            mDataProvider = null;
         }
     }
 
