@@ -154,8 +154,10 @@ internal class FanLines : UserObject, IConfigurable
             if (ObjectState == ObjectState.Selected || ObjectState == ObjectState.GroupSelected ||
                 ObjectState == ObjectState.Highlighted)
             {
-                var h1 = new ObjectHandle(new Point(xOn, yOn), Handle.Start);
-                var h2 = new ObjectHandle(new Point(xOff, yOff), Handle.End);
+                // Start moves Points[0] and End Points[1], so each id goes to the handle drawn at
+                // that anchor.
+                var h1 = new ObjectHandle(new Point(xOn, yOn), as1 ? Handle.Start : Handle.End);
+                var h2 = new ObjectHandle(new Point(xOff, yOff), as1 ? Handle.End : Handle.Start);
 
                 h1.PaintHandle(p.Graphics, ObjectState);
                 h2.PaintHandle(p.Graphics, ObjectState);
