@@ -177,15 +177,15 @@ namespace DALLEDEX.T4Chart.UserObjects
                 // Add an object to mark the bar count/points:
                 var pt3 = new PointF(topleft.X, topleft.Y);
                 var pt4 = new PointF(topleft.X, btmright.Y);
-                // The left and right edges become line handles with ids 1 and 2. OnMoveHandle
-                // relies on these ids to choose which anchor point to move.
-                IObjectHandle ohc = new ObjectHandleLine(topleft.X, topleft.Y, topleft.X, btmright.Y, 1);
+                // The left and right edges become line handles; OnMoveHandle moves Points[0] for id
+                // 1 and Points[1] for id 2, so each edge takes the id of the anchor it stands for.
+                IObjectHandle ohc = new ObjectHandleLine(topleft.X, topleft.Y, topleft.X, btmright.Y, Points[0].Time > Points[1].Time ? 2 : 1);
                 RegisterObjectHandle(ohc);
                 RegisterObjectRegion(new LineFRegion(pt3, pt4));
 
                 pt3 = new PointF(btmright.X, topleft.Y);
                 pt4 = new PointF(btmright.X, btmright.Y);
-                IObjectHandle ohc2 = new ObjectHandleLine(btmright.X, topleft.Y, btmright.X, btmright.Y, 2);
+                IObjectHandle ohc2 = new ObjectHandleLine(btmright.X, topleft.Y, btmright.X, btmright.Y, Points[0].Time > Points[1].Time ? 1 : 2);
                 RegisterObjectHandle(ohc2);
                 RegisterObjectRegion(new LineFRegion(pt3, pt4));
 
