@@ -299,10 +299,10 @@ namespace DALLEDEX.T4Chart.UserObjects
                             // Ids 1 and 2 must match the cases in OnMoveHandle: 1 moves Points[0]
                             // and 2 moves Points[1], even though pt1 and pt2 may have been swapped
                             // for drawing.
-                            IObjectHandle ohStart = new ObjectHandle(p1, 1);
+                            IObjectHandle ohStart = new ObjectHandle(GetAnchorPointPosition(Points[0]), 1);
                             ohStart.PaintHandle(p.Graphics, ObjectState);
                            
-                            IObjectHandle ohEnd = new ObjectHandle(p2, 2);
+                            IObjectHandle ohEnd = new ObjectHandle(GetAnchorPointPosition(Points[1]), 2);
                             ohEnd.PaintHandle(p.Graphics, ObjectState);
 
                             // register the handles.
