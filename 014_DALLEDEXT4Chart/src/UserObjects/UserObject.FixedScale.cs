@@ -276,13 +276,13 @@ namespace DALLEDEX.T4Chart.UserObjects
 		{
             mDivisions.Clear();
 			// Whitespace around the tokens is tolerated by Double.Parse. Values are percentages
-			// parsed with the current culture, so "38.2" is stored as 0.382.
+			// parsed with the invariant culture, so "38.2" is stored as 0.382.
 			string [] toks = mCustomDivs.Split( new char[] {','} );
 			foreach ( string tok in toks )
 			{
 				try
 				{
-				    double val = Double.Parse( tok );
+				    double val = Double.Parse( tok, System.Globalization.CultureInfo.InvariantCulture );
                     mDivisions.Add( val / 100 );
 				} catch
 				{
