@@ -336,11 +336,11 @@ namespace DALLEDEX.T4Chart.Util
             }
             else if (alignment == AnchorAlignment.MiddleLeft)
             {
-                layoutrect = new RectangleF(anchorpt.X, anchorpt.Y + size.Height / 2, size.Width, size.Height);
+                layoutrect = new RectangleF(anchorpt.X, anchorpt.Y - size.Height / 2, size.Width, size.Height);
             }
             else if (alignment == AnchorAlignment.MiddleRight)
             {
-                layoutrect = new RectangleF(anchorpt.X - size.Width, anchorpt.Y + size.Height / 2, size.Width,
+                layoutrect = new RectangleF(anchorpt.X - size.Width, anchorpt.Y - size.Height / 2, size.Width,
                     size.Height);
             }
 
