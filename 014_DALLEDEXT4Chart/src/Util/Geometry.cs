@@ -356,12 +356,12 @@ namespace DALLEDEX.T4Chart.Util
             }
             
             // These become the parameters of the crossing point along A and along B. The test
-            // below accepts when either one lies strictly between 0 and 1.
+            // below accepts when both lie strictly between 0 and 1.
             numerator_a /= denominator;
             numerator_b /= denominator;
         
             // if we cast these lines infinitely in both directions, they may intersect here:
-            if ((numerator_a > 0 && numerator_a < 1) || (numerator_b > 0 && numerator_b < 1))
+            if ((numerator_a > 0 && numerator_a < 1) && (numerator_b > 0 && numerator_b < 1))
                 return true;
                         
             return false;
