@@ -753,8 +753,8 @@ namespace DALLEDEX.T4Controls.Chart.Markets
             lock (mSyncLock)
             {
                 // Waits in a loop because PulseAll can come from either list. Only the condition
-                // on both lists ends the wait.
-                while (!mContract.OutrightMarkets.Complete || !mContract.ExpiredOutrightMarkets.Complete)
+                // on the monitored lists ends the wait.
+                while (!mContract.OutrightMarkets.Complete || (mContract.ContractType == ContractType.Expired && !mContract.ExpiredOutrightMarkets.Complete))
                 {
                     Tracing.InfoTrace("ContractExpiryMarket.BeginInitialize(), Waiting for markets to load.");
                     System.Threading.Monitor.Wait(mSyncLock);
