@@ -192,8 +192,10 @@ namespace DALLEDEX.T4Controls.Chart.Markets.Util
                     }
                 }
                 // if there is a period left over, use the base market to cover this period
-                if(start < mExpiryDateRange.EndDate && base_market != null)
+                if(start <= mExpiryDateRange.EndDate && base_market != null)
                     base_market.ActiveDates = new DateRange(start, mExpiryDateRange.EndDate);
+                else if (base_market != null)
+                    mMarkets.Remove(base_market);   // no period left for the base market
                 // now that we're done, resort based on start date ascending
                 mMarkets.Sort((x,y) => x.ActiveDates.StartDate.CompareTo(y.ActiveDates.StartDate));
             }
