@@ -88,8 +88,6 @@ namespace DALLEDEX.T4Controls.Controls
 
         protected override void Dispose(bool disposing)
         {
-            base.Dispose(disposing);
-
             if (disposing)
             {
                 if (!IsDisposed)
@@ -103,6 +101,8 @@ namespace DALLEDEX.T4Controls.Controls
                     }
                 }
             }
+
+            base.Dispose(disposing);
         }
 
         #endregion
@@ -238,6 +238,12 @@ namespace DALLEDEX.T4Controls.Controls
             if (item != null)
             {
                 mTabItems.Remove(item);
+                if (item == mSelectedTab)
+                {
+                    mSelectedTab = null;
+                    tabpos = null;
+                    CheckScrollLimits();
+                }
             }
             RestoreScrollPosition(tabpos);
 
@@ -248,6 +254,12 @@ namespace DALLEDEX.T4Controls.Controls
         {
             var tabpos = SaveScrollPosition(mSelectedTab);
             mTabItems.Remove(item);
+            if (item != null && item == mSelectedTab)
+            {
+                mSelectedTab = null;
+                tabpos = null;
+                CheckScrollLimits();
+            }
             RestoreScrollPosition(tabpos);
 
             Refresh();
@@ -338,6 +350,7 @@ namespace DALLEDEX.T4Controls.Controls
         public void ClearTabs()
         {
             mTabItems.Clear();
+            mSelectedTab = null;
             mScrollPosition = 0;
             Refresh();
         }
