@@ -109,9 +109,9 @@ namespace DALLEDEX.T4Controls.ForwardCurves.Chart
                 return null;
             }
 
-            // Measures from the plot start, the top of the range, while GetPricePosition measures
-            // from the plot end. The two are not exact inverses.
-            var ticks = ((pos - this.PlotRange.Start) / (decimal)this.IntervalSize);
+            // Measures from the plot end, the bottom of the range, as GetPricePosition does, and
+            // adds the scale start.
+            var ticks = ((this.PlotRange.End - pos) / (decimal)this.IntervalSize) + this.ScalePriceRange.Start.ToIncrements(this.Market);
             var price = Price.FromIncrements(this.Market, ticks);
 
             if (roundToNearest)
