@@ -55,8 +55,7 @@ namespace DALLEDEX.T4Controls.ForwardCurves.Chart
             PlotRange = plotRange;
 
             // An empty data range falls back to 0..100, but the compute methods read
-            // DataValueRange and ScaleValueRange rather than this local, so the fallback does not
-            // reach them.
+            // DataValueRange rather than this local, so the fallback does not reach them.
             if (valueRange.IsEmpty)
                 valueRange = Range.Of(0m, 100m);
 
@@ -138,9 +137,9 @@ namespace DALLEDEX.T4Controls.ForwardCurves.Chart
                 var dl = Math.Abs(lc - le);
                 decimal v;
                 if (PlotRange.IsNormal)
-                    v = ScaleValueRange.Start + (decimal)Math.Pow(10, dl / dp * (PlotRange.End - pos));
+                    v = ScaleValueRange.Start * (decimal)Math.Pow(10, dl / dp * (PlotRange.End - pos));
                 else
-                    v = ScaleValueRange.Start + (decimal)Math.Pow(10, dl / dp * (PlotRange.Start - pos));
+                    v = ScaleValueRange.Start * (decimal)Math.Pow(10, dl / dp * (pos - PlotRange.Start));
                 return v;
             }
             // end-logarithmic
@@ -152,7 +151,7 @@ namespace DALLEDEX.T4Controls.ForwardCurves.Chart
                 if (PlotRange.IsNormal)
                     v = ScaleValueRange.Start + dv / dp * (PlotRange.End - pos);
                 else
-                    v = ScaleValueRange.Start + dv / dp * (PlotRange.Start - pos);
+                    v = ScaleValueRange.Start + dv / dp * (pos - PlotRange.Start);
                 return v;
             }
         }
@@ -373,9 +372,9 @@ namespace DALLEDEX.T4Controls.ForwardCurves.Chart
 
         private void ComputeLogScale()
         {
-            // Log scale reads the previous ScaleValueRange; a range not wholly positive falls back
+            // Log scale reads the data range; a range not wholly positive falls back
             // to 0.1..1.
-            if (ScaleValueRange.Start <= 0 || ScaleValueRange.End <= 0)
+            if (DataValueRange.Start <= 0 || DataValueRange.End <= 0)
             {
                 ScaleValueRange = new Range<decimal>(0.1m, 1);
                 ScaleMajorUnit = 10m;
@@ -385,8 +384,8 @@ namespace DALLEDEX.T4Controls.ForwardCurves.Chart
             {
                 // determine "best" max and min values
                 double rmax = 1, rmin = 0.1;
-                double startValue = (double)(ScaleValueRange.Start == 0 ? 1 : ScaleValueRange.Start);
-                double endValue = (double)ScaleValueRange.End;
+                double startValue = (double)(DataValueRange.Start == 0 ? 1 : DataValueRange.Start);
+                double endValue = (double)DataValueRange.End;
                 if (Options.FixedMinimum.HasValue && Options.FixedMinimum.Value > 0)
                     startValue = Options.FixedMinimum.Value;
                 if (Options.FixedMaximum.HasValue)
