@@ -862,9 +862,8 @@ namespace DALLEDEX.T4Controls.ForwardCurves
             if(poDepth.Mode != mPrevMode)
             {
                 mPrevMode = poDepth.Mode;
-                // This uses Invoke, not ?.Invoke, so a listener must be attached before depth
-                // updates arrive.
-                MarketModeUpdated.Invoke(this, new MarketModeUpdatedEventArgs(poDepth.Mode));
+                // This uses ?.Invoke, so depth updates may arrive before any listener is attached.
+                MarketModeUpdated?.Invoke(this, new MarketModeUpdatedEventArgs(poDepth.Mode));
             }
         }
 
