@@ -49,10 +49,10 @@ namespace DALLEDEX.T4Controls.ForwardCurves
         public MarketDisplay BidOfferDisplay { get; set; } = MarketDisplay.PriceOnly;
 
         /// <summary>
-        /// The editor limits this to 3..48 months. The DefaultValue attribute names a MarketDisplay
-        /// value rather than the initializer's 6, so the two do not agree.
+        /// The editor limits this to 3..48 months. The DefaultValue attribute matches the
+        /// initializer's 6.
         /// </summary>
-        [PropertyConfig("Display Months", "How many months to display in the table.", CustomGroup = "Prices", MinValue = 3, MaxValue = 48), DefaultValue(MarketDisplay.PriceAndVolume)]
+        [PropertyConfig("Display Months", "How many months to display in the table.", CustomGroup = "Prices", MinValue = 3, MaxValue = 48), DefaultValue(6)]
         public int GridMonths { get; set; } = 6;
 
         [PropertyConfig("Display Total Traded", "Whether to display total traded volume in the table.", CustomGroup = "Prices"), DefaultValue(TTVDisplay.None)]
@@ -77,10 +77,10 @@ namespace DALLEDEX.T4Controls.ForwardCurves
         public Display ChartDisplay { get; set; } = Display.Outrights | Display.CalendarSpreads;
 
         /// <summary>
-        /// Same 3..48 editor range as GridMonths; the initializer gives 12 while the attribute
-        /// names a MarketDisplay value.
+        /// Same 3..48 editor range as GridMonths; the initializer and the attribute both
+        /// give 12.
         /// </summary>
-        [PropertyConfig("Chart Months", "How many months to display in the chart.", CustomGroup = "Chart", MinValue = 3, MaxValue = 48), DefaultValue(MarketDisplay.PriceAndVolume)]
+        [PropertyConfig("Chart Months", "How many months to display in the chart.", CustomGroup = "Chart", MinValue = 3, MaxValue = 48), DefaultValue(12)]
         public int ChartMonths { get; set; } = 12;
 
         [PropertyConfig("Price/Value Axis Position", "Where to display the price/value axes on the charts.", CustomGroup = "Chart"), DefaultValue(ValueAxisPosition.Left)]
