@@ -30,6 +30,7 @@ namespace DALLEDEX.T4Controls.MarketLadder
             this.mCaption = caption;
             mWidth = width;
             mIsCustom = true;
+            this.mVisible = visible;
             this.mBkgColor = bkg;
         }
 
