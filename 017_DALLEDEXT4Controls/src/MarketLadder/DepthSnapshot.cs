@@ -285,9 +285,9 @@ namespace DALLEDEX.T4Controls.MarketLadder
                         Price rndprice = priceLevel.Key;
                         if (!rndprice.IsValid(e.Market))
                         {
-                            // MBO offers are rounded down, like bids, unlike the MarketDepth
+                            // MBO offers are rounded up, like the MarketDepth
                             // offers above.
-                            rndprice = rndprice.RoundDown(e.Market);
+                            rndprice = rndprice.RoundUp(e.Market);
                         }
 
                         if (mPriceData.TryGetValue(rndprice, out LadderRowData row))
