@@ -20,8 +20,8 @@ namespace DALLEDEX.T4Controls.MarketLadder
             int maxtradehist)
         {
             // If the constructor fails part-way, the error is only traced. Properties not yet set
-            // stay null, including PositionExchangeOrderIDs, which DepthSnapshot reads through
-            // Count.
+            // stay null, except PositionExchangeOrderIDs, which falls back to an empty list because
+            // DepthSnapshot reads it through Count.
             try
             {
                 Market = depth.Market;
@@ -48,6 +48,8 @@ namespace DALLEDEX.T4Controls.MarketLadder
                         // Only the part before the first '_' is parsed. Split always returns at
                         // least one element, so the else branch is never reached. IDs that fail to
                         // parse are dropped.
+                        if (string.IsNullOrEmpty(order.ExchangeOrderID))
+                            return default(ulong?);
                         string[] splitted = order.ExchangeOrderID.Split('_');
                         if (splitted.Length > 0)
                         {
@@ -64,6 +66,8 @@ namespace DALLEDEX.T4Controls.MarketLadder
             catch (System.Exception ex)
             {
                 Tracing.ErrorTrace("DepthUpdateArgs(), Error: {0}", ex);
+                if (PositionExchangeOrderIDs == null)
+                    PositionExchangeOrderIDs = new List<ulong>();
             }
         }
 
