@@ -129,10 +129,11 @@ namespace DALLEDEX.T4Controls.MiniMarket
         //Returns maximum number of ticks in clip, including ticks with partial volume
         public Price? ClippedMaxDepth(Price clipprice)
         {
-            // The price is cast to a tick count, so the clip is counted in ticks from the best
+            // The price is converted to a tick count, so the clip is counted in ticks from the best
             // price.
-            IList<Price> offers = ClippedOffers((decimal)clipprice);
-            IList<Price> bids = ClippedBids((decimal)clipprice);
+            decimal clipticks = clipprice.ToIncrements(mDepthArgs.Market);
+            IList<Price> offers = ClippedOffers(clipticks);
+            IList<Price> bids = ClippedBids(clipticks);
             if (offers.Count > 0)
                 return offers[0];
             if (bids.Count > 0)
