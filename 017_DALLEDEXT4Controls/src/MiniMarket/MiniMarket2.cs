@@ -99,9 +99,9 @@ namespace DALLEDEX.T4Controls.MiniMarket
                 this.MonthHeaderHeight = mktheaderheight;
                 // Each optional header top falls back to the previous top when hidden, so the next
                 // band takes its place with no gap.
-                this.NetChangeHeaderTop = opts.ShowNetChange ? this.MonthHeaderTop + this.MonthHeaderHeight : this.MonthHeaderTop;
-                this.HighPriceHeaderTop = opts.ShowHighLowPrices ? this.NetChangeHeaderTop + this.HeaderHeight : this.NetChangeHeaderTop;
-                this.DepthTop = this.HighPriceHeaderTop + this.HeaderHeight;
+                this.NetChangeHeaderTop = this.MonthHeaderTop + this.MonthHeaderHeight;
+                this.HighPriceHeaderTop = opts.ShowNetChange ? this.NetChangeHeaderTop + this.HeaderHeight : this.NetChangeHeaderTop;
+                this.DepthTop = opts.ShowHighLowPrices ? this.HighPriceHeaderTop + this.HeaderHeight : this.HighPriceHeaderTop;
                 // Depth gets whatever height the enabled headers leave. High/low shows two
                 // headers, one above and one below the depth area, so it counts twice. Example:
                 // 400 - 20 - 18 - 36 - 0 - 18 = 308.
