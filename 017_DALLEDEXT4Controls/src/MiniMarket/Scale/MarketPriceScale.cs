@@ -162,6 +162,7 @@ namespace DALLEDEX.T4Controls.MiniMarket.Scale
             if (market.MinPriceIncrement != this.mMarket.MinPriceIncrement || market.VPT != this.mMarket.VPT || DALLEDEX.T4Grid.Types.Range.Diff(mScalePriceIncrementRange) == 0M)
             {
                 this.mMarket = market;
+                priceRange = new DALLEDEX.T4Grid.Types.Range<decimal>(pricerange.Start.ToIncrements(this.mMarket), pricerange.End.ToIncrements(this.mMarket));
                 this.SetDefaultScaleRange(priceRange);
                 result = true;
             }
