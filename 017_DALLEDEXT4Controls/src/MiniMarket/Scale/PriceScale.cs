@@ -41,9 +41,9 @@ namespace DALLEDEX.T4Controls.MiniMarket.Scale
                 // For a different tick size, the interval is measured as the master-scale distance
                 // of one tick of this market. On a normal axis that distance is negative, which
                 // ReversedAxis reports as true.
-                Price priceTick = masterscaleprice.AddIncrements(this.mMarket, 1);
+                Price priceTick = this.mBasePrice.AddIncrements(this.mMarket, 1);
                 
-                var masterplotrange = masterscale.GetPricePlotRange(masterscaleprice);
+                var masterplotrange = masterscale.GetPricePlotRange(this.mBasePrice);
                 var onetickplotrange = masterscale.GetPricePlotRange(priceTick);
                 this.mIntervalSize = masterplotrange.Start - onetickplotrange.Start;
                 
