@@ -82,8 +82,8 @@ namespace DALLEDEX.T4Controls.SpreadMatrix
         {
             lock (mSyncLock)
             {
-                // For the same contract, earlier strategies and grouped markets are kept and the
-                // new strategies are added to them.
+                // For the same contract, earlier strategies are kept and the new strategies are
+                // added to them; the markets are grouped again when the list completes.
                 if (contract != mContract)
                     Clear();
 
@@ -284,6 +284,7 @@ namespace DALLEDEX.T4Controls.SpreadMatrix
                 if (mContract == null || mContract.ContractID != poMarketList.ContractID) return;
                 try
                 {
+                    mSpreadMarkets.Clear();
                     foreach (Market mkt in poMarketList)
                     {
                         // Disabled markets and markets whose last trading date is before the
