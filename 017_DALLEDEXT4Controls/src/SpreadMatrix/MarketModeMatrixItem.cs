@@ -135,7 +135,7 @@ namespace DALLEDEX.T4Controls.SpreadMatrix
                 Rectangle textRect = new Rectangle(
                     markerRect.Right + (markerRect.Left - cellDims.Left),
                     cellDims.Top,
-                    cellDims.Width - (markerRect.Right + (markerRect.Left - cellDims.Left)),
+                    cellDims.Right - (markerRect.Right + (markerRect.Left - cellDims.Left)),
                     cellDims.Height);
 
                 e.Graphics.FillRectangle(e.GraphicsCache.GetBackgroundBrush(e.Style), cellDims);
