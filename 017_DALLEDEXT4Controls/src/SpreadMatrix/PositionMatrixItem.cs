@@ -125,6 +125,7 @@ namespace DALLEDEX.T4Controls.SpreadMatrix
 
 			if (mPosition == null)
 			{
+				e.Handled = true;
 				return;
 			}
 
