@@ -506,8 +506,8 @@ namespace DALLEDEX.T4Controls.SpreadMatrix
 				// The "OO" prefix marks a market whose depth mode differs from the grid's top
 				// market mode. It is added even when the offer is empty, so the mode still shows.
 				string topMarketModePrefix = "";
-				MarketDepth depth = this.Market.GetDepth();
-				if (depth.Mode != this.Owner.TopMarketMode) topMarketModePrefix = "OO";
+				MarketDepth depth = this.Market != null ? this.Market.GetDepth() : null;
+				if (depth != null && depth.Mode != this.Owner.TopMarketMode) topMarketModePrefix = "OO";
 
 				if (this.mBestOffer != null && !this.mBestOffer.IsEmpty)
 				{
