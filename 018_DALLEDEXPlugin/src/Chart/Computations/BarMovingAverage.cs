@@ -389,7 +389,7 @@ namespace DALLEDEX.Plugin.Chart.Computations
 					}
 					else if (i > Periods - 1)
 					{
-						IBarDataPoint prevDataPt = series[i - Periods + 1];
+						IBarDataPoint prevDataPt = series[i - Periods];
 						Double prevClose = GetBarPrice(prevDataPt);
 
 						// This is the net change across the window. The range sum adds the
@@ -408,7 +408,7 @@ namespace DALLEDEX.Plugin.Chart.Computations
 						}
 						// A flat window gives a range of zero. The ratio is then 0, which leaves
 						// only the slow constant.
-						Double dER = dRangeSum == 0 ? 0 : dChange / dRangeSum;
+						Double dER = dRangeSum == 0 ? 0 : Math.Abs(dChange) / dRangeSum;
 						Double dSC = (dER * (dFastSC - dSlowSC)) + dSlowSC;
 						// Squaring the constant makes slow markets react even less. With a ratio
 						// of 0 and a slow constant of 2/31, the price weight is about 0.0042.
@@ -841,7 +841,7 @@ namespace DALLEDEX.Plugin.Chart.Computations
 			{
 				// This is an computationally expensive indicator. 
 				// It is best to create a helper LWMA objects and computes those MAs first.
-				Int32 period2 = (Int32)Convert.ChangeType((Periods / 2.0), typeof(Int32));
+				Int32 period2 = (Int32)Convert.ChangeType(Math.Truncate(Periods / 2.0), typeof(Int32));
 
 				// The helper averages are only reused when resuming. A full compute builds new
 				// ones.
@@ -859,8 +859,8 @@ namespace DALLEDEX.Plugin.Chart.Computations
 				BarMovingAverage wma1 = ((BarMovingAverage[])mState)[0];
 				BarMovingAverage wma2 = ((BarMovingAverage[])mState)[1];
 
-				wma1.Update(series, wma1.Data.GetLastItem().Time);
-				wma2.Update(series, wma2.Data.GetLastItem().Time);
+				wma1.Update(series, DateTime.MinValue);
+				wma2.Update(series, DateTime.MinValue);
 
 				// The length of the final weighted pass. For Periods = 16 it is 4, and the weight
 				// divisor is 10.
