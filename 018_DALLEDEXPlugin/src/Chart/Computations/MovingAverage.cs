@@ -472,11 +472,11 @@ namespace DALLEDEX.Plugin.Chart.Computations
                     {
                         // This is not the first AMA value: compute accordingly
 
-                        IDataPoint topPoint = mProvider.Data[i - Periods + 1];
+                        IDataPoint topPoint = mProvider.Data[i - Periods];
                     
                         double currentValue = GetFieldValue(p);
                         double topPointValue = GetFieldValue(topPoint);
-                        double change = currentValue - topPointValue;
+                        double change = Math.Abs(currentValue - topPointValue);
                         double vol = 0.0;
 
                         // Volatility is the sum of absolute bar-to-bar changes across the window.
@@ -491,7 +491,7 @@ namespace DALLEDEX.Plugin.Chart.Computations
 
                         // Efficiency ratio: net change over the window divided by the path length.
                         // For a steady trend it is 1; for chop it is near 0.
-                        double er = change / vol;
+                        double er = vol != 0.0 ? change / vol : 0.0;
                         double sc = er * (fastSC - slowSC) + slowSC;
                         // Squaring makes flat markets follow very slowly. An ratio of 1 with fast
                         // 2 gives c of 0.444.
@@ -536,10 +536,10 @@ namespace DALLEDEX.Plugin.Chart.Computations
 
             // Resuming reads the previous output point and its running sum instead of rebuilding
             // the warm-up.
-            if (startpt != null && startIndex >= Periods)
+            if (startpt != null && startpt.DataIndex >= Periods)
             {
-               startIndex = startpt.DataIndex - 1;
-               MAValue lastpt = mData[startIndex] as MAValue;
+               startIndex = startpt.DataIndex;
+               MAValue lastpt = mData[startIndex - Periods] as MAValue;
                last = lastpt.Avg;
                accum = lastpt.Accum;
             }
@@ -890,9 +890,9 @@ namespace DALLEDEX.Plugin.Chart.Computations
             // are rebuilt on a full recompute.
             if (startpt == null || mState == null || !(mState is MovingAverage[]))
             {
-               MovingAverage ma1 = new MovingAverage(mProvider, MovingAverage.Avg, MovingAverageType.LWMA, Periods);
-               // Math.Round rounds halves to even, so Periods 9 gives 4 and Periods 11 gives 6.
-               MovingAverage ma2 = new MovingAverage(mProvider, MovingAverage.Avg, MovingAverageType.LWMA, (int)Math.Round(Periods / 2.0, 0));
+               MovingAverage ma1 = new MovingAverage(mProvider, mField, MovingAverageType.LWMA, Periods);
+               // Half the period, truncated, so Periods 9 gives 4 and Periods 11 gives 5.
+               MovingAverage ma2 = new MovingAverage(mProvider, mField, MovingAverageType.LWMA, Periods / 2);
 
                mState = new MovingAverage[] { ma1, ma2 };
             }
@@ -905,7 +905,7 @@ namespace DALLEDEX.Plugin.Chart.Computations
             int offsetLong = Periods - 1;
             // These offsets turn a source index into an index in each child series. Periods 10:
             // long 9, short 4.
-            int offsetShort = Periods - (int)Math.Round(Periods / 2.0, 0) - 1;
+            int offsetShort = Periods / 2 - 1;
             // Periods 10 gives 3, so weightSum is 6.
             int Sqrt = (int)Math.Round(Math.Sqrt(Periods), 0);
             double weightSum = (double)Sqrt * (Sqrt + 1) / 2;
