@@ -58,7 +58,14 @@ namespace DALLEDEX.Plugin.Chart.DataProvider
         Tracing.ErrorTrace("DataField.GetFieldValue(), Name: {0}, error getting field value of '{1}'. Error: {2}", Name, providervalue, ex);
       }
 
-      return Convert.ToDouble(rval);
+      try
+      {
+        return Convert.ToDouble(rval);
+      }
+      catch (Exception)
+      {
+        return null;
+      }
     }
 
   }
