@@ -507,12 +507,17 @@ namespace DALLEDEX.T4Spreader.API
                 catch (Exception e)
                 {
                     Tracing.ErrorTrace("SpreaderChartDataBatchRequest.ProcessRequest(), [{0}], Error: {1}", mRequestID, e);
+                    if (mChartDataResult.Count == 0)
+                    {
+                        mStatus = ChartDataRequestStatus.Error;
+                        mFailMessage = "Error building chart data.";
+                    }
                 }
                 finally
                 {
                     // Processing still standing here means the loop ended normally, by reaching
-                    // the start date or the time limit, or after a caught exception. Either way it
-                    // is reported as Success with whatever days were built.
+                    // the start date or the time limit, or after a caught exception once some days
+                    // were built. Either way it is reported as Success with whatever days were built.
                     if (mStatus == ChartDataRequestStatus.Processing)
                         mStatus = ChartDataRequestStatus.Success;
                     // Completion is raised exactly once per processing run, on every exit from the
