@@ -205,7 +205,7 @@ namespace DALLEDEX.T4Spreader.API
 		}
 
 		/// <summary>
-		/// Withdraws the created markets by posting them again unchanged, then empties the list.
+		/// Withdraws the created markets by posting them again marked disabled, then empties the list.
 		/// mEnabled is left as it is; Enabled still reads false because the definition is now
 		/// disabled.
 		/// </summary>
@@ -223,6 +223,11 @@ namespace DALLEDEX.T4Spreader.API
 				mdDetailsMulti.ContractID = this.ContractID;
 				mdDetailsMulti.Expired = false;
 
+				foreach (MsgMarketDetails msgCreatedMarket in mCreatedMarkets)
+				{
+					msgCreatedMarket.Disabled = true;
+					msgCreatedMarket.Unprepared();
+				}
 				mdDetailsMulti.AddRange(mCreatedMarkets);
 
 				Spreader.SpreaderHost.PostMessage(mdDetailsMulti, MessagePost.Asynchronous);
@@ -646,99 +651,99 @@ namespace DALLEDEX.T4Spreader.API
 			Dictionary<String, MsgMarketDetails> previousMarkets = new Dictionary<String, MsgMarketDetails>();
 
 			MsgMarketDetails[] tempCreatedMarkets;
-			// Only the snapshot is taken under the lock; the Clear and Add calls below run outside
-			// it.
+			// The snapshot, the Clear and Add calls and the market build below all run under the
+			// lock.
 			lock (this.mCreatedMarkets)
 			{
 				tempCreatedMarkets = this.mCreatedMarkets.ToArray();
-			}
-			foreach (MsgMarketDetails msgCreatedMarket in tempCreatedMarkets)
-			{
-				if (!previousMarkets.ContainsKey(msgCreatedMarket.MarketID))
+				foreach (MsgMarketDetails msgCreatedMarket in tempCreatedMarkets)
 				{
-					SpreaderContractTracer.Label("Previous Market: ExchangeID [" + msgCreatedMarket.ExchangeID + "] ContractID [" + msgCreatedMarket.ContractID + "]  MarketID [" + msgCreatedMarket.MarketID + "]");
-
-					previousMarkets.Add(msgCreatedMarket.MarketID, msgCreatedMarket);
-				}
-			}
-
-			// The list is emptied before the failure checks, so a disposed or failed contract is
-			// left with no created markets.
-			this.mCreatedMarkets.Clear();
-
-			try
-			{
-				if (!mDisposed)
-				{
-					if (mIsFailed)
+					if (!previousMarkets.ContainsKey(msgCreatedMarket.MarketID))
 					{
-						Tracing.WarnTrace("SpreaderContract.OnCreateMarkets(), [{0}], Unable to create markets for failed Custom Strategies contract. One or more underlying contracts is not available.", ContractID);
-						return;
-					}
+						SpreaderContractTracer.Label("Previous Market: ExchangeID [" + msgCreatedMarket.ExchangeID + "] ContractID [" + msgCreatedMarket.ContractID + "]  MarketID [" + msgCreatedMarket.MarketID + "]");
 
-					Tracing.InfoTrace("SpreaderContract.OnCreateMarkets(), [{0}], Creating Custom Strategies markets...", ContractID);
-
-					SpreaderContractTracer.Label("Spread Market Creation for Contract: [" + this.ExchangeID + "] ContractID [" + this.ContractID + "]  Desc [" + this.Display.Description(true) + "] Market Generation Mode [" + mSpreadDefinition.MarketGeneration.ToString() + "]");
-
-					MarketBuilder builder = new MarketBuilder(this);
-					SpreadDefinitionValidationResult validateResult = SpreadDefinitionValidationResult.None;
-
-					MsgMarketDetails[] mds = builder.BuildMarkets(ref this.mUnderlyingMarkets, ref validateResult);
-
-					Tracing.InfoTrace("SpreaderContract.OnCreateMarkets(), [{0}], Created {1} Custom Strategies market(s).", ContractID, mds.Length);
-
-					mdDetailsMulti.AddRange(mds);
-
-					if (mds.Length != 0)
-					{
-						SpreaderContractTracer.Label("Market Build Success for Spread Contract: [" + this.ExchangeID + "] ContractID [" + this.ContractID + "]  Desc [" + this.Display.Description(true) + "]");
-
-						foreach (MsgMarketDetails msgCreatedMarket in mds)
-						{
-							SpreaderContractTracer.Label("Spread Market Created: ExchangeID [" + msgCreatedMarket.ExchangeID + "] ContractID [" + msgCreatedMarket.ContractID + "]  MarketID [" + msgCreatedMarket.MarketID + "]");
-
-							for (int idx = 0; idx < msgCreatedMarket.Legs.Count; idx++)
-							{
-								SpreaderContractTracer.Label("Leg Market : MarketID [" + msgCreatedMarket.MarketID + "] LegMarketID [" + msgCreatedMarket.Legs[idx].MarketID + "]");
-							}
-
-							this.mCreatedMarkets.Add(msgCreatedMarket);
-							// A rebuilt market is dropped from previousMarkets so that only
-							// markets absent from the new build get disabled below.
-							if (previousMarkets.ContainsKey(msgCreatedMarket.MarketID))
-							{
-								SpreaderContractTracer.Label("Previous Spread Market Removed: ExchangeID [" + msgCreatedMarket.ExchangeID + "] ContractID [" + msgCreatedMarket.ContractID + "]  MarketID [" + msgCreatedMarket.MarketID + "]");
-								previousMarkets.Remove(msgCreatedMarket.MarketID);
-							}
-						}
-					}
-					else
-					{
-						SpreaderContractTracer.Label("Market Build Failure for Spread Contract: [" + this.ExchangeID + "] ContractID [" + this.ContractID + "]  Desc [" + this.Display.Description(true) + "]");
-						if (validateResult != SpreadDefinitionValidationResult.None)
-						{
-							SpreaderContractTracer.Label("Market Build Failure Description for : [" + this.ExchangeID + "] ContractID [" + this.ContractID + "]  FailDescription [" + mSpreadDefinition.Validate + "]");
-						}
-					}
-
-					// Disable previous ones
-					foreach (MsgMarketDetails msgCreatedMarket in previousMarkets.Values)
-					{
-						msgCreatedMarket.Disabled = true;
-						msgCreatedMarket.Unprepared();
-						SpreaderContractTracer.Label("Previous Spread Market Disabled: ExchangeID [" + msgCreatedMarket.ExchangeID + "] ContractID [" + msgCreatedMarket.ContractID + "]  MarketID [" + msgCreatedMarket.MarketID + "]");
-						mdDetailsMulti.Add(msgCreatedMarket);
+						previousMarkets.Add(msgCreatedMarket.MarketID, msgCreatedMarket);
 					}
 				}
-			}
-			catch (Exception ex)
-			{
-				SpreaderContractTracer.Label("Exception Creating Markets: ExchangeID [" + this.ExchangeID + "] ContractID [" + this.ContractID + "]  Text [" + ex + "]", "Error");
-				Tracing.ErrorTrace("SpreaderContract.OnCreateMarkets(), [{0}], Error creating Custom Strategies markets: {1}", ContractID, ex);
-			}
-			finally
-			{
-				Spreader.SpreaderHost.PostMessage(mdDetailsMulti, MessagePost.Asynchronous);
+
+				// The list is emptied before the failure checks, so a disposed or failed contract is
+				// left with no created markets.
+				this.mCreatedMarkets.Clear();
+
+				try
+				{
+					if (!mDisposed)
+					{
+						if (mIsFailed)
+						{
+							Tracing.WarnTrace("SpreaderContract.OnCreateMarkets(), [{0}], Unable to create markets for failed Custom Strategies contract. One or more underlying contracts is not available.", ContractID);
+							return;
+						}
+
+						Tracing.InfoTrace("SpreaderContract.OnCreateMarkets(), [{0}], Creating Custom Strategies markets...", ContractID);
+
+						SpreaderContractTracer.Label("Spread Market Creation for Contract: [" + this.ExchangeID + "] ContractID [" + this.ContractID + "]  Desc [" + this.Display.Description(true) + "] Market Generation Mode [" + mSpreadDefinition.MarketGeneration.ToString() + "]");
+
+						MarketBuilder builder = new MarketBuilder(this);
+						SpreadDefinitionValidationResult validateResult = SpreadDefinitionValidationResult.None;
+
+						MsgMarketDetails[] mds = builder.BuildMarkets(ref this.mUnderlyingMarkets, ref validateResult);
+
+						Tracing.InfoTrace("SpreaderContract.OnCreateMarkets(), [{0}], Created {1} Custom Strategies market(s).", ContractID, mds.Length);
+
+						mdDetailsMulti.AddRange(mds);
+
+						if (mds.Length != 0)
+						{
+							SpreaderContractTracer.Label("Market Build Success for Spread Contract: [" + this.ExchangeID + "] ContractID [" + this.ContractID + "]  Desc [" + this.Display.Description(true) + "]");
+
+							foreach (MsgMarketDetails msgCreatedMarket in mds)
+							{
+								SpreaderContractTracer.Label("Spread Market Created: ExchangeID [" + msgCreatedMarket.ExchangeID + "] ContractID [" + msgCreatedMarket.ContractID + "]  MarketID [" + msgCreatedMarket.MarketID + "]");
+
+								for (int idx = 0; idx < msgCreatedMarket.Legs.Count; idx++)
+								{
+									SpreaderContractTracer.Label("Leg Market : MarketID [" + msgCreatedMarket.MarketID + "] LegMarketID [" + msgCreatedMarket.Legs[idx].MarketID + "]");
+								}
+
+								this.mCreatedMarkets.Add(msgCreatedMarket);
+								// A rebuilt market is dropped from previousMarkets so that only
+								// markets absent from the new build get disabled below.
+								if (previousMarkets.ContainsKey(msgCreatedMarket.MarketID))
+								{
+									SpreaderContractTracer.Label("Previous Spread Market Removed: ExchangeID [" + msgCreatedMarket.ExchangeID + "] ContractID [" + msgCreatedMarket.ContractID + "]  MarketID [" + msgCreatedMarket.MarketID + "]");
+									previousMarkets.Remove(msgCreatedMarket.MarketID);
+								}
+							}
+						}
+						else
+						{
+							SpreaderContractTracer.Label("Market Build Failure for Spread Contract: [" + this.ExchangeID + "] ContractID [" + this.ContractID + "]  Desc [" + this.Display.Description(true) + "]");
+							if (validateResult != SpreadDefinitionValidationResult.None)
+							{
+								SpreaderContractTracer.Label("Market Build Failure Description for : [" + this.ExchangeID + "] ContractID [" + this.ContractID + "]  FailDescription [" + mSpreadDefinition.Validate + "]");
+							}
+						}
+
+						// Disable previous ones
+						foreach (MsgMarketDetails msgCreatedMarket in previousMarkets.Values)
+						{
+							msgCreatedMarket.Disabled = true;
+							msgCreatedMarket.Unprepared();
+							SpreaderContractTracer.Label("Previous Spread Market Disabled: ExchangeID [" + msgCreatedMarket.ExchangeID + "] ContractID [" + msgCreatedMarket.ContractID + "]  MarketID [" + msgCreatedMarket.MarketID + "]");
+							mdDetailsMulti.Add(msgCreatedMarket);
+						}
+					}
+				}
+				catch (Exception ex)
+				{
+					SpreaderContractTracer.Label("Exception Creating Markets: ExchangeID [" + this.ExchangeID + "] ContractID [" + this.ContractID + "]  Text [" + ex + "]", "Error");
+					Tracing.ErrorTrace("SpreaderContract.OnCreateMarkets(), [{0}], Error creating Custom Strategies markets: {1}", ContractID, ex);
+				}
+				finally
+				{
+					Spreader.SpreaderHost.PostMessage(mdDetailsMulti, MessagePost.Asynchronous);
+				}
 			}
 		}
 
