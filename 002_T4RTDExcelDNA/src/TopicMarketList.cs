@@ -91,8 +91,9 @@ namespace T4RTDExcelDNA
     {
       get
       {
-        // The unique ID is the base class field. Init here never assigns it.
-        return this.mstrField;
+        // The base class field, which Init here never assigns, joined with the exchange,
+        // contract and strategy type, so different lists have different ids.
+        return this.mstrField + "|" + this.mstrExchangeID + "|" + this.mstrContractID + "|" + this.meStrategyType;
       }
     }
   }
