@@ -200,4 +200,13 @@ public class AutomationTests
         Assert.Equal("Crosses", back.Event.ToString());
         Assert.Contains("\"Compare\":\"Crosses\"", json);
     }
+
+    [Fact]
+    public void TradedVolumeAlertKeepsItsTargetPrice()
+    {
+        var def = MarketAlert();
+        def.MarketAlertConfig.AlertOn = MarketAlertConfig.MarketValue.TradedVolume;
+
+        Assert.Equal(new Price(4500.25m), AutomationTaskDef.FromJSON(def.ToJson()).MarketAlertConfig.TargetPrice);
+    }
 }
