@@ -196,4 +196,31 @@ public class PluginTests
         snapshot.AddDataPoint(new DataPoint(T0.AddMinutes(20), 9, 9));
         Assert.Equal(5, snapshot.Count);
     }
+
+    [Fact]
+    public void MovingAveragesFollowASteadyFall()
+    {
+        // closes 100, 99, ..., 81
+        var bars = new Bars();
+        for (int i = 0; i < 20; i++)
+            bars.Add(new Bar(T0.AddMinutes(i), 100 - i, 99 - i));
+
+        // A steady trend has an efficiency ratio of 1: after the seed (99) the adaptive average
+        // moves (2/3)^2 of the way to the close (97).
+        var ama = new BarMovingAverage(MovingAverageType.Adaptive, AvgPriceType.Closing, 3);
+        ama.SetExConfig("FastSCPeriods", 2);
+        ama.SetExConfig("SlowSCPeriods", 30);
+        ama.ReCompute(bars);
+        Assert.Equal(99 - 8.0 / 9, ((DataPoint)ama.Data[1]).Value, 9);
+
+        // A Hull average of a straight line lies on it, over bars and over another provider.
+        var hma = new BarMovingAverage(MovingAverageType.HMA, AvgPriceType.Closing, 9);
+        hma.ReCompute(bars);
+        Assert.Equal(81.0, ((DataPoint)hma.Data.GetLastItem()).Value, 9);
+        var closes = new BarMovingAverage(MovingAverageType.SMA, AvgPriceType.Closing, 1);
+        closes.ReCompute(bars);
+        var hull = new MovingAverage(closes, closes.DataDefinition.PrimaryField, MovingAverageType.HMA, 9);
+        hull.ReCompute();
+        Assert.Equal(81.0, ((DataPoint)hull.Data.GetLastItem()).Value, 9);
+    }
 }
