@@ -313,7 +313,7 @@ namespace DALLEDEX.T4Grid.Types
 					{
 						curr = curr.Right;
 					}
-					else if (rangetype == RangeType.Extended)
+					else if (rangetype != RangeType.Extended)
 					{
 						while (curr.Parent != null && curr == curr.Parent.Right)
 						{
@@ -512,7 +512,7 @@ namespace DALLEDEX.T4Grid.Types
 					}
 				}
 			}
-			return default(T);
+			return (nodestack.Count > 0) ? nodestack.Peek().Item : default(T);
 		}
 
 		#endregion
@@ -582,7 +582,7 @@ namespace DALLEDEX.T4Grid.Types
 					}
 				}
 			}
-			return default(T);
+			return (nodestack.Count > 0) ? nodestack.Peek().Item : default(T);
 		}
 
 		/// <summary>
@@ -769,7 +769,7 @@ namespace DALLEDEX.T4Grid.Types
 					{
 						curr = curr.Right;
 					}
-					else if (rangetype == RangeType.Extended)
+					else if (rangetype != RangeType.Extended)
 					{
 						while (curr.Parent != null && curr == curr.Parent.Right)
 						{
