@@ -569,4 +569,47 @@ public class GridTests
             form.Close();
         }
     }
+
+    [Fact]
+    public void TransparentColourSettingLoadsBackTransparent()
+    {
+        Color clear = Color.Transparent;
+        Assert.Equal(clear.ToArgb(), ((Color)XmlUtil.DecodeXmlValue(typeof(Color), XmlUtil.EncodeXmlValue(clear))).ToArgb());
+    }
+
+    [Configurable("Line", "A drawn line.", UserDefaults = true)]
+    public sealed class LineSettings : IConfigurable
+    {
+        [PropertyConfig("Line Color", "Colour of the line.")]
+        public Color LineColor { get; set; } = Color.Blue;
+
+        public string ObjectName => "Line";
+        public string ObjectId => "L";
+        public string Category => "Line";
+        public bool FilterProperty(string propertyname) => false;
+        public bool IsEnabled(string propertyname) => true;
+    }
+
+    [Fact]
+    public void SavedUserDefaultAppliesToANewObject()
+    {
+        var defaults = new UserDefaultsManager();
+        defaults.SaveAsDefault(new LineSettings { LineColor = Color.Red });
+        var fresh = new LineSettings();
+        defaults.SetObjectDefaults(fresh);
+        Assert.Equal(Color.Red, fresh.LineColor);
+    }
+
+    [Fact]
+    public void TreeSetFindsAroundAKeyItDoesNotHold()
+    {
+        var tree = new DALLEDEX.T4Grid.Types.TreeSetSNP<Tick>(new TickComparer());
+        foreach (int m in new[] { 30, 10, 50, 20, 40 }) tree.Add(new Tick(m));
+        DateTime at(int minute) => new DateTime(2026, 12, 14, 9, minute, 0);
+
+        Assert.Equal(40, tree.FindNextItem(at(35)).Time.Minute);
+        Assert.Equal(30, tree.FindPreviousItem(at(35)).Time.Minute);
+        Assert.Equal(new[] { 30, 40 }, tree.FindRange(at(25), at(45), DALLEDEX.T4Grid.Types.RangeType.IncludeStartEnd).Select(t => t.Time.Minute).ToArray());
+        Assert.Equal(new[] { 20, 30, 40, 50 }, tree.FindRange(at(25), at(45), DALLEDEX.T4Grid.Types.RangeType.Extended).Select(t => t.Time.Minute).ToArray());
+    }
 }
