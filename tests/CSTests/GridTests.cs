@@ -612,4 +612,105 @@ public class GridTests
         Assert.Equal(new[] { 30, 40 }, tree.FindRange(at(25), at(45), DALLEDEX.T4Grid.Types.RangeType.IncludeStartEnd).Select(t => t.Time.Minute).ToArray());
         Assert.Equal(new[] { 20, 30, 40, 50 }, tree.FindRange(at(25), at(45), DALLEDEX.T4Grid.Types.RangeType.Extended).Select(t => t.Time.Minute).ToArray());
     }
+
+    [Fact]
+    public void RowGroupingKeepsTheGroupsOfAnUnsortedFirstColumnTogether()
+    {
+        var form = new Form { Width = 500, Height = 300 };
+        var grid = new T4Grid { Dock = DockStyle.Fill, AsyncMode = AsyncMode.Syncronous, GroupMode = GroupMode.RowGrouping };
+        form.Controls.Add(grid);
+        form.Show();
+        try
+        {
+            grid.AddColumns(new[] {
+                new GridColumn("Contract", "Contract", 0, FormatType.None, "", true, 100),
+                new GridColumn("Exchange", "Exchange", 2, FormatType.None, "", true, 80) { IsGrouped = true },
+                new GridColumn("Price", "Price", 1, FormatType.Numeric, "{0:0.00}", true, 80) { IsGrouped = true, SortDirection = SortDirection.Descending } });
+            grid.AddRow(new object[] { "ESZ6", 4500.25m, "CME" });
+            grid.AddRow(new object[] { "CLF7", 5000.10m, "NYMEX" });
+            grid.AddRow(new object[] { "NQZ6", 15800.5m, "CME" });
+            grid.AddRow(new object[] { "GCG7", 20100.3m, "COMEX" });
+
+            Assert.Equal(new[] { "NQZ6", "ESZ6", "GCG7", "CLF7" }, Shown(grid));
+            Group cme = grid.Groups.First();
+            Assert.Equal(new[] { 15800.5m, 4500.25m }, cme.Groups.Select(g => (decimal)g.GroupRow[1]).OrderByDescending(p => p).ToArray());
+            Assert.False(grid.ComputeHitInfo(new Point(-5, -5)).InGroupHeader);
+        }
+        finally
+        {
+            form.Close();
+        }
+    }
+
+    [Fact]
+    public void FrozenColumnDroppedOnAScrollableColumnStaysFrozen()
+    {
+        var form = new Form { Width = 500, Height = 300 };
+        var grid = new ClickGrid { Dock = DockStyle.Fill, AsyncMode = AsyncMode.Syncronous };
+        form.Controls.Add(grid);
+        grid.AddColumn(new GridColumn("Contract", "Contract", 0, FormatType.None, "", true, 100) { FixedLocation = ColumnFixedLocation.Left });
+        grid.AddColumn(new GridColumn("Price", "Price", 1, FormatType.Numeric, "{0:0.00}", true, 80));
+        grid.AddColumn(new GridColumn("Exchange", "Exchange", 2, FormatType.None, "", true, 80) { FixedLocation = ColumnFixedLocation.Right });
+        form.Show();
+        try
+        {
+            GridRow row = grid.AddRow(new object[] { "ESZ6", 4500.25m, "CME" });
+            Rectangle price = grid.GetCellRect(row, grid.Columns["Price"]);
+            foreach (string name in new[] { "Contract", "Exchange" })
+            {
+                Rectangle cell = grid.GetCellRect(row, grid.Columns[name]);
+                grid.Drag(new Point(cell.Left + 20, 5), new Point(price.Left + 40, 5));
+                Assert.Equal(cell, grid.GetCellRect(row, grid.Columns[name]));
+            }
+        }
+        finally
+        {
+            form.Close();
+        }
+    }
+
+    private sealed class PositionsAdapter : StackedGridDataAdapter
+    {
+        public readonly List<string> Positions = new List<string>();
+        public override int GetLevelCount() => 2;
+        public override int GetRecordCount(int level) => 2;
+        public override int GetRowUpdateCounterIndex(int level) => -1;
+        public override int GetRowUpdateCounter(RowAddress rowAddress) => 0;
+        public override int GetRowCount(RowAddress parentAddress) => parentAddress.IsEmpty ? 1 : Positions.Count;
+        public override object GetRowID(RowAddress rowAddress) => rowAddress.Length == 1 ? "ACC1" : Positions[rowAddress[1]];
+        public override void UpdateRowData(RowAddress rowAddress, object[] data) { data[0] = GetRowID(rowAddress); data[1] = rowAddress.Length; }
+        public override string NoRowText(int level) => "No Positions";
+        public void Add(string position) { Positions.Add(position); MarkUpdated(); }
+    }
+
+    [Fact]
+    public void StackedGridViewShowsNoRowsTextUntilRowsArrive()
+    {
+        var form = new Form { Width = 500, Height = 300 };
+        var view = new StackedGridView { Dock = DockStyle.Fill };
+        form.Controls.Add(view);
+        form.Show();
+        try
+        {
+            view.SetColumns(0, new[] { new StackedGridColumn("Account", "Account", 0) }, ColumnHeaderOptions.None);
+            var net = new StackedGridColumn("Net", "Net", 1);
+            view.SetColumns(1, new[] { new StackedGridColumn("Contract", "Contract", 0), net }, ColumnHeaderOptions.None);
+            view.SortColumn(net, 1, SortDirection.Ascending, false);
+            var adapter = new PositionsAdapter();
+            view.SetDataAdapter(adapter);
+            Pump(() => view.GetDisplayedRows().Count == 1);
+            view.ExpandAll();
+            Func<string> positions = () => string.Join(",", (view.GetDisplayedRows()[0].ChildRows ?? new List<StackedGridViewRow>()).Select(r => r.IsEmpty ? r.GetFormattedCellText(view.GetColumns(1).First()) : (string)r.RowID));
+            Pump(() => positions() != "");
+            Assert.Equal("No Positions", positions());
+
+            adapter.Add("ESZ6");
+            Pump(() => positions() == "ESZ6");
+            Assert.Equal("ESZ6", positions());
+        }
+        finally
+        {
+            form.Close();
+        }
+    }
 }
