@@ -401,4 +401,73 @@ public class ControlsTests
             }
         });
     }
+
+    [Fact]
+    public void ContinuationOfALiveContractFindsItsActiveMarket()
+    {
+        WithHost(host =>
+        {
+            Assert.True(WaitFor(() => host.MarketData.GetContract("CME_Eq", "ES") != null), "contract ES missing");
+            var contract = host.MarketData.GetContract("CME_Eq", "ES");
+            using (var continuation = new DALLEDEX.T4Controls.Chart.Markets.ContractExpiryMarket(contract, new DALLEDEX.T4Chart.ContinuationChartProperties()))
+            {
+                bool ready = false;
+                continuation.MarketReady += (s, e) => ready = true;
+                continuation.Initialize();
+                Assert.True(WaitFor(() => ready), "continuation never ready");
+                Assert.True(continuation.IsReady);
+            }
+        });
+    }
+
+    [Fact]
+    public void ForwardCurvePriceUnderTheMouseIsThePriceOnTheAxis()
+    {
+        WithHost(host =>
+        {
+            Assert.True(WaitFor(() => host.MarketData.GetContract("CME_Eq", "ES") != null), "contract ES missing");
+            var chart = new ForwardCurvePriceChart();
+            using (var form = ShowOn(chart, new Size(600, 400)))
+            {
+                chart.DisplayContract(host.MarketData.GetContract("CME_Eq", "ES"), new[] { StrategyType.Outright }, new CurveLink(new ForwardCurvesSettings()), new ForwardCurveContractSettings("ES"));
+                Assert.True(WaitFor(() => chart.ChartMarkets.Count == 2), "curve markets not loaded");
+                var market = chart.ChartMarkets[0];
+                Price? plotted = null;
+                var prices = new List<Price>();
+                // The plotted settlement (or last trade) lies between the prices at the top and the bottom of the plot.
+                Assert.True(WaitFor(() =>
+                {
+                    plotted = market.GetSettlement().DisplaySettlement ?? market.GetTrade().DisplayLastTradePrice;
+                    form.Refresh();
+                    prices = Enumerable.Range(0, chart.Height).Select(y => chart.GetHitInfo(new Point(chart.Width / 2, y)).Price)
+                        .Where(p => p.HasValue).Select(p => p.Value).ToList();
+                    return plotted.HasValue && prices.Count > 1 && prices.Min() <= plotted.Value && plotted.Value <= prices.Max();
+                }), "price " + plotted + " not within " + (prices.Count > 0 ? prices.Min() + ".." + prices.Max() : "no prices"));
+                Assert.True(prices.First() > prices.Last(), "higher on the chart is not a higher price");
+            }
+        });
+    }
+
+    [Fact]
+    public void MiniMarketWithoutNetChangeStartsTheHighPriceBelowTheMonthHeader()
+    {
+        WithHost(host =>
+        {
+            var market = LoadMarket(host, "XCME_Eq ES (M27)");
+            var mini = new MiniMarketControl();
+            using (var form = ShowOn(mini, new Size(200, 600)))
+            {
+                mini.ViewOptions.ShowNetChange = false;
+                mini.AddMarket(market);
+                var hits = new List<DALLEDEX.T4Controls.MiniMarket.HitInfo>();
+                Assert.True(WaitFor(() =>
+                {
+                    form.Refresh();
+                    hits = Enumerable.Range(0, mini.Height).Select(y => mini.GetHitInfo(new Point(100, y))).ToList();
+                    return hits.Any(h => h.InMarketHeader) && hits.Any(h => h.InHighPriceHeader);
+                }), "no month or high price header");
+                Assert.DoesNotContain(hits, h => h.InMarketHeader && (h.InHighPriceHeader || h.InDepthDisplay));
+            }
+        });
+    }
 }
