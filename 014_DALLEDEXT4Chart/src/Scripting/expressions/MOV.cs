@@ -586,7 +586,7 @@ namespace DALLEDEX.T4Chart.Scripting.expressions
             if (mExState == null || !(mExState is MOV[]))
             {
                 mv1 = new MOV(mScriptContext, mVal, mPeriods, new Value(MAType.LWMA));//lwma1(a1, n),
-                mv2 = new MOV(mScriptContext, mVal, new NumValue(Math.Round(periods.Value / 2.0, 0)), new Value(MAType.LWMA)); //lwma2(a1, n/2)
+                mv2 = new MOV(mScriptContext, mVal, new NumValue(periods.Value / 2), new Value(MAType.LWMA)); //lwma2(a1, n/2)
                 mExState = new MOV[] { mv1, mv2 };
             }
             else
