@@ -385,6 +385,7 @@ namespace DALLEDEX.T4Chart.Studies
                                 int y1 = (int)(Math.Round(p.ValueScale.ValuePosition(prev.Value), 0));
                                 int y2 = (int)(Math.Round(p.ValueScale.ValuePosition(pt.Value), 0));
                                 p.Graphics.DrawLine(pine, x1, y1, x2, y2);
+                                RegisterObjectRegion(new LineRegion(x1, y1, x2, y2));
                                 prev = pt;
                             }
                         }
