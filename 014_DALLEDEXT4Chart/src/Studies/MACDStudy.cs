@@ -440,6 +440,8 @@ namespace DALLEDEX.T4Chart.Studies
 				this.mDiff.ReCompute();
 				this.mMACDEMA.ReCompute();
 				this.mMACDSigDiff.ReCompute();
+
+				this.BuildCombinedDataSource();
 			}
 			else
 			{
@@ -477,9 +479,8 @@ namespace DALLEDEX.T4Chart.Studies
 		}
 
 		/// <summary>
-		/// A recompute rebuilds every stage with the current periods and price type. It also
-		/// rebuilds the combined data source that DataDefinition and Data read from, so those two
-		/// members depend on this having run at least once.
+		/// A recompute rebuilds every stage with the current periods and price type, and the
+		/// combined data source that DataDefinition and Data read from.
 		/// </summary>
 		protected override void OnRecomputeStudy()
 		{
@@ -505,6 +506,14 @@ namespace DALLEDEX.T4Chart.Studies
 			this.mMACDEMA.ReCompute();
 			this.mMACDSigDiff.ReCompute();
 
+			this.BuildCombinedDataSource();
+		}
+
+		/// <summary>
+		/// Builds the combined data source that DataDefinition and Data read from.
+		/// </summary>
+		private void BuildCombinedDataSource()
+		{
 			DataDefinition diffDefinition = new DataDefinition("Difference", typeof(DALLEDEX.T4Chart.Studies.Computations.Difference.DiffValue));
 			diffDefinition.AddDataField(new DataField<Difference.DiffValue, double>("Diff",
 				(v) => v.Difference,
@@ -726,7 +735,7 @@ namespace DALLEDEX.T4Chart.Studies
 		public event EventHandler<DataSeriesUpdatedEventArgs> DataSourceUpdated;
 
 		/// <summary>
-		/// This property and Data read mCombinedDS, which is only assigned in OnRecomputeStudy.
+		/// This property and Data read mCombinedDS, which is assigned when the chain is built.
 		/// </summary>
 		public DataDefinition DataDefinition
 		{
