@@ -137,9 +137,9 @@ namespace DALLEDEX.T4Chart.Studies
 		[DALLEDEX.T4Grid.Configuration.DefaultOverridable(false)]
 		public string Label
 		{
-			get { return this.StudyName; }
-			// The getter returns StudyName, so reading this property gives the generated name
-			// whenever no custom label has been set.
+			// The getter returns the custom label only; an empty label leaves StudyName to show
+			// the generated name.
+			get { return this.CustomLabel; }
 			set { this.CustomLabel = value; }
 		}
 
