@@ -81,9 +81,9 @@ namespace DALLEDEX.T4Chart.Studies
         [DefaultOverridableAttribute(false)]
         public string Label
         {
-            // The getter returns StudyName, which falls back to the generated label when
-            // CustomLabel is empty. It does not return the raw CustomLabel.
-            get { return StudyName; }
+            // The getter returns the custom label only; an empty label leaves StudyName to show
+            // the generated label.
+            get { return CustomLabel; }
             set { CustomLabel = value; }
         }
 
