@@ -112,7 +112,7 @@ namespace DALLEDEX.T4Chart.Studies
 		[PropertyConfig( "Custom Label", "Custom label for this study." )]
 		[DefaultValue( "" )]
 		[DefaultOverridable( false )]
-		public string Label { get => StudyName; set => CustomLabel = value; }
+		public string Label { get => CustomLabel; set => CustomLabel = value; }
 
 		[PropertyConfig( "Osc 1 Periods", "The number of periods to use for oscillator 1.", MinValue = 1, MaxValue = 10000 )]
 		[DefaultValue( 7 )]
