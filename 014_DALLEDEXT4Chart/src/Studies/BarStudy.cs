@@ -1104,9 +1104,9 @@ namespace DALLEDEX.T4Chart.Studies
 						// colour, and only the fill keeps the rising or falling colour.
 						var barpen = (bartype == DALLEDEX.T4Chart.BarType.CandleStick && mOutlineCandleSticks) ? p.GC.GetPen( mCandlestickOutlineColor, mLineThickness ) : p.GC.GetPen( barcolor, mLineThickness );
 						var barbrush = p.GC.GetBrush( barcolor );
-						// A candle reported as Hollow uses the rising fill style; every other
-						// result uses the falling fill style.
-						var candlestickType = (GetRisingOrFallingCandle( mChartType, mFillBasis, pt ) == CandlestickType.Hollow ? mFillUp : mFillDown);
+						// A candle reported as Rising uses the rising fill style; a falling one
+						// uses the falling fill style.
+						var candlestickType = (GetRisingOrFallingCandle( mChartType, mFillBasis, pt ) == CandlestickType.Rising ? mFillUp : mFillDown);
 
 						int tpos = (int) Math.Round( p.TimeScale.GetTimePosition( pt.Time ), 0 );
 						int highpos = (int) Math.Round( p.ValueScale.ValuePosition( pt.High ), 0 );
@@ -1130,7 +1130,7 @@ namespace DALLEDEX.T4Chart.Studies
 						var barcolor = (intcolor < 0 ? mColorDown : mColorUp);
 						var barpen = (bartype == DALLEDEX.T4Chart.BarType.CandleStick && mOutlineCandleSticks) ? p.GC.GetPen( mCandlestickOutlineColor, mLineThickness ) : p.GC.GetPen( barcolor, mLineThickness );
 						var barbrush = p.GC.GetBrush( barcolor );
-						var candlestickType = (GetRisingOrFallingCandle( mChartType, mFillBasis, lastpoint ) == CandlestickType.Hollow ? mFillUp : mFillDown);
+						var candlestickType = (GetRisingOrFallingCandle( mChartType, mFillBasis, lastpoint ) == CandlestickType.Rising ? mFillUp : mFillDown);
 
 						int tpos = (int) Math.Round( p.TimeScale.GetTimePosition( lastpoint.Time ), 0 );
 						int highpos = (int) Math.Round( p.ValueScale.ValuePosition( lastpoint.High ), 0 );
