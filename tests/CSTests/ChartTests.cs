@@ -702,4 +702,108 @@ public class ChartTests
         Assert.True(workers.All(t => t.Join(TimeSpan.FromTicks(Math.Max(0, (deadline - DateTime.UtcNow).Ticks)))), "threads still waiting for the lock");
         Assert.Equal(0, overlaps);
     }
+
+    [Fact]
+    public void StudyComputationsOfKnownBars()
+    {
+        // bars (open, high, low, close) = (c-1, c+1, c-2, c); two-bar windows of daily bars,
+        // annualized by sqrt(252)
+        var bars = MinuteBars(100, 102, 101);
+        var daily = new DataLoadArgs(new BarInterval(ChartType.Bar, ChartInterval.Day, 1, 0d));
+        Func<HV.HVMethod, double> hv = method =>
+        {
+            var estimator = new HV(bars, method, MAPriceType.Closing, 2, daily);
+            estimator.ReCompute();
+            return estimator.Data.Cast<HV.HVValue>().Single().HV;
+        };
+        Func<int, double> gk = i =>
+        {
+            var b = bars[i]; double pc = bars[i - 1].Close;
+            double u = Math.Log(b.High / b.Low), d = Math.Log(b.Close / pc), h = Math.Log(b.High / pc), l = Math.Log(b.Low / pc);
+            return 0.511 * u * u - 0.019 * (d * (h + l) - 2 * h * l) - 0.383 * d * d;
+        };
+        Func<int, double> yz = i =>
+        {
+            var b = bars[i];
+            double o = Math.Log(b.Open / bars[i - 1].Close), u = Math.Log(b.High / b.Low), d = Math.Log(b.Close / b.Open);
+            return o * o + 0.5 * u * u - (2 * Math.Log(2) - 1) * d * d;
+        };
+        Assert.Equal(Math.Sqrt((gk(1) + gk(2)) / 2 * 252), hv(HV.HVMethod.GarmanKlass), 9);
+        Assert.Equal(Math.Sqrt((yz(1) + yz(2)) / 2 * 252), hv(HV.HVMethod.GarmanKlassYangZhang), 9);
+
+        // falling closes 20, 18, 17, 14 with 2 periods: seeded at 19, then each window moves one
+        // way only (efficiency 1), so the fast constant 2/3, squared, moves 4/9 of the way to the close
+        var ama = new BarMovingAverage(MinuteBars(20, 18, 17, 14), MAType.Adaptive, MAPriceType.Closing, 2);
+        ama.SetExConfig("FastSCPeriods", 2);
+        ama.SetExConfig("SlowSCPeriods", 30);
+        ama.ReCompute();
+        double a2 = 19 + 4.0 / 9 * (17 - 19), a3 = a2 + 4.0 / 9 * (14 - a2);
+        Assert.Equal(new[] { 19, a2, a3 }.Select(v => Math.Round(v, 9)),
+                     ama.Data.Cast<BarMovingAverage.MAValue>().Select(v => Math.Round(v.MA, 9)));
+
+        // Hull average of 7 periods: the weighted average over round(sqrt 7) = 3 bars of twice the
+        // weighted average over half the period, truncated to 3 bars, less the one over 7 bars
+        double[] c = { 1, 2, 4, 7, 11, 16, 22, 29, 37, 46 };
+        Func<int, int, double> wma = (n, i) => Enumerable.Range(0, n).Sum(k => (n - k) * c[i - k]) / (n * (n + 1) / 2.0);
+        var hma = new BarMovingAverage(MinuteBars(c), MAType.HMA, MAPriceType.Closing, 7);
+        hma.ReCompute();
+        Assert.Equal(Enumerable.Range(0, 3).Sum(k => (3 - k) * (2 * wma(3, 9 - k) - wma(7, 9 - k))) / 6,
+                     ((BarMovingAverage.MAValue)hma.Data.GetLastItem()).MA, 9);
+
+        // ADX (14, 14) of 30 flat bars, then 2 rising ones: no directional movement counts as a
+        // DX of 0, and each rising bar, with only upward movement, as 100
+        var adx = new ADXStudy(MinuteBars(Enumerable.Repeat(100.0, 30).Concat(new[] { 101.0, 102 }).ToArray()));
+        adx.RecomputeStudy();
+        double x30 = 100.0 / 14, x31 = (x30 * 13 + 100) / 14;
+        Assert.Equal(new[] { 0, 0, 0, x30, x31 }.Select(v => Math.Round(v, 9)),
+                     adx.DataSeries.Cast<ADXStudy.ADXValue>().Select(v => Math.Round(v.ADX, 9)));
+
+        // VWAP's deviation: the root mean square distance from the session's VWAP, also when an
+        // update resumes at the first bar of the next session (closes 10 and 12 there: 11, sqrt(1/2))
+        var sessions = MinuteBars(20, 30);
+        Action<int, double> add = (i, close) => sessions.AddDataPoint(new BarDataPointF(T0.AddMinutes(i), T0.AddMinutes(i + 1),
+            close - 1, close + 1, close - 2, close, 100, 40, 60, 10, 4, 6, Day.AddDays(1), null, false));
+        add(2, 10);
+        var vwap = new BarVWAP(sessions, MAPriceType.Closing);
+        vwap.ReCompute();
+        add(3, 12);
+        vwap.Update();
+        var last = vwap.Data.Cast<BarVWAP.VWAPValue>().Last();
+        Assert.Equal(11, last.VWAP, 9);
+        Assert.Equal(Math.Sqrt(0.5), last.StdDev, 9);
+    }
+
+    [Fact]
+    public void ChaikinMoneyFlowOfTheChartsBars()
+    {
+        var market = new DummyMarket("XCME_DUMMY8", "Dummy Jun27", new Price(1m), 1, 50m);
+        using (var form = new Form { Width = 800, Height = 500, ShowInTaskbar = false })
+        {
+            var chart = new TradeChart { Dock = DockStyle.Fill };
+            form.Controls.Add(chart);
+            form.Show();
+            chart.BarInterval = new BarInterval(ChartType.Bar, ChartInterval.Minute, 30, 0d);
+            chart.LoadChart(market);
+
+            var until = DateTime.Now.AddSeconds(20);
+            while (DateTime.Now < until && (chart.PrimaryBars.BarData == null || chart.PrimaryBars.BarData.Count < 30))
+            {
+                Application.DoEvents();
+                System.Threading.Thread.Sleep(20);
+            }
+            var bars = chart.PrimaryBars.BarData;
+            Assert.True(bars.Count >= 30, "bars loaded: " + bars.Count);
+
+            // Chaikin money flow: the window's money flow volume over its volume, with the close's
+            // place in the bar's range, from -1 at the low to 1 at the high, weighting the volume
+            var cmf = chart.AddStudy("CMF").Study;
+            var window = Enumerable.Range(bars.Count - 21, 21).Select(i => bars[i]).ToList();
+            double flow = window.Sum(b => b.High == b.Low ? 0 : (2 * b.Close - b.Low - b.High) / (b.High - b.Low) * b.Volume);
+            var provider = (DALLEDEX.T4Chart.DataProvider.IDataProvider)cmf;
+            var last = provider.Data.GetLastItem();
+            Assert.Equal(bars.GetLastBar().Time, last.Time);
+            Assert.Equal(flow / window.Sum(b => b.Volume), (double)provider.DataDefinition["CMF"].GetFieldValue(last), 9);
+            form.Close();
+        }
+    }
 }
