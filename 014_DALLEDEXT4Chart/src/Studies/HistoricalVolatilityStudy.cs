@@ -33,7 +33,7 @@ namespace DALLEDEX.T4Chart.Studies
 		[DefaultValue( true )]
 		public bool DisplayHVSummary { get; set; } = true;
 
-		private int mPeriods = 20;
+		private int mPeriods = 10;
 		private HV.HVMethod mHVMethod = HV.HVMethod.StdDev;
 		private MAPriceType mPriceType = MAPriceType.Closing;
 
