@@ -27,7 +27,7 @@ namespace DALLEDEX.T4Chart.Studies
 	class RateOfChangeStudy : Study, IConfigurable2, IConfigurable, IDataProvider
 		{
 		private int mPeriods = 12;
-		private int mEMAPeriods = 9;
+		private int mEMAPeriods = 26;
 		private Color mROCLineColor = Color.Black;
 		private int mROCLineThickness = 2;
 		private Color mEMALineColor = Color.CornflowerBlue;
