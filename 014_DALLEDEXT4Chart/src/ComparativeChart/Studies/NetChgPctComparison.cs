@@ -76,7 +76,7 @@ namespace DALLEDEX.T4Chart.ComparativeChart.Studies
 
               
             }
-            else if (Panel.ComparisonType == ComparisonType.HistBars)
+            else if (Panel.ComparisonType == ComparisonType.HistBars || Panel.ComparisonType == ComparisonType.HistLine)
             {
            
 
