@@ -806,4 +806,40 @@ public class ChartTests
             form.Close();
         }
     }
+
+    [Fact]
+    public void ComparativeChartHistoryLineViewBuildsASeriesForEachMarket()
+    {
+        // the front-end's history button shows the history line view: every comparison builds one
+        // series a market for it, as for the history bar view
+        var markets = new List<IMarket>
+        {
+            new DummyMarket("XCME_H1", "Hist One", new Price(1m), 1, 50m),
+            new DummyMarket("XCME_H2", "Hist Two", new Price(1m), 1, 50m),
+        };
+        var flags = System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance;
+        using (var form = new Form { Width = 800, Height = 500 })
+        {
+            var chart = new DALLEDEX.T4Chart.ComparativeChart.ComparativeChart { Dock = DockStyle.Fill };
+            form.Controls.Add(chart);
+            form.Show();
+            chart.ComparisonType = DALLEDEX.T4Chart.ComparativeChart.ComparisonType.HistLine;
+            chart.SetMarkets(markets);
+            foreach (var def in chart.GetAvailableComparisons())
+            {
+                chart.Comparison = def;
+                var panel = ((System.Collections.IEnumerable)typeof(DALLEDEX.T4Chart.ComparativeChart.ComparativeChart)
+                    .GetField("mPanels", flags).GetValue(chart)).Cast<object>().First();
+                var plot = (DALLEDEX.T4Chart.ComparativeChart.Chart.ChartPlot)panel.GetType().GetField("mChartPlot", flags).GetValue(panel);
+                var until = DateTime.Now.AddSeconds(10);
+                while (DateTime.Now < until && plot.DataModel.SeriesCount != markets.Count)
+                {
+                    Application.DoEvents();
+                    System.Threading.Thread.Sleep(20);
+                }
+                Assert.True(markets.Select(m => m.Description).SequenceEqual(plot.DataModel.Series.Select(x => x.SeriesName)), def.Name);
+            }
+            form.Close();
+        }
+    }
 }
