@@ -842,4 +842,33 @@ public class ChartTests
             form.Close();
         }
     }
+
+    [Fact]
+    public void MarketProfileChartKeepsItsProfilesWhenItsSettingsAreLoaded()
+    {
+        var market = new DummyMarket("XCME_PROFILE2", "Profile Jun26", new Price(1m), 1, 50m);
+        using (var form = new Form { Width = 800, Height = 600 })
+        {
+            var chart = new DALLEDEX.T4Chart.MarketProfile.ProfileChart { Dock = DockStyle.Fill };
+            form.Controls.Add(chart);
+            form.Show();
+            chart.LoadMarket(market);
+            var until = DateTime.Now.AddSeconds(20);
+            while (DateTime.Now < until && (chart.ChartState != ChartState.DisplayingData || chart.ProfileCollection.Count == 0))
+            {
+                Application.DoEvents();
+                System.Threading.Thread.Sleep(20);
+            }
+            int profiles = chart.ProfileCollection.Count;
+            Assert.True(profiles > 0);
+
+            // settings read while the profiles are shown (a saved layout applied) keep them shown
+            var doc = new System.Xml.XmlDocument();
+            var settings = doc.AppendChild(doc.CreateElement("ChartSettings"));
+            chart.SaveChartSettings(settings, false);
+            chart.LoadChartSettings(settings);
+            Assert.Equal(profiles, chart.ProfileCollection.Count);
+            form.Close();
+        }
+    }
 }
