@@ -871,4 +871,29 @@ public class ChartTests
             form.Close();
         }
     }
+
+    [Fact]
+    public void PrintedChartFillsThePageMargins()
+    {
+        // a chart twice as wide as the margins (400 x 300 at 50, 40) is printed at half size
+        // from the margins' corner, across their whole width
+        var chart = new TradeChart { Size = new Size(800, 400) };
+        var doc = new DALLEDEX.T4Chart.Printing.ChartPrintDocument(chart);
+        using (var page = new Bitmap(600, 500))
+        {
+            using (var g = Graphics.FromImage(page))
+            {
+                g.Clear(Color.White);
+                var args = new System.Drawing.Printing.PrintPageEventArgs(g, new Rectangle(50, 40, 400, 300),
+                    new Rectangle(0, 0, 600, 500), new System.Drawing.Printing.PageSettings());
+                doc.GetType().GetMethod("OnPrintPage", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)
+                    .Invoke(doc, new object[] { args });
+            }
+            int back = chart.DisplayProperties.BackColor.ToArgb();
+            Assert.Equal(back, page.GetPixel(52, 42).ToArgb());
+            Assert.Equal(back, page.GetPixel(447, 237).ToArgb());
+            Assert.Equal(Color.White.ToArgb(), page.GetPixel(452, 242).ToArgb());
+        }
+        chart.Dispose();
+    }
 }
