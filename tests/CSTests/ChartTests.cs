@@ -896,4 +896,26 @@ public class ChartTests
         }
         chart.Dispose();
     }
+
+    [Fact]
+    public void RangeVolumeAndTickBarsBuiltFromLoadedBars()
+    {
+        // two loaded minute bars (low, high, volume and trade count, trade date) rebuilt into the
+        // chart's bars, with a new bar at a change of trade date
+        Func<ChartInterval, int, (double lo, double hi, int n, DateTime day)[], int> count = (interval, period, bars) =>
+        {
+            var args = new DataLoadArgs(ChartType.Bar, new BarInterval(ChartType.Bar, interval, period, 0d), BarRange.Dynamic, false,
+                                        SessionTimeRange.Empty, false, true, null);
+            var converter = new BarConverter(Market, args, DataSource.Generated);
+            for (int i = 0; i < bars.Length; i++)
+                converter.AddBar(T0.AddMinutes(i), T0.AddMinutes(i + 1), bars[i].lo, bars[i].hi, bars[i].lo, bars[i].hi,
+                                 bars[i].n, 0, 0, bars[i].n, 0, 0, bars[i].day, null, false, DALLEDEX.T4Chart.ChartData.Aggregators.Queueing.None);
+            return converter.BarDataSeries.Count;
+        };
+        // range bars of 4 ticks of 0.25: a span of 1.5 needs a second bar
+        Assert.Equal(2, count(ChartInterval.TickRange, 4, new[] { (100.0, 100.5, 1, Day), (100.5, 101.5, 1, Day) }));
+        // volume bars of 10 and tick bars of 10 trades, not full when the trade date changes
+        Assert.Equal(2, count(ChartInterval.Volume, 10, new[] { (100.0, 101.0, 4, Day), (100.0, 101.0, 3, Day.AddDays(1)) }));
+        Assert.Equal(2, count(ChartInterval.Tick, 10, new[] { (100.0, 101.0, 4, Day), (100.0, 101.0, 3, Day.AddDays(1)) }));
+    }
 }
