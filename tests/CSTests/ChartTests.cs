@@ -918,4 +918,17 @@ public class ChartTests
         Assert.Equal(2, count(ChartInterval.Volume, 10, new[] { (100.0, 101.0, 4, Day), (100.0, 101.0, 3, Day.AddDays(1)) }));
         Assert.Equal(2, count(ChartInterval.Tick, 10, new[] { (100.0, 101.0, 4, Day), (100.0, 101.0, 3, Day.AddDays(1)) }));
     }
+
+    [Fact]
+    public void IntervalTimeLabelsAndPartIntervalStepsBack()
+    {
+        // an afternoon time keeps its hour in an intraday label
+        var minute = new DataLoadArgs(new BarInterval(ChartType.Bar, ChartInterval.Minute, 1, 0d));
+        Assert.Equal("13:30", minute.FormatTime(Day.AddHours(13.5), DataLoadArgs.IntervalFormatType.Short));
+        // one and a half weeks and years back
+        var week = new DataLoadArgs(new BarInterval(ChartType.Bar, ChartInterval.Week, 1, 0d));
+        Assert.Equal(Day.AddDays(-10.5), week.AddIntervals(Day, -1.5f));
+        var year = new DataLoadArgs(new BarInterval(ChartType.Bar, ChartInterval.Year, 1, 0d));
+        Assert.Equal(Day.AddYears(-1).AddDays(-182), year.AddIntervals(Day, -1.5f));
+    }
 }
