@@ -48,10 +48,9 @@ namespace DALLEDEX.T4Chart.Scripting.commands
         #region Accessors
 
         /// <summary>
-        /// Returns no children, unlike the series plots, so the value and style arguments are not
-        /// reported here.
+        /// Returns the centre value, then weight, style and colour.
         /// </summary>
-        public override ValueRef[] Children { get { return new ValueRef[0]; } }
+        public override ValueRef[] Children { get { return new ValueRef[] { mVal, mPlotConfig.LineWeight, mPlotConfig.LineStyle, mPlotConfig.Colors[0] }; } }
         public PlotConfig PlotConfig { get { return mPlotConfig; } }
 
         public ValueRef[] ValRefs
