@@ -523,7 +523,7 @@ namespace DALLEDEX.T4Chart.Scripting.expressions
             if (val.HasValue)
             {
                 IBarDataPoint bar = mBars[index];
-                if (bar != null)
+                if (bar != null && bar.Tag is MarketData.IMarket)
                 {
                     var mkt = bar.Tag as MarketData.IMarket;
                     return mkt.PriceToCash(val.Value);
@@ -564,7 +564,7 @@ namespace DALLEDEX.T4Chart.Scripting.expressions
             if (val.HasValue)
             {
                 IBarDataPoint bar = mBars[index];
-                if (bar != null)
+                if (bar != null && bar.Tag is MarketData.IMarket)
                 {
                     var mkt = bar.Tag as MarketData.IMarket;
                     return mkt.CashToPrice(val.Value);
@@ -1022,7 +1022,7 @@ namespace DALLEDEX.T4Chart.Scripting.expressions
             if (i < 0 || i >= mBars.Count) return null;
 
             IBarDataPoint bar = mBars[i];
-            if (bar != null)
+            if (bar != null && bar.Tag is MarketData.IMarket)
             {
                 var mkt = bar.Tag as MarketData.IMarket;
                 return Price.DecimalsToDenominator(mkt.Decimals);
@@ -1083,7 +1083,7 @@ namespace DALLEDEX.T4Chart.Scripting.expressions
             if (val.HasValue)
             {
                 IBarDataPoint bar = mBars[index];
-                if (bar != null)
+                if (bar != null && bar.Tag is MarketData.IMarket)
                 {
                     var mkt = bar.Tag as MarketData.IMarket;
                     return mkt.PriceToDisplay(val.Value);
