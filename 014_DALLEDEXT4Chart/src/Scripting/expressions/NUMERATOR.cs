@@ -40,10 +40,9 @@ namespace DALLEDEX.T4Chart.Scripting.expressions
             else
             {
                 ChartData.IBarDataPoint bp = mBars[indexwithoffset];
-                if (bp != null)
+                if (bp != null && bp.Tag is MarketData.IMarket)
                 {
-                    // The value comes from bp.Tag read as a market, so each bar must carry its
-                    // market in Tag.
+                    // The value comes from bp.Tag read as a market; a bar without one gives null.
                     MarketData.IMarket market = bp.Tag as MarketData.IMarket;
                     return Convert.ToDouble(Price.MinPriceIncrementToNumerator(market.MinPriceIncrement, market.Decimals));
                 }
