@@ -178,9 +178,11 @@ namespace DALLEDEX.T4Chart.UserObjects
 						// Draw the handles.
 						if (ObjectState == ObjectState.Selected || ObjectState == ObjectState.GroupSelected || ObjectState == ObjectState.Highlighted)
 						{
-							IObjectHandle hndl = new ObjectHandle(pt1, 1);
+							// Ids 1 and 2 move Points[0] and Points[1], so each handle sits on its
+							// own anchor even when pt1 and pt2 were swapped for drawing.
+							IObjectHandle hndl = new ObjectHandle(GetAnchorPointPosition(Points[0]), 1);
 							hndl.PaintHandle(p.Graphics, ObjectState);
-							IObjectHandle hndl2 = new ObjectHandle(pt2, 2);
+							IObjectHandle hndl2 = new ObjectHandle(GetAnchorPointPosition(Points[1]), 2);
 							hndl2.PaintHandle(p.Graphics, ObjectState);
 							RegisterObjectHandle(hndl);
 							RegisterObjectHandle(hndl2);
