@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.ComponentModel;
 using System.Drawing;
 using System.Drawing.Drawing2D;
+using System.Globalization;
 using System.Linq;
 using DALLEDEX.T4Chart.ChartData;
 using DALLEDEX.T4Chart.UserObjects;
@@ -353,7 +354,7 @@ namespace DALLEDEX.T4Chart.UserObjects
                 List<string> divs = new List<string>();
                 foreach (decimal div in mDivisions)
                 {
-                    divs.Add((div * 100).ToString());
+                    divs.Add((div * 100).ToString(CultureInfo.InvariantCulture));
                 }
                 return string.Join(", ", divs.ToArray());
             }
@@ -407,7 +408,7 @@ namespace DALLEDEX.T4Chart.UserObjects
             foreach (string value in values)
             {
                 decimal temp;
-                if (decimal.TryParse(value.Trim(), out temp))
+                if (decimal.TryParse(value.Trim(), NumberStyles.Number, CultureInfo.InvariantCulture, out temp))
                 {
                     mDivisions.Add(temp / 100);
                 }
