@@ -931,4 +931,74 @@ public class ChartTests
         var year = new DataLoadArgs(new BarInterval(ChartType.Bar, ChartInterval.Year, 1, 0d));
         Assert.Equal(Day.AddYears(-1).AddDays(-182), year.AddIntervals(Day, -1.5f));
     }
+
+    [Fact]
+    public void ScriptMarketFieldsReadTheMarketOfTheBar()
+    {
+        // the ES market: a quarter-point tick at 50 a point is worth 12.5
+        var bars = new BarDataSeries(Market, new DataLoadArgs(new BarInterval(ChartType.Bar, ChartInterval.Minute, 1, 0d)), DataSource.Generated);
+        bars.AddDataPoint(new BarDataPointF(T0, T0.AddMinutes(1), 9, 11, 8, 10, 100, 40, 60, 10, 4, 6, Day, Market, false));
+        Assert.Equal(new double?[] { 12.5 }, Values(new ScriptInterpreter(bars, "T = TICKVALUE;"), 1));
+
+        // bars that carry no market have no values of one
+        foreach (var script in new[] { "T = TICKVALUE;", "T = CASH(CLOSE);", "T = NUMERATOR;" })
+            Assert.Equal(new double?[] { null, null }, Values(new ScriptInterpreter(MinuteBars(10, 11), script), 2));
+    }
+
+    [Fact]
+    public void ValueScaleOfPositiveDataStartsBelowItsLowestValue()
+    {
+        // a scale that need not reach zero: 99..190 in units of 20, with a fifth of a unit beyond
+        // each end, runs from 80 to 200
+        var scale = new DALLEDEX.T4Chart.Scales.ValueScale(null, new DALLEDEX.T4Chart.Scales.ValueScaleOptions { BehaviorOptions = ScaleBehavior.None });
+        scale.SetScaleRange(new DALLEDEX.T4Grid.Types.Range<double>(99, 190));
+        Assert.Equal(new[] { 80d, 200d }, new[] { scale.ScaleRange.Start, scale.ScaleRange.End });
+    }
+
+    [Fact]
+    public void DrawingHandlesMoveTheAnchorTheyAreDrawnOn()
+    {
+        var market = new DummyMarket("XCME_DUMMY5", "Dummy Mar27", new Price(1m), 1, 50m);
+        using (var form = new Form { Width = 800, Height = 500 })
+        {
+            var chart = new TradeChart { Dock = DockStyle.Fill };
+            form.Controls.Add(chart);
+            form.Show();
+            chart.BarInterval = new BarInterval(ChartType.Bar, ChartInterval.Minute, 30, 0d);
+            chart.LoadChart(market);
+            var until = DateTime.Now.AddSeconds(20);
+            while (DateTime.Now < until && (chart.PrimaryBars.BarData == null || chart.PrimaryBars.BarData.Count < 10))
+            {
+                Application.DoEvents();
+                System.Threading.Thread.Sleep(20);
+            }
+            var bars = chart.PrimaryBars.BarData;
+            var panel = chart.PrimaryBars.Panel;
+            DateTime early = bars[bars.Count - 10].Time, late = bars[bars.Count - 6].Time;
+            double price = bars[bars.Count - 6].Close;
+            int bar = (int)chart.GetTimeScale().IntervalSize;
+
+            // each drawn from right to left, then its left handle dragged past the right end
+            foreach (var tool in new[] { ChartTool.TrendLine, ChartTool.FanLines, ChartTool.InfoBox, ChartTool.PriceMeasure })
+            {
+                var drawing = DALLEDEX.T4Chart.UserObjects.UserObject.CreateUserObject(tool, panel, StudyMarket.Primary,
+                    new[] { new AnchorPoint(late, 0f, price), new AnchorPoint(early, 0f, price) }, false);
+                panel.AddUserObject(drawing);
+                drawing.ObjectState = DALLEDEX.T4Chart.UserObjects.ObjectState.Selected;
+                chart.GetImage().Dispose();
+                var left = panel.GetAnchorPointPosition(StudyMarket.Primary, drawing.Points[1]);
+                int right = panel.GetAnchorPointPosition(StudyMarket.Primary, drawing.Points[0]).X;
+                // (the info box's handle is its left edge, half a bar out)
+                if (tool == ChartTool.InfoBox) left.X -= bar / 2;
+                drawing.MouseDown(new MouseEventArgs(MouseButtons.Left, 1, left.X, left.Y, 0));
+                drawing.MouseMove(new MouseEventArgs(MouseButtons.Left, 0, right + 2 * bar, left.Y, 0));
+                drawing.MouseMove(new MouseEventArgs(MouseButtons.Left, 0, right + 3 * bar, left.Y, 0));
+                drawing.MouseUp(new MouseEventArgs(MouseButtons.Left, 1, right + 3 * bar, left.Y, 0));
+                Assert.Equal(late, drawing.Points[0].Time);
+                Assert.True(drawing.Points[1].Time > late, tool + ": " + drawing.Points[1].Time);
+                panel.DeleteUserObject(drawing);
+            }
+            form.Close();
+        }
+    }
 }
