@@ -82,10 +82,9 @@ namespace DALLEDEX.T4Chart
 		public decimal ElapsedSeconds { get { return (decimal)ElapsedTicks/(decimal)_frequency; } }
 
 		/// <summary>
-		/// TimeSpan ticks are 100 ns units while ElapsedTicks are counter ticks, so this matches
-		/// real time only when the counter frequency is 10,000,000 per second.
+		/// Converts the elapsed seconds to TimeSpan's 100 ns units.
 		/// </summary>
-		public TimeSpan ElapsedTimeSpan { get { return new TimeSpan(ElapsedTicks); } }
+		public TimeSpan ElapsedTimeSpan { get { return new TimeSpan((long)(ElapsedSeconds * TimeSpan.TicksPerSecond)); } }
 
         public long TicksPerSecond { get { return _frequency; } }
         public void Start()
