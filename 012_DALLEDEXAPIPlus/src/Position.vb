@@ -211,8 +211,8 @@ Public MustInherit Class Position
 
     Public ReadOnly Property PrevNet As Integer
         Get
-            ' Example: DayNet 3 and Net 5 give -2.
-            Return (Me.DayNet - Me.Net)
+            ' Example: DayNet 3 and Net 5 give 2.
+            Return (Me.Net - Me.DayNet)
         End Get
     End Property
 
