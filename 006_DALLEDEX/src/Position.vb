@@ -372,11 +372,11 @@ Friend Class Position
         End Get
     End Property
     ''' <summary>
-    ''' DayNet minus Net. For example, DayNet 2 and Net 5 give -3.
+    ''' Net minus DayNet. For example, DayNet 2 and Net 5 give 3.
     ''' </summary>
     Public ReadOnly Property PrevNet() As Integer
         Get
-            Return Me.DayNet - Me.Net
+            Return Me.Net - Me.DayNet
         End Get
     End Property
     ''' <summary>
