@@ -352,9 +352,9 @@ Module OpenXMLUtil
 
     Public Function GetColorHex(color As System.Drawing.Color) As String
 
-        ' The hex string includes alpha and is not zero-padded. For example, opaque red gives
-        ' "FFFF0000", while a colour with alpha 0 gives fewer than 8 digits.
-        Dim lstrColor As String = color.ToArgb.ToString("X")
+        ' The hex string includes alpha and is zero-padded to 8 digits. For example, opaque red
+        ' gives "FFFF0000" and transparent white "00FFFFFF".
+        Dim lstrColor As String = color.ToArgb.ToString("X8")
 
         Return lstrColor
 
