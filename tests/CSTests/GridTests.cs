@@ -671,13 +671,15 @@ public class GridTests
 
     private sealed class PositionsAdapter : StackedGridDataAdapter
     {
-        public readonly List<string> Positions = new List<string>();
+        // the accounts' position lists, indexed by the parent's address as the front-end's adapters do
+        public readonly List<List<string>> Accounts = new List<List<string>> { new List<string>() };
+        public List<string> Positions => Accounts[0];
         public override int GetLevelCount() => 2;
         public override int GetRecordCount(int level) => 2;
         public override int GetRowUpdateCounterIndex(int level) => -1;
         public override int GetRowUpdateCounter(RowAddress rowAddress) => 0;
-        public override int GetRowCount(RowAddress parentAddress) => parentAddress.IsEmpty ? 1 : Positions.Count;
-        public override object GetRowID(RowAddress rowAddress) => rowAddress.Length == 1 ? "ACC1" : Positions[rowAddress[1]];
+        public override int GetRowCount(RowAddress parentAddress) => parentAddress.IsEmpty ? Accounts.Count : Accounts[parentAddress[0]].Count;
+        public override object GetRowID(RowAddress rowAddress) => rowAddress.Length == 1 ? "ACC" + (rowAddress[0] + 1) : Accounts[rowAddress[0]][rowAddress[1]];
         public override void UpdateRowData(RowAddress rowAddress, object[] data) { data[0] = GetRowID(rowAddress); data[1] = rowAddress.Length; }
         public override string NoRowText(int level) => "No Positions";
         public void Add(string position) { Positions.Add(position); MarkUpdated(); }
@@ -712,5 +714,18 @@ public class GridTests
         {
             form.Close();
         }
+    }
+
+    [Fact]
+    public void StackedGridViewSnapshotOfAnEmptyGridAsksNoChildrenOfItsNoRowsText()
+    {
+        // the snapshot (exports) expands every row: a no-rows row has no address in the adapter's lists
+        var view = new StackedGridView();
+        view.SetColumns(0, new[] { new StackedGridColumn("Account", "Account", 0) }, ColumnHeaderOptions.None);
+        view.SetColumns(1, new[] { new StackedGridColumn("Contract", "Contract", 0) }, ColumnHeaderOptions.None);
+        var adapter = new PositionsAdapter();
+        adapter.Accounts.Clear();
+        view.SetDataAdapter(adapter);
+        Assert.Empty(view.GetRowSnapshot(false));
     }
 }
