@@ -849,12 +849,7 @@ namespace DALLEDEX.T4Grid.StackedGrid
         {
             // Column collections for any skipped levels are created on demand. Setting level 2
             // first leaves levels 0 and 1 empty but present.
-            while (mColumns.Count < level + 1)
-            {
-                StackedGridColumnCollection col = new StackedGridColumnCollection(mColumns.Count, GetGutter(mColumns.Count));
-                col.ColumnHeaderHeight = mDefaultColumnHeaderHeight;
-                mColumns.Add(col);
-            }
+            AddEmptyColumnLevels(level + 1);
             mColumns[level].Clear();
             mColumns[level].ColumnHeaderOptions = options;
             foreach (StackedGridColumn col in columns)
@@ -3813,18 +3808,26 @@ namespace DALLEDEX.T4Grid.StackedGrid
             return cols;
         }
 
+        /// <summary>
+        /// Adds empty column collections, with the default header height, until there are count levels.
+        /// </summary>
+        private void AddEmptyColumnLevels(int count)
+        {
+            while (mColumns.Count < count)
+            {
+                StackedGridColumnCollection col = new StackedGridColumnCollection(mColumns.Count, GetGutter(mColumns.Count));
+                col.ColumnHeaderHeight = mDefaultColumnHeaderHeight;
+                mColumns.Add(col);
+            }
+        }
+
         private void UpdateLevelModelsAndRowHeights()
         {
             // Header heights are refitted every time, because level models are built when columns,
             // sorting or the adapter change.
             BestFitColumnHeaderHeights();
 
-            while (mColumns.Count < mDataAdapter.GetLevelCount())
-            {
-                StackedGridColumnCollection emptycols = new StackedGridColumnCollection(mColumns.Count, GetGutter(mColumns.Count));
-                emptycols.ColumnHeaderHeight = mDefaultColumnHeaderHeight;
-                mColumns.Add(emptycols);
-            }
+            AddEmptyColumnLevels(mDataAdapter.GetLevelCount());
 
             var levelmodels = new List<LevelViewModel>();
             for (int i = 0; i < mDataAdapter.GetLevelCount(); i++)
