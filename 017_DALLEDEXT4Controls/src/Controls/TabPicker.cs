@@ -225,7 +225,6 @@ namespace DALLEDEX.T4Controls.Controls
 
         public void RemoveTab(string id)
         {
-            var tabpos = SaveScrollPosition(mSelectedTab);
             TabItem item = null;
             foreach (var tab in mTabItems)
             {
@@ -235,19 +234,7 @@ namespace DALLEDEX.T4Controls.Controls
                     break;
                 }
             }
-            if (item != null)
-            {
-                mTabItems.Remove(item);
-                if (item == mSelectedTab)
-                {
-                    mSelectedTab = null;
-                    tabpos = null;
-                    CheckScrollLimits();
-                }
-            }
-            RestoreScrollPosition(tabpos);
-
-            Refresh();
+            RemoveTab(item);
         }
 
         public void RemoveTab(TabItem item)
