@@ -497,21 +497,7 @@ namespace DALLEDEX.T4Chart.Studies
 				for (; i < BarData.Count; i++)
 				{
 					IBarDataPoint point = BarData[i];
-					double close = point.Close;
-					double high = point.High;
-					double low = point.Low;
-					int vol = point.Volume;
-
-					double multiplier = 0;
-					// When high equals low, the range is zero. The multiplier stays 0 instead of
-					// dividing by zero.
-					if (high != low)
-					{
-						// Close-location value from -1 to 1. With high 10, low 6 and close 9 it is
-						// (3 - 1) / 4 = 0.5, so a volume of 100 adds 50.
-						multiplier = ((close - low) - (high - close)) / (high - low);
-					}
-					double adl = multiplier * vol;
+					double adl = MoneyFlowVolume(point);
 					// The totals are captured before this bar is added, so that the stored point
 					// can resume here.
 					double prevADL = sumADE;
@@ -548,13 +534,17 @@ namespace DALLEDEX.T4Chart.Studies
 		}
 
 		/// <summary>
-		/// Money flow volume of one bar, computed the same way as in ComputeStudy.
+		/// Money flow volume of one bar: its volume weighted by the close's place in its range.
 		/// </summary>
 		private static double MoneyFlowVolume(IBarDataPoint point)
 		{
 			double multiplier = 0;
+			// When high equals low, the range is zero. The multiplier stays 0 instead of
+			// dividing by zero.
 			if (point.High != point.Low)
 			{
+				// Close-location value from -1 to 1. With high 10, low 6 and close 9 it is
+				// (3 - 1) / 4 = 0.5, so a volume of 100 adds 50.
 				multiplier = ((point.Close - point.Low) - (point.High - point.Close)) / (point.High - point.Low);
 			}
 			return multiplier * point.Volume;

@@ -84,10 +84,8 @@ namespace DALLEDEX.T4Chart.Studies.Computations
         }
 
         public EMA(IDataProvider provider, DataField field, int periods, DataSeries storage)
-        : this(provider.Data, field, periods)
+        : this(provider.Data, field, periods, storage)
         {
-            mData = storage;
-            mData.DataSourceUpdated += (sender, e) => this.OnDataSourceUpdated(e);
         }
 
         #region IDataProvider Members
