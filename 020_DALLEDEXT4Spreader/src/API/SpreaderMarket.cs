@@ -45,6 +45,7 @@ namespace DALLEDEX.T4Spreader.API
         private MarketMsg<MsgMarketDepthTradeD> mMsgLastTrade = new MarketMsg<MsgMarketDepthTradeD>();
         private long mMsgSequence = 1;
         private MsgMarketDepthD mPendingDepth = null;
+        private readonly object mDepthSync = new object();
 
 
         private Thread mDepthThread = null;
@@ -1494,6 +1495,18 @@ namespace DALLEDEX.T4Spreader.API
 
         #region Thread-related
 
+        private void DetachLegDepthHandlers()
+        {
+            foreach (LegMarket loLegMarket in mLegMarkets)
+            {
+                loLegMarket.Market.MarketDetails -= Leg_MarketDetails;
+                loLegMarket.Market.MarketDepthUpdate -= Leg_MarketDepthUpdate;
+                loLegMarket.Market.MarketCheckSubscription -= Leg_MarketCheckSubscription;
+                loLegMarket.Market.MarketSettlement -= Leg_MarketSettlement;
+                loLegMarket.Market.MarketHighLow -= Leg_MarketHighLow;
+            }
+        }
+
         /// <summary>
         /// Wakes the depth thread and joins it for up to five 300 ms tries, then aborts it. In the
         /// log a success on try k reads as under (k+1)*300 ms; for example, joining on the first
@@ -1586,6 +1599,7 @@ namespace DALLEDEX.T4Spreader.API
             mMsgHighLow.ClearMessage();
             mMsgDepth.ClearMessage();
             mMsgSequence = 0;
+            DetachLegDepthHandlers();
             foreach (LegMarket loLegMarket in mLegMarkets)
             {
                 loLegMarket.Market.MarketDetails += Leg_MarketDetails;
@@ -1599,11 +1613,9 @@ namespace DALLEDEX.T4Spreader.API
                     ") Alive (" + mDepthThread.IsAlive.ToString() + ") Connection State (" + Spreader._ConnectionState.ToString() + ")");
             }
             
-            // When disconnected the thread field is cleared but the loop still runs. A later
-            // SubscribeToDepth sees null and starts a second thread.
+            // When disconnected the loop still runs, so the field keeps the thread for a later join.
             if (Spreader._ConnectionState == ConnectionState.Disconnected)
             {
-                mDepthThread = null;
                 Spreader.moSpreaderOperations.Label("SpreadMarket [" + Display.Description(true) + "] [" + MarketID + "] - Depth Update - Disconnected. No spread market processing Thread.", "Warning");
             }
 
@@ -1631,7 +1643,12 @@ namespace DALLEDEX.T4Spreader.API
                             if (lbFirstUpdate)
                             {
                                 miDepthUpdateAttempts += 1;
-                                if (UpdateMarketDepth())
+                                bool lbPosted;
+                                lock (mDepthSync)
+                                {
+                                    lbPosted = UpdateMarketDepth();
+                                }
+                                if (lbPosted)
                                 {
                                     Spreader.moSpreaderOperations.Label("SpreaderMarket::OnDepthUpdateThread - Initial Market Depth Update for Thread [" + (mDepthThread != null ? mDepthThread.ManagedThreadId.ToString() + "," + mDepthThread.Name : "") + "] MarketID [" + MarketID + "] Attempts [" + miDepthUpdateAttempts.ToString() + "] Time [" + (miDepthUpdateAttempts * (ulong)mTimerInterval).ToString() + " ms]");
                                     lbFirstUpdate = false;
@@ -1650,7 +1667,10 @@ namespace DALLEDEX.T4Spreader.API
                                 }
                             }
 
-                            ProcessImpliedDepth();
+                            lock (mDepthSync)
+                            {
+                                ProcessImpliedDepth();
+                            }
                         }    
                     }
                     else
@@ -1684,6 +1704,7 @@ namespace DALLEDEX.T4Spreader.API
             }
 
             Spreader.moSpreaderOperations.Label("SpreadMarket [" + Display.Description(true) + "] [" + MarketID + "] - Depth Update Thread - Exiting.");
+            DetachLegDepthHandlers();
             ClearDepth();
             Spreader.moSpreaderOperations.Label("SpreadMarket [" + Display.Description(true) + "] [" + MarketID + "] - Depth Update Thread Exited. Depth Cleared.");
         }
@@ -1736,6 +1757,7 @@ namespace DALLEDEX.T4Spreader.API
 
             foreach (LegMarket loLegMarket in mLegMarkets)
             {
+                loLegMarket.Market.MarketDepthTrade -= Leg_MarketDepthTrade;
                 loLegMarket.Market.MarketDepthTrade += Leg_MarketDepthTrade;
                 Spreader.moSpreaderOperations.Label("SpreadMarket [" + Display.Description(true) + "] [" + MarketID + "] LegMarket [" + loLegMarket.Market.MarketID + "] - Trade - Enabled Leg Trade Handler" +
                     " - Disposed (" + mDisposed.ToString() + ") Subscribed (" + mIsSubscribed.ToString() + ") Thread (" + mTradeThread.ManagedThreadId.ToString() +
@@ -1744,14 +1766,13 @@ namespace DALLEDEX.T4Spreader.API
 
             if (Spreader._ConnectionState == ConnectionState.Disconnected)
             {
-                mTradeThread = null;
                 Spreader.moSpreaderOperations.Label("SpreadMarket [" + Display.Description(true) + "] [" + MarketID + "]- Disconnected. No spread market processing for Trade Thread.", "Warning");
             }
 
-            // TradeMatcher is null when CreateTrades is false, so this line throws and the thread
-            // stops before its loop.
+            // TradeMatcher is null when CreateTrades is false, so its settings are logged only
+            // when it exists.
             Spreader.moSpreaderOperations.Label("SpreadMarket [" + Display.Description(true) + "] [" + MarketID + "] - Trade Thread - Processing trades. Matching Interval [" +
-                TradeMatcher.TradeMatchingInterval.ToString() + "] Matching due to spreads [" + TradeMatcher.EnableDueToSpreadMatching.ToString() +"]");
+                (TradeMatcher != null ? TradeMatcher.TradeMatchingInterval.ToString() : "") + "] Matching due to spreads [" + (TradeMatcher != null ? TradeMatcher.EnableDueToSpreadMatching.ToString() : "") +"]");
 
             while (!mDisposed)
             {
@@ -1766,7 +1787,10 @@ namespace DALLEDEX.T4Spreader.API
                             mTradeSyncEvent.WaitOne();
                             if (mIsSubscribed)
                             {
-                                ProcessImpliedTrades();
+                                lock (mDepthSync)
+                                {
+                                    ProcessImpliedTrades();
+                                }
                             }
                             else
                             {
