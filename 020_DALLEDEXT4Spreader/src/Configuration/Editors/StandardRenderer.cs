@@ -454,7 +454,7 @@ namespace DALLEDEX.T4Spreader.Configuration.Editors
 
                     using (SolidBrush s = new SolidBrush(themeTextColor))
                     {
-                        e.Graphics.DrawString(e.Item.Text, e.TextFont, s, e.TextRectangle, sf);
+                        e.Graphics.DrawString(e.Text, e.TextFont, s, e.TextRectangle, sf);
                     }
                 }
                 catch (Exception exc)
