@@ -70,7 +70,15 @@ namespace DALLEDEX.T4Spreader.Defintion {
 								// member's own change without looking inside.
 								if (llstA.Count == llstB.Count) {
 									for (var i = 0; i < llstA.Count; i++) {
-										lchgRes |= CompareForChange(llstA[i], llstB[i]);
+										object litA = llstA[i], litB = llstB[i];
+										if (litA == null || litB == null) {
+											if (litA != litB) lchgRes |= larAttr.Change;
+										} else if (!litA.GetType().GetMembers().Any(lmi => Attribute.IsDefined(lmi, typeof(SpreadChangeAttribute)))) {
+											// Items without marked members are compared with Equals
+											if (!litA.Equals(litB)) lchgRes |= larAttr.Change;
+										} else {
+											lchgRes |= CompareForChange(litA, litB);
+										}
 									}
 								} else {
 									// Easiest result is to return the original change value just because these lists don't match up
