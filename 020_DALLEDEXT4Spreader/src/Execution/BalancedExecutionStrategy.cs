@@ -99,8 +99,8 @@ namespace DALLEDEX.T4Spreader.Execution
                                 {
                                     // The leg price moves by SlopTicks increments, with the
                                     // direction given by the numeric value of the leg side. The
-                                    // adjusted quote carries targetVol as its volume.
-                                    PriceQuote newQ = new PriceQuote(legQ.Market, legQ.Price.GetValueOrDefault().AddIncrements(legQ.Market, (int)legSide * Market.LegMarkets[leg].LegDefinition.SlopTicks), targetVol, legQ.Side);
+                                    // adjusted quote keeps the depth volume.
+                                    PriceQuote newQ = new PriceQuote(legQ.Market, legQ.Price.GetValueOrDefault().AddIncrements(legQ.Market, (int)legSide * Market.LegMarkets[leg].LegDefinition.SlopTicks), legQ.Volume, legQ.Side);
                                     log.Append(leg, String.Format("Leg price slop adjusted from {0} to {1} ticks.", legQ, newQ));
                                     legQ = newQ;
                                 }
@@ -206,7 +206,7 @@ namespace DALLEDEX.T4Spreader.Execution
                                 PriceQuote legQ = underlyingQuotes[leg];
                                 if (Market.LegMarkets[leg].LegDefinition.SlopTicks != 0)
                                 {
-                                    PriceQuote newQ = new PriceQuote(legQ.Market, legQ.Price.GetValueOrDefault().AddIncrements(legQ.Market, (int)legSide * Market.LegMarkets[leg].LegDefinition.SlopTicks), targetVol, legQ.Side);
+                                    PriceQuote newQ = new PriceQuote(legQ.Market, legQ.Price.GetValueOrDefault().AddIncrements(legQ.Market, (int)legSide * Market.LegMarkets[leg].LegDefinition.SlopTicks), legQ.Volume, legQ.Side);
                                     log.Append(leg, String.Format("Leg price slop adjusted from {0} to {1} ticks.", legQ, newQ));
                                     legQ = newQ;
                                 }
