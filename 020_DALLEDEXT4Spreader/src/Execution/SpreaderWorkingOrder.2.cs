@@ -538,13 +538,11 @@ namespace DALLEDEX.T4Spreader.Execution
       {
         // -----------------------------------------------------------
         // LimitPrice validation
-        if (!(ValidateSpreadPriceLimits(false) == SubmitOrderResult.Success)) {};
+        SubmitOrderResult validationResult = ValidateSpreadPriceLimits(false);
         // -----------------------------------------------------------
 
-        SubmitOrderResult validationResult = SubmitOrderResult.Success;
-
         // first check to make sure we have the rights to to this
-        if ((validationResult = ValidateOrderForMaxLegSizes(false)) != SubmitOrderResult.Success)
+        if ((validationResult != SubmitOrderResult.Success) || ((validationResult = ValidateOrderForMaxLegSizes(false)) != SubmitOrderResult.Success))
         {
           // yeah, thats it
           string statusDetails = "Revision Attempt Failed. " + validationResult.ToString() + " for the requested size of [" + mOrder.NewVolume.ToString() + "].";
