@@ -399,9 +399,9 @@ namespace DALLEDEX.T4Spreader.Execution
                         Trade deletedTrade = null;
                         foreach (var trade in Spreader._Trades[poOrder.UniqueID])
                         {
-                            // Volume is compared as is, with no negation. Only a stored trade with
-                            // the same negative volume as the bust matches here.
-                            if (trade.Price.Equals(poTrade.Price) && trade.Volume == poTrade.Volume && trade.Order.BuySell == poTrade.Order.BuySell)
+                            // Volume is compared negated. Only a stored trade whose volume equals
+                            // the bust volume negated back to positive matches here.
+                            if (trade.Price.Equals(poTrade.Price) && trade.Volume == -poTrade.Volume && trade.Order.BuySell == poTrade.Order.BuySell)
                             {
                                  deletedTrade = trade;
                                  break;
@@ -496,10 +496,9 @@ namespace DALLEDEX.T4Spreader.Execution
                 iRemoteTradeOr += pr.Value.Count;
             }
 
-            // If either count is zero, trade reconciliation is skipped entirely. A strategy with
-            // no recorded fills therefore never picks up fills made during a disconnect. Only the
+            // If no trades were received, trade reconciliation is skipped entirely. Only the
             // order-status part below runs.
-            if (iRemoteTradeOr != 0 && iStrategyChoiceOr != 0)
+            if (iRemoteTradeOr != 0)
             {
                 // Only the counts are compared. Equal counts are taken to mean nothing changed,
                 // even if the individual trades differ.
