@@ -569,10 +569,8 @@ namespace DALLEDEX.T4Spreader.Execution
                                         return false;
                                     }
 
-                                    // A drop that counts falls through to here. Its Change is not
-                                    // OrderReject and its Status is usually not cancelled, so it
-                                    // can reach the final else and return false before the
-                                    // completion check.
+                                    // A drop that counts falls through to here. It is skipped by
+                                    // the branches below, so it reaches the completion check.
                                     if (poOrder.Change == OrderChange.OrderReject)
                                     {
                                         if (poOrder.Tag != null && poOrder.Tag != "")
@@ -586,12 +584,12 @@ namespace DALLEDEX.T4Spreader.Execution
                                             return false;
                                         }
                                     }
-                                    else if (poOrder.Status == OrderStatus.OrderCancelled)
+                                    else if (poOrder.Status == OrderStatus.OrderCancelled && poOrder.Change != OrderChange.Drop)
                                     {
                                         valuesAtZero++;
                                         priceQuote.SetVolume(0);
                                     }
-                                    else
+                                    else if (poOrder.Change != OrderChange.Drop)
                                     {
                                         return false;
                                     }
@@ -642,7 +640,7 @@ namespace DALLEDEX.T4Spreader.Execution
                         }
                     }
 
-                    if (totalNonZeroValues == 0 || valuesAtZero >= totalNonZeroValues)
+                    if (totalNonZeroValues == 0 || valuesAtZero >= moExecutionStrategyBackoutQuotes.Length)
                     {
                         retVal = true;
 
