@@ -196,8 +196,9 @@ namespace DALLEDEX.T4Spreader.Execution
 				// Weed out only relevant strategy leg orders...
 				foreach(KeyValuePair<string, List<Trade>> kvp in Spreader.GetAllSpreaderOrderFills(Order.Account.AccountID, false, true))
 				{
-					// The tag is read from the first trade's order, so each fill list is expected
-					// to hold at least one trade.
+					// The tag is read from the first trade's order; empty fill lists are skipped.
+					if(kvp.Value.Count == 0)
+						continue;
 					string[] arrordtag = kvp.Value[0].Order.TagRelationID.Split(':');
 					if(arrordtag[0] == mOrder.UniqueID)
 					{
@@ -210,12 +211,13 @@ namespace DALLEDEX.T4Spreader.Execution
 					}
 				}
 				// Reconciliation runs only when at least one leg order or fill of this strategy
-				// order was found; exceptions during reconnection are swallowed.
+				// order was found; exceptions during reconnection are traced.
 				if(allorderhashbuy.Count > 0 || allfillhashbuy.Count > 0)
 					ReconcileExecutionStrategy(allorderhashbuy, allfillhashbuy);
 			}
-			catch(Exception)
+			catch(Exception ex)
 			{
+				Tracing.ErrorTrace("SpreaderWorkingOrder.host_Reconnection(), [{0}], Exception: {1}", Description, ex);
 			}
 		}
 		private void mkt_MarketCheckSubscription(Market poMarket, ref DepthBuffer penDepthBuffer, ref DepthLevels penDepthLevels)
