@@ -23,9 +23,8 @@ namespace DALLEDEX.T4Spreader.Execution {
             Tracing.InfoTrace("SpreaderWorkingOrder(), [{0}], New working order.", new object[1] {
                 this.Description
             });
-            // The cast to SpreaderMarket gives null for any other market type, and then reading
-            // SpreadDefinition throws.
-            if (this.SpreaderExecution != null && this.mOrder != null && this.mOrder.Market != null)
+            // Only a spreader market has a strategy to label; WorkOrder rejects any other market.
+            if (this.SpreaderExecution != null && this.mOrder != null && (object) this.mOrder.Market is SpreaderMarket)
                 this.SpreaderExecution.Label(this.mOrder.UniqueID + " - New SpreaderWorkingOrder for strategy [" + ((object) this.mOrder.Market as SpreaderMarket).SpreadDefinition.Description + "], MarketID: [" + this.mOrder.Market.MarketID + "]");
             this.mExecReport = new ExecutionLog();
             this.mExecReport.Append((ILogEntry) new SpreadDefReportEntry((object) this.mOrder.Market as SpreaderMarket));
@@ -255,8 +254,13 @@ namespace DALLEDEX.T4Spreader.Execution {
                                     this.OnOrderStateChanged(SpreaderOrderState.Working, "Submitted");
                                     this.mSpreaderMarket.OrderSubmitting = false;
                                 }
-                                catch (Exception) {
+                                catch (Exception ex) {
                                     this.mSpreaderMarket.OrderSubmitting = false;
+                                    Tracing.ErrorTrace("SpreaderWorkingOrder.WorkOrder(), [{0}], Order setup failed: {1}", new object[2] {
+                                        this.Description,
+                                        ex
+                                    });
+                                    this.FinishOrder(OrderChange.SubmitReject, "Order setup failed.", new DateTime?());
                                 }
                                 // Runs after the try, so depth is handled once at once whether or
                                 // not setup succeeded.
