@@ -129,7 +129,7 @@ namespace DALLEDEX.T4Spreader.Execution
 						// apply payup
 						if (Market.LegMarkets[leg_idx].LegDefinition.PayupTicks > 0)
 						{
-							testPriceWithSlopOnAggressor = testPrice.Value.AddIncrements(legMarket.Market, -1 * ((int)legOrderHittingSide * Market.LegMarkets[leg_idx].LegDefinition.PayupTicks));
+							testPriceWithSlopOnAggressor = testPriceWithSlopOnAggressor.Value.AddIncrements(legMarket.Market, -1 * ((int)legOrderHittingSide * Market.LegMarkets[leg_idx].LegDefinition.PayupTicks));
 						}
 
 						PriceQuotes legOrderitems = new PriceQuotes(Market, legOrderHittingSide);
