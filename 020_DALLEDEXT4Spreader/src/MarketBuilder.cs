@@ -63,6 +63,9 @@ namespace DALLEDEX.T4Spreader {
             // until this loop ends; Monitor.Wait below releases the lock so those callbacks can
             // then run.
             lock (mSyncLock) {
+                mIsFailed = false;
+                mPendingMarketLists.Clear();
+                mPendingMarketLoaders.Clear();
                 // start loading underlying markets
                 for (int i = 0;i < mSpreadDefinition.Legs.Count && !mIsFailed;i++) {
                     SpreadLegDefinition leg = mSpreadDefinition.Legs[i];
@@ -284,10 +287,12 @@ namespace DALLEDEX.T4Spreader {
                     Queue<Market>    lmm1 = mLegMarkets[0];
                     Queue<Market>    lmm2 = mLegMarkets[1];
 
-                    // lmm1.Count and lmm2.Count are re-read on every pass and shrink as markets
-                    // are dequeued, which limits the number of passes.
-                    for (int i = 0; i < lmm1.Count; i ++) {  
-                        for (int j = 0; j < lmm2.Count; j++) {
+                    // The starting queue sizes bound the passes; the inner check stops pairing
+                    // once either queue is empty.
+                    int lnCount1 = lmm1.Count;
+                    int lnCount2 = lmm2.Count;
+                    for (int i = 0; i < lnCount1; i ++) {  
+                        for (int j = 0; j < lnCount2; j++) {
                             if (lmm1.Count > 0 && lmm2.Count > 0) {
                                 if (lmm1.Peek().ExpiryDate == lmm2.Peek().ExpiryDate) {
                                     legs.Add(new LegMarket(mSpreadDefinition.Legs[0], lmm1.Dequeue()));
