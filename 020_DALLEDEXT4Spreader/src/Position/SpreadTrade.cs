@@ -27,8 +27,7 @@ namespace DALLEDEX.T4Spreader.Position
         public SpreadTrade(Host host, Order order, DateTime time, DateTime exchangeTime, DateTime tradeDate, Price price, int volume, int residualVolume)
              : base(host, order)
         {            
-            // The generated ID is stored but never returned; TradeID below always reports an empty
-            // string, so callers cannot use it to match this trade.
+            // The generated ID is returned by TradeID below, so callers can use it to match this trade.
             mTradeID = Guid.NewGuid().ToString();
             mTime = time;
             mTradeDate = tradeDate;
@@ -74,11 +73,11 @@ namespace DALLEDEX.T4Spreader.Position
         }
 
         /// <summary>
-        /// Gets an empty string - no trade ID
+        /// Gets the generated unique trade ID
         /// </summary>
         public override string TradeID
         {
-            get { return ""; }
+            get { return mTradeID; }
         }
 
         /// <summary>
