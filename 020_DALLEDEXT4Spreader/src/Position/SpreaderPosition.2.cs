@@ -48,6 +48,10 @@ namespace DALLEDEX.T4Spreader.Position
 					var revise = this[iReviseOrder];
 					revise.User = this.Host.UserData.MasterUser;
 					SpreaderOrder spred = revise.Order as SpreaderOrder;
+					if (spred == null)
+					{
+						continue;
+					}
 
 					string loginID = spred.ExecutingLoginID;
 					MsgOrderRevision2 msg_rev = null;
@@ -103,6 +107,7 @@ namespace DALLEDEX.T4Spreader.Position
 			catch (Exception ex)
 			{
 				Tracing.ErrorTrace("SpreaderPositionRevision.Revise(), Error: {0}", ex);
+				result = OrderSendResult.FailureHost;
 			}
 			finally
 			{
@@ -182,6 +187,7 @@ namespace DALLEDEX.T4Spreader.Position
 			catch (Exception ex)
 			{
 				Tracing.ErrorTrace("SpreaderPositionRevision.Pull(), Error: {0}", ex);
+				result = OrderSendResult.FailureHost;
 			}
 			finally
 			{
