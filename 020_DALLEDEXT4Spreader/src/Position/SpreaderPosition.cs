@@ -436,8 +436,9 @@ namespace DALLEDEX.T4Spreader.Position
                     }
 
                     // This if/else also runs after the intersection branch. For any generation
-                    // other than nearest adjacent, a blank-id group is appended as well.
-                    if (poSpreadDefinition.MarketGeneration == MarketGeneration.NearestAdjacentExpiries)
+                    // other than two-leg nearest adjacent, a blank-id group is appended as well.
+                    if (poSpreadDefinition.MarketGeneration == MarketGeneration.NearestAdjacentExpiries
+                        && poSpreadDefinition.Legs.Count <= 2)
                     {
                         // Generate markets for nearest adjacent contract months on first leg
                         // Generate markets for the Same contract month on second leg
@@ -446,9 +447,11 @@ namespace DALLEDEX.T4Spreader.Position
                         Queue<Market> leg2Queue = new Queue<Market>(llImplicitMarketIDs[1].ToArray());
 
                         // Build the contract combinations.
-                        for (int i = 0; i < leg1Queue.Count; i++)
+                        int liLeg1Count = leg1Queue.Count;
+                        int liLeg2Count = leg2Queue.Count;
+                        for (int i = 0; i < liLeg1Count; i++)
                         {
-                            for (int j = 0; j < leg2Queue.Count; j++)
+                            for (int j = 0; j < liLeg2Count; j++)
                             {
                                 if ((leg1Queue.Count > 0) && (leg2Queue.Count > 0))
                                 {
@@ -1530,20 +1533,13 @@ namespace DALLEDEX.T4Spreader.Position
                         }
                         else if (liNetPositions > 0)
                         {
-                            if (mMsg.Buys > mMsg.Sells)
-                            {
-                                mMsg.Buys = liNetPositions + mMsg.Sells;
-                            }
-                            else
-                            {
-                                mMsg.Sells = liNetPositions + mMsg.Buys;
-                            }
+                            mMsg.Buys = liNetPositions + mMsg.Sells;
                         }
                         else // Negative Net Positions
                         {
                             if (mMsg.Buys > mMsg.Sells)
                             {
-                                mMsg.Sells = liNetPositions + mMsg.Buys;
+                                mMsg.Sells = mMsg.Buys - liNetPositions;
                             }
                             else
                             {
