@@ -73,9 +73,9 @@ namespace DALLEDEX.T4Spreader {
         public override bool Equals(object obj) {
             PriceQuote pq = obj as PriceQuote;
             if (pq != null) {
-                // Reads mPrice.Value, so comparing quotes with a null price throws; the market
+                // A quote without a price equals no quote with one; the market
                 // itself is not compared.
-                return mPrice.Value == pq.mPrice.Value && mVolume == pq.mVolume && mSide == pq.mSide && mType == pq.mType && (object) mTrade == (object) pq.mTrade;
+                return mPrice == pq.mPrice && mVolume == pq.mVolume && mSide == pq.mSide && mType == pq.mType && (object) mTrade == (object) pq.mTrade;
             }
             return false;
         }
@@ -83,7 +83,7 @@ namespace DALLEDEX.T4Spreader {
             int hash = 17;
             // Trade is left out of the hash. Equal quotes still hash the same, since equality also
             // requires equal prices, volumes, sides and types.
-            hash = hash * 23 + mPrice.Value.GetHashCode();
+            hash = hash * 23 + mPrice.GetHashCode();
             hash = hash * 23 + mVolume.GetHashCode();
             hash = hash * 23 + mSide.GetHashCode();
             hash = hash * 23 + mType.GetHashCode();
