@@ -90,6 +90,7 @@ namespace DALLEDEX.T4Spreader.Quoting
             // Build implied price from data
 
             decimal StrategyImpliedPrice = 0;
+            mStrategyImpliedPriceFrame.Clear();
             // Leg Price
             foreach (var operation in moSpreadDefinition.StrategyOperations)
             {
@@ -248,8 +249,8 @@ namespace DALLEDEX.T4Spreader.Quoting
                         try
                         {
                             // The bracket result becomes the right operand. With the saved total T
-                            // and the bracket result R, side Buy gives R + T, side Sell gives R -
-                            // T, division gives R / T, and multiplication gives R * T.
+                            // and the bracket result R, side Buy gives T + R, side Sell gives T -
+                            // R, division gives T / R, and multiplication gives T * R.
                             switch (frame.PricingOperator)
                             {
                                 case PricingOperator.LegSide:
@@ -257,13 +258,13 @@ namespace DALLEDEX.T4Spreader.Quoting
                                         // +[Leg1,-Leg2]
                                         StrategyImpliedPrice += frame.ImpliedPrice;
                                     else
-                                        StrategyImpliedPrice -= frame.ImpliedPrice;
+                                        StrategyImpliedPrice = frame.ImpliedPrice - StrategyImpliedPrice;
                                     break;
                                 case PricingOperator.Division:
-                                    if (frame.ImpliedPrice == Decimal.Zero)
+                                    if (StrategyImpliedPrice == Decimal.Zero)
                                         throw new DivideByZeroException();
 
-                                    StrategyImpliedPrice /= frame.ImpliedPrice;
+                                    StrategyImpliedPrice = frame.ImpliedPrice / StrategyImpliedPrice;
                                     break;
                                 case PricingOperator.Multiplication:
                                     StrategyImpliedPrice *= frame.ImpliedPrice;
