@@ -451,6 +451,7 @@ namespace DALLEDEX.T4Spreader.Quoting
             // Avoid performing calculation more than once
             if (mCalculated)
                 return;
+            mCalculated = true;
 
             // Cloned order books for leg depth..
             List<DepthLeg> coClonedLegBooks = new List<DepthLeg>();
