@@ -111,7 +111,7 @@ namespace DALLEDEX.T4Spreader.Quoting
                         switch (moSpreadDefinition.Legs[i].LegOperator)
                         {
                             case PricingOperator.Division:
-                                if (LegImpliedPrice == 0)
+                                if (i != 0 && LegImpliedPrice == 0)
                                     throw (new DivideByZeroException());
                                 // For leg 0 the quote seeds the running price; later legs divide
                                 // into it. Only a zero divisor is checked, so leg 0 at zero passes
@@ -126,7 +126,7 @@ namespace DALLEDEX.T4Spreader.Quoting
                             case PricingOperator.LegSide:
                                 if (moSpreadDefinition.QuotationMethod == QuotationMethod.Ratio)
                                 {
-                                    if (LegImpliedPrice == 0)
+                                    if (i != 0 && LegImpliedPrice == 0)
                                         throw (new DivideByZeroException());
                                     StrategyImpliedPrice = ((i == 0) ? LegImpliedPrice : StrategyImpliedPrice / LegImpliedPrice);
                                 }
@@ -146,7 +146,7 @@ namespace DALLEDEX.T4Spreader.Quoting
                                 StrategyImpliedPrice += (side == quotes[i].Side ? LegImpliedPrice : -LegImpliedPrice);
                                 break;
                             case PricingOperator.Division:
-                                if (LegImpliedPrice == 0)
+                                if (i != 0 && LegImpliedPrice == 0)
                                     throw (new DivideByZeroException());
                                 // Division and multiplication in additive methods overwrite the
                                 // running sum rather than add to it, so the order of legs changes
