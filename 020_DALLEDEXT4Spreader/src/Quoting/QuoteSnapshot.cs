@@ -295,7 +295,7 @@ namespace DALLEDEX.T4Spreader.Quoting
           if (ldblDepth.Count > 1)
           {
             // Compare each successive price difference and find the minimum.
-            for (int i = 0; i < ldblDepth.Count - 2; i++)
+            for (int i = 0; i < ldblDepth.Count - 1; i++)
             {
               double dblDepth1 = Math.Abs(ldblDepth[i]);
               double dblDepth2 = Math.Abs(ldblDepth[i + 1]);
