@@ -558,9 +558,9 @@ namespace DALLEDEX.T4Spreader.Quoting
                 // example, with legs topped at 10:00:01.200 and 10:00:00.900, the spread trades at
                 // 10:00:01.200 using the newest price of each leg up to then.
                 var datetime = GetMaxLegTradeTime();
-                // With no top trade and no previously matched trade on any leg, there is nothing
-                // to match, so the loop ends.
-                if (datetime.HasValue)
+                // With no queued top trade on any leg, there is nothing new to match, so the loop
+                // ends.
+                if (datetime.HasValue && poTradesByLeg.Any(t => t.TopTrade != null))
                     matchdatetime = datetime.Value;
                 else
                 {
@@ -591,7 +591,7 @@ namespace DALLEDEX.T4Spreader.Quoting
 
                         // Matching stops once any leg has no trades left after this pass. The
                         // current match is still built first, so the final pass over the queued
-                        // trades always emits one strategy trade.
+                        // trades emits one strategy trade when every leg has a trade.
                         if (poTradesByLeg[i].TopTrade == null)
                             boolmatchdone = true;
 
@@ -600,6 +600,9 @@ namespace DALLEDEX.T4Spreader.Quoting
                         // both rely on this.
                         mLastMatchedLegs[i] = tradehisto[i];
                     }
+
+                    if (tradehisto.Any(t => t == null))
+                        break;
 
                     // Create a synthetic market quote for our calc.
                     List<PriceQuote> pl = new List<PriceQuote>();
