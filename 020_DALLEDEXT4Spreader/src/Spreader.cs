@@ -207,7 +207,7 @@ namespace DALLEDEX.T4Spreader {
             Dictionary<string, List<DALLEDEX.APIPlus.Position>> ldOpenPositions = new Dictionary<string, List<DALLEDEX.APIPlus.Position>>();
 
             // Collect non-implied open positions for this account
-            if (_OpenPositions.Count > 1) {
+            if (_OpenPositions != null && _OpenPositions.Count > 0) {
                 if (poSpreadDefinition != null) {
                     foreach (SpreadLegDefinition legDefinition in poSpreadDefinition.Legs) {
                         List<DALLEDEX.APIPlus.Position> legPositions = new List<DALLEDEX.APIPlus.Position>();
@@ -1458,6 +1458,8 @@ namespace DALLEDEX.T4Spreader {
                     SpreadDefinition lcNewUniqueDef = def.Copy(GetUniqueSpreadID());
 
                     _Definitions[lcNewUniqueDef.SyntheticID] = lcNewUniqueDef;
+
+                    def = lcNewUniqueDef;
                 }
                 else {
                     _Definitions[def.SyntheticID] = def;
@@ -3089,8 +3091,9 @@ namespace DALLEDEX.T4Spreader {
                                 sd.AppendChild(leg);
                             } 
 
-                            // These BackOut and AdvancedPricing elements are filled in but never
-                            // appended to the document, so they are not saved.
+                            // These BackOut and AdvancedPricing elements are filled in but not
+                            // appended: SaveConfigSettings above already writes both settings inside
+                            // the Spread element, where RestoreSpreadDefinitions reads them back.
                             XmlElement bkout    = n.OwnerDocument.CreateElement("BackOut");
                             ConfigUtil.SaveConfigSettings(l.BackoutStrategy             , bkout, false, false, _CContext, true);
 
