@@ -137,6 +137,28 @@ namespace CSTests
 
             Assert.Equal(SpreadChange.None, SpreadChangeAttribute.CompareForChange(def, def.Copy(def.SyntheticID)));
         }
+
+        /// <summary>
+        /// The pricer a strategy market makes (internal, so made by reflection, here without a
+        /// market: decimal pricing and no pricing events): a first leg at zero seeds the price and
+        /// divides nothing, whether ratio or a dividing operator makes it the dividend.
+        /// </summary>
+        [Fact]
+        public void AFirstLegAtZeroSeedsTheStrategyPrice()
+        {
+            SpreadDefinition def = TwoLegSpread();
+            def.QuotationMethod = QuotationMethod.Ratio;
+            LegMarket[] legs = def.Legs.Select(l => new LegMarket(l, null)).ToArray();
+            var pricer = (DALLEDEX.T4Spreader.Quoting.IPriceCalc)Activator.CreateInstance(
+                typeof(Spreader).Assembly.GetType("DALLEDEX.T4Spreader.Quoting.GenericPriceCalc"), null, legs, def);
+            PriceQuote[] quotes = { new PriceQuote(null, new Price(0m), 1, BuySell.Buy), new PriceQuote(null, new Price(40m), 1, BuySell.Sell) };
+
+            Assert.Equal(new Price(0m), pricer.ComputeImpliedPrice(BuySell.Buy, quotes, false));
+            def.Legs[0].LegOperator = PricingOperator.Division;
+            Assert.Equal(new Price(0m), pricer.ComputeImpliedPrice(BuySell.Buy, quotes, false));
+            def.QuotationMethod = QuotationMethod.Price;
+            Assert.Equal(new Price(-40m), pricer.ComputeImpliedPrice(BuySell.Buy, quotes, false));
+        }
     }
 
     /// <summary>
