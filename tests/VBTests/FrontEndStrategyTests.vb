@@ -795,4 +795,62 @@ Public Class FrontEndStrategyTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' A nearest adjacent strategy on two whole contracts (ES against NQ, no fixed markets) gets a spreader market
+    ''' for each expiry the contracts share: Jun27 against Jun27, then Sep27 against Sep27.
+    ''' </summary>
+    <Fact>
+    Public Sub SpreaderManager_NearestAdjacentStrategyPairsEachExpiryOfItsContracts()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loDefinition As New T4Spreader.Defintion.SpreadDefinition("SM_NA_" & Guid.NewGuid().ToString("N").Substring(0, 8))
+        loDefinition.Description = "ES-NQ nearest adjacent"
+        loDefinition.MarketGeneration = T4Spreader.MarketGeneration.NearestAdjacentExpiries
+        loDefinition.AddLeg(New T4Spreader.Defintion.SpreadLegDefinition("CME_Eq", "ES") With {.LegSide = BuySell.Buy})
+        loDefinition.AddLeg(New T4Spreader.Defintion.SpreadLegDefinition("CME_Eq", "NQ") With {.LegSide = BuySell.Sell})
+        Dim lsError As String = FrontEndSession.OnUi(Function() T4Spreader.Spreader.AddUpdateSpread(loDefinition, True))
+        Assert.True(String.IsNullOrEmpty(lsError), lsError)
+        Try
+            Dim loContract = CType(loCore.Host.MarketData.Exchanges(loDefinition.SpreadGroup), T4Spreader.API.SpreaderExchange).GetSpreaderContract(loDefinition)
+            Assert.Equal(2, loContract.CreateMarketList())
+            Assert.Equal({"XCME_Eq ES (M27) XCME_Eq NQ (M27)", "XCME_Eq ES (U27) XCME_Eq NQ (U27)"},
+                         loContract.CreatedMarkets.Select(Function(m) m.Legs(0).MarketID & " " & m.Legs(1).MarketID).ToArray())
+        Finally
+            T4Spreader.Spreader.DeleteSpread(loDefinition, True)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A template saved as a plain strategy (the template's copy, no longer a template) is added under a new ID with
+    ''' its own spreader contract; the template's contract keeps the template.
+    ''' </summary>
+    <Fact>
+    Public Sub SpreaderManager_ATemplateSavedAsAStrategyGetsItsOwnContract()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loTemplate As New T4Spreader.Defintion.SpreadDefinition("SM_T_" & Guid.NewGuid().ToString("N").Substring(0, 8))
+        loTemplate.Description = "CL calendar template"
+        loTemplate.Template = T4Spreader.StrategyTemplate.UserDefined
+        loTemplate.AddLeg(New T4Spreader.Defintion.SpreadLegDefinition("NYMEX", "CL", "XNYMEX CL (N27)") With {.LegSide = BuySell.Buy})
+        loTemplate.AddLeg(New T4Spreader.Defintion.SpreadLegDefinition("NYMEX", "CL", "XNYMEX CL (Q27)") With {.LegSide = BuySell.Sell})
+        Dim lsError As String = FrontEndSession.OnUi(Function() T4Spreader.Spreader.AddUpdateSpread(loTemplate, True))
+        Assert.True(String.IsNullOrEmpty(lsError), lsError)
+        Dim loStrategy As T4Spreader.Defintion.SpreadDefinition = loTemplate.Copy(loTemplate.SyntheticID)
+        loStrategy.Template = T4Spreader.StrategyTemplate.None
+        Dim loExchange = CType(loCore.Host.MarketData.Exchanges(loTemplate.SpreadGroup), T4Spreader.API.SpreaderExchange)
+        Dim loSaved As T4Spreader.Defintion.SpreadDefinition = Nothing
+        Try
+            lsError = FrontEndSession.OnUi(Function() T4Spreader.Spreader.AddUpdateSpread(loStrategy, True))
+            Assert.True(String.IsNullOrEmpty(lsError), lsError)
+            loSaved = T4Spreader.Spreader.SpreadDefinitions.Single(Function(d) d.Description = loTemplate.Description AndAlso d.Template = T4Spreader.StrategyTemplate.None)
+            Assert.NotEqual(loTemplate.SyntheticID, loSaved.SyntheticID)
+            Dim loContract As T4Spreader.API.SpreaderContract = loExchange.GetSpreaderContract(loSaved)
+            Assert.NotNull(loContract)
+            Assert.Same(loSaved, loContract.SpreadDefinition)
+            Assert.Equal(T4Spreader.StrategyTemplate.UserDefined, loExchange.GetSpreaderContract(loTemplate).SpreadDefinition.Template)
+        Finally
+            If loSaved IsNot Nothing Then T4Spreader.Spreader.DeleteSpread(loSaved, True)
+            T4Spreader.Spreader.DeleteSpread(loTemplate, True)
+            loExchange.RemoveSpreadContract(loTemplate)
+        End Try
+    End Sub
+
 End Class
