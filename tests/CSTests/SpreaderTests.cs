@@ -8,6 +8,7 @@ using DALLEDEX.APIPlus;
 using DALLEDEX.T4Spreader.API;
 using DALLEDEX.T4Spreader;
 using DALLEDEX.T4Spreader.Defintion;
+using DALLEDEX.T4Spreader.Quoting;
 using Xunit;
 
 namespace CSTests
@@ -290,6 +291,8 @@ namespace CSTests
                 Assert.True(WaitFor(() => Net(account, spread) == 1), "spread position: " + Net(account, spread));
 
                 RejectedLegReversesTheFilledOne(host, es);
+                RecentLegMatchingMakesOneSpreadTradePerNewLegTrade(def, (SpreaderMarket)spread, es, nq);
+                AStrategyThatCreatesNoTradesIsStillQuoted(host);
             });
         }
 
@@ -343,6 +346,50 @@ namespace CSTests
             MarketLoader loader = host.MarketData.GetMarket("CME_Eq", contract, marketID, false);
             Assert.True(WaitFor(() => loader.Complete && loader.Market != null), "market not loaded");
             return loader.Market;
+        }
+
+        /// <summary>
+        /// Matching by the most recent leg trade: once the day's leg trades are matched, new ES and
+        /// NQ trades make one spread trade, and a pass with no new leg trade makes none.
+        /// </summary>
+        private static void RecentLegMatchingMakesOneSpreadTradePerNewLegTrade(SpreadDefinition def, SpreaderMarket spread, Market es, Market nq)
+        {
+            LegMarket[] legs = { new LegMarket(def.Legs[0], es), new LegMarket(def.Legs[1], nq) };
+            using (TradeMatcherSimple matcher = new TradeMatcherSimple(DateTime.UtcNow.Date, spread, legs, null))
+            {
+                Assert.True(WaitFor(() => matcher.MatchTrades().Count > 0 && matcher.HistoricTotalTradedVolume > 0), "the day's leg trades not matched");
+                DateTime time = DateTime.UtcNow;
+                Price price = es.GetDepth().BestBid.Price.Value;
+                matcher.ProcessLegTrade(new TradeHistoryItem(es, time.Date, time, price, 2, false, 0));
+                matcher.ProcessLegTrade(new TradeHistoryItem(nq, time.Date, time.AddMilliseconds(1), price, 1, false, 0));
+                TradeHistoryItem trade = Assert.Single(matcher.MatchTrades());
+                Assert.Equal(1, trade.Volume);
+                Assert.False(trade.Historic);
+                Assert.Empty(matcher.MatchTrades());
+            }
+        }
+
+        /// <summary>
+        /// A strategy with trade creation turned off has no trade matcher; its market is still
+        /// quoted from the leg books.
+        /// </summary>
+        private static void AStrategyThatCreatesNoTradesIsStillQuoted(Host host)
+        {
+            SpreadDefinition def = EsNq();
+            def.CreateTrades = false;
+            Assert.Equal("", Spreader.AddUpdateSpread(def));
+            SpreaderMarket snapshots = Spreader.StartStrategySnapshots(def);
+            MarketLoader spreadLoader = host.MarketData.GetMarket("SYN", def.SyntheticID, snapshots.MarketID, false);
+            Assert.True(WaitFor(() => spreadLoader.Complete && spreadLoader.Market != null), "strategy market not in the host");
+            Market spread = spreadLoader.Market;
+            spread.MarketCheckSubscription += (Market m, ref DepthBuffer buffer, ref DepthLevels levels) =>
+            {
+                buffer = m.DepthSubscribeAtLeast(DepthBuffer.Book_Trades, buffer);
+                levels = m.DepthSubscribeAtLeast(DepthLevels.All, levels);
+            };
+            spread.DepthSubscribe(DepthBuffer.Book_Trades, DepthLevels.All);
+            Assert.True(WaitFor(() => !spread.GetDepth().BestBid.IsEmpty && !spread.GetDepth().BestOffer.IsEmpty), "spread not quoted");
+            Assert.Null(((SpreaderMarket)spread).TradeMatcher);
         }
     }
 }
