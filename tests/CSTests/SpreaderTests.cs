@@ -293,6 +293,7 @@ namespace CSTests
                 RejectedLegReversesTheFilledOne(host, es);
                 RecentLegMatchingMakesOneSpreadTradePerNewLegTrade(def, (SpreaderMarket)spread, es, nq);
                 AStrategyThatCreatesNoTradesIsStillQuoted(host);
+                RevisionPastTheSpreadPriceLimitIsRejected(host, account, spread, es, nq);
             });
         }
 
@@ -390,6 +391,32 @@ namespace CSTests
             spread.DepthSubscribe(DepthBuffer.Book_Trades, DepthLevels.All);
             Assert.True(WaitFor(() => !spread.GetDepth().BestBid.IsEmpty && !spread.GetDepth().BestOffer.IsEmpty), "spread not quoted");
             Assert.Null(((SpreaderMarket)spread).TradeMatcher);
+        }
+
+        /// <summary>
+        /// The exchange sets price limits on both legs, so that the spread's high limit is its
+        /// offer: a resting spread order revised above that limit is refused and keeps its price.
+        /// </summary>
+        private static void RevisionPastTheSpreadPriceLimitIsRejected(Host host, Account account, Market spread, Market es, Market nq)
+        {
+            MarketDepth e = es.GetDepth(), n = nq.GetDepth();
+            foreach (var limits in new[] {
+                new DALLEDEX.Messages.MsgMarketPriceLimitsD { MarketID = es.MarketID, HighPrice = e.BestOffer.Price, LowPrice = e.BestBid.Price.Value.AddIncrements(es, -100) },
+                new DALLEDEX.Messages.MsgMarketPriceLimitsD { MarketID = nq.MarketID, HighPrice = n.BestOffer.Price.Value.AddIncrements(nq, 100), LowPrice = n.BestBid.Price } })
+                ((DALLEDEX.T4Spreader.SpreaderHost)host.SpreaderHost).PostMessage(limits);
+            Assert.True(WaitFor(() => es.GetPriceLimits().HighPrice != null && nq.GetPriceLimits().LowPrice != null), "leg price limits not set");
+
+            Price resting = spread.GetDepth().BestBid.Price.Value.AddIncrements(spread, -8);
+            Price pastLimit = spread.GetDepth().BestOffer.Price.Value.AddIncrements(spread, 4);
+            Assert.Equal(OrderSendResult.Success, Buy(host, account, spread, resting));
+            Order order = null;
+            Assert.True(WaitFor(() => (order = account.Positions[spread].Orders.FirstOrDefault(o => o.IsWorking && o.CurrentLimitPrice == resting)) != null), "spread order not working");
+
+            OrderRevise revise = host.AccountData.OrderRevise();
+            revise.Add(order, 1, pastLimit, null, null, order.Activation, 0, 0);
+            revise.Revise();
+            Assert.True(WaitFor(() => order.Change == DALLEDEX.Messages.OrderChange.ChangeRejected || order.CurrentLimitPrice == pastLimit), "revision not answered");
+            Assert.Equal(resting, order.CurrentLimitPrice);
         }
     }
 }
