@@ -293,6 +293,7 @@ namespace CSTests
                 RejectedLegReversesTheFilledOne(host, es);
                 RecentLegMatchingMakesOneSpreadTradePerNewLegTrade(def, (SpreaderMarket)spread, es, nq);
                 AStrategyThatCreatesNoTradesIsStillQuoted(host);
+                LegWaitingForFullVolumeSendsNothingWhileTheBookIsShort(host, es, nq);
                 RevisionPastTheSpreadPriceLimitIsRejected(host, account, spread, es, nq);
             });
         }
@@ -417,6 +418,44 @@ namespace CSTests
             revise.Revise();
             Assert.True(WaitFor(() => order.Change == DALLEDEX.Messages.OrderChange.ChangeRejected || order.CurrentLimitPrice == pastLimit), "revision not answered");
             Assert.Equal(resting, order.CurrentLimitPrice);
+        }
+
+        /// <summary>
+        /// A spread whose ES leg trades through one tick of slop and waits for its full volume,
+        /// bought for more than the ES book holds (five levels of at most 50 lots): no leg order
+        /// goes out and the spread order keeps working until it is pulled.
+        /// </summary>
+        private static void LegWaitingForFullVolumeSendsNothingWhileTheBookIsShort(Host host, Market es, Market nq)
+        {
+            SpreadDefinition def = EsNq();
+            def.Legs[0].SlopTicks = 1;
+            def.Legs[0].WaitForFullVolume = true;
+            Assert.Equal("", Spreader.AddUpdateSpread(def));
+            SpreaderMarket snapshots = Spreader.StartStrategySnapshots(def);
+            MarketLoader spreadLoader = host.MarketData.GetMarket("SYN", def.SyntheticID, snapshots.MarketID, false);
+            Assert.True(WaitFor(() => spreadLoader.Complete && spreadLoader.Market != null), "strategy market not in the host");
+            Market spread = spreadLoader.Market;
+            spread.MarketCheckSubscription += (Market m, ref DepthBuffer buffer, ref DepthLevels levels) =>
+            {
+                buffer = m.DepthSubscribeAtLeast(DepthBuffer.Book_Trades, buffer);
+                levels = m.DepthSubscribeAtLeast(DepthLevels.All, levels);
+            };
+            spread.DepthSubscribe(DepthBuffer.Book_Trades, DepthLevels.All);
+            Assert.True(WaitFor(() => !spread.GetDepth().BestOffer.IsEmpty), "spread not quoted");
+
+            Account account = host.AccountData.Accounts["00000000-0000-0000-0000-000000001001"];
+            int esNet = Net(account, es), nqNet = Net(account, nq);
+            OrderSubmit submit = host.AccountData.OrderSubmit(OrderSource.Unknown);
+            submit.Add(account, spread, BuySell.Buy, PriceType.Limit, TimeType.Normal, 1000, spread.GetDepth().BestOffer.Price.Value.AddIncrements(spread, 4));
+            Assert.Equal(OrderSendResult.Success, submit.Submit());
+            Assert.False(WaitFor(() => Net(account, es) != esNet || Net(account, nq) != nqNet, 3000),
+                "legs traded short of the full volume: ES " + (Net(account, es) - esNet) + ", NQ " + (Net(account, nq) - nqNet));
+            Order order = submit.SubmittedOrders[0];
+            Assert.True(order.IsWorking, "spread order not working");
+            OrderRevise pull = host.AccountData.OrderRevise();
+            pull.Add(order);
+            pull.Pull();
+            Assert.True(WaitFor(() => !order.IsWorking), "spread order not pulled");
         }
     }
 }
