@@ -309,6 +309,21 @@ namespace CSTests
             def.AddLeg(new SpreadLegDefinition("CME_Eq", "ES", "XCME_Eq ES (M27)") { LegSide = BuySell.Buy });
             def.AddLeg(new SpreadLegDefinition("CME_Eq", "NQ", "XCME_Eq NQ (U27)") { LegSide = BuySell.Sell });
             def.BackoutStrategy.AtMarketPrice = true;
+            Market spread = QuotedStrategyMarket(host, def);
+
+            Account account = host.AccountData.Accounts["00000000-0000-0000-0000-000000001002"];
+            Assert.True(WaitFor(() => account.Complete), "account not complete");
+            Assert.Equal(OrderSendResult.Success, Buy(host, account, spread, spread.GetDepth().BestOffer.Price.Value.AddIncrements(spread, 4)));
+            Assert.True(WaitFor(() => account.Positions[es] != null && account.Positions[es].Buys == 1 && account.Positions[es].Sells == 1),
+                "ES leg not reversed: " + (account.Positions[es] == null ? "no position" : account.Positions[es].Buys + " bought, " + account.Positions[es].Sells + " sold"));
+            Assert.Equal(0, Net(account, es));
+        }
+
+        /// <summary>
+        /// Adds the strategy and watches its market as a trading window does, until it is quoted.
+        /// </summary>
+        private static Market QuotedStrategyMarket(Host host, SpreadDefinition def)
+        {
             Assert.Equal("", Spreader.AddUpdateSpread(def));
             SpreaderMarket snapshots = Spreader.StartStrategySnapshots(def);
             MarketLoader spreadLoader = host.MarketData.GetMarket("SYN", def.SyntheticID, snapshots.MarketID, false);
@@ -321,13 +336,7 @@ namespace CSTests
             };
             spread.DepthSubscribe(DepthBuffer.Book_Trades, DepthLevels.All);
             Assert.True(WaitFor(() => !spread.GetDepth().BestOffer.IsEmpty), "spread not quoted");
-
-            Account account = host.AccountData.Accounts["00000000-0000-0000-0000-000000001002"];
-            Assert.True(WaitFor(() => account.Complete), "account not complete");
-            Assert.Equal(OrderSendResult.Success, Buy(host, account, spread, spread.GetDepth().BestOffer.Price.Value.AddIncrements(spread, 4)));
-            Assert.True(WaitFor(() => account.Positions[es] != null && account.Positions[es].Buys == 1 && account.Positions[es].Sells == 1),
-                "ES leg not reversed: " + (account.Positions[es] == null ? "no position" : account.Positions[es].Buys + " bought, " + account.Positions[es].Sells + " sold"));
-            Assert.Equal(0, Net(account, es));
+            return spread;
         }
 
         private static OrderSendResult Buy(Host host, Account account, Market market, Price limit)
@@ -379,18 +388,8 @@ namespace CSTests
         {
             SpreadDefinition def = EsNq();
             def.CreateTrades = false;
-            Assert.Equal("", Spreader.AddUpdateSpread(def));
-            SpreaderMarket snapshots = Spreader.StartStrategySnapshots(def);
-            MarketLoader spreadLoader = host.MarketData.GetMarket("SYN", def.SyntheticID, snapshots.MarketID, false);
-            Assert.True(WaitFor(() => spreadLoader.Complete && spreadLoader.Market != null), "strategy market not in the host");
-            Market spread = spreadLoader.Market;
-            spread.MarketCheckSubscription += (Market m, ref DepthBuffer buffer, ref DepthLevels levels) =>
-            {
-                buffer = m.DepthSubscribeAtLeast(DepthBuffer.Book_Trades, buffer);
-                levels = m.DepthSubscribeAtLeast(DepthLevels.All, levels);
-            };
-            spread.DepthSubscribe(DepthBuffer.Book_Trades, DepthLevels.All);
-            Assert.True(WaitFor(() => !spread.GetDepth().BestBid.IsEmpty && !spread.GetDepth().BestOffer.IsEmpty), "spread not quoted");
+            Market spread = QuotedStrategyMarket(host, def);
+            Assert.True(WaitFor(() => !spread.GetDepth().BestBid.IsEmpty), "spread has no bid");
             Assert.Null(((SpreaderMarket)spread).TradeMatcher);
         }
 
@@ -430,18 +429,7 @@ namespace CSTests
             SpreadDefinition def = EsNq();
             def.Legs[0].SlopTicks = 1;
             def.Legs[0].WaitForFullVolume = true;
-            Assert.Equal("", Spreader.AddUpdateSpread(def));
-            SpreaderMarket snapshots = Spreader.StartStrategySnapshots(def);
-            MarketLoader spreadLoader = host.MarketData.GetMarket("SYN", def.SyntheticID, snapshots.MarketID, false);
-            Assert.True(WaitFor(() => spreadLoader.Complete && spreadLoader.Market != null), "strategy market not in the host");
-            Market spread = spreadLoader.Market;
-            spread.MarketCheckSubscription += (Market m, ref DepthBuffer buffer, ref DepthLevels levels) =>
-            {
-                buffer = m.DepthSubscribeAtLeast(DepthBuffer.Book_Trades, buffer);
-                levels = m.DepthSubscribeAtLeast(DepthLevels.All, levels);
-            };
-            spread.DepthSubscribe(DepthBuffer.Book_Trades, DepthLevels.All);
-            Assert.True(WaitFor(() => !spread.GetDepth().BestOffer.IsEmpty), "spread not quoted");
+            Market spread = QuotedStrategyMarket(host, def);
 
             Account account = host.AccountData.Accounts["00000000-0000-0000-0000-000000001001"];
             int esNet = Net(account, es), nqNet = Net(account, nq);
