@@ -320,7 +320,7 @@ namespace CSTests
         }
 
         /// <summary>
-        /// Adds the strategy and watches its market as a trading window does, until it is quoted.
+        /// Adds the strategy and watches its market as a trading window does, until it is quoted and open.
         /// </summary>
         private static Market QuotedStrategyMarket(Host host, SpreadDefinition def)
         {
@@ -335,7 +335,8 @@ namespace CSTests
                 levels = m.DepthSubscribeAtLeast(DepthLevels.All, levels);
             };
             spread.DepthSubscribe(DepthBuffer.Book_Trades, DepthLevels.All);
-            Assert.True(WaitFor(() => !spread.GetDepth().BestOffer.IsEmpty), "spread not quoted");
+            // An order finds the market closed until the strategy's mode arrives with its quotes.
+            Assert.True(WaitFor(() => !spread.GetDepth().BestOffer.IsEmpty && spread.GetDepth().Mode == MarketMode.Open), "spread not quoted open: " + spread.GetDepth().Mode);
             return spread;
         }
 
@@ -436,10 +437,11 @@ namespace CSTests
             OrderSubmit submit = host.AccountData.OrderSubmit(OrderSource.Unknown);
             submit.Add(account, spread, BuySell.Buy, PriceType.Limit, TimeType.Normal, 1000, spread.GetDepth().BestOffer.Price.Value.AddIncrements(spread, 4));
             Assert.Equal(OrderSendResult.Success, submit.Submit());
+            Order order = submit.SubmittedOrders[0];
+            Assert.True(WaitFor(() => order.IsWorking), "spread order not working: " + order.Status + ", " + order.Change + ", " + order.StatusDetail);
             Assert.False(WaitFor(() => Net(account, es) != esNet || Net(account, nq) != nqNet, 3000),
                 "legs traded short of the full volume: ES " + (Net(account, es) - esNet) + ", NQ " + (Net(account, nq) - nqNet));
-            Order order = submit.SubmittedOrders[0];
-            Assert.True(order.IsWorking, "spread order not working");
+            Assert.True(order.IsWorking, "spread order not working: " + order.Status + ", " + order.Change + ", " + order.StatusDetail);
             OrderRevise pull = host.AccountData.OrderRevise();
             pull.Add(order);
             pull.Pull();
