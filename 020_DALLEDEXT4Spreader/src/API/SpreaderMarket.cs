@@ -1887,7 +1887,7 @@ namespace DALLEDEX.T4Spreader.API
                             AddTradeToDepthMsg(mMsgLastTrade.Message);
 
                             List<Message> loOutToHost = new List<Message>();
-                            loOutToHost.Add(mMsgDepth.Message);
+                            loOutToHost.Add(new MsgMarketDepthD(mMsgDepth.Message));
 
                             PostMessagesToHost(loOutToHost, false, false);
 
@@ -2128,7 +2128,7 @@ namespace DALLEDEX.T4Spreader.API
             if ((mMsgTradeHistory.Message != null) && (mMsgTradeHistory.LastPostedSeq < (long)mMsgTradeHistory.Message.TagData.get_Tag("SeqNum")))
             {
                 ++mMsgSequence;
-                loOutToHost.Add(mMsgTradeHistory.Message);
+                loOutToHost.Add(new MsgMarketTradeHistoryD(mMsgTradeHistory.Message.MessageVersion, mMsgTradeHistory.Message.Bytes));
                 mMsgTradeHistory.LastPostedSeq = (long)mMsgTradeHistory.Message.TagData.get_Tag("SeqNum");
                 mMsgTradeHistory.LastPostedTime = poPostedTime;
             }
@@ -2137,7 +2137,7 @@ namespace DALLEDEX.T4Spreader.API
             {
                 ++mMsgSequence;
                 mMsgTradeVolume.Message.Complete = true;
-                loOutToHost.Add(mMsgTradeVolume.Message);
+                loOutToHost.Add(new MsgMarketTradeVolumeD(mMsgTradeVolume.Message.MessageVersion, mMsgTradeVolume.Message.Bytes));
                 mMsgTradeVolume.LastPostedSeq = (long)mMsgTradeVolume.Message.TagData.get_Tag("SeqNum");
                 mMsgTradeVolume.LastPostedTime = poPostedTime;
             }
@@ -2149,7 +2149,7 @@ namespace DALLEDEX.T4Spreader.API
         }
 
         /// <summary>
-        /// Copies the pending book into the cached depth message and posts it when its sequence is
+        /// Copies the pending book into the cached depth message and posts a copy when its sequence is
         /// newer and DepthBufferInterval ms have passed since the last post. Otherwise the update
         /// waits for a later call.
         /// </summary>
@@ -2225,7 +2225,7 @@ namespace DALLEDEX.T4Spreader.API
             if ((mMsgDepth.Message != null) && (mMsgDepth.LastPostedSeq < (long)mMsgDepth.Message.TagData.get_Tag("SeqNum")) &&
                 loPostedTime.Subtract(mMsgDepth.LastPostedTime).TotalMilliseconds >= DepthBufferInterval)
             {
-                loOutToHost.Add(mMsgDepth.Message);
+                loOutToHost.Add(new MsgMarketDepthD(mMsgDepth.Message));
                 mMsgDepth.LastPostedSeq = (long)mMsgDepth.Message.TagData.get_Tag("SeqNum");
                 mMsgDepth.LastPostedTime = loPostedTime;
                 if (Tracing.TraceData)
