@@ -1,10 +1,13 @@
 using System;
+using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Reflection;
 using System.Threading;
 using System.Xml;
 using DALLEDEX;
 using DALLEDEX.APIPlus;
+using DALLEDEX.Messages;
 using DALLEDEX.T4Spreader.API;
 using DALLEDEX.T4Spreader;
 using DALLEDEX.T4Spreader.Defintion;
@@ -165,7 +168,8 @@ namespace CSTests
     /// <summary>
     /// 020 Spreader with a Host logged in to the stand-in trading server (stubs/TradingServer):
     /// a custom strategy on ES and NQ defined, saved, priced from the leg books and traded; a
-    /// strategy whose second leg is rejected reverses its filled first leg.
+    /// strategy whose second leg is rejected reverses its filled first leg; the strategy market's
+    /// messages reach the Host new.
     /// </summary>
     public class SpreaderHostTests
     {
@@ -291,6 +295,7 @@ namespace CSTests
                 Assert.True(WaitFor(() => Net(account, spread) == 1), "spread position: " + Net(account, spread));
 
                 RejectedLegReversesTheFilledOne(host, es);
+                StrategyMessagesReachTheHostNew(host, spread);
                 RecentLegMatchingMakesOneSpreadTradePerNewLegTrade(def, (SpreaderMarket)spread, es, nq);
                 AStrategyThatCreatesNoTradesIsStillQuoted(host);
                 LegWaitingForFullVolumeSendsNothingWhileTheBookIsShort(host, es, nq);
@@ -338,6 +343,40 @@ namespace CSTests
             // An order finds the market closed until the strategy's mode arrives with its quotes.
             Assert.True(WaitFor(() => !spread.GetDepth().BestOffer.IsEmpty && spread.GetDepth().Mode == MarketMode.Open), "spread not quoted open: " + spread.GetDepth().Mode);
             return spread;
+        }
+
+        /// <summary>
+        /// The strategy market hands the Host a new message each time: the Host drops the
+        /// connection for a message older than 30 s, and a cached trade history, volume or depth
+        /// message handed over again is as old as the first trade or book it holds.
+        /// </summary>
+        private static void StrategyMessagesReachTheHostNew(Host host, Market spread)
+        {
+            HashSet<Message> posted = new HashSet<Message>();
+            Dictionary<MessageType, decimal> again = new Dictionary<MessageType, decimal>();
+            int histories = 0;
+            Action<Message[]> record = messages =>
+            {
+                lock (posted)
+                    foreach (MsgMarketBase message in messages.OfType<MsgMarketBase>().Where(m => m.MarketID == spread.MarketID))
+                    {
+                        if (!posted.Add(message)) again[message.MessageType] = message.TagAge;
+                        if (message.MessageType == MessageType.MarketTradeHistory) histories++;
+                    }
+            };
+            // The spreader host's Messages event is Friend: the handler joins the Host's own by reflection.
+            EventInfo messagesEvent = typeof(DALLEDEX.APIPlus.SpreaderHost).GetEvent("Messages", BindingFlags.Instance | BindingFlags.NonPublic);
+            Delegate handler = Delegate.CreateDelegate(messagesEvent.EventHandlerType, record.Target, record.Method);
+            messagesEvent.GetAddMethod(true).Invoke(host.SpreaderHost, new object[] { handler });
+            try
+            {
+                Assert.True(WaitFor(() => { lock (posted) return histories >= 3; }, 60000), "trade history posted " + histories + " times");
+            }
+            finally
+            {
+                messagesEvent.GetRemoveMethod(true).Invoke(host.SpreaderHost, new object[] { handler });
+            }
+            Assert.Empty(again);
         }
 
         private static OrderSendResult Buy(Host host, Account account, Market market, Price limit)
