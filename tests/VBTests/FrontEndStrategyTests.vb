@@ -801,7 +801,6 @@ Public Class FrontEndStrategyTests
     ''' </summary>
     <Fact>
     Public Sub SpreaderManager_NearestAdjacentStrategyPairsEachExpiryOfItsContracts()
-        Dim loCore As Core = FrontEndSession.Core
         Dim loDefinition As New T4Spreader.Defintion.SpreadDefinition("SM_NA_" & Guid.NewGuid().ToString("N").Substring(0, 8))
         loDefinition.Description = "ES-NQ nearest adjacent"
         loDefinition.MarketGeneration = T4Spreader.MarketGeneration.NearestAdjacentExpiries
@@ -810,7 +809,8 @@ Public Class FrontEndStrategyTests
         Dim lsError As String = FrontEndSession.OnUi(Function() T4Spreader.Spreader.AddUpdateSpread(loDefinition, True))
         Assert.True(String.IsNullOrEmpty(lsError), lsError)
         Try
-            Dim loContract = CType(loCore.Host.MarketData.Exchanges(loDefinition.SpreadGroup), T4Spreader.API.SpreaderExchange).GetSpreaderContract(loDefinition)
+            ' The spreader's exchange is on the host it was first given (the program logs in once; the tests more often).
+            Dim loContract = CType(T4Spreader.Spreader.Host.MarketData.Exchanges(loDefinition.SpreadGroup), T4Spreader.API.SpreaderExchange).GetSpreaderContract(loDefinition)
             Assert.Equal(2, loContract.CreateMarketList())
             Assert.Equal({"XCME_Eq ES (M27) XCME_Eq NQ (M27)", "XCME_Eq ES (U27) XCME_Eq NQ (U27)"},
                          loContract.CreatedMarkets.Select(Function(m) m.Legs(0).MarketID & " " & m.Legs(1).MarketID).ToArray())
@@ -825,7 +825,6 @@ Public Class FrontEndStrategyTests
     ''' </summary>
     <Fact>
     Public Sub SpreaderManager_ATemplateSavedAsAStrategyGetsItsOwnContract()
-        Dim loCore As Core = FrontEndSession.Core
         Dim loTemplate As New T4Spreader.Defintion.SpreadDefinition("SM_T_" & Guid.NewGuid().ToString("N").Substring(0, 8))
         loTemplate.Description = "CL calendar template"
         loTemplate.Template = T4Spreader.StrategyTemplate.UserDefined
@@ -835,7 +834,7 @@ Public Class FrontEndStrategyTests
         Assert.True(String.IsNullOrEmpty(lsError), lsError)
         Dim loStrategy As T4Spreader.Defintion.SpreadDefinition = loTemplate.Copy(loTemplate.SyntheticID)
         loStrategy.Template = T4Spreader.StrategyTemplate.None
-        Dim loExchange = CType(loCore.Host.MarketData.Exchanges(loTemplate.SpreadGroup), T4Spreader.API.SpreaderExchange)
+        Dim loExchange = CType(T4Spreader.Spreader.Host.MarketData.Exchanges(loTemplate.SpreadGroup), T4Spreader.API.SpreaderExchange)
         Dim loSaved As T4Spreader.Defintion.SpreadDefinition = Nothing
         Try
             lsError = FrontEndSession.OnUi(Function() T4Spreader.Spreader.AddUpdateSpread(loStrategy, True))
