@@ -1467,7 +1467,7 @@ namespace DALLEDEX.T4Spreader.API
 
         private void UpdateHighLowOnTrade(TradeHistoryItem trade, long updateseq)
         {
-            Range<Price> loHighLow = new Range<Price>();
+            Range<Price> loHighLow = Range<Price>.Empty;
             if (mMsgHighLow != null && mMsgHighLow.Message != null)
             {
                 if (mMsgHighLow.Message.HighPrice.HasValue) loHighLow = loHighLow.Expanded(mMsgHighLow.Message.HighPrice.Value);
