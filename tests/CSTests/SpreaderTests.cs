@@ -296,6 +296,7 @@ namespace CSTests
 
                 RejectedLegReversesTheFilledOne(host, es);
                 StrategyMessagesReachTheHostNew(host, spread);
+                StrategyDayRangeHoldsOnlyItsTrades(spread);
                 RecentLegMatchingMakesOneSpreadTradePerNewLegTrade(def, (SpreaderMarket)spread, es, nq);
                 AStrategyThatCreatesNoTradesIsStillQuoted(host);
                 LegWaitingForFullVolumeSendsNothingWhileTheBookIsShort(host, es, nq);
@@ -377,6 +378,17 @@ namespace CSTests
                 messagesEvent.GetRemoveMethod(true).Invoke(host.SpreaderHost, new object[] { handler });
             }
             Assert.Empty(again);
+        }
+
+        /// <summary>
+        /// The strategy's day high and low come from its trades alone: ES - NQ trades below zero,
+        /// so neither end is zero.
+        /// </summary>
+        private static void StrategyDayRangeHoldsOnlyItsTrades(Market spread)
+        {
+            Assert.True(WaitFor(() => spread.GetHighLow().HighPrice.HasValue), "no day high");
+            MarketHighLow range = spread.GetHighLow();
+            Assert.True(range.HighPrice.Value.Value < 0 && range.LowPrice.Value.Value < 0, "day range " + range.LowPrice + " .. " + range.HighPrice);
         }
 
         private static OrderSendResult Buy(Host host, Account account, Market market, Price limit)
