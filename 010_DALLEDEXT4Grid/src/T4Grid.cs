@@ -378,10 +378,10 @@ public partial class T4Grid : ThemeScrollControl, DefaultGridStyles.IStyleableGr
         {
             // Values are clamped to 50 through 10000 ms; for example, 20 becomes 50 and 60000
             // becomes 10000. The running timer takes the new interval at once.
-            int num = value;
-            num = Math.Max(50, num);
-            num = Math.Min(10000, num);
-            mUpdateInterval = num;
+            int interval = value;
+            interval = Math.Max(50, interval);
+            interval = Math.Min(10000, interval);
+            mUpdateInterval = interval;
             if (mUpdateTimer != null)
             {
                 mUpdateTimer.Interval = mUpdateInterval;
@@ -625,8 +625,7 @@ public partial class T4Grid : ThemeScrollControl, DefaultGridStyles.IStyleableGr
         get
         {
             RenderColumn[] c = GetRenderColumns();
-            RenderColumn[] array = c;
-            foreach (RenderColumn renderColumn in array)
+            foreach (RenderColumn renderColumn in c)
             {
                 yield return renderColumn.Column;
             }
@@ -945,25 +944,24 @@ public partial class T4Grid : ThemeScrollControl, DefaultGridStyles.IStyleableGr
     public string GetGroupRowHeaderText(GridColumn col, GridRow row)
     {
         GridColumn[] groupedColumns = mDataMgr.GroupedColumns;
-        int num = 0;
-        GridColumn[] array = groupedColumns;
+        int level = 0;
         // The index is the column's position among the grouped columns; a column that is not
         // grouped gets the count of grouped columns.
-        foreach (GridColumn gridColumn in array)
+        foreach (GridColumn gridColumn in groupedColumns)
         {
             if (col != gridColumn)
             {
-                num++;
+                level++;
                 continue;
             }
             break;
         }
-        string text = FormattedCellValue(row.DataRow, col);
+        string cellText = FormattedCellValue(row.DataRow, col);
         // Every "%cap%" in the prefix is replaced with the column caption, so "%cap%: " with
         // caption "Side" and value "Buy" gives "Side: Buy". The handler's FormattedValue is what
         // is returned.
-        string text2 = mGroupRowPrefix.Replace("%cap%", col.Caption) + text;
-        CustomFormatGroupRowTextEventArgs customFormatGroupRowTextEventArgs = new CustomFormatGroupRowTextEventArgs(mDataMgr, row, num, text, text2);
+        string formattedValue = mGroupRowPrefix.Replace("%cap%", col.Caption) + cellText;
+        CustomFormatGroupRowTextEventArgs customFormatGroupRowTextEventArgs = new CustomFormatGroupRowTextEventArgs(mDataMgr, row, level, cellText, formattedValue);
         OnCustomFormatGroupRowText(customFormatGroupRowTextEventArgs);
         return customFormatGroupRowTextEventArgs.FormattedValue;
     }
@@ -1019,8 +1017,8 @@ public partial class T4Grid : ThemeScrollControl, DefaultGridStyles.IStyleableGr
 
     public void AddColumns(GridColumn[] columns)
     {
-        List<GridColumn> list = new List<GridColumn>();
-        List<GridColumn> list2 = new List<GridColumn>();
+        List<GridColumn> sortColumns = new List<GridColumn>();
+        List<GridColumn> groupColumns = new List<GridColumn>();
         foreach (GridColumn gridColumn in columns)
         {
             if (gridColumn == null)
@@ -1044,17 +1042,17 @@ public partial class T4Grid : ThemeScrollControl, DefaultGridStyles.IStyleableGr
             // never passed to the data manager as both a sort and a group column.
             if (gridColumn.SortDirection != SortDirection.None && !gridColumn.IsGrouped)
             {
-                list.Add(gridColumn);
+                sortColumns.Add(gridColumn);
             }
             if (gridColumn.IsGrouped)
             {
-                list2.Add(gridColumn);
+                groupColumns.Add(gridColumn);
             }
         }
         // Sort and group columns are registered once for the whole batch rather than once per
         // column; each column is checked and added inside the loop, so a throw partway through
         // leaves the earlier columns added but not registered for sort or grouping.
-        mDataMgr.SetSortAndGroupColumns(list.ToArray(), list2.ToArray());
+        mDataMgr.SetSortAndGroupColumns(sortColumns.ToArray(), groupColumns.ToArray());
         mColumnHeaderHeight = BestFitColumnHeaderHeight();
         DoRefresh(false);
     }
@@ -1123,8 +1121,7 @@ public partial class T4Grid : ThemeScrollControl, DefaultGridStyles.IStyleableGr
                 using GraphicsCache graphicsCache = new GraphicsCache();
                 Graphics graphics = CreateGraphics();
                 graphicsCache.Add(graphics);
-                int num = graphicsCache.GetFont(style, base.Font).Height + style.MarginTop + style.MarginBottom;
-                mDefaultRowHeight = num;
+                mDefaultRowHeight = graphicsCache.GetFont(style, base.Font).Height + style.MarginTop + style.MarginBottom;
                 // This nested BeginUpdate pairs with the plain EndUpdate below; the outer pair
                 // ends with reSortAndRefresh false, so the re-sort and refresh after row fitting
                 // come from this inner call.
@@ -1149,17 +1146,17 @@ public partial class T4Grid : ThemeScrollControl, DefaultGridStyles.IStyleableGr
             // requested.
             if (GroupMode == GroupMode.RowGrouping && (type & BestFitType.GroupRow) == BestFitType.GroupRow)
             {
-                Style style2 = new Style("", (Style)mStyleCollection["Grid"], (Style)mStyleCollection["GroupRow"]);
-                using GraphicsCache graphicsCache2 = new GraphicsCache();
-                int num2 = graphicsCache2.GetFont(style2, base.Font).Height + style2.MarginTop + style2.MarginBottom;
+                Style style = new Style("", (Style)mStyleCollection["Grid"], (Style)mStyleCollection["GroupRow"]);
+                using GraphicsCache graphicsCache = new GraphicsCache();
+                int groupRowHeight = graphicsCache.GetFont(style, base.Font).Height + style.MarginTop + style.MarginBottom;
                 // Assigning through the property clamps the value to zero or more, re-applies sort
                 // and grouping and refreshes, but only when the height changes.
-                GroupRowHeight = num2;
+                GroupRowHeight = groupRowHeight;
             }
         }
-        catch (Exception ex2)
+        catch (Exception ex)
         {
-            Tracing.ErrorTrace("T4Grid.BestFit(), Error: {0}", ex2);
+            Tracing.ErrorTrace("T4Grid.BestFit(), Error: {0}", ex);
         }
         finally
         {

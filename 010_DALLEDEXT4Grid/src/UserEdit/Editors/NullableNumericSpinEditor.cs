@@ -85,21 +85,21 @@ namespace DALLEDEX.T4Grid.UserEdit.Editors
             // starting at 1,1 inside the border drawn in OnPaint.
             if (this.button1.Orientation == ButtonOrientation.Vertical)
             {
-                int num = Math.Min(30, base.Height);
-                this.button1.Width = num;
+                int buttonWidth = Math.Min(30, base.Height);
+                this.button1.Width = buttonWidth;
                 this.button1.Height = base.ClientRectangle.Height;
-                this.button1.Location = new System.Drawing.Point(base.ClientRectangle.Right - num, base.ClientRectangle.Top);
-                this.textBox1.Width = (base.ClientRectangle.Width - num) - 2;
+                this.button1.Location = new System.Drawing.Point(base.ClientRectangle.Right - buttonWidth, base.ClientRectangle.Top);
+                this.textBox1.Width = (base.ClientRectangle.Width - buttonWidth) - 2;
                 this.textBox1.Height = base.ClientRectangle.Height - 2;
                 this.textBox1.Location = new System.Drawing.Point(1, 1);
             }
             else
             {
-                int num2 = Math.Min(60, base.Height * 2);
-                this.button1.Width = num2;
+                int buttonWidth = Math.Min(60, base.Height * 2);
+                this.button1.Width = buttonWidth;
                 this.button1.Height = base.ClientRectangle.Height;
-                this.button1.Location = new System.Drawing.Point(base.ClientRectangle.Right - num2, base.ClientRectangle.Top);
-                this.textBox1.Width = (base.ClientRectangle.Width - num2) - 2;
+                this.button1.Location = new System.Drawing.Point(base.ClientRectangle.Right - buttonWidth, base.ClientRectangle.Top);
+                this.textBox1.Width = (base.ClientRectangle.Width - buttonWidth) - 2;
                 this.textBox1.Height = base.ClientRectangle.Height - 2;
                 this.textBox1.Location = new System.Drawing.Point(1, 1);
             }
@@ -200,26 +200,26 @@ namespace DALLEDEX.T4Grid.UserEdit.Editors
             }
             else if (val is double?)
             {
-                double? num2 = val as double?;
-                if (num2.HasValue)
+                double? doubleValue = val as double?;
+                if (doubleValue.HasValue)
                 {
-                    value = new decimal?((decimal)num2.Value);
+                    value = new decimal?((decimal)doubleValue.Value);
                 }
             }
             else if (val is int?)
             {
-                int? num3 = val as int?;
-                if (num3.HasValue)
+                int? intValue = val as int?;
+                if (intValue.HasValue)
                 {
-                    value = new decimal?((decimal)num3.Value);
+                    value = new decimal?((decimal)intValue.Value);
                 }
             }
             else if (val is float?)
             {
-                float? num4 = val as float?;
-                if (num4.HasValue)
+                float? floatValue = val as float?;
+                if (floatValue.HasValue)
                 {
-                    value = new decimal?((decimal)num4.Value);
+                    value = new decimal?((decimal)floatValue.Value);
                 }
             }
             if (value.HasValue)

@@ -134,20 +134,20 @@ namespace DALLEDEX.T4Grid.UserEdit.Editors
         {
             // Numeric types are converted directly, and anything else is parsed from its string
             // form, falling back to 0 when parsing fails.
-            decimal val2 = 0;
+            decimal value = 0;
             // Convert.ToDecimal throws an OverflowException for a double or float outside
             // decimal's range, and for NaN or infinity.
             if (val is decimal ||
                 val is double ||
                 val is int ||
                 val is float)
-                val2 = Convert.ToDecimal(val);
+                value = Convert.ToDecimal(val);
 
-            else if (decimal.TryParse(Convert.ToString(val), out val2) == false)
-                val2 = 0;
+            else if (decimal.TryParse(Convert.ToString(val), out value) == false)
+                value = 0;
 
 
-            textBox1.Value = val2;
+            textBox1.Value = value;
         }
 
         public object GetEditorValue()
