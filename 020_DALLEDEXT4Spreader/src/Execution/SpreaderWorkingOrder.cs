@@ -24,12 +24,12 @@ namespace DALLEDEX.T4Spreader.Execution {
                 this.Description
             });
             // Only a spreader market has a strategy to label; WorkOrder rejects any other market.
-            if (this.SpreaderExecution != null && this.mOrder != null && (object) this.mOrder.Market is SpreaderMarket)
-                this.SpreaderExecution.Label(this.mOrder.UniqueID + " - New SpreaderWorkingOrder for strategy [" + ((object) this.mOrder.Market as SpreaderMarket).SpreadDefinition.Description + "], MarketID: [" + this.mOrder.Market.MarketID + "]");
+            if (this.SpreaderExecution != null && this.mOrder != null && this.mOrder.Market is SpreaderMarket)
+                this.SpreaderExecution.Label(this.mOrder.UniqueID + " - New SpreaderWorkingOrder for strategy [" + (this.mOrder.Market as SpreaderMarket).SpreadDefinition.Description + "], MarketID: [" + this.mOrder.Market.MarketID + "]");
             this.mExecReport = new ExecutionLog();
-            this.mExecReport.Append((ILogEntry) new SpreadDefReportEntry((object) this.mOrder.Market as SpreaderMarket));
-            this.mExecReport.Append((ILogEntry) new SpreadOrderReportEntry(this.mOrder));
-            this.mExecReport.Append((ILogEntry) new TextReportEntry("~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~"));
+            this.mExecReport.Append(new SpreadDefReportEntry(this.mOrder.Market as SpreaderMarket));
+            this.mExecReport.Append(new SpreadOrderReportEntry(this.mOrder));
+            this.mExecReport.Append(new TextReportEntry("~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~"));
             // AutoReset keeps OnLegWorkingOrder firing every interval once enabled; the
             // constructor never turns it on.
             this.moWorkingOrderTimer.Elapsed += new ElapsedEventHandler(this.OnLegWorkingOrder);
@@ -61,12 +61,12 @@ namespace DALLEDEX.T4Spreader.Execution {
         /// </summary>
         public void WorkOrder() {
             if (this.mOrderState != SpreaderOrderState.Pending)
-                throw new ApplicationException(string.Format("SpreaderWorkingOrder.WorkOrder() called but order is not in the pending state. Order: [{0}], Current state: {1}", (object) this.Description, (object) this.mOrderState));
-            this.mSpreaderMarket = (object) this.mOrder.Market as SpreaderMarket;
+                throw new ApplicationException(string.Format("SpreaderWorkingOrder.WorkOrder() called but order is not in the pending state. Order: [{0}], Current state: {1}", this.Description, this.mOrderState));
+            this.mSpreaderMarket = this.mOrder.Market as SpreaderMarket;
             if (this.mSpreaderMarket == null) {
                 Tracing.ErrorTrace("SpreaderWorkingOrder.WorkOrder(), [{0}], Order does not have a valid market. Order market is: {1}", new object[2] {
                     this.Description,
-                    this.mOrder.Market == null ? (object) "<null>" : (object) string.Format("{0} [{1}]", (object) this.mOrder.Market.Display.Description(true), (object) this.mOrder.Market.MarketID)
+                    this.mOrder.Market == null ? "<null>" : string.Format("{0} [{1}]", this.mOrder.Market.Display.Description(true), this.mOrder.Market.MarketID)
                 });
                 Spreader.SpreaderHost.PostMessage(this.SpreaderNotification.LabelWithNotification(this.mOrder.UniqueID + " - Submission Failed. Invalid Market. Order Market: " + (this.mOrder.Market == null ? "" : this.mOrder.Market.Display.Description(true) + " : " + this.mOrder.Market.MarketID), "", false, "", "", ""), MessagePost.Asynchronous);
                 // The order ends here without any market subscription, so HaltOrder has nothing to
@@ -89,7 +89,7 @@ namespace DALLEDEX.T4Spreader.Execution {
                         imsg = "Trade";
                         break;
                     }
-                    Spreader.SpreaderHost.PostMessage(this.SpreaderNotification.LabelWithNotification(this.mOrder.UniqueID + " - Add " + (object) this.mOrder.PriceType + " " + imsg + " Rejected. " + (object) this.mOrder.PriceType + " " + imsg + "s Not allowed: " + (this.mOrder.Market == null ? "" : this.mOrder.Market.Display.Description(true) + " : " + this.mOrder.Market.MarketID), "", false, "", "", ""), MessagePost.Asynchronous);
+                    Spreader.SpreaderHost.PostMessage(this.SpreaderNotification.LabelWithNotification(this.mOrder.UniqueID + " - Add " + this.mOrder.PriceType + " " + imsg + " Rejected. " + this.mOrder.PriceType + " " + imsg + "s Not allowed: " + (this.mOrder.Market == null ? "" : this.mOrder.Market.Display.Description(true) + " : " + this.mOrder.Market.MarketID), "", false, "", "", ""), MessagePost.Asynchronous);
                     this.FinishOrder(chg, this.mOrder.PriceType.ToString() + " " + imsg + " Not Allowed in Custom Strategies.", new DateTime?());
                     SpreaderOrderUpdate spreaderOrderUpdate = new SpreaderOrderUpdate(this.mOrder) {
                         CurrentLimitPrice = this.mOrder.CurrentLimitPrice,
@@ -129,8 +129,8 @@ namespace DALLEDEX.T4Spreader.Execution {
                         if (this.IsMarketModeToValidate(marketMode) && (marketMode != MarketMode.Open && marketMode != MarketMode.Quoted && (marketMode != MarketMode.PreOpen && marketMode != MarketMode.OpenClearing))) {
                             Tracing.WarnTrace("SpreaderWorkingOrder.WorkOrder(), [{0}], Market is not open. Market: {1}, Mode: {2}", new object[3] {
                                 this.Description,
-                                this.mOrder.Market == null ? (object) "<null>" : (object) string.Format("{0} [{1}]", (object) this.mOrder.Market.Display.Description(true), (object) this.mOrder.Market.MarketID),
-                                (object) marketMode
+                                this.mOrder.Market == null ? "<null>" : string.Format("{0} [{1}]", this.mOrder.Market.Display.Description(true), this.mOrder.Market.MarketID),
+                                marketMode
                             });
                             Spreader.SpreaderHost.PostMessage(this.SpreaderNotification.LabelWithNotification(this.mOrder.UniqueID + " - Market Not Open. Market [" + (this.mOrder.Market == null ? "" : this.mOrder.Market.Display.Description(true) + " : " + this.mOrder.Market.MarketID) + "] Mode [" + marketMode.ToString() + "]", "", false, "", "", ""), MessagePost.Asynchronous);
                             this.FinishOrder(OrderChange.SubmitReject, "Market not open.", new DateTime?(Spreader.SpreaderHost == null ? HighResolutionDateTime.Now : Spreader.SpreaderHost.Host().RemoteTime()));
@@ -151,7 +151,7 @@ namespace DALLEDEX.T4Spreader.Execution {
                                 // String.Split always returns at least one element, so tagParts[0]
                                 // is always there.
                                 if (tagParts.Length != 0)
-                                    Spreader.SpreaderHost.PostMessage(this.SpreaderNotification.LabelWithNotification(this.mOrder.UniqueID + " - Custom Strategies Order for Account Group (" + tagParts[0].Trim() + ") " + (this.mOrder.BuySell == BuySell.Buy ? "Buy" : "Sell") + " " + (object) this.mOrder.WorkingVolume + "@" + Price.ToDisplay((Price.IMarketConversion) this.mOrder.Market, this.mOrder.WorkingPrice) + " (" + (object) this.mOrder.WorkingPrice + "), Strategy [" + this.mSpreaderMarket.SpreadDefinition.Description + "] Market Mode [" + marketMode.ToString() + "] Group Account [" + this.mOrder.Account.AccountNumber + "]", "", false, "", "", ""), MessagePost.Asynchronous);
+                                    Spreader.SpreaderHost.PostMessage(this.SpreaderNotification.LabelWithNotification(this.mOrder.UniqueID + " - Custom Strategies Order for Account Group (" + tagParts[0].Trim() + ") " + (this.mOrder.BuySell == BuySell.Buy ? "Buy" : "Sell") + " " + this.mOrder.WorkingVolume + "@" + Price.ToDisplay((Price.IMarketConversion) this.mOrder.Market, this.mOrder.WorkingPrice) + " (" + this.mOrder.WorkingPrice + "), Strategy [" + this.mSpreaderMarket.SpreadDefinition.Description + "] Market Mode [" + marketMode.ToString() + "] Group Account [" + this.mOrder.Account.AccountNumber + "]", "", false, "", "", ""), MessagePost.Asynchronous);
                             }
                             // OrderSubmitting is true only while this block sets things up, and
                             // both the success and the failure paths reset it.
@@ -203,8 +203,8 @@ namespace DALLEDEX.T4Spreader.Execution {
                                     if (this.mSpreaderMarket.SpreadDefinition.PricingTrigger)
                                         trigger = "(Trigger)";
                                     this.SpreaderExecution.Label(this.mOrder.Market.MarketID + " - Custom Strategies ORDER " + trigger + " - " + trigger + "OrdId (" + this.mOrder.UniqueID + ") Strategy (" + this.mSpreaderMarket.SpreadDefinition.Description + ") Account (" + this.mOrder.Account.AccountNumber + ") User (" + this.mOrder.Username + ")");
-                                    this.TraceMarket((SpreaderMarket) (object) this.mOrder.Market, this.mOrder.Market.MarketID + " - Custom Strategies Order Submitted - OrdId (" + this.mOrder.UniqueID + ") Strategy (" + this.mSpreaderMarket.SpreadDefinition.Description + ") " + submittingStateDetail + " " + (this.mOrder.BuySell == BuySell.Buy ? "Buy" : "Sell") + " " + (object) this.mOrder.WorkingVolume + "@" + Price.ToDisplay((Price.IMarketConversion) this.mOrder.Market, this.mOrder.WorkingPrice) + " (" + (object) this.mOrder.WorkingPrice + ") Cash (" + (object) this.mOrder.WorkingPrice.GetValueOrDefault().ToCash((Price.IMarketConversion) this.mOrder.Market) + ") Definition: " + this.mSpreaderMarket.SpreadDefinition.ToString() + ") Quotation Method (" + this.mSpreaderMarket.SpreadDefinition.QuotationMethod.ToString() + ") Account: " + this.mOrder.Account.AccountNumber);
-                                    Spreader.SpreaderHost.PostMessage(this.SpreaderNotification.LabelWithNotification(this.mOrder.UniqueID + " - Custom Strategies Order Submitted: " + (this.mOrder.BuySell == BuySell.Buy ? "Buy" : "Sell") + " " + (object) this.mOrder.WorkingVolume + "@" + Price.ToDisplay((Price.IMarketConversion) this.mOrder.Market, this.mOrder.WorkingPrice) + " (" + (object) this.mOrder.WorkingPrice + "), Strategy [" + this.mSpreaderMarket.SpreadDefinition.Description + "] Market Mode [" + marketMode.ToString() + "] Quotation Method [" + this.mSpreaderMarket.SpreadDefinition.QuotationMethod.ToString() + "] Account [" + this.mOrder.Account.AccountNumber + "]", "", false, "", "", ""), MessagePost.Asynchronous);
+                                    this.TraceMarket((SpreaderMarket) this.mOrder.Market, this.mOrder.Market.MarketID + " - Custom Strategies Order Submitted - OrdId (" + this.mOrder.UniqueID + ") Strategy (" + this.mSpreaderMarket.SpreadDefinition.Description + ") " + submittingStateDetail + " " + (this.mOrder.BuySell == BuySell.Buy ? "Buy" : "Sell") + " " + this.mOrder.WorkingVolume + "@" + Price.ToDisplay((Price.IMarketConversion) this.mOrder.Market, this.mOrder.WorkingPrice) + " (" + this.mOrder.WorkingPrice + ") Cash (" + this.mOrder.WorkingPrice.GetValueOrDefault().ToCash((Price.IMarketConversion) this.mOrder.Market) + ") Definition: " + this.mSpreaderMarket.SpreadDefinition.ToString() + ") Quotation Method (" + this.mSpreaderMarket.SpreadDefinition.QuotationMethod.ToString() + ") Account: " + this.mOrder.Account.AccountNumber);
+                                    Spreader.SpreaderHost.PostMessage(this.SpreaderNotification.LabelWithNotification(this.mOrder.UniqueID + " - Custom Strategies Order Submitted: " + (this.mOrder.BuySell == BuySell.Buy ? "Buy" : "Sell") + " " + this.mOrder.WorkingVolume + "@" + Price.ToDisplay((Price.IMarketConversion) this.mOrder.Market, this.mOrder.WorkingPrice) + " (" + this.mOrder.WorkingPrice + "), Strategy [" + this.mSpreaderMarket.SpreadDefinition.Description + "] Market Mode [" + marketMode.ToString() + "] Quotation Method [" + this.mSpreaderMarket.SpreadDefinition.QuotationMethod.ToString() + "] Account [" + this.mOrder.Account.AccountNumber + "]", "", false, "", "", ""), MessagePost.Asynchronous);
                                     // For Hit or Undefined orders, builds an execution plan only
                                     // to report it. The strategy is not stored in
                                     // moExecutionStrategy.
@@ -236,16 +236,16 @@ namespace DALLEDEX.T4Spreader.Execution {
                                                 string bids = "Bids [";
                                                 string offers = "Offers [";
                                                 for (int level = 0; level < depth.Bids.Count; ++level)
-                                                    bids = bids + "(" + (object) depth.Bids.GetByIndex(level).Price + "," + (object) depth.Bids.GetByIndex(level).Volume + ")";
+                                                    bids = bids + "(" + depth.Bids.GetByIndex(level).Price + "," + depth.Bids.GetByIndex(level).Volume + ")";
                                                 for (int level = 0; level < depth.Offers.Count; ++level)
-                                                    offers = offers + "(" + (object) depth.Offers.GetByIndex(level).Price + "," + (object) depth.Offers.GetByIndex(level).Volume + ")";
+                                                    offers = offers + "(" + depth.Offers.GetByIndex(level).Price + "," + depth.Offers.GetByIndex(level).Volume + ")";
                                                 bids += "]";
                                                 offers += "]";
                                                 // Each planned leg quote is posted together with
                                                 // that leg's full bid and offer depth as it stands
                                                 // now.
                                                 foreach (PriceQuote priceQuote in executionPlan[legIndex])
-                                                    Spreader.SpreaderHost.PostMessage(this.SpreaderNotification.LabelWithNotification(this.mOrder.UniqueID + " - Custom Strategies " + (object) this.mOrder.PriceType + " Order. Leg: " + (priceQuote.Side == BuySell.Buy ? "Buy" : "Sell") + " " + (object) priceQuote.Volume + "@" + (object) priceQuote.Price.Value + " [" + this.mSpreaderMarket.LegMarkets[legIndex].Market.Display.Description(true) + "] " + bids + " " + offers, "", false, "", "", ""), MessagePost.Asynchronous);
+                                                    Spreader.SpreaderHost.PostMessage(this.SpreaderNotification.LabelWithNotification(this.mOrder.UniqueID + " - Custom Strategies " + this.mOrder.PriceType + " Order. Leg: " + (priceQuote.Side == BuySell.Buy ? "Buy" : "Sell") + " " + priceQuote.Volume + "@" + priceQuote.Price.Value + " [" + this.mSpreaderMarket.LegMarkets[legIndex].Market.Display.Description(true) + "] " + bids + " " + offers, "", false, "", "", ""), MessagePost.Asynchronous);
                                             }
                                         }
                                     }
@@ -306,12 +306,12 @@ namespace DALLEDEX.T4Spreader.Execution {
                     bestPrice = this.mSpreaderMarket.PriceCalc.ComputeImpliedPrice(BuySell.Buy, priceQuoteList.ToArray(), true);
                     // pbEdit only adds a trace of the leg prices; it does not change the result.
                     if (pbEdit) {
-                        string legTicks = (string) null;
+                        string legTicks = null;
                         int legIndex = 0;
                         foreach (PriceQuote priceQuote in priceQuoteList)
                             legTicks = legTicks + (priceQuote.Side == BuySell.Buy ? "Buy" : "Sell") + "|" + priceQuote.Price.Value.ToString() + "|" + this.mOrder.Market.Legs[legIndex++].Market.MarketID + ",";
                         legTicks = legTicks.TrimEnd(',');
-                        this.SpreaderExecution.Label(this.mOrder.UniqueID + " - Best Ticks for Strategy " + (object) this.mOrder.PriceType + " Order : Strategy Ticks [" + (object) bestPrice.Value + "] Leg Ticks [" + legTicks + "] " + (this.mOrder.BuySell == BuySell.Buy ? "Buy" : "Sell") + " " + (object) this.mOrder.WorkingVolume + " @ Market. Strategy [" + this.mSpreaderMarket.SpreadDefinition.Description + "]");
+                        this.SpreaderExecution.Label(this.mOrder.UniqueID + " - Best Ticks for Strategy " + this.mOrder.PriceType + " Order : Strategy Ticks [" + bestPrice.Value + "] Leg Ticks [" + legTicks + "] " + (this.mOrder.BuySell == BuySell.Buy ? "Buy" : "Sell") + " " + this.mOrder.WorkingVolume + " @ Market. Strategy [" + this.mSpreaderMarket.SpreadDefinition.Description + "]");
                     }
                 }
             }
