@@ -19,10 +19,10 @@ namespace DALLEDEX.Plugin.Chart.Computations
     {
       // Create a data definition for the linear regression indicator, and add the fields/functions (readonly)
       DataDef = new DataDefinition("LR", typeof(LRValue));
-      DataDef.AddDataField(new DataField<LRValue, double>("a", (v) => (double)v.a, true, "", true, true));
+      DataDef.AddDataField(new DataField<LRValue, double>("a", (v) => v.a, true, "", true, true));
       DataDef.AddDataField(new DataField<LRValue, double>("b", (v) => v.b, false, "", false, true));
-      DataDef.AddDataField(new DataField<LRValue, double>("STDDEV", (v) => (double)v.StdDev, false, "", false, true));
-      DataDef.AddDataField(new DataField<LRValue, double>("STDERR", (v) => (double)v.StdErr, false, "", false, true));
+      DataDef.AddDataField(new DataField<LRValue, double>("STDDEV", (v) => v.StdDev, false, "", false, true));
+      DataDef.AddDataField(new DataField<LRValue, double>("STDERR", (v) => v.StdErr, false, "", false, true));
     }
 
     /// <summary>

@@ -325,19 +325,19 @@ namespace DALLEDEX.Plugin.Chart.Computations
 		/// </summary>
 		private void ComputeAMA(IBarDataSeries series, MAValue startpt)
 		{
-			object value1 = null;
-			object value2 = null;
+			object fastSCValue = null;
+			object slowSCValue = null;
 			// Both settings must be present and boxed as Int32. Otherwise nothing is computed and
 			// the existing output is kept.
-			if (!(mExConfig.TryGetValue("FastSCPeriods", out value1) && mExConfig.TryGetValue("SlowSCPeriods", out value2)
-				&& value1 is Int32 && value2 is Int32))
+			if (!(mExConfig.TryGetValue("FastSCPeriods", out fastSCValue) && mExConfig.TryGetValue("SlowSCPeriods", out slowSCValue)
+				&& fastSCValue is Int32 && slowSCValue is Int32))
 			{
 				Tracing.ErrorTrace("BarMovingAverage.ComputeAMA(), FastSCPeriods and/or SlowSCPeriods EX configuration not found or invalid. Unable to compute AMA.");
 				return;
 			}
 
-			Int32 fastSCPeriods = (Int32)value1;
-			Int32 slowSCPeriods = (Int32)value2;
+			Int32 fastSCPeriods = (Int32)fastSCValue;
+			Int32 slowSCPeriods = (Int32)slowSCValue;
 
 			mData.BeginUpdate();
 			try
