@@ -370,10 +370,10 @@ namespace DALLEDEX.T4Spreader.Quoting
             if (mInitialized)
             {
                 // Dequeue all trades
-                var temp = mTradeQueue.DequeueAll();
+                var queuedTrades = mTradeQueue.DequeueAll();
                 // Live trades are only added to the leg collections here, on the matching call, so
                 // ProcessLegTrade does no more than enqueue.
-                foreach (var trade in temp)
+                foreach (var trade in queuedTrades)
                 {
                    LegTradeCollection lmtradecoll = null;
 
@@ -462,18 +462,18 @@ namespace DALLEDEX.T4Spreader.Quoting
 
         bool AllLegsHaveTrades()
         {
-            bool temp = true;
+            bool allLegsHaveTrades = true;
             for (int i = 0; i < mSpreaderMarket.LegMarkets.Count; i++)
             {
                 // Uses the spreader market's leg count with mTradesByLeg, which assumes the two
                 // have the same length.
                 if (mTradesByLeg[i].TopTrade == null && mLastMatchedLegs[i] == null )
                 {
-                    temp = false;
+                    allLegsHaveTrades = false;
                     break;
                 }
             }
-            return temp;
+            return allLegsHaveTrades;
         }
 
         /// <summary>
