@@ -77,13 +77,13 @@ internal class Tracing
 		ErrorsToConsole = false;
 		// A missing or empty setting keeps Information. A non-numeric value is ignored. Any number
 		// is cast as is, so 7 passes every level check and -1 passes none.
-		string text = ConfigurationManager.AppSettings["TraceLevel"];
-		if (string.IsNullOrEmpty(text))
+		string tracingLevelString = ConfigurationManager.AppSettings["TraceLevel"];
+		if (string.IsNullOrEmpty(tracingLevelString))
 		{
 			return;
 		}
 		int result;
-		while (int.TryParse(text, out result))
+		while (int.TryParse(tracingLevelString, out result))
 		{
 			tracingLevel = (TraceLevel)result;
 			break;
