@@ -370,10 +370,10 @@ namespace DALLEDEX.T4Spreader.Execution
                     {
                         // Allows a single reverse-plan iteration per order. The second call fails
                         // the order.
-                        if (miCurrentNumberOfReverseStrategyIterations < 1)
+                        if (miCurrentNumberOfReverseStrategyIterations < mciMaximumNumberOfReverseStrategyIterations)
                         {
                             miCurrentNumberOfReverseStrategyIterations++;
-                            SpreaderExecution.Label(this.mOrder.Market.MarketID + " - Current number of reverse plan (backout) iterations [" + miCurrentNumberOfReverseStrategyIterations.ToString() + "]. Maximum [" + (1).ToString() + "] for OrderID [" + this.mOrder.UniqueID + "]");
+                            SpreaderExecution.Label(this.mOrder.Market.MarketID + " - Current number of reverse plan (backout) iterations [" + miCurrentNumberOfReverseStrategyIterations.ToString() + "]. Maximum [" + mciMaximumNumberOfReverseStrategyIterations.ToString() + "] for OrderID [" + this.mOrder.UniqueID + "]");
                             // Counts nonzero quotes in poCurrentExecPlan, which shares entries
                             // with the reverse plan, so both counts look at largely the same
                             // quotes.

@@ -129,7 +129,7 @@ namespace DALLEDEX.T4Spreader.Execution
 								miCurrrentNumberOfExpiredOrderIterationsPerLegMarket.Add(poOrder.Market.MarketID,1);
 
 							//only do this 5 times then fail
-							if(miCurrrentNumberOfExpiredOrderIterationsPerLegMarket[poOrder.Market.MarketID] < 5)
+							if(miCurrrentNumberOfExpiredOrderIterationsPerLegMarket[poOrder.Market.MarketID] < mciMaximumNumberOfExpiredOrderIterations)
 							{
 								SpreaderExecution.Label("" + mOrder.Market.MarketID + ":" + poOrder.Market.MarketID + " - OrdId (" + mOrder.UniqueID + ") LegOrdId (" + poOrder.UniqueID + ") Expired Order Iteration (" + miCurrrentNumberOfExpiredOrderIterationsPerLegMarket[poOrder.Market.MarketID].ToString() + ")");
 															
