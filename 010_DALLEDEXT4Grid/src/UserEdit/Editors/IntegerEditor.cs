@@ -209,7 +209,7 @@ namespace DALLEDEX.T4Grid.UserEdit.Editors
 			// Wheel messages are consumed here and never reach the base handler. Each message
 			// steps once whatever its size. A positive high word of WParam steps up, and anything
 			// else, zero included, steps down.
-			if (m.Msg == 0x20A)
+			if (m.Msg == DALLEDEX.T4Grid.WinAPI.Messages.WM_MOUSEWHEEL)
 			{	// WM_MOUSEWHEEL
 				if (DALLEDEX.T4Grid.WinAPI.Util.HiWord((int)(long)m.WParam) > 0)
 				{

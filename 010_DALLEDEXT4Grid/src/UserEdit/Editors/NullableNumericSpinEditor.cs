@@ -161,9 +161,9 @@ namespace DALLEDEX.T4Grid.UserEdit.Editors
 
         protected override void WndProc(ref Message m)
         {
-            // 0x20a is the mouse wheel message; the high word of wParam holds the wheel delta,
-            // positive when rolled away from the user.
-            if (m.Msg == 0x20a)
+            // The high word of wParam holds the wheel delta, positive when rolled away from the
+            // user.
+            if (m.Msg == DALLEDEX.T4Grid.WinAPI.Messages.WM_MOUSEWHEEL)
             {
                 // A delta of zero or less steps down, so each wheel message moves the value by one
                 // step whatever the size of the delta.

@@ -237,7 +237,7 @@ namespace DALLEDEX.T4Grid.UserEdit.Editors
             // 0x20a is the mouse wheel message. Only the sign of the delta in the high word of
             // wParam matters, so each message gives a single step. The message is consumed and
             // never passed to the base class.
-            if (m.Msg == 0x20a)
+            if (m.Msg == global::DALLEDEX.T4Grid.WinAPI.Messages.WM_MOUSEWHEEL)
             {
                 if (global::DALLEDEX.T4Grid.WinAPI.Util.HiWord(unchecked((int)m.WParam.ToInt64())) <= 0)
                     textBox1.DecrementValue();
