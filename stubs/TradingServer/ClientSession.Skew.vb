@@ -5,7 +5,7 @@
 
 Partial Public Class ClientSession
 
-    ' MsgContractSkew2.Expiry carries 012's SkewExpiryType as an integer (Gaps/Enums.vb, in declaration order).
+    ' MsgContractSkew2.Expiry carries 012's SkewExpiryType as an integer (Enums.vb, in declaration order).
     Public Const SkewCurrentTradeDate As Integer = 0
 
     Private Sub ProcessSkewSubscribe(poMsg As MsgContractSkewSubscribe)

@@ -5,7 +5,7 @@
 Partial Public Class ClientSession
 
     ' Msg2FactorAuthentication carries 012's TwoFactorTokenRequestType and
-    ' TwoFactorAuthTokenDeliveryMethod as integers (012 Gaps/Enums.vb, in declaration order).
+    ' TwoFactorAuthTokenDeliveryMethod as integers (012 Enums.vb, in declaration order).
     Public Const TwoFactorRequestToken As Integer = 1
     Public Const TwoFactorTokenInvalid As Integer = 2
     Public Const TwoFactorDeliverySMS As Integer = 0
@@ -366,7 +366,7 @@ Partial Public Class ClientSession
     End Sub
 
     ''' <summary>
-    ''' The order types every market takes, as the client's OrderType bits (012 Gaps/ServerEnums.vb):
+    ''' The order types every market takes, as the client's OrderType bits (012 ServerEnums.vb):
     ''' the price types CheckOrder handles (Limit 1, Market 2, StopMarket 4, StopLimit 8), the time types
     ''' it fills or rests (ImmediateAndCancel 128, CompleteVolume 256, GoodTillCancelled 512) and MaxShow 1024.
     ''' </summary>
