@@ -1,4 +1,4 @@
-' Enums of DALLEDEX.APIPlus that the files use and no file declares.
+' Enums of DALLEDEX.APIPlus.
 
 ''' <summary>
 ''' One value per template kind, under the names the templates, the template builder and its
