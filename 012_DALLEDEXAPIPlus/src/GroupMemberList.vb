@@ -226,7 +226,7 @@ Public Class GroupMemberList
 	''' </summary>
 	Public ReadOnly Property Count() As Integer
 		Get
-			Return CInt(moHA.Count)
+			Return moHA.Count
 		End Get
 	End Property
 
