@@ -171,7 +171,7 @@ Namespace OrderTemplates.Templates
                 End If
             End Set
         End Property
-        <PropertyConfig("Slices", "The number of slices.", MaxValue:=32, MinValue:=2, ValueIncrement:=1, CustomGroup:=NameOf(Slicer), DisplayDecimals:=0)>
+        <PropertyConfig("Slices", "The number of slices.", MaxValue:=MAXBATCHSIZE, MinValue:=2, ValueIncrement:=1, CustomGroup:=NameOf(Slicer), DisplayDecimals:=0)>
         <DefaultValue(2)>
         Public Property Slices As Integer
             Get
