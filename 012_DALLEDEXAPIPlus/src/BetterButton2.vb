@@ -352,8 +352,7 @@ Public Class BetterButton2
     ''' </summary>
     <Browsable(False)> Private ReadOnly Property IButtonThemeable_Bounds() As Rectangle Implements IButtonThemeable.Bounds
         Get
-            Dim rect As Rectangle = New Rectangle(Me.Location, Me.Size)
-            Return rect
+            Return New Rectangle(Me.Location, Me.Size)
         End Get
     End Property
 

@@ -517,8 +517,7 @@ Public Class PositionReal
                Dim loAction As OrderReviseAction = Item(X)
                loPull.Add(loAction.Order)
            Next
-           Dim loResult As OrderSendResult = loPull.Pull
-           Return loResult
+           Return loPull.Pull
        End Function
        <Obsolete("This method is no longer supported.")>
        Public Overrides Function StatusRequest() As OrderSendResult
@@ -527,8 +526,7 @@ Public Class PositionReal
                Dim loAction As OrderReviseAction = Item(X)
                loStatus.Add(loAction.Order)
            Next
-           Dim loResult As OrderSendResult = loStatus.StatusRequest
-           Return loResult
+           Return loStatus.StatusRequest
        End Function
    End Class
 

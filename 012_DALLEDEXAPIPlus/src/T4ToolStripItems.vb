@@ -196,8 +196,7 @@ Public Class ToolStripImageLabel
 
     If (Me.AutoSize) Then
 
-      Dim oSize As Size = GetSize()
-      Return oSize
+      Return GetSize()
 
     Else
 

@@ -681,8 +681,7 @@ ByVal wIDNewItem As Long, ByVal lpNewItem As String) As Boolean
 
     Protected Overrides ReadOnly Property CreateParams() As CreateParams
         Get
-            Dim cp As CreateParams = MyBase.CreateParams
-            Return cp
+            Return MyBase.CreateParams
         End Get
     End Property
 
