@@ -21,8 +21,8 @@ Public Class SeriesConfig
     Private moUpdateModel As Action(Of SeriesConfig)
     Dim moExConfig As Object
     Dim mnodeLast As XmlNode
-    Dim mblnSeriesID As String = ""
-    Dim mblnLinkedParentSeriesID As String = ""
+    Dim msSeriesID As String = ""
+    Dim msLinkedParentSeriesID As String = ""
     Private mdblRiskFreeRate As Double = 0.01
     Private mdblCostOfCarry As Double = 0
     Private mdblBasisCash As Double = 25
@@ -76,11 +76,11 @@ Public Class SeriesConfig
     <PropertyConfig("SeriesID")> <DefaultValue("")> _
     Public Property SeriesID As String
         Get
-            Return mblnSeriesID
+            Return msSeriesID
         End Get
         Set(ByVal value As String)
             ' Stored upper-cased. The value must not be Nothing.
-            mblnSeriesID = value.ToUpper
+            msSeriesID = value.ToUpper
         End Set
     End Property
     <PropertyConfig("Name")> <DefaultValue("")> _
@@ -88,11 +88,11 @@ Public Class SeriesConfig
     <PropertyConfig("Linked Series")> <DefaultValue("")> _
     Public Property LinkedParentSeriesID As String
         Get
-            Return mblnLinkedParentSeriesID
+            Return msLinkedParentSeriesID
         End Get
         Set(ByVal value As String)
             ' Stored upper-cased. The value must not be Nothing.
-            mblnLinkedParentSeriesID = value.ToUpper
+            msLinkedParentSeriesID = value.ToUpper
         End Set
     End Property
     <PropertyConfig("Linked Series ExchangeID")> <DefaultValue("")> _
