@@ -773,9 +773,9 @@ Public Class ChartDataCacheManager
 
       Using cmd As SQLiteCommand = con.CreateCommand()
         cmd.CommandText = "PRAGMA user_version;"
-        Dim obj As Object = cmd.ExecuteScalar()
-        If obj IsNot Nothing AndAlso IsNumeric(obj) Then
-          iVersion = CInt(obj)
+        Dim oVersion As Object = cmd.ExecuteScalar()
+        If oVersion IsNot Nothing AndAlso IsNumeric(oVersion) Then
+          iVersion = CInt(oVersion)
         End If
       End Using ' cmd
 
@@ -831,9 +831,9 @@ Public Class ChartDataCacheManager
 
       Using _cm As SQLiteCommand = _cn.CreateCommand()
         _cm.CommandText = "PRAGMA user_version;"
-        Dim obj As Object = _cm.ExecuteScalar()
-        If obj IsNot Nothing AndAlso IsNumeric(obj) Then
-          iVersion = CInt(obj)
+        Dim oVersion As Object = _cm.ExecuteScalar()
+        If oVersion IsNot Nothing AndAlso IsNumeric(oVersion) Then
+          iVersion = CInt(oVersion)
         End If
       End Using ' _cm
 

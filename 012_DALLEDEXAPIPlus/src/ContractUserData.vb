@@ -108,10 +108,10 @@ Public Class ContractUserData
         ' restore keeps its default, not the source's value.
         Dim retVal As New ContractUserData
 
-        Dim obj As Xml.XmlDocument = New Xml.XmlDocument
+        Dim xmldoc As Xml.XmlDocument = New Xml.XmlDocument
         ' The element is never attached to the document. It only serves as a scratch container for
         ' the save/restore round trip.
-        Dim clonenode As Xml.XmlNode = obj.CreateElement("Clone")
+        Dim clonenode As Xml.XmlNode = xmldoc.CreateElement("Clone")
 
 
         ' Clone copies through the same XML save/restore path used for settings, so it carries

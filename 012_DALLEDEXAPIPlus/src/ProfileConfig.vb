@@ -269,19 +269,19 @@ Public Class ProfileConfig
                 ' fails.
                 mnodeLast = node.Clone()
                 'note to sub: LOAD MEMBER VARIABLES ONLY
-                Dim obj As IModelSettings = TryCast(moExConfig, IModelSettings)
+                Dim oModelSettings As IModelSettings = TryCast(moExConfig, IModelSettings)
 
                 'Load Defaults first!
                 ConfigUtil.ResetConfigDefaults(Me)
-                If obj IsNot Nothing Then
-                    obj.SetToDefaultSettings()
+                If oModelSettings IsNot Nothing Then
+                    oModelSettings.SetToDefaultSettings()
                 End If
                 'restore all config values from saved node.
                 ConfigUtil.RestoreConfigSettings(Me, node, False, ConfigContext.Default)
 
                 'restore all values for the subclass.
-                If obj IsNot Nothing Then
-                    obj.LoadSettings(node)
+                If oModelSettings IsNot Nothing Then
+                    oModelSettings.LoadSettings(node)
                 End If
 
                 Dim strStrikeCash As String = XMLUtil.GetAttribute(node, "KnotStrikeCash", "")

@@ -59,11 +59,11 @@ Namespace OrderTemplates.Templates
                         slicecount = Math.Max(CInt(Me.Quantity / Me.AvgSliceSize), 1)
                     End If
                 End If
-                Dim slices2 As New Slices(Me.Quantity, slicecount, Me.VolumeDeviationPercent, Me.StartTime, Me.TimeDeviationPercent, Me.MaxShowPercent, Me.TimeSpan.TotalSeconds)
+                Dim slicelist As New Slices(Me.Quantity, slicecount, Me.VolumeDeviationPercent, Me.StartTime, Me.TimeDeviationPercent, Me.MaxShowPercent, Me.TimeSpan.TotalSeconds)
                 ' If Slices rejects the inputs, no legs are added and the method returns an empty
                 ' list.
-                If slices2.IsValid Then
-                    For Each s In slices2
+                If slicelist.IsValid Then
+                    For Each s In slicelist
                         ' The key holds only the side and the time offset. Slices that share an
                         ' offset map to one entry, and only the last of them is kept.
                         Dim legkey As String = $"{Me.BuySell}_{0}_{s.TimeOffsetSeconds}"
