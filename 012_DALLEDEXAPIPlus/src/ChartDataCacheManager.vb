@@ -727,11 +727,11 @@ Public Class ChartDataCacheManager
               Dim sMarketID As String = CStr(r(0))
               Dim sDate As String = CStr(r(1))
               ' The data type is -1 when no chart_data row matched the type and session times.
-              Dim penDataFormat As Integer = CInt(IIf(r(2) Is DBNull.Value, -1, r(2)))
+              Dim iDataFormat As Integer = CInt(IIf(r(2) Is DBNull.Value, -1, r(2)))
               Dim dtDate As Date = Date.ParseExact(sDate, "yyyy-MM-dd", CultureInfo.InvariantCulture)
               dtDate = New DateTime(dtDate.Year, dtDate.Month, dtDate.Day, 0, 0, 0) ' Remove time part so that it's a simple Date
-              Dim poRecord As New ActiveMarket(dtDate, poContract, sMarketID, penDataFormat)
-              uRecords.Add(poRecord)
+              Dim oRecord As New ActiveMarket(dtDate, poContract, sMarketID, iDataFormat)
+              uRecords.Add(oRecord)
             Catch ex As Exception
               Tracing.WarnTrace("ChartDataCacheManager.RetrieveActiveMarketData(), Error parsing row data from active_market: {0}", ex.ToString)
             End Try

@@ -136,14 +136,14 @@ Public Class ChartDataMarketVolumeRequest
                 moPendingChartDataRequests.Add(lsRequestID, lsRequestID)
                 While menStatus = ChartDataRequestStatus.Processing
                     If Not menStatus = ChartDataRequestStatus.Processing Then Exit While
-                    Dim liPulse As Boolean
+                    Dim lbPulsed As Boolean
                     ' Wait releases moQueueLock while blocked, which lets the response handler
                     ' enqueue, and takes it back before returning. It returns False after 30 s
                     ' without a pulse, and every reply restarts that 30 s.
-                    liPulse = Threading.Monitor.Wait(moQueueLock, MaxQueueWaitTime)
+                    lbPulsed = Threading.Monitor.Wait(moQueueLock, MaxQueueWaitTime)
                     ' A timeout with nothing queued fails the request if an ID is still
                     ' unanswered. Otherwise the loop ends and the check below marks it failed.
-                    If Not liPulse Then 'Timeout waiting to be pulsed 
+                    If Not lbPulsed Then 'Timeout waiting to be pulsed 
                         If moResponseQueue.Count = 0 Then  'Still nothing to process
                             If moPendingChartDataRequests.Count > 0 Then
                                 Tracing.ErrorTrace("ChartDataMarketVolumeRequest.ProcessRequest(), {0}, Request TIMEOUT.", msRequestID)
