@@ -4,7 +4,7 @@ Imports DALLEDEX.OptionsMath.Util
 Imports Xunit
 
 ''' <summary>
-''' Job 6: each pricing model of 007 values calls and puts, gives a Greek and finds back the
+''' Each pricing model of 007 values calls and puts, gives a Greek and finds back the
 ''' volatility that priced an option, all through ModelBase.GetValue / GetImpliedVolatility.
 ''' Reference values: Haug, "The Complete Guide to Option Pricing Formulas" (2nd ed.) examples
 ''' where the book gives one; otherwise values computed independently of this code (closed forms
