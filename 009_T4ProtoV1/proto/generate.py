@@ -3,7 +3,7 @@
 
 Runs protoc from the Google.Protobuf.Tools package (restored by T4ProtoV1.csproj) and writes one
 <Schema>.g.cs per schema into src/<Namespace>/. A type that a hand-kept file under src/ already declares
-(the first-commit reflection holders, ClientMessage, ServerMessage, MarketDetails, AccountSnapshot,
+(the Account, Enums, Market and Orderrouting reflection holders, ClientMessage, ServerMessage, MarketDetails, AccountSnapshot,
 AccountSnapshotMessage, CreateUDSResponse) is left out of the generated file.
 """
 import glob, os, platform, re, subprocess, sys
