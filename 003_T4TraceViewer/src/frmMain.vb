@@ -35,8 +35,8 @@ Public Class frmMain
 
     ''' <summary>
     ''' Column indices into each row's data array, not display order. They must match the order of
-    ''' the array built in moLog_OnLogItem, because CustomFilterRow, CustomRowStyle and the find
-    ''' buttons also read rows by these raw numbers.
+    ''' the array built in moLog_OnLogItem, because the row filter, the row style and the find
+    ''' buttons read rows by them.
     ''' </summary>
     Private Class GridCols
         Public Const Time As Integer = 0
@@ -322,7 +322,7 @@ Public Class frmMain
             ' starts at zero ticks. Items at .100 and .350 of the same second give 250.0.
             If mdLastLogItemTime.Ticks > 0 Then llTimeDiff = poLogItem.Time.Subtract(mdLastLogItemTime).TotalMilliseconds
 
-            ' Element order must follow GridCols. Index 5 carries the LogItem itself, so export,
+            ' Element order must follow GridCols. UserData carries the LogItem itself, so export,
             ' copy and find can get back to the full item.
             Dim ao As Object() = New Object() {poLogItem.Time, poLogItem.DirThread, poLogItem.TypeCategory,
                                                 poLogItem.XML, poLogItem.Sequence, poLogItem, poLogItem.Length, poLogItem.SocketConnect, poLogItem.Duration, poLogItem.SyncController, llTimeDiff, poLogItem.CompressedLength}
@@ -562,7 +562,7 @@ Public Class frmMain
     End Sub
     Private Sub T4Grid1_CustomRowStyle(sender As Object, e As CustomRowStyleEventArgs) Handles T4Grid1.CustomRowStyle
         ' warning and higher colouring
-        Select Case e.Row(2).ToString.ToUpper
+        Select Case e.Row(GridCols.Category).ToString.ToUpper
             Case "ERROR", "SQLERROR"
                 e.Style.BackColor = Color.DarkSalmon
             Case "WARNING", "SQLWARNING"
@@ -577,32 +577,32 @@ Public Class frmMain
     Private Sub T4Grid1_CustomFilterRow(sender As Object, e As CustomFilterEventArgs) Handles T4Grid1.CustomFilterRow
         ' A negative value marks a row without that field, so turning a toggle off hides only the
         ' rows that carry it. Convert.ToInt32 turns Nothing into 0, which counts as carrying it.
-        If Not chkSocketConnect.Checked AndAlso Convert.ToInt32(e.Row(7)) >= 0 Then
+        If Not chkSocketConnect.Checked AndAlso Convert.ToInt32(e.Row(GridCols.SocketConnect)) >= 0 Then
             e.Filtered = True
             Return
         End If
-        If Not chkDuration.Checked AndAlso Convert.ToInt32(e.Row(8)) >= 0 Then
+        If Not chkDuration.Checked AndAlso Convert.ToInt32(e.Row(GridCols.Duration)) >= 0 Then
             e.Filtered = True
             Return
         End If
-        If Not chkSyncController.Checked AndAlso Convert.ToInt32(e.Row(9)) >= 0 Then
+        If Not chkSyncController.Checked AndAlso Convert.ToInt32(e.Row(GridCols.SyncController)) >= 0 Then
             e.Filtered = True
             Return
         End If
         ' Performance rows start hidden because chkPerformance is the one toggle left unchecked at
         ' design time.
-        If Not chkPerformance.Checked AndAlso Convert.ToString(e.Row(2)) = "Performance" Then
+        If Not chkPerformance.Checked AndAlso Convert.ToString(e.Row(GridCols.Category)) = "Performance" Then
             e.Filtered = True
             Return
         End If
         ' The thread filter needs an exact, case-sensitive match of the whole Dir/Thread text.
-        If Not msDirThreadFilter = "" AndAlso Not e.Row(1).ToString() = msDirThreadFilter Then
+        If Not msDirThreadFilter = "" AndAlso Not e.Row(GridCols.DirThread).ToString() = msDirThreadFilter Then
             e.Filtered = True
             Return
         End If
 
         ' An empty category set means no category filtering.
-        If moCategoryFilter.Count > 0 AndAlso Not moCategoryFilter.ContainsKey(e.Row(2).ToString) Then
+        If moCategoryFilter.Count > 0 AndAlso Not moCategoryFilter.ContainsKey(e.Row(GridCols.Category).ToString) Then
             e.Filtered = True
             Return
         End If
@@ -614,7 +614,7 @@ Public Class frmMain
                 ' Each term is searched from one character past where the previous term was found,
                 ' so terms must appear in the typed order. For example "order*fill" finds "order
                 ' was filled" but not "fill the order".
-                liPosition = e.Row(3).ToString.IndexOf(lsText, liPosition + 1, StringComparison.InvariantCultureIgnoreCase)
+                liPosition = e.Row(GridCols.Message).ToString.IndexOf(lsText, liPosition + 1, StringComparison.InvariantCultureIgnoreCase)
 
                 ' When cmdSearch2 is checked (caption "Exclude"), a row is hidden as soon as any
                 ' term is found. When unchecked, a row is hidden as soon as a term is missing.
@@ -681,7 +681,7 @@ Public Class frmMain
             ' match, and any ?, # or [ typed by the user acts as a pattern character.
             Dim lsSearchText = String.Format("*{0}*", SearchTextBox.Text)
             For Each oRow As GridRow In T4Grid1.Rows.VisibleRows
-                If oRow(3).ToString Like lsSearchText Then
+                If oRow(GridCols.Message).ToString Like lsSearchText Then
                     T4Grid1.SelectRows(New GridRow() {oRow})
                     T4Grid1.ScrollToRow(oRow, ScrollToRowMethod.AllwaysAtTop)
                     Exit For
@@ -706,7 +706,7 @@ Public Class frmMain
             End If
             Dim lbFound As Boolean = False
             For Each oRow As GridRow In T4Grid1.Rows.VisibleRows
-                If lbFound AndAlso oRow(3).ToString Like lsSearchText Then
+                If lbFound AndAlso oRow(GridCols.Message).ToString Like lsSearchText Then
                     T4Grid1.SelectRows(New GridRow() {oRow})
                     T4Grid1.ScrollToRow(oRow, ScrollToRowMethod.AllwaysAtTop)
                     Exit For
@@ -714,7 +714,7 @@ Public Class frmMain
                 ' The start position is found by LogItem.CompareTo, and matching begins on the row
                 ' after it. If the start row is filtered out, nothing is found, and there is no
                 ' wrap-around at the end.
-                If DirectCast(oRow(5), LogItem).CompareTo(DirectCast(StartRow(5), LogItem)) = 0 Then
+                If DirectCast(oRow(GridCols.UserData), LogItem).CompareTo(DirectCast(StartRow(GridCols.UserData), LogItem)) = 0 Then
                     lbFound = True
                 End If
             Next
@@ -738,12 +738,12 @@ Public Class frmMain
             ' Same as Next, but walking the visible rows backwards.
             For i As Integer = oRows.Count - 1 To 0 Step -1
                 Dim oRow As GridRow = oRows(i)
-                If lbFound AndAlso oRow(3).ToString Like lsSearchText Then
+                If lbFound AndAlso oRow(GridCols.Message).ToString Like lsSearchText Then
                     T4Grid1.SelectRows(New GridRow() {oRow})
                     T4Grid1.ScrollToRow(oRow, ScrollToRowMethod.AllwaysAtTop)
                     Exit For
                 End If
-                If DirectCast(oRow(5), LogItem).CompareTo(DirectCast(StartRow(5), LogItem)) = 0 Then
+                If DirectCast(oRow(GridCols.UserData), LogItem).CompareTo(DirectCast(StartRow(GridCols.UserData), LogItem)) = 0 Then
                     lbFound = True
                 End If
             Next
@@ -757,7 +757,7 @@ Public Class frmMain
             Dim oRows As VisibleRowCollection = T4Grid1.Rows.VisibleRows
             For i As Integer = oRows.Count - 1 To 0 Step -1
                 Dim oRow As GridRow = oRows(i)
-                If oRow(3).ToString Like lsSearchText Then
+                If oRow(GridCols.Message).ToString Like lsSearchText Then
                     T4Grid1.SelectRows(New GridRow() {oRow})
                     T4Grid1.ScrollToRow(oRow, ScrollToRowMethod.AllwaysAtTop)
                     Exit For
@@ -772,7 +772,7 @@ Public Class frmMain
             Dim lsSearchText = String.Format("*{0}*", SearchTextBox.Text)
             Dim aoSearchRows As New List(Of GridRow)
             For Each oRow As GridRow In T4Grid1.Rows.VisibleRows
-                If oRow(3).ToString Like lsSearchText Then
+                If oRow(GridCols.Message).ToString Like lsSearchText Then
                     aoSearchRows.Add(oRow)
                 End If
 
@@ -863,8 +863,8 @@ Public Class frmMain
             ElseIf moLog.Type = Log.FileType.XMLTrace Then
                 Dim oSelected As GridRow = T4Grid1.FocusedRow
                 ' TradeSniper rows in XML trace logs export their strategy import XML instead.
-                If oSelected IsNot Nothing AndAlso Convert.ToString(oSelected(2)).IndexOf("TradeSniper") <> -1 Then
-                    DisplayStrategyImportSchema(oSelected(3).ToString)
+                If oSelected IsNot Nothing AndAlso Convert.ToString(oSelected(GridCols.Category)).IndexOf("TradeSniper") <> -1 Then
+                    DisplayStrategyImportSchema(oSelected(GridCols.Message).ToString)
                 End If
             End If
 
