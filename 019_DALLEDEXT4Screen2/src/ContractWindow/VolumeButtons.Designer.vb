@@ -1,6 +1,6 @@
 ''' <summary>
 ''' The volume pad's designer fields that VolumeButtons.vb does not declare (InitializeComponent is
-''' in VolumeButtons.2.vb), and the constructor that builds the controls.
+''' in VolumeButtons.InitializeComponent.vb), and the constructor that builds the controls.
 ''' </summary>
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Public Class VolumeButtons
