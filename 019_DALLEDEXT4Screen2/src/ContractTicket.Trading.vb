@@ -294,7 +294,7 @@ Partial Public Class ContractTicket
         UpdateReviseButtons()
     End Sub
 
-    ''' <summary>Sends the order's revision to the new limit price through 012's OrderRevise.</summary>
+    ''' <summary>Sends the order's revision to the new limit price through an OrderRevise.</summary>
     Private Function SendRevise(ByVal poOrder As Order, ByVal poPrice As Price?) As OrderRevise
         If poOrder Is Nothing OrElse Not poPrice.HasValue Then Return Nothing
         Dim loRevise As OrderRevise = GlobalCore.Host.AccountData.OrderRevise()

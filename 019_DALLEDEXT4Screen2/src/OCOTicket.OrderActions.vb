@@ -4,7 +4,7 @@ Imports DALLEDEX.APIPlus
 ''' <summary>
 ''' The OCO ticket's working part: the ticket is filled from an order submit (NewOCO, NewAutoOCO)
 ''' or from a linked working order (ReviseOrder, PullOrder); its fields write straight into the
-''' submit's or revise's actions, which validate themselves (012 OrderSubmit / OrderRevise).
+''' submit's or revise's actions, which validate themselves (OrderSubmit / OrderRevise).
 ''' OCO: a limit and a stop on one side. AutoOCO: a trigger order and a held limit and stop on the
 ''' other side, with zero volume.
 ''' </summary>
