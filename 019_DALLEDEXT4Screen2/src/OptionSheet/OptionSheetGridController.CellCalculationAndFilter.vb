@@ -25,7 +25,7 @@ Partial Friend Class OptionSheetGridController
                     Dim loCellItem As SheetCellItem
                     Dim loRows As GridRow() = Me.moGrid.GetDisplayedRows
                     For lnIndex As Integer = 0 To loRows.Length - 1
-                        loRow = CType(loRows(lnIndex), GridRow)
+                        loRow = loRows(lnIndex)
                         For Each loCol As GridColumn In Me.moGrid.DisplayedColumns
                             loCellItem = TryCast(loRow(loCol.DataIndex), SheetCellItem)
                             If Not loCellItem Is Nothing Then
