@@ -118,8 +118,7 @@ Namespace Portfolio
         End Function
 
         Public Overrides Function GetHashCode() As Integer
-            Dim hash = Me.MarketID.GetHashCode()
-            Return hash
+            Return Me.MarketID.GetHashCode()
         End Function
     End Class
 
