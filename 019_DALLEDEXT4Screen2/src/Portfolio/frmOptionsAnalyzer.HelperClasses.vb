@@ -106,15 +106,15 @@ Namespace Portfolio
         ''' ignored.
         ''' </summary>
         Public Overloads Function Equals1(ByVal other As MarketInfo) As Boolean Implements IEquatable(Of MarketInfo).Equals
-            Dim flag = False
+            Dim blnEqual = False
             If other IsNot Nothing Then
                 ' MarketID is used directly, so Equals and GetHashCode require a non-Nothing
                 ' MarketID on this instance.
                 If Me.MarketID.Equals(other.MarketID) Then
-                    flag = True
+                    blnEqual = True
                 End If
             End If
-            Return flag
+            Return blnEqual
         End Function
 
         Public Overrides Function GetHashCode() As Integer
