@@ -254,10 +254,10 @@ Partial Public Class OptionBoardGrid2
                             Me.numPrice.UpButton()
                         ElseIf Me.ActiveControl.Name = "cboCallPut" Then   'user wants to toggle call/put value
 
-                            If CType(Me.cboCallPut, ComboBox).SelectedIndex = 0 Then
-                                CType(Me.cboCallPut, ComboBox).SelectedIndex = 1
+                            If Me.cboCallPut.SelectedIndex = 0 Then
+                                Me.cboCallPut.SelectedIndex = 1
                             Else
-                                CType(Me.cboCallPut, ComboBox).SelectedIndex = 0
+                                Me.cboCallPut.SelectedIndex = 0
                             End If
                         Else
                             'Buy Market at current Limit price
@@ -274,10 +274,10 @@ Partial Public Class OptionBoardGrid2
                         ElseIf Me.ActiveControl Is Me.numPrice Then
                             Me.numPrice.DownButton()
                         ElseIf Me.ActiveControl.Name = "cboCallPut" Then   'user wants to toggle call/put value
-                            If CType(Me.cboCallPut, ComboBox).SelectedIndex = 0 Then
-                                CType(Me.cboCallPut, ComboBox).SelectedIndex = 1
+                            If Me.cboCallPut.SelectedIndex = 0 Then
+                                Me.cboCallPut.SelectedIndex = 1
                             Else
-                                CType(Me.cboCallPut, ComboBox).SelectedIndex = 0
+                                Me.cboCallPut.SelectedIndex = 0
                             End If
                         Else
                             'Sell Market at current Limit price
