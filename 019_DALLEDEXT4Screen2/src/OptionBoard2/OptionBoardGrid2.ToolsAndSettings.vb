@@ -73,7 +73,7 @@ Namespace OptionBoard2
 
                 ' Adds the best-fit column commands to the same context menu that opens the market
                 ' windows.
-                moBestFitController = New MenuControllerBestFitColumns(CType(pgMarkets, DALLEDEX.T4Grid.T4Grid), mnuContext)
+                moBestFitController = New MenuControllerBestFitColumns(pgMarkets, mnuContext)
 
             Catch ex As Exception
                 Trace.WriteLine("OptionBoardGrid2::InitGrid Error: " & ex.ToString, "Error")
