@@ -306,8 +306,7 @@ Partial Friend Class OptionSheetGridController
 
                         ' The Graphics object is disposed by Using once measuring ends.
                         Using g As System.Drawing.Graphics =
-                            CType(moGrid, System.Windows.Forms.Control).
-                            CreateGraphics()
+                            moGrid.CreateGraphics()
 
                             For Each column As GridColumn In moGrid.Columns
                                 If column.Visible Then
