@@ -41,7 +41,7 @@ Partial Public Class VolumeButtons
                 ' GetBestDisplayLocation adjusts it to the display. The chosen activation
                 ' comes back through mfrmActivation_ActivationChanged.
                 Dim loSetPoint As Point = pnlOrderSwitches.PointToScreen(New Point(ddcbActivation.Location.X, ddcbActivation.Location.Y + ddcbActivation.Height))
-                loSetPoint = modGlobal.GetBestDisplayLocation(loSetPoint, CType(mfrmActivation, System.Windows.Forms.Form).Size, ddcbActivation.DisplayRectangle)
+                loSetPoint = modGlobal.GetBestDisplayLocation(loSetPoint, mfrmActivation.Size, ddcbActivation.DisplayRectangle)
                 mfrmActivation.Display(
                     Me.ParentForm,
                     loSetPoint,
@@ -53,7 +53,7 @@ Partial Public Class VolumeButtons
                 moActivation = New Activation(moContractPosition.Market)
                 mfrmMOC = New frmMOC
                 Dim loSetPoint As Point = pnlOrderSwitches.PointToScreen(New Point(ddcbActivation.Location.X, ddcbActivation.Location.Y + ddcbActivation.Height))
-                loSetPoint = modGlobal.GetBestDisplayLocation(loSetPoint, CType(mfrmMOC, System.Windows.Forms.Form).Size, ddcbActivation.DisplayRectangle)
+                loSetPoint = modGlobal.GetBestDisplayLocation(loSetPoint, mfrmMOC.Size, ddcbActivation.DisplayRectangle)
                 mfrmMOC.Display(
                     Me.ParentForm,
                     loSetPoint,
