@@ -801,6 +801,10 @@ Public Class FrontEndStrategyTests
     ''' </summary>
     <Fact>
     Public Sub SpreaderManager_NearestAdjacentStrategyPairsEachExpiryOfItsContracts()
+        ' The session's login hands the spreader its host; the legs' contracts arrive after the login.
+        Assert.NotNull(FrontEndSession.Core)
+        Assert.True(FrontEndSession.WaitFor(Function() T4Spreader.Spreader.Host.MarketData.GetContract("CME_Eq", "ES") IsNot Nothing AndAlso
+                                                       T4Spreader.Spreader.Host.MarketData.GetContract("CME_Eq", "NQ") IsNot Nothing), "no ES or NQ")
         Dim loDefinition As New T4Spreader.Defintion.SpreadDefinition("SM_NA_" & Guid.NewGuid().ToString("N").Substring(0, 8))
         loDefinition.Description = "ES-NQ nearest adjacent"
         loDefinition.MarketGeneration = T4Spreader.MarketGeneration.NearestAdjacentExpiries
@@ -825,6 +829,7 @@ Public Class FrontEndStrategyTests
     ''' </summary>
     <Fact>
     Public Sub SpreaderManager_ATemplateSavedAsAStrategyGetsItsOwnContract()
+        Assert.NotNull(FrontEndSession.Core)
         Dim loTemplate As New T4Spreader.Defintion.SpreadDefinition("SM_T_" & Guid.NewGuid().ToString("N").Substring(0, 8))
         loTemplate.Description = "CL calendar template"
         loTemplate.Template = T4Spreader.StrategyTemplate.UserDefined
