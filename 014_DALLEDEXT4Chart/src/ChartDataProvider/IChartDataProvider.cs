@@ -1,16 +1,17 @@
-using DALLEDEX.T4Grid.Configuration;
-
 namespace DALLEDEX.T4Chart.ChartDataProvider
 {
-    /// <summary>An abstraction layer over all classes that implement <see cref="DALLEDEX.T4Chart.DataProvider.IDataProvider"/></summary>
-    public interface IChartDataProvider : IConfigurable
-    {
-        /// <summary>
-        /// The fields the provider supplies.
-        /// </summary>
-        DataProvider.DataDefinition DataDefinition { get; }
+    using System.ComponentModel.Composition;
+    using DALLEDEX.T4Chart.DataProvider;
+    using DALLEDEX.T4Chart.MarketData;
 
-        /// <summary>Description of the provider, just a convenience for UI.</summary>
+    /// <summary>
+    /// A pluggable provider described by display text, a default alias and the data definition it
+    /// supplies.
+    /// </summary>
+    public interface IChartDataProvider
+    {
         string Description { get; }
+        string DefaultAlias { get; }
+        DataDefinition DataDefinition { get; }
     }
 }
