@@ -217,13 +217,11 @@ namespace DALLEDEX.T4Chart.Studies
             // DateTime.MaxValue means no cursor time, so the latest value is shown.
             if (time != DateTime.MaxValue)
             {
-                var item = mData.GetNearestItem(time) as SPValue;
-                sp = item as SPValue;
+                sp = mData.GetNearestItem(time) as SPValue;
             }
             else
             {
-                var item = mData.GetLastItem() as SPValue;
-                sp = item as SPValue;
+                sp = mData.GetLastItem() as SPValue;
             }
 
             // sp is null if the series holds items of another type or no nearest item exists,

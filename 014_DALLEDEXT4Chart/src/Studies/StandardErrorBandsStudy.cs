@@ -244,14 +244,12 @@ namespace DALLEDEX.T4Chart.Studies
             BANDValue val = null;
             if (time != DateTime.MaxValue)
             {
-                var item = mData.GetNearestItem(time) as BANDValue;
                 // val is null if no item is found, which would throw below.
-                val = item as BANDValue;
+                val = mData.GetNearestItem(time) as BANDValue;
             }
             else
             {
-                var item = mData.GetLastItem() as BANDValue;
-                val = item as BANDValue;
+                val = mData.GetLastItem() as BANDValue;
             }
             // Order gives lower band, line, upper band, joined with " - ".
             var displayvalues = new List<string>();
