@@ -364,7 +364,7 @@ namespace DALLEDEX.T4Chart
         /// <summary>
         /// The editor limits thickness to 1 through 20; the setter accepts any int.
         /// </summary>
-        [PropertyConfig("Crosshair Thickness", "Thickness of the crosshair line.", MinValue = (int)1, MaxValue = 20)]
+        [PropertyConfig("Crosshair Thickness", "Thickness of the crosshair line.", MinValue = 1, MaxValue = 20)]
         [DefaultValue(1)]
         public int CrosshairThickness
         {

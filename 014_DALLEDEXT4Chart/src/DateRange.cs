@@ -57,7 +57,7 @@ namespace DALLEDEX.T4Chart
 				if(mIsEmpty) 
 					return 0;
 				// Inclusive day count. 3 Jan to 5 Jan is 2 days apart plus 1, giving 3.
-				return (int)(mEndDate - mStartDate).Days + 1;
+				return (mEndDate - mStartDate).Days + 1;
 			}
 		}
 

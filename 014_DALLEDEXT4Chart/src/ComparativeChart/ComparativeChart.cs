@@ -1224,7 +1224,7 @@ namespace DALLEDEX.T4Chart.ComparativeChart
                 // sized last from what is left.
                 for (int i = mPanels.Count - 1; i > 0; i--)
                 {
-                    ChartPanel panel = (ChartPanel)mPanels[i];
+                    ChartPanel panel = mPanels[i];
 
                     panel.HeightShare = h;
                     panel.Height = (int)Math.Floor( panel.HeightShare * panelsrect.Height - mPanelSpacing );
@@ -1258,7 +1258,7 @@ namespace DALLEDEX.T4Chart.ComparativeChart
                 int panelh = 0;
                 for (int i = mPanels.Count - 1; i > 0; i--)
                 {
-                    ChartPanel panel = (ChartPanel)mPanels[i];
+                    ChartPanel panel = mPanels[i];
 
                     panel.Height = (int)Math.Floor( panel.HeightShare * panelsrect.Height - mPanelSpacing );
 
@@ -1293,7 +1293,7 @@ namespace DALLEDEX.T4Chart.ComparativeChart
             Range<float> plotrange = Range<float>.Empty;
             for (int i = 0; i < mPanels.Count; i++)
             {
-                ChartPanel panel = (ChartPanel)mPanels[i];
+                ChartPanel panel = mPanels[i];
                 if (panel != null)
                 {
                     Range<float> range = panel.ComputeLayout(
@@ -1318,7 +1318,7 @@ namespace DALLEDEX.T4Chart.ComparativeChart
             // apply the shared y metrics
             for (int i = 0; i < mPanels.Count; i++)
             {
-                ChartPanel panel = (ChartPanel)mPanels[i];
+                ChartPanel panel = mPanels[i];
                 if (panel != null)
                 {
                     panel.SetChartLayout(plotrange);

@@ -843,7 +843,7 @@ namespace DALLEDEX.T4Chart.MarketProfile
                             {
                                 foreach (IObjectRegion reg in mProfileObjects)
                                 {
-                                    if (!reg.HitTest((int)point.X, (int)point.Y))
+                                    if (!reg.HitTest(point.X, point.Y))
                                         continue;
 
                                     if (reg.Item != null && reg.Item is TPO)
@@ -1465,7 +1465,7 @@ namespace DALLEDEX.T4Chart.MarketProfile
 
             foreach (IObjectRegion reg in mProfileObjects)
             {
-                if (!reg.HitTest((int)e.X, (int)e.Y))
+                if (!reg.HitTest(e.X, e.Y))
                     continue;
 
                 if (reg.Item != null && reg.Item is TPO)

@@ -1730,7 +1730,7 @@ namespace DALLEDEX.T4Chart.Scales
           // Dragging right lowers the offset and moves the view toward newer bars. The delta is
           // truncated to whole pixels.
           int so = (int)(mStartPos - e.X);
-          mScrollerParams.Scale.SetScrollOffset(mScrollOffset + (int)so);
+          mScrollerParams.Scale.SetScrollOffset(mScrollOffset + so);
         }
         else if (mScrollType == ScrollType.DragZoom)
         {

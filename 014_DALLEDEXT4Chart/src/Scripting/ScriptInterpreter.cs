@@ -97,7 +97,7 @@ namespace DALLEDEX.T4Chart.Scripting
             CSL3Parser.program_return pp = parser.program();
 
             // Did we get our abstract syntax tree?
-            CommonTree t = (CommonTree)pp.Tree;
+            CommonTree t = pp.Tree;
             mTrace.InfoTrace(t.ToStringTree());
 
             //	Walk AST: NOTE: Here is where we build the object heirarchy from the AST
@@ -880,7 +880,7 @@ namespace DALLEDEX.T4Chart.Scripting
 
             id = id.ToUpper();
 
-            Color defval = (Color)defvalref.GetColorValue(0).Value;
+            Color defval = defvalref.GetColorValue(0).Value;
 
             ColorConfigValueRef config = mLocalConfigState.GetConfigValue(id) as ColorConfigValueRef;
 
@@ -1629,7 +1629,7 @@ namespace DALLEDEX.T4Chart.Scripting
                     return (int)char.ToUpperInvariant(data[p + i - 1]);
                 }
 
-                return (int)CharStreamConstants.EndOfFile;
+                return CharStreamConstants.EndOfFile;
             }
         }
 

@@ -224,7 +224,7 @@ namespace DALLEDEX.T4Chart.Studies {
 			// DateTime.MaxValue means "no cursor time", and in that case the latest value is
 			// shown.
 			if (time != DateTime.MaxValue)
-				stov = (STOValue)mData.GetNearestItem(time);
+				stov = mData.GetNearestItem(time);
 			else
 				stov = mData.GetLastItem();
 

@@ -186,7 +186,7 @@ namespace DALLEDEX.T4Chart.Studies {
 
                     g.DrawString(SummaryText, resolvedFont, brushForText, textrect, formatter);
                 }
-                return new Size(0, (int)(resolvedFont.Height + 2));
+                return new Size(0, resolvedFont.Height + 2);
             }
         }
 

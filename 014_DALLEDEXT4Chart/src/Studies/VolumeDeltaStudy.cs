@@ -400,7 +400,7 @@ namespace DALLEDEX.T4Chart.Studies
                     {
                         open = previous.Close;
                         close = previous.Close + delta;
-                        accidx = (int)previous.AccIndex + 1;
+                        accidx = previous.AccIndex + 1;
                         high = Math.Max(open, close);
                         low = Math.Min(open, close);
                     }
@@ -408,7 +408,7 @@ namespace DALLEDEX.T4Chart.Studies
                     {
                         open = previous.Close;
                         close = previous.Close + delta;
-                        accidx = (int)previous.AccIndex + 1;
+                        accidx = previous.AccIndex + 1;
                         high = Math.Max(open, close);
                         low = Math.Min(open, close);
                     }

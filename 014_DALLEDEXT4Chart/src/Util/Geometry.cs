@@ -400,8 +400,8 @@ namespace DALLEDEX.T4Chart.Util
             }
 
             return new Point(
-            (int)(B * F - E * C) / denom, 
-            (int)(D * C - A * F) / denom);
+            (B * F - E * C) / denom, 
+            (D * C - A * F) / denom);
         }
 
         /// <summary>

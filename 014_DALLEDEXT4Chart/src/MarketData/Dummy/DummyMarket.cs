@@ -99,7 +99,7 @@ namespace DALLEDEX.T4Chart.MarketData.Dummy
          ChartDataEventHandler callback = args.CallBack;
 
          // Mixing in the range start gives requests queued at the same moment different seeds.
-         int seed = (int)((HighResolutionDateTime.Now.Ticks + range.StartDate.Ticks) % (int)int.MaxValue);
+         int seed = (int)((HighResolutionDateTime.Now.Ticks + range.StartDate.Ticks) % int.MaxValue);
          System.Random rand = new System.Random(seed);
 
          ArrayList trades = new ArrayList();
@@ -349,7 +349,7 @@ namespace DALLEDEX.T4Chart.MarketData.Dummy
       {
          if (mIsPermissioned)
          {
-            int seed = (int)(HighResolutionDateTime.Now.Ticks % (int)int.MaxValue);
+            int seed = (int)(HighResolutionDateTime.Now.Ticks % int.MaxValue);
             mTradeRand = new System.Random(seed);
             // Each call replaces the timer, disposing the old one.
             UnsubscribeMarketData();

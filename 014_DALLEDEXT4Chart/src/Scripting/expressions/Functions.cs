@@ -56,7 +56,7 @@ namespace DALLEDEX.T4Chart.Scripting.expressions
                     if (prevbar != null && bar.TradeDate == prevbar.TradeDate)
                     {
                         double? val = mVal.GetNumValue(i);
-                        double? prevvalue = (i > 0 && mMAPrevVals[i-1].HasValue) ? (double?)mMAPrevVals[i - 1] : null;
+                        double? prevvalue = (i > 0 && mMAPrevVals[i-1].HasValue) ? mMAPrevVals[i - 1] : null;
                         // A null input or a missing previous sum counts as zero, so a gap does not
                         // break the running total.
                         double value = (val.HasValue ? val.Value : 0) + (prevvalue ?? 0);

@@ -31,7 +31,7 @@ namespace DALLEDEX.T4Chart.Studies.PivotPointScript {
                     char c = data[p + i - 1];
                     return char.ToUpperInvariant(c);
                 }
-                return (int)CharStreamConstants.EndOfFile; // eternal EOF
+                return CharStreamConstants.EndOfFile; // eternal EOF
             }
         }
 
@@ -58,7 +58,7 @@ namespace DALLEDEX.T4Chart.Studies.PivotPointScript {
                     Tracing.ErrorTrace("PivScriptInterp.ParsePPExpression(), [{0}] ==> {1}", expr, err);
                     error = true;
                 }
-                var parsetree = (CommonTree)rulectx.Tree;
+                var parsetree = rulectx.Tree;
                 var nodestream = new CommonTreeNodeStream(parsetree);
                 // The walker needs the token stream to resolve token text from tree nodes.
                 nodestream.TokenStream = tokenstream;
