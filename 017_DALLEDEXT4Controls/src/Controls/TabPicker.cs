@@ -997,7 +997,7 @@ namespace DALLEDEX.T4Controls.Controls
                 // width 300 give a maximum position of 232.
                 if (mScrollPosition > (mTabItems.TotalSpan - ClientSize.Width + 32))
                 {
-                    mScrollPosition = (int)(mTabItems.TotalSpan - ClientSize.Width + 32);
+                    mScrollPosition = mTabItems.TotalSpan - ClientSize.Width + 32;
                 }
             }
             else

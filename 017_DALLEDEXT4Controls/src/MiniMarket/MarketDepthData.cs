@@ -201,7 +201,7 @@ namespace DALLEDEX.T4Controls.MiniMarket
             // used; with none the range stays empty.
             int count = Math.Min(maxtrades, mDepthArgs.MarketTradeHistory.Count);
             for (int i = 0; i < count; i++)
-                range = (Range<Price>)range.Expanded(mDepthArgs.MarketTradeHistory.GetByIndex(i).Price * tickmultiplier);
+                range = range.Expanded(mDepthArgs.MarketTradeHistory.GetByIndex(i).Price * tickmultiplier);
             return range;
         }
 
@@ -212,7 +212,7 @@ namespace DALLEDEX.T4Controls.MiniMarket
             if (mProfileTickRange.IsEmpty)
             {
                 foreach (MarketTradeVolumeItem mktdata in mDepthArgs.MarketTradeVolume)
-                    mProfileTickRange = (Range<Price>)mProfileTickRange.Expanded(mktdata.Price);
+                    mProfileTickRange = mProfileTickRange.Expanded(mktdata.Price);
             }
             if (mProfileTickRange.IsEmpty)
                 return Range<Price>.Empty;

@@ -163,7 +163,7 @@ namespace DALLEDEX.T4Controls.SpreadMatrix
 				{
 					// Handler exceptions are traced and swallowed so one failing subscriber cannot
 					// break the data-feed callback that raised the update.
-					Updated.Invoke(this, (EventArgs)EventArgs.Empty);
+					Updated.Invoke(this, EventArgs.Empty);
 				}
 				catch (Exception e)
 				{

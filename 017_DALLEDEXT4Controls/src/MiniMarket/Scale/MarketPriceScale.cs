@@ -104,7 +104,7 @@ namespace DALLEDEX.T4Controls.MiniMarket.Scale
         {
             get
             {
-                return new DALLEDEX.T4Grid.Types.Range<Price>((Price)Price.FromIncrements(this.mMarket, mScalePriceIncrementRange.Start), (Price)Price.FromIncrements(this.mMarket, mScalePriceIncrementRange.End));
+                return new DALLEDEX.T4Grid.Types.Range<Price>(Price.FromIncrements(this.mMarket, mScalePriceIncrementRange.Start), Price.FromIncrements(this.mMarket, mScalePriceIncrementRange.End));
             }
         }
 

@@ -36,7 +36,7 @@ namespace DALLEDEX.T4Controls.MiniMarket.Scale
 
 
                 // convert the price to the market we are now using
-                this.mBasePrice = (Price)(masterscaleprice.RoundToNearest(this.mMarket));
+                this.mBasePrice = masterscaleprice.RoundToNearest(this.mMarket);
 
                 // For a different tick size, the interval is measured as the master-scale distance
                 // of one tick of this market. On a normal axis that distance is negative, which
