@@ -346,22 +346,22 @@ namespace DALLEDEX.T4Chart.Studies
             else
             {
                 // Get values
-                Difference.DiffValue value1 = null;
+                Difference.DiffValue ppoValue = null;
                 // DateTime.MaxValue means no specific time was requested, so the latest value is
                 // shown. Any other time picks the item nearest to it.
                 if (time != DateTime.MaxValue)
                 {
-                    value1 = mData.GetNearestItem(time) as Difference.DiffValue;
+                    ppoValue = mData.GetNearestItem(time) as Difference.DiffValue;
                 }
                 else
                 {
-                    value1 = mData.GetLastItem() as Difference.DiffValue;
+                    ppoValue = mData.GetLastItem() as Difference.DiffValue;
                 }
                 // The signal and histogram are looked up at the PPO item's own time, so all three
                 // figures describe the same bar. When either has no value at that time, 0 is shown
                 // in its place.
-                DALLEDEX.T4Chart.Studies.Computations.EMA.EMAValue value2 = mPPOEMA.Data[value1.Time] as DALLEDEX.T4Chart.Studies.Computations.EMA.EMAValue;
-                DALLEDEX.T4Chart.Studies.Computations.Difference.DiffValue value3 = mPPOSigDiff.Data[value1.Time] as DALLEDEX.T4Chart.Studies.Computations.Difference.DiffValue;
+                DALLEDEX.T4Chart.Studies.Computations.EMA.EMAValue signalValue = mPPOEMA.Data[ppoValue.Time] as DALLEDEX.T4Chart.Studies.Computations.EMA.EMAValue;
+                DALLEDEX.T4Chart.Studies.Computations.Difference.DiffValue histogramValue = mPPOSigDiff.Data[ppoValue.Time] as DALLEDEX.T4Chart.Studies.Computations.Difference.DiffValue;
 
                 if (ArrangeSummariesVertically && !forceNoVertical)
                 {
@@ -369,15 +369,15 @@ namespace DALLEDEX.T4Chart.Studies
 
                     if (DisplayDiffSummary)
                     {
-                        results.Add(new Summary(SummaryIcon.Line, String.Format("Diff: {0:N2}", value1.Difference), mPPOLineColor));
+                        results.Add(new Summary(SummaryIcon.Line, String.Format("Diff: {0:N2}", ppoValue.Difference), mPPOLineColor));
                     }
                     if (DisplaySignalSummary)
                     {
-                        results.Add(new Summary(SummaryIcon.Line, String.Format("Sig: {0:N2}", value2 != null ? value2.EMA : 0), mSignalLineColor));
+                        results.Add(new Summary(SummaryIcon.Line, String.Format("Sig: {0:N2}", signalValue != null ? signalValue.EMA : 0), mSignalLineColor));
                     }
                     if (DisplaySigDiffSummary)
                     {
-                        results.Add(new Summary(SummaryIcon.Bar, String.Format("Delta: {0:N2}", value3 != null ? value3.Difference : 0), mHistogramColor));
+                        results.Add(new Summary(SummaryIcon.Bar, String.Format("Delta: {0:N2}", histogramValue != null ? histogramValue.Difference : 0), mHistogramColor));
                     }
                 }
                 else
@@ -385,15 +385,15 @@ namespace DALLEDEX.T4Chart.Studies
                     List<string> displaySummary = new List<string>();
                     if (DisplayDiffSummary)
                     {
-                        displaySummary.Add(String.Format("Diff: {0:N2}", value1.Difference));
+                        displaySummary.Add(String.Format("Diff: {0:N2}", ppoValue.Difference));
                     }
                     if (DisplaySignalSummary)
                     {
-                        displaySummary.Add(String.Format("Sig: {0:N2}", value2 != null ? value2.EMA : 0));
+                        displaySummary.Add(String.Format("Sig: {0:N2}", signalValue != null ? signalValue.EMA : 0));
                     }
                     if (DisplaySigDiffSummary)
                     {
-                        displaySummary.Add(String.Format("Delta: {0:N2}", value3 != null ? value3.Difference : 0));
+                        displaySummary.Add(String.Format("Delta: {0:N2}", histogramValue != null ? histogramValue.Difference : 0));
                     }
                     // When all value summaries are switched off, the single line falls back to the
                     // bare study name rather than being dropped.
