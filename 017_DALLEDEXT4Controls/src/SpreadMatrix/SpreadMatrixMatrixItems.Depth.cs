@@ -218,9 +218,8 @@ namespace DALLEDEX.T4Controls.SpreadMatrix
 				}
 				else
 				{
-					// Non-implied volume is cast to int, so any fractional part is dropped before
-					// display.
-					int volume = (int)this.mBestBid.Volume;
+					// A non-implied volume is shown as the bare number.
+					int volume = this.mBestBid.Volume;
 					return volume.ToString();
 				}
 			}
@@ -574,7 +573,7 @@ namespace DALLEDEX.T4Controls.SpreadMatrix
 				}
 				else
 				{
-					int volume = (int)this.mBestOffer.Volume;
+					int volume = this.mBestOffer.Volume;
 					return volume.ToString();
 				}
 			}
