@@ -1,7 +1,7 @@
 Imports System.Text
 
 ' The grid as text that the grids call unqualified or as modGlobal.X: tab-separated text and its copy
-' to the clipboard (GridReports.2.vb holds the HTML and e-mail reports).
+' to the clipboard (GridReports.HtmlAndEmail.vb holds the HTML and e-mail reports).
 Partial Public Module modGlobal
 
     ''' <summary>The visible columns' captions, then each visible row's display values, tab separated.</summary>

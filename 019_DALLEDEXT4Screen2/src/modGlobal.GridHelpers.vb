@@ -1,6 +1,6 @@
 ' Module helpers the grids call unqualified or as modGlobal.X: the short GUIInvoke form (the action
 ' runs on the control's GUI thread without the caller waiting), the colour of a signed value, printing a grid's
-' print document and copying the selected rows (modGlobal.3.vb holds the firm and exchange filter lists).
+' print document and copying the selected rows (modGlobal.FilterLists.vb holds the firm and exchange filter lists).
 Partial Public Module modGlobal
 
     Public Sub GUIInvoke(ByVal poControl As Control, ByVal poAction As Action)
