@@ -102,8 +102,7 @@ Public Class AltAccount
 
     Public Overrides Function GetPreferredSize(proposedSize As System.Drawing.Size) As System.Drawing.Size
         ' Width stays as is; height is never less than the combo's.
-        Dim size As New Size(Me.Width, Math.Max(Me.Height, cboAccount.Height))
-        Return size
+        Return New Size(Me.Width, Math.Max(Me.Height, cboAccount.Height))
     End Function
 
     ''' <summary>

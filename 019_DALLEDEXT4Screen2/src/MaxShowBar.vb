@@ -58,8 +58,7 @@ Public Class MaxShowBar
     Public ReadOnly Property MinSize() As Size
         Get
             ' A 3-pixel margin: the designer layout, right 110, bottom 19, gives 113 by 22.
-            Dim sz As Size = New Size(numMX.Right + 3, numMX.Bottom + 3)
-            Return sz
+            Return New Size(numMX.Right + 3, numMX.Bottom + 3)
         End Get
     End Property
 

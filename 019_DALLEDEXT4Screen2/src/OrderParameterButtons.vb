@@ -868,8 +868,7 @@ Public Class OrderParameterButtons
     ''' </summary>
     Public ReadOnly Property BottomRight As Point
         Get
-            Dim loPt As New Point(bcbAlert.Right, bcbAlert.Bottom)
-            Return loPt
+            Return New Point(bcbAlert.Right, bcbAlert.Bottom)
         End Get
     End Property
 

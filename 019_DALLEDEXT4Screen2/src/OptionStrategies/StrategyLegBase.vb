@@ -184,8 +184,7 @@ Namespace OptionStrategies
 		''' </summary>
 		Public ReadOnly Property DisplayTheo As String
 			Get
-				Dim temp As Price = Me.TheoPrice.Value
-				Return Price.ToDisplay(moMarket, temp)
+				Return Price.ToDisplay(moMarket, Me.TheoPrice.Value)
 			End Get
 		End Property
 

@@ -207,8 +207,7 @@ Namespace OptionSheet.CellItems
             ' The description setting is 1-based and is clamped into the array bounds. Setting 3
             ' with two entries picks index 1, and 0 picks index 0. An empty array throws here;
             ' both callers catch and trace it.
-            Dim text As String = Me.msDescriptions(Math.Min(Me.msDescriptions.GetUpperBound(0), Math.Max(Me.msDescriptions.GetLowerBound(0), CInt(nDesType) - 1)))
-            Return text
+            Return Me.msDescriptions(Math.Min(Me.msDescriptions.GetUpperBound(0), Math.Max(Me.msDescriptions.GetLowerBound(0), CInt(nDesType) - 1)))
         End Function
         Public Overrides Sub OnCustomPaint(grid As T4Grid.T4Grid, e As T4Grid.CustomDrawGridCellEventArgs)
             ' Only unbuffered paints are drawn. Handled is set even when painting threw.

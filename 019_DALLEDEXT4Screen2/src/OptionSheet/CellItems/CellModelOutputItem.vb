@@ -915,8 +915,7 @@ Namespace OptionSheet.CellItems
             Dim B = (CDbl(endcolor.B) - CDbl(startcolor.B)) * FadeInPos
             ' Alpha is dropped, so the result is always opaque. CInt rounds halves to even, so
             ' 127.5 becomes 128 and 126.5 becomes 126.
-            Dim NewColor As System.Drawing.Color = System.Drawing.Color.FromArgb(CInt(startcolor.R + R), CInt(startcolor.G + G), CInt(startcolor.B + B))
-            Return NewColor
+            Return System.Drawing.Color.FromArgb(CInt(startcolor.R + R), CInt(startcolor.G + G), CInt(startcolor.B + B))
         End Function
 
         ''' <summary>
@@ -928,8 +927,7 @@ Namespace OptionSheet.CellItems
             Dim R = (CDbl(endcolor.R) - CDbl(startcolor.R)) * ProgressLevel
             Dim G = (CDbl(endcolor.G) - CDbl(startcolor.G)) * ProgressLevel
             Dim B = (CDbl(endcolor.B) - CDbl(startcolor.B)) * ProgressLevel
-            Dim NewColor As System.Drawing.Color = System.Drawing.Color.FromArgb(CInt(startcolor.R + R), CInt(startcolor.G + G), CInt(startcolor.B + B))
-            Return NewColor
+            Return System.Drawing.Color.FromArgb(CInt(startcolor.R + R), CInt(startcolor.G + G), CInt(startcolor.B + B))
         End Function
 #End Region ' Private Methods
 
