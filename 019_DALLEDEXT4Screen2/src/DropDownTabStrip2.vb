@@ -961,13 +961,13 @@ Public Class DropDownTabStrip2
 	''' 2 give 1. Zero-width lists are skipped.
 	''' </summary>
 	Private Function GetScrollValueToFitIndexRight(ByVal piIndex As Integer) As Integer
-		Dim liTemp As Integer = Math.Max(piIndex, 0)
+		Dim liIndex As Integer = Math.Max(piIndex, 0)
 		Dim liLimit As Integer = 0
 		Dim liTotalWidth As Integer
 		Dim liRet As Integer = piIndex
-		For liTemp = liTemp To liLimit Step -1
+		For liIndex = liIndex To liLimit Step -1
 			'the loList.GetMaxTabSize() depends on the Font Being set so call it with a graph and the control font.
-			Dim loList As DropDownItemList = mhalDropDownItems(liTemp)
+			Dim loList As DropDownItemList = mhalDropDownItems(liIndex)
 			Dim loGraph As Graphics = Me.CreateGraphics()
 			Dim loSize As Size = loList.GetMaxTabSize(loGraph, Me.Font)
 			If loSize.Width > 0 Then
@@ -975,7 +975,7 @@ Public Class DropDownTabStrip2
 				If liTotalWidth >= pnlContainer.Width Then
 					Exit For
 				End If
-				liRet = liTemp
+				liRet = liIndex
 			End If
 		Next
 		Return liRet

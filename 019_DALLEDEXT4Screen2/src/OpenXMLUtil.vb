@@ -373,22 +373,22 @@ Module OpenXMLUtil
 
     Public Function GetColumnIndex(name As String) As Integer
 
-        Dim num As Integer
+        Dim colindex As Integer
         Dim c As String
         Dim n As String
 
-        num = 1
+        colindex = 1
         If name = "" Then
-            num = 0
+            colindex = 0
         Else
             'get right most character
             c = name(name.Length - 1)
             'remove right most character
             n = name.Substring(0, name.Length - 1)
             'recurse left through string and evaluate right most character
-            num = GetColumnIndex(n) * 26 + Asc(c) - 65 + 1
+            colindex = GetColumnIndex(n) * 26 + Asc(c) - 65 + 1
         End If
-        Return num
+        Return colindex
 
     End Function
 

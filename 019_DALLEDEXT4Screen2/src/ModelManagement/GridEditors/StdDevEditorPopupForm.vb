@@ -973,7 +973,7 @@ Namespace ModelManagement.GridEditors
         End Sub
 
         Private Function CreateRowData(ByVal slopedata As SlopeDataItem) As Object()
-            Dim obj() As Object = New Object() {slopedata.Name, slopedata.Name, "", "", "", ""}
+            Dim rowdata() As Object = New Object() {slopedata.Name, slopedata.Name, "", "", "", ""}
             If slopedata IsNot Nothing Then
                 Dim strikecash As System.Nullable(Of Double) = slopedata.StrikeCash
                 ' ================================================================================================
@@ -990,11 +990,11 @@ Namespace ModelManagement.GridEditors
                 End If
                 ' ======================================================================================
                 ' Create and return the array.
-                obj = New Object() {slopedata.Name, slopedata.Name, If(strikecash IsNot Nothing, Price.ToDisplay(moSampleStrike, Price.FromCash(moSampleStrike, strikecash)), ""), If(slopedata.StandardDeviation IsNot Nothing, String.Format("{0:.000}", slopedata.StandardDeviation), ""), If(slopedata.SlopeBetween IsNot Nothing, String.Format("{0:.00000}", slopedata.SlopeBetween), ""), If(slopedata.VolatilityAtStrike IsNot Nothing, String.Format("{0:.00000}", slopedata.VolatilityAtStrike), ""), If(slopedata.IsConfigured = True AndAlso slopedata.Name.Equals("crux") = False, New T4Grid.ButtonValue("X", AddressOf OnDelete, slopedata), Nothing)}
+                rowdata = New Object() {slopedata.Name, slopedata.Name, If(strikecash IsNot Nothing, Price.ToDisplay(moSampleStrike, Price.FromCash(moSampleStrike, strikecash)), ""), If(slopedata.StandardDeviation IsNot Nothing, String.Format("{0:.000}", slopedata.StandardDeviation), ""), If(slopedata.SlopeBetween IsNot Nothing, String.Format("{0:.00000}", slopedata.SlopeBetween), ""), If(slopedata.VolatilityAtStrike IsNot Nothing, String.Format("{0:.00000}", slopedata.VolatilityAtStrike), ""), If(slopedata.IsConfigured = True AndAlso slopedata.Name.Equals("crux") = False, New T4Grid.ButtonValue("X", AddressOf OnDelete, slopedata), Nothing)}
             End If
             ' The delete button appears only on configured non-crux rows, and it passes the point
             ' itself to OnDelete.
-            Return obj
+            Return rowdata
         End Function
 
         Private Sub OnDelete(ByVal state As Object)
