@@ -142,7 +142,7 @@ Partial Public Class Core
         End If
         Dim lsLicense As String = Trim(ConfigurationManager.AppSettings("AppLicense"))
 
-        ' The option windows' settings of each series and profile go with them wherever 012 makes them.
+        ' The option windows' settings of each series and profile go with them wherever APIPlus makes them.
         Contract.AttachSeriesConfigEx = AddressOf AttachSeriesConfigEx
         Contract.AttachProfileConfigEx = AddressOf AttachProfileConfigEx
         ' A connection keeps a log only when File > Properties' Connection Logs switch (the host's
@@ -150,7 +150,7 @@ Partial Public Class Core
         DALLEDEX.Connections.ConnectionLogging.FileLoggingEnabled = True
         moHost = APIPlus.Host.Login(leServer, mcsAppName, lsLicense)
         If moHost Is Nothing Then Return False
-        ' The spreader (020) serves the synthetic exchange of this login.
+        ' The spreader serves the synthetic exchange of this login.
         T4Spreader.Spreader.InitializeSpreader(moHost, CreateBlankUserSettingsDoc().DocumentElement)
 
         moMarketData = moHost.MarketData

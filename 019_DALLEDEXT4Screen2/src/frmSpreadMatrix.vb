@@ -2,7 +2,7 @@ Imports DALLEDEX.T4Controls.SpreadMatrix
 Imports DALLEDEX.T4Grid.Configuration
 
 ''' <summary>
-''' The calendar-spread matrix of one contract (017's SpreadMatrixGridController on a grid), with
+''' The calendar-spread matrix of one contract (T4Controls' SpreadMatrixGridController on a grid), with
 ''' the selected account's positions. A double click on a market opens its contract window.
 ''' </summary>
 Public Class frmSpreadMatrix

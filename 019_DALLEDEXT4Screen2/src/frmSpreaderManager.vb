@@ -2,7 +2,7 @@ Imports DALLEDEX.T4Spreader
 Imports DALLEDEX.T4Spreader.Defintion
 
 ''' <summary>
-''' The Spreader Manager: the spreader's strategy definitions (020 Spreader, started at login), one
+''' The Spreader Manager: the spreader's strategy definitions (T4Spreader's Spreader, started at login), one
 ''' row each with its legs and formula, kept current through Spreader.DefinitionsUpdated. The
 ''' selected definition's market creation parameters show in the property grid below; Delete
 ''' removes it from the spreader.

@@ -10,7 +10,7 @@ Imports DALLEDEX.T4Controls.Chart.Markets
 Namespace ChartControls
 
     ''' <summary>
-    ''' The chart window's control: 014's TradeChart (ChartControl) showing a contract (as a
+    ''' The chart window's control: T4Chart's TradeChart (ChartControl) showing a contract (as a
     ''' continuation of its expiries) or one market, plus a second market, with the order volume
     ''' the chart's orders use. The chart's events are passed on to the window. Its menu puts
     ''' studies, drawing tools and custom (scripted) studies on the chart.

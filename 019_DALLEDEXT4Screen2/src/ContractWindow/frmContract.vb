@@ -2,11 +2,11 @@ Imports DALLEDEX.T4Controls.MarketLadder
 
 Namespace ContractWindow
     ''' <summary>
-    ''' The contract (trading) window: the account position on top, the price ladder (017) in the
+    ''' The contract (trading) window: the account position on top, the price ladder (T4Controls) in the
     ''' middle and the volume pad with its order types and bars at the bottom. A click on a bid or
     ''' offer cell sends a limit order at that price (a stop or stop-limit when the pad's order type
     ''' says so; a leg of the pad's OCO batch while its OCO link is on) for the pad's left (left
-    ''' button) or right (right button) volume through 012's OrderSubmit; the pad's Pull, Flatten
+    ''' button) or right (right button) volume through APIPlus's OrderSubmit; the pad's Pull, Flatten
     ''' and Reverse act on the window's position. With its Trading settings' "Trading Enabled" and
     ''' "Contract Ticket" on, the contract ticket stands beside the ladder and its buttons and working
     ''' grids send, revise and pull the window's orders; its Properties (a right click on the position
@@ -189,7 +189,7 @@ Namespace ContractWindow
 
         ''' <summary>
         ''' The pad's Auto OCO: the clicked order is the trigger, and a held limit (profit) and a held
-        ''' stop (loss) of the other side follow its fill. As 012 carries them (OrderLink.AutoOCO, the
+        ''' stop (loss) of the other side follow its fill. As APIPlus carries them (OrderLink.AutoOCO, the
         ''' held orders of zero volume), their prices are the pad's distances from the fill price:
         ''' above it for the limit after a buy, below it for the stop.
         ''' </summary>
