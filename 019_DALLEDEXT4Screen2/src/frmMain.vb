@@ -44,11 +44,10 @@ Partial Public Class frmMain
                 T4ClientWindow.OptionStrategySolver2, T4ClientWindow.OptionSavedStrategy, T4ClientWindow.PortfolioAnalyzer,
                 T4ClientWindow.ModelManagement, T4ClientWindow.FastBoard, T4ClientWindow.SpreadMatrix, T4ClientWindow.ForwardCurves,
                 T4ClientWindow.SpreaderManager, T4ClientWindow.AlertManager}
-            Dim leKind As T4ClientWindow = leWindow
-            Dim loItem As ToolStripMenuItem = AddItem(mnuWindows, GetEnumDescription(leKind.ToString), Sub() OpenWindow(leKind))
-            loItem.Name = "mnu" & leKind.ToString
+            Dim loItem As ToolStripMenuItem = AddItem(mnuWindows, GetEnumDescription(leWindow.ToString), Sub() OpenWindow(leWindow))
+            loItem.Name = "mnu" & leWindow.ToString
             If GlobalCore IsNot Nothing AndAlso GlobalCore.Host IsNot Nothing Then
-                Select Case leKind
+                Select Case leWindow
                     Case T4ClientWindow.Chart : GlobalCore.SetupChartMenuitem(loItem)
                     Case T4ClientWindow.MarketProfile : GlobalCore.SetupMarketProfileMenuitem(loItem, "Market Profile")
                 End Select
