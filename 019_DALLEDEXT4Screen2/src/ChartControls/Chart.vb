@@ -224,16 +224,14 @@ Namespace ChartControls
 
             mnuTools.DropDownItems.Clear()
             For Each leTool As ChartTool In [Enum].GetValues(GetType(ChartTool))
-                Dim leChosen As ChartTool = leTool
-                Dim loItem As New ToolStripMenuItem(GetEnumValueDescription(leTool), Nothing, Sub() moChart.ChartTool = leChosen)
+                Dim loItem As New ToolStripMenuItem(GetEnumValueDescription(leTool), Nothing, Sub() moChart.ChartTool = leTool)
                 loItem.Checked = moChart.ChartTool = leTool
                 mnuTools.DropDownItems.Add(loItem)
             Next
 
             mnuCustom.DropDownItems.Clear()
             For Each loScript As ScriptedStudyDefinition In ScriptRegistry.Instance.AllScripts.OrderBy(Function(d) d.StudyName)
-                Dim loChosen As ScriptedStudyDefinition = loScript
-                mnuCustom.DropDownItems.Add(loScript.StudyName, Nothing, Sub() ShowScriptEditor(loChosen))
+                mnuCustom.DropDownItems.Add(loScript.StudyName, Nothing, Sub() ShowScriptEditor(loScript))
             Next
             mnuCustom.DropDownItems.Add(GetResourceString(GetType(Chart), "New Custom Study..."), Nothing, Sub() ShowScriptEditor(Nothing))
         End Sub
