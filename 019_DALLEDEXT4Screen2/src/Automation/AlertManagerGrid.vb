@@ -710,17 +710,15 @@ Partial Public Class AlertManagerGrid
     End Sub
 
     Private Function GetAlertGridData(ByVal poAlertTask As AlertTask) As Object()
-        Dim loTask As AlertTask = poAlertTask
-
         'Populate:
         Dim laData(5) As Object
         ' laData(5) holds six slots, matching TaskGridData indices 0 to 5, so a new constant needs
         ' a larger array.
-        laData(TaskGridData.TaskID) = loTask.AutomationID
-        laData(TaskGridData.SubmitTime) = loTask.SubmitTime
-        laData(TaskGridData.UpdateTime) = loTask.UpdateMessage.Time
+        laData(TaskGridData.TaskID) = poAlertTask.AutomationID
+        laData(TaskGridData.SubmitTime) = poAlertTask.SubmitTime
+        laData(TaskGridData.UpdateTime) = poAlertTask.UpdateMessage.Time
         laData(TaskGridData.Task) = poAlertTask
-        laData(TaskGridData.TaskStatus) = loTask.UpdateMessage.StatusDetail
+        laData(TaskGridData.TaskStatus) = poAlertTask.UpdateMessage.StatusDetail
         laData(TaskGridData.TaskDescription) = poAlertTask.Description
 
         Return laData
