@@ -714,8 +714,7 @@ Public Class DDE
             Dim abTarget As Byte() = Encoding.Convert(oSource, oTarget, abSource)
             Dim acChars(oTarget.GetCharCount(abTarget, 0, abTarget.Length)) As Char
             oTarget.GetChars(abTarget, 0, abTarget.Length, acChars, 0)
-            Dim sConverted As String = New String(acChars)
-            sResult = sConverted
+            sResult = New String(acChars)
         Catch ex As Exception
             TraceException(TraceLevel.Error, ex, "", "")
         End Try
@@ -733,8 +732,7 @@ Public Class DDE
             Dim abTarget As Byte() = Encoding.Convert(oSource, oTarget, abSource)
             Dim acChars(oTarget.GetCharCount(abTarget, 0, abTarget.Length)) As Char
             oTarget.GetChars(abTarget, 0, abTarget.Length, acChars, 0)
-            Dim sConverted As String = New String(acChars)
-            sResult = sConverted
+            sResult = New String(acChars)
         Catch ex As Exception
             TraceException(TraceLevel.Error, ex, "", "")
         End Try
@@ -752,8 +750,7 @@ Public Class DDE
             Dim abTarget As Byte() = Encoding.Convert(oSource, oTarget, abSource)
             Dim acChars(oTarget.GetCharCount(abTarget, 0, abTarget.Length)) As Char
             oTarget.GetChars(abTarget, 0, abTarget.Length, acChars, 0)
-            Dim sConverted As String = New String(acChars)
-            sResult = sConverted
+            sResult = New String(acChars)
         Catch ex As Exception
             TraceException(TraceLevel.Error, ex, "", "")
         End Try
