@@ -465,9 +465,9 @@ Public Class MultiButton
                                     loMin = System.Math.Min(lRect.Width, lRect.Height) - 4
                                     loWidth2 = loMin / 2
                                     loWidth4 = loMin / 4
-                                    loPointsF(0) = New PointF(CSng(0), CSng(loWidth2))
-                                    loPointsF(1) = New PointF(CSng(loWidth2), CSng(0))
-                                    loPointsF(2) = New PointF(CSng(loMin), CSng(loWidth2))
+                                    loPointsF(0) = New PointF(CSng(0), loWidth2)
+                                    loPointsF(1) = New PointF(loWidth2, CSng(0))
+                                    loPointsF(2) = New PointF(loMin, loWidth2)
                                     loPath.AddPolygon(loPointsF)
                                     Select Case loItem.SpecialButton
                                         Case MultiButtonItem.SpecialButtonType.Up

@@ -313,7 +313,7 @@ Public Class frmCore
 				End If
 				' A minimum save writes only the size attributes.
 				If Not pblnMinimum Then
-					SaveAttribute(poNode, "UID", CStr(mstrUniqueID))
+					SaveAttribute(poNode, "UID", mstrUniqueID)
 					SaveAttribute(poNode, "T", Trim(mstrTextCustom))
 					SaveAttribute(poNode, "X", CStr(moLocation.X))
 					SaveAttribute(poNode, "Y", CStr(moLocation.Y))

@@ -1542,7 +1542,7 @@ Namespace ContractHistory
                             ' With a first live trade at 10:00:05, a history trade at 10:00:05 is
                             ' skipped and one at 10:00:04 is added. If no live trade has arrived,
                             ' all history trades are added.
-                            If mdFirstTrade.Ticks = 0 OrElse CDate(mdFirstTrade) > CDate(poRequest.Data.Time) Then
+                            If mdFirstTrade.Ticks = 0 OrElse mdFirstTrade > CDate(poRequest.Data.Time) Then
                                 Dim oMarket As Market = GlobalCore.Host.MarketData.Markets(poRequest.Data.MarketID)
                                 If (oMarket IsNot Nothing) Then
 

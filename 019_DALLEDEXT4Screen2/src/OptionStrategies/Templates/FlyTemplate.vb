@@ -39,7 +39,7 @@ Namespace OptionStrategies.Templates
                 End If
             End If
 
-            Return CBool(ret)
+            Return ret
         End Function
 
 
