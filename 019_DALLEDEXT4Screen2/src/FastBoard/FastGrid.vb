@@ -503,13 +503,10 @@ Partial Public Class FastGrid
                     Dim liMenuItems As New List(Of ToolStripMenuItem)
                     For Each oPair As KeyValuePair(Of Contract, Integer) In oSub
 
-                        ' Each iteration copies the pair, so its click handler builds the model
-                        ' for its own contract and expiry.
-                        Dim oPair1 As KeyValuePair(Of Contract, Integer) = oPair
                         Dim tsmi As New ToolStripMenuItem(oPair.Key.ContractID, Nothing, Sub(s, e)
                                                                                              Try
-                                                                                                 Dim oContract As Contract = oPair1.Key
-                                                                                                 Dim iEx As Integer = oPair1.Value
+                                                                                                 Dim oContract As Contract = oPair.Key
+                                                                                                 Dim iEx As Integer = oPair.Value
                                                                                                  If oContract IsNot Nothing Then
                                                                                                      GlobalCore.NewModelBuilder(oContract, iEx, ProfileUseType.Live)
                                                                                                  End If
