@@ -140,6 +140,8 @@ Public NotInheritable Class FrontEndSession
                      loForm.Dispose()
                  Next
                  poCore.Dispose()
+                 ' The process ends too, and the spreader's static host with it: the next start's login hands it its own.
+                 GetType(DALLEDEX.T4Spreader.Spreader).GetField("_Host", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
              End Sub)
         SyncLock moLock
             If poCore Is moCore Then moCore = Nothing
