@@ -470,6 +470,11 @@ Public Class FrontEndOrderTests
                                                     loDialog = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Visible AndAlso f.Modal AndAlso f IsNot loForm)
                                                     Return loDialog IsNot Nothing
                                                 End Function), "no save dialog")
+            ' Mono's dialog lists its folder on a thread of its own, which then hands the list to the dialog's window: Save
+            ' pressed before that closes the window, and the hand-over, with no window left, ends the test run. Saved, as a
+            ' user saves, once the folder is listed.
+            Dim loView As Control = FrontEndSession.OnUi(Function() AllControls(loDialog).First(Function(c) c.GetType().Name = "MWFFileView"))
+            Assert.True(CType(Member(Member(loView, "vfs"), "worker"), Threading.Thread).Join(20000), "the save dialog did not list its folder")
             FrontEndSession.OnUi(Sub()
                                      Dim loName As Control = AllControls(loDialog).First(Function(c) TypeOf c Is ComboBox AndAlso c.Text.StartsWith("Fills"))
                                      loName.Text = lsFile
