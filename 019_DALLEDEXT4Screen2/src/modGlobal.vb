@@ -13,8 +13,9 @@ Public Module modGlobal
 
     ''' <summary>
     ''' Runs the method on the control's GUI thread: at once when already on it, otherwise through
-    ''' Invoke (pbWait True, the caller waits) or BeginInvoke. A control whose window is not made yet
-    ''' answers InvokeRequired False on any thread, so it goes through the main window (same thread).
+    ''' Invoke (pbWait True, the caller waits) or BeginInvoke. A control whose window is not made yet,
+    ''' or is still being made (Mono marks the window's thread only once the window and its children
+    ''' are made), answers InvokeRequired False on any thread, so it goes through the main window (same thread).
     ''' A disposed control is skipped.
     ''' </summary>
     Public Sub GUIInvoke(ByVal poControl As Control, ByVal poMethod As [Delegate], ByVal poArgs() As Object, ByVal pbWait As Boolean)
@@ -22,7 +23,7 @@ Public Module modGlobal
         Try
             If poControl.IsDisposed OrElse poControl.Disposing Then Exit Sub
             Dim loTarget As Control = poControl
-            If Not poControl.IsHandleCreated AndAlso GlobalCore IsNot Nothing AndAlso GlobalCore.Forms.MainForm IsNot Nothing AndAlso GlobalCore.Forms.MainForm.IsHandleCreated Then loTarget = GlobalCore.Forms.MainForm
+            If Not poControl.InvokeRequired AndAlso GlobalCore IsNot Nothing AndAlso GlobalCore.Forms.MainForm IsNot Nothing AndAlso GlobalCore.Forms.MainForm.IsHandleCreated Then loTarget = GlobalCore.Forms.MainForm
             If loTarget.InvokeRequired Then
                 If pbWait Then
                     loTarget.Invoke(poMethod, poArgs)

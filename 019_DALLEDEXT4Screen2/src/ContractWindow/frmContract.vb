@@ -116,11 +116,7 @@ Namespace ContractWindow
 #Region " Position "
 
         Private Sub moPosition_MarketChanged(ByVal poCenterPrice As Price?) Handles moPosition.MarketChanged
-            If Me.InvokeRequired Then
-                GUIInvoke(Me, New MethodInvoker(AddressOf ShowMarket), Nothing, False)
-            Else
-                ShowMarket()
-            End If
+            GUIInvoke(Me, New MethodInvoker(AddressOf ShowMarket), Nothing, False)
         End Sub
 
         Private Sub moPosition_Loaded() Handles moPosition.Loaded, moPosition.AccountChanged, moPosition.WorkingRefresh, moPosition.WorkingUpdate
