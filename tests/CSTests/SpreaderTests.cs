@@ -279,9 +279,10 @@ namespace CSTests
                 spread.DepthSubscribe(DepthBuffer.Book_Trades, DepthLevels.All);
                 Market es = LoadMarket(host, "ES", "XCME_Eq ES (M27)");
                 Market nq = LoadMarket(host, "NQ", "XCME_Eq NQ (M27)");
+                MarketDepth quoted = null;
                 Assert.True(WaitFor(() =>
                 {
-                    MarketDepth d = spread.GetDepth(), e = es.GetDepth(), n = nq.GetDepth();
+                    MarketDepth d = quoted = spread.GetDepth(), e = es.GetDepth(), n = nq.GetDepth();
                     return !d.BestBid.IsEmpty && !d.BestOffer.IsEmpty && !e.BestBid.IsEmpty && !n.BestOffer.IsEmpty
                         && d.BestBid.Price == e.BestBid.Price - n.BestOffer.Price
                         && d.BestOffer.Price == e.BestOffer.Price - n.BestBid.Price;
@@ -290,7 +291,7 @@ namespace CSTests
                 // Buying one spread at its offer buys one ES and sells one NQ; the account then
                 // shows the spread position.
                 Account account = host.AccountData.Accounts["00000000-0000-0000-0000-000000001001"];
-                Assert.Equal(OrderSendResult.Success, Buy(host, account, spread, spread.GetDepth().BestOffer.Price.Value.AddIncrements(spread, 4)));
+                Assert.Equal(OrderSendResult.Success, Buy(host, account, spread, quoted.BestOffer.Price.Value.AddIncrements(spread, 4)));
                 Assert.True(WaitFor(() => Net(account, es) == 1 && Net(account, nq) == -1), "legs not filled: ES " + Net(account, es) + ", NQ " + Net(account, nq));
                 Assert.True(WaitFor(() => Net(account, spread) == 1), "spread position: " + Net(account, spread));
 
@@ -318,8 +319,10 @@ namespace CSTests
             Market spread = QuotedStrategyMarket(host, def);
 
             Account account = host.AccountData.Accounts["00000000-0000-0000-0000-000000001002"];
-            Assert.True(WaitFor(() => account.Complete), "account not complete");
-            Assert.Equal(OrderSendResult.Success, Buy(host, account, spread, spread.GetDepth().BestOffer.Price.Value.AddIncrements(spread, 4)));
+            // The offer a trader buys at: the strategy's book is one-sided for a moment while a leg's book changes.
+            MarketDepth depth = null;
+            Assert.True(WaitFor(() => account.Complete && !(depth = spread.GetDepth()).BestOffer.IsEmpty), "account not complete or spread not offered");
+            Assert.Equal(OrderSendResult.Success, Buy(host, account, spread, depth.BestOffer.Price.Value.AddIncrements(spread, 4)));
             Assert.True(WaitFor(() => account.Positions[es] != null && account.Positions[es].Buys == 1 && account.Positions[es].Sells == 1),
                 "ES leg not reversed: " + (account.Positions[es] == null ? "no position" : account.Positions[es].Buys + " bought, " + account.Positions[es].Sells + " sold"));
             Assert.Equal(0, Net(account, es));
