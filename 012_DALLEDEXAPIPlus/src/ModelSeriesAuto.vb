@@ -40,19 +40,26 @@ Public Class ModelSeriesAuto
     End Sub
     ''' <summary>
     ''' A message for an expiry with no profile is only cached. SeriesUpdate fires only when an
-    ''' existing profile was updated.
+    ''' existing profile was updated. It runs under the lock TryGetProfile creates profiles
+    ''' under: a profile made on another thread as the skew comes gets it after its refresh,
+    ''' which would otherwise write back the empty knots it read before the skew.
     ''' </summary>
     Public Overrides Sub ProcessContractSkewExpiry(poMessage As MsgContractSkew2.Expiry)
         If poMessage Is Nothing Then Exit Sub
-        moSkews(poMessage.ExpiryDate) = poMessage
         Dim data As New ContractSkewData(poMessage)
         Dim profile As VolatilityProfileBase = Nothing
         Dim profileauto As VolatilityProfileAuto = Nothing
         Dim fireupdate As Boolean = False
-        If moProfileList.TryGetValue(data.ExpiryDate, profile) Then
-            profile.ProcessContractSkewExpiry(poMessage)
-            fireupdate = True
-        End If
+        moSyncController.EnterLock("ModelSeriesAuto::ProcessContractSkewExpiry")
+        Try
+            moSkews(poMessage.ExpiryDate) = poMessage
+            If moProfileList.TryGetValue(data.ExpiryDate, profile) Then
+                profile.ProcessContractSkewExpiry(poMessage)
+                fireupdate = True
+            End If
+        Finally
+            moSyncController.ExitLock("ModelSeriesAuto::ProcessContractSkewExpiry")
+        End Try
         If fireupdate Then
             RaiseSeriesUpdate()
         End If
