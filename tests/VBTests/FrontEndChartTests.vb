@@ -79,20 +79,23 @@ Public Class FrontEndChartTests
     ''' </summary>
     <Fact>
     Public Sub Chart_KeepsItsOrderVolumeInTheWindowSettings()
-        Dim loDoc As New Xml.XmlDocument
-        loDoc.AppendChild(loDoc.CreateElement("Window"))
-        Using loChart As New ChartControls.Chart
-            loChart.OrderVolume = 5
-            loChart.OrderVolume = 0
-            loChart.SaveSettings(loDoc.DocumentElement)
-            loChart.SaveSettings(loDoc.DocumentElement)
-        End Using
-        Assert.Equal(1, loDoc.DocumentElement.SelectNodes("ChartSettings").Count)
+        ' On the session's UI thread, as the program makes its controls: a second thread measuring text beside it can corrupt libgdiplus's heap.
+        FrontEndSession.OnUi(Sub()
+                                 Dim loDoc As New Xml.XmlDocument
+                                 loDoc.AppendChild(loDoc.CreateElement("Window"))
+                                 Using loChart As New ChartControls.Chart
+                                     loChart.OrderVolume = 5
+                                     loChart.OrderVolume = 0
+                                     loChart.SaveSettings(loDoc.DocumentElement)
+                                     loChart.SaveSettings(loDoc.DocumentElement)
+                                 End Using
+                                 Assert.Equal(1, loDoc.DocumentElement.SelectNodes("ChartSettings").Count)
 
-        Using loRestored As New ChartControls.Chart
-            loRestored.LoadSettings(loDoc.DocumentElement)
-            Assert.Equal(5, loRestored.OrderVolume)
-        End Using
+                                 Using loRestored As New ChartControls.Chart
+                                     loRestored.LoadSettings(loDoc.DocumentElement)
+                                     Assert.Equal(5, loRestored.OrderVolume)
+                                 End Using
+                             End Sub)
     End Sub
 
     ''' <summary>

@@ -148,7 +148,7 @@ Public Class FrontEndMarketTests
         Dim loForm As Form = OpenWindow("frmChart", Sub() loCore.NewChartWindow(Nothing, loMarket.Contract, ES))
         Try
             Dim loChart As T4Chart.TradeChart = FrontEndSession.OnUi(Function() FindOfType(Of T4Chart.TradeChart)(loForm))
-            Dim loGrid As New DALLEDEX.T4Grid.T4Grid
+            Dim loGrid As DALLEDEX.T4Grid.T4Grid = FrontEndSession.OnUi(Function() New DALLEDEX.T4Grid.T4Grid)
             Dim loController As T4Chart.ChartData.DataInspection.DataInspectionGridController = FrontEndSession.OnUi(Function() loChart.GetDataInspectionGridController(loGrid))
             Assert.True(FrontEndSession.WaitFor(Function()
                                                     loController.Refresh()

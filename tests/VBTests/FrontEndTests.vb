@@ -186,35 +186,38 @@ Public Class FrontEndTests
     ''' <summary>The "New window" button lists single window kinds and opens the one last picked.</summary>
     <Fact>
     Public Sub NewWindowButton_ListsTheKindsOfTheFlagsAndOpensTheDefault()
-        Dim loButton As New WindowSplitButton2
-        ' Menu-only flags (Minichart, keyNews) are not window kinds.
-        loButton.ShowWindowMenus(T4ClientWindow.Chart Or T4ClientWindow.Minichart Or T4ClientWindow.keyNews Or T4ClientWindow.MarketHistory)
-        Assert.Equal(New String() {"Chart", "MarketHistory"}, loButton.DropDownItems.Cast(Of ToolStripItem).Select(Function(i) i.Name).ToArray())
+        ' On the session's UI thread, as the program makes its controls: a second thread measuring text beside it can corrupt libgdiplus's heap.
+        FrontEndSession.OnUi(Sub()
+                                 Dim loButton As New WindowSplitButton2
+                                 ' Menu-only flags (Minichart, keyNews) are not window kinds.
+                                 loButton.ShowWindowMenus(T4ClientWindow.Chart Or T4ClientWindow.Minichart Or T4ClientWindow.keyNews Or T4ClientWindow.MarketHistory)
+                                 Assert.Equal(New String() {"Chart", "MarketHistory"}, loButton.DropDownItems.Cast(Of ToolStripItem).Select(Function(i) i.Name).ToArray())
 
-        ' A set of kinds lists its members, not itself.
-        loButton.ShowWindowMenus(T4ClientWindow.StartPageSheetTradingWindows)
-        Dim loNames = loButton.DropDownItems.Cast(Of ToolStripItem).Select(Function(i) i.Name).ToList()
-        Assert.Contains("Contract", loNames)
-        Assert.Contains("OptionBoard", loNames)
-        Assert.DoesNotContain("StartPageSheetTradingWindows", loNames)
+                                 ' A set of kinds lists its members, not itself.
+                                 loButton.ShowWindowMenus(T4ClientWindow.StartPageSheetTradingWindows)
+                                 Dim loNames = loButton.DropDownItems.Cast(Of ToolStripItem).Select(Function(i) i.Name).ToList()
+                                 Assert.Contains("Contract", loNames)
+                                 Assert.Contains("OptionBoard", loNames)
+                                 Assert.DoesNotContain("StartPageSheetTradingWindows", loNames)
 
-        ' Picking a kind opens it and makes it the button's default.
-        Dim leOpened As T4ClientWindow = T4ClientWindow.Undefined
-        AddHandler loButton.WindowClick, Sub(s, e) leOpened = e.Window
-        loButton.DropDownItems("OptionBoard").PerformClick()
-        Assert.Equal(T4ClientWindow.OptionBoard, leOpened)
-        Assert.Equal(T4ClientWindow.OptionBoard, loButton.DefaultWindowMenu)
-        leOpened = T4ClientWindow.Undefined
-        loButton.PerformButtonClick()
-        Assert.Equal(T4ClientWindow.OptionBoard, leOpened)
+                                 ' Picking a kind opens it and makes it the button's default.
+                                 Dim leOpened As T4ClientWindow = T4ClientWindow.Undefined
+                                 AddHandler loButton.WindowClick, Sub(s, e) leOpened = e.Window
+                                 loButton.DropDownItems("OptionBoard").PerformClick()
+                                 Assert.Equal(T4ClientWindow.OptionBoard, leOpened)
+                                 Assert.Equal(T4ClientWindow.OptionBoard, loButton.DefaultWindowMenu)
+                                 leOpened = T4ClientWindow.Undefined
+                                 loButton.PerformButtonClick()
+                                 Assert.Equal(T4ClientWindow.OptionBoard, leOpened)
 
-        ' The default survives the window's settings.
-        Dim loDoc As New Xml.XmlDocument
-        loDoc.AppendChild(loDoc.CreateElement("Window"))
-        loButton.SaveSettings(loDoc.DocumentElement)
-        Dim loRestored As New WindowSplitButton2
-        loRestored.LoadSettings(loDoc.DocumentElement)
-        Assert.Equal(T4ClientWindow.OptionBoard, loRestored.DefaultWindowMenu)
+                                 ' The default survives the window's settings.
+                                 Dim loDoc As New Xml.XmlDocument
+                                 loDoc.AppendChild(loDoc.CreateElement("Window"))
+                                 loButton.SaveSettings(loDoc.DocumentElement)
+                                 Dim loRestored As New WindowSplitButton2
+                                 loRestored.LoadSettings(loDoc.DocumentElement)
+                                 Assert.Equal(T4ClientWindow.OptionBoard, loRestored.DefaultWindowMenu)
+                             End Sub)
     End Sub
 
     ''' <summary>Window hot keys: Ctrl and Alt keys reach the window; plain keys do, but not while a text field has the focus.</summary>
