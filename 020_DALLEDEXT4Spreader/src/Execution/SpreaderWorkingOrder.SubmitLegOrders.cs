@@ -59,24 +59,28 @@ namespace DALLEDEX.T4Spreader.Execution
                     return;
                 }
                 
-                MarketDepth spreadDepth = mOrder.Market.GetDepth();
+                // An Undefined mode (the strategy's book cleared while its market is rebuilt) is
+                // replaced by the mode the spreader market reports from its legs, as in WorkOrder.
+                MarketMode spreadMode = mOrder.Market.GetDepth().Mode;
+                if (spreadMode == MarketMode.Undefined)
+                    spreadMode = mSpreaderMarket.GetSpreaderMarketMode("SpreaderWorkingOrder::TrySubmitLegOrders", false, false);
                 // The mode checks apply only when IsMarketModeToValidate accepts the spread's
                 // mode. Otherwise the order goes straight on to strategy selection.
-                if (IsMarketModeToValidate(spreadDepth.Mode))
+                if (IsMarketModeToValidate(spreadMode))
                 {
                     // Any mode other than Open, BeforeOrders, DelayedState or Suspended ends up
                     // here. The order is finished unless the mode is PreOpen or the last recorded
                     // mode was BeforeOrders. In those two cases it falls through to the next
                     // check, which waits without submitting.
-                    if (spreadDepth.Mode != MarketMode.Open && spreadDepth.Mode != MarketMode.BeforeOrders && spreadDepth.Mode != MarketMode.DelayedState
-                        && spreadDepth.Mode != MarketMode.Suspended)
+                    if (spreadMode != MarketMode.Open && spreadMode != MarketMode.BeforeOrders && spreadMode != MarketMode.DelayedState
+                        && spreadMode != MarketMode.Suspended)
                     {
-                        SpreaderExecution.Label(mOrder.Market.MarketID + " - Market Mode [" + spreadDepth.Mode.ToString() + "] OrdId [" + mOrder.UniqueID + "]");
-                        if (spreadDepth.Mode != MarketMode.PreOpen && menPreviousMarketMode != MarketMode.BeforeOrders)
+                        SpreaderExecution.Label(mOrder.Market.MarketID + " - Market Mode [" + spreadMode.ToString() + "] OrdId [" + mOrder.UniqueID + "]");
+                        if (spreadMode != MarketMode.PreOpen && menPreviousMarketMode != MarketMode.BeforeOrders)
                         {
                             mExecReport.Append(new TextReportEntry("Order finished due to market closure."));
                             FinishOrder(OrderChange.ChangeFailed, "Market closed.");
-                            Spreader.SpreaderHost.PostMessage(SpreaderNotification.LabelWithNotification(mOrder.UniqueID + " - Market Mode [" + spreadDepth.Mode.ToString() + "] Description [" + mOrder.Market.Display.Description(true) + "]"), MessagePost.Asynchronous);
+                            Spreader.SpreaderHost.PostMessage(SpreaderNotification.LabelWithNotification(mOrder.UniqueID + " - Market Mode [" + spreadMode.ToString() + "] Description [" + mOrder.Market.Display.Description(true) + "]"), MessagePost.Asynchronous);
                             TraceMarket((SpreaderMarket) mOrder.Market, mOrder.Market.MarketID + " - Orders Finished: Market Closure");
                             return;
                         }
@@ -85,13 +89,13 @@ namespace DALLEDEX.T4Spreader.Execution
                     // submitting, and the order stays Working. The label, notification and trace
                     // are only sent when the order first enters BeforeOrders or PreOpen, compared
                     // with menPreviousMarketMode.
-                    if (spreadDepth.Mode != MarketMode.Open && spreadDepth.Mode != MarketMode.DelayedState && spreadDepth.Mode != MarketMode.Suspended)
+                    if (spreadMode != MarketMode.Open && spreadMode != MarketMode.DelayedState && spreadMode != MarketMode.Suspended)
                     {
-                        if ((spreadDepth.Mode == MarketMode.BeforeOrders && menPreviousMarketMode != MarketMode.BeforeOrders) ||
-                            (spreadDepth.Mode == MarketMode.PreOpen && menPreviousMarketMode != MarketMode.PreOpen))
+                        if ((spreadMode == MarketMode.BeforeOrders && menPreviousMarketMode != MarketMode.BeforeOrders) ||
+                            (spreadMode == MarketMode.PreOpen && menPreviousMarketMode != MarketMode.PreOpen))
                         {
-                            SpreaderExecution.Label(mOrder.Market.MarketID + " - Market Mode [" + spreadDepth.Mode.ToString() + "] OrdId [" + mOrder.UniqueID + "]");
-                            Spreader.SpreaderHost.PostMessage(SpreaderNotification.LabelWithNotification(mOrder.UniqueID + " - Market Mode [" + spreadDepth.Mode.ToString() + "] Description [" + mOrder.Market.Display.Description(true) + "]"), MessagePost.Asynchronous);
+                            SpreaderExecution.Label(mOrder.Market.MarketID + " - Market Mode [" + spreadMode.ToString() + "] OrdId [" + mOrder.UniqueID + "]");
+                            Spreader.SpreaderHost.PostMessage(SpreaderNotification.LabelWithNotification(mOrder.UniqueID + " - Market Mode [" + spreadMode.ToString() + "] Description [" + mOrder.Market.Display.Description(true) + "]"), MessagePost.Asynchronous);
                             string lsDisplay = "OrdId (" + mOrder.UniqueID + ") " +
                                     ((mOrder.BuySell == BuySell.Buy) ? "Buy" : "Sell") + " " +
                                     mOrder.WorkingVolume.ToString() + "@" + Price.ToDisplay(mOrder.Market, mOrder.WorkingPrice) + " (" +
@@ -104,12 +108,12 @@ namespace DALLEDEX.T4Spreader.Execution
                     }
                     // menPreviousMarketMode is only updated here. That is what keeps the open
                     // notification from repeating on every call while the mode stays the same.
-                    if ((spreadDepth.Mode == MarketMode.Open && menPreviousMarketMode != MarketMode.Open) ||
-                        (spreadDepth.Mode == MarketMode.Closed && menPreviousMarketMode != MarketMode.Closed))
+                    if ((spreadMode == MarketMode.Open && menPreviousMarketMode != MarketMode.Open) ||
+                        (spreadMode == MarketMode.Closed && menPreviousMarketMode != MarketMode.Closed))
                     {
-                        SpreaderExecution.Label(mOrder.Market.MarketID + " - Market Mode [" + spreadDepth.Mode.ToString() + "] OrdId [" + mOrder.UniqueID + "]");
-                        Spreader.SpreaderHost.PostMessage(SpreaderNotification.LabelWithNotification(mOrder.UniqueID + " - Market Mode [" + spreadDepth.Mode.ToString() + "] Description [" + mOrder.Market.Display.Description(true) + "]"), MessagePost.Asynchronous);
-                        menPreviousMarketMode = spreadDepth.Mode;
+                        SpreaderExecution.Label(mOrder.Market.MarketID + " - Market Mode [" + spreadMode.ToString() + "] OrdId [" + mOrder.UniqueID + "]");
+                        Spreader.SpreaderHost.PostMessage(SpreaderNotification.LabelWithNotification(mOrder.UniqueID + " - Market Mode [" + spreadMode.ToString() + "] Description [" + mOrder.Market.Display.Description(true) + "]"), MessagePost.Asynchronous);
+                        menPreviousMarketMode = spreadMode;
                     }
                 }
 
@@ -254,7 +258,7 @@ namespace DALLEDEX.T4Spreader.Execution
                             string lsOrders = "OrdId (" + mOrder.UniqueID + ") " +
                                     ((mOrder.BuySell == BuySell.Buy) ? "Buy" : "Sell") + " " +
                                     mOrder.WorkingVolume.ToString() + "@" + Price.ToDisplay(mOrder.Market, mOrder.WorkingPrice) + " (" +
-                                    mOrder.WorkingPrice.ToString() + ") Mode (" + spreadDepth.Mode.ToString() + ") Cash (" + mOrder.WorkingPrice.GetValueOrDefault().ToCash(mOrder.Market).ToString() +
+                                    mOrder.WorkingPrice.ToString() + ") Mode (" + spreadMode.ToString() + ") Cash (" + mOrder.WorkingPrice.GetValueOrDefault().ToCash(mOrder.Market).ToString() +
                                     ") Legs (";
                             // Only legs with at least one quote are listed. The first quote and
                             // the average price give the leg summary.
