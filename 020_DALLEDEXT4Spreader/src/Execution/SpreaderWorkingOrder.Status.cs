@@ -245,10 +245,11 @@ namespace DALLEDEX.T4Spreader.Execution
 				// Check market mode
 				if(IsMarketModeToValidate(enMarketMode))
 				{
-					if(enMarketMode == MarketMode.Normal)
+					if(enMarketMode == MarketMode.Normal || enMarketMode == MarketMode.Undefined)
 					{
 						// A Normal mode from one leg is replaced by the combined mode of the whole
-						// spread market, so one leg cannot override a leg that is not trading.
+						// spread market, so one leg cannot override a leg that is not trading. So is
+						// the Undefined mode of the strategy's own book, cleared while its market is rebuilt.
 						MarketMode enOtherMarketMode = mSpreaderMarket.GetSpreaderMarketMode("SpreaderWorkingOrder::mkt_MarketDepthUpdate", false, false);
 						if(enOtherMarketMode != enMarketMode)
 						{ enMarketMode = enOtherMarketMode; }
