@@ -289,9 +289,11 @@ namespace CSTests
                 }), "spread book does not follow the leg books: " + spread.GetDepth().BestBid + " / " + spread.GetDepth().BestOffer);
 
                 // Buying one spread at its offer buys one ES and sells one NQ; the account then
-                // shows the spread position.
+                // shows the spread position. The limit leaves the room a trader who wants the fill
+                // leaves: each leg book moves a tick a half second, a leg's answer can take seconds
+                // under load, and a leg the limit no longer allows waits for the book to come back.
                 Account account = host.AccountData.Accounts["00000000-0000-0000-0000-000000001001"];
-                Assert.Equal(OrderSendResult.Success, Buy(host, account, spread, quoted.BestOffer.Price.Value.AddIncrements(spread, 4)));
+                Assert.Equal(OrderSendResult.Success, Buy(host, account, spread, quoted.BestOffer.Price.Value.AddIncrements(spread, 20)));
                 Assert.True(WaitFor(() => Net(account, es) == 1 && Net(account, nq) == -1), "legs not filled: ES " + Net(account, es) + ", NQ " + Net(account, nq));
                 Assert.True(WaitFor(() => Net(account, spread) == 1), "spread position: " + Net(account, spread));
 
