@@ -859,15 +859,19 @@ public class ChartTests
                 Application.DoEvents();
                 System.Threading.Thread.Sleep(20);
             }
-            int profiles = chart.ProfileCollection.Count;
-            Assert.True(profiles > 0);
+            Func<HashSet<DateRange>> shown = () => new HashSet<DateRange>(chart.ProfileCollection
+                .Cast<DALLEDEX.T4Chart.MarketProfile.Profile>().Select(p => p.DateRange));
+            var profiles = shown();
+            Assert.NotEmpty(profiles);
 
-            // settings read while the profiles are shown (a saved layout applied) keep them shown
+            // settings read while the profiles are shown (a saved layout applied) keep them shown;
+            // the chart goes on loading earlier days until its view is full and builds the profiles
+            // again from all the days it has, so a day that came in meanwhile is shown too
             var doc = new System.Xml.XmlDocument();
             var settings = doc.AppendChild(doc.CreateElement("ChartSettings"));
             chart.SaveChartSettings(settings, false);
             chart.LoadChartSettings(settings);
-            Assert.Equal(profiles, chart.ProfileCollection.Count);
+            Assert.Subset(shown(), profiles);
             form.Close();
         }
     }
