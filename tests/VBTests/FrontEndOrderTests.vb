@@ -380,9 +380,9 @@ Public Class FrontEndOrderTests
                                                     liFilled = FrontEndSession.OnUi(Function() Enumerable.Range(0, loRows.Rows.Count).Where(Function(i) Equals(loRows.Rows(i)(15), loOrder.UniqueID)).Sum(Function(i) CInt(loRows.Rows(i)(10))))
                                                     Return liFilled = 2
                                                 End Function), "filled volume listed: " & liFilled)
-            ' The order's first row once all its fills are in, found where it is at each use (a later fill's row, of this
-            ' order or another, moves the rows).
-            Dim lfFirstRow As Func(Of T4Grid.GridRow) = Function() loRows.Rows.Cast(Of T4Grid.GridRow).First(Function(r) Equals(r(15), loOrder.UniqueID))
+            ' The order's first row on screen once all its fills are in, found where it is at each use (a later fill's row,
+            ' of this order or another, moves the rows; Rows holds them in the order they were added, VisibleRows as shown).
+            Dim lfFirstRow As Func(Of T4Grid.GridRow) = Function() loRows.Rows.VisibleRows.Cast(Of T4Grid.GridRow).First(Function(r) Equals(r(15), loOrder.UniqueID))
             ' The order's fills are grouped under its group row, and the count shows the groups.
             Assert.True(FrontEndSession.WaitFor(Function() lfFirstRow().StartsGroup = 0), "the order's first row starts no group")
             Assert.True(FrontEndSession.WaitFor(Function() CStr(FrontEndSession.OnUi(Function() CType(Member(loGrid, "lblCount"), Control).Text)) <> "0"), "count reads 0")
