@@ -26,7 +26,8 @@ for x in sys.argv[1:]:
         print('NO RESULTS', x, '-- its runner ended before writing them'); f += 1
         # The head of the runtime's crash report (what it got, the native frames, the innermost managed ones): a
         # long report's end alone leaves them out.
-        text = open(x[:-4] + '.log', errors='replace').read() if os.path.exists(x[:-4] + '.log') else ''
+        log = x[:-4] + '.log'
+        text = open(log, errors='replace').read() if os.path.exists(log) else ''
         for mark, n in (('Got a SIG', 1), ('* Assertion', 1), ('Native stacktrace:', 30), ('Managed Stacktrace:', 40)):
             if mark in text: print('\n'.join(text[text.index(mark):].split('\n\n')[0].splitlines()[:n]))
         continue
