@@ -31,7 +31,7 @@ Public Class MiaxAppMarketBase
 
     Public Overrides Sub ReadBytes(Reader As IO.BinaryReader)
         MyBase.ReadBytes(Reader)
-        Me.MessageType = Reader.ReadUInt16()
+        Me.MessageType = CType(Reader.ReadByte(), MarketMessageType)
         Me.Timestamp = ReadTimestamp(Reader)
     End Sub
 

@@ -341,6 +341,18 @@ Public Class MessagesTests
         Assert.Equal("A"c, loLogonCopy.ApplUsageOrders.Value)
         Assert.False(loLogonCopy.OrderRoutingIndicator.HasValue)
         Assert.Equal(10000, EurexETI.GetTemplateForMessageType(MessageType.EurexETISessionLogon))
+
+        ' MIAX market data: the header and body read back as WriteBytes wrote them.
+        Dim loStream As New IO.MemoryStream
+        Dim loAdd As New MiaxAppMarketAddOrderMessage With {.Timestamp = New Date(2026, 1, 2, 3, 4, 5), .InstrumentId = 7UI, .OrderId = 9UL, .Price = 1.25D, .Size = 3UI}
+        loAdd.WriteBytes(New IO.BinaryWriter(loStream))
+        loStream.Position = 0
+        Dim loAddCopy As New MiaxAppMarketAddOrderMessage(New IO.BinaryReader(loStream))
+        Assert.Equal(Miax.App.Market.Types.MarketMessageType.AddOrderMessage, loAddCopy.MessageType)
+        Assert.Equal(New Date(2026, 1, 2, 3, 4, 5), loAddCopy.Timestamp)
+        Assert.Equal(7UI, loAddCopy.InstrumentId)
+        Assert.Equal(1.25D, loAddCopy.Price)
+        Assert.Equal(3UI, loAddCopy.Size)
     End Sub
 
     <Fact>
