@@ -93,7 +93,7 @@ Public Class MiaxAppMarketComplexInstrumentDefinition
         Writer.Write(CByte(Me.TradingCollarVariationType))
         WritePrice9(Writer, Me.TradingCollarVariation)
         Writer.Write(Padding)
-        Writer.Write(Legs.Count)
+        Writer.Write(CUShort(Legs.Count))
         For Each Leg In Legs
             Writer.Write(Leg.InstrumentID)
             Writer.Write(Leg.LegRatioAndSide)
@@ -123,7 +123,7 @@ Public Class MiaxAppMarketComplexInstrumentDefinition
         Me.UnitOfMeasureQuantity = Reader.ReadUInt32()
         Me.TradingCollarVariationType = Reader.ReadByte()
         Me.TradingCollarVariation = ReadPrice9(Reader)
-        Reader.ReadBytes(16)    ' junk
+        Reader.ReadBytes(17)    ' junk
         ' A zero count gives an empty list. The count also sets the list's starting capacity.
         Dim Count As Integer = Reader.ReadUInt16()
         Me.Legs = New List(Of ComplexInstrumentLeg)(Count)
@@ -132,7 +132,7 @@ Public Class MiaxAppMarketComplexInstrumentDefinition
             Leg.InstrumentID = Reader.ReadUInt32
             Leg.LegRatioAndSide = Reader.ReadInt32
             Leg.MaturityMonthYear = ReadMonthYear(Reader)
-            Reader.ReadBytes(8)
+            Reader.ReadBytes(9)
             Me.Legs.Add(Leg)
         Next
     End Sub
