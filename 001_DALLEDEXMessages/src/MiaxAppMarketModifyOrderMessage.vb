@@ -51,6 +51,6 @@ Public Class MiaxAppMarketModifyOrderMessage
         XMLUtil.SaveAttribute(Root, "OrderId", Me.OrderId)
         XMLUtil.SaveAttribute(Root, "Price", Me.Price)
         XMLUtil.SaveAttribute(Root, "Size", Me.Size)
-        XMLUtil.SaveAttribute(Root, "LostPosition", (Me.Flags And OrderModificationFlags.PositionLost) = 0)
+        XMLUtil.SaveAttribute(Root, "LostPosition", (Me.Flags And OrderModificationFlags.PositionLost) <> 0)
     End Sub
 End Class
