@@ -133,7 +133,7 @@ Public Class MiaxAppMarketSimpleInstrumentDefinition
         TradingCollarVariation = ReadPrice9(Reader)
 
         ' Consumes the trailing filler so the reader ends at the end of this message.
-        Call Reader.ReadBytes(16)
+        Call Reader.ReadBytes(Padding.Length)
     End Sub
 
     ''' <summary>
