@@ -33,11 +33,10 @@ Public Class MiaxAppMarketTopOfMarketMessage
         MyBase.WriteBytes(Writer)
 
         Writer.Write(InstrumentID)
-        ' BinaryWriter.Write(Decimal) emits the 16-byte .NET decimal layout, not the 8-byte
-        ' Price9 form used by the other messages.
-        Writer.Write(MBBPrice)
+        ' Prices are written in the 8-byte Price9 form used by the other messages.
+        WritePrice9(Writer, MBBPrice)
         Writer.Write(MBBSize)
-        Writer.Write(MBOPrice)
+        WritePrice9(Writer, MBOPrice)
         Writer.Write(MBOSize)
 
     End Sub
