@@ -101,8 +101,7 @@ Public Class MsgAccountBalance2
         ' A null amount is logged as 0 here, while the intraday amounts below are left out of the
         ' XML when null.
         SaveAttribute(loItem, "ImportedNetLiq", ImportedNetLiq.GetValueOrDefault)
-        SaveAttribute(loItem, "PrevImportedNetLiq", PrevImportedNetLiq.GetValueOrDefault)
-        SaveAttribute(loItem, "PrevImportedNetLiqDate", PrevImportedNetLiqDate)
+        SaveAttribute(loItem, "ImportedNetLiqDate", ImportedNetLiqDate)
         If PrevImportedNetLiq.HasValue Then SaveAttribute(loItem, "PrevImportedNetLiq", PrevImportedNetLiq.GetValueOrDefault)
         SaveAttribute(loItem, "PrevImportedNetLiqDate", PrevImportedNetLiqDate)
         SaveAttribute(loItem, "BalanceDetails", BalanceDetails)
