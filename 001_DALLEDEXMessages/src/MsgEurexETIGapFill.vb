@@ -36,13 +36,13 @@ Public Class MsgEurexETIGapFill
                 WriteNotifHeader(bw)
                 ETIWriteUInt32(bw, ApplIDStatus)
                 ETIWriteUInt32(bw, RefApplSubID)
-                ' The counter stays 0 when VarText is Nothing. Otherwise it is the length plus
-                ' length Mod 8, capped at 2000: 13 characters give 13 + 5 = 18. Lengths over
+                ' The counter stays 0 when VarText is Nothing. Otherwise it is the length rounded
+                ' up to a multiple of 8, capped at 2000: 13 characters give 16. Lengths over
                 ' 65535 make Convert.ToUInt16 throw OverflowException.
                 Dim counter As UInt16 = 0
                 If VarText IsNot Nothing Then
                     counter = Convert.ToUInt16(VarText.Length)
-                    counter += Convert.ToUInt16(counter Mod 8)
+                    counter += Convert.ToUInt16((8 - counter Mod 8) Mod 8)
                     counter = Math.Min(counter, Convert.ToUInt16(2000))
                 End If
                 ' The counter precedes RefApplID and SessionStatus, and the text comes last
@@ -60,7 +60,7 @@ Public Class MsgEurexETIGapFill
                 Dim counter As UInt16 = 0
                 If VarText IsNot Nothing Then
                     counter = Convert.ToUInt16(VarText.Length)
-                    counter += Convert.ToUInt16(counter Mod 8)
+                    counter += Convert.ToUInt16((8 - counter Mod 8) Mod 8)
                     counter = Math.Min(counter, Convert.ToUInt16(2000))
                 End If
                 ETIWriteCounter16(bw, counter)
