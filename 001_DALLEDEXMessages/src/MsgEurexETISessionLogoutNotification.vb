@@ -33,14 +33,14 @@ Public Class MsgEurexETISessionLogoutNotification : Inherits MsgEurexETIBase
       
         Case 1
           WriteNotifHeader(lWriter)
-          ' The length written is the text length plus (length mod 8), capped at 2000. For
-          ' example, 13 characters gives 13+5 = 18, and 1998 gives 1998+6 = 2004, which is
-          ' capped to 2000. A Nothing text gives 0. Convert.ToUInt16 throws OverflowException
-          ' for text longer than 65535 characters.
+          ' The length written is the text length rounded up to the next multiple of 8, capped
+          ' at 2000. For example, 13 characters gives 16, and 1998 gives 2000. A Nothing text
+          ' gives 0. Convert.ToUInt16 throws OverflowException for text longer than 65535
+          ' characters.
           Dim dwVarTextLen As UShort = 0
           If VarText IsNot Nothing Then
             dwVarTextLen = Convert.ToUInt16(VarText.Length)
-            dwVarTextLen = dwVarTextLen + Convert.ToUInt16(dwVarTextLen Mod 8)
+            dwVarTextLen = dwVarTextLen + Convert.ToUInt16((8 - dwVarTextLen Mod 8) Mod 8)
             dwVarTextLen = System.Math.Min(dwVarTextLen, Convert.ToUInt16(2000))
           End If
           ' The 2-byte counter and the 6 pad bytes fill 8 bytes before the text.
@@ -54,7 +54,7 @@ Public Class MsgEurexETISessionLogoutNotification : Inherits MsgEurexETIBase
           Dim dwVarTextLen As UShort = 0
           If VarText IsNot Nothing Then
             dwVarTextLen = Convert.ToUInt16(VarText.Length)
-            dwVarTextLen = dwVarTextLen + Convert.ToUInt16(dwVarTextLen Mod 8)
+            dwVarTextLen = dwVarTextLen + Convert.ToUInt16((8 - dwVarTextLen Mod 8) Mod 8)
             dwVarTextLen = System.Math.Min(dwVarTextLen, Convert.ToUInt16(2000))
           End If
           ETIWriteCounter16(lWriter, dwVarTextLen)
