@@ -1019,7 +1019,6 @@ Public Class MsgFIXNewOrder
                 Call AddTag(bMessage, "58", Text)
                 Call AddTag(bMessage, "60", TransactTime, False)
                 Call AddTag(bMessage, "77", OpenClose)
-                Call AddTag(bMessage, "107", SecurityDesc)
                 Call AddTag(bMessage, "204", CustomerOrFirm)
                 Call AddTag(bMessage, "1028", ManualOrderIndicator)
                 Call AddTag(bMessage, "2362", SelfMatchPreventionID)
@@ -1615,7 +1614,20 @@ Public Class MsgFIXNewOrder
                 Case 13 : CommType = psValue
                 Case 121 : ForexReq = psValue
                 Case 120 : SettlCurrency = psValue
-                Case 211 : PegDifference = psValue
+                ' Tag 211 is written as PegOffsetValuee by the Euronext layout and as
+                ' PegDifference by the Fidessa layout. Version 38 picks PegOffsetValuee.
+                Case 211
+
+                    If MessageVersion = 38 Then
+
+                        PegOffsetValuee = psValue
+
+                    Else
+
+                        PegDifference = psValue
+
+                    End If
+
                 Case 159 : AccruedInterestAmt = psValue
                 Case 1029 : CustDirectedOrder = psValue
                 Case 7116 : SORIndicator = psValue
@@ -1895,6 +1907,7 @@ Public Class MsgFIXNewOrder
         Call XMLUtil.SaveAttribute(oMessage, "LocateReqd", LocateReqd, False)
         Call XMLUtil.SaveAttribute(oMessage, "CashOrderQty", CashOrderQty, False)
         Call XMLUtil.SaveAttribute(oMessage, "Currency", Currency, False)
+        Call XMLUtil.SaveAttribute(oMessage, "ComplianceID", ComplianceID, False)
         Call XMLUtil.SaveAttribute(oMessage, "IOIid", IOIid, False)
         Call XMLUtil.SaveAttribute(oMessage, "QuoteID", QuoteID, False)
         Call XMLUtil.SaveAttribute(oMessage, "EffectiveTime", EffectiveTime, False)

@@ -318,6 +318,9 @@ Public Class MessagesTests
         Assert.Equal("3", loCopy.Parties(1).LongQty)
         Assert.Equal("", loCopy.Parties(0).LongQty)
         Assert.Equal("D", FIXUtil.MsgTypeToFIX(MessageType.FIXNewOrder))
+        ' An order in the T4 dialect carries each tag once.
+        Dim loOrder As New MsgFIXNewOrder With {.MessageVersion = FIXUtil.FixMessageVersion.T4, .SecurityDesc = "ES Z6"}
+        Assert.Single(Text.Encoding.ASCII.GetString(loOrder.Bytes).Split(ChrW(1)).Where(Function(t) t.StartsWith("107=")))
         Assert.Equal("031", FIXUtil.CalcChecksum("8=FIX.4.2" & ChrW(1)))
 
         ' The connection log gets a login's bytes with the secrets hidden.
