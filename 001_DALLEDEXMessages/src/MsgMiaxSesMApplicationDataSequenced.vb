@@ -22,7 +22,7 @@ Public MustInherit Class MsgMiaxSesMApplicationDataSequenced
     End Sub
 
     Protected Sub New(penMsgType As MessageType, penCatagory As MessageCategory, piLatestMessageVersion As Int16, piMessageVersion As Int16, pbData As Byte())
-        MyBase.New(penMsgType, penCatagory, piMessageVersion, piLatestMessageVersion, pbData)
+        MyBase.New(penMsgType, penCatagory, piLatestMessageVersion, piMessageVersion, pbData)
 
     End Sub
 
