@@ -42,10 +42,10 @@ Public MustInherit Class MsgMiaxSesMBase
         ' once every field is written.
         WriteBytes(Writer)
 
-        ' Rewinds to overwrite the placeholder with the stream length, which includes the two
-        ' length bytes. A heartbeat gives 3.
+        ' Rewinds to overwrite the placeholder with the stream length, less the two
+        ' length bytes. A heartbeat gives 1.
         ms.Position = 0
-        PacketLength = ms.Length
+        PacketLength = ms.Length - 2
         Writer.Write(PacketLength)
 
         Return ms.ToArray
