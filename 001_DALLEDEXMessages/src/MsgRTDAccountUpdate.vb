@@ -758,7 +758,7 @@ Public Class MsgRTDAccountUpdate
     Call XMLUtil.SaveAttribute(oRoot, "Status", CInt(meStatus))
     Call XMLUtil.SaveAttribute(oRoot, "Cash", mdCash)
     Call XMLUtil.SaveAttribute(oRoot, "NetEquity", mdNetEquity)
-    Call XMLUtil.SaveAttribute(oRoot, "Balance", mdMinBalance)
+    Call XMLUtil.SaveAttribute(oRoot, "MinBalance", mdMinBalance)
     Call XMLUtil.SaveAttribute(oRoot, "LossLitPercent", mdLossLimitPercent)
     Call XMLUtil.SaveAttribute(oRoot, "LossLit", mdLossLimit)
     Call XMLUtil.SaveAttribute(oRoot, "WarningMargin", miWarningMargin)
