@@ -186,10 +186,10 @@ Public Class MsgRTDChartData
 
 		Try
 			XMLUtil.SaveAttribute(oRoot, "ChartID", ChartID)
-			oNode = oDoc.CreateNode(XmlNodeType.Element, "Data", "")
-			oRoot.AppendChild(oNode)
 
 			For Each item As ChartValue In moData
+				oNode = oDoc.CreateNode(XmlNodeType.Element, "Data", "")
+				oRoot.AppendChild(oNode)
 				XMLUtil.SaveAttribute(oNode, "ItemID", item.ItemID)
 				XMLUtil.SaveAttribute(oNode, "Value", item.Value)
 			Next
