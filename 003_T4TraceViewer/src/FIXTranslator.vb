@@ -19,6 +19,7 @@ Public Class FixTranslator
 	Private mdEncodedFields As Dictionary(Of String, String)
 	Private moParentForm As Form
 	Private moGrid As T4Grid.T4Grid
+	Private moToolTip As System.Windows.Forms.ToolTip
 
 #Region " Constructors - Destructors "
 	Public Sub New(ByVal poParentForm As Form, ByVal poGrid As T4Grid.T4Grid)
@@ -130,7 +131,9 @@ Public Class FixTranslator
 	End Function
 
 	Private Sub ShowToolTip(ByVal psDescription As String, ByVal psParentForm As IWin32Window)
-		Dim loTooltip As New System.Windows.Forms.ToolTip()
+		If moToolTip IsNot Nothing Then moToolTip.Dispose()
+		moToolTip = New System.Windows.Forms.ToolTip()
+		Dim loTooltip As System.Windows.Forms.ToolTip = moToolTip
 		loTooltip.AutoPopDelay = 5000
 		loTooltip.InitialDelay = 100
 		loTooltip.ReshowDelay = 5000
@@ -282,6 +285,7 @@ Public Class FixTranslator
 				Case Keys.Alt
 					'Decompress the field and open another window for it.
 					moGrid.Cursor = Cursors.WaitCursor
+					Try
 					psLine = GetCompressedField((psLine))
 					EditSelectedLabelLine = GetTagValue((psLine), False)
 					EditSelectedLabelLine = DecompressZlib(EditSelectedLabelLine)
@@ -305,7 +309,9 @@ Public Class FixTranslator
 						End If
 						mlTranslatedDialogs.Add(loDescform)
 					End If
+					Finally
 					moGrid.Cursor = Cursors.Default
+					End Try
 				Case Else
 					If Control.IsKeyLocked(Keys.Capital) = True Then
 						EditSelectedLabelLine = GetTagValue((psLine), True)
@@ -339,7 +345,7 @@ Public Class FixTranslator
 				Exit For
 			End If
 		Next
-		Return GetTagValue.Trim
+		Return If(GetTagValue, String.Empty).Trim
 	End Function
 
 	''' <summary>
@@ -428,7 +434,7 @@ Public Class FixTranslator
 			If e.Modifiers = Keys.Control Then
 				Select Case e.KeyCode
 					Case Keys.C
-						System.Windows.Forms.Clipboard.SetText(loFrm.Text & vbCrLf & vbCrLf & loFrm.Controls(1).Text & vbCrLf & vbCrLf & loFrm.Controls(0).Text)
+						System.Windows.Forms.Clipboard.SetText(loFrm.Text & vbCrLf & vbCrLf & If(loFrm.Controls.Count > 1, loFrm.Controls(1).Text & vbCrLf & vbCrLf, String.Empty) & loFrm.Controls(0).Text)
 					Case Keys.D, Keys.X
 						loFrm.Close()
 				End Select
@@ -536,7 +542,7 @@ Public Class FixTranslator
 							loTitle.Append(moFIXTagValueTranslator.FIXTagValue(34))
 							loTitle.Append(")")
 
-							Dim lsRawSent As String = lsRawLine.Replace(ChrW(1), "|"c)
+							Dim lsRawSent As String = String.Join("|", Array.ConvertAll(Of String, String)(larrSents, Function(lsSent) If((loLgt.Message.MessageType = DALLEDEX.Messages.MessageType.FIXLogon Or loLgt.Message.MessageType = DALLEDEX.Messages.MessageType.FIXUserRequest) AndAlso IsPasswordField(lsSent), HidePasswordField(lsSent), lsSent)))
 
 							'Beginning sent
 							loToolTipTranslatedLine.Clear()
@@ -565,6 +571,7 @@ Public Class FixTranslator
 									If loLgt.TypeCategory.ToString.Substring(3).ToUpper = "MARKETDATASNAPSHOT" Then
 										'Decompress the field and open another window for it.
 										moGrid.Cursor = Cursors.WaitCursor
+										Try
 										Dim lsCompressed As String = moFIXTagValueTranslator.FIXTagValue(355)
 										If String.IsNullOrWhiteSpace(lsCompressed) = False Then
 											'Display the translated compressed field.
@@ -580,7 +587,9 @@ Public Class FixTranslator
 												ShowToolTip("Refer to Clipboard for decompressed and translated content of size (" & CStr(CInt(lsDecompressed.Length / 1024)) & " kb)", moGrid)
 											End If
 										End If
+										Finally
 										moGrid.Cursor = Cursors.Default
+										End Try
 									End If
 								End If
 							End If
@@ -994,6 +1003,8 @@ Public Class FixTranslator
 					Else
 						llTranslatedLines.Remove(loTitle.ToString)
 					End If
+				Else
+					llTranslatedLines.Add(loBooks.ToString)
 				End If
 
 			Next
@@ -1013,8 +1024,8 @@ Public Class FixTranslator
 		Dim liCnt As Integer = 0
 		For Each loDialog As Form In mlTranslatedDialogs
 			liCnt += 1
-			' Expects every dialog to hold the hidden raw-text label at Controls(1).
-			lsOut = lsOut & liCnt.ToString() & " - " & loDialog.Text & vbCrLf & vbCrLf & loDialog.Controls(1).Text & vbCrLf & vbCrLf & loDialog.Controls(0).Text & vbCrLf & vbCrLf
+			' Includes the hidden raw-text label at Controls(1) when the dialog has one.
+			lsOut = lsOut & liCnt.ToString() & " - " & loDialog.Text & vbCrLf & vbCrLf & If(loDialog.Controls.Count > 1, loDialog.Controls(1).Text & vbCrLf & vbCrLf, String.Empty) & loDialog.Controls(0).Text & vbCrLf & vbCrLf
 		Next
 		If String.IsNullOrWhiteSpace(lsOut) = False Then
 			System.Windows.Forms.Clipboard.SetText(lsOut)
