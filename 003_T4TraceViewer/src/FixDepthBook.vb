@@ -451,10 +451,10 @@ Public Class FixDepthBook
                                     Case 4 'Delete From
                                         ' Delete From removes indexes iLevel down to 0, which is
                                         ' the top iLevel + 1 levels. Level 3 removes indexes 2, 1
-                                        ' and 0, and the rest move up to start at 0. The list must
-                                        ' hold at least iLevel + 1 entries. The dictionary and
+                                        ' and 0, and the rest move up to start at 0. A level past
+                                        ' the end of the list removes every entry. The dictionary and
                                         ' price list are not changed.
-                                        For counter As Integer = iLevel To 0 Step -1
+                                        For counter As Integer = Math.Min(iLevel, mdLevelBasedMarket.Count - 1) To 0 Step -1
                                             mdLevelBasedMarket.RemoveAt(counter)
                                         Next
                                     ' Overlay replaces or appends only the level-list entry. The
