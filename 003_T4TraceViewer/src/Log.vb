@@ -138,6 +138,7 @@ Public Class Log
       TypeCategorys.Clear()
       mbSharedFile = False
       mbFailed = False
+      mlFileLocation = 0
       ThreadPool.QueueUserWorkItem(AddressOf LoadImp)
    End Sub
 
@@ -211,18 +212,24 @@ Public Class Log
                LoadChartFile()
          End Select
 
-         If mlFileLocation > 0 AndAlso SharedFile Then
+         If mlFileLocation > 0 AndAlso SharedFile AndAlso moTimer Is Nothing Then
             ' Re-reads a shared file every 10 seconds. The loaders seek to mlFileLocation, which
             ' was the length read last time, so only newly appended bytes produce items.
             moTimer = New System.Threading.Timer(AddressOf OnTimer, Nothing, New TimeSpan(0, 0, 10), New TimeSpan(0, 0, 10))
          End If
       Catch ex As Exception
+         RaiseEvent OnLogItem(LogItem.Load(moLastItem, "Error loading log file [" & PathFile & "]: " & ex.ToString(), "<Log Error>"), -1, -1)
+         TypeCategorys.Add("<Log Error>")
+         mbFailed = True
+         RaiseEvent OnLogComplete(0, miItems)
       Finally
          SyncCtrl.ExitLock("LoadImp")
       End Try
    End Sub
 
    Private Sub LoadBinaryTrace()
+      Dim lRecordStart As Long = mlFileLocation
+      Dim lResume As Long = -1
       Try
          moStream.Seek(mlFileLocation, IO.SeekOrigin.Begin)
          moBinaryReader = New IO.BinaryReader(moStream)
@@ -231,6 +238,7 @@ Public Class Log
          Dim bDateTimeZeroStart As Boolean = False
          ' Continues only while at least 3 bytes remain.
          While moBinaryReader.BaseStream.Position + 2 < moBinaryReader.BaseStream.Length
+            lRecordStart = moBinaryReader.BaseStream.Position
             Dim oLogItems As List(Of LogItem) = LogItem.Load(moBinaryReader, LogType, bDateTimeZeroStart)
             For Each oItem In oLogItems
 
@@ -251,7 +259,8 @@ Public Class Log
 
       Catch ex As IO.EndOfStreamException
          ' A shared file is still being written, so a partial last record is expected. It is
-         ' neither reported nor counted as a failure.
+         ' neither reported nor counted as a failure, and the next re-read starts at that record.
+         If mbSharedFile Then lResume = lRecordStart
          If mbSharedFile = False Then
             RaiseEvent OnLogItem(LogItem.Load(moLastItem, "Error loading log file: " & ex.ToString(), "<Log Error>"), -1, -1)
             TypeCategorys.Add("<Log Error>")
@@ -264,7 +273,7 @@ Public Class Log
          mbFailed = True
 
       Finally
-         mlFileLocation = moStream.Length
+         mlFileLocation = If(lResume >= 0, lResume, moStream.Length)
          RaiseEvent OnLogComplete(moBinaryReader.BaseStream.Position, miItems)
          If moBinaryReader IsNot Nothing Then
             moBinaryReader.Dispose()
@@ -349,7 +358,9 @@ Public Class Log
          Dim asPath As String() = PathFile.Split("\")
          ' With 5 parts the name is exchange-contract-market-yyyymmdd-datatype. With 4 parts the
          ' market is absent. Any other count keeps an empty market, DateTime.MinValue and Price.
-         Dim sParts As String() = asPath(asPath.GetUpperBound(0)).Replace(".T4C", "").Replace(".CSV", "").Replace(".T4Bin", "").Split("-")
+         Dim sName As String = asPath(asPath.GetUpperBound(0))
+         If sName.EndsWith(".T4Zip", StringComparison.OrdinalIgnoreCase) Then sName = IO.Path.GetFileNameWithoutExtension(sName)
+         Dim sParts As String() = IO.Path.GetFileNameWithoutExtension(sName).Split("-")
          Dim sExchangeID As String = sParts(0)
          Dim sContractID As String = ChartFormat.SafeToContractID(sParts(1))
          Dim sMarketID As String = ""
