@@ -518,8 +518,8 @@ Public Class frmMain
             ' than the display text.
             Dim aoLogItems As List(Of LogItem) = (From oRow As GridRow In aoGridRows Select DirectCast(oRow(GridCols.UserData), LogItem)).ToList
             moLog.ExportLogItems(aoLogItems)
-        Catch
-            'dummy
+        Catch ex As Exception
+            MsgBox(String.Format("Error exporting log items: {0}", ex.Message), MsgBoxStyle.Exclamation)
         End Try
     End Sub
     Private Function GetSelectedItems() As String
@@ -651,7 +651,11 @@ Public Class frmMain
     Private Sub SearchTextBox_TextChanged(sender As Object, e As EventArgs) Handles SearchTextBox.TextChanged
         ' Typing jumps to the first match. Clearing the text leaves the selection as it is,
         ' because FindFirst ignores empty text.
-        FindFirstButton_Click(FindFirstButton, EventArgs.Empty)
+        Try
+            FindFirstButton_Click(FindFirstButton, EventArgs.Empty)
+        Catch ex As ArgumentException
+            ' Incomplete pattern while typing; wait for more text.
+        End Try
     End Sub
 
     Private Sub chkDuration_Click(sender As Object, e As EventArgs) Handles chkDuration.Click
@@ -880,19 +884,19 @@ Public Class frmMain
 
                 ' Get the file
                 Dim lsXML As String = psMessage.Substring(liImportPos).Trim
-                Dim oRawXML As New Xml.XmlDocument
-                oRawXML.LoadXml(lsXML)
 
                 Dim lsTempPath As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\TraceVendor\TradeSniper"
                 Try
+                    Dim oRawXML As New Xml.XmlDocument
+                    oRawXML.LoadXml(lsXML)
                     Dim oDI As New DirectoryInfo(lsTempPath)
                     If oDI Is Nothing Or Not oDI.Exists Then
                         oDI.Create()
                     End If
                     Dim lsFilename As String = "StrategiesImportSchema"
                     ' Text before the import, less the character just ahead of it. With the marker
-                    ' at position 0, Substring throws and the Catch abandons the export.
-                    Dim lsHeader As String = psMessage.Substring(0, liImportPos - 1)
+                    ' at position 0, the header is empty.
+                    Dim lsHeader As String = psMessage.Substring(0, Math.Max(0, liImportPos - 1))
                     If Not String.IsNullOrWhiteSpace(lsHeader) Then
                         Dim laHeader() As String = lsHeader.Split("-")
                         If laHeader.Length > 4 Then
@@ -922,8 +926,8 @@ Public Class frmMain
                     oProcess.StartInfo.UseShellExecute = True
                     oProcess.Start()
 
-                Catch
-
+                Catch ex As Exception
+                    MsgBox(String.Format("Error exporting strategy import schema: {0}", ex.Message), MsgBoxStyle.Exclamation)
                 End Try
 
 
@@ -1030,7 +1034,9 @@ Public Class frmMain
 
         ' Order matters here: InitializeGrid reads moLog.Type, and the market filter must be set
         ' before Load starts delivering items.
+        If moLog IsNot Nothing Then moLog.Dispose()
         moLog = New Log(psFile)
+        mdLastLogItemTime = New DateTime(0)
         InitializeGrid()
 
         Select Case moLog.Type
