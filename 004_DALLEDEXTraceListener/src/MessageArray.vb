@@ -87,11 +87,13 @@ Friend Class MessageArray
 			Dim lslVers As Int16 = poReader.ReadInt16()
 			Dim llLength As Integer = poReader.ReadInt32()
 			Dim lbData As Byte() = poReader.ReadBytes(llLength)
-			' Each item type must be one that GetMessageFromMessageType can create. Parsed items
+			' Items whose type GetMessageFromMessageType cannot create are skipped. Parsed items
 			' are appended to any already in the list.
 			Dim loMsg As Message = Message.GetMessageFromMessageType(lslType, lslVers)
-			loMsg.Bytes = lbData
-			moCol.Add(loMsg)
+			If loMsg IsNot Nothing Then
+				loMsg.Bytes = lbData
+				moCol.Add(loMsg)
+			End If
 		Next
 	End Sub
 
