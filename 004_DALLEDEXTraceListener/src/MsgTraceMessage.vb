@@ -1,6 +1,7 @@
 Option Strict On
 
 Imports System.IO
+Imports System.Security
 Imports System.Text
 
 Friend Class MsgTraceMessage
@@ -60,7 +61,7 @@ Friend Class MsgTraceMessage
 
   Protected Overrides Function BuildMessageXML() As String
     Return String.Format("<{0} MessageID=""{1}"" MachineName=""{2}"" TraceFile=""{3}"" Time=""{4}"" Thread=""{5}"" Message=""{6}"" Category=""{7}"" IsCloudLogging=""{8}"" ServerType=""{9}""></{10}>",
-                         MessageType.ToString, MessageID, MachineName, TraceFile, Time.ToString, Thread, Message, Category, IsCloudLogging, ServerType, MessageType.ToString)
+                         MessageType.ToString, SecurityElement.Escape(MessageID), SecurityElement.Escape(MachineName), SecurityElement.Escape(TraceFile), SecurityElement.Escape(Time.ToString), SecurityElement.Escape(Thread), SecurityElement.Escape(Message), SecurityElement.Escape(Category), IsCloudLogging, SecurityElement.Escape(ServerType), MessageType.ToString)
   End Function
 
 End Class
