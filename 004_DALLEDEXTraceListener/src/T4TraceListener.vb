@@ -105,13 +105,13 @@ Public Class T4TraceListener
     Public Overloads Overrides Sub Write(ByVal o As Object)
         ' A Nothing object is ignored, not written as an empty line.
         If o IsNot Nothing Then
-            Call Write(CStr(o), "Data")
+            Call Write(o.ToString, "Data")
         End If
     End Sub
 
     Public Overloads Overrides Sub Write(ByVal o As Object, ByVal category As String)
         If o IsNot Nothing Then
-            Call Write(CStr(o), category)
+            Call Write(o.ToString, category)
         End If
     End Sub
 
@@ -138,13 +138,13 @@ Public Class T4TraceListener
 
     Public Overloads Overrides Sub WriteLine(ByVal o As Object)
         If o IsNot Nothing Then
-            Call WriteLine(CStr(o), "Data")
+            Call WriteLine(o.ToString, "Data")
         End If
     End Sub
 
     Public Overloads Overrides Sub WriteLine(ByVal o As Object, ByVal category As String)
         If o IsNot Nothing Then
-            Call WriteLine(CStr(o), category)
+            Call WriteLine(o.ToString, category)
         End If
     End Sub
 
@@ -658,24 +658,35 @@ Public Class T4TraceListener
             moTimer = Nothing
         End If
 
-        If moTraceConnection IsNot Nothing Then
-            moTraceConnection.Dispose()
-            moTraceConnection = Nothing
-        End If
+        Monitor.Enter(moTimerSyncRoot)
+        Try
+            If moTraceConnection IsNot Nothing Then
+                moTraceConnection.Dispose()
+                moTraceConnection = Nothing
+            End If
 
-        ' The final call drains whatever is still queued and, because mbClosed is already set,
-        ' releases the files. The connection is released before it, so this last batch is written
-        ' to files only.
-        OnTimer(Nothing)
+            ' The final call drains whatever is still queued and, because mbClosed is already set,
+            ' releases the files. The connection is released before it, so this last batch is written
+            ' to files only.
+            OnTimer(Nothing)
+        Finally
+            Monitor.Exit(moTimerSyncRoot)
+        End Try
     End Sub
 
     Public Overrides Sub Flush()
 
-        If moTraceFile IsNot Nothing Then
-            moTraceFile.Flush()
-        End If
-        If moErrorFile IsNot Nothing Then
-            moErrorFile.Flush()
+        If Monitor.TryEnter(moTimerSyncRoot, 0) Then
+            Try
+                If moTraceFile IsNot Nothing Then
+                    moTraceFile.Flush()
+                End If
+                If moErrorFile IsNot Nothing Then
+                    moErrorFile.Flush()
+                End If
+            Finally
+                Monitor.Exit(moTimerSyncRoot)
+            End Try
         End If
     End Sub
 
