@@ -177,10 +177,12 @@ Friend Class TraceConnection
         loColl = moQueue.DequeueAll
 
         If Not loColl Is Nothing AndAlso loColl.Count > 0 Then
-          ' Sending stops at the first failure.
+          ' Sending stops at the first failure; that batch and the rest are queued again.
+          Dim lbFailed As Boolean = False
           For Each lMsg As Message In loColl
-            If Not SendMessage(lMsg) Then
-              Exit For
+            If lbFailed OrElse Not SendMessage(lMsg) Then
+              lbFailed = True
+              moQueue.Enqueue(lMsg)
             End If
           Next
         End If
@@ -205,8 +207,8 @@ Friend Class TraceConnection
         Try
           If moSocket.Connected Then
             moSocket.Shutdown(SocketShutdown.Both)
-            moSocket.Close()
           End If
+          moSocket.Close()
         Catch ex As Exception
           ' DO NOTHING
         End Try
@@ -636,9 +638,11 @@ Friend Class TraceConnection
         lbRaiseImmediately = True
       Else
         SyncLock moPendingMessages.SyncRoot
-          If Not mbReadyForMessages Then
+          If Not mbReadyForMessages OrElse moPendingMessages.Count > 0 Then
             moPendingMessages.Enqueue(poMessage)
             lbRaiseImmediately = False
+          Else
+            lbRaiseImmediately = True
           End If
         End SyncLock
 
