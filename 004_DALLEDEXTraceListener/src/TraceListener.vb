@@ -37,7 +37,7 @@ Class TimingFile
     End Sub
 
     Public Sub WriteLine(ByVal poList As ICollection)
-        Dim oSW As StreamWriter
+        Dim oSW As StreamWriter = Nothing
         Dim oLong As MsgTraceMessage
 
         Try
@@ -60,9 +60,14 @@ Class TimingFile
                 oSW.Write(oSW.NewLine)
             Next oLong
             oSW.Flush()
+            mlFileSize = oSW.BaseStream.Length
             oSW.Close()
         Catch ex As Exception
 
+        Finally
+            If oSW IsNot Nothing Then
+                oSW.Close()
+            End If
         End Try
     End Sub
 
@@ -119,9 +124,9 @@ Public Class TraceConfiguration
             Dim categories As String = modShared.GetAttribute(poNode, "CloudLoggingCategories", "")
 
             If Not String.IsNullOrEmpty(categories) Then
-                ' Names are upper-cased but not trimmed, so "a, b" yields "A" and " B".
+                ' Names are trimmed and upper-cased, so "a, b" yields "A" and "B".
                 ' Lookups must upper-case too. Duplicates collapse in the set.
-                Dim loggingCategories As List(Of String) = categories.Split(","c).Select(Function(cat) cat.ToUpper).ToList()
+                Dim loggingCategories As List(Of String) = categories.Split(","c).Select(Function(cat) cat.Trim().ToUpper).ToList()
                 Dim ihs As ImmutableHashSet(Of String) = ImmutableHashSet(Of String).Empty
                 For Each logCat As String In loggingCategories
                     ihs = ihs.Add(logCat)
