@@ -41,6 +41,7 @@ Public MustInherit Class BaseConnection
     Private mbReadyForMessages As Boolean = False
     Private moHeartbeatPT As PerformanceTimer
     Private miHeartbeatInterval As Integer  ' Milliseconds
+    Private miBaseHeartbeatInterval As Integer  ' Milliseconds
     ''' <summary>
     ''' Date(0) lets the first connect attempt run at once.
     ''' </summary>
@@ -112,6 +113,7 @@ Public MustInherit Class BaseConnection
             ' stepping through code does not trip timeouts.
             miHeartbeatInterval *= 10
         End If
+        miBaseHeartbeatInterval = miHeartbeatInterval
         msDisconnectTrace = psDisconnectTrace
         Dim lbBypassSendQueue As Boolean = False
         Boolean.TryParse(Config.Item("BypassSendQueue"), lbBypassSendQueue)
@@ -403,6 +405,7 @@ Public MustInherit Class BaseConnection
                     ExpectingDisconnect = True
                 Case MessageType.ConnectionSettings
                     Dim loConnectionSettings As MsgConnectionSettings = CType(poMessage, MsgConnectionSettings)
+                    miHeartbeatInterval = miBaseHeartbeatInterval
                     If loConnectionSettings.DebuggerIsAttached Then
                         ' Raises the local interval, which sets both reconnect spacing and the
                         ' heartbeat thresholds.
@@ -1047,8 +1050,8 @@ Public MustInherit Class BaseConnection
     End Sub
 
     Public Overrides Sub LogMsgReceive(ByVal piCount As Integer, ByVal piLength As Integer, ByVal pdecMilliseconds As Decimal)
-        mlMsgReceived += 1
-        mlMsgReceivedTotal += 1
+        mlMsgReceived += piCount
+        mlMsgReceivedTotal += piCount
 
         mlDataReceived += piLength
         mlDataReceivedTotal += piLength
