@@ -100,6 +100,7 @@ Public MustInherit Class BaseSSLConnection
         ' Guards against a second connect while one is still pending. Each path below clears
         ' the flag when it ends.
         If Not mbConnecting Then
+            Dim loProxySocket As Socket = Nothing
             Try
                 mbConnecting = True
 
@@ -112,7 +113,7 @@ Public MustInherit Class BaseSSLConnection
                 Dim lsHostAddress As String = lsHAParts(0)
                 Dim liPort As Integer = Convert.ToInt32(lsHAParts(1))
 
-                Dim loProxy As IWebProxy = New WebProxy()
+                Dim loProxy As IWebProxy = WebRequest.GetSystemWebProxy()
                 loProxy.Credentials = CredentialCache.DefaultCredentials
 
                 If loProxy Is Nothing OrElse loProxy.IsBypassed(New Uri("http://" & lsHostAddress)) Then
@@ -141,7 +142,7 @@ Public MustInherit Class BaseSSLConnection
                     Dim loIPE As New System.Net.IPEndPoint(loIPAddress, loProxyURI.Port)
                     If goSwitchTrace.TraceInfo Then Trace.WriteLine("BaseSSLConnection::OnConnectRequest " & GetDescription() & " Connecting to Proxy Server: " & _
                                 loProxyURI.Host & ":" & loProxyURI.Port, "T4Connection")
-                    Dim loProxySocket As New Socket(loIPAddress.AddressFamily, _
+                    loProxySocket = New Socket(loIPAddress.AddressFamily, _
                                        SocketType.Stream, _
                                        ProtocolType.Tcp)
                     SetSocketOptions(loProxySocket)
@@ -182,6 +183,7 @@ Public MustInherit Class BaseSSLConnection
 
                     Else
                         Trace.WriteLine("BaseSSLConnection::OnConnectRequest " & GetDescription() & " Connection Failed", "Error")
+                        loProxySocket.Close()
                         RaiseDisconnectedThread("Connection Failed")
                         mbConnecting = False
                     End If
@@ -189,6 +191,7 @@ Public MustInherit Class BaseSSLConnection
 
             Catch eX As Exception
                 Trace.WriteLine("BaseSSLConnection::OnConnectRequest " & GetDescription() & " Error: " & eX.ToString(), "Error")
+                If loProxySocket IsNot Nothing AndAlso loProxySocket IsNot moSocket Then loProxySocket.Close()
                 RaiseDisconnectedThread("Error: " & eX.Message)
                 mbConnecting = False
             End Try
@@ -353,6 +356,7 @@ Public MustInherit Class BaseSSLConnection
                 If ReadyForMessages Then
                     If Not mbSocketStarted Then
                         If goSwitchTrace.TraceInfo Then Trace.WriteLine("BaseSSLConnection::StartSocket " & GetDescription() & " Starting Socket", "T4Connection")
+                        mbSocketStarted = True
                         ' NetworkStream does not accept a socket in non-blocking mode.
                         moSocket.Blocking = True
                         moWriteState = New WriteState
@@ -400,10 +404,11 @@ Public MustInherit Class BaseSSLConnection
             loState.SSLStream.BeginRead(loState.Buffer, 0, loState.Buffer.Length, AddressOf Socket_Read, loState)
 
             RaiseConnected()
-            ' Set only after RaiseConnected, so a failure anywhere above leaves the socket
-            ' marked as not started.
+            ' Also set in StartSocket when the handshake begins. A failure anywhere above
+            ' marks the socket as not started again.
             mbSocketStarted = True
         Catch ex As Exception
+            mbSocketStarted = False
             Trace.WriteLine("BaseSSLConnection::CompleteStartSocket " & GetDescription() & " Error: " & ex.ToString(), "Error")
             RaiseDisconnected("Error: " & ex.Message)
         End Try
