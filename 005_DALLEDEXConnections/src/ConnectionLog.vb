@@ -249,7 +249,7 @@ Partial Public Class ConnectionLog
                     datapath = datapath.Replace("%ServerType%", servertype)
 
                     If ((Not OSUtil.IsWindows())) Then
-                        lsLogPath = IO.Path.Combine("/Trace")
+                        lsLogPath = IO.Path.Combine(datapath.Replace("\"c, "/"c), "Trace")
                     Else
                         lsLogPath = datapath.TrimEnd("\"c) & "\Trace" & "\"
                     End If
@@ -341,8 +341,8 @@ Partial Public Class ConnectionLog
 				psLogPath = OSUtil.ToLinuxPath(psLogPath)
 			End If
 
-			' A relative path is not appended here. Logs go to Trace under the app folder, or
-			' under its parent when the app folder is "bin".
+			' A relative psLogPath becomes a subfolder of Trace under the app folder, or under its
+			' parent when the app folder is "bin".
 			If (IO.Path.IsPathRooted(psLogPath) = False) Then
                 Dim lsLogPath = System.IO.Path.GetDirectoryName(AppContext.BaseDirectory)
 
@@ -352,6 +352,7 @@ Partial Public Class ConnectionLog
                 End If
 
                 msPath = IO.Path.Combine(lsLogPath, "Trace")
+                If (Trim(psLogPath) <> "") Then msPath = IO.Path.Combine(msPath, psLogPath)
             Else
 				msPath = psLogPath
 			End If
@@ -596,6 +597,7 @@ Partial Public Class ConnectionLog
 			If (moFileStream IsNot Nothing) Then
 				moFileStream.Flush()
 				moFileStream.Close()
+				moFileStream = Nothing
 
 				If (msFilename <> "") Then
 					File.Move(msPath & msFilename, msPath & lsFilename)
@@ -644,7 +646,8 @@ Partial Public Class ConnectionLog
                     Dim msSourceFile As String = Path.Combine(msPath, msFilename)
                     Dim msDestinationFile = msSourceFile & ".t4zip"
 
-                    ' FileMode.Create overwrites an existing zip of the same name.
+                    ' A zip of the same name already there is kept: the new one gets a timestamp.
+                    If File.Exists(msDestinationFile) Then msDestinationFile = String.Format("{0}_{1:yyyyMMdd}_{1:HHmmssfff}.t4zip", msSourceFile, HighResolutionDateTime.Now)
                     Using zip As ZipArchive = New ZipArchive(New FileStream(msDestinationFile, FileMode.Create, FileAccess.Write, FileShare.None), ZipArchiveMode.Create)
                         zip.CreateEntryFromFile(msSourceFile, Path.GetFileName(msFilename))
                     End Using
