@@ -327,14 +327,13 @@ Public Class ConnectionSvrConfiguration
         Dim lcProvidersAdded As New List(Of String)
         For Each loProvider In loProviderList
             Dim loConnectionList As RandomArrayList(Of ConnectionServer) = Nothing
-            ' The lookup uses the provider name exactly as returned. It only finds a group
-            ' when that name matches the lowercased key.
-            If loInternetProviderListDictionary.TryGetValue(loProvider.Name, loConnectionList) Then
+            ' The provider name is lowercased to match the group keys.
+            If loInternetProviderListDictionary.TryGetValue(loProvider.Name.ToLower, loConnectionList) Then
                 loReturnList.AddRange(loConnectionList)
             End If
             ' A provider is recorded even when it has no servers. This is harmless, because it
             ' just has no group to skip later.
-            lcProvidersAdded.Add(loProvider.Name)
+            lcProvidersAdded.Add(loProvider.Name.ToLower)
         Next
 
         ' Add any left
