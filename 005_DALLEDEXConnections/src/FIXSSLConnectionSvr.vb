@@ -136,10 +136,13 @@ Public Class FIXSSLConnectionSvr
 						Me.RaiseConnection(loConnection)
 					Else
 						Trace.WriteLine("FIXSSLConnectionSvr::Socket_Accept No Certificate is loaded", "Error")
+						loSocket.Close()
 					End If
 				Else
 					Trace.WriteLine("FIXSSLConnectionSvr::Socket_Accept No Socket was obtained", "Error")
 				End If
+			ElseIf loSocket IsNot Nothing Then
+				loSocket.Close()
 			End If
 
 
