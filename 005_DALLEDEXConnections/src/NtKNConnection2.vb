@@ -143,13 +143,13 @@ Public Class NtKNConnection2
                 lsData = TrimFirst(lsData, """"c)
                 lsValue = ""
             Else
-                lsData = TrimFirst(lsData, """"c)
+                lsData = lsData.Substring(1)
                 Dim liIndex As Integer = -1
                 Do
-                    ' The first quote not directly preceded by a backslash closes the string.
+                    ' The first quote preceded by an even number of backslashes closes the string.
                     liIndex = lsData.IndexOf(""""c, liIndex + 1)
                     If liIndex < 0 Then Throw New Exception("NTKNConnection2::ReadNextMsg Unexpected end of data while reading a string value")
-                    If liIndex >= 1 AndAlso lsData.Substring(liIndex - 1, 1) <> "\" Then Exit Do
+                    If liIndex >= 1 AndAlso (liIndex - lsData.Substring(0, liIndex).TrimEnd("\"c).Length) Mod 2 = 0 Then Exit Do
                 Loop While liIndex < 1 OrElse lsData.Substring(liIndex - 1, 1) = "\" OrElse (liIndex < 2 OrElse lsData.Substring(liIndex - 2, 2) = "\\")
                 lsValue = NtKNFormat(lsData.Substring(0, liIndex))
                 lsData = lsData.Substring(liIndex + 1)
@@ -210,26 +210,29 @@ Public Class NtKNConnection2
     ''' that "\n" also becomes CR+LF.
     ''' </summary>
     Private Shared Function NtKNFormat(ByVal psData As String) As String
-        Dim lsData As String = psData
-        lsData = lsData.Replace("\""", """")
-        lsData = lsData.Replace("\\", "\")
-        lsData = lsData.Replace("\/", "/")
-        lsData = lsData.Replace("\b", ChrW(8))
-        lsData = lsData.Replace("\f", ChrW(12))
-        lsData = lsData.Replace("\r\n", ControlChars.NewLine) ' Windows Style New Line
-        lsData = lsData.Replace("\n", vbNewLine)
-        lsData = lsData.Replace("\r", vbCr)
-        lsData = lsData.Replace("\t", ControlChars.Tab)
-        Dim liIndex As Integer = -1
-        Do
-            liIndex = lsData.IndexOf("\u", liIndex + 1)
-            If liIndex < 0 Then Exit Do
-            Dim lsSub As String = lsData.Substring(liIndex + 2, 4)
-            lsData = lsData.Remove(liIndex, 6)
-            Dim lsValue As String = ChrW(System.Convert.ToInt32(Val("&H" & lsSub)))
-            lsData = lsData.Insert(liIndex, lsValue)
-        Loop
-        Return lsData
+        Dim lsParts() As String = psData.Split(New String() {"\\"}, StringSplitOptions.None)
+        For liPart As Integer = 0 To lsParts.Length - 1
+            Dim lsData As String = lsParts(liPart)
+            lsData = lsData.Replace("\""", """")
+            lsData = lsData.Replace("\/", "/")
+            lsData = lsData.Replace("\b", ChrW(8))
+            lsData = lsData.Replace("\f", ChrW(12))
+            lsData = lsData.Replace("\r\n", ControlChars.NewLine) ' Windows Style New Line
+            lsData = lsData.Replace("\n", vbNewLine)
+            lsData = lsData.Replace("\r", vbCr)
+            lsData = lsData.Replace("\t", ControlChars.Tab)
+            Dim liIndex As Integer = -1
+            Do
+                liIndex = lsData.IndexOf("\u", liIndex + 1)
+                If liIndex < 0 Then Exit Do
+                Dim lsSub As String = lsData.Substring(liIndex + 2, 4)
+                lsData = lsData.Remove(liIndex, 6)
+                Dim lsValue As String = ChrW(System.Convert.ToInt32(Val("&H" & lsSub)))
+                lsData = lsData.Insert(liIndex, lsValue)
+            Loop
+            lsParts(liPart) = lsData
+        Next
+        Return String.Join("\", lsParts)
     End Function
 #End Region
 

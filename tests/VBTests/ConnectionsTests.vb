@@ -342,6 +342,16 @@ Public Class ConnectionsTests
     End Sub
 
     ''' <summary>
+    ''' NtKN text: a value ending in an escaped backslash closes at its own quote, and leading
+    ''' spaces and escapes come through as sent.
+    ''' </summary>
+    <Fact>
+    Public Sub NtKNStringValuesKeepTheirEscapes()
+        Dim loMsg As Xml.XmlNode = NtKNConnection2.GetMsgXML("{""a"":""x\\"",""b"":"" \\n""}").FirstChild
+        Assert.Equal({"x\", " \n"}, loMsg.ChildNodes.Cast(Of Xml.XmlNode).Select(Function(n) n.Attributes("Value").Value).ToArray)
+    End Sub
+
+    ''' <summary>
     ''' The default link type is TLS: against a plain-socket listener its handshake fails, and the
     ''' client reports a failed connect (not a disconnect) and is never connected.
     ''' </summary>
