@@ -114,7 +114,9 @@ Public Class SSLConnection
 
             Return True
         Catch ex As Exception
-            ' Exceptions are swallowed and reported the same way as incomplete data.
+            ' Exceptions are logged and the connection is dropped.
+            Trace.WriteLine("SSLConnection::ProcessBufferImp " & Me.GetDescription & " " & ex.ToString, "Error")
+            RaiseDisconnected("ProcessBufferImp: " & ex.Message)
             Return False
         End Try
     End Function
