@@ -129,7 +129,8 @@ Public Class SocketConnection
             ' True means one whole frame was consumed, even when an old frame was dropped.
             Return True
         Catch ex As Exception
-            ' Exceptions are swallowed and reported the same way as incomplete data.
+            ' Exceptions are logged and disconnect the connection.
+            StandardDisconnectOnError("SocketConnection::ProcessBufferImp", "Error", ex)
             Return False
         End Try
     End Function
@@ -274,6 +275,8 @@ Public Class SocketConnectionRawSvr
                 Else
                     Trace.WriteLine("SocketConnectionRawSvr::Socket_Accept No Socket was obtained", "Error")
                 End If
+            ElseIf loSocket IsNot Nothing Then
+                loSocket.Close()
             End If
         Catch ex As Exception
             If ShouldBeListening Then
@@ -379,6 +382,8 @@ Public Class SocketConnectionSvr
                 Else
                     Trace.WriteLine("SocketConnectionSvr::Socket_Accept No Socket was obtained", "Error")
                 End If
+            ElseIf loSocket IsNot Nothing Then
+                loSocket.Close()
             End If
         Catch ex As Exception
             If ShouldBeListening Then
