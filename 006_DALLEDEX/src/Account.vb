@@ -736,7 +736,6 @@ Friend Class Account
 			Dim updateObject As UpdateData = Nothing
 			If topic.TryGetTopicUpdate(Me, updateObject) Then
 				dictTopicUpdates(updateObject.TopicID) = updateObject
-				Exit For
 			End If
 		Next
 		If dictTopicUpdates.Count > 0 Then
