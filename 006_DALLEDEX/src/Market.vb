@@ -705,13 +705,15 @@ Friend Class Market
             moTopicList.Remove(topicid)
 
             ' Removing the last topic sends a market remove instead of a depth subscribe. The
-            ' stored meDepthBuffer and meDepthLevels keep their old values, and the details flag
-            ' stays set.
+            ' stored meDepthBuffer and meDepthLevels go back to their starting values, and the
+            ' details flag stays set.
             If moTopicList.Count > 0 Then
                 UpdateSubscription()
             Else
                 Dim oMessage As New Messages.MsgRTDMarketRemove(Me.ExchangeID, Me.ContractID, Me.MarketID)
                 Me.moRTDServer.SendMessage(oMessage)
+                meDepthBuffer = DepthBuffer.none
+                meDepthLevels = DepthLevels.oneentry
             End If
 
             success = True
