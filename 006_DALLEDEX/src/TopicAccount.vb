@@ -44,6 +44,8 @@ Friend Class TopicAccount : Inherits Topic
                     xField = Me.Strings.GetValue(2).ToString
                     mbSubscribed = True
                     If String.IsNullOrWhiteSpace(xAccount) OrElse String.IsNullOrWhiteSpace(xField) Then xValid = False
+                Else
+                    xValid = False
                 End If
 
                 ' Built even when validation fails. For example, {"Account", "A1", "Balance"}
