@@ -164,6 +164,8 @@ Friend Class TopicMarket
                             ' we do not add the definded level. No functionality is included to move the level up and down
                         End If
                     End If
+                Else
+                    bValid = False
                 End If
 
                 ' Built before validation, so a rejected request still gets an ID. Aliases are
