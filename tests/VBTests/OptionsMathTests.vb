@@ -157,4 +157,14 @@ Public Class OptionsMathTests
         Assert.InRange(implied.Value, v - 0.00002, v + 0.00002)
     End Sub
 
+    ''' <summary>
+    ''' A daily-compounded rate is converted to a continuous one close to it before pricing (Haug's
+    ''' example at 8%).
+    ''' </summary>
+    <Fact>
+    Public Sub DailyRatesPriceCloseToTheSameContinuousRate()
+        Dim m As New BlackScholesMertonModel(0.08, ModelRateType.Daily, 0.08, ModelRateType.Daily, DaysInYear)
+        Assert.InRange(Value(m, ModelOutputType.Premium, CallPutType.Call, 60.0, 65.0, 0.25, 0.3), 2.1234, 2.1434)
+    End Sub
+
 End Class

@@ -24,7 +24,7 @@ Public Module Distributions
             Case ModelRateType.Daily
                 ' A zero timeinyears makes 1 / 0 positive infinity in Double, and Math.Max then
                 ' returns infinity.
-                Return Math.Max(1, (1 / timeinyears))
+                Return Math.Max(1, (1 / timeinyears)) * Math.Log(1 + rate / Math.Max(1, (1 / timeinyears)))
             ' Any other compounding value returns rate unchanged.
             Case Else
                 Return rate
@@ -69,7 +69,7 @@ Public Module Distributions
         ' U1 is the distance from the median. U = 0.5 gives 0 from the central branch.
         U1 = U - 0.5
 
-        If Math.Abs(U1) < 0.92 Then
+        If Math.Abs(U1) < 0.42 Then
             V = U1 * U1
             ' The rational function is odd in U1, so in this branch CNDEV(1 - U) = -CNDEV(U).
             V = U1 * (((P(3) * V + P(2)) * V + P(1)) * V + P(0)) / ((((Q(3) * V + Q(2)) * V + Q(1)) * V + Q(0)) * V + 1)
@@ -82,7 +82,7 @@ Public Module Distributions
             ' V here is the smaller of U and 1 - U, and it must lie strictly between 0 and 1 for
             ' the nested Log to be finite.
             V = Math.Log(-Math.Log(V))
-            X = R(0) + V * (R(1) + V * (R(2) + V * (R(3) + V + (R(4) + V * (R(5) + V * (R(6) + V * (R(7) + V * R(8))))))))
+            X = R(0) + V * (R(1) + V * (R(2) + V * (R(3) + V * (R(4) + V * (R(5) + V * (R(6) + V * (R(7) + V * R(8))))))))
             If U1 < 0 Then
                 X = -X
             End If
