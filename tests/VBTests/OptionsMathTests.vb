@@ -167,4 +167,18 @@ Public Class OptionsMathTests
         Assert.InRange(Value(m, ModelOutputType.Premium, CallPutType.Call, 60.0, 65.0, 0.25, 0.3), 2.1234, 2.1434)
     End Sub
 
+    ''' <summary>
+    ''' A request with no side set gives no value, and the put's values that follow stay those of a
+    ''' put.
+    ''' </summary>
+    <Theory>
+    <InlineData(ModelOutputType.p)>
+    <InlineData(ModelOutputType.Delta)>
+    Public Sub UndefinedSideLeavesThePutValues(output As ModelOutputType)
+        Dim m = MakeModel("BSM", 0.1, 0.05)
+        Assert.Null(m.GetValue(output, CallPutType.Undefined, 100.0, 95.0, 0.2, 0.5, CDec(PointValue)))
+        Assert.Equal(Value(MakeModel("BSM", 0.1, 0.05), output, CallPutType.Put, 100.0, 95.0, 0.5, 0.2),
+                     Value(m, output, CallPutType.Put, 100.0, 95.0, 0.5, 0.2))
+    End Sub
+
 End Class

@@ -225,14 +225,19 @@ Namespace Models
                 ClearCache()
             End If
 
+            ' Undefined gets a group of its own that is not cached, so it never takes the place of
+            ' a put group.
+            If callput = CallPutType.Undefined Then
+                Return New ValueGroup(Me, modeloutput, callput, strikecash, timeinyears, pointcashvalue)
+            End If
+
             ' Premium and delta groups sit in their own dictionaries keyed by strike and time
             ' only. Every other output shares one dictionary per side, with the output type in the
             ' key.
             Select Case modeloutput
                 Case ModelOutputType.p
                     Dim key = (strikecash, timeinyears)
-                    ' Anything other than Call, including Undefined, is stored in the put
-                    ' dictionaries.
+                    ' Anything other than Call is stored in the put dictionaries.
                     If callput = CallPutType.Call Then
                         Return moCallpValueGroups.GetOrAdd(key,
                             Function(k)
@@ -897,11 +902,11 @@ Namespace Models
                                   timeinyears,
                                   pointcashvalue)
 
-            ' Runs only when theta is at least 0.01 and vega is below -0.0001, so the result,
-            ' -vega / theta, is always positive. Example: vega -0.5 and theta 0.1 give 5.
+            ' Runs only when theta is at most -0.01 and vega is above 0.0001, so the result,
+            ' -vega / theta, is always positive. Example: vega 0.5 and theta -0.1 give 5.
             ' Otherwise the result is Nothing.
-            If (theta_fcash IsNot Nothing AndAlso theta_fcash >= 0.01) AndAlso
-               (vega_fcash IsNot Nothing AndAlso vega_fcash < -0.0001) Then
+            If (theta_fcash IsNot Nothing AndAlso theta_fcash <= -0.01) AndAlso
+               (vega_fcash IsNot Nothing AndAlso vega_fcash > 0.0001) Then
 
                 GetVolToOffsetTheta = (vega_fcash / theta_fcash) * -1
             End If
@@ -1039,9 +1044,10 @@ Namespace Models
                                              timeinyears,
                                              pointcashvalue)
 
-            ' A Nothing straddle or target compares as Nothing, which If treats as false, so the
-            ' search goes on.
-            If (lowProbability > straddlecash) Then
+            ' A Nothing straddle or target returns 0, like the other failures.
+            If (lowProbability Is Nothing) OrElse
+               (straddlecash Is Nothing) OrElse
+               (lowProbability > straddlecash) Then
                 Return 0
             End If
 
