@@ -50,12 +50,12 @@ Public NotInheritable Class HighResolutionDateTime
 	End Property
 
 	''' <summary>
-	''' Gets the current date. This property is the equivalent to
-	''' <c>DateTime.Today</c>.
+	''' Gets the current date in UTC. This property is the equivalent to
+	''' <c>DateTime.UtcNow.Date</c>.
 	''' </summary>
 	Public Shared ReadOnly Property UtcToday() As DateTime
 		Get
-			Return (DateTime.Today())
+			Return (DateTime.UtcNow.Date)
 		End Get
 	End Property
 
