@@ -9,6 +9,7 @@ Namespace Logging
 Public Class T4LoggerProvider : Implements ILoggerProvider
 
     Private ReadOnly _description As String
+    Private _traceListener As T4TraceListener
 
     ''' <param name="description">Text to set on the listener's Name property</param>
     Public Sub New(description As String)
@@ -48,6 +49,7 @@ Public Class T4LoggerProvider : Implements ILoggerProvider
 
         Dim oTraceListener As New T4TraceListener(Me._description)
         Trace.Listeners.Add(oTraceListener)
+        Me._traceListener = oTraceListener
     End Sub
 
 
@@ -77,9 +79,10 @@ Public Class T4LoggerProvider : Implements ILoggerProvider
 
 	''' <inheritdoc />
 	Public Sub Dispose() Implements IDisposable.Dispose
-		' Only the first T4TraceListener is removed, so each Dispose removes one listener even
-		' when several providers added theirs.
-		Dim loTraceListener As T4TraceListener = Trace.Listeners.OfType(Of T4TraceListener)().FirstOrDefault()
+		' Only the listener this provider added is removed, so listeners added by other
+		' providers stay registered.
+		Dim loTraceListener As T4TraceListener = Me._traceListener
+		Me._traceListener = Nothing
 		If loTraceListener IsNot Nothing Then
 			Trace.Listeners.Remove(loTraceListener)
 			loTraceListener.Dispose()
