@@ -85,7 +85,7 @@ Public Class RandomArrayList(Of T As Class) : Implements IList(Of T)
 			Return moSorted.Values.Item(index)
 		End Get
 		Set(ByVal value As T)
-			moSorted.Values.Item(index) = value
+			moSorted(moSorted.Keys(index)) = value
 		End Set
 	End Property
 
