@@ -71,9 +71,14 @@ Friend Class TimingFile
                 loFile.Write(loFile.NewLine)
             Next
             loFile.Flush()
+            mlFileSize = loFile.BaseStream.Length
             loFile.Close()
         Catch ex As Exception
 
+        Finally
+            If loFile IsNot Nothing Then
+                loFile.Close()
+            End If
         End Try
     End Sub
 
@@ -123,23 +128,23 @@ Public Class TraceConfiguration
             Timing = GetAttribute(poNode, "Timing", "False")
             KeepDays = Convert.ToInt32(GetAttribute(poNode, "KeepDays", "7"))
             MinFreeDiskSpace = Convert.ToInt32(GetAttribute(poNode, "MinFreeDiskSpace", "1000"))
-            Dim tl = GetAttribute(poNode, "TraceLevel", "Off")
+            Dim tl = GetAttribute(poNode, "TraceLevel", TraceLevel.ToString())
             If [Enum].IsDefined(GetType(System.Diagnostics.TraceLevel), tl) Then
-                Dim newTraceLevel As System.Diagnostics.TraceLevel = [Enum].Parse(GetType(System.Diagnostics.TraceLevel), tl, True)
+                TraceLevel = [Enum].Parse(GetType(System.Diagnostics.TraceLevel), tl, True)
             Else
                 Dim intValue As Integer = 0
                 If Integer.TryParse(tl, intValue) Then
                     If [Enum].IsDefined(GetType(System.Diagnostics.TraceLevel), CInt(tl)) Then
-                        Dim newTraceLevel As System.Diagnostics.TraceLevel = CInt(tl)
+                        TraceLevel = CInt(tl)
                     End If
                 End If
             End If
 
             Dim cats = GetAttribute(poNode, "CloudLoggingCategories", "")
             If Not String.IsNullOrEmpty(cats) Then
-                Dim catList = cats.Split(","c).Select(Of String)(Function(cat) cat).ToList()
+                Dim catList = cats.Split(","c).Select(Of String)(Function(cat) cat.Trim()).ToList()
                 ' Matching ignores case, so duplicates differing only in case collapse into
-                ' one entry. Items are not trimmed, so " Foo" and "Foo" remain distinct.
+                ' one entry. Items are trimmed, so "Foo, Bar" gives "Foo" and "Bar".
                 Dim catHash As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
                 For Each newCat In catList
                     catHash.Add(newCat)
