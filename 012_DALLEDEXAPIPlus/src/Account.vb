@@ -723,7 +723,7 @@ Public MustInherit Class Account
         End If
 
         ' if have complete then account changed
-        If CalculateUPL(False) Then
+        If CalculateUPL(False) AndAlso mbComplete Then
             RaiseEvent AccountUpdate(Me, True)
         End If
 
@@ -957,28 +957,29 @@ Public MustInherit Class Account
                 Continue For
             End If
 
-            ' Only positions whose own CalculateUPLAsync reports a change are added into these
-            ' sums. SumNullable folds each value into the running total, and every total
-            ' starts as Nothing.
+            ' Every non-cash position is added into these sums, and a change reported by any
+            ' position's own CalculateUPLAsync marks the totals as changed. SumNullable folds
+            ' each value into the running total, and every total starts as Nothing.
             If moPosition.CalculateUPLAsync(False) Then
                 lbChanged = True
-                With moPosition
-                    pdecUPLCurDayHeldSettle = Util.SumNullable(pdecUPLCurDayHeldSettle, .UPLCurDayHeldSettle)
-                    pdecUPLPrevDayHeldSettleSettle = Util.SumNullable(pdecUPLPrevDayHeldSettleSettle, .UPLPrevDayHeldSettleSettle)
-                    pdecUPLCurDayMidPrice = Util.SumNullable(pdecUPLCurDayMidPrice, .UPLCurDayMidPrice)
-                    pdecUPLPrevDayMidPrice = Util.SumNullable(pdecUPLPrevDayMidPrice, .UPLPrevDayMidPrice)
-                    pdecUPLCurDayTheo = Util.SumNullable(pdecUPLCurDayTheo, .UPLCurDayTheo)
-                    pdecUPLPrevDayTheo = Util.SumNullable(pdecUPLPrevDayTheo, .UPLPrevDayTheo)
-                    pdecUPLTotalMidPrice = Util.SumNullable(pdecUPLTotalMidPrice, .UPLTotalMidPrice)
-                    pdecUPLTotalSettle = Util.SumNullable(pdecUPLTotalSettle, .UPLTotalSettle)
-                    pdecUPLTotalTheo = Util.SumNullable(pdecUPLTotalTheo, .UPLTotalTheo)
-                End With
 
                 ' The caller may pass Nothing to skip collecting the changed positions.
                 If updates IsNot Nothing Then
                     updates.Add(moPosition.Account, moPosition)
                 End If
             End If
+
+            With moPosition
+                pdecUPLCurDayHeldSettle = Util.SumNullable(pdecUPLCurDayHeldSettle, .UPLCurDayHeldSettle)
+                pdecUPLPrevDayHeldSettleSettle = Util.SumNullable(pdecUPLPrevDayHeldSettleSettle, .UPLPrevDayHeldSettleSettle)
+                pdecUPLCurDayMidPrice = Util.SumNullable(pdecUPLCurDayMidPrice, .UPLCurDayMidPrice)
+                pdecUPLPrevDayMidPrice = Util.SumNullable(pdecUPLPrevDayMidPrice, .UPLPrevDayMidPrice)
+                pdecUPLCurDayTheo = Util.SumNullable(pdecUPLCurDayTheo, .UPLCurDayTheo)
+                pdecUPLPrevDayTheo = Util.SumNullable(pdecUPLPrevDayTheo, .UPLPrevDayTheo)
+                pdecUPLTotalMidPrice = Util.SumNullable(pdecUPLTotalMidPrice, .UPLTotalMidPrice)
+                pdecUPLTotalSettle = Util.SumNullable(pdecUPLTotalSettle, .UPLTotalSettle)
+                pdecUPLTotalTheo = Util.SumNullable(pdecUPLTotalTheo, .UPLTotalTheo)
+            End With
 
         Next
 
