@@ -25,6 +25,7 @@ Public Class AccountDataStreamingDiagnostics
     ''' dominate the reading.
     ''' </summary>
     Private _avgMessageSizeAlpha As Double = 0.1
+    Private ReadOnly _messageSizeLock As New Object
 
     Private ReadOnly _averageMessageSizeCounter As PollingCounter
     Private ReadOnly _minMessageSizeCounter As PollingCounter
@@ -71,13 +72,15 @@ Public Class AccountDataStreamingDiagnostics
         System.Threading.Interlocked.Add(_totalBytesReceived, size)
         _bytesReceivedRateCounter.Increment(size)
 
-        ' This moving average starts from 0. With sizes 200 then 200 it reads 20 and then 38,
-        ' so early readings understate the real size.
-        _avgMessageSize = _avgMessageSizeAlpha * size + (1 - _avgMessageSizeAlpha) * _avgMessageSize
-        ' Zero stands for no minimum yet, so the first message sets it. After a zero-size
-        ' message, the next size replaces it.
-        _minMessageSize = CLng(IIf(_minMessageSize = 0, size, Math.Min(size, _minMessageSize)))
-        _maxMessageSize = Math.Max(size, _maxMessageSize)
+        SyncLock _messageSizeLock
+            ' This moving average starts from 0. With sizes 200 then 200 it reads 20 and then 38,
+            ' so early readings understate the real size.
+            _avgMessageSize = _avgMessageSizeAlpha * size + (1 - _avgMessageSizeAlpha) * _avgMessageSize
+            ' Zero stands for no minimum yet, so the first message sets it. After a zero-size
+            ' message, the next size replaces it.
+            _minMessageSize = CLng(IIf(_minMessageSize = 0, size, Math.Min(size, _minMessageSize)))
+            _maxMessageSize = Math.Max(size, _maxMessageSize)
+        End SyncLock
     End Sub
 
     Public Sub ReportMessagePack(packCount As Integer, packSize As Integer)
@@ -112,7 +115,10 @@ Public Class AccountDataStreamingMessageTypeDiagnostics
     Private ReadOnly _messageTypeCounters As New Concurrent.ConcurrentDictionary(Of Long, MessageTypeCounters)
 
     Public Sub MessageReceived(messageTypeValue As Long, size As Integer)
-        Dim counters = _messageTypeCounters.GetOrAdd(messageTypeValue, Function()
+        Dim counters As MessageTypeCounters = Nothing
+        If Not _messageTypeCounters.TryGetValue(messageTypeValue, counters) Then
+            SyncLock _messageTypeCounters
+                counters = _messageTypeCounters.GetOrAdd(messageTypeValue, Function()
                                                                            Dim result = New MessageTypeCounters()
 
                                                                            ' A value without a named member prints as its
@@ -129,6 +135,8 @@ Public Class AccountDataStreamingMessageTypeDiagnostics
 
                                                                            Return result
                                                                        End Function)
+            End SyncLock
+        End If
 
         ' All callers share the counter set for this type, which is why the increment is
         ' atomic.
