@@ -30,6 +30,8 @@ Public Class AccountDataStreamingHost : Implements IDisposable
     ''' </summary>
     Private mdtDisconnectedTime As Date = Date.MinValue
     Private moSubscriptionCounts As New ConcurrentDictionary(Of String, Integer)
+    Private miConnectionLoopsWanted As Integer = 0
+    Private miConnectionLoopsStarted As Integer = 0
 
     
     Public Sub New(poHost As Host)
@@ -92,7 +94,7 @@ Public Class AccountDataStreamingHost : Implements IDisposable
                 ' The Closed handler is detached before disposing, so a deliberate disconnect does
                 ' not run OnConnectionClosed, set mdtDisconnectedTime or later raise Disconnected.
                 RemoveHandler moHubConnection.Closed, AddressOf OnConnectionClosed
-                moHubConnection.Remove("receiveMessage")
+                moHubConnection.Remove("ReceiveMessage")
             Catch ex As Exception
                 Tracing.Trace($"Error disposing connection: {ex.Message}")
             End Try
@@ -119,6 +121,7 @@ Public Class AccountDataStreamingHost : Implements IDisposable
         ' Starts the grace period after which the loop raises Disconnected if no reconnect has
         ' happened.
         mdtDisconnectedTime = Date.Now
+        Return Task.CompletedTask
     End Function
 
     ''' <summary>
@@ -167,9 +170,10 @@ Public Class AccountDataStreamingHost : Implements IDisposable
 
     Private Async Function OnConnectionThread() As Task
         Dim mdtLastReport As Date = Date.Now
-        ' Exits once Disconnect or Dispose clears mbShouldBeConnected; a pass already in progress
-        ' finishes first.
-        While mbShouldBeConnected
+        Dim miLoop As Integer = Interlocked.Increment(miConnectionLoopsStarted)
+        ' Exits once Disconnect or Dispose clears mbShouldBeConnected, or a later Connect starts a
+        ' newer loop; a pass already in progress finishes first.
+        While mbShouldBeConnected AndAlso miLoop = Volatile.Read(miConnectionLoopsWanted)
             If mbShouldBeConnected AndAlso moHubConnection Is Nothing Then
                 Try
                     Await EstablishConnection()
@@ -177,7 +181,7 @@ Public Class AccountDataStreamingHost : Implements IDisposable
                     ErrorTrace($"AccountDataStreamingHost.OnConnectionTimer(), Failed to connect to streaming host: {ex}")
                 End Try
             End If
-            If Not mbShouldBeConnected Then Exit While
+            If Not mbShouldBeConnected OrElse miLoop <> Volatile.Read(miConnectionLoopsWanted) Then Exit While
             Thread.Sleep(100)
             If IsConnected Then
                 Dim isReady As Boolean
@@ -234,8 +238,14 @@ Public Class AccountDataStreamingHost : Implements IDisposable
         ' Detaches the old connection's callbacks so it can no longer call ParseMessage or
         ' OnConnectionClosed.
         If moHubConnection IsNot Nothing Then
-            moHubConnection.Remove("receiveMessage")
+            moHubConnection.Remove("ReceiveMessage")
             RemoveHandler moHubConnection.Closed, AddressOf OnConnectionClosed
+            Try
+                moHubConnection.DisposeAsync.AsTask.Wait()
+            Catch
+            Finally
+                moHubConnection = Nothing
+            End Try
         End If
         If Not cts.IsCancellationRequested Then
             InfoTrace($"AccountDataStreamingHost.EstablishConnection(), Establishing Connection to Hub at: {URI}")
@@ -329,6 +339,7 @@ Public Class AccountDataStreamingHost : Implements IDisposable
             End If
         Catch ex As Exception
             ErrorTrace($"AccountDataStreamingHost.DoSendMessage(), Error: {ex}")
+            moPendingMessages.Enqueue(poMessage)
         End Try
     End Function
 
@@ -344,15 +355,14 @@ Public Class AccountDataStreamingHost : Implements IDisposable
                 Try
                     Dim lsDataPath As String = System.Configuration.ConfigurationManager.AppSettings("DataPath")
                     Dim lsDataPathAbsolute As String = System.Configuration.ConfigurationManager.AppSettings("DataPathAbsolute")
-                    ' DataPath takes precedence over DataPathAbsolute; off Windows the log path is
-                    ' "/Trace" whatever DataPath holds.
+                    ' DataPath takes precedence over DataPathAbsolute.
                     If lsDataPath <> "" Then
                         lsDataPath = lsDataPath.Replace("%CommonApplicationData%", System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData).TrimEnd("\"c))
                         lsDataPath = lsDataPath.Replace("%LocalApplicationData%", System.Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData).TrimEnd("\"c))
                         Dim msServerType = Trim(System.Configuration.ConfigurationManager.AppSettings("ServerType"))
                         lsDataPath = lsDataPath.Replace("%ServerType%", msServerType)
                         If Not OSUtil.IsWindows Then
-                            msLogPath = IO.Path.Combine("/Trace")
+                            msLogPath = IO.Path.Combine(lsDataPath.Replace("\"c, "/"c), "Trace")
                         Else
                             msLogPath = lsDataPath.TrimEnd("\") & "\Trace\"
                         End If
@@ -362,9 +372,14 @@ Public Class AccountDataStreamingHost : Implements IDisposable
                 Catch ex As Exception
                 End Try
                 ' If reading the settings throws, msLogPath stays empty.
+                If moConnectionLog IsNot Nothing Then
+                    moConnectionLog.Close()
+                    moConnectionLog.Dispose()
+                End If
                 moConnectionLog = New ConnectionLog("T4Screen-AccountStream", msLogPath, True, True, True, True, connectionLogBatchWaitTime:=5, connectionLogBatchMinimum:=5, connectionLogWatchdogWaitSeconds:=7)
             End If
             mbShouldBeConnected = True
+            Interlocked.Increment(miConnectionLoopsWanted)
             ' The Async Sub returns to this thread at its first Await, so this thread ends almost
             ' at once and the reconnect loop carries on as a thread-pool task.
             moConnectionThread = New Thread(
