@@ -400,7 +400,7 @@ Public Class AccountList
             ' An existing account is returned as it is. The names passed here are used only
             ' when the account is created.
             Add = New AccountReal(moHost, psAccountID, psAccount, psAccountName, psDisplayName)
-            Me.Add(Add)
+            Add = Me.Add(Add)
         End If
     End Function
 
@@ -415,11 +415,13 @@ Public Class AccountList
         moAcc = moHash.GetOrAdd(poAccount.AccountID, poAccount)
 
         If moAcc Is poAccount Then
-            moList.Add(poAccount)
+            SyncLock moList
+                moList.Add(poAccount)
+            End SyncLock
             AddHandlers(poAccount)
         End If
 
-        Return poAccount
+        Return moAcc
     End Function
 
     Private Sub AddHandlers(ByVal poAccount As Account)
@@ -466,11 +468,15 @@ Public Class AccountList
     End Property
 
     Public Function GetEnumerator() As System.Collections.Generic.IEnumerator(Of Account) Implements System.Collections.Generic.IEnumerable(Of Account).GetEnumerator
-        Return moList.GetEnumerator
+        SyncLock moList
+            Return New List(Of Account)(moList).GetEnumerator
+        End SyncLock
     End Function
 
     Private Function IEnumerable_GetEnumerator() As System.Collections.IEnumerator Implements System.Collections.IEnumerable.GetEnumerator
-        Return moList.GetEnumerator
+        SyncLock moList
+            Return New List(Of Account)(moList).GetEnumerator
+        End SyncLock
     End Function
 
 #End Region
