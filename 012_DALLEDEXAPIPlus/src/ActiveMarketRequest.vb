@@ -174,21 +174,29 @@ Public Class ActiveMarketRequest
             While Not (moContract.Markets.Complete AndAlso moContract.ExpiredOutrightMarkets.Complete)
                 'Wait for all markets to load.
                 Tracing.InfoTrace("ActiveMarketRequest.ProcessRequest(), {0}, Waiting for markets to load.", mRequestDescr)
-                ' This return comes before the Try, so the response handler is never attached and
-                ' ChartDataComplete is not raised on this path.
+                ' On timeout the loop exits before the Try, so the response handler is never
+                ' attached on this path.
                 If Not Monitor.Wait(moQueueLock, MAX_QUEUE_WAIT_TIME) Then
 
                     If Not (moContract.Markets.Complete AndAlso moContract.ExpiredOutrightMarkets.Complete) Then
-                        'If still not complete, then return (request will fail)
+                        'If still not complete, then stop waiting (request will fail)
 
                         Tracing.ErrorTrace("ActiveMarketRequest.ProcessRequest(), {0}, Timed out waiting for markets to load, failing the request.", mRequestDescr)
                         menStatus = ChartDataRequestStatus.Failed
-                        Return
+                        Exit While
                     End If
                 End If
             End While
 
         End SyncLock
+
+        If menStatus = ChartDataRequestStatus.Failed Then
+            RemoveHandler moContract.OutrightMarkets.MarketListComplete, AddressOf OutrightMarkets_MarketListComplete
+            RemoveHandler moContract.ExpiredOutrightMarkets.MarketListComplete, AddressOf ExpiredOutrightMarkets_MarketListComplete
+            miProcessTimeMS = lswDuration.StopMilliseconds
+            RaiseEvent ChartDataComplete(Me)
+            Return
+        End If
 
         Tracing.InfoTrace("ActiveMarketRequest.ProcessRequest(), {0}, {1} Markets loaded, proceeding with request.", mRequestDescr, moMarkets.Count)
 
