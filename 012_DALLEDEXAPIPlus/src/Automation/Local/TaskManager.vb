@@ -150,11 +150,15 @@ Namespace Automation.Local
         End Sub
 
         Public Function GetEnumerator() As IEnumerator(Of TaskBase) Implements IEnumerable(Of TaskBase).GetEnumerator
-            Return moTasks.Values.GetEnumerator()
+            SyncLock SyncRoot
+                Return New List(Of TaskBase)(moTasks.Values).GetEnumerator()
+            End SyncLock
         End Function
 
         Public Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return moTasks.Values.GetEnumerator()
+            SyncLock SyncRoot
+                Return New List(Of TaskBase)(moTasks.Values).GetEnumerator()
+            End SyncLock
         End Function
 
         Default Public ReadOnly Property Item(ByVal key As String) As TaskBase
@@ -169,17 +173,21 @@ Namespace Automation.Local
         End Function
 
         Public Function ContainsKey(ByVal key As String) As Boolean
-            Return moTasks.ContainsKey(key)
+            SyncLock SyncRoot
+                Return moTasks.ContainsKey(key)
+            End SyncLock
         End Function
 
         Public Function GetItems() As TaskBase()
             Dim items As TaskBase() = New TaskBase() {}
 
             Try
-                If (moTasks.Count > 0) Then
-                    ReDim items(moTasks.Count - 1)
-                    moTasks.Values.CopyTo(items, 0)
-                End If
+                SyncLock SyncRoot
+                    If (moTasks.Count > 0) Then
+                        ReDim items(moTasks.Count - 1)
+                        moTasks.Values.CopyTo(items, 0)
+                    End If
+                End SyncLock
             Catch ex As Exception
                 TraceException(TraceLevel.Error, ex, "", "")
             End Try
@@ -194,7 +202,9 @@ Namespace Automation.Local
             Dim dtLastRun As DateTime = DateTime.MinValue
             Dim dt As DateTime = DateTime.MinValue
 
-            If (moTasksLastRun.TryGetValue(key, dt)) Then dtLastRun = dt
+            SyncLock SyncRoot
+                If (moTasksLastRun.TryGetValue(key, dt)) Then dtLastRun = dt
+            End SyncLock
 
             Return dtLastRun
         End Function
@@ -226,7 +236,7 @@ Namespace Automation.Local
                         For Each oTask As TaskBase In moTasks.Values
                             ' Drops tasks that are expired, complete or disposed. Removal happens
                             ' in a second loop because a Dictionary cannot change while it is
-                            ' enumerated. Tasks removed here are not disposed.
+                            ' enumerated. Tasks removed here are disposed.
                             If (Not (oTask.Expires >= HighResolutionDateTime.Now AndAlso Not oTask.Complete) OrElse oTask.IsDisposed) Then
                                 lstRemove.Add(oTask)
                             End If
@@ -234,6 +244,7 @@ Namespace Automation.Local
 
                         For Each oTask As TaskBase In lstRemove
                             moTasks.Remove(oTask.UniqueID)
+                            oTask.Dispose()
                         Next
                     Else
                         moCleanupTimer.Stop()
