@@ -91,7 +91,7 @@ Namespace Automation.Local.Tasks
             lbTradeConfirmed = True
 
             Dim leTradeConfirm As TradeConfirm = moConfigs.TradeConfirmations
-            If leTradeConfirm <> TradeConfirm.All OrElse Not leTradeConfirm = TradeConfirm.One Then leTradeConfirm = TradeConfirm.One
+            If leTradeConfirm = TradeConfirm.All OrElse leTradeConfirm = TradeConfirm.One Then leTradeConfirm = TradeConfirm.One
 
             If leTradeConfirm <> TradeConfirm.None Then
                 ' With TradeConfirmThenPull the trader confirms before orders are pulled.
@@ -236,7 +236,7 @@ Namespace Automation.Local.Tasks
             lbTradeConfirmed = True
 
             Dim leTradeConfirm As TradeConfirm = moConfigs.TradeConfirmations
-            If leTradeConfirm <> TradeConfirm.All OrElse Not leTradeConfirm = TradeConfirm.One Then leTradeConfirm = TradeConfirm.One
+            If leTradeConfirm = TradeConfirm.All OrElse leTradeConfirm = TradeConfirm.One Then leTradeConfirm = TradeConfirm.One
 
             If leTradeConfirm <> TradeConfirm.None Then
                 If moConfigs.TradeConfirmThenPull Then
