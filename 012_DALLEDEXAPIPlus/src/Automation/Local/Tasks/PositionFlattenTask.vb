@@ -22,6 +22,7 @@ Namespace Automation.Local.Tasks
                 msUniqueID = TaskType.PositionFlatten.ToString & "_" & moConfigs.Position.Account.AccountID & "_" & moConfigs.Position.Market.MarketID
             Catch ex As Exception
                 modTrace.TraceException(TraceLevel.Error, ex, "", "")
+                Throw
             End Try
         End Sub
 
