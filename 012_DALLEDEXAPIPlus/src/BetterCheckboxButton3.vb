@@ -248,14 +248,14 @@ Public Class BetterCheckboxButton3
 
         ' Any mouse button held inside the control shows the pressed look, not only the left
         ' one.
-        If mevent.X < Width And mevent.Y < Height And mevent.X > 0 And mevent.Y > 0 Then
+        If mevent.X < Width And mevent.Y < Height And mevent.X >= 0 And mevent.Y >= 0 Then
             If mevent.Button = MouseButtons.None Then
                 neNewState = ButtonState.Over
             Else
                 neNewState = ButtonState.Down
             End If
         Else
-            neNewState = ButtonState.Over
+            neNewState = ButtonState.Normal
         End If
 
         If Not mButtonState.Equals(neNewState) Then
@@ -413,7 +413,7 @@ Public Class BetterCheckboxButton3
     <Browsable(False)>
     Private ReadOnly Property IsImageLeft As Boolean Implements IButtonThemeable.IsImageLeft
         Get
-            Return (TextImageRelation = TextImageRelation.ImageBeforeText) OrElse (ImageAlign = ContentAlignment.BottomLeft OrElse ImageAlign = ContentAlignment.MiddleLeft) OrElse ImageAlign = ContentAlignment.BottomLeft
+            Return (TextImageRelation = TextImageRelation.ImageBeforeText) OrElse (ImageAlign = ContentAlignment.BottomLeft OrElse ImageAlign = ContentAlignment.MiddleLeft) OrElse ImageAlign = ContentAlignment.TopLeft
         End Get
     End Property
 
