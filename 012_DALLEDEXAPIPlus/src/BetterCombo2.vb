@@ -88,8 +88,8 @@ Public Class BetterCombo2
                         ' selection unless the caret already sits alone at the end, then put
                         ' the text back if the base changed it.
                         Case WM_SIZE, WM_SETFONT
-                            MyBase.WndProc(m)
                             Dim strText As String = Me.Text
+                            MyBase.WndProc(m)
                             If Me.SelectionLength <> 0 OrElse Me.SelectionStart <> strText.Length Then Me.Select(0, 0)
                             If Me.Text <> strText Then Me.Text = strText
                         ' Erase-background and non-client paint are swallowed without calling
@@ -157,7 +157,7 @@ Public Class BetterCombo2
                     ' it covers x 101–102, the button covers 103–118 and the outer border sits
                     ' at 119.
                     oGraphics.FillRectangle(oBrush, New Rectangle(ClientRectangle.Width - 19, 0, 2, ClientRectangle.Height))
-                    Draw.DrawSpecialButton(oGraphics, SpecialButtonType.DropDown, oDropDownForeColor, oDropDownBackColor, BorderColor, GetButtonRect)
+                    Draw.DrawSpecialButton(oGraphics, SpecialButtonType.DropDown, oDropDownForeColor, oDropDownBackColor, oBorderColor, GetButtonRect)
                     oGraphics.DrawRectangle(oPen, New Rectangle(0, 0, ClientRectangle.Width - 1, ClientRectangle.Height - 1))
                 End Using
             End Using
