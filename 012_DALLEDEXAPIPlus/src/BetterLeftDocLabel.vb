@@ -125,8 +125,8 @@ Public Class BetterLeftDocLabel
                         If ShowBorder Then
                             ' Only the border is shifted right by TextPadding.Left; the text
                             ' is not. For example, with Left 4 and a display width of 80, the
-                            ' border starts at x 4 and is 79 wide.
-                            pevent.Graphics.DrawRectangle(oPen, New Rectangle(DisplayRectangle.X + meTextPadding.Left, DisplayRectangle.Y, DisplayRectangle.Width - 1, DisplayRectangle.Height - 1))
+                            ' border starts at x 4 and is 75 wide.
+                            pevent.Graphics.DrawRectangle(oPen, New Rectangle(DisplayRectangle.X + meTextPadding.Left, DisplayRectangle.Y, DisplayRectangle.Width - meTextPadding.Left - 1, DisplayRectangle.Height - 1))
                         End If
                     End Using
                 End Using
