@@ -107,36 +107,36 @@ Public Class BetterPanel
       ' Refresh repaints at once rather than waiting for the next paint message, so the hover
       ' colours follow the mouse without delay.
       Refresh()
-      MyBase.OnMouseEnter(eventargs)
     End If
+    MyBase.OnMouseEnter(eventargs)
   End Sub
 
   Protected Overrides Sub OnMouseLeave(ByVal eventargs As System.EventArgs)
     If mblnAllowActiveMode Then
       mButtonState = ButtonState.Normal
       Refresh()
-      MyBase.OnMouseLeave(eventargs)
     End If
+    MyBase.OnMouseLeave(eventargs)
   End Sub
 
   Protected Overrides Sub OnMouseMove(ByVal mevent As System.Windows.Forms.MouseEventArgs)
     If mblnAllowActiveMode Then
-      If mevent.X < Width And mevent.Y < Height And mevent.X > 0 And mevent.Y > 0 Then
+      If mevent.X < Width And mevent.Y < Height And mevent.X >= 0 And mevent.Y >= 0 Then
         mButtonState = ButtonState.Over
       Else
-        mButtonState = ButtonState.Over
+        mButtonState = ButtonState.Normal
       End If
       Refresh()
-      MyBase.OnMouseMove(mevent)
     End If
+    MyBase.OnMouseMove(mevent)
   End Sub
 
   Protected Overrides Sub OnMouseUp(ByVal mevent As System.Windows.Forms.MouseEventArgs)
     If mblnAllowActiveMode Then
       mButtonState = ButtonState.Over
       Refresh()
-      MyBase.OnMouseUp(mevent)
     End If
+    MyBase.OnMouseUp(mevent)
   End Sub
 
 #End Region
