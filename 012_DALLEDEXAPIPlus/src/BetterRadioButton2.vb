@@ -112,9 +112,8 @@ Public Class BetterRadioButton2
 
   Protected Overrides Sub OnMouseMove(ByVal mevent As System.Windows.Forms.MouseEventArgs)
     Dim moNewButtonState As ButtonState = ButtonState.Normal
-    ' The bounds test is strict, so column 0 and row 0 count as outside. Outside the client area
-    ' the state becomes Over, not Normal.
-    If mevent.X < Width And mevent.Y < Height And mevent.X > 0 And mevent.Y > 0 Then
+    ' Outside the client area the state becomes Normal.
+    If mevent.X < Width And mevent.Y < Height And mevent.X >= 0 And mevent.Y >= 0 Then
       If mevent.Button = MouseButtons.None Then
         moNewButtonState = ButtonState.Over
       Else
@@ -123,7 +122,7 @@ Public Class BetterRadioButton2
         moNewButtonState = ButtonState.Pushed
       End If
     Else
-      moNewButtonState = ButtonState.Over
+      moNewButtonState = ButtonState.Normal
     End If
 
     If Not mButtonState.Equals(moNewButtonState) Then
