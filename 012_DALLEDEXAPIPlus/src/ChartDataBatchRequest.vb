@@ -355,13 +355,15 @@ Friend Class ChartDataBatchRequest
                 For Each oContract As ContractSpec In moRequestContracts
 
                     ' Check the local cache
+                    Dim aoContractCachedDates As New List(Of DateRange)
                     If moLocalCache IsNot Nothing Then
                         ' Retrieve list of daterange that has been cached for the request parameters
-                        aoCachedDates = moLocalCache.RetrieveBatchDateRanges(oContract.ExchangeID, oContract.ContractID, sChartDataMarketId, menDataType, mdtSessionStartTime, mdtSessionEndTime, moRequestedDates)
+                        aoContractCachedDates = moLocalCache.RetrieveBatchDateRanges(oContract.ExchangeID, oContract.ContractID, sChartDataMarketId, menDataType, mdtSessionStartTime, mdtSessionEndTime, moRequestedDates)
+                        aoCachedDates.AddRange(aoContractCachedDates)
                     End If
 
                     ' Compute ranges of data that must be requested from the server
-                    Dim aoServerDates As List(Of DateRange) = ComputeServerRequestDateRange(aoCachedDates, oContract.ActiveDates, moRequestedDates)
+                    Dim aoServerDates As List(Of DateRange) = ComputeServerRequestDateRange(aoContractCachedDates, oContract.ActiveDates, moRequestedDates)
                     ' Send request for needed data
                     For Each oTradeDateRange As DateRange In aoServerDates
 
@@ -543,6 +545,7 @@ Friend Class ChartDataBatchRequest
             Else
                 Tracing.ErrorTrace("ChartDataBatchRequest.ProcessMessage(), Unable to request additional data.")
                 menStatus = ChartDataRequestStatus.Failed
+                Return
 
             End If
 
