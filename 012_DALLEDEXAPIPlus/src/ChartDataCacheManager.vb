@@ -399,13 +399,14 @@ Public Class ChartDataCacheManager
 
       Using _cm As SQLiteCommand = _cn.CreateCommand()
         'exchange_id STRING, generation STRING, PRIMARY KEY(exchange_id)
-        _cm.CommandText = "SELECT max(generation) FROM cache_generation"
+        _cm.CommandText = "SELECT generation FROM cache_generation"
 
         Using _dr As SQLiteDataReader = _cm.ExecuteReader()
           While _dr.Read()
             If Not _dr.IsDBNull(0) Then
               Dim genString As String = _dr.GetString(0)
-              dtMaxGen = Date.ParseExact(genString, "MM/dd/yyyy HH:mm:ss", CultureInfo.InvariantCulture)
+              Dim dtGen As DateTime = Date.ParseExact(genString, "MM/dd/yyyy HH:mm:ss", CultureInfo.InvariantCulture)
+              If dtGen > dtMaxGen Then dtMaxGen = dtGen
             End If
           End While
         End Using ' _dr
@@ -1085,6 +1086,7 @@ Public Class ChartDataCacheManager
       Tracing.ErrorTrace("ChartDataCacheManager.PurgeExpiredCacheGenerations(),  Error: {0}", ex)
     Finally
       tranCacheData.Dispose()
+      con.Dispose()
     End Try
 
   End Sub

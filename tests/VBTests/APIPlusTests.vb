@@ -76,6 +76,22 @@ Public Class APIPlusTests
         Assert.Equal("", oPlain.GetOldFormatID())
     End Sub
 
+    ''' <summary>The chart cache's newest exchange generation, which it sends the server, is the latest date, not the greatest month-first text.</summary>
+    <Fact>
+    Public Sub ChartDataCacheManager_MaxGenerationIsTheLatestOfTheExchanges()
+        Dim sFile As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString() & ".db")
+        Try
+            Dim oCache As New ChartDataCacheManager(sFile, ChartDataCacheManager.CacheMode.Enabled)
+            Dim oMsg As New MsgChartCacheGeneration With {.ExchangeGenerations = New List(Of MsgChartCacheGeneration.ExchangeGeneration)}
+            oMsg.ExchangeGenerations.Add(New MsgChartCacheGeneration.ExchangeGeneration With {.ExchangeID = "CME_Eq", .Generation = #12/15/2025 08:00:00#})
+            oMsg.ExchangeGenerations.Add(New MsgChartCacheGeneration.ExchangeGeneration With {.ExchangeID = "CME_Gr", .Generation = #1/10/2026 08:00:00#})
+            oCache.PurgeExpiredCacheGenerations(oMsg)
+            Assert.Equal(#1/10/2026 08:00:00#, oCache.RetrieveMaxCacheGeneration())
+        Finally
+            IO.File.Delete(sFile)
+        End Try
+    End Sub
+
     ''' <summary>The JSON server list (login/servers) read by ServerConfigurationClient into the API configuration.</summary>
     <Fact>
     Public Sub ServerConfigurationClient_LoadsTheJsonServerList()
