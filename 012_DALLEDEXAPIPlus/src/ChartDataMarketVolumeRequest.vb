@@ -156,13 +156,13 @@ Public Class ChartDataMarketVolumeRequest
                         End If
                     End If
                     ' All queued replies are drained in one pass. The first failing reply ends
-                    ' it, and because the status is then Failed, the outer loop ends too.
+                    ' the request as Failed.
                     While moResponseQueue.Count > 0
                         Dim loMsg As DALLEDEX.Messages.MsgChartContractData = DirectCast(moResponseQueue.Dequeue, DALLEDEX.Messages.MsgChartContractData)
                         If Not ProcessMessage(loMsg) Then
                             menStatus = ChartDataRequestStatus.Failed
-                            msFailMessage = "Request failed at the server."
-                            Exit While
+                            If String.IsNullOrEmpty(msFailMessage) Then msFailMessage = "Request failed at the server."
+                            Exit Sub
                         End If
                     End While
                     ' The request completes only when every ID sent has been answered. Only
