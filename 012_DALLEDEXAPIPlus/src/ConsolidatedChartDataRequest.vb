@@ -246,7 +246,7 @@ Public Class ConsolidatedChartDataRequest
                                 ' Process Messages
                                 If Not ProcessMessage(oMsg) Then
                                     menStatus = ChartDataRequestStatus.Failed
-                                    Exit While
+                                    Exit Sub
                                 End If
                             End While
                             ' Completed once every registered server ID has been removed by
@@ -263,9 +263,12 @@ Public Class ConsolidatedChartDataRequest
                 End If
             End SyncLock
         Catch ex As Exception
-            ' The exception is traced and not rethrown. The status is left as it stood, and
+            ' The exception is traced and not rethrown. A Pending status becomes Failed, and
             ' Finally still raises the event.
             Tracing.ErrorTrace("ConsolidatedChartDataRequest.ProcessRequest(), {0}, Error during processing: {1}", mRequestDescr, ex.ToString())
+            If menStatus = ChartDataRequestStatus.Pending Then
+                menStatus = ChartDataRequestStatus.Failed
+            End If
         Finally
             RemoveHandler moContract.Host.MarketData.ConsolidatedChartDataResponse, AddressOf MarketData_ConsolidatedChartDataResponse
             ' Covers sending, waiting and message processing, not just the server round trip.
