@@ -753,7 +753,7 @@ Public MustInherit Class Contract
                                                 If loProfile IsNot Nothing Then
                                                     loProfile.Config.LoadSettings(loXmlNode)
                                                     If AttachProfileConfigEx IsNot Nothing Then
-                                                        AttachProfileConfigEx.Invoke(Me, loProfile, loNextDay.Config.InitXML)
+                                                        AttachProfileConfigEx.Invoke(Me, loProfile, loProfile.Config.InitXML)
                                                     End If
                                                     loProfile.RefreshVolatilityCalculator()
                                                 End If
@@ -1663,7 +1663,7 @@ Public MustInherit Class Contract
         End If
         moAnalyzerSeriesPriorTradeDate = loNewAnalyzerSeriesPreviousDay
         If Not suppressevents Then
-            RaiseEvent ContractSeriesChanged(Me, New ContractSeriesChangedEventArgs(Me, ProfileUseType.Analyzer, lOldAnalyzerSeries, AnalyzerSeries))
+            RaiseEvent ContractSeriesChanged(Me, New ContractSeriesChangedEventArgs(Me, ProfileUseType.AnalyzerNextDate, lOldAnalyzerSeries, AnalyzerSeriesPriorTradeDate))
         End If
     End Sub
 
