@@ -109,6 +109,12 @@ Friend Class ContractRowData
         Else
             Me.ContractSort = contractsort
             Contract = contractsort.Contract
+            mblnIsOption = Contract.IsOption
+            meStrategyType = StrategyType.None
+            mdblStrategyGroup = GetStrategyGroup()
+            mstrStrategyGroupDisplay = GetStrategyGroupDisplay()
+            mstrExchangeDescription = Contract.Exchange.Display.ExchangeDescription
+            mstrContractDescription = Contract.Display.FullDetailedDescription
             If Contract.MarketListComplete Then
                 mstrMarketDescription = "Active"
             End If
@@ -157,7 +163,7 @@ Friend Class ContractRowData
     End Property
     ReadOnly Property FieldCount As Integer Implements IGridDataObject.FieldCount
         Get
-            Return 13
+            Return 14
         End Get
     End Property
     Public Sub UpdateData(ByVal dataobject As T4Grid.IGridDataObject) Implements T4Grid.IGridDataObject.UpdateData
