@@ -173,31 +173,37 @@ Public Class ContractDisplay
                                 " ContractDisplay=" & Settings.ContractDisplay.ToString())
             End If
 
-            ' This runs last because it calls Description(True) and FullDescription(True),
-            ' which return the values set above. The cached detailed text keeps the delayed
-            ' marker as it was when generated.
+            ' This runs last because it uses the values set above, with the delayed marker
+            ' added as Description(True) and FullDescription(True) would. The cached detailed
+            ' text keeps the delayed marker as it was when generated.
+            Dim lsShownDescription As String = msDescription
+            Dim lsShownFullDescription As String = msFullDescription
+            If Me.Exchange.MarketDataType = MarketDataType.Delayed Then
+                lsShownDescription = Chr(171) & msDescription
+                lsShownFullDescription = Chr(171) & msFullDescription
+            End If
             Select Case Settings.ContractDisplay
                 Case ContractDisplayMode.NoPrefix_NoZeros
                     ' ClearingCode is shown in the parentheses only when it differs from
                     ' ContractID, so the same code is not repeated.
                     If Not String.IsNullOrWhiteSpace(Me.Contract.ClearingCode) AndAlso Me.Contract.ClearingCode <> Me.Contract.ContractID Then
-                        msFullDetailedDescription = Me.Description(True) & " " & ResourceManager.GetResourceEnumString(Me.Contract.ContractType) & " (" & Me.FullDescription(True) & ", " & Me.Contract.ClearingCode.ToString & ")"
+                        msFullDetailedDescription = lsShownDescription & " " & ResourceManager.GetResourceEnumString(Me.Contract.ContractType) & " (" & lsShownFullDescription & ", " & Me.Contract.ClearingCode.ToString & ")"
                     Else
-                        msFullDetailedDescription = Me.Description(True) & " " & ResourceManager.GetResourceEnumString(Me.Contract.ContractType) & "(" & Me.FullDescription(True) & ")"
+                        msFullDetailedDescription = lsShownDescription & " " & ResourceManager.GetResourceEnumString(Me.Contract.ContractType) & "(" & lsShownFullDescription & ")"
                     End If
                 Case ContractDisplayMode.NoPrefix_AllZeros
                     If Not String.IsNullOrWhiteSpace(Me.Contract.ClearingCode) AndAlso Me.Contract.ClearingCode <> Me.Contract.ContractID Then
                         ' In this mode the short name already is the clearing code, so the
                         ' parentheses show ContractID instead.
-                        msFullDetailedDescription = Me.Description(True) & " " & ResourceManager.GetResourceEnumString(Me.Contract.ContractType) & " (" & Me.Contract.Display.FullDescription(True) & ", " & Me.Contract.ContractID & ")"
+                        msFullDetailedDescription = lsShownDescription & " " & ResourceManager.GetResourceEnumString(Me.Contract.ContractType) & " (" & lsShownFullDescription & ", " & Me.Contract.ContractID & ")"
                     Else
-                        msFullDetailedDescription = Me.Description(True) & " " & ResourceManager.GetResourceEnumString(Me.Contract.ContractType) & " (" & Me.FullDescription(True) & ")"
+                        msFullDetailedDescription = lsShownDescription & " " & ResourceManager.GetResourceEnumString(Me.Contract.ContractType) & " (" & lsShownFullDescription & ")"
                     End If
                 Case Else        'PREFIX_NOZEROS & PREFIX_ALLZEROS
                     If Not String.IsNullOrWhiteSpace(Me.Contract.ClearingCode) AndAlso Me.Contract.ClearingCode <> Me.Contract.ContractID Then
-                        msFullDetailedDescription = Me.Description(True) & " " & ResourceManager.GetResourceEnumString(Me.Contract.ContractType) & " (" & Me.Contract.ContractID & ", " & Me.Contract.ClearingCode & ")"
+                        msFullDetailedDescription = lsShownDescription & " " & ResourceManager.GetResourceEnumString(Me.Contract.ContractType) & " (" & Me.Contract.ContractID & ", " & Me.Contract.ClearingCode & ")"
                     Else
-                        msFullDetailedDescription = Me.Description(True) & " " & ResourceManager.GetResourceEnumString(Me.Contract.ContractType) & " (" & Me.Contract.ContractID & ")"
+                        msFullDetailedDescription = lsShownDescription & " " & ResourceManager.GetResourceEnumString(Me.Contract.ContractType) & " (" & Me.Contract.ContractID & ")"
                     End If
             End Select
 
