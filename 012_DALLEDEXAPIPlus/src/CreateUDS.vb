@@ -20,11 +20,11 @@ Public Class CreateUDS
         Public Delta As String = ""
 
         Public Sub New(ByVal poMarket As Market, ByVal penBuySell As BuySell, ByVal piVolume As Integer)
-            ' Only markets whose Type is 0 are accepted. Volume 0 passes, since only negatives are
-            ' rejected.
+            ' Only markets whose Type is 0 are accepted. Volume must be greater than zero, since the
+            ' side is carried by its sign once multiplied by BuySell.
             If poMarket.Type <> 0 Then Throw New Exception("Leg market must be a real exchange market")
             If penBuySell = BuySell.Undefined Then Throw New Exception("BuySell cannot be Undefined")
-            If piVolume < 0 Then Throw New Exception("Volume must be positive")
+            If piVolume <= 0 Then Throw New Exception("Volume must be positive")
             Market = poMarket
             BuySell = penBuySell
             Volume = piVolume
