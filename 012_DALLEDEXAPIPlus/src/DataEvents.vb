@@ -191,6 +191,7 @@ Public Class SeriesMessageInfo
         Try
             Dim sTempDoc As New XmlDocument
             For Each sTemp As ExpiryMessageInfo In Me
+                If String.IsNullOrWhiteSpace(sTemp.Data) Then Continue For
                 ' Each LoadXml replaces the document's contents, so any node kept from an
                 ' earlier pass is no longer part of sTempDoc.
                 sTempDoc.LoadXml(sTemp.Data)
@@ -222,6 +223,7 @@ Public Class SeriesMessageInfo
             Dim sList As New List(Of XmlNode)
             Dim sTempDoc As New XmlDocument
             For Each sTemp As ExpiryMessageInfo In Me
+                If String.IsNullOrWhiteSpace(sTemp.Data) Then Continue For
                 sTempDoc.LoadXml(sTemp.Data)
                 Dim sSettings As XmlNode = sTempDoc.SelectSingleNode("descendant-or-self::Profile")
                 If (sSettings IsNot Nothing) Then
@@ -253,8 +255,8 @@ Public Class SeriesMessageInfo
             Dim sTempDoc As New XmlDocument
             Dim sLastUpdate As New Nullable(Of DateTime)
             For Each sTemp As ExpiryMessageInfo In Me
-                sTempDoc.LoadXml(sTemp.Data)
-                If Not String.IsNullOrWhiteSpace(sTempDoc.OuterXml) Then
+                If Not String.IsNullOrWhiteSpace(sTemp.Data) Then
+                    sTempDoc.LoadXml(sTemp.Data)
 
                     Dim sSettings As XmlNode = sTempDoc.SelectSingleNode("descendant-or-self::KeyValues")
                     If (sSettings IsNot Nothing) AndAlso (sSettings.Attributes.Count > 0) Then

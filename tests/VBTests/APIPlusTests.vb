@@ -92,6 +92,17 @@ Public Class APIPlusTests
         End Try
     End Sub
 
+    ''' <summary>A stored series whose first expiry holds no data still reads the series, profile and key values of the expiries after it.</summary>
+    <Fact>
+    Public Sub SeriesMessageInfo_AnEmptyExpiryLeavesTheOtherExpiriesSettings()
+        Dim oInfo As New SeriesMessageInfo("S1", "STANDIN", MarketDataStorageType.User, "CME_EqOp", "ES", New List(Of MsgUserContractData.ExpiryItem) From {
+            New MsgUserContractData.ExpiryItem With {.ExpiryDate = 20270618, .Data = ""},
+            New MsgUserContractData.ExpiryItem With {.ExpiryDate = 20270917, .Data = "<ModelSeries Name=""Manual""><Profile Expiry=""20270917""><KeyValues Vol=""0.2""/></Profile></ModelSeries>"}})
+        Assert.Equal("Manual", oInfo.Name)
+        Assert.True(oInfo.HasProfileSettings)
+        Assert.Equal("0.2", oInfo.KeyValueSettings.Attributes("Vol").Value)
+    End Sub
+
     ''' <summary>The JSON server list (login/servers) read by ServerConfigurationClient into the API configuration.</summary>
     <Fact>
     Public Sub ServerConfigurationClient_LoadsTheJsonServerList()
