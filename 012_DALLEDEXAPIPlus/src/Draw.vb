@@ -652,12 +652,13 @@ Public Class Draw
     ''' </summary>
     Public Shared Function GetMonocromeImage(ByVal image As Image, ByVal color As Color, Optional ByVal targetmonocrome As Boolean = False) As Image
         Dim loRet As Image = Nothing
+        Dim bmpRet As Bitmap = Nothing
         Try
             If image IsNot Nothing Then
                 ' Copy the source image into a bitmap
                 Using bmp As Bitmap = New Bitmap(image)
                     ' Create the result bitmap
-                    Dim bmpRet As Bitmap = New Bitmap(bmp.Width, bmp.Height, image.PixelFormat)
+                    bmpRet = New Bitmap(bmp.Width, bmp.Height, bmp.PixelFormat)
                     ' Set pixels
                     Dim x As Integer = 0
                     Dim y As Integer = 0
@@ -692,6 +693,9 @@ Public Class Draw
                 End Using
             End If
         Catch ex As Exception
+            If loRet Is Nothing AndAlso bmpRet IsNot Nothing Then
+                bmpRet.Dispose()
+            End If
             ErrorTrace("Draw::GetGrayScaleImage Error: {0}", ex)
         End Try
         Return loRet
