@@ -701,7 +701,7 @@ Public Class NewsIndicatorValueList
 	End Function
 
 	Public Sub CopyTo(ByVal array As System.Array, ByVal index As Integer)
-		moSL.CopyTo(array, index)
+		moSL.Values.CopyTo(array, index)
 	End Sub
 
 	Public ReadOnly Property IsSynchronized() As Boolean
