@@ -178,6 +178,9 @@ Public Class ExchangeList
             ' discards it. The stored entry is used either way and gets the details from poEx.
             ' ExchangeUpdate is raised for new and existing exchanges alike.
             If oExchange.Type = MarketType.Real Then
+                RemoveHandler oExchange.ContractSeriesUpdate, AddressOf ContractSeriesUpdateHandler
+                RemoveHandler oExchange.ContractUserDataUpdate, AddressOf ContractUserDataUpdateHandler
+                RemoveHandler oExchange.ContractSeriesChanged, AddressOf ContractSeriesChangedHandler
                 AddHandler oExchange.ContractSeriesUpdate, AddressOf ContractSeriesUpdateHandler
                 AddHandler oExchange.ContractUserDataUpdate, AddressOf ContractUserDataUpdateHandler
                 AddHandler oExchange.ContractSeriesChanged, AddressOf ContractSeriesChangedHandler
@@ -202,6 +205,9 @@ Public Class ExchangeList
             ' As with the login entry, an existing exchange is kept. Only its description and
             ' disabled state are updated from this message.
             If oExchange.Type = MarketType.Real Then
+                RemoveHandler oExchange.ContractSeriesUpdate, AddressOf ContractSeriesUpdateHandler
+                RemoveHandler oExchange.ContractUserDataUpdate, AddressOf ContractUserDataUpdateHandler
+                RemoveHandler oExchange.ContractSeriesChanged, AddressOf ContractSeriesChangedHandler
                 AddHandler oExchange.ContractSeriesUpdate, AddressOf ContractSeriesUpdateHandler
                 AddHandler oExchange.ContractUserDataUpdate, AddressOf ContractUserDataUpdateHandler
                 AddHandler oExchange.ContractSeriesChanged, AddressOf ContractSeriesChangedHandler
