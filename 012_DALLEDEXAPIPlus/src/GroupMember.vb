@@ -28,7 +28,8 @@ Public Class GroupMember
             ' Assigning by key replaces an existing entry instead of throwing, so re-adding a
             ' pair is harmless. Neither ID may be Nothing, because the ContractFilter
             ' constructor trims both.
-            moDic(ContractFilter.Key(psExchangeID, psContractID)) = New ContractFilter(Host, psExchangeID, psContractID)
+            Dim loFilter As New ContractFilter(Host, psExchangeID, psContractID)
+            moDic(loFilter.Key) = loFilter
         End Sub
         Public Sub Add(poList As List(Of ContractFilter))
             For Each loFilter As ContractFilter In poList
