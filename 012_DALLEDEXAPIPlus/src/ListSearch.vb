@@ -133,7 +133,7 @@ Public Class ListSearch
     ''' </summary>
     Public Sub SetSelectedItem(ByVal item As ListItem, ByVal forcerecent As Boolean)
         If moItems.Contains(item) Then
-            moSelectedItem = item
+            moSelectedItem = moItems(moItems.IndexOf(item))
             If forcerecent Then
                 moSelectedItem.IsRecent = True
             End If
