@@ -86,10 +86,12 @@ Public Class ListSearchConfig
                 Search = XMLUtil.GetAttribute(olSearchNode, "Search", "")
                 Favorites = XMLUtil.GetAttribute(olSearchNode, "Favorites", "")
 
-                ' Only the exact text "True" sets the flag. Any other value leaves
-                ' FavoritesChecked as it was.
+                ' Only the exact text "True" sets the flag. Any other value clears
+                ' FavoritesChecked.
                 If XMLUtil.GetAttribute(olSearchNode, "FavoritesChecked", "False") = "True" Then
                     FavoritesChecked = True
+                Else
+                    FavoritesChecked = False
                 End If
 
                 Recents = XMLUtil.GetAttribute(olSearchNode, "Recents", "")
