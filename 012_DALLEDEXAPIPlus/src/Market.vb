@@ -522,9 +522,9 @@ Public MustInherit Class Market
     ' [2] Raise event than allows access to subscription buffer and levels if required
     If menDepthBuffer <> lenBuffer OrElse menDepthLevels <> lenLevels OrElse mbTradeFeed <> lbTradeFeed OrElse GetDepth.Mode = MarketMode.Rejected Then
       RaiseMarketCheckSubscription(lenBuffer, lenLevels)
-      ' A MarketCheckSubscription handler may change the buffer through ByRef, so the trade-feed
-      ' flag is worked out again from the converted value.
-      lbTradeFeed = GetBufferTradeFeed(lenBuffer)
+      ' A MarketCheckSubscription handler may raise the buffer through ByRef, so a trade feed its
+      ' new value needs is added to the one already asked for.
+      lbTradeFeed = GetBufferTradeFeed(lenBuffer) OrElse lbTradeFeed
     End If
 
     ' [3] Now see if we are already subscribed as we want, no action required if not altered above
@@ -694,7 +694,7 @@ Public MustInherit Class Market
       ' [4] Track market counts
       If menDepthBuffer = DepthBuffer.None AndAlso lbSubscribe Then
         moHost.Performance.IncrementMarketCount()
-      ElseIf menDepthBuffer <> DepthBuffer.None AndAlso lbSubscribe = False Then
+      ElseIf menDepthBuffer = DepthBuffer.None AndAlso lbSubscribe = False Then
         moHost.Performance.DecrementMarketCount()
       End If
 

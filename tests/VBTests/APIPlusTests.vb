@@ -259,6 +259,39 @@ Public Class APIPlusTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' A book with implied trades (Top_BookImplied_Trades) is the plain book plus the contract's trade feed: the
+    ''' market takes the trade feed, and keeps it when another listener of the market raises the book it needs.
+    ''' </summary>
+    <Fact>
+    Public Sub Host_ImpliedTradesBufferTakesTheContractTradeFeed()
+        Dim oServer = StartStandInServer()
+        Dim oHost As Host = Nothing
+        Try
+            Dim bLoggedIn As Boolean = False
+            oHost = New Host(APIServerType.Simulator, "APIPlusTests", Guid.NewGuid().ToString(), "STANDIN", "trader", "trade123")
+            AddHandler oHost.LoginSuccess, Sub() bLoggedIn = True
+            Assert.True(WaitFor(Function() bLoggedIn AndAlso oHost.MarketData.GetContract("CME_Eq", "ES") IsNot Nothing), "no login")
+            Dim oLoader As MarketLoader = oHost.MarketData.GetMarket("CME_Eq", "ES", "XCME_Eq ES (M27)", False)
+            Assert.True(WaitFor(Function() oLoader.Complete AndAlso oLoader.Market IsNot Nothing), "market not loaded")
+            Dim oMarket As Market = oLoader.Market
+            oMarket.DepthSubscribe(DepthBuffer.Top_BookImplied_Trades)
+            Assert.Equal(DepthBuffer.Top_Book_Trades, oMarket.DepthBuffer)
+            Assert.True(oMarket.TradeFeed, "no trade feed")
+            AddHandler oMarket.MarketCheckSubscription, AddressOf NeedsTheWholeBook
+            oMarket.DepthSubscribe(DepthBuffer.Top_BookImplied_Trades, DepthLevels.All)
+            Assert.Equal(DepthBuffer.Book_Trades, oMarket.DepthBuffer)
+            Assert.True(oMarket.TradeFeed, "trade feed dropped")
+        Finally
+            If oHost IsNot Nothing Then oHost.Dispose()
+            oServer.Dispose()
+        End Try
+    End Sub
+
+    Private Shared Sub NeedsTheWholeBook(ByVal poMarket As Market, ByRef penDepthBuffer As DepthBuffer, ByRef penDepthLevels As DepthLevels)
+        penDepthBuffer = poMarket.DepthSubscribeAtLeast(DepthBuffer.Book_Trades, penDepthBuffer)
+    End Sub
+
     <Fact>
     Public Sub Host_TwoFactorReplySentBeforeLogin_CompletesTheLogin()
         Dim oServer = StartStandInServer()
