@@ -327,8 +327,8 @@ Public Class MarketByOrder
 
     Public Overrides Function ToString() As String
         ' Each level renders as count/volume@price, one level per line.
-        Dim sBids As String = String.Join($"{Environment.NewLine}", Bids.Values.Reverse)
-        Dim sOffers As String = String.Join($"{Environment.NewLine}", Offers.Values)
+        Dim sBids As String = String.Join($"{Environment.NewLine}", Bids.OrderByDescending(Function(kv) kv.Key).Select(Function(kv) kv.Value))
+        Dim sOffers As String = String.Join($"{Environment.NewLine}", Offers.OrderBy(Function(kv) kv.Key).Select(Function(kv) kv.Value))
         Return $"[{Market.MarketID} {Mode} {Time}{Environment.NewLine}Bids: {sBids}{Environment.NewLine}Offers: {sOffers}{Environment.NewLine}]"
     End Function
 
