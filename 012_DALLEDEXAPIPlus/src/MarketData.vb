@@ -973,9 +973,9 @@ Public Class MarketData
                 iReloadedCount += oMarket.ResubscribeIfRejected()
 
                 ' This is checked after each market has resubscribed. Example: Depth 8,
-                ' MaxDepth 10. The loop continues while the reloaded total is 2 or less and
-                ' stops once it reaches 3.
-                If iReloadedCount + moSubscriptionCount.Depth > moSubscriptionCount.MaxDepth Then Exit For
+                ' MaxDepth 10. The loop continues while the reloaded total is 1 or less and
+                ' stops once it reaches 2.
+                If iReloadedCount + moSubscriptionCount.Depth >= moSubscriptionCount.MaxDepth Then Exit For
             Next
         End If
     End Sub
