@@ -22,6 +22,7 @@ Public Class MarketDataStreamingHost
     ''' </summary>
     Private mbShouldBeConnected As Boolean = False 'should we maintain the connection. thread reads this to know whether to disconnect from signalr
     Private moConnectionThread As Thread
+    Private mnConnectGeneration As Integer = 0 'incremented by Connect; a loop from an earlier Connect exits when it changes
     Private moHubConnection As HubConnection
 
     Private moPendingMessages As New ConcurrentQueue(Of Message) 'messages to be sent after connection
@@ -176,6 +177,7 @@ Public Class MarketDataStreamingHost
             moHubConnection = Nothing
         End Try
         mdtDisconnectedTime = DateTime.Now
+        Return Task.CompletedTask
     End Function
 
     ''' <summary>
@@ -228,7 +230,8 @@ Public Class MarketDataStreamingHost
     ''' </summary>
     Private Async Function OnConnectionThread() As Task
 
-        Do While mbShouldBeConnected
+        Dim nGeneration As Integer = Volatile.Read(mnConnectGeneration)
+        Do While mbShouldBeConnected AndAlso nGeneration = Volatile.Read(mnConnectGeneration)
             'establish a connection
             If mbShouldBeConnected AndAlso moHubConnection Is Nothing Then
                 ' A token is fetched before every new connection because the access token
@@ -245,7 +248,7 @@ Public Class MarketDataStreamingHost
 
             ' The flag is checked again because Disconnect may have cleared it while the
             ' connection was being awaited.
-            If Not mbShouldBeConnected Then Exit Do
+            If Not mbShouldBeConnected OrElse nGeneration <> Volatile.Read(mnConnectGeneration) Then Exit Do
 
             'wait for the connection to be established or 100ms
             Thread.Sleep(100) 'Sleep because its cleaner than relying on a comm center
@@ -411,6 +414,7 @@ Public Class MarketDataStreamingHost
         ' While the flag is set a second Connect does nothing, so only one connection loop
         ' runs.
         If mbShouldBeConnected = True Then Exit Sub
+        Interlocked.Increment(mnConnectGeneration)
         mbShouldBeConnected = True
 
         ' The loop itself runs on the thread pool via Task.Run, and this thread only starts
