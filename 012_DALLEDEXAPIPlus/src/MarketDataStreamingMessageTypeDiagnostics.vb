@@ -45,6 +45,7 @@ Public Class MarketDataStreamingMessageTypeDiagnostics
 
         ' Under concurrent first calls for the same type, ConcurrentDictionary may run this
         ' factory more than once and keep just one result.
+        Dim created As MessageTypeCounters = Nothing
         Dim mtc As MessageTypeCounters = _messageTypeCounters.GetOrAdd(messageTypeValue, Function(t)
                                                                                               Dim stats As New MessageTypeCounters
                                                                                               ' This value is used only in the display name.
@@ -72,8 +73,15 @@ Public Class MarketDataStreamingMessageTypeDiagnostics
                                                                                                                           .DisplayUnits = "Bytes"}
                                                                                               ' The counters capture stats, so they read the same
                                                                                               ' object that is stored in the dictionary.
+                                                                                              created = stats
                                                                                               Return stats
                                                                                           End Function)
+        ' Counters built by this call but not kept are unregistered from the source.
+        If created IsNot Nothing AndAlso created IsNot mtc Then
+            created.TotalMessagesCounter.Dispose()
+            created.MessageRateCounter.Dispose()
+            created.AverageSizeCounter.Dispose()
+        End If
 
         ' Total Messages
         Interlocked.Increment(mtc.TotalMessages)
