@@ -47,7 +47,7 @@ Public Class MarketDepthList
         ' This is a linear scan that returns the first line with an equal price, or Nothing
         ' when none matches.
         For Each loLine As MsgMarketDepthD.DepthLine In moList
-            If (loLine.Price.Equals(poPrice)) Then
+            If (loLine IsNot Nothing AndAlso loLine.Price.Equals(poPrice)) Then
                 Return New PriceVolume(moMarket, loLine.Price, loLine.Volume, loLine.NumOfOrders, mbImplied)
             End If
         Next
