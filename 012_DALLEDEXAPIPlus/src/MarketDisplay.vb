@@ -417,26 +417,26 @@ Public Class MarketDisplay
                 lbIsDailyStrip = False
                 If ldPrev.AddMonths(1) <> ldExpiry Then
                     lbIsMonthlyStrip = False
-                    Exit For
                 End If
                 If ldPrev.AddMonths(3) <> ldExpiry Then
                     lbIsQuarterlyStrip = False
-                    Exit For
                 End If
                 If ldPrev.AddMonths(6) <> ldExpiry Then
                     lbIsHalfYearly = False
-                    Exit For
                 End If
                 If ldPrev.AddMonths(12) <> ldExpiry Then
                     lbIsYearlyStrip = False
-                    Exit For
                 End If
             End If
             ldPrev = ldExpiry
         Next
         ' When no strip kind is left, the legs are described one by one instead.
         If (lbIsDailyStrip = False) AndAlso (lbIsMonthlyStrip = False) AndAlso (lbIsQuarterlyStrip = False) AndAlso (lbIsHalfYearly = False) AndAlso (lbIsYearlyStrip = False) Then
-            Return GetSimpleSpreadDescription()
+            Dim loLegs As New MarketDescriptionBuilder
+            For liLoop As Integer = piFirstLeg To piFirstLeg + piLegs - 1
+                loLegs.AddLeg(moMarket.Legs.Item(liLoop), loFirstLeg, moMarket.Contract)
+            Next
+            Return loLegs.Description
         End If
         Dim lo As New MarketDescriptionBuilder
         If (lbIsDailyStrip) Then
