@@ -122,9 +122,9 @@ Public Class MarketHighLow
 
     Public ReadOnly Property Range() As Price
         Get
-            If (moHighLow.Time.Ticks > 0) Then
+            If (moHighLow.Time.Ticks > 0) AndAlso moHighLow.HighPrice.HasValue AndAlso moHighLow.LowPrice.HasValue Then
                 ' The absolute difference makes the order of the prices irrelevant. A missing
-                ' high or low counts as the default value. For example, High 105 and Low 98
+                ' high or low gives the default value. For example, High 105 and Low 98
                 ' give 7.
                 Return Price.Abs(moHighLow.HighPrice.GetValueOrDefault - moHighLow.LowPrice.GetValueOrDefault)
             Else
