@@ -21,8 +21,14 @@ Public MustInherit Class MarketLegList
         End If
 
         Dim loLeg As MarketLeg = Me.Item(startindex)
+        If loLeg Is Nothing Then
+            Return -1
+        End If
         For loop1 As Integer = startindex + 1 To Me.Count - 1
             Dim loNext As MarketLeg = Me.Item(loop1)
+            If loNext Is Nothing Then
+                Return -1
+            End If
             If (loNext.Group <> loLeg.Group) Then
                 Return loop1
             End If
