@@ -190,7 +190,7 @@ Public Class MarketList
        (Me.StrategyType = DALLEDEX.StrategyType.Any OrElse Me.StrategyType = poMarket.StrategyType) Then
 
       If Me.ExpiredMarkets OrElse poMarket.DelistDate < Me.moHost.RemoteTime.Date Then
-        lbInFilter = Me.ExpiredMarkets AndAlso poMarket.DelistDate <= Me.moHost.RemoteTime.Date
+        lbInFilter = Me.ExpiredMarkets
       Else
         lbInFilter = True
       End If
