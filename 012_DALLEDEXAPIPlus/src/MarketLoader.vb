@@ -344,6 +344,7 @@ Public Class MarketLoaderSyncList
         ' The next Add starts it again.
         If moQueue.Count = 0 Then
             moTimer.Stop()
+            If Not moQueue.IsEmpty Then moTimer.Start()
         End If
 
     End Sub
