@@ -383,7 +383,7 @@ End Property
 
 Public ReadOnly Property NetChangeColor As Color
   Get
-    If Me.NetChange = 0 Then
+    If Not Me.NetChange.HasValue OrElse Me.NetChange = 0 Then
       Return Color.Black
     ElseIf Me.NetChange > 0 Then
       Return Theme.Instance.Styles.HighDisplay.FontColor
