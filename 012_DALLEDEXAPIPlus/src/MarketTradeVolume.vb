@@ -32,8 +32,8 @@ Public Class MarketTradeVolume
 			If (loYV Is Nothing) Then
 				Return Nothing
 			Else
-				' Each read builds a new item object; this class has no Equals override, so
-				' items compare by reference.
+				' Each read builds a new item object, so Contains and IndexOf compare items by
+				' value.
 				Return New MarketTradeVolumeItem(Me.Market, loYV)
 			End If
 		End Get
@@ -67,7 +67,7 @@ Public Class MarketTradeVolume
 
 	Public Overloads Function Contains(item As MarketTradeVolumeItem) As Boolean Implements IList(Of MarketTradeVolumeItem).Contains
 		For liIndex As Integer = 0 To (Me.Count - 1)
-			If (item.Equals(Me.Item(liIndex))) Then
+			If (SameItem(item, Me.Item(liIndex))) Then
 				Return True
 			End If
 		Next
@@ -94,11 +94,16 @@ Public Class MarketTradeVolume
 
 	Public Function IndexOf(item As MarketTradeVolumeItem) As Integer Implements IList(Of MarketTradeVolumeItem).IndexOf
 		For liIndex As Integer = 0 To (Me.Count - 1)
-			If (item.Equals(Me.Item(liIndex))) Then
+			If (SameItem(item, Me.Item(liIndex))) Then
 				Return liIndex
 			End If
 		Next
 		Return -1
+	End Function
+
+	Private Shared Function SameItem(poA As MarketTradeVolumeItem, poB As MarketTradeVolumeItem) As Boolean
+		If (poA Is Nothing) OrElse (poB Is Nothing) Then Return (poA Is poB)
+		Return (poA.Market Is poB.Market) AndAlso poA.Price.Equals(poB.Price) AndAlso (poA.Volume = poB.Volume) AndAlso (poA.Time = poB.Time)
 	End Function
 
 	Public Sub Insert(index As Integer, item As MarketTradeVolumeItem) Implements IList(Of MarketTradeVolumeItem).Insert
