@@ -182,10 +182,10 @@ Public MustInherit Class ModelSeriesBase
         Try
             If moModel IsNot Nothing Then moModel.Dispose()
             With moConfig
-                ' Year length handed to every model: 261 under Bus252, otherwise 365.
+                ' Year length handed to every model: 252 under Bus252, otherwise 365.
                 Dim dteyear As Integer = 365
                 If .DTECalcType = DaysToExpiryCalculationType.Bus252 Then
-                    dteyear = 261
+                    dteyear = 252
                 End If
                 Select Case .ModelType
                     Case ModelType.BlackScholesMerton

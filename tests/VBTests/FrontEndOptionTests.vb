@@ -592,6 +592,32 @@ Public Class FrontEndOptionTests
     End Sub
 
     ''' <summary>
+    ''' A series set to the business-day 252 count (DaysToExpiryCalculationType.Bus252) prices over a 252-day year:
+    ''' its model's year and its profiles' time in years (a 261-day year gave other theos).
+    ''' </summary>
+    <Fact>
+    Public Sub SeriesBus252_PricesOverA252DayYear()
+        Dim loES As Contract = Contract(FrontEndSession.Core, "CME_EqOp", "ES")
+        Dim loExpiry As ContractExpiry = Nothing
+        Dim loProfile As VolatilityProfileBase = Nothing
+        Assert.True(loES.Expiries.TryGetFirstExpiry(loExpiry) AndAlso loES.AutoSeries.TryGetProfile(loExpiry.ExpiryDate, loProfile))
+        Dim loConfig As SeriesConfig = loProfile.Series.Config
+        Try
+            FrontEndSession.OnUi(Sub()
+                                     loConfig.DTECalcType = DaysToExpiryCalculationType.Bus252
+                                     loConfig.RiskFreeRate = loConfig.RiskFreeRate
+                                 End Sub)
+            Assert.Equal(252, loProfile.Series.Model.DaysInYear)
+            Assert.Equal(loProfile.Model.GetTimeInDays().Value / 252, loProfile.Model.GetTimeInYears().Value, 9)
+        Finally
+            FrontEndSession.OnUi(Sub()
+                                     loConfig.DTECalcType = DaysToExpiryCalculationType.Default
+                                     loConfig.RiskFreeRate = loConfig.RiskFreeRate
+                                 End Sub)
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Windows > Options Sheet: OK in the expiry picker with no expiry chosen opens no sheet (the next sheet,
     ''' on the ES expiries, is the only one).
     ''' </summary>
