@@ -223,7 +223,7 @@ Public Class ModelSeriesManual
         ClearSaveRequired()
 
         Dim oSrcSeriesEx As IModelSettings = Nothing
-        Dim oSrcSeriesNode As Xml.XmlNode = Nothing
+        Dim oSrcSeriesNode As Xml.XmlNode = oRootDoc.CreateElement("ModelSeries")
         If DALLEDEX.APIPlus.Contract.AttachSeriesConfigEx IsNot Nothing AndAlso source.Config.TryGetConfigEx(oSrcSeriesEx) Then
           oSrcSeriesEx.SaveSettings(oSrcSeriesNode)
           DALLEDEX.APIPlus.Contract.AttachSeriesConfigEx.Invoke(Contract, Me, oSrcSeriesNode)
@@ -258,10 +258,10 @@ Public Class ModelSeriesManual
             oNewProfile.Config.LoadSettings(oToConfig)
 
             Dim oProfileEx As IModelSettings = Nothing
-            Dim oProfileExNode As Xml.XmlNode = Nothing
+            Dim oProfileExNode As Xml.XmlNode = oRootDoc.CreateElement("Profile")
             If DALLEDEX.APIPlus.Contract.AttachProfileConfigEx IsNot Nothing AndAlso oFromProfile.Config.TryGetConfigEx(oProfileEx) Then
               oProfileEx.SaveSettings(oProfileExNode)
-              DALLEDEX.APIPlus.Contract.AttachProfileConfigEx.Invoke(Contract, oNewProfile, oSrcSeriesNode) 'signalr hack so client def of ProfileConfigEx also created
+              DALLEDEX.APIPlus.Contract.AttachProfileConfigEx.Invoke(Contract, oNewProfile, oProfileExNode) 'signalr hack so client def of ProfileConfigEx also created
             End If
 
             Dim oKnots As New List(Of VolatilityItem)
