@@ -47,7 +47,7 @@ End Class
 ''' the catch then stops loading, keeping only the earlier entries.
 ''' </summary>
 Public Class MultiIcon
-    Private Shared moStream As IO.Stream
+    Private moStream As IO.Stream
     Private moHeader As IconHeader
     Private moIconList As New SortedList(Of Integer, IconEntry)
 
