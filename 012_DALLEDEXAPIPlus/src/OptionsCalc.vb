@@ -77,7 +77,7 @@ Public Class OptionsCalc
                 marketsettlement = market.Reference.GetSettlement
                 markettrade = market.Reference.GetTrade
             End If
-            If pricescope = FuturesPriceCalculationScopeType.StaticPrice AndAlso marketdepth.Market.UserStaticPrice.HasValue Then
+            If pricescope = FuturesPriceCalculationScopeType.StaticPrice AndAlso Not marketdepth Is Nothing AndAlso marketdepth.Market.UserStaticPrice.HasValue Then
                 retval = Price.ToCash(marketdepth.Market, marketdepth.Market.UserStaticPrice)
             End If
             If Not retval.HasValue Then
