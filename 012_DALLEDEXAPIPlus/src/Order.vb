@@ -638,9 +638,9 @@ Public MustInherit Class Order
                         lstrFirstDescriptor = ResourceManager.GetResourceString(GetType(Order), "Working") & ", " & ResourceManager.GetResourceEnumString([peChange])
                         lstrSecondDescriptor = pstrStatusDetail
                 End Select
-                ' Runs after the change text is chosen, for any change. A working order that has
-                ' any fill is always marked as partially filled.
-                If piTotalFillVolume > 0 Then lstrFirstDescriptor = lstrFirstDescriptor & ", " & ResourceManager.GetResourceString(GetType(Order), "Partial Fill")
+                ' Runs after the change text is chosen, for any mapped change. A working order that
+                ' has any fill and mapped text is marked as partially filled.
+                If piTotalFillVolume > 0 AndAlso lstrFirstDescriptor <> "" Then lstrFirstDescriptor = lstrFirstDescriptor & ", " & ResourceManager.GetResourceString(GetType(Order), "Partial Fill")
 
             Case OrderStatus.Submitting
                 Select Case peChange
