@@ -454,7 +454,7 @@ Public Class OrderDisplay
                     If moOrder.PriceType = DALLEDEX.PriceType.StopLimit Then
                         Return String.Format("{0}:{1} {2}:{3}", ResourceManager.GetResourceString(GetType(PriceType), "S"), CurrentStopPrice, ResourceManager.GetResourceString(GetType(PriceType), "L"), CurrentLimitPrice)
                     Else
-                        Return String.Format("{0}:{1} {2}:{3}", ResourceManager.GetResourceString(GetType(PriceType), "S"), CurrentStopPrice, ResourceManager.GetResourceString(GetType(PriceType), "L"), CurrentLimitPrice)
+                        Return String.Format("{0}:{1}", ResourceManager.GetResourceString(GetType(PriceType), "S"), CurrentStopPrice)
                     End If
                 ElseIf moOrder.IsLimit Then
 
