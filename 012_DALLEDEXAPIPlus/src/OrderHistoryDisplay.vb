@@ -263,9 +263,9 @@ Public Class OrderHistoryDisplay
 
   Public ReadOnly Property TrailPrice As String
     Get
-      ' A trail price is shown only for Market price types. Any other price type gives "" even
+      ' A trail price is shown only for non-Market price types. A Market price type gives "" even
       ' when the entry carries a trail value.
-      If moOrderHistory.PriceType = DALLEDEX.PriceType.Market Then
+      If moOrderHistory.PriceType <> DALLEDEX.PriceType.Market Then
         Return Price.ToDisplay(moOrderHistory.Order.Market, moOrderHistory.TrailPrice)
       End If
       Return ""
@@ -325,7 +325,7 @@ Public Class OrderHistoryDisplay
   Public ReadOnly Property Summary_OrderType As String
     Get
       ' The limit, stop and trail arguments are the formatted display strings from this class, not
-      ' raw prices. A non-Market order therefore passes "" as its trail.
+      ' raw prices. A Market order therefore passes "" as its trail.
       Return Order.GetOrderTypeSummary(moOrderHistory.PriceType,
                                        moOrderHistory.TimeType,
                                        CurrentLimitPrice,
