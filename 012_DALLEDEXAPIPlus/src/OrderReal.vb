@@ -795,9 +795,7 @@ Public Class OrderReal
           moUpdateMessage.PriceType = PriceType.Market
         Case PriceType.StopLimit
           moUpdateMessage.PriceType = PriceType.Limit
-          ' The stop price is moved into the limit price and the stop is cleared. The order must
-          ' stay in this order, or the stop value is lost before it is copied.
-          moUpdateMessage.CurrentLimitPrice = moUpdateMessage.CurrentStopPrice
+          ' The order keeps its own limit price and the stop is cleared.
           moUpdateMessage.CurrentStopPrice = Nothing
         Case PriceType.MarketLimit
           moUpdateMessage.PriceType = PriceType.Limit
@@ -861,6 +859,7 @@ Public Class OrderReal
         TradesByTradeDate(loTradeLegReal.TradeDate) = loTradeDate
       End If
       loTradeDate.AddLeg(loTradeLegReal)
+      loTradeDate.Update()
 
       RaiseOrderFillLeg(loTradeLegReal)
       If goSwitchTrace.TraceInfo Then Trace.WriteLine("OrderReal::ProcessOrderTradeLeg " & poMessage.UniqueID, "T4APIPlus")

@@ -292,6 +292,49 @@ Public Class APIPlusTests
         penDepthBuffer = poMarket.DepthSubscribeAtLeast(DepthBuffer.Book_Trades, penDepthBuffer)
     End Sub
 
+    ''' <summary>A stop-limit order that triggers and fills keeps its own limit price, not its stop's.</summary>
+    <Fact>
+    Public Sub Host_StopLimitOrderFills_KeepsItsLimitPrice()
+        Dim oServer = StartStandInServer()
+        Dim oHost As Host = Nothing
+        Try
+            Dim bLoggedIn As Boolean = False
+            oHost = New Host(APIServerType.Simulator, "APIPlusTests", Guid.NewGuid().ToString(), "STANDIN", "trader", "trade123")
+            AddHandler oHost.LoginSuccess, Sub() bLoggedIn = True
+            Assert.True(WaitFor(Function() bLoggedIn AndAlso oHost.MarketData.GetContract("CME_Eq", "ES") IsNot Nothing), "no login")
+            Assert.True(WaitFor(Function() oHost.AccountData.Accounts("00000000-0000-0000-0000-000000001001") IsNot Nothing AndAlso oHost.AccountData.Accounts("00000000-0000-0000-0000-000000001001").Complete), "account not complete")
+            Dim oAccount As Account = oHost.AccountData.Accounts("00000000-0000-0000-0000-000000001001")
+            Dim oLoader As MarketLoader = oHost.MarketData.GetMarket("CME_Eq", "ES", "XCME_Eq ES (M27)", False)
+            Assert.True(WaitFor(Function() oLoader.Complete AndAlso oLoader.Market IsNot Nothing), "market not loaded")
+            Dim oMarket As Market = oLoader.Market
+            Dim oDepth As MarketDepth = Nothing
+            AddHandler oMarket.MarketDepthUpdate, Sub(m, d) oDepth = d
+            oMarket.DepthSubscribe(DepthBuffer.Book_Trades, DepthLevels.All)
+            Assert.True(WaitFor(Function() oDepth IsNot Nothing AndAlso oDepth.Offers.Count > 0), "no book")
+
+            ' A buy stop at the offer triggers at once and fills there, under its limit two ticks higher.
+            Dim oOrder As Order = Nothing
+            Dim bFilled As Boolean = False
+            AddHandler oAccount.OrderAdded, Sub(a, p, orders)
+                                                For Each o As Order In orders
+                                                    oOrder = o
+                                                Next
+                                            End Sub
+            AddHandler oAccount.OrderFill, Sub(a, p, o, t) bFilled = True
+            Dim oStop As Price = oDepth.Offers.GetByIndex(0).Price.Value
+            Dim oLimit As Price = oStop.AddIncrements(oMarket, 2)
+            Dim oSubmit As OrderSubmit = oHost.AccountData.OrderSubmit(OrderSource.Unknown)
+            oSubmit.Add(oAccount, oMarket, BuySell.Buy, PriceType.StopLimit, TimeType.Normal, 1, oLimit, oStop)
+            Assert.Equal(OrderSendResult.Success, oSubmit.Submit())
+            Assert.True(WaitFor(Function() bFilled), "no fill")
+            Assert.Equal(PriceType.Limit, oOrder.PriceType)
+            Assert.Equal(oLimit, oOrder.CurrentLimitPrice.Value)
+        Finally
+            If oHost IsNot Nothing Then oHost.Dispose()
+            oServer.Dispose()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub Host_TwoFactorReplySentBeforeLogin_CompletesTheLogin()
         Dim oServer = StartStandInServer()
