@@ -114,6 +114,7 @@ Public Class OrderRevise
             For i = 0 To moHA.Count - 1
                 roOrderReviseAction = CType(moHA.Item(i), OrderReviseAction)
                 roOrderReviseAction.BeginPriceChecking()
+                UnregisterOrderReviseAction(roOrderReviseAction)
                 RegisterOrderReviseAction(roOrderReviseAction)
             Next
         End If
@@ -458,6 +459,9 @@ Public Class OrderRevise
     End Function
     Public Sub Clear()
         mbChanged = True
+        For Each roOrderReviseAction As OrderReviseAction In Me
+            UnregisterOrderReviseAction(roOrderReviseAction)
+        Next
         moHA.Clear()
     End Sub
     Public Sub CopyTo(ByVal array As System.Array, ByVal index As Integer) Implements ICollection.CopyTo
