@@ -645,6 +645,7 @@ Public Class OrderSubmit
            If poSubmitAction Is Nothing OrElse moCol.Contains(poSubmitAction) Then Return
            moCol.Add(poSubmitAction)
            RegisterOrderSubmitAction(poSubmitAction)
+           mbChanged = True
        End Sub
 
        ''' <summary>
@@ -742,6 +743,9 @@ Public Class OrderSubmit
 #Region " Clear "
        Public Sub Clear()
            mbChanged = True
+           For i As Integer = 0 To moCol.Count - 1
+               UnregisterOrderSubmitAction(CType(moCol(i), OrderSubmitAction))
+           Next
            moCol.Clear()
        End Sub
 #End Region
