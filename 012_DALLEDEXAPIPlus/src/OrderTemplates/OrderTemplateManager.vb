@@ -260,9 +260,9 @@ Public NotInheritable Class OrderTemplateManager
                             End If
                         Next
 
+                        template = pomanager
+                        blnReturn = True
                     End If
-                    template = pomanager
-                    blnReturn = True
 
                 End If
 
@@ -343,10 +343,15 @@ Public NotInheritable Class OrderTemplateManager
         Dim blnReturn As Boolean = False
         Try
             If template IsNot Nothing AndAlso node IsNot Nothing Then
-                ' System templates save only their settings and UniqueID. No Leg nodes are
+                ' System templates save only their settings, UniqueID and TemplateType. No Leg nodes are
                 ' written.
                 ConfigUtil.SaveConfigSettings(template, node, False, False, moConfigContext, True)
                 XMLUtil.SaveAttribute(node, "UniqueID", template.UniqueID)
+                If template Is moSystemTemplates.ReversePositionTemplate Then
+                    XMLUtil.SaveAttribute(node, "TemplateType", OrderTemplateType.ReversePosition.ToString())
+                ElseIf template Is moSystemTemplates.FlattenPositionTemplate Then
+                    XMLUtil.SaveAttribute(node, "TemplateType", OrderTemplateType.FlattenPosition.ToString())
+                End If
                 blnReturn = True
             End If
         Catch ex As Exception
