@@ -72,19 +72,17 @@ Namespace OrderTemplates.Templates
                     Dim n As Integer
                     Dim count As Integer = 0
                     Do Until Me.IsNameUnique(templates, sreturn) OrElse count > 1000
-                        If sreturn Like "*(*)*" Then
-                            Dim index = sreturn.IndexOf("(")
-                            Dim end_ = sreturn.IndexOf(")")
+                        If sreturn Like "* (*)" Then
+                            Dim index = sreturn.LastIndexOf(" (") + 1
+                            Dim end_ = sreturn.Length - 1
                             Dim len = end_ - index
-                            ' This reads the text between the first "(" and the first ")". If it
+                            ' This reads the text between the last " (" and the closing ")". If it
                             ' is not a number, TryParse leaves n at 0, so the suffix restarts at
                             ' 1.
                             Dim ns = sreturn.Substring(index + 1, len - 1)
                             Integer.TryParse(ns, n)
                             n += 1
-                            ' Drops the space before "(" along with the old suffix. For a name
-                            ' starting with "(", index - 1 is negative and Remove throws. The
-                            ' catch then returns the candidate built so far.
+                            ' Drops the space before "(" along with the old suffix.
                             Dim s = sreturn.Remove(index - 1)
                             sreturn = String.Format("{0} ({1})", s, n)
                         Else
@@ -197,7 +195,7 @@ Namespace OrderTemplates.Templates
         Public Shared Function IsValidName(ByVal value As String) As Boolean
             Dim bok = True
             Try
-                If value.Length = 0 Then bok = False
+                If String.IsNullOrEmpty(value) Then Return False
                 For Each ch As Char In value
                     If Char.IsLetterOrDigit(ch) OrElse Char.IsWhiteSpace(ch) OrElse "_-()".Contains(ch.ToString) Then
                     Else
