@@ -161,7 +161,7 @@ Public MustInherit Class Orderbook
     Public Sub LoadChecked(ByVal owner As Control, ByVal opendialog As OpenFileDialog)
 
         Dim loCursor As Cursor = Nothing
-        Dim loFile As StreamReader
+        Dim loFile As StreamReader = Nothing
         Dim loOrder As Order
         Dim lsLine As String
         Dim laFields() As String
@@ -238,6 +238,8 @@ Public MustInherit Class Orderbook
                             loFile.Close()
                         Catch ex As Exception
                             TraceException(TraceLevel.Error, ex, "", "")
+                        Finally
+                            If Not loFile Is Nothing Then loFile.Close()
                         End Try
                     End If
                 End If
