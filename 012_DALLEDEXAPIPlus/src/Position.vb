@@ -815,12 +815,12 @@ Public MustInherit Class Position
     End Sub
 
     ''' <summary>
-    ''' Only a change in the Trades buffer triggers a recalculation here; updates to bid or
-    ''' offer alone do not.
+    ''' A change in the Trades buffer or the level 2 (bid or offer) buffer triggers a
+    ''' recalculation here.
     ''' </summary>
     Private Sub moMarket_MarketDepthUpdate(ByVal poMarket As Market, ByVal poDepth As MarketDepth) Handles moMarket.MarketDepthUpdate
         If ((mbCalcUPL) AndAlso (Me.Complete())) Then
-            If (moMarket.IsDepthBufferSet(DepthBuffer.Trades, poDepth.ChangeBuffer)) Then
+            If (moMarket.IsDepthBufferSet(DepthBuffer.Trades, poDepth.ChangeBuffer)) OrElse (moMarket.IsDepthBufferSet(DepthBuffer.Level2Only, poDepth.ChangeBuffer)) Then
                 If (Me.PrevNet = 0) AndAlso (Me.DayNet = 0) AndAlso (Me.mdecUPL = 0) AndAlso (Me.mdecUPLT = 0) AndAlso (Me.mdecDayUPL = 0) AndAlso (Me.mdecDayUPLT = 0) Then
                     'do nothing
                 Else
@@ -1127,8 +1127,10 @@ Public MustInherit Class Position
             If (Display.AverageOvernightPrice.HasValue AndAlso Me.OvernightPosition <> 0) AndAlso loMarketSet.Price.HasValue Then
                 ' Example: held settlement 102, previous settlement 100 and an overnight
                 ' position of 3 give the cash of 2 points times 3.
-                laskPrevDayTheo = (laskCurSettlement - laskPrevSettlement) * Me.OvernightPosition
-                ldecUPLPrevDayHeldSettleSettle = laskPrevDayTheo.ToCash(moMarket)
+                If loMarketSet.HeldPrice.HasValue Then
+                    laskPrevDayTheo = (laskCurSettlement - laskPrevSettlement) * Me.OvernightPosition
+                    ldecUPLPrevDayHeldSettleSettle = laskPrevDayTheo.ToCash(moMarket)
+                End If
 
                 If laskMid.HasValue Then
                     laskPrevDayPrice = ((laskMid.Value - Display.AverageOvernightPrice.Value) * Me.OvernightPosition)
@@ -1138,8 +1140,10 @@ Public MustInherit Class Position
 
 
             If Display.AverageDayPrice.HasValue AndAlso Me.DayNet <> 0 Then
-                laskCurDayTheo = (laskCurSettlement - Display.AverageDayPrice.Value) * Me.DayNet
-                ldecUPLCurDayHeldSettle = laskCurDayTheo.ToCash(moMarket)
+                If loMarketSet.HeldPrice.HasValue Then
+                    laskCurDayTheo = (laskCurSettlement - Display.AverageDayPrice.Value) * Me.DayNet
+                    ldecUPLCurDayHeldSettle = laskCurDayTheo.ToCash(moMarket)
+                End If
 
                 If laskMid.HasValue Then
                     laskCurDayPrice = ((laskMid.Value - Display.AverageDayPrice.Value) * Me.DayNet)
