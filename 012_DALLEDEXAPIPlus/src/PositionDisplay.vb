@@ -200,10 +200,10 @@ Public Class PositionDisplay
                     ' Example: day buy fills totaling 200 and day sell fills totaling 105 with
                     ' a day net of 1 give 95. A day net of 0 returns Nothing here and does not
                     ' fall through to the all-fills average.
-                    Return If(moPosition.DayNet <> 0, (moPosition.DayTotalBuyFillPrice - moPosition.DayTotalSellFillPrice) / moPosition.DayNet, Nothing)
+                    Return If(moPosition.DayNet <> 0, (moPosition.DayTotalBuyFillPrice - moPosition.DayTotalSellFillPrice) / moPosition.DayNet, CType(Nothing, Price?))
             End Select
             ' Any other setting uses all fills divided by net, and a net of 0 returns Nothing.
-            Return If(moPosition.Net <> 0, (moPosition.TotalBuyFillPrice - moPosition.TotalSellFillPrice) / moPosition.Net, Nothing)
+            Return If(moPosition.Net <> 0, (moPosition.TotalBuyFillPrice - moPosition.TotalSellFillPrice) / moPosition.Net, CType(Nothing, Price?))
         End Get
     End Property
 
