@@ -280,7 +280,11 @@ Public Class PositionGroup
             moHash.Add(poPosition.Account.AccountID, poPosition)
             AddHandlers(poPosition)
             UpdateGroup()
-            RaisePositionComplete()
+            Dim lbComplete As Boolean = True
+            For Each loPos As Position In moHash.Values
+                If Not loPos.Complete Then lbComplete = False
+            Next
+            If lbComplete Then RaisePositionComplete()
         End If
     End Sub
 
@@ -431,9 +435,8 @@ Public Class PositionGroup
         Next
         If lbComplete Then
             ' Once the last member reports complete, the group is rebuilt from scratch, picking up
-            ' orders and sums afresh.
+            ' orders and sums afresh. Init raises PositionComplete once every member is complete.
             Init()
-            RaisePositionComplete()
         End If
     End Sub
 
