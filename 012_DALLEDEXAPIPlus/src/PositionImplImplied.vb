@@ -23,6 +23,10 @@ Public Class PositionImplImplied
   ''' </summary>
   Private ReadOnly moLegPositions As New List(Of Position)
   ''' <summary>
+  ''' The market leg of each entry in moLegPositions, at the same index.
+  ''' </summary>
+  Private ReadOnly moLegs As New List(Of MarketLeg)
+  ''' <summary>
   ''' Stays at the zero price set in the constructor; nothing in this class assigns it again.
   ''' </summary>
   Private moAverageOpenPrice As Price
@@ -49,6 +53,7 @@ Public Class PositionImplImplied
         Dim oPosn As Position = moPosition.Account.Positions.Item(oLeg.Market)
         If oPosn IsNot Nothing Then
           moLegPositions.Add(oPosn)
+          moLegs.Add(oLeg)
           ' These subscriptions are the only way this position is recalculated after Init.
           ' Dispose must remove the same handlers.
           AddHandler oPosn.PositionComplete, AddressOf LegPositionComplete
@@ -156,23 +161,23 @@ Public Class PositionImplImplied
       For leg As Integer = 0 To moLegPositions.Count - 1
         ' Example: leg volumes +1 and -1 with leg nets +2 and -3 give whole units 2 and 3. The
         ' minimum is 2, from leg 0.
-        Dim iLegAbsNet As Integer = CType(Math.Abs(moLegPositions(leg).Net / moPosition.Market.Legs(leg).Volume), Integer)
+        Dim iLegAbsNet As Integer = CType(Math.Abs(moLegPositions(leg).Net \ moLegs(leg).Volume), Integer)
         If iLegAbsNet < iImpliedMin Then
           iImpliedMin = iLegAbsNet
           iImpliedIndex = leg
         End If
       Next leg
-      ' The result takes the sign of the net of the leg that gave the minimum. On a tie, the
-      ' first such leg is used.
+      ' The result takes the sign of net divided by volume for the leg that gave the minimum. On
+      ' a tie, the first such leg is used.
       If moLegPositions.Count > 0 AndAlso iImpliedIndex <> -1 Then
-        If moLegPositions(iImpliedIndex).Net < 0 Then
+        If Math.Sign(moLegPositions(iImpliedIndex).Net) * Math.Sign(moLegs(iImpliedIndex).Volume) < 0 Then
           iImpliedMin *= -1
         End If
       End If
       Dim iNonMatchingLegCount As Integer = 0
       For leg As Integer = 0 To moLegPositions.Count - 1
         ' A flat leg has sign 0 and so always counts as non-matching.
-        If Math.Sign(moPosition.Market.Legs(leg).Volume) <> Math.Sign(moLegPositions(leg).Net) Then
+        If Math.Sign(moLegs(leg).Volume) <> Math.Sign(moLegPositions(leg).Net) Then
           iNonMatchingLegCount += 1
         End If
       Next leg
@@ -204,20 +209,20 @@ Public Class PositionImplImplied
       Dim iImpliedIndex As Integer = -1
 
       For leg As Integer = 0 To moLegPositions.Count - 1
-        Dim iLegAbsNet As Integer = CType(Math.Abs(moLegPositions(leg).DayNet / moPosition.Market.Legs(leg).Volume), Integer)
+        Dim iLegAbsNet As Integer = CType(Math.Abs(moLegPositions(leg).DayNet \ moLegs(leg).Volume), Integer)
         If iLegAbsNet < iImpliedMin Then
           iImpliedMin = iLegAbsNet
           iImpliedIndex = leg
         End If
       Next leg
       If moLegPositions.Count > 0 AndAlso iImpliedIndex <> -1 Then
-        If moLegPositions(iImpliedIndex).DayNet < 0 Then
+        If Math.Sign(moLegPositions(iImpliedIndex).DayNet) * Math.Sign(moLegs(iImpliedIndex).Volume) < 0 Then
           iImpliedMin *= -1
         End If
       End If
       Dim iNonMatchingLegCount As Integer = 0
       For leg As Integer = 0 To moLegPositions.Count - 1
-        If Math.Sign(moPosition.Market.Legs(leg).Volume) <> Math.Sign(moLegPositions(leg).DayNet) Then
+        If Math.Sign(moLegs(leg).Volume) <> Math.Sign(moLegPositions(leg).DayNet) Then
           iNonMatchingLegCount += 1
         End If
       Next leg
@@ -383,7 +388,7 @@ Public Class PositionImplImplied
         ' 3) = 3.
         For iLegNumber As Integer = 0 To moLegPositions.Count - 1
           Dim oLegPosition As Position = moLegPositions(iLegNumber)
-          Dim oLeg As MarketLeg = moPosition.Market.Legs(iLegNumber)
+          Dim oLeg As MarketLeg = moLegs(iLegNumber)
           Dim iAbsVolume As Integer = Math.Abs(oLeg.Volume)
 
           If iLegNumber = 0 Then
@@ -529,11 +534,11 @@ Public Class PositionImplImplied
       For i As Integer = 0 To moLegPositions.Count - 1
         ' Takes the largest exposure, in spread units, over all legs. Every leg must equal it
         ' below.
-        iImpExposed = Math.Max(iImpExposed, Math.Abs(moLegPositions(i).Buys - moLegPositions(i).Sells) / Math.Abs(moPosition.Market.Legs(i).Volume))
+        iImpExposed = Math.Max(iImpExposed, Math.Abs(moLegPositions(i).Buys - moLegPositions(i).Sells) / Math.Abs(moLegs(i).Volume))
       Next i
 
       For i As Integer = 0 To moLegPositions.Count - 1
-        Dim iLegVolume As Integer = moPosition.Market.Legs(i).Volume
+        Dim iLegVolume As Integer = moLegs(i).Volume
         Dim iLegBuySell As Integer = moLegPositions(i).Buys - moLegPositions(i).Sells
         ' A flat leg fails here whenever another leg is not flat.
         If Math.Abs(iLegBuySell) < Math.Abs(iLegVolume) Then
