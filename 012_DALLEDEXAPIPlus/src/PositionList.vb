@@ -60,7 +60,9 @@ Public MustInherit Class PositionList
             ' the stored one.
             If moHash.TryGetValue(poMarket.MarketID, loPosition) = False Then
                 loPosition = CreatePosition(poMarket)
-                moHash(poMarket.MarketID) = loPosition
+                ' Of two threads creating the same market's position, only the one that stores it
+                ' sets it up; the other returns the stored one.
+                If Not moHash.TryAdd(poMarket.MarketID, loPosition) Then Return moHash(poMarket.MarketID)
                 ' Callers pass False when they create several positions and initialise them
                 ' afterwards, as PositionListGroup does.
                 If pbInit Then
