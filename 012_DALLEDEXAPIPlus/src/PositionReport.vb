@@ -101,6 +101,7 @@ Public Class PositionReport
             moTradeReports.Clear()
             moOpenLongTrades.Clear()
             moOpenShortTrades.Clear()
+            ClearStats()
 
             ' Get sorted list of trades
             Dim moSortTrades As ArrayList = GetSortedTrades()
