@@ -198,7 +198,12 @@ Public Class PositionTimeActOrders
 			Try
 				loActOrders = CreateTimeActOrders(poOrder.Activation.SubmitTime)
 				loActOrders.Update(poOrder)
-				moOrders.Add(loActOrders, poOrder.UniqueID)
+				If poOrder.Status = OrderStatus.Held Then
+					moOrders.Add(loActOrders, poOrder.UniqueID)
+				Else
+					CheckTimeIntervalNeeded(loActOrders)
+					loActOrders = Nothing
+				End If
 			Catch ex As Exception
 				Trace.WriteLine("PositionTimeActOrders::AddOrder Error: " & ex.ToString, "Error")
 			End Try
@@ -741,6 +746,7 @@ Public Class PositionTimeActOrders
 						miSellVolume += poOrder.WorkingVolume
 						moSells.Add(New TimeActOrder(poOrder, mDate), poOrder.UniqueID)
 					End If
+					Update = True
 				End If
 			End If
 
@@ -764,12 +770,16 @@ Public Class PositionTimeActOrders
 				If liVolume <> 0 Then
 					If poOrder.BuySell = BuySell.Buy Then
 						miBuyVolume += liVolume
-						moBuys.Remove(poOrder.UniqueID)
 					Else
 						miSellVolume += liVolume
-						moSells.Remove(poOrder.UniqueID)
 					End If
 
+				End If
+
+				If poOrder.BuySell = BuySell.Buy Then
+					moBuys.Remove(poOrder.UniqueID)
+				Else
+					moSells.Remove(poOrder.UniqueID)
 				End If
 
 			End If
