@@ -62,12 +62,12 @@ Public Class PositionWorkingAndHeldOrderSnapshot
     End Property
 
     ''' <summary>
-    ''' Counts orders, not price levels: moOrders gets one entry per order UniqueID, pointing at
-    ''' that order's PriceOrders.
+    ''' Counts price levels, not orders, so it matches the indexer, enumeration and CopyTo over
+    ''' moHA.
     ''' </summary>
     Public ReadOnly Property Count As Integer
         Get
-            Return moOrders.Count
+            Return moHA.Count
         End Get
     End Property
 
