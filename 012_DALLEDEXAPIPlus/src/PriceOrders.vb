@@ -74,8 +74,8 @@ Public Class PriceOrders
     ''' <param name="poOrder"></param>
     ''' <remarks></remarks>
     Friend Function Update(ByVal poOrder As Order) As Boolean
-        ' A newly added order leaves this False; only a zero volume or a non-zero change in an
-        ' existing order returns True.
+        ' A zero volume, a newly added order or a non-zero change in an existing order
+        ' returns True.
         Dim lblnUpdated As Boolean = False
         ' A zero working volume takes the order out of this level and always counts as a change,
         ' even if the order was not here.
@@ -113,6 +113,7 @@ Public Class PriceOrders
                     miSellVolume += poOrder.WorkingVolume
                     moSells.Add(poOrder.UniqueID, New PriceOrder(poOrder, Price))
                 End If
+                lblnUpdated = True
             End If
         End If
 
