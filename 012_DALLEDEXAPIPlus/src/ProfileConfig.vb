@@ -4,6 +4,7 @@ Option Explicit On
 Imports System.ComponentModel
 Imports DALLEDEX.T4Grid.Configuration
 Imports System.Xml
+Imports System.Globalization
 
 ''' <summary>
 ''' Volatility-curve profile. Knots are keyed by strike cash, and volatilities are clamped to
@@ -300,8 +301,8 @@ Public Class ProfileConfig
                         Dim dblStrike As Double
                         Dim decVol As Decimal
                         ' A pair is skipped if either value fails to parse. Parsing uses the
-                        ' current culture, like the saved text.
-                        If Double.TryParse(astrStrikes(i), dblStrike) AndAlso Decimal.TryParse(astrVolatilities(i), decVol) Then
+                        ' invariant culture, like the saved text.
+                        If Double.TryParse(astrStrikes(i), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, dblStrike) AndAlso Decimal.TryParse(astrVolatilities(i), NumberStyles.Number, CultureInfo.InvariantCulture, decVol) Then
                             ' A repeated strike makes Add throw. The outer Catch then drops
                             ' the whole knot list, and the knots stay as they were.
                             slKnots.Add(dblStrike, New VolatilityItem(dblStrike, Convert.ToDouble(decVol)))
@@ -344,8 +345,8 @@ Public Class ProfileConfig
                     Dim i As Integer = 0
                     For Each item In slKnots.Values
                         ' "R" round-trips, so reloading gives back the same Double values.
-                        lstVols.Add(item.Volatility.ToString("R"))
-                        lstStrikes.Add(item.StrikeCash.ToString("R"))
+                        lstVols.Add(item.Volatility.ToString("R", CultureInfo.InvariantCulture))
+                        lstStrikes.Add(item.StrikeCash.ToString("R", CultureInfo.InvariantCulture))
                     Next
                     XMLUtil.SaveAttribute(node, "KnotStrikeCash", Join(lstStrikes.ToArray(), ","))
                     XMLUtil.SaveAttribute(node, "KnotVolatilities", Join(lstVols.ToArray(), ","))
