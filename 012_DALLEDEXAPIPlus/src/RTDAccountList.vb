@@ -69,8 +69,7 @@ Public Class RTDAccountList
         If item Is Nothing Then Throw New System.Exception("RTDAccountList::Account cannot be nothing.")
         Try
             'add account to internal list if not already contained
-            If Not Me.ContainsKey(item.Key) Then
-                Me.moAccountList.Item(item.Key) = item
+            If Me.moAccountList.TryAdd(item.Key, item) Then
                 'handle events
                 AddHandler item.AccountDetails, AddressOf OnAccountDetails
                 AddHandler item.AccountUpdate, AddressOf OnAccountUpdate
