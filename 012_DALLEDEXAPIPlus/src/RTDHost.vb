@@ -188,8 +188,12 @@ Public Class RTDHost
 
     Private Sub moConnectionSvr_Connection(ByVal poConnectionSvr As ConnectionSvr, ByVal poConnection As Connection) Handles moConnectionSvr.Connection
 
-        ' A new accepted connection replaces the stored one. Because the field is WithEvents,
-        ' the old connection's events stop reaching this class.
+        ' A new accepted connection replaces the stored one. Any earlier connection is closed
+        ' and disposed first, since as a WithEvents field its events would stop reaching this class.
+        If moConnection IsNot Nothing AndAlso moConnection IsNot poConnection Then
+            moConnection.Disconnect()
+            moConnection.Dispose()
+        End If
         moConnection = poConnection
         moConnection.Name = "T4RTDConnection"
         moConnection.ReadyForMessages = True
@@ -1226,8 +1230,8 @@ Public Class RTDHost
                 ' This is an exact string comparison of the client's token against this host's
                 ' fingerprint. Anything else is a denial.
                 If sCurrentFingerPrint.Equals(lmsgT4ToServerConnection.FingerPrint) Then
-                    ' The acceptance reply goes out before the flag is set. SendMessage does
-                    ' not check verification, so this order is not needed for delivery.
+                    ' The acceptance reply goes out before the flag is set. SendMessage lets
+                    ' Connection messages through unverified, so this order is not needed for delivery.
                     SendMessage(New MsgRTDConnection("T4ToServer", True, "RTD Connected to T4 - Secure Token Accepted", lmsgT4ToServerConnection.FingerPrint))
                     ' Once a client is verified the listener is stopped, so only one client is
                     ' served at a time. Listening resumes from the Disconnected handler.
@@ -1287,7 +1291,7 @@ Public Class RTDHost
             If moHost.EnableRTDServer AndAlso poMessage IsNot Nothing Then
 
 
-                If IsConnected() Then
+                If IsConnected() AndAlso (mblnConnectionVerified OrElse poMessage.MessageType = MessageType.Connection) Then
 
                     Select Case poMessage.MessageType
 
