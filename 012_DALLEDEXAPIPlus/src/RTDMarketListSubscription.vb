@@ -52,8 +52,7 @@ Public Class RTDMarketListSubscription
             With market
                 ' An item whose key is already present is ignored. It neither replaces the stored
                 ' item nor subscribes again.
-                If Not Me.ContainsKey(.ExchangeID, .ContractID, .MarketID) Then
-                    moMarketList(Tuple.Create(Of String, String, String)(.ExchangeID, .ContractID, .MarketID)) = market
+                If moMarketList.TryAdd(Tuple.Create(Of String, String, String)(.ExchangeID, .ContractID, .MarketID), market) Then
                     SubscribeMarket(market)
                 End If
             End With
