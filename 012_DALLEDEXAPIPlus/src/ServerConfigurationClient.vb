@@ -63,9 +63,9 @@ Public Class ServerConfigurationClient
 
     Public Sub Request(psUsername As String)
         ' Left cuts firm and app to 30 characters and user to 90. Shorter values pass unchanged.
-        Dim url = $"{_baseUrl}?firm={Left(_firm, 30)}" & _
-                  $"&user={Left(psUsername, 90)}" & _
-                  $"&app={Left(_appName, 30)}&sys={_serverType}"
+        Dim url = $"{_baseUrl}?firm={Uri.EscapeDataString(Left(_firm, 30))}" & _
+                  $"&user={Uri.EscapeDataString(Left(psUsername, 90))}" & _
+                  $"&app={Uri.EscapeDataString(Left(_appName, 30))}&sys={_serverType}"
 
         Trace.WriteLine($"ServerConfigurationClient URL = {url}", "ServerConfig")
         Dim payload = FetchJsonWithRetry(url)
