@@ -210,9 +210,11 @@ Public Class StandardRenderer
             End If
             Dim oBorderThemeColor As New Pen(moBorderColor)
             If oButton.Selected Then
+                oBorderThemeColor.Dispose()
                 oBorderThemeColor = New Pen(moCheckedBorderColor)
                 If oButton.ButtonPressed Then
                     oRect = New Rectangle(1, 1, e.Item.Width - 2, e.Item.Height - 2)
+                    oBackColorBrush.Dispose()
                     oBackColorBrush = New SolidBrush(oBkOverColor)
                     e.Graphics.FillRectangle(oBackColorBrush, oRect)
                     ' While pressed, the whole button is filled with the hover colour first. Then
@@ -220,15 +222,18 @@ Public Class StandardRenderer
                     ' hover look. For example, a width of 40 gives a 38 px fill and a 27 px
                     ' pressed part.
                     oRect.Width = oRect.Width - 11
+                    oBackColorBrush.Dispose()
                     oBackColorBrush = New SolidBrush(oBkDownColor)
                     e.Graphics.FillRectangle(oBackColorBrush, oRect)
                 Else
                     oRect = New Rectangle(1, 1, e.Item.Width - 2, e.Item.Height - 2)
+                    oBackColorBrush.Dispose()
                     oBackColorBrush = New SolidBrush(oBkOverColor)
                     e.Graphics.FillRectangle(oBackColorBrush, oRect)
                 End If
             Else
                 oRect = New Rectangle(1, 1, e.Item.Width - 2, e.Item.Height - 2)
+                oBackColorBrush.Dispose()
                 oBackColorBrush = New SolidBrush(oBkColor)
                 e.Graphics.FillRectangle(oBackColorBrush, oRect)
             End If
