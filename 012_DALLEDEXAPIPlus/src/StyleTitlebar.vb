@@ -97,6 +97,11 @@ Public Class StyleTitlebar
         Return False
     End Function
 
+    Public Overrides Function GetHashCode() As Integer
+        ' The same text Draw.ColorEqual compares, so equal styles hash alike.
+        Return (ColorTranslator.ToHtml(BackColor) & ColorTranslator.ToHtml(FontColor) & ColorTranslator.ToHtml(BorderColor)).GetHashCode()
+    End Function
+
     Function Equals1(ByVal other As StyleTitlebar) As Boolean Implements IEquatable(Of StyleTitlebar).Equals
         Return Equals(CType(other, Object))
     End Function
