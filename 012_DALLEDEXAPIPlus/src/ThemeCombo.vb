@@ -80,10 +80,9 @@ Public Class ThemeCombo
                         ' caret returns to 0 unless it sat at the end of the text. The text is
                         ' then restored if the base handling changed it.
                         Case WM_SIZE, WM_SETFONT
-                            MyBase.WndProc(m)
-
                             'save text and selection information before allowing changes
                             Dim strText As String = Text
+                            MyBase.WndProc(m)
                             If Not SelectionLength = 0 Then
                                 SelectionLength = 0
                             End If
