@@ -144,7 +144,7 @@ Public Class ThemeController
             ' A null grid has already returned above, so the delegated call never sees Nothing
             ' from here.
             If editmode = False Then
-                Call ApplyThemeToGrid([grid])
+                Call ApplyThemeToGrid([grid], fontsizeoverride)
             Else
                 With [grid]
                     .BackColor = Theme.Instance.Styles.EditorDisplay.BackColor
