@@ -98,7 +98,7 @@ Public Class ThemeStyles
     <DefaultValue(GetType(StyleBgFc), "FontColor=DarkRed, BackColor=LightPink"), PropertyConfig("Sell Ticket", "<h4>SELL TICKET</h4><hr><p>The style of sell order ticket.</p>", CustomGroup:="Order Styles")>
     <ThemeDefaultValue("", GetType(StyleBgFc), "FontColor=DarkRed, BackColor=LightPink")>
     <ThemeDefaultValue("Dark", GetType(StyleBgFc), "FontColor=#d8d8d8, BackColor=#b58180")>
-    Public Property SellOrderTicketDisplay As New StyleBgFc(Color.DarkRed, Color.LightPink)
+    Public Property SellOrderTicketDisplay As New StyleBgFc(Color.LightPink, Color.DarkRed)
 #End Region
 
 #Region "Offer Styles"
@@ -255,7 +255,7 @@ Public Class ThemeStyles
     <DefaultValue(GetType(StyleBgFcBrdr), "BackColor=Control, FontColor=Black, BorderColor=#808080"), PropertyConfig("Normal", "<h4>TAB AND BUTTON</h4><hr><p>The style that applies to most controls throughout the system.</p>", CustomGroup:="Tab, Button and Form Styles")>
     <ThemeDefaultValue("", GetType(StyleBgFcBrdr), "BackColor=Control, FontColor=Black, BorderColor=#808080")>
     <ThemeDefaultValue("Dark", GetType(StyleBgFcBrdr), "BackColor=#202020, FontColor=#808080, BorderColor=#535353")>
-    Public Property FlatStyleDisplay As New StyleBgFcBrdr(SystemColors.Control, Color.Black, ColorTranslator.FromHtml("#535353"))
+    Public Property FlatStyleDisplay As New StyleBgFcBrdr(SystemColors.Control, Color.Black, ColorTranslator.FromHtml("#808080"))
 
     <DefaultValue(GetType(StyleBgFc), "BackColor=#b6bdd2, FontColor=Black"), PropertyConfig("Over", "<h4>TAB AND BUTTON OVER</h4><hr><p>The mouse over style that applies to most controls throughout the system.</p>", CustomGroup:="Tab, Button and Form Styles")>
     <ThemeDefaultValue("", GetType(StyleBgFc), "BackColor=#b6bdd2, FontColor=Black")>
@@ -360,7 +360,7 @@ Public Class ThemeStyles
     <DefaultValue(GetType(StyleBg), "BackColor=#fafafa"), PropertyConfig("Grid Column Highlight", "<h4>GRID HIGHLIGHT COLUMN</h4><hr><p>The default style to apply to grid higlighted columns.</p>", CustomGroup:="Grid Styles")>
     <ThemeDefaultValue("", GetType(StyleBg), "BackColor=#fafafa")>
     <ThemeDefaultValue("Dark", GetType(StyleBg), "BackColor=#d4d4d4")>
-    Public Property GridColumnHighlightDisplay As New StyleBg(Color.LightBlue)
+    Public Property GridColumnHighlightDisplay As New StyleBg(ColorTranslator.FromHtml("#fafafa"))
 
     <DefaultValue(GetType(StyleBgFcFszFsty), "BackColor=LightGray, FontColor=Gray, FontSize=10, FontStyle=Regular"), PropertyConfig("Grid Disabled", "<h4>GRID DISABLED</h4><hr><p>The default style to apply to grids.  Not all grids will make use of all aspects of this style.  For example many grids will ignore font size and font style.</p>", CustomGroup:="Grid Styles")>
     <ThemeDefaultValue("", GetType(StyleBgFcFszFsty), "BackColor=LightGray, FontColor=Gray, FontSize=10, FontStyle=Regular")>
@@ -395,7 +395,7 @@ Public Class ThemeStyles
     Public Property GridGroupRowDisplay As New StyleBgAltBgFcFszFstyBrdrMgn(SystemColors.Control, Color.DimGray, Color.Black, 10, FontStyle.Regular, ColorTranslator.FromHtml("#a0a0a0"), 2, 5, 2, 5)
 
     <DefaultValue(GetType(StyleBgFc), "BackColor=DimGray, FontColor=White"), PropertyConfig("Grid Sub Group Row", "<h4>GRID SUB GROUP ROW</h4><hr><p>The default style to apply to grid sub group rows.</p>", CustomGroup:="Grid Styles")>
-    <ThemeDefaultValue("", GetType(StyleBgFc), "BackColor=DimGray, FontColor=Black")>
+    <ThemeDefaultValue("", GetType(StyleBgFc), "BackColor=DimGray, FontColor=White")>
     <ThemeDefaultValue("Dark", GetType(StyleBgFc), "BackColor=DimGray, FontColor=White")>
     Public Property GridAlternateGroupRowDisplay As New StyleBgFc(Color.DimGray, Color.White)
 
@@ -474,7 +474,7 @@ Public Class ThemeStyles
     <ThemeDefaultValue("Dark", GetType(StyleBg), "BackColor=#202020")>
     Public Property ScrollChannelDisplay As New StyleBg(ColorTranslator.FromHtml("#f0f0f0"))
 
-    <DefaultValue(GetType(StyleBgFc), "BackColor=#606060"), PropertyConfig("Thumb Down", "<h4>SCROLL THUMB DOWN</h4><hr><p>The mouse down style that applies to scrollbar thumbs.</p>", CustomGroup:="Grid Styles")>
+    <DefaultValue(GetType(StyleBg), "BackColor=#606060"), PropertyConfig("Thumb Down", "<h4>SCROLL THUMB DOWN</h4><hr><p>The mouse down style that applies to scrollbar thumbs.</p>", CustomGroup:="Grid Styles")>
     <ThemeDefaultValue("", GetType(StyleBg), "BackColor=#606060")>
     <ThemeDefaultValue("Dark", GetType(StyleBg), "BackColor=#c3c2c2")>
     Public Property ScrollThumbDownDisplay As New StyleBg(ColorTranslator.FromHtml("#606060"))
