@@ -292,9 +292,9 @@ Public Class TitleBar
    Protected Overrides Sub OnSizeChanged(ByVal e As System.EventArgs)
       MyBase.OnSizeChanged(e)
       mrectButtons = New Rectangle(Me.Width - 60, 1, 58, Me.Height - 2)
-      ' 58 / 3 is 19.33, which is rounded to 19 on assignment. At width 468 the buttons start at x
-      ' 408, 429 and 450, each 18 high.
-      Dim buttonwidth As Integer = mrectButtons.Width / 3
+      ' (58 - 4) / 3 is 18, leaving room for the two 2-pixel gaps. At width 468 the buttons start
+      ' at x 408, 428 and 448, each 18 high.
+      Dim buttonwidth As Integer = (mrectButtons.Width - 4) / 3
       mrectMinimize = New Rectangle(mrectButtons.Left, mrectButtons.Top, buttonwidth, mrectButtons.Height)
       mrectMaxRest = New Rectangle(mrectMinimize.Right + 2, mrectMinimize.Top, buttonwidth, mrectMinimize.Height)
       mrectClose = New Rectangle(mrectMaxRest.Right + 2, mrectMaxRest.Top, buttonwidth, mrectMaxRest.Height)
@@ -331,18 +331,18 @@ Public Class TitleBar
    Protected Overrides Sub OnMouseMove(ByVal mevent As System.Windows.Forms.MouseEventArgs)
       MyBase.OnMouseMove(mevent)
       ' Down applies only while a mouse button is held inside the bar; outside the bar the state
-      ' falls back to Over.
+      ' falls back to Normal.
       If mevent.X < Me.Width And
             mevent.Y < Me.Height And
-            mevent.X > 0 And
-            mevent.Y > 0 Then
+            mevent.X >= 0 And
+            mevent.Y >= 0 Then
          If mevent.Button = Windows.Forms.MouseButtons.None Then
             mButtonState = ButtonState.Over
          Else
             mButtonState = ButtonState.Down
          End If
       Else
-         mButtonState = ButtonState.Over
+         mButtonState = ButtonState.Normal
       End If
       If ParentForm IsNot Nothing Then
          If Me.Capture AndAlso
@@ -434,8 +434,8 @@ Public Class TitleBar
             Me.mnuRestore.Enabled = True
          ElseIf Me.ParentForm.WindowState = FormWindowState.Normal Then
             Me.mnuRestore.Enabled = False
-            Me.mnuMaximize.Enabled = True
-            Me.mnuMinimize.Enabled = True
+            Me.mnuMaximize.Enabled = MaximizeBox
+            Me.mnuMinimize.Enabled = MinimizeBox
          ElseIf Me.ParentForm.WindowState = FormWindowState.Minimized Then
             Me.mnuMinimize.Enabled = False
             Me.mnuRestore.Enabled = True
