@@ -229,6 +229,7 @@ Class Tracing
     ''' </summary>
     Private Shared Sub TraceOnce(ByVal per As Per, ByVal key As String, ByVal category As String, ByVal format As String, ByVal ParamArray args() As Object)
         Dim d As DateTime = DateTime.Now
+        SyncLock TraceOnceEvents
         If TraceOnceEvents.TryGetValue(key, d) Then
             ' Strictly later: a call at exactly the stored time writes again.
             If d > DateTime.Now Then
@@ -249,6 +250,7 @@ Class Tracing
         ' Keys are shared across categories, so ErrorTraceOnce and WarnTraceOnce with the same
         ' key throttle each other.
         Tracing.TraceOnceEvents.AddOrUpdate(key, d, Function(k, v) d)
+        End SyncLock
         System.Diagnostics.Trace.WriteLine(String.Format(format, args), category)
     End Sub
 
