@@ -211,12 +211,14 @@ Public Class TradeAggregate
     ''' aggregate's key.
     ''' </summary>
     Public Function TryAdd(value As TradeAggregate) As Boolean
+        Dim lbAdded As Boolean = False
         For Each loTrade In value.TradeList.Values
-            TryAdd(loTrade)
+            lbAdded = TryAdd(loTrade) OrElse lbAdded
         Next
         For Each loTradeLeg In value.TradeLegList.Values
-            TryAdd(loTradeLeg)
+            lbAdded = TryAdd(loTradeLeg) OrElse lbAdded
         Next
+        Return lbAdded
     End Function
     Public Function TryAdd(poTrade As Trade) As Boolean
         ' The key uses the order's account, market and side together with the trade's own price.
