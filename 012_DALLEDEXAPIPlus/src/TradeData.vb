@@ -257,6 +257,9 @@ Public Class TradeData
     moAggregates = Nothing
     moBuyLegAggregates = Nothing
     moSellLegAggregates = Nothing
+    moAvgFillPrice = Nothing
+    mdtFirstFillTime = New DateTimeDisplay()
+    mdtLastFillTime = New DateTimeDisplay()
 
   End Sub
 
