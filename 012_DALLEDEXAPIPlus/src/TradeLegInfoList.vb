@@ -41,24 +41,24 @@ Public Class TradeLegInfoList
     End Function
 
     Public Function GetOpenBuys() As List(Of TradeLegInfo)
-        Dim orderedBuyList = BuyInfoList.OrderBy(Function(x) x.ExchangeTime).ThenBy(Function(x) x.TradeID)
+        Dim orderedBuyList = BuyInfoList.OrderBy(Function(x) x.ExchangeTime).ThenBy(Function(x) x.TradeID).ToList()
         Dim openBuys As New List(Of TradeLegInfo)
 
         ' Pairs fills by count, not by volume. With 3 buys and 1 sell, the buys at positions 1 and
-        ' 2 in insertion order are returned, whatever their sizes.
+        ' 2 in time order are returned, whatever their sizes.
         Dim idx = Math.Min(BuyInfoList.Count, SellInfolist.Count)
         For index As Integer = idx To BuyInfoList.Count - 1
-            openBuys.Add(BuyInfoList(index))
+            openBuys.Add(orderedBuyList(index))
         Next
         Return openBuys
     End Function
     Public Function GetOpenSells() As List(Of TradeLegInfo)
-        Dim orderedSellList = SellInfolist.OrderBy(Function(x) x.ExchangeTime).ThenBy(Function(x) x.TradeID)
+        Dim orderedSellList = SellInfolist.OrderBy(Function(x) x.ExchangeTime).ThenBy(Function(x) x.TradeID).ToList()
         Dim openSells As New List(Of TradeLegInfo)
 
         Dim idx = Math.Min(BuyInfoList.Count, SellInfolist.Count)
         For index As Integer = idx To SellInfolist.Count - 1
-            openSells.Add(SellInfolist(index))
+            openSells.Add(orderedSellList(index))
         Next
         Return openSells
     End Function
