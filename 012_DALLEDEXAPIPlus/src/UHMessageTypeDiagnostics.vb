@@ -45,9 +45,11 @@ Public Class UHMessageTypeDiagnostics
     Public Sub MessageReceived(messageTypeValue As Long,
                                size As Integer)
 
-        ' Under concurrent first calls for the same type, ConcurrentDictionary may run this
-        ' factory more than once and keep just one result.
-        Dim mtc As MessageTypeCounters = _messageTypeCounters.GetOrAdd(messageTypeValue, Function(t)
+        ' ConcurrentDictionary alone may run this factory more than once under concurrent first
+        ' calls for the same type; the lock makes it run once per type.
+        Dim mtc As MessageTypeCounters
+        SyncLock _messageTypeCounters
+        mtc = _messageTypeCounters.GetOrAdd(messageTypeValue, Function(t)
                                                                                               Dim stats As New MessageTypeCounters
                                                                                               ' This value is used only in the display name.
                                                                                               Dim mt As MessageType = messageTypeValue
@@ -76,6 +78,7 @@ Public Class UHMessageTypeDiagnostics
                                                                                               ' object that is stored in the dictionary.
                                                                                               Return stats
                                                                                           End Function)
+        End SyncLock
 
         ' Total Messages
         Interlocked.Increment(mtc.TotalMessages)
