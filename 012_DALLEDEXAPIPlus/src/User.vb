@@ -322,8 +322,9 @@ Public Class User
 
                 Dim oXml As New System.Xml.XmlDocument
 
-                Dim oStream As New System.IO.StreamReader(oEntry.Open)
-                sXml = oStream.ReadToEnd
+                Using oStream As New System.IO.StreamReader(oEntry.Open)
+                  sXml = oStream.ReadToEnd
+                End Using
                 oXml.LoadXml(sXml)
 
                 oSettings(sName) = oXml
