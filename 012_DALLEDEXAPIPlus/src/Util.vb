@@ -210,7 +210,7 @@ Public Class Util
         Try
             If Not popupform Is Nothing Then
                 If Not popupform Is Nothing Then
-                    Dim controlrectscreen As Point = popupbutton.PointToScreen(popupbutton.Location)
+                    Dim controlrectscreen As Point = popupbutton.PointToScreen(New Point(0, 0))
                     Dim workingarea As Rectangle = Screen.GetWorkingArea(controlrectscreen)
 
                     ' set x
