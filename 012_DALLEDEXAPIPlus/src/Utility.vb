@@ -254,7 +254,7 @@ Friend Class KeyValues
                         ' value. For example, 0.1 is written as "0.1" rather than a rounded or
                         ' longer form.
                         If kvpair.Value.GetType() Is GetType(Double) Then
-                            sValue = CDbl(kvpair.Value).ToString("r")
+                            sValue = CDbl(kvpair.Value).ToString("r", CultureInfo.InvariantCulture)
                         Else
                             sValue = kvpair.Value.ToString
                         End If

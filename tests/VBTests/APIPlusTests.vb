@@ -36,6 +36,31 @@ Public Class APIPlusTests
         Assert.False(MarketUtil.IsEMiniContract(Nothing))
     End Sub
 
+    ''' <summary>
+    ''' A contract's option settings go to the server as key/values: a Double saved under a culture with a
+    ''' decimal comma reads back as the same number.
+    ''' </summary>
+    <Fact>
+    Public Sub KeyValues_DoubleSavedUnderADecimalCommaCultureReadsBack()
+        Dim loType As Type = GetType(Host).Assembly.GetType("DALLEDEX.APIPlus.KeyValues")
+        Dim loSaved As Object = Activator.CreateInstance(loType)
+        loType.GetMethod("AddOrUpdateValue").MakeGenericMethod(GetType(Double)).Invoke(loSaved, {"SlideIntervalPercentage", 0.0125})
+        Dim loDoc As New Xml.XmlDocument
+        Dim loNode As Xml.XmlNode = loDoc.AppendChild(loDoc.CreateElement("KeyValues"))
+        Dim loCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            loType.GetMethod("SaveSettings").Invoke(loSaved, {loNode, False})
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = loCulture
+        End Try
+        Dim loLoaded As Object = Activator.CreateInstance(loType)
+        loType.GetMethod("LoadSettings").Invoke(loLoaded, {loNode})
+        Dim loArgs As Object() = {"SlideIntervalPercentage", 0.0}
+        Assert.True(CBool(loType.GetMethods().Single(Function(m) m.Name = "TryGetValue" AndAlso m.GetParameters().Length = 2).MakeGenericMethod(GetType(Double)).Invoke(loLoaded, loArgs)))
+        Assert.Equal(0.0125, CDbl(loArgs(1)))
+    End Sub
+
     ''' <summary>A strategy's generated ID reads back into the same legs, details holding the separators included.</summary>
     <Fact>
     Public Sub MarketIDGenerator_GeneratedIDReadsBackLegForLeg()
