@@ -356,6 +356,8 @@ Public Class VolCalculatorMultiStdDevDTESmooth : Inherits VolCalculatorBase
     ''' </summary>
     Private mdblInterpFuturesCash As Double? = Nothing
     Private mdblInterpTIY As Double? = Nothing
+    Private mdblInterpCashMin As Double? = Nothing
+    Private mdblInterpCashMax As Double? = Nothing
     Private miInterpolantMaxCurves As Integer? = Nothing
     Private moInterpolant As barycentricinterpolant ' not using .net 4.0 lazy instantiation due to additional state check
 
@@ -391,10 +393,10 @@ Public Class VolCalculatorMultiStdDevDTESmooth : Inherits VolCalculatorBase
                     ldblvol = vitem.Volatility
                 End If
             ElseIf (TryGetInterpolant(linterpolant, atmcash)) Then
-                ' The clamp range comes from the profile's stored knots, not from the
-                ' transformed strikes the interpolant was built on.
-                xcashmin = dict.Values(0).StrikeCash
-                xcashmax = dict.Values(ProfileConfig.Knots.Count - 1).StrikeCash
+                ' The clamp range comes from the transformed strikes the interpolant was
+                ' built on, not from the profile's stored knots.
+                xcashmin = mdblInterpCashMin
+                xcashmax = mdblInterpCashMax
 
                 ' Outside the knot range the curve is held flat at the end knot's value. For
                 ' example, with knots from 90 to 110, a strike cash of 80 gets the value at
@@ -460,6 +462,8 @@ Public Class VolCalculatorMultiStdDevDTESmooth : Inherits VolCalculatorBase
                             miInterpolantMaxCurves = ProfileConfig.MaxCurves ' store when interpolant is shared, basical caching it in memory
                             mdblInterpFuturesCash = lndblFloatedCash
                             mdblInterpTIY = ldblTIY
+                            mdblInterpCashMin = dict.Keys(0)
+                            mdblInterpCashMax = dict.Keys(dict.Count - 1)
                             moInterpolant = interpolant
                             lblnInterpolant = True
                         End If
