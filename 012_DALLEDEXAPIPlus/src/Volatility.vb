@@ -138,7 +138,7 @@ Public MustInherit Class VolatilityProfileBase
             moVolCalculator = CreateVolatilityCalculator()
 
         Catch ex As Exception
-            Trace.WriteLine(String.Format("VolatilityProfileBase::New Error:{0}", ex.ToString, gcsErrorCatagory))
+            Trace.WriteLine(String.Format("VolatilityProfileBase::New Error:{0}", ex.ToString), gcsErrorCatagory)
         End Try
     End Sub
 
@@ -158,7 +158,7 @@ Public MustInherit Class VolatilityProfileBase
 
             Dim knotsToCopy As SortedList(Of Double, VolatilityItem) = moConfig.Knots
             If moVolCalculator IsNot Nothing Then
-                volCalc.SetKnots(knotsToCopy.Values)
+                moVolCalculator.SetKnots(knotsToCopy.Values)
             End If
         End If
     End Sub
@@ -339,7 +339,7 @@ Public Class VolatilityProfileManual
                     Return False
                 End If
             Catch ex As Exception
-                Trace.WriteLine(String.Format("VolatilityProfileManual::IsConfigured Error:{0}", ex.ToString, gcsErrorCatagory))
+                Trace.WriteLine(String.Format("VolatilityProfileManual::IsConfigured Error:{0}", ex.ToString), gcsErrorCatagory)
             End Try
             Return blnIsDefault
         End Get
@@ -358,7 +358,7 @@ Public Class VolatilityProfileManual
                 End If
             End If
         Catch ex As Exception
-            Trace.WriteLine(String.Format("VolatilityProfileManual::Save [{0}] Error: [{1}]: ", Series.SeriesID, ex.ToString), gcsErrorCatagory)
+            Trace.WriteLine(String.Format("VolatilityProfileManual::Save [{0}] Error: [{1}]: ", If(Series IsNot Nothing, CObj(Series.SeriesID), Nothing), ex.ToString), gcsErrorCatagory)
         End Try
     End Sub
 
