@@ -81,7 +81,7 @@ Namespace WindowInfoShare
         ''' </summary>
         <PropertyConfig("Account Info Direction", "", CustomGroup:="Share")>
         <UserLevel(UserLevelAttribute.ConfigUserLevel.User)>
-        <DefaultValue(False)>
+        <DefaultValue(WindowLinkInfoShareDirection.Both)>
         Overridable Property ShareDirectionAccountInfo As WindowLinkInfoShareDirection
             Get
                 Return moShareDirectionAccountInfo
@@ -113,7 +113,7 @@ Namespace WindowInfoShare
         ''' </summary>
         <PropertyConfig("Market Info Direction", "", CustomGroup:="Share")>
         <UserLevel(UserLevelAttribute.ConfigUserLevel.User)>
-        <DefaultValue(False)>
+        <DefaultValue(WindowLinkInfoShareDirection.Both)>
         Public Overridable Property ShareDirectionMarketInfo As WindowLinkInfoShareDirection
             Get
                 Return moShareDirectionMarketInfo
