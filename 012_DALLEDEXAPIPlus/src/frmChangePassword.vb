@@ -112,7 +112,7 @@ Friend Class frmChangePassword
 		If penResult = LoginResult.LOGIN_RESULT_OK Then
 			Me.TopMost = False
 			' The form is TopMost, so it is lowered first or the message box could open behind it.
-			MsgBox(ResourceManager.GetResourceString(Me.GetType, "Your password has been changed") & ".", MsgBoxStyle.Critical + MsgBoxStyle.Question + MsgBoxStyle.MsgBoxSetForeground, ResourceManager.GetResourceString(Me.GetType, "Password Changed"))
+			MsgBox(ResourceManager.GetResourceString(Me.GetType, "Your password has been changed") & ".", MsgBoxStyle.Information + MsgBoxStyle.MsgBoxSetForeground, ResourceManager.GetResourceString(Me.GetType, "Password Changed"))
 			mblnPasswordChanged = True
 			Me.Close()
 		Else
@@ -190,9 +190,9 @@ Friend Class frmChangePassword
 
 			sCurrentPass = Trim(Me.txtCurrentPass.Text)
 			If sCurrentPass <> "" Then
-				' Only the confirmation is trimmed here, so a leading or trailing space in the
-				' first new-password box counts as a mismatch.
-				If txtNewPass.Text <> Trim(Me.txtNewPass2.Text) Then
+				' Both new-password boxes are trimmed here, as the new password is trimmed
+				' everywhere else.
+				If Trim(Me.txtNewPass.Text) <> Trim(Me.txtNewPass2.Text) Then
 					Me.TopMost = False
 					MsgBox(ResourceManager.GetResourceString(Me.GetType, "Your new passwords don't match") & ".  " & ResourceManager.GetResourceString(Me.GetType, "Try again."), MsgBoxStyle.Exclamation, ResourceManager.GetResourceString(Me.GetType, "Password Change Failed"))
 					Me.txtNewPass.Text = ""
