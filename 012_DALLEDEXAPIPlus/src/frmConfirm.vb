@@ -122,8 +122,11 @@ Public Class frmConfirm
         Dim oBrush As Brush
         'Do Not set the brush in the Designer.
         oBrush = New SolidBrush(MyBase.ForeColor)
-        e.Graphics.DrawString(mstrTitle, New Font(MyBase.Font, FontStyle.Bold Or FontStyle.Underline), oBrush, oRectangleTitle, moTSF)
+        Using oTitleFont As New Font(MyBase.Font, FontStyle.Bold Or FontStyle.Underline)
+            e.Graphics.DrawString(mstrTitle, oTitleFont, oBrush, oRectangleTitle, moTSF)
+        End Using
         e.Graphics.DrawString(mstrText, MyBase.Font, oBrush, oRectangle, moSF)
+        oBrush.Dispose()
     End Sub
 
     Private moTitleSizeF As SizeF
@@ -142,7 +145,9 @@ Public Class frmConfirm
         End If
         Dim oGraphics As Graphics = Me.CreateGraphics
         Dim oSize As Size
-        moTitleSizeF = oGraphics.MeasureString(mstrTitle, New Font(MyBase.Font, FontStyle.Bold Or FontStyle.Underline), moMaxTitleSizeF, moTSF)
+        Using oTitleFont As New Font(MyBase.Font, FontStyle.Bold Or FontStyle.Underline)
+            moTitleSizeF = oGraphics.MeasureString(mstrTitle, oTitleFont, moMaxTitleSizeF, moTSF)
+        End Using
         moTitleSizeF.Height += 10 'Add some padding for the bottom 
         ' Wrapping is detected when the title is taller than one line plus the same 10 pixel
         ' padding. Near alignment is not reset afterwards, so it stays for any later Display on
