@@ -532,7 +532,7 @@ End Try
 		
 		' The "dummy" child exists only to show the expand glyph. Only a node whose single child
 		' is "dummy" triggers a load. Removing it here means later expands of the same node load
-		' nothing again.
+		' nothing again, unless the expand is cancelled below, which puts it back.
 		If e.Node.GetNodeCount(False) = 1 AndAlso e.Node.FirstNode.Text = "dummy" Then
 			e.Node.FirstNode.Remove()
 			bRemovedDummy = True
@@ -559,6 +559,7 @@ End Try
 					End If
 				Else
 					'cancel this expand
+					e.Node.Nodes.Add("dummy")
 					e.Cancel = True
 				End If
 			End If
@@ -662,11 +663,12 @@ End Try
 		End Select
 		
 		Dim word1 As New DWord()
-		word1.HiWord = CShort(e.Y)
-		word1.LoWord = CShort(e.X)
+		Dim oScreenPoint As Point = txtSearch.PointToScreen(e.Location)
+		word1.HiWord = CShort(oScreenPoint.Y)
+		word1.LoWord = CShort(oScreenPoint.X)
 		' &H20A is WM_MOUSEWHEEL, so wheel turns over the search box scroll the contract tree
 		' instead. wParam carries the button flags in its low word and the wheel delta in its high
-		' word. lParam carries X in its low word and Y in its high word.
+		' word. lParam carries the screen X in its low word and Y in its high word.
 		SendMessage(Me.tvwContracts.Handle, &H20A, word.LongValue, word1.LongValue)
 	End Sub
 	
