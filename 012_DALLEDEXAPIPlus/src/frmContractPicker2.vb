@@ -654,8 +654,8 @@ Friend Class frmContractPicker2
         ' An already-selected market is not added twice, but it still enables OK.
         Dim oSelectedRow As GridRow = gSelected.FindRow(poMarket.MarketID)
         If oSelectedRow Is Nothing Then
-            ' When the cap is reached, the market is not added and bOK stays False, which disables
-            ' OK.
+            ' When the cap is reached, the market is not added and bOK stays False. OK then stays
+            ' enabled only if markets are already selected.
             If Not miMaxMarkets.HasValue OrElse gSelected.Rows.VisibleRows.Count < miMaxMarkets.Value Then
                 Dim oMarketSortItem As New MarketSortItem(poMarket, miMarketSortIndex)
                 TryAddUpdateRow(gSelected, New SelectedRowData(oMarketSortItem), Nothing)
@@ -665,7 +665,7 @@ Friend Class frmContractPicker2
         Else
             bOK = True
         End If
-        cmdOK.Enabled = bOK
+        cmdOK.Enabled = bOK OrElse gSelected.RowCount > 0
     End Sub
 	Private Sub AddSelectedItem()
 		' A remembered group header takes precedence over row selection. Levels 0, 1 and 2 follow
@@ -814,13 +814,14 @@ Friend Class frmContractPicker2
 				tmpLoWord.LoWord = &H40S
 		End Select
 
-		tmpHiWord.HiWord = e.Y
-		tmpHiWord.LoWord = e.X
+		Dim oScreenPoint As Point = txtSearch.PointToScreen(e.Location)
+		tmpHiWord.HiWord = oScreenPoint.Y
+		tmpHiWord.LoWord = oScreenPoint.X
 		
 		' This sends the mouse wheel message to the contracts grid, so wheeling over the search
 		' box scrolls the list. wParam carries the wheel delta in the high word and the button
 		' flags in the low word. lParam carries Y in the high word and X in the low word, which
-		' are txtSearch's own coordinates.
+		' are screen coordinates.
 		SendMessage(gContracts.Handle, &H20AS, tmpLoWord.LongValue, tmpHiWord.LongValue)
 	End Sub
 
