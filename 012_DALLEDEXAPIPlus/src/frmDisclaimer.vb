@@ -51,9 +51,14 @@ Friend Class frmDisclaimer
                 Dim myHttpWebRequest As System.Net.WebRequest = System.Net.WebRequest.Create((sFileName))
                 myHttpWebRequest.Timeout = 10000
                 Dim myHttpWebResponse As System.Net.WebResponse = myHttpWebRequest.GetResponse()
-                Dim disclaimerStream As System.IO.Stream = myHttpWebResponse.GetResponseStream()
-                Dim disclaimerStreamReader As System.IO.StreamReader = New System.IO.StreamReader(disclaimerStream)
-                rtfDisclaimer.Rtf = disclaimerStreamReader.ReadToEnd
+                Try
+                    Dim disclaimerStream As System.IO.Stream = myHttpWebResponse.GetResponseStream()
+                    Using disclaimerStreamReader As System.IO.StreamReader = New System.IO.StreamReader(disclaimerStream)
+                        rtfDisclaimer.Rtf = disclaimerStreamReader.ReadToEnd
+                    End Using
+                Finally
+                    myHttpWebResponse.Close()
+                End Try
             End If
 
             btnDisagree.Focus()
