@@ -237,8 +237,6 @@ Friend Class frmExcangePicker
                     If TryAddUpdateRow(gExchanges, New ExchangeRowData(oItem), oRow) Then
                         If poDefault IsNot Nothing AndAlso poDefault.Count > 0 Then
 
-                            If gExchanges.GroupedColumns().Count > 0 Then
-
                                 If Not oRow Is Nothing AndAlso Not oRow.RowData Is Nothing Then
                                     If poDefault.Contains(oExchange) Then
                                         If oDefaultRow Is Nothing Then
@@ -247,7 +245,6 @@ Friend Class frmExcangePicker
                                     End If
                                 End If
 
-                            End If
                         End If
                     End If
                     miExchangeSortIndex += 1
@@ -459,8 +456,9 @@ Friend Class frmExcangePicker
         End Select
 
         Dim param2 As DWord
-        param2.HiWord = e.Y
-        param2.LoWord = e.X
+        Dim oScreenLoc As System.Drawing.Point = txtSearch.PointToScreen(e.Location)
+        param2.HiWord = oScreenLoc.Y
+        param2.LoWord = oScreenLoc.X
 
         ' Forwards the wheel turn from the search box to the exchange grid as WM_MOUSEWHEEL
         ' (&H20A), so the list scrolls while focus stays in txtSearch. wParam carries the delta in
