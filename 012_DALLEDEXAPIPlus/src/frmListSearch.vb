@@ -25,7 +25,7 @@ Public Class frmListSearch
 
     ''' <summary>
     ''' With the default 8, grouping turns on at 9 or more items, and recents are excluded for 0 to
-    ''' 7 items.
+    ''' 8 items.
     ''' </summary>
     Private miHideRecentThreshold As Integer = 8
     ''' <summary>
@@ -481,7 +481,7 @@ Public Class frmListSearch
         Dim bExclude As Boolean = False
         Dim recentCount As Integer = 0
         If Not Me.bcbFavorites.Checked Then
-            If miHideRecentThreshold > moItems.Count Then
+            If miHideRecentThreshold >= moItems.Count Then
                 bExclude = True
             End If
         Else
