@@ -444,6 +444,7 @@ Partial Friend Class frmLogin
                 ' A registry failure here is only traced and does not stop the login.
                 SaveUsername(moHost.UserData.Username)
                 SaveFirm(moHost.UserData.Firm)
+                If cboServer.Items.Count > 0 Then SaveLastServerType(menServer)
                 If Not (cboCultureName.SelectedItem Is Nothing) Then
                     Dim loEvent As CultureItem = CType(Me.cboCultureName.SelectedItem, CultureItem)
                     SaveLastCultureName(loEvent.Name)
@@ -976,7 +977,9 @@ Partial Friend Class frmLogin
             Dim lsLastServerType As String
 
             loRegKey = loReg.OpenSubKey(gcsRegCommonKeyPath)
-            lsLastServerType = CStr(loRegKey.GetValue("LastServerType", ""))
+            Using loRegKey
+                lsLastServerType = CStr(loRegKey.GetValue("LastServerType", ""))
+            End Using
             ' Enum.TryParse also accepts a numeric string, which can give a value outside the
             ' named members.
             If Not System.Enum.TryParse(Of APIServerType)(lsLastServerType, lePrevServer) Then
@@ -999,7 +1002,9 @@ Partial Friend Class frmLogin
             If (loRegKey Is Nothing) Then
                 loRegKey = loReg.CreateSubKey(gcsRegCommonKeyPath)
             End If
-            loRegKey.SetValue("LastServerType", peServerType.ToString)
+            Using loRegKey
+                loRegKey.SetValue("LastServerType", peServerType.ToString)
+            End Using
         Catch ex As Exception
         End Try
     End Sub
@@ -1032,6 +1037,13 @@ Partial Friend Class frmLogin
             If Not (moHost Is Nothing) Then
                 moHost.Dispose()
                 moHost = Nothing
+            End If
+
+            If meLoginMode = LoginMode.TwoFactorAuthentication Then
+                meLoginMode = LoginMode.Login
+                pnl2FactorAuthentication.Visible = False
+                pnlLogin.Visible = True
+                fraPrompt.Text = ResourceManager.GetResourceString(Me.GetType, "Please enter your username and password")
             End If
 
             ConnectFailed("Connection Failed")
@@ -1084,7 +1096,7 @@ Partial Friend Class frmLogin
                 'check 15 sec timeout
                 If miAccountLoadPass >= (15000 / tmrAccountLoad.Interval) Then
                     llAllAccountsLoaded = True
-                ElseIf miAccountsLoadedCount = moAccounts.Count Then
+                ElseIf miAccountsLoadedCount >= moAccounts.Count Then
                     llAllAccountsLoaded = True
                 End If
 
@@ -1183,7 +1195,7 @@ Partial Friend Class frmLogin
 
                     If lsPassword <> "" Then
                         'check if user entered two match  new passwords
-                        If txtNewPass.Text <> Trim(txtNewPass2.Text) Then
+                        If Trim(txtNewPass.Text) <> Trim(txtNewPass2.Text) Then
                             TopMost = False
                             MsgBox(ResourceManager.GetResourceString(Me.GetType, "Your new passwords don't match") & ".  " & ResourceManager.GetResourceString(Me.GetType, "Try again."), MsgBoxStyle.Exclamation, ResourceManager.GetResourceString(Me.GetType, "Password Change Failed"))
                             TopMost = True
