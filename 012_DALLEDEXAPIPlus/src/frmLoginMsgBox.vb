@@ -41,7 +41,7 @@ Public Class frmLoginMsgBox
                     tbMessage.Size = New Size(tbMessage.Size.Width, tbMessage.Size.Height + picLockedComputer.Size.Height)
                     picLockedComputer.Visible = False
 
-                    Dim iMessageHeight = TextRenderer.MeasureText(tbMessage.Text, tbMessage.Font).Height
+                    Dim iMessageHeight = TextRenderer.MeasureText(tbMessage.Text, tbMessage.Font, New Size(tbMessage.ClientSize.Width, Integer.MaxValue), TextFormatFlags.WordBreak Or TextFormatFlags.TextBoxControl).Height
                     If iMessageHeight > tbMessage.ClientSize.Height Then
                         tbMessage.ScrollBars = ScrollBars.Vertical
                     Else
@@ -72,11 +72,12 @@ Public Class frmLoginMsgBox
 
     Private Sub llURL_LinkClicked(sender As System.Object, e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles llURL.LinkClicked
         Try
-            ' If starting the link throws, Close is skipped and the form stays open.
+            ' The form closes whether or not starting the link succeeds.
             Process.Start(llURL.Text)
-            Close()
         Catch Ex As Exception
             TraceException(TraceLevel.Error, Ex, "", "")
+        Finally
+            Close()
         End Try
 
     End Sub
