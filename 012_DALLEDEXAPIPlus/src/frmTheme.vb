@@ -77,9 +77,9 @@ Partial Public Class frmTheme
             Return mblnCustomTitleBar
         End Get
         Set(ByVal value As Boolean)
-            ' UpdateTitleBar runs only when the value is set to True.
+            ' UpdateTitleBar runs whenever the value is set.
             mblnCustomTitleBar = value
-            If mblnCustomTitleBar Then UpdateTitleBar()
+            UpdateTitleBar()
         End Set
     End Property
     ''' <summary>
@@ -97,7 +97,7 @@ Partial Public Class frmTheme
         End Get
         Set(ByVal value As Boolean)
             mblnForceCustomTitleBar = value
-            If mblnForceCustomTitleBar Then UpdateTitleBar()
+            UpdateTitleBar()
         End Set
     End Property
 
@@ -226,8 +226,8 @@ Partial Public Class frmTheme
     End Function
 
     <DllImport("user32.dll", EntryPoint:="InsertMenu")>
-    Public Shared Function InsertMenu(ByVal hMenu As IntPtr, ByVal nPosition As Long, ByVal wFlags As Long,
-ByVal wIDNewItem As Long, ByVal lpNewItem As String) As Boolean
+    Public Shared Function InsertMenu(ByVal hMenu As IntPtr, ByVal nPosition As Int32, ByVal wFlags As Int32,
+ByVal wIDNewItem As IntPtr, ByVal lpNewItem As String) As Boolean
     End Function
 
     Protected Overrides Sub WndProc(ByRef m As System.Windows.Forms.Message)
@@ -361,11 +361,11 @@ ByVal wIDNewItem As Long, ByVal lpNewItem As String) As Boolean
             ' is set. Otherwise they keep their last values.
             If IsCustomTitleBarToBeDisplayed() OrElse ShowSystemMenu Then
                 ' For a form 400 wide the button strip starts at 400 - 60 - 3 = 337, 58 wide
-                ' and 18 high. Each button is CInt(58 / 3) = 19 wide, and buttons are 2 apart:
-                ' minimize at 337, max/restore at 358, close at 379.
+                ' and 18 high. Each button is CInt((58 - 4) / 3) = 18 wide, leaving room for the
+                ' two 2-pixel gaps: minimize at 337, max/restore at 357, close at 377.
                 mrectTitleBar = New Rectangle(0, 0, Me.Width, miTitleBarHeight)
                 mrectButtons = New Rectangle(Me.Width - 60 - miPadding, 1, 58, mrectTitleBar.Height - 2)
-                Dim buttonWidth As Integer = CInt(mrectButtons.Width / 3)
+                Dim buttonWidth As Integer = CInt((mrectButtons.Width - 4) / 3)
                 mrectMinimize = New Rectangle(mrectButtons.Left, mrectButtons.Top, buttonWidth, mrectButtons.Height)
                 mrectMaxRest = New Rectangle(mrectMinimize.Right + 2, mrectMinimize.Top, buttonWidth, mrectMinimize.Height)
                 mrectClose = New Rectangle(mrectMaxRest.Right + 2, mrectMaxRest.Top, buttonWidth, mrectMaxRest.Height)
@@ -466,7 +466,7 @@ ByVal wIDNewItem As Long, ByVal lpNewItem As String) As Boolean
                                 If useText = "" Then Exit Do
                             Loop While rfText.Width > rText.Width
                         End If
-                        If Not Me.Text.Equals(useText) Then useText = $"{useText}..."
+                        If Not Me.Text.Trim().Equals(useText) Then useText = $"{useText}..."
                         e.Graphics.DrawString(useText, Me.Font, nb, rfText, sf)
                     End Using
                 End If
@@ -635,7 +635,7 @@ ByVal wIDNewItem As Long, ByVal lpNewItem As String) As Boolean
                 If mrectTitleBar.Contains(screen) Then
                     ' Double-click toggles only between Normal and Maximized; a minimized form
                     ' is left as it is.
-                    If Me.WindowState = FormWindowState.Normal Then
+                    If Me.WindowState = FormWindowState.Normal AndAlso MaximizeBox Then
                         Me.WindowState = FormWindowState.Maximized
                     ElseIf Me.WindowState = FormWindowState.Maximized Then
                         Me.WindowState = FormWindowState.Normal
@@ -704,7 +704,7 @@ ByVal wIDNewItem As Long, ByVal lpNewItem As String) As Boolean
                     If mblnHasShiftMenu = False Then
                         mblnHasShiftMenu = True
                         hSysMenu = GetSystemMenu(Me.Handle, False)
-                        InsertMenu(hSysMenu, 5, MF_BYPOSITION, CENTERMENU, ResourceManager.GetResourceString(Me.GetType, "Center Window"))
+                        InsertMenu(hSysMenu, 5, MF_BYPOSITION, New IntPtr(CENTERMENU), ResourceManager.GetResourceString(Me.GetType, "Center Window"))
                     End If
                 End If
             End If
