@@ -61,6 +61,7 @@ Public Class frmTip
         oBrush = New SolidBrush(Me.ForeColor)
 
         e.Graphics.DrawString(mstrText, oFont, oBrush, oPoint)
+        oBrush.Dispose()
 
     End Sub
 
