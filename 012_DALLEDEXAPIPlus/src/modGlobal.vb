@@ -46,7 +46,9 @@ Module modGlobal
         If oAPIKey Is Nothing Then
             Return ""
         Else
-            Return CType(oAPIKey.GetValue(name, ""), String)
+            Using oAPIKey
+                Return CType(oAPIKey.GetValue(name, ""), String)
+            End Using
         End If
 
     End Function
@@ -92,7 +94,9 @@ Module modGlobal
         End If
 
         If oAPIKey IsNot Nothing Then
-            oAPIKey.SetValue(name, value)
+            Using oAPIKey
+                oAPIKey.SetValue(name, value)
+            End Using
         End If
 
     End Sub
