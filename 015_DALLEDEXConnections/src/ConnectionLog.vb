@@ -112,7 +112,7 @@ Partial Public Class ConnectionLog
                 sServerType = Trim(sServerType)
                 sDataPath = sDataPath.Replace("%ServerType%", sServerType)
                 If Not OSUtil.IsWindows() Then
-                    sPath = System.IO.Path.Combine("/Trace")
+                    sPath = System.IO.Path.Combine(sDataPath, "Trace")
                 Else
                     sPath = sDataPath.TrimEnd(New Char() {"\"c}) + "\Trace\"
                 End If
@@ -232,9 +232,11 @@ Partial Public Class ConnectionLog
                     temp = dir.Parent.ToString
                 End If
                 msPath = Path.Combine(temp, "Trace")
+                If Trim(psLogPath) <> "" Then msPath = Path.Combine(msPath, psLogPath)
             Else
                 msPath = psLogPath
             End If
+            If Right(msPath, 1) <> Path.DirectorySeparatorChar Then msPath &= Path.DirectorySeparatorChar
             Try
                 If Not Directory.Exists(msPath) Then Directory.CreateDirectory(msPath)
             Catch e As Exception
@@ -401,9 +403,15 @@ Partial Public Class ConnectionLog
                 ' while this stream holds it open.
                 moFileStream.Close()
                 If msFilename <> "" Then
-                    File.Move(msPath & msFilename, msPath & sNewFile)
+                    Try
+                        File.Move(msPath & msFilename, msPath & sNewFile)
+                        msFilename = sNewFile
+                    Catch eMove As Exception
+                        Trace.WriteLine("ConnectionLog::Rename Error: " & eMove.ToString, "Error")
+                    End Try
+                Else
+                    msFilename = sNewFile
                 End If
-                msFilename = sNewFile
                 moFileStream = New FileStream(msPath & msFilename, FileMode.Append, FileAccess.Write, FileShare.Read)
             End If
         Catch e As Exception
@@ -432,10 +440,11 @@ Partial Public Class ConnectionLog
                 moFileStream = Nothing
 
                 ' The zip goes beside the log as name.T4ConnectionLog.t4zip and holds one entry
-                ' named after the log. FileMode.Create overwrites an existing zip of that name.
+                ' named after the log. If a zip of that name already exists, a timestamp is added to the new zip's name.
                 If Not mbLogNoZip Then
                     Dim filePath As String = Path.Combine(msPath, msFilename)
                     Dim zipPath As String = filePath + ".t4zip"
+                    If File.Exists(zipPath) Then zipPath = String.Format("{0}_{1:yyyyMMdd}_{1:HHmmssfff}.t4zip", filePath, HighResolutionDateTime.Now)
                     Using archive As New ZipArchive(New FileStream(zipPath, FileMode.Create, FileAccess.Write, FileShare.None), ZipArchiveMode.Create)
                         archive.CreateEntryFromFile(filePath, Path.GetFileName(msFilename))
                     End Using  ' Automatically saves (on Dispose)
