@@ -263,6 +263,7 @@ Namespace AccountBoard
       loDropDownItem.ParentListName = "Warnings"
       loDropDownItem.Width = 80
       loDropDownItem.ToolTip = ResourceManager.GetResourceString(Me.GetType(), "All accounts with loss limit warning levels above their corresponding threshold")
+      loDropDownItems.Add(loDropDownItem)
 
 
       loDropDownItem = New DropDownItem()
@@ -394,6 +395,13 @@ Namespace AccountBoard
         If moSelectedAccount IsNot Nothing Then
 
           mnuAcctSwitchAccount.Visible = True
+
+          mnuAcctShowOrders.Enabled = True
+          mnuAcctShowFills.Enabled = True
+          mnuAcctAccountReport.Visible = True
+          mnuAcctActivity.Visible = True
+          mnuAcctQuoteBoardFromPositions.Visible = True
+          mnuPosContract.Visible = True
 
           ' Chart and analyzer items appear only for users in the matching roles.
           mnuPosChart.Visible = GlobalCore.Host.UserData.InRoleBasicCharting
@@ -566,6 +574,9 @@ Namespace AccountBoard
 
         ' The extremes items are shown if any position column (GetColumns(1)) holds a realized,
         ' unrealized or UPL extreme value. The loop stops at the first match.
+        mnuPosExtreamsReport.Visible = False
+        mnuPosResetExtremes.Visible = False
+        mnuPosExtreamsSeperator.Visible = False
         For Each loColumn As T4Grid.StackedGrid.StackedGridColumn In pgAccounts.GetColumns(1)
           Select Case loColumn.DataIndex
             Case AccountBoardGridDataAdapter.PositionDataIndex.PositionRPL, AccountBoardGridDataAdapter.PositionDataIndex.PositionDayRPL, AccountBoardGridDataAdapter.PositionDataIndex.PositionUPL, AccountBoardGridDataAdapter.PositionDataIndex.PositionDayUPL, AccountBoardGridDataAdapter.PositionDataIndex.PositionUPLTotalSettle, AccountBoardGridDataAdapter.PositionDataIndex.PositionMaxUPL, AccountBoardGridDataAdapter.PositionDataIndex.PositionMinUPL
