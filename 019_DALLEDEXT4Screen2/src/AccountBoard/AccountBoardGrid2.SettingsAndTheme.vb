@@ -135,7 +135,7 @@ Partial Public Class AccountBoardGrid2
                 ' comma leaves the flag False.
                 lbChecked = lsFirms(1)
             End If
-            Dim loSelect = ddcbFirms.Item(lsFirm)
+            Dim loSelect = ddcbFirms.Item(lsFirms(0))
             If loSelect IsNot Nothing Then
                 loSelect.SelectItem(lbChecked)
             End If
