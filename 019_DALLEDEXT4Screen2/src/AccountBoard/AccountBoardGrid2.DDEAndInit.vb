@@ -109,7 +109,7 @@ Partial Public Class AccountBoardGrid2
                     ' Between the threshold and the even past the max is between 0% and 100%
                     ' Threshold changes color between the threshold and max
                     ' Warning changes color between the threshold and 100 percent
-                    ldMagnitude = (liWarningValue - piThreshold) / (100 - piThreshold)
+                    ldMagnitude = If(piThreshold >= 100, 1.0, (liWarningValue - piThreshold) / (100 - piThreshold))
                     loStartColor = moThresholdColor
                     loEndColor = moBadColor
                 Else
@@ -122,7 +122,7 @@ Partial Public Class AccountBoardGrid2
             Else
                 ' With no positive threshold there is a single fade from good to bad across
                 ' 0..100%.
-                ldMagnitude = piWarning / 100
+                ldMagnitude = liWarningValue / 100
                 loStartColor = moGoodColor
                 loEndColor = moBadColor
             End If
@@ -299,7 +299,7 @@ Partial Public Class AccountBoardGrid2
 
                         ' Position lines are written only for expanded accounts. Only positions
                         ' with data are included.
-                        If poRow.IsExpanded Then
+                        If poRow.IsExpanded AndAlso Not loAcct Is Nothing Then
                             For Each poChildRow In poRow.ChildRows
                                 ' Position rows carry the market ID in element 4 of their row data
                                 ' array.
