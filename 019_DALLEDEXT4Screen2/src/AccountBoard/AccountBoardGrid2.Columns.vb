@@ -324,7 +324,7 @@ Partial Public Class AccountBoardGrid2
             colAccountParentAccountMargin.Tip = ResourceManager.GetResourceString(Me.GetType(), "Parent Margin")
             colsAccount.Add(colAccountParentAccountMargin)
 
-            Dim colAccountParentAccountStatus As New AccountBoardColumn(AccountBoardGridDataAdapter.AccountDataIndex.AccountParentAccountStatus.ToString, CUInt(AccountBoardGridDataAdapter.AccountDataIndex.AccountParentAccountStatus), ResourceManager.GetResourceString(Me.GetType(), "Parent Status"), TextAlignment.MiddleRight, FormatType.MoneyDecimals2, , DefaultWidth)
+            Dim colAccountParentAccountStatus As New AccountBoardColumn(AccountBoardGridDataAdapter.AccountDataIndex.AccountParentAccountStatus.ToString, CUInt(AccountBoardGridDataAdapter.AccountDataIndex.AccountParentAccountStatus), ResourceManager.GetResourceString(Me.GetType(), "Parent Status"), TextAlignment.MiddleCenter, FormatType.Text, , DefaultWidth)
             colAccountParentAccountStatus.ConfigGroup = "Parent Account"
             colAccountParentAccountStatus.Tip = ResourceManager.GetResourceString(Me.GetType(), "Parent Status")
             colsAccount.Add(colAccountParentAccountStatus)
