@@ -135,11 +135,9 @@ Namespace AccountBoard
                                 Return
                             End If
                         Case Definitions.AccountViewType.WarningsPL
-                            ' WarningsPL compares against a fixed level of 20 rather than a value
-                            ' from the row. The row therefore survives only when the PL threshold
-                            ' at index 25 is between 1 and 20. For example, a threshold of 15 is
-                            ' shown and a threshold of 25 is hidden.
-                            Dim intAccountWarning As Integer = 20
+                            ' WarningsPL compares the PL warning level at index 20 against the PL
+                            ' threshold at index 25, in the same way as the margin and LL views.
+                            Dim intAccountWarning As Integer = CInt(CType(e.ViewRow.RowData, Object())(20))
                             Dim intWarningThreshold As Integer = CInt(CType(e.ViewRow.RowData, Object())(25))
                             If intAccountWarning < intWarningThreshold OrElse intWarningThreshold <= 0 Then
                                 e.Filtered = True
