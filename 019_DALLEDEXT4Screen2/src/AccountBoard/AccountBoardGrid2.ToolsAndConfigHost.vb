@@ -165,8 +165,10 @@ Partial Public Class AccountBoardGrid2
 
                     If lRow.ChildRows IsNot Nothing AndAlso lRow.ChildRows.Count > 0 Then
 
+                        Dim lsDelLevel0 As String = lsDel
                         For Each lChildRow In lRow.ChildRows
                             Dim lsRowLevel1 As String = ""
+                            lsDel = lsDelLevel0
 
                             For Each lCol In Me.pgAccounts.GetColumns(1)
                                 If lCol.Visible Then
