@@ -170,15 +170,14 @@ Public Class PositionWorkingOrders
     End Property
 
     ''' <summary>
-    ''' Number of working orders
+    ''' Number of price levels with working orders
     ''' </summary>
     ''' <value></value>
     ''' <remarks></remarks>
     Public ReadOnly Property Count() As Integer
         Get
-            ' This counts tracked orders, not price levels. The indexers and the enumerator work
-            ' on price levels.
-            Return moOrders.Count()
+            ' Counts price levels, as the indexers, the enumerator and CopyTo go over them.
+            Return moHA.Count()
         End Get
     End Property
 
