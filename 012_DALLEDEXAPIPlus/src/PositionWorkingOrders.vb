@@ -219,8 +219,7 @@ Public Class PositionWorkingOrders
                 Trace.WriteLine("PositionWorkingOrders::AddOrder Error: " & e.ToString(), "Error")
             End Try
 
-            ' The level is reported even when the order was already there, because
-            ' PriceOrders.Update returns False for a newly added order.
+            ' The level is reported even when the order was already there.
             poUpdates.Add(loPriceOrders)
         End If
     End Sub
