@@ -39,11 +39,10 @@ Public Class FlatCombo
 						MyBase.WndProc(m)
 						DrawButtonAndBorders()
 					Case WM_SIZE, WM_SETFONT
-						MyBase.WndProc(m)
-
 						' the base WndProc code selects the text when resizing the control
 						' the selection should only be changed by a user
 						Dim savedText As String = Me.Text
+						MyBase.WndProc(m)
 						If Me.SelectionLength <> 0 Then Me.SelectionLength = 0
 						' A caret already at the end of the text is kept; any other position
 						' goes back to 0.
