@@ -62,14 +62,14 @@ Public Class NewsCategoryList
     End Property
 
     ''' <summary>
-    ''' Enumerates NewsCategory values, while CopyTo copies DictionaryEntry pairs.
+    ''' Enumerates and copies NewsCategory values.
     ''' </summary>
     Public Function GetEnumerator() As System.Collections.IEnumerator
         Return moSL.Values.GetEnumerator
     End Function
 
     Public Sub CopyTo(ByVal array As System.Array, ByVal index As Integer)
-        moSL.CopyTo(array, index)
+        moSL.Values.CopyTo(array, index)
     End Sub
 
     Public ReadOnly Property IsSynchronized() As Boolean
