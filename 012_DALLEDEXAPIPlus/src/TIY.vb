@@ -41,8 +41,8 @@ Public Class TIY
         Try
             Dim days As Double? = GetTimeInDays(market, expirydatetype, adjustdte, dtecalctype, usepriortradedate)
             If days.HasValue Then
-                ' Unlike the overload taking days, any type other than Calendar or Default
-                ' divides by 261 here.
+                ' Unlike the overload taking days, any type other than Calendar, Default or
+                ' Bus252 divides by 261 here.
                 tid = days.Value / GetDaysInAYear(dtecalctype)
             End If
             tiy = Math.Max(tid, 0.00000001)
@@ -122,6 +122,8 @@ Public Class TIY
             Select Case dtecalctype
                 Case DaysToExpiryCalculationType.Calendar, DaysToExpiryCalculationType.Default
                     numdays = 365
+                Case DaysToExpiryCalculationType.Bus252
+                    numdays = 252
                 Case Else
                     numdays = 261
             End Select
