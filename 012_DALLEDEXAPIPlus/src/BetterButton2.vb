@@ -113,17 +113,16 @@ Public Class BetterButton2
     Protected Overrides Sub OnMouseMove(ByVal mevent As System.Windows.Forms.MouseEventArgs)
         Dim state As ButtonState = ButtonState.Normal
 
-        ' The strict inequalities treat pixels at x or y 0 as outside. Inside, a held mouse button
-        ' shows Pushed and no button shows hover. Outside, the state is hover and never Normal, so
-        ' dragging out with the button held drops only the pressed look.
-        If ((mevent.X < Me.Width And mevent.Y < Me.Height) And (mevent.X > 0 And mevent.Y > 0)) Then
+        ' Inside, a held mouse button shows Pushed and no button shows hover. Outside, the state
+        ' is Normal.
+        If ((mevent.X < Me.Width And mevent.Y < Me.Height) And (mevent.X >= 0 And mevent.Y >= 0)) Then
             If (mevent.Button = Windows.Forms.MouseButtons.None) Then
                 state = ButtonState.All
             Else
                 state = ButtonState.Pushed
             End If
         Else
-            state = ButtonState.All
+            state = ButtonState.Normal
         End If
 
         If (Not mButtonState.Equals(state)) Then
