@@ -18,7 +18,7 @@ Public MustInherit Class MsgMiaxSesMMarketBase
 
     Protected Sub New(penMsgType As MessageType, penCatagory As MessageCategory, piLatestMessageVersion As Int16,
                       piMessageVersion As Int16, pbData() As Byte)
-        MyBase.New(penMsgType, penCatagory, piMessageVersion, piLatestMessageVersion, pbData)
+        MyBase.New(penMsgType, penCatagory, piLatestMessageVersion, piMessageVersion, pbData)
     End Sub
 
     Protected Overrides Sub WriteBytes(Writer As BinaryWriter)
