@@ -152,7 +152,7 @@ Public Class T4TraceListener
 
         If o IsNot Nothing Then
 
-            Write(CStr(o), "Data")
+            Write(o.ToString, "Data")
 
         End If
 
@@ -167,7 +167,7 @@ Public Class T4TraceListener
 
         If o IsNot Nothing Then
 
-            Write(CStr(o), category)
+            Write(o.ToString, category)
 
         End If
 
@@ -226,7 +226,7 @@ Public Class T4TraceListener
 
         If o IsNot Nothing Then
 
-            WriteLine(CStr(o), "Data")
+            WriteLine(o.ToString, "Data")
 
         End If
 
@@ -241,7 +241,7 @@ Public Class T4TraceListener
 
         If o IsNot Nothing Then
 
-            WriteLine(CStr(o), category)
+            WriteLine(o.ToString, category)
 
         End If
 
@@ -958,18 +958,19 @@ Public Class T4TraceListener
 
         End If
 
-        ' The connection is disposed before the final flush, so OnTimer finds moTraceConnection as
-        ' Nothing and the last batch only reaches the files.
-        If moTraceConnection IsNot Nothing Then
-
-            moTraceConnection.Dispose()
-            moTraceConnection = Nothing
-
-        End If
-
         ' use the current thread to flush the final messages - either we wait for the thread or the thread synchronises with this after we exit
 
         SyncLock moTimerSyncRoot
+            ' The connection is disposed under the lock, after any running tick has written its
+            ' batch, and before the final flush, so OnTimer finds moTraceConnection as Nothing and
+            ' the last batch only reaches the files.
+            If moTraceConnection IsNot Nothing Then
+
+                moTraceConnection.Dispose()
+                moTraceConnection = Nothing
+
+            End If
+
             OnTimer(Nothing)
         End SyncLock
 
@@ -980,15 +981,25 @@ Public Class T4TraceListener
     ''' <remarks></remarks>
     Public Overrides Sub Flush()
 
-        If moTraceFile IsNot Nothing Then
+        ' The timer thread writes, rolls and disposes the files under this lock. The writers flush
+        ' on every write, so while a tick holds the lock the flush is skipped, not waited for.
+        If Threading.Monitor.TryEnter(moTimerSyncRoot, 0) Then
 
-            moTraceFile.Flush()
+            Try
+                If moTraceFile IsNot Nothing Then
 
-        End If
+                    moTraceFile.Flush()
 
-        If moErrorFile IsNot Nothing Then
+                End If
 
-            moErrorFile.Flush()
+                If moErrorFile IsNot Nothing Then
+
+                    moErrorFile.Flush()
+
+                End If
+            Finally
+                Threading.Monitor.Exit(moTimerSyncRoot)
+            End Try
 
         End If
 

@@ -115,6 +115,18 @@ Public Class TraceListenerTests
     End Sub
 
     <Fact>
+    Public Sub ListenerWritesAnObjectAsItsText()
+        Dim lsDir = NewDir()
+        Dim loListener As New T4TraceListener(Path.Combine(lsDir, "obj") & ",5")
+        Try
+            loListener.WriteLine(New InvalidOperationException("boom"), "Orders")
+            Assert.Contains("InvalidOperationException: boom", WaitForText(lsDir, "obj_*.T4TraceLog", "boom"))
+        Finally
+            loListener.Close()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ListenerRollsFullLogIntoZipAndPurgesOldLogsAtStart()
         Dim lsDir = NewDir()
         Dim lsOld = Path.Combine(lsDir, "roll_1_20200101_000000.T4TraceLog.t4zip")
