@@ -54,6 +54,10 @@ namespace T4RTDExcelDNA
                             blnProcess = false;
                         }
                     }
+                    else
+                    {
+                        blnProcess = false;
+                    }
                     // Built even when validation fails, so a rejected topic still reports an id
                     // such as "Account..".
                     mstrUniqueID = $"{strTopicType}.{strAccountType}.{strFieldType}";
