@@ -282,6 +282,10 @@ namespace T4RTDExcelDNA
               }
             }
           }
+          else
+          {
+            lbProcessed = false;
+          }
 
           //Set the unique ID
           mstrUniqueID = lstrCategory + "." + lstrMarketID + "." + lstrField + "." + lstrPriceVolume + "." + liLevel.ToString();
