@@ -65,8 +65,8 @@ internal class TopicPosition : Topic
                 var volume = "";
                 bool valid = true;
 
-                // With fewer than six strings, valid stays true while every part stays empty, so
-                // such a request still succeeds with an ID of "Position.....".
+                // Fewer than six strings reject the request, which still gets an ID of
+                // "Position.....".
                 if (strings.Length >= 6)
                 {
                     accountNumber = strings.GetValue(1).ToString();
@@ -94,6 +94,10 @@ internal class TopicPosition : Topic
                     {
                         valid = false;
                     }
+                }
+                else
+                {
+                    valid = false;
                 }
 
                 // Built before validation so that the ID is set even when Init fails. Volume is
