@@ -375,6 +375,7 @@ Friend Class Tracing
 
         Dim dateOfLastEvent As DateTime = DateTime.Now
 
+        SyncLock TraceOnceEvents
         If TraceOnceEvents.TryGetValue(key, dateOfLastEvent) AndAlso dateOfLastEvent > DateTime.Now Then
             ' Hasn't expired - don't log.
         Else
@@ -396,6 +397,7 @@ Friend Class Tracing
             System.Diagnostics.Trace.WriteLine(String.Format(format, args), traceCategory)
 
         End If
+        End SyncLock
 
     End Sub
 
