@@ -237,6 +237,7 @@ Friend Class Tracing
     ' The stored value is the earliest time the key may be traced again, and calls before then are
     ' dropped. Keys are shared across categories, and a Nothing key makes the dictionary throw.
     Dim logAt As DateTime = DateTime.Now
+    SyncLock TraceOnceEvents
     If TraceOnceEvents.TryGetValue(key, logAt) Then
       If logAt > DateTime.Now Then
         Return
@@ -258,6 +259,7 @@ Friend Class Tracing
     End Select
 
     TraceOnceEvents.AddOrUpdate(key, logAt, Function(k, v) logAt)
+    End SyncLock
 
     ' Written regardless of TraceError, TraceWarning or TraceInfo.
     System.Diagnostics.Trace.WriteLine(String.Format(format, args), traceCategory)
