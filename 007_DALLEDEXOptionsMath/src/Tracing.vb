@@ -370,6 +370,7 @@ Friend Class Tracing
 		Dim flag As New DateTime()
 		flag = DateTime.Now
 
+		SyncLock TraceOnceEvents
 		If TraceOnceEvents.TryGetValue(key, flag) Then
 			' Skips the trace while the stored expiry is still ahead; an expired entry falls
 			' through and is renewed.
@@ -390,6 +391,7 @@ Friend Class Tracing
 		End Select
 		' Stores the new expiry whether or not the key already existed.
 		TraceOnceEvents.AddOrUpdate(key, flag, Function(k, v) flag)
+		End SyncLock
 
 		' Written without any TraceLevel check; only the period decides.
 		System.Diagnostics.Trace.WriteLine(String.Format(format, args), category)
