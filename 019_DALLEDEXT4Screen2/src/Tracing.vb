@@ -192,6 +192,7 @@ Friend Class Tracing
         findit = DateTime.Now
         ' A missing key skips the check, so the first call always logs. Example: Per.Hour at
         ' 10:00 stores 11:00; a call at 10:30 is dropped, and one at 11:00 logs again.
+        SyncLock TraceOnceEvents
         If TraceOnceEvents.TryGetValue(key, findit) Then
             If findit > DateTime.Now Then
                 Exit Sub
@@ -207,6 +208,7 @@ Friend Class Tracing
         End Select
         ' Overwrites any earlier expiry with the one computed from this call's per.
         TraceOnceEvents.AddOrUpdate(key, findit, Function(k, v) findit)
+        End SyncLock
         System.Diagnostics.Trace.WriteLine(String.Format(format, args), [category])
     End Sub
 
