@@ -308,6 +308,8 @@ internal class Tracing
 		DateTime time = DateTime.Now;
 		// An expired key is written again and renewed. For example, a Per.Hour key first written
 		// at 10:00 can be written again from 11:00.
+		lock (TraceOnceEvents)
+		{
 		if (TraceOnceEvents.TryGetValue(key, out time) && time > DateTime.Now)
 		{
 			return;
@@ -325,6 +327,7 @@ internal class Tracing
 			break;
 		}
 		TraceOnceEvents.AddOrUpdate(key, time, (string k, DateTime v) => time);
+		}
 		System.Diagnostics.Trace.WriteLine(string.Format(format, args), category);
 	}
 }
