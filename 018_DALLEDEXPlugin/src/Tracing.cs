@@ -414,8 +414,8 @@ internal class Tracing
     private static void TraceOnce(Per per, string key, string category, string format, params object[] args)
     {
         DateTime expTime = DateTime.Now;
-        // A lookup and a later write are not atomic, so two threads can both pass this check and
-        // both write the message.
+        lock (TraceOnceEvents)
+        {
         if (TraceOnceEvents.TryGetValue(key, out expTime) && expTime > DateTime.Now)
             return;
 
@@ -429,6 +429,7 @@ internal class Tracing
         // The expiry is overwritten each time the message is actually written, which starts a new
         // suppression window.
         TraceOnceEvents.AddOrUpdate(key, expTime, (k, v) => { return expTime; });
+        }
 
         // This has no level gate, and ErrorsToConsole is not honoured here.
         System.Diagnostics.Trace.WriteLine(string.Format(format, args), category);
