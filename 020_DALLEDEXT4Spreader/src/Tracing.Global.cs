@@ -279,6 +279,8 @@ class Tracing
 
         // TryGetValue overwrites expTime with default when the key is absent, so the initial
         // DateTime.Now is never read.
+        lock (TraceOnceEvents)
+        {
         if (TraceOnceEvents.TryGetValue(key, out expTime))
             if (expTime > DateTime.Now)
                 return;
@@ -298,12 +300,11 @@ class Tracing
                 break;
         }
 
-        // The lookup and this update are separate steps, so two threads racing on the same key can
-        // both write the message.
         TraceOnceEvents.AddOrUpdate(key, expTime, (Func<string, DateTime, DateTime>)((k, v) =>
             {
                 return expTime;
             }));
+        }
 
 
         // The once-only path ignores the level checks and ErrorsToConsole, so ErrorTraceOnce
