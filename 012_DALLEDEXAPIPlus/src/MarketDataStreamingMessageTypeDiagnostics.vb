@@ -43,10 +43,13 @@ Public Class MarketDataStreamingMessageTypeDiagnostics
     Public Sub MessageReceived(messageTypeValue As Long,
                                size As Integer)
 
-        ' Under concurrent first calls for the same type, ConcurrentDictionary may run this
-        ' factory more than once and keep just one result.
-        Dim created As MessageTypeCounters = Nothing
-        Dim mtc As MessageTypeCounters = _messageTypeCounters.GetOrAdd(messageTypeValue, Function(t)
+        ' ConcurrentDictionary alone may run this factory more than once under concurrent first
+        ' calls for the same type; the lock, taken only for a type not seen yet, makes it run once
+        ' per type.
+        Dim mtc As MessageTypeCounters = Nothing
+        If Not _messageTypeCounters.TryGetValue(messageTypeValue, mtc) Then
+        SyncLock _messageTypeCounters
+        mtc = _messageTypeCounters.GetOrAdd(messageTypeValue, Function(t)
                                                                                               Dim stats As New MessageTypeCounters
                                                                                               ' This value is used only in the display name.
                                                                                               Dim mt As MessageType = messageTypeValue
@@ -73,14 +76,9 @@ Public Class MarketDataStreamingMessageTypeDiagnostics
                                                                                                                           .DisplayUnits = "Bytes"}
                                                                                               ' The counters capture stats, so they read the same
                                                                                               ' object that is stored in the dictionary.
-                                                                                              created = stats
                                                                                               Return stats
                                                                                           End Function)
-        ' Counters built by this call but not kept are unregistered from the source.
-        If created IsNot Nothing AndAlso created IsNot mtc Then
-            created.TotalMessagesCounter.Dispose()
-            created.MessageRateCounter.Dispose()
-            created.AverageSizeCounter.Dispose()
+        End SyncLock
         End If
 
         ' Total Messages

@@ -46,8 +46,10 @@ Public Class UHMessageTypeDiagnostics
                                size As Integer)
 
         ' ConcurrentDictionary alone may run this factory more than once under concurrent first
-        ' calls for the same type; the lock makes it run once per type.
-        Dim mtc As MessageTypeCounters
+        ' calls for the same type; the lock, taken only for a type not seen yet, makes it run once
+        ' per type.
+        Dim mtc As MessageTypeCounters = Nothing
+        If Not _messageTypeCounters.TryGetValue(messageTypeValue, mtc) Then
         SyncLock _messageTypeCounters
         mtc = _messageTypeCounters.GetOrAdd(messageTypeValue, Function(t)
                                                                                               Dim stats As New MessageTypeCounters
@@ -79,6 +81,7 @@ Public Class UHMessageTypeDiagnostics
                                                                                               Return stats
                                                                                           End Function)
         End SyncLock
+        End If
 
         ' Total Messages
         Interlocked.Increment(mtc.TotalMessages)
