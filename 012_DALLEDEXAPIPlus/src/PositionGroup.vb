@@ -280,11 +280,7 @@ Public Class PositionGroup
             moHash.Add(poPosition.Account.AccountID, poPosition)
             AddHandlers(poPosition)
             UpdateGroup()
-            Dim lbComplete As Boolean = True
-            For Each loPos As Position In moHash.Values
-                If Not loPos.Complete Then lbComplete = False
-            Next
-            If lbComplete Then RaisePositionComplete()
+            If AllPositionsComplete() Then RaisePositionComplete()
         End If
     End Sub
 
@@ -425,15 +421,15 @@ Public Class PositionGroup
 
     End Sub
 
-    Private Sub PositionCompleteHandler(ByVal poPosition As Position)
-        Dim lbComplete As Boolean = True
+    Private Function AllPositionsComplete() As Boolean
         For Each loPos As Position In moHash.Values
-            If Not loPos.Complete Then
-                lbComplete = False
-                Exit For
-            End If
+            If Not loPos.Complete Then Return False
         Next
-        If lbComplete Then
+        Return True
+    End Function
+
+    Private Sub PositionCompleteHandler(ByVal poPosition As Position)
+        If AllPositionsComplete() Then
             ' Once the last member reports complete, the group is rebuilt from scratch, picking up
             ' orders and sums afresh. Init raises PositionComplete once every member is complete.
             Init()
