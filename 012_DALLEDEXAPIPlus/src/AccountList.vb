@@ -474,9 +474,7 @@ Public Class AccountList
     End Function
 
     Private Function IEnumerable_GetEnumerator() As System.Collections.IEnumerator Implements System.Collections.IEnumerable.GetEnumerator
-        SyncLock moList
-            Return New List(Of Account)(moList).GetEnumerator
-        End SyncLock
+        Return GetEnumerator()
     End Function
 
 #End Region

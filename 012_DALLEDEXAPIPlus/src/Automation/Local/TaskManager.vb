@@ -156,9 +156,7 @@ Namespace Automation.Local
         End Function
 
         Public Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
-            SyncLock SyncRoot
-                Return New List(Of TaskBase)(moTasks.Values).GetEnumerator()
-            End SyncLock
+            Return GetEnumerator()
         End Function
 
         Default Public ReadOnly Property Item(ByVal key As String) As TaskBase
