@@ -156,13 +156,22 @@ Public Class ExchangeList
         ' A duplicate ID leaves the list unchanged and raises no event. Only real exchanges
         ' have their contract events forwarded.
         If moHash.TryAdd(poExchange.ExchangeID, poExchange) Then
-            If poExchange.Type = MarketType.Real Then
-                AddHandler poExchange.ContractSeriesUpdate, AddressOf ContractSeriesUpdateHandler
-                AddHandler poExchange.ContractUserDataUpdate, AddressOf ContractUserDataUpdateHandler
-                AddHandler poExchange.ContractSeriesChanged, AddressOf ContractSeriesChangedHandler
-            End If
+            If poExchange.Type = MarketType.Real Then HookContractEvents(poExchange)
             RaiseEvent ExchangeUpdate(Me, poExchange)
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Forwards a real exchange's contract events. Any handlers already attached are removed
+    ''' first, so an exchange met again is hooked once.
+    ''' </summary>
+    Private Sub HookContractEvents(poExchange As Exchange)
+        RemoveHandler poExchange.ContractSeriesUpdate, AddressOf ContractSeriesUpdateHandler
+        RemoveHandler poExchange.ContractUserDataUpdate, AddressOf ContractUserDataUpdateHandler
+        RemoveHandler poExchange.ContractSeriesChanged, AddressOf ContractSeriesChangedHandler
+        AddHandler poExchange.ContractSeriesUpdate, AddressOf ContractSeriesUpdateHandler
+        AddHandler poExchange.ContractUserDataUpdate, AddressOf ContractUserDataUpdateHandler
+        AddHandler poExchange.ContractSeriesChanged, AddressOf ContractSeriesChangedHandler
     End Sub
 
     ''' <summary>
@@ -178,12 +187,7 @@ Public Class ExchangeList
             ' discards it. The stored entry is used either way and gets the details from poEx.
             ' ExchangeUpdate is raised for new and existing exchanges alike.
             If oExchange.Type = MarketType.Real Then
-                RemoveHandler oExchange.ContractSeriesUpdate, AddressOf ContractSeriesUpdateHandler
-                RemoveHandler oExchange.ContractUserDataUpdate, AddressOf ContractUserDataUpdateHandler
-                RemoveHandler oExchange.ContractSeriesChanged, AddressOf ContractSeriesChangedHandler
-                AddHandler oExchange.ContractSeriesUpdate, AddressOf ContractSeriesUpdateHandler
-                AddHandler oExchange.ContractUserDataUpdate, AddressOf ContractUserDataUpdateHandler
-                AddHandler oExchange.ContractSeriesChanged, AddressOf ContractSeriesChangedHandler
+                HookContractEvents(oExchange)
                 DirectCast(oExchange, ExchangeReal).ProcessExchangeDetails(poEx)
             End If
             RaiseEvent ExchangeUpdate(Me, oExchange)
@@ -205,12 +209,7 @@ Public Class ExchangeList
             ' As with the login entry, an existing exchange is kept. Only its description and
             ' disabled state are updated from this message.
             If oExchange.Type = MarketType.Real Then
-                RemoveHandler oExchange.ContractSeriesUpdate, AddressOf ContractSeriesUpdateHandler
-                RemoveHandler oExchange.ContractUserDataUpdate, AddressOf ContractUserDataUpdateHandler
-                RemoveHandler oExchange.ContractSeriesChanged, AddressOf ContractSeriesChangedHandler
-                AddHandler oExchange.ContractSeriesUpdate, AddressOf ContractSeriesUpdateHandler
-                AddHandler oExchange.ContractUserDataUpdate, AddressOf ContractUserDataUpdateHandler
-                AddHandler oExchange.ContractSeriesChanged, AddressOf ContractSeriesChangedHandler
+                HookContractEvents(oExchange)
                 DirectCast(oExchange, ExchangeReal).ProcessExchangeDetails(oExchangeMsg)
             End If
             RaiseEvent ExchangeUpdate(Me, oExchange)
