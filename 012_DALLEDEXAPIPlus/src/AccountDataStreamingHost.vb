@@ -234,12 +234,14 @@ Public Class AccountDataStreamingHost : Implements IDisposable
 
         InfoTrace("AccountDataStreamingHost.OnConnectionTimer(), Connection thread exiting.")
     End Function
-    Public Async Function EstablishConnection() As Task
-        ' Detaches the old connection's callbacks so it can no longer call ParseMessage or
-        ' OnConnectionClosed.
+    ''' <summary>
+    ''' Detaches the connection's callbacks, so it can no longer call ParseMessage or
+    ''' OnConnectionClosed, then disposes and clears it.
+    ''' </summary>
+    Private Sub DropHubConnection()
         If moHubConnection IsNot Nothing Then
-            moHubConnection.Remove("ReceiveMessage")
             RemoveHandler moHubConnection.Closed, AddressOf OnConnectionClosed
+            moHubConnection.Remove("ReceiveMessage")
             Try
                 moHubConnection.DisposeAsync.AsTask.Wait()
             Catch
@@ -247,6 +249,10 @@ Public Class AccountDataStreamingHost : Implements IDisposable
                 moHubConnection = Nothing
             End Try
         End If
+    End Sub
+    Public Async Function EstablishConnection() As Task
+        ' The old connection is dropped first.
+        DropHubConnection()
         If Not cts.IsCancellationRequested Then
             InfoTrace($"AccountDataStreamingHost.EstablishConnection(), Establishing Connection to Hub at: {URI}")
             moHubConnection = New HubConnectionBuilder() _
@@ -301,16 +307,7 @@ Public Class AccountDataStreamingHost : Implements IDisposable
                 moReceiveQueue.Enqueue(moMsg)
                 ' The failed connection is torn down and cleared so the connection loop retries on
                 ' its next pass.
-                If moHubConnection IsNot Nothing Then
-                    RemoveHandler moHubConnection.Closed, AddressOf OnConnectionClosed
-                    moHubConnection.Remove("ReceiveMessage")
-                    Try
-                        moHubConnection.DisposeAsync.AsTask.Wait()
-                    Catch
-                    Finally
-                        moHubConnection = Nothing
-                    End Try
-                End If
+                DropHubConnection()
             End Try
         End If
 
