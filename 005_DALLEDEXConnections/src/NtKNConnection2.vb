@@ -150,7 +150,7 @@ Public Class NtKNConnection2
                     liIndex = lsData.IndexOf(""""c, liIndex + 1)
                     If liIndex < 0 Then Throw New Exception("NTKNConnection2::ReadNextMsg Unexpected end of data while reading a string value")
                     If liIndex >= 1 AndAlso (liIndex - lsData.Substring(0, liIndex).TrimEnd("\"c).Length) Mod 2 = 0 Then Exit Do
-                Loop While liIndex < 1 OrElse lsData.Substring(liIndex - 1, 1) = "\" OrElse (liIndex < 2 OrElse lsData.Substring(liIndex - 2, 2) = "\\")
+                Loop
                 lsValue = NtKNFormat(lsData.Substring(0, liIndex))
                 lsData = lsData.Substring(liIndex + 1)
             End If
