@@ -61,7 +61,6 @@ Class TimingFile
             Next oLong
             oSW.Flush()
             mlFileSize = oSW.BaseStream.Length
-            oSW.Close()
         Catch ex As Exception
 
         Finally

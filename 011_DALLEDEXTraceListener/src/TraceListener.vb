@@ -72,7 +72,6 @@ Friend Class TimingFile
             Next
             loFile.Flush()
             mlFileSize = loFile.BaseStream.Length
-            loFile.Close()
         Catch ex As Exception
 
         Finally
