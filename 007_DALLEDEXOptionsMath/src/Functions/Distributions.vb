@@ -22,9 +22,10 @@ Public Module Distributions
             Case ModelRateType.SemiAnnually
                 Return 2 * Math.Log(1 + rate / 2)
             Case ModelRateType.Daily
-                ' A zero timeinyears makes 1 / 0 positive infinity in Double, and Math.Max then
-                ' returns infinity.
-                Return Math.Max(1, (1 / timeinyears)) * Math.Log(1 + rate / Math.Max(1, (1 / timeinyears)))
+                ' A zero timeinyears makes 1 / 0 positive infinity in Double, so the count is
+                ' infinity and the result infinity times Log(1), which is NaN.
+                Dim compoundings As Double = Math.Max(1, (1 / timeinyears))
+                Return compoundings * Math.Log(1 + rate / compoundings)
             ' Any other compounding value returns rate unchanged.
             Case Else
                 Return rate
