@@ -501,6 +501,8 @@ Public Class FixTranslator
 							loTranslatedLine.Append(vbCrLf)
 							' FIX fields are separated by SOH (character 1).
 							Dim larrSents() As String = lsRawLine.Split(ChrW(1))
+							' Logon and user request messages carry the password (tag 554), which is masked.
+							Dim lbHidePassword As Boolean = (loLgt.Message.MessageType = DALLEDEX.Messages.MessageType.FIXLogon Or loLgt.Message.MessageType = DALLEDEX.Messages.MessageType.FIXUserRequest)
 							Dim loToolTipSent As New Text.StringBuilder
 							Dim lsField As String = Nothing
 							Dim lsFieldcksum As String = Nothing
@@ -521,7 +523,7 @@ Public Class FixTranslator
 										If lsFieldcksum <> String.Empty AndAlso mdEncodedFields.ContainsKey(lsFieldcksum) = False Then mdEncodedFields(lsFieldcksum) = larrtuple(0) & " = " & larrtuple(1)
 										lsField = lsDescField
 									End If
-								ElseIf (loLgt.Message.MessageType = DALLEDEX.Messages.MessageType.FIXLogon Or loLgt.Message.MessageType = DALLEDEX.Messages.MessageType.FIXUserRequest) AndAlso IsPasswordField(liRawTranslatedField) = True Then
+								ElseIf lbHidePassword AndAlso IsPasswordField(liRawTranslatedField) = True Then
 									lsField = HidePasswordField(liRawTranslatedField)
 								End If
 								loToolTipSent.Append(lsField)
@@ -542,7 +544,7 @@ Public Class FixTranslator
 							loTitle.Append(moFIXTagValueTranslator.FIXTagValue(34))
 							loTitle.Append(")")
 
-							Dim lsRawSent As String = String.Join("|", Array.ConvertAll(Of String, String)(larrSents, Function(lsSent) If((loLgt.Message.MessageType = DALLEDEX.Messages.MessageType.FIXLogon Or loLgt.Message.MessageType = DALLEDEX.Messages.MessageType.FIXUserRequest) AndAlso IsPasswordField(lsSent), HidePasswordField(lsSent), lsSent)))
+							Dim lsRawSent As String = String.Join("|", Array.ConvertAll(Of String, String)(larrSents, Function(lsSent) If(lbHidePassword AndAlso IsPasswordField(lsSent), HidePasswordField(lsSent), lsSent)))
 
 							'Beginning sent
 							loToolTipTranslatedLine.Clear()
