@@ -166,6 +166,11 @@ Partial Public Class AccountBoardGrid2
                 RemoveHandler tssbTools.ButtonClick, AddressOf ToolClick
             End If
 
+            moGoodBrush.Dispose()
+            moThresholdBrush.Dispose()
+            moBadBrush.Dispose()
+            moRiskRegionPen.Dispose()
+
             ' This is Nothing when the designer added no components.
             If components IsNot Nothing Then components.Dispose()
         End If
