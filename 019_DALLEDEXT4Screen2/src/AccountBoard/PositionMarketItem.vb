@@ -40,6 +40,7 @@ Namespace AccountBoard
         End Function
 
         Public Overrides Function GetHashCode() As Integer
+            If Me.moMarket Is Nothing Then Return 0
             Return Me.moMarket.MarketID.GetHashCode
         End Function
 
