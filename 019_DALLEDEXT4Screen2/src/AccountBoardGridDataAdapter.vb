@@ -178,6 +178,7 @@ Public Class AccountBoardGridDataAdapter : Inherits StackedGridDataAdapter : Imp
     ''' </summary>
     Private ReadOnly moAccountUpdateCounters As New Concurrent.ConcurrentDictionary(Of String, Integer)
     Private ReadOnly moPositionUpdateCounters As New Concurrent.ConcurrentDictionary(Of String, Integer)
+    Private ReadOnly moSync As New Object
     ''' <summary>
     ''' Slot count for an account row. The enum starts at 0 and has no gaps, so its highest
     ''' member plus one is the number of slots. UpdateCounter = 0 through
@@ -270,6 +271,7 @@ Public Class AccountBoardGridDataAdapter : Inherits StackedGridDataAdapter : Imp
     ''' </summary>
     Public Overrides Function GetRowUpdateCounter(rowAddress As RowAddress) As Integer
         Try
+            SyncLock moSync
             Select Case rowAddress.Length
                 Case 1
                     Dim loAccountData = moAccountData(rowAddress(0))
@@ -290,6 +292,7 @@ Public Class AccountBoardGridDataAdapter : Inherits StackedGridDataAdapter : Imp
                         Return -1
                     End If
             End Select
+            End SyncLock
         Catch ex As Exception
             ' The error is logged with the address, then passed on to the grid.
             Tracing.ErrorTrace("AccountBoardGridDataAdapter.GetRowUpdateCounter(), RowAddress: {0}, Error: {1}", rowAddress, ex)
@@ -302,6 +305,7 @@ Public Class AccountBoardGridDataAdapter : Inherits StackedGridDataAdapter : Imp
     ''' account's positions.
     ''' </summary>
     Public Overrides Function GetRowCount(parentRowAddress As RowAddress) As Integer
+        SyncLock moSync
         Select Case parentRowAddress.Length
             Case 0
                 Return moAccountData.Count
@@ -311,6 +315,7 @@ Public Class AccountBoardGridDataAdapter : Inherits StackedGridDataAdapter : Imp
             Case Else
                 Return 0
         End Select
+        End SyncLock
     End Function
 
     ''' <summary>
@@ -318,6 +323,7 @@ Public Class AccountBoardGridDataAdapter : Inherits StackedGridDataAdapter : Imp
     ''' positions.
     ''' </summary>
     Public Overrides Function GetRowID(rowAddress As RowAddress) As Object
+        SyncLock moSync
         Select Case rowAddress.Length
             Case 1
                 Return moAccountData(rowAddress(0)).Account.AccountID
@@ -328,9 +334,11 @@ Public Class AccountBoardGridDataAdapter : Inherits StackedGridDataAdapter : Imp
             Case Else
                 Return Nothing
         End Select
+        End SyncLock
     End Function
 
     Public Overrides Sub UpdateRowData(rowAddress As RowAddress, data As Object())
+        SyncLock moSync
         Select Case rowAddress.Length
             Case 1
                 Dim loAccountData = moAccountData(rowAddress(0))
@@ -339,7 +347,7 @@ Public Class AccountBoardGridDataAdapter : Inherits StackedGridDataAdapter : Imp
                 ' forces a fill.
                 Dim liAccountUpdateCounterInData As Integer = If(data(0), -1)
                 Dim liAccountUpdateCounterInGrid As Integer
-                If Not moAccountUpdateCounters.TryGetValue(loAccountData.Account.AccountID, liAccountUpdateCounterInGrid) Then liAccountUpdateCounterInData = -1
+                If Not moAccountUpdateCounters.TryGetValue(loAccountData.Account.AccountID, liAccountUpdateCounterInGrid) Then liAccountUpdateCounterInGrid = -1
                 ' A negative counter on either side means "unknown", so the row is always
                 ' refilled. Otherwise the row is refilled only when the counter left in slot 0
                 ' by the last fill differs from the current one. Example: slot 0 holds 5 and
@@ -370,6 +378,7 @@ Public Class AccountBoardGridDataAdapter : Inherits StackedGridDataAdapter : Imp
             Case Else
                 Tracing.ErrorTrace("AccountBoardGridDataAdapter.UpdateRowData(), Invalid rowAddress: {0}", rowAddress)
         End Select
+        End SyncLock
     End Sub
 
     Public Overrides Function NoRowText(level As Integer) As String
@@ -616,12 +625,13 @@ Public Class AccountBoardGridDataAdapter : Inherits StackedGridDataAdapter : Imp
             ' the lists while they are cleared and rebuilt. Assigning the list again at the
             ' end re-attaches them.
             moAccounts = Nothing
+            Dim loAccounts = GlobalCore.Accounts
+            SyncLock moSync
             moAccountData.Clear()
             moAccountDataIndexByID.Clear()
             moAccountUpdateCounters.Clear()
             moPositionUpdateCounters.Clear()
 
-            Dim loAccounts = GlobalCore.Accounts
             If loAccounts IsNot Nothing Then
                 For Each loAccount As APIPlus.Account In loAccounts
                     If APIPlus.Settings.IsBeta Then Trace.WriteLine($"AccountBoardGridDataAdapter.InitializeAsync(), Account={loAccount.AccountNumber}", "AccountBoard")
@@ -639,6 +649,7 @@ Public Class AccountBoardGridDataAdapter : Inherits StackedGridDataAdapter : Imp
                     Next
                 Next
             End If
+            End SyncLock
 
             moAccounts = loAccounts
             MarkUpdated()
