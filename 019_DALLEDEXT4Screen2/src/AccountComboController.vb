@@ -166,7 +166,7 @@ Public Class AccountComboController
                                 ' width stays 0.
                                 liWidth = Math.Max(liWidth, CInt(g.MeasureString(loAccountItem.ToString, moCombo.Font).Width + 10))
                             Next
-                            .DropDownWidth = liWidth
+                            .DropDownWidth = Math.Max(liWidth, miMinDropDownWidth)
                         End Using
                     Catch ex As Exception
                         .DropDownWidth = 300
@@ -508,7 +508,7 @@ Public Class AccountComboController
             Else
                 UpdateAccountItem(loAccountItem, True)
             End If
-        Else
+        ElseIf Not moCombo Is Nothing AndAlso moCombo.Items.Count > 0 Then
             ' For an unknown ID with "<All>" disabled, this falls back to the first combo item
             ' without forcing it recent.
             UpdateAccountItem(moCombo.Items(0), False)
