@@ -471,7 +471,7 @@ Namespace AccountContract
                     If Not moContract Is Nothing Then
                         RaiseEvent ViewDescription(String.Format("{0} - {1} - {2}", moAccount.AccountNumber, strBase, strUnavailable))
                     Else
-                        RaiseEvent ViewDescription(String.Format("{0} - {1} - {2} - {3} - {4}", strExchangeID, strContractID, moAccount.AccountNumber, strBase, strUnavailable))
+                        RaiseEvent ViewDescription(String.Format("{0} - {1} - {2} - {3} - {4}", strExchangeID, strContractID, If(moAccount Is Nothing, "", moAccount.AccountNumber), strBase, strUnavailable))
                     End If
                 End If
             End If
@@ -707,7 +707,7 @@ Namespace AccountContract
                     If iDate <> 99999999 Then
                         ' ExpiryDate is read as a yyyyMMdd-style integer: the year is the value
                         ' divided by 10000, and the month is the next two digits.
-                        Dim objDate As Date = New Date(CInt(Int(iDate / 10000)), CInt(Int((iDate - Int(iDate / 10000) * 10000) / 100)), 1)
+                        Dim objDate As Date = New Date(CInt(Int(iDate / 10000)), CInt(Int((iDate - Int(iDate / 10000) * 10000) / 100)), Math.Max(1, iDate Mod 100))
                         ' An expiry ending in 00 has no day part and is shown as month and year
                         ' only.
                         If iDate.ToString.EndsWith("00") Then
