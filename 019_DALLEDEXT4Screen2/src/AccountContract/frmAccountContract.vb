@@ -81,6 +81,10 @@ Namespace AccountContract
             Me.Refresh()
         End Sub
 
+        Private Sub frmAccountContract_FormClosed(ByVal sender As System.Object, ByVal e As FormClosedEventArgs) Handles MyBase.FormClosed
+            If GlobalCore IsNot Nothing Then RemoveHandler GlobalCore.AccountChanged, AddressOf GlobalCore_AccountChanged
+        End Sub
+
         Private Sub AC_ViewDescription(ByVal psText As String) Handles AC.ViewDescription
             Me.Text = psText
         End Sub
