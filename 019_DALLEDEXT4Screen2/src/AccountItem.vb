@@ -154,6 +154,13 @@ Public Class AccountItem
 
   End Function
 
+  Public Overrides Function GetHashCode() As Integer
+    If mstrAccountID Is Nothing Then
+      Return 0
+    End If
+    Return mstrAccountID.GetHashCode()
+  End Function
+
   Public Overloads Function Equals1(ByVal other As AccountItem) As Boolean Implements IEquatable(Of AccountItem).Equals
     ' Goes through Equals(Object), so Nothing returns False.
     Return Equals(other)
