@@ -216,6 +216,8 @@ Partial Public Class AccountPosition2
 
             If value = False Then
                 If moAccountPositionItemList.Contains(moItemNet) Then moAccountPositionItemList.Remove(moItemNet)
+                mrectNetClick = RectangleF.Empty
+                mblnNetMouseDown = False
             Else
                 If moAccountPositionItemList.Contains(moItemNet) = False Then moAccountPositionItemList.Add(moItemNet)
             End If
