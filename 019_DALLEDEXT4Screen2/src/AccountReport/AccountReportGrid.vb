@@ -257,6 +257,7 @@ Public Class AccountReportGrid
             tssbTools.Tag = "Print"
             tssbTools.ToolTipText = ResourceManager.GetResourceString(Me.GetType, "Print")
             newButton.AutoToolTip = True
+            RemoveHandler tssbTools.ButtonClick, AddressOf ToolClick
             AddHandler tssbTools.ButtonClick, AddressOf ToolClick
         Catch ex As Exception
             modTrace.TraceException(TraceLevel.Error, ex)
