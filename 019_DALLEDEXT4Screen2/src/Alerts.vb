@@ -88,6 +88,9 @@ Public Class Alerts
     Private Declare Function PlaySoundData Lib "winmm.dll" Alias "PlaySound" (ByVal data As Byte(), ByVal hMod As Int32, ByVal dwFlags As Int32) As Boolean
     Private Declare Function PlaySoundFile Lib "winmm.dll" Alias "PlaySound" (ByVal psFilename As String, ByVal hMod As Int32, ByVal dwFlags As Int32) As Boolean
 
+    ' Keeps the buffer of the sound now playing from memory fixed in place until the next one starts.
+    Private mhSoundData As GCHandle
+
     ''' <summary>
     ''' Plays the default file named after the type, e.g. Alert_OnFill gives Audio_Path &amp;
     ''' "Alert_OnFill.wav". PlaySound's result is ignored, and the call is asynchronous.
@@ -149,7 +152,10 @@ Public Class Alerts
                     ' A VB array bound is the upper index, so this array has Length + 1 elements.
                     Dim bData(poStream.Length) As Byte
                     poStream.Read(bData, 0, poStream.Length)
+                    Dim hOld As GCHandle = mhSoundData
+                    mhSoundData = GCHandle.Alloc(bData, GCHandleType.Pinned)
                     PlaySoundData(bData, 0, SND_ASYNC Or SND_MEMORY)
+                    If hOld.IsAllocated Then hOld.Free()
                 End If
             End If
         Catch ex As Exception
@@ -163,7 +169,7 @@ Public Class Alerts
     ''' <summary>
     ''' At most one sound plays per fill. The first enabled view that accepts the order wins, so the
     ''' CreateView order in New sets priority. A stop or stop-limit order still ends the loop but
-    ''' plays nothing, so later views are never tried.
+    ''' plays nothing unless the view is OnPitFill, so later views are never tried.
     ''' </summary>
     Private Sub moOrderbook_OrderFill(ByVal poPosition As DALLEDEX.APIPlus.Position, ByVal poOrder As DALLEDEX.APIPlus.Order, ByVal poTrade As DALLEDEX.APIPlus.Trade) Handles moOrderBook.OrderFill
         Dim oview As AlertView
@@ -190,6 +196,9 @@ Public Class Alerts
                     If oview.OrderFilterList.RecordBelongs(poOrder.Display) Then
                         Select Case poOrder.PriceType
                             Case PriceType.StopLimitOrder, PriceType.StopOrder
+                                If oview.Config.AlertViewType = AlertViewType.Alert_OnPitFill Then
+                                    PlayWavResource(oview.Config.Sound.FullFileName, oview.Config.AlertViewType)
+                                End If
                             Case Else
                                 PlayWavResource(oview.Config.Sound.FullFileName, oview.Config.AlertViewType)
                         End Select
@@ -321,12 +330,14 @@ Public Class Alerts
             moMarketData = GlobalCore.Host.MarketData
         End If
 
-        If GlobalCore.Host.AccountData IsNot Nothing Then
+        If GlobalCore.Host IsNot Nothing AndAlso GlobalCore.Host.AccountData IsNot Nothing Then
             moOrderBook = GlobalCore.Host.AccountData.Orderbook
         End If
 
         ''Used in initialization for Blank views to set to current user for this instance
-        mstrUserID = GlobalCore.Host.UserData.UserID
+        If GlobalCore.Host IsNot Nothing Then
+            mstrUserID = GlobalCore.Host.UserData.UserID
+        End If
 
     End Sub
 
