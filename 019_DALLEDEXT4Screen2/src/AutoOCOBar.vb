@@ -56,8 +56,8 @@ Public Class AutoOCOBar
         DeregisterContractPositionEvents()
         moContractPosition = poContractPosition
         RegisterContractPositionEvents()
-        lblLimitDollars.Text = CashDisplay(numLimit.ValueAsPrice.Value)
-        lblStopDollars.Text = CashDisplay(numStop.ValueAsPrice.Value)
+        lblLimitDollars.Text = CashDisplay(numLimit.ValueAsPrice.GetValueOrDefault())
+        lblStopDollars.Text = CashDisplay(numStop.ValueAsPrice.GetValueOrDefault())
     End Sub
 
     Public Sub Reset()
@@ -108,8 +108,8 @@ Public Class AutoOCOBar
         End Get
         Set(value As Integer)
             miVolume = value
-            lblLimitDollars.Text = CashDisplay(numLimit.ValueAsPrice.Value)
-            lblStopDollars.Text = CashDisplay(numStop.ValueAsPrice.Value)
+            lblLimitDollars.Text = CashDisplay(numLimit.ValueAsPrice.GetValueOrDefault())
+            lblStopDollars.Text = CashDisplay(numStop.ValueAsPrice.GetValueOrDefault())
         End Set
     End Property
 
@@ -141,7 +141,7 @@ Public Class AutoOCOBar
     End Sub
 
     Public Function MinSize() As Size
-        Dim loTrailPos As Size = New Size(Me.PointToClient(bbTrail.PointToScreen(bbTrail.Location)))
+        Dim loTrailPos As Size = New Size(Me.PointToClient(bbTrail.Parent.PointToScreen(bbTrail.Location)))
         Return New Size(loTrailPos.Width + bbTrail.Width, loTrailPos.Height + bbTrail.Height)
     End Function
 
@@ -174,11 +174,11 @@ Public Class AutoOCOBar
     ''' The pickers are read-only, so only tick events refresh the cash label.
     ''' </summary>
     Private Sub numLimit_ValueChanged() Handles numLimit.TickUp, numLimit.TickDown
-        lblLimitDollars.Text = CashDisplay(numLimit.ValueAsPrice.Value)
+        lblLimitDollars.Text = CashDisplay(numLimit.ValueAsPrice.GetValueOrDefault())
     End Sub
 
     Private Sub numStop_ValueChanged() Handles numStop.TickUp, numStop.TickDown
-        lblStopDollars.Text = CashDisplay(numStop.ValueAsPrice.Value)
+        lblStopDollars.Text = CashDisplay(numStop.ValueAsPrice.GetValueOrDefault())
     End Sub
 
 
@@ -192,7 +192,7 @@ Public Class AutoOCOBar
         End If
     End Sub
     Private Sub DeregisterContractPositionEvents()
-        If Me.IsHandleCreated AndAlso moContractPosition IsNot Nothing Then
+        If mbContractPositionRegistered AndAlso moContractPosition IsNot Nothing Then
             RemoveHandler moContractPosition.MarketChanged, AddressOf moContractPosition_MarketChanged
             mbContractPositionRegistered = False
         End If
