@@ -155,4 +155,42 @@ Public Class FrontEndAlertTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' A market alert the stand-in has triggered flashes in the Alert Manager; dismissed (the message its dismiss
+    ''' button sends), it stops flashing there and the manager's flash timer stops.
+    ''' </summary>
+    <Fact>
+    Public Sub AlertManager_ADismissedAlertStopsTheFlashTimer()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loManager As Form = Nothing, loMarket As Market = Nothing
+        Dim loWindow As Form = OpenWithTheManager("frmContract", Sub(c, m) c.NewContractWindow(Nothing, m.Contract, ES, "00000000-0000-0000-0000-000000001002"), loManager, loMarket)
+        Try
+            Assert.True(WaitFor(Function() loMarket.GetDepth().Offers.Count > 0), "no book")
+            Dim loPrice As Price = loMarket.GetDepth().Offers.GetByIndex(0).Price.Value.AddIncrements(loMarket, 20)
+            Dim loArgs As New Automation.SubmitMarketAlertEventArgs(loMarket, loPrice, T4Controls.MarketLadder.ColumnType.Offer, MouseButtons.Left)
+            loArgs.Config.PriceComparison = MarketAlertConfig.PriceCompare.FallsBelow
+            Dim loForm As Form = OnUi(Function()
+                                          Dim loAlertForm As New Automation.frmMarketAlert(loArgs)
+                                          loAlertForm.Show()
+                                          Return CType(loAlertForm, Form)
+                                      End Function)
+            Dim lsDescription As String = "Best Offer Price Falls Below " & Price.ToDisplay(loMarket, loPrice)
+            Dim Status As Func(Of String) = SubmitAndWaitForTheManager(loForm, loManager, lsDescription)
+            Dim loFlash As Timers.Timer = CType(Member(Member(loManager, "TaskListGrid1"), "moFlashTimer"), Timers.Timer)
+            Assert.True(WaitFor(Function() Status().StartsWith("Triggered at") AndAlso loFlash.Enabled), "not triggered: " & Status())
+
+            Dim loTask = loCore.Host.AlertData.AlertTasks.Last(Function(t) t.Flash AndAlso t.Description.EndsWith(lsDescription))
+            Dim loControl As New DALLEDEX.Messages.MsgAutomationControl()
+            loControl.AutomationID = loTask.AutomationID
+            loControl.UserID = loTask.UserID
+            loControl.Time = loCore.Host.RemoteTime()
+            loControl.Control = DALLEDEX.Messages.AutomationControl.Dismiss
+            loCore.Host.SendMessage(loControl, False)
+            Assert.True(WaitFor(Function() Not loCore.Host.AlertData.AlertTasks.Any(Function(t) t.AutomationID = loTask.AutomationID AndAlso t.Flash)), "not dismissed")
+            Assert.True(WaitFor(Function() Not loFlash.Enabled, 3000), "the flash timer still runs")
+        Finally
+            CloseWindows(loWindow, loManager)
+        End Try
+    End Sub
+
 End Class

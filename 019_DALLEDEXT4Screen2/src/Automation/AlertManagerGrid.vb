@@ -162,6 +162,9 @@ Partial Public Class AlertManagerGrid
                 moFlashingAlerts.Add(poAlertTask)
                 StartAlarmSound()
                 UpdateFlash()
+            ElseIf Not poAlertTask.Flash AndAlso
+           moFlashingAlerts.RemoveAll(Function(t) t.AutomationID = poAlertTask.AutomationID) > 0 Then
+                UpdateFlash()
             End If
         Catch ex As Exception
             Tracing.ErrorTrace("AlertGridManager.AlertData_AlertTaskUpdate(), Error: {0}", ex)
@@ -170,6 +173,9 @@ Partial Public Class AlertManagerGrid
 
     Private Sub AlertData_AlertTaskRemoved(poAlertTask As AlertTask) Handles moAlertData.AlertTaskRemoved
         pgTasks.RemoveRow(poAlertTask.AutomationID)
+        If moFlashingAlerts.RemoveAll(Function(t) t.AutomationID = poAlertTask.AutomationID) > 0 Then
+            UpdateFlash()
+        End If
     End Sub
 
 #End Region
