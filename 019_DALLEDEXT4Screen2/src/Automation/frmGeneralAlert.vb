@@ -108,7 +108,7 @@ Public Class frmGeneralAlert
     ''' </summary>
     Public Sub PostConfig(e As PostConfigArgs) Implements IConfigHost.PostConfig
         If e.PropertyInfo.Name = "Input1" Then
-            If TypeOf e.NewValue Is DataProviderItem AndAlso TypeOf e.NewValue Is DataProviderItem Then
+            If TypeOf e.NewValue Is DataProviderItem AndAlso TypeOf e.OldValue Is DataProviderItem Then
                 Dim loNew As DataProviderItem = e.NewValue
                 Dim loOld As DataProviderItem = e.OldValue
                 If loNew.Alias <> loOld.Alias Then
@@ -119,7 +119,7 @@ Public Class frmGeneralAlert
             End If
         End If
         If e.PropertyInfo.Name = "Input2" Then
-            If TypeOf e.NewValue Is DataProviderItem AndAlso TypeOf e.NewValue Is DataProviderItem Then
+            If TypeOf e.NewValue Is DataProviderItem AndAlso TypeOf e.OldValue Is DataProviderItem Then
                 Dim loNew As DataProviderItem = e.NewValue
                 Dim loOld As DataProviderItem = e.OldValue
                 If loNew.Alias <> loOld.Alias Then
@@ -252,6 +252,7 @@ Public Class frmGeneralAlert
                 lsAlias = String.Format("{0}{1}", lsAlias, lnDup)
             End If
 
+            loUsed.Add(lsAlias)
             loDP.Add(New DataProviderItem(lsAlias, lo))
         Next
         Return loDP
