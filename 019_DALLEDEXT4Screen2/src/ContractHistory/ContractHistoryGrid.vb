@@ -582,7 +582,7 @@ Namespace ContractHistory
                 ' the expiry number as text.
                 If Not pblnMinimum Then
                     If ddTabs.DropDownItem IsNot Nothing Then
-                        SaveAttribute(poNode, "Expiry", ddTabs.DropDownItem.Name)
+                        SaveAttribute(oNode, "Expiry", ddTabs.DropDownItem.Name)
                     End If
                 End If
             End If
@@ -919,8 +919,10 @@ Namespace ContractHistory
                 Dim l_Type As String = CStr(e.Row(8))
                 Dim vNetEdge As Object = e.Row(33)
                 Dim l_lngNet As System.Nullable(Of Price) = Nothing
-                If vNetEdge IsNot Nothing Then
+                If TypeOf vNetEdge Is Price Then
                     l_lngNet = DirectCast(vNetEdge, Price)
+                ElseIf vNetEdge IsNot Nothing Then
+                    l_lngNet = New Price
                 End If
                 e.Filtered = IsRowFiltered(l_Market, l_Volume, l_Type, l_lngNet)
 
@@ -1283,7 +1285,7 @@ Namespace ContractHistory
                         ' netEdge goes last, at index 33. Boxing a Nullable with no value gives
                         ' Nothing, and CustomFilterRow reads that as "no net edge".
                         l_aryRowData = New Object() {poTrade.Market, poTrade.Market.Display.ShortDescription(False), poTrade.Market.ExpiryDate,
-                                                    poTrade.Time, poTrade.DisplayLastTradePriceString, poTrade.LastTradeTotalVolume,
+                                                    DateTimeDisplay.Create(poTrade.Time).LocalDate, poTrade.DisplayLastTradePriceString, poTrade.LastTradeTotalVolume,
                                                     l_Style, poTrade.TotalTradedVolume, sType, poTrade.LastTrade.Volume, poTrade.Market.Exchange.ExchangeID,
                                                     poTrade.Market.Contract.ContractID,
                                                     poTrade.Market.ContractType.ToString,
@@ -1323,7 +1325,7 @@ Namespace ContractHistory
                         Dim strReason As String = DALLEDEX.T4Grid.Configuration.ConfigUtil.GetEnumValueDescription(poStrategyItem.DisqualifyingReason, l_Config)
                         'TICK-3555-3: at least show the price if its all disqualified
                         l_aryRowData = New Object() {poTrade.Market, poTrade.Market.Display.ShortDescription(False), poTrade.Market.ExpiryDate,
-                                                    poTrade.Time, poTrade.DisplayLastTradePriceString, poTrade.LastTradeTotalVolume,
+                                                    DateTimeDisplay.Create(poTrade.Time).LocalDate, poTrade.DisplayLastTradePriceString, poTrade.LastTradeTotalVolume,
                                                     l_Style, poTrade.TotalTradedVolume, sType, poTrade.LastTrade.Volume, poTrade.Market.Exchange.ExchangeID,
                                                     poTrade.Market.Contract.ContractID, poTrade.Market.ContractType.ToString,
                                                     strReason, strReason, strReason, strReason, strReason, strReason, strReason, strReason, strReason, strReason,
@@ -1625,7 +1627,7 @@ Namespace ContractHistory
                                 If Me.VolumeFilter <> .VolumeFilter Then Me.VolumeFilter = .VolumeFilter
                                 If Me.HighlightFilter <> .HighlightFilter Then Me.HighlightFilter = .HighlightFilter
                                 If Me.TradeVolumeSound <> .TradeVolumeSound Then Me.TradeVolumeSound = .TradeVolumeSound
-                                If Me.TradeVolumeSoundFileName <> .SoundFile.FullName Then Me.TradeVolumeSoundFileName = .SoundFile.FullName
+                                If .SoundFile IsNot Nothing AndAlso Me.TradeVolumeSoundFileName <> .SoundFile.FullName Then Me.TradeVolumeSoundFileName = .SoundFile.FullName
                                 If Me.ShowRFQs <> .RFQ Then Me.ShowRFQs = .RFQ
                                 If Me.HighlightNetEdgeFilter <> .HighlightNetEdgeFilter Then Me.HighlightNetEdgeFilter = .HighlightNetEdgeFilter
                                 If Me.NetEdgeFilter <> .NetEdgeFilter Then Me.NetEdgeFilter = .NetEdgeFilter
@@ -1998,6 +2000,7 @@ Namespace ContractHistory
                 tssbPrint.Tag = "Print"
                 tssbPrint.ToolTipText = ResourceManager.GetResourceString(Me.GetType, "Print")
                 newToolStripItem.AutoToolTip = True
+                RemoveHandler tssbPrint.ButtonClick, AddressOf OnToolStripSplitClick
                 AddHandler tssbPrint.ButtonClick, AddressOf OnToolStripSplitClick
             Catch ex As Exception
                 modTrace.TraceException(TraceLevel.Error, ex)
@@ -2050,7 +2053,7 @@ Namespace ContractHistory
                 ' them through Init.
                 If GlobalCore.Host.MarketData.ContractMultiPicker(l_mktContracts, ResourceManager.GetResourceString(Me.GetType, "Select Option History Contracts"),
                                                                   ResourceManager.GetResourceString(Me.GetType, "Select the contracts to display", ResourceStringFormatType.Generic),
-                                                                  moContractGroup.GetContracts) Then
+                                                                  GetContracts) Then
                     If l_mktContracts IsNot Nothing Then
                         Me.Init(l_mktContracts)
                     End If
