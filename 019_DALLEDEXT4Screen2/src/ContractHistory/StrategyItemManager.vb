@@ -4,6 +4,7 @@ Namespace ContractHistory
   Public Class StrategyItemManager : Implements IDisposable
     Dim moStrategyTradeDict As New Dictionary(Of String, APIPlus.MarketHistoryTrade)
     Dim moUnderlyingContract As APIPlus.Contract
+    Dim moContract As APIPlus.Contract
     Dim WithEvents moUnderlyingFuturesList As APIPlus.MarketList
     Dim WithEvents moMarketListSubscription As APIPlus.MarketListSubscription
 
@@ -23,12 +24,13 @@ Namespace ContractHistory
       If poContract IsNot Nothing Then
         AddHandler poContract.ContractSeriesChanged, AddressOf ContractSeriesChangedHandler
         AddHandler poContract.ContractSkewSubscriptionNeeded, AddressOf ContractSkewSubscriptionNeeded
+        moContract = poContract
         If poContract.TradeSeries.IsAuto Then
           poContract.SubscribeSkew()
         End If
       End If
 
-      moUnderlyingContract = poContract.Underlying
+      moUnderlyingContract = If(poContract IsNot Nothing, poContract.Underlying, Nothing)
 
       If moUnderlyingContract IsNot Nothing Then
         Me.moUnderlyingFuturesList = moUnderlyingContract.OutrightMarkets
@@ -61,8 +63,14 @@ Namespace ContractHistory
         ' The flag is set first so a second Dispose call does nothing.
         If Not Me.mbIsDisposed Then
           Me.mbIsDisposed = True
+          If moContract IsNot Nothing Then
+            RemoveHandler moContract.ContractSeriesChanged, AddressOf ContractSeriesChangedHandler
+            RemoveHandler moContract.ContractSkewSubscriptionNeeded, AddressOf ContractSkewSubscriptionNeeded
+            moContract = Nothing
+          End If
           If moMarketListSubscription IsNot Nothing Then
             moMarketListSubscription.UnSubscribe()
+            moMarketListSubscription.Dispose()
             moMarketListSubscription = Nothing
           End If
           If moStrategyTradeDict IsNot Nothing Then
