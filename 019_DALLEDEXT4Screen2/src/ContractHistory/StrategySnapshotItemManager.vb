@@ -11,6 +11,7 @@ Namespace ContractHistory
 
         Friend Event StrategyItemCalculation(ByVal trade As MarketHistoryTrade, ByVal strategyitem As StrategySnapshotItem)
         Private moUnderlyingContract As Contract
+        Private moContract As Contract
         Private WithEvents moUnderlyingFuturesList As MarketList = Nothing
         Private WithEvents moMarketListSubscription As MarketListSubscription = Nothing
         Private mbIsDisposed As Boolean
@@ -24,6 +25,7 @@ Namespace ContractHistory
                 RemoveHandler poContract.ContractSkewSubscriptionNeeded, AddressOf ContractSkewSubscriptionNeeded
             End If
             If Not poContract Is Nothing Then
+                moContract = poContract
                 AddHandler poContract.ContractSeriesChanged, AddressOf ContractSeriesChangedHandler
                 AddHandler poContract.ContractSkewSubscriptionNeeded, AddressOf ContractSkewSubscriptionNeeded
 
@@ -32,7 +34,7 @@ Namespace ContractHistory
                 End If
             End If
 
-            moUnderlyingContract = poContract.Underlying
+            moUnderlyingContract = If(poContract Is Nothing, Nothing, poContract.Underlying)
             If Not moUnderlyingContract Is Nothing Then
                 moUnderlyingFuturesList = moUnderlyingContract.OutrightMarkets
                 ' The subscription must exist before the completeness check, because
@@ -67,6 +69,12 @@ Namespace ContractHistory
                 If Not mbIsDisposed Then
                     ' The flag is set first, so a second Dispose call does nothing.
                     mbIsDisposed = True
+
+                    If Not moContract Is Nothing Then
+                        RemoveHandler moContract.ContractSeriesChanged, AddressOf ContractSeriesChangedHandler
+                        RemoveHandler moContract.ContractSkewSubscriptionNeeded, AddressOf ContractSkewSubscriptionNeeded
+                        moContract = Nothing
+                    End If
 
                     If Not moMarketListSubscription Is Nothing Then
                         moMarketListSubscription.UnSubscribe()
