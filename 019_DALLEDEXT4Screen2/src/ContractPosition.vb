@@ -254,6 +254,13 @@ Public Class ContractPosition
           End If
         End If
 
+        'Need to release the option underlying market subscription
+        If moUnderlyingMarket IsNot Nothing Then
+          Dim loUnderlying As APIPlus.Market = moUnderlyingMarket
+          moUnderlyingMarket = Nothing
+          loUnderlying.DepthSubscribe(0, 1)
+        End If
+
         'Need to dispose of the Strategy Item
         If moStrategyItem IsNot Nothing Then moStrategyItem.Dispose()
         moCalculationTimer.Dispose()
@@ -261,6 +268,7 @@ Public Class ContractPosition
         moMarkets = Nothing
         moPosition = Nothing
         moWorkingOrders = Nothing
+        If moTimeActOrders IsNot Nothing Then moTimeActOrders.Dispose()
         moTimeActOrders = Nothing
         moTradeHistory = Nothing
         moTradeVolume = Nothing
@@ -443,6 +451,13 @@ Public Class ContractPosition
           End If
         End If
 
+        'Release the previous option underlying market subscription
+        If moUnderlyingMarket IsNot Nothing Then
+          Dim loUnderlying As APIPlus.Market = moUnderlyingMarket
+          moUnderlyingMarket = Nothing
+          loUnderlying.DepthSubscribe(0, 1)
+        End If
+
         'Tear down the strategy item
         If moStrategyItem IsNot Nothing Then
           ' The shared calculation timer is stopped before the item is disposed.
@@ -498,6 +513,7 @@ Public Class ContractPosition
           ' TimeActOrders return Nothing.
           moPosition = Nothing
           moWorkingOrders = Nothing
+          If moTimeActOrders IsNot Nothing Then moTimeActOrders.Dispose()
           moTimeActOrders = Nothing
           moTradeHistory = Nothing
           moTradeVolume = Nothing
