@@ -72,7 +72,7 @@ Namespace ContractWindow.Config
 
         <PropertyConfig("Fade Time", CustomGroup:="Display"), UserLevel(DALLEDEX.UserLevelAttribute.ConfigUserLevel.Default)>
         <DefaultValue(30)>
-        Public Property VolumeFadeMinutes As Integer
+        Public Property VolumeFadeMinutes As Integer = 30
 
         ''' <summary>
         ''' Nothing means no override. The editor allows whole values from 6 to 20 in steps of 1.
