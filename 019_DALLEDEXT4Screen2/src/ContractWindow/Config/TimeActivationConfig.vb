@@ -121,9 +121,8 @@ Namespace ContractWindow.Config
         End Get
         Set(value As Boolean)
             mblnExclude_A = value
-            ' Every assignment pushes the letter, whether the new value is True or False and
-            ' whether or not it changed.
-            SetValue("A")
+            ' Setting True pushes the letter. Setting False takes the letter out of the history.
+            SetValue("A", value)
         End Set
     End Property
 
@@ -135,7 +134,7 @@ Namespace ContractWindow.Config
         Set(value As Boolean)
             ' Here the letter is pushed before the field is written. Nothing in SetValue reads the
             ' field, so the order has no effect on the result.
-            SetValue("B")
+            SetValue("B", value)
             mblnExclude_B = value
         End Set
     End Property
@@ -146,7 +145,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_C
         End Get
         Set(value As Boolean)
-            SetValue("C")
+            SetValue("C", value)
             mblnExclude_C = value
         End Set
     End Property
@@ -157,7 +156,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_D
         End Get
         Set(value As Boolean)
-            SetValue("D")
+            SetValue("D", value)
             mblnExclude_D = value
         End Set
     End Property
@@ -168,7 +167,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_E
         End Get
         Set(value As Boolean)
-            SetValue("E")
+            SetValue("E", value)
             mblnExclude_E = value
         End Set
     End Property
@@ -180,7 +179,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_F
         End Get
         Set(value As Boolean)
-            SetValue("F")
+            SetValue("F", value)
             mblnExclude_F = value
         End Set
     End Property
@@ -192,7 +191,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_G
         End Get
         Set(value As Boolean)
-            SetValue("G")
+            SetValue("G", value)
             mblnExclude_G = value
         End Set
     End Property
@@ -204,7 +203,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_H
         End Get
         Set(value As Boolean)
-            SetValue("H")
+            SetValue("H", value)
             mblnExclude_H = value
         End Set
     End Property
@@ -216,7 +215,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_I
         End Get
         Set(value As Boolean)
-            SetValue("I")
+            SetValue("I", value)
             mblnExclude_I = value
         End Set
     End Property
@@ -228,7 +227,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_J
         End Get
         Set(value As Boolean)
-            SetValue("J")
+            SetValue("J", value)
             mblnExclude_J = value
         End Set
     End Property
@@ -240,7 +239,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_K
         End Get
         Set(value As Boolean)
-            SetValue("K")
+            SetValue("K", value)
             mblnExclude_K = value
         End Set
     End Property
@@ -252,7 +251,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_L
         End Get
         Set(value As Boolean)
-            SetValue("L")
+            SetValue("L", value)
             mblnExclude_L = value
         End Set
     End Property
@@ -264,7 +263,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_M
         End Get
         Set(value As Boolean)
-            SetValue("M")
+            SetValue("M", value)
             mblnExclude_M = value
         End Set
     End Property
@@ -276,7 +275,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_N
         End Get
         Set(value As Boolean)
-            SetValue("N")
+            SetValue("N", value)
             mblnExclude_N = value
         End Set
     End Property
@@ -287,7 +286,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_O
         End Get
         Set(value As Boolean)
-            SetValue("O")
+            SetValue("O", value)
             mblnExclude_O = value
         End Set
     End Property
@@ -298,7 +297,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_P
         End Get
         Set(value As Boolean)
-            SetValue("P")
+            SetValue("P", value)
             mblnExclude_P = value
         End Set
     End Property
@@ -310,7 +309,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_Q
         End Get
         Set(value As Boolean)
-            SetValue("Q")
+            SetValue("Q", value)
             mblnExclude_Q = value
         End Set
     End Property
@@ -321,7 +320,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_R
         End Get
         Set(value As Boolean)
-            SetValue("R")
+            SetValue("R", value)
             mblnExclude_R = value
         End Set
     End Property
@@ -333,7 +332,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_S
         End Get
         Set(value As Boolean)
-            SetValue("S")
+            SetValue("S", value)
             mblnExclude_S = value
         End Set
     End Property
@@ -344,7 +343,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_T
         End Get
         Set(value As Boolean)
-            SetValue("T")
+            SetValue("T", value)
             mblnExclude_T = value
         End Set
     End Property
@@ -356,7 +355,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_U
         End Get
         Set(value As Boolean)
-            SetValue("U")
+            SetValue("U", value)
             mblnExclude_U = value
         End Set
     End Property
@@ -368,7 +367,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_V
         End Get
         Set(value As Boolean)
-            SetValue("V")
+            SetValue("V", value)
             mblnExclude_V = value
         End Set
     End Property
@@ -380,7 +379,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_W
         End Get
         Set(value As Boolean)
-            SetValue("W")
+            SetValue("W", value)
             mblnExclude_W = value
         End Set
     End Property
@@ -392,7 +391,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_X
         End Get
         Set(value As Boolean)
-            SetValue("X")
+            SetValue("X", value)
             mblnExclude_X = value
         End Set
     End Property
@@ -404,7 +403,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_Y
         End Get
         Set(value As Boolean)
-            SetValue("Y")
+            SetValue("Y", value)
             mblnExclude_Y = value
         End Set
     End Property
@@ -415,7 +414,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_Z
         End Get
         Set(value As Boolean)
-            SetValue("Z")
+            SetValue("Z", value)
             mblnExclude_Z = value
         End Set
     End Property
@@ -430,7 +429,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_LA
         End Get
         Set(value As Boolean)
-            SetValue("a")
+            SetValue("a", value)
             mblnExclude_LA = value
         End Set
     End Property
@@ -441,7 +440,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_LB
         End Get
         Set(value As Boolean)
-            SetValue("b")
+            SetValue("b", value)
             mblnExclude_LB = value
         End Set
     End Property
@@ -452,7 +451,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_LC
         End Get
         Set(value As Boolean)
-            SetValue("c")
+            SetValue("c", value)
             mblnExclude_LC = value
         End Set
     End Property
@@ -464,7 +463,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_LD
         End Get
         Set(value As Boolean)
-            SetValue("d")
+            SetValue("d", value)
             mblnExclude_LD = value
         End Set
     End Property
@@ -476,7 +475,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_LE
         End Get
         Set(value As Boolean)
-            SetValue("e")
+            SetValue("e", value)
             mblnExclude_LE = value
         End Set
     End Property
@@ -487,7 +486,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_LF
         End Get
         Set(value As Boolean)
-            SetValue("f")
+            SetValue("f", value)
             mblnExclude_LF = value
         End Set
     End Property
@@ -498,7 +497,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_LG
         End Get
         Set(value As Boolean)
-            SetValue("g")
+            SetValue("g", value)
             mblnExclude_LG = value
         End Set
     End Property
@@ -509,7 +508,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_LH
         End Get
         Set(value As Boolean)
-            SetValue("h")
+            SetValue("h", value)
             mblnExclude_LH = value
         End Set
     End Property
@@ -520,7 +519,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_LI
         End Get
         Set(value As Boolean)
-            SetValue("i")
+            SetValue("i", value)
             mblnExclude_LI = value
         End Set
     End Property
@@ -532,7 +531,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_LJ
         End Get
         Set(value As Boolean)
-            SetValue("j")
+            SetValue("j", value)
             mblnExclude_LJ = value
         End Set
     End Property
@@ -544,7 +543,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_LK
         End Get
         Set(value As Boolean)
-            SetValue("k")
+            SetValue("k", value)
             mblnExclude_LK = value
         End Set
     End Property
@@ -556,7 +555,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_LL
         End Get
         Set(value As Boolean)
-            SetValue("l")
+            SetValue("l", value)
             mblnExclude_LL = value
         End Set
     End Property
@@ -568,7 +567,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_LM
         End Get
         Set(value As Boolean)
-            SetValue("m")
+            SetValue("m", value)
             mblnExclude_LM = value
         End Set
     End Property
@@ -580,7 +579,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_LN
         End Get
         Set(value As Boolean)
-            SetValue("n")
+            SetValue("n", value)
             mblnExclude_LN = value
         End Set
     End Property
@@ -591,7 +590,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_LO
         End Get
         Set(value As Boolean)
-            SetValue("o")
+            SetValue("o", value)
             mblnExclude_LO = value
         End Set
     End Property
@@ -602,7 +601,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_LP
         End Get
         Set(value As Boolean)
-            SetValue("p")
+            SetValue("p", value)
             mblnExclude_LP = value
         End Set
     End Property
@@ -614,7 +613,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_LQ
         End Get
         Set(value As Boolean)
-            SetValue("q")
+            SetValue("q", value)
             mblnExclude_LQ = value
         End Set
     End Property
@@ -625,7 +624,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_LR
         End Get
         Set(value As Boolean)
-            SetValue("r")
+            SetValue("r", value)
             mblnExclude_LR = value
         End Set
     End Property
@@ -637,7 +636,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_LS
         End Get
         Set(value As Boolean)
-            SetValue("s")
+            SetValue("s", value)
             mblnExclude_LS = value
         End Set
     End Property
@@ -648,7 +647,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_LT
         End Get
         Set(value As Boolean)
-            SetValue("t")
+            SetValue("t", value)
             mblnExclude_LT = value
         End Set
     End Property
@@ -660,7 +659,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_LU
         End Get
         Set(value As Boolean)
-            SetValue("u")
+            SetValue("u", value)
             mblnExclude_LU = value
         End Set
     End Property
@@ -672,7 +671,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_LV
         End Get
         Set(value As Boolean)
-            SetValue("v")
+            SetValue("v", value)
             mblnExclude_LV = value
         End Set
     End Property
@@ -684,7 +683,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_LW
         End Get
         Set(value As Boolean)
-            SetValue("w")
+            SetValue("w", value)
             mblnExclude_LW = value
         End Set
     End Property
@@ -696,7 +695,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_LX
         End Get
         Set(value As Boolean)
-            SetValue("x")
+            SetValue("x", value)
             mblnExclude_LX = value
         End Set
     End Property
@@ -708,7 +707,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_LY
         End Get
         Set(value As Boolean)
-            SetValue("y")
+            SetValue("y", value)
             mblnExclude_LY = value
         End Set
     End Property
@@ -719,7 +718,7 @@ Namespace ContractWindow.Config
             Return mblnExclude_LZ
         End Get
         Set(value As Boolean)
-            SetValue("z")
+            SetValue("z", value)
             mblnExclude_LZ = value
         End Set
     End Property
@@ -737,6 +736,23 @@ Namespace ContractWindow.Config
             mstrList(2) = mstrList(1)
             mstrList(1) = mstrList(0)
             mstrList(0) = value
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Pushes the letter when its bracket becomes True. When it becomes False, the letter is taken
+    ''' out of the history and the freed slots repeat the oldest letter that remains.
+    ''' </summary>
+    Private Sub SetValue(value As String, excluded As Boolean)
+        If excluded Then
+            SetValue(value)
+        ElseIf mblnSkip = False Then
+            Dim kept As String() = Array.FindAll(mstrList, Function(s) s <> value)
+            If kept.Length > 0 Then
+                For i As Integer = 0 To 3
+                    mstrList(i) = kept(Math.Min(i, kept.Length - 1))
+                Next
+            End If
         End If
     End Sub
 
