@@ -55,8 +55,6 @@ Partial Public Class Core
             Me.Forms.NewWindow(startupParams, True)
         End If
 
-        Me.moNewModelBuilderMarketsLoader = Nothing
-
     End Sub
 
 #Region " Delegate + Public Events "
