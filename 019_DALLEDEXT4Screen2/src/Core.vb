@@ -38,7 +38,7 @@ Partial Public Class Core
 	''' <summary>
 	''' Restores a saved workspace in two passes over the top-level nodes: the first preloads every
 	''' referenced market, the second builds the windows. Exceptions are traced and swallowed, so a
-	''' bad node ends the restore without reaching the caller.
+	''' bad node is skipped and the restore carries on without the error reaching the caller.
 	''' </summary>
 	Private Sub ProcessUserSettings(ByVal poUserSettings As XmlNode)
     Trace.WriteLineIf(goSwitchTrace.TraceVerbose, "Core::ProcessUserSettings", mcsAppName)
@@ -80,6 +80,7 @@ Partial Public Class Core
             ' Waits on pending window creation before each node, so windows are not all
             ' constructed at once.
             Forms.WaitForCreateCompletion(4)
+            Try
             If loChildNode.NodeType = XmlNodeType.Element Then
               Select Case loChildNode.Name
                 Case cstrMAIN
@@ -163,6 +164,9 @@ Partial Public Class Core
 
               End Select
             End If
+            Catch loNodeEx As Exception
+              Trace.WriteLine("Core::ProcessUserSettings Node Error: " & loNodeEx.ToString(), "Error")
+            End Try
           Next loChildNode
         Else
           Trace.WriteLine("Core::ProcessUserSettings No Accounts so ignoring settings", "Error")
