@@ -500,9 +500,6 @@ Public Class DisplaySettingsObsolete
         If styles.GridDisplay.FontSize <> 10 Then
             GridFont = styles.GridDisplay.FontSize
         End If
-        If GridFont <> 10 Then
-            styles.GridDisplay.FontSize = GridFont
-        End If
         ' GFB is only ever set to True here, so a Regular grid font leaves GFB as it was.
         If styles.GridDisplay.FontStyle = FontStyle.Bold Then
             GFB = True
