@@ -217,9 +217,7 @@ Public Class DropDownCheckBox
             Else
                 If Me.moDropDownItem IsNot Nothing Then
                     Me.moDropDownItem.TextUnChecked = value
-                    ' Setting Text also makes the checked caption equal to it; set TextChecked
-                    ' afterwards for a different checked caption.
-                    Me.bcbCheckBox.TextChecked = moDropDownItem.TextUnChecked
+                    Me.bcbCheckBox.TextChecked = moDropDownItem.TextChecked
                 End If
                 Me.bcbCheckBox.Text = value
                 If mblnIsLoaded Then ForceAutoSize()
@@ -244,7 +242,7 @@ Public Class DropDownCheckBox
     Private Sub bbDropDown_Click(sender As System.Object, e As System.EventArgs) Handles bbDropDown.Click
         ' Places the popup at this control's screen position, worked out through Parent, with the
         ' current size.
-        Dim loPopup As New frmDropDownTab(Me.Parent.PointToScreen(Me.Location), Me.Size, moItems, Me.DropDownItem, ContentAlignment.MiddleLeft, Me.mblnUncheckItem, mstrUncheckItemText, False, miDisplayCount)
+        Dim loPopup As New frmDropDownTab(Me.Parent.PointToScreen(Me.Location), Me.Size, moItems, Me.DropDownItem, moDropDownTextAlign, Me.mblnUncheckItem, mstrUncheckItemText, False, miDisplayCount)
         loPopup.Font = Font
         PopupHelper.ShowPopup(Me.FindForm, loPopup, loPopup.Location)
     End Sub
@@ -313,7 +311,12 @@ Public Class DropDownCheckBox
         If Me.InvokeRequired Then
             Throw New ApplicationException("**** NOT ON GUI THREAD. ****")
         Else
+            For Each loItem As DropDownItem In moItems
+                RemoveHandler loItem.ItemSelected, AddressOf OnItemSelected
+                RemoveHandler loItem.ItemEnabled, AddressOf OnItemEnabled
+            Next
             Me.moItems.Clear()
+            moFirstItem = Nothing
         End If
     End Sub
 
@@ -394,7 +397,7 @@ Public Class DropDownCheckBox
                         moFirstItem = poDropDownItem
                     End If
                     ' If moItems.Add throws, this item may already be moFirstItem and carry this
-                    ' parent, and the exception is swallowed below with its handlers never
+                    ' parent, and the exception is only traced below with its handlers never
                     ' attached.
                     poDropDownItem.DropDownParent = Me
                     moItems.Add(poDropDownItem)
@@ -405,7 +408,7 @@ Public Class DropDownCheckBox
                         ' matches the designer width of bbDropDown.
                         Me.bbDropDown.Visible = True
                         ' DO NOT ASSIGN DropDownItem!!
-                        moSizeMin = New Size(Math.Max(moSizeMin.Width, moDropDownItem.Width + 12), moSizeMin.Height)
+                        moSizeMin = New Size(Math.Max(moSizeMin.Width, poDropDownItem.Width + 12), moSizeMin.Height)
                     ElseIf moItems.Count = 1 Then
                         ' Only the first item becomes current automatically; later additions leave
                         ' the selection alone.
@@ -425,8 +428,7 @@ Public Class DropDownCheckBox
                         Me.Size = moSizeMin
                     End If
                 Catch ex As Exception
-                    ' Ignore for now
-                    ' TYPICALLY JUST THE CHANGE OF ITEM BEING SELECTED AT DESIGN TIME
+                    TraceException(TraceLevel.Error, ex, "", "")
                 End Try
             End If
         End If
@@ -489,7 +491,13 @@ Public Class DropDownCheckBox
             Throw New ApplicationException("**** NOT ON GUI THREAD. ****")
         Else
             Try
+                Dim loItem As DropDownItem = Nothing
+                If Me.moItems.Contains(Key) Then loItem = CType(moItems.Item(Key), DropDownItem)
                 Me.moItems.Remove(Key)
+                If loItem IsNot Nothing Then
+                    RemoveHandler loItem.ItemSelected, AddressOf OnItemSelected
+                    RemoveHandler loItem.ItemEnabled, AddressOf OnItemEnabled
+                End If
             Catch ex As Exception
                 TraceException(TraceLevel.Error, ex, "", "")
             End Try
@@ -575,9 +583,9 @@ Public Class DropDownCheckBox
                         With Value
                             If .Size > Me.msngMaxFontSize Then
                                 ' Never let font get too large
-                                loFont = New System.Drawing.Font(MyBase.Font.FontFamily, Me.msngMaxFontSize)
+                                loFont = New System.Drawing.Font(.FontFamily, Me.msngMaxFontSize)
                             ElseIf .Size < Me.msngMinFontSize Then
-                                loFont = New System.Drawing.Font(MyBase.Font.FontFamily, Me.msngMinFontSize)
+                                loFont = New System.Drawing.Font(.FontFamily, Me.msngMinFontSize)
                             Else
                                 loFont = Value
                             End If
