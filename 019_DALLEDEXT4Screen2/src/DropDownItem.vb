@@ -81,6 +81,8 @@ Public Class DropDownItem
         ImageAlign = poImageAlign
         ImageLayout = poImageLayout
         Tag = poTag
+        ToolTip = psToolTip
+        ImageResource = poImageResource
         'use checked text if provided. otherwise use same text for both
         If psTextChecked Is Nothing Then
             TextChecked() = psTextUnchecked
