@@ -211,7 +211,7 @@ Public Class DropDownLabelCheckBox
             End If
             If moDropDownItem IsNot Nothing Then
                 moDropDownItem.TextUnChecked = msText
-                bcbCheckBox.TextChecked = moDropDownItem.TextUnChecked
+                bcbCheckBox.TextChecked = moDropDownItem.TextChecked
             End If
             bcbCheckBox.Text = msText
             If mblnIsLoaded = True Then
@@ -235,8 +235,7 @@ Public Class DropDownLabelCheckBox
 
     Private Sub bbDropDown_Click(ByVal sender As Object, ByVal e As EventArgs) Handles bbDropDown.Click
         ' The popup opens at the control's screen position, so the control needs a Parent here.
-        ' Item text in the list always uses MiddleLeft, not DropDownTextAlign.
-        Dim loPopup As New frmDropDownTab(Me.Parent.PointToScreen(Me.Location), Me.Size, moItems, Me.DropDownItem, ContentAlignment.MiddleLeft, mblnUncheckItem, mstrUncheckItemText, False, miDisplayCount)
+        Dim loPopup As New frmDropDownTab(Me.Parent.PointToScreen(Me.Location), Me.Size, moItems, Me.DropDownItem, moDropDownTextAlign, mblnUncheckItem, mstrUncheckItemText, False, miDisplayCount)
 
         loPopup.Font = Me.Font
         PopupHelper.ShowPopup(Me.FindForm(), loPopup, loPopup.Location)
@@ -306,11 +305,16 @@ Public Class DropDownLabelCheckBox
         If Me.InvokeRequired Then
             Throw New ApplicationException("**** NOT ON GUI THREAD. ****")
         End If
+        For Each loItem As DropDownItem In moItems
+            RemoveHandler loItem.ItemSelected, AddressOf OnItemSelected
+            RemoveHandler loItem.ItemEnabled, AddressOf OnItemEnabled
+        Next
         moItems.Clear()
+        moFirstItem = Nothing
     End Sub
 
     ''' <summary>
-    ''' moFirstItem is set once, by the first Add. Clear and Remove leave it as it is.
+    ''' moFirstItem is set by the first Add after a Clear. Remove leaves it as it is.
     ''' </summary>
     Private moFirstItem As DropDownItem
     Private miDisplayCount As Integer = 8
@@ -390,7 +394,7 @@ Public Class DropDownLabelCheckBox
                     ' Widens the minimum size to leave room for the arrow, which the designer sets
                     ' to 12 wide. For example, an item of width 60 gives a minimum width of at
                     ' least 72.
-                    moSizeMin = New Size(Math.Max(moSizeMin.Width, moDropDownItem.Width + 12), moSizeMin.Height)
+                    moSizeMin = New Size(Math.Max(moSizeMin.Width, poDropDownItem.Width + 12), moSizeMin.Height)
                 ElseIf moItems.Count = 1 Then
                     ' The first item added becomes the current item and is shown straight away.
                     ' Later items only fill the list.
@@ -409,6 +413,7 @@ Public Class DropDownLabelCheckBox
                 End If
 
             Catch e As Exception
+                TraceException(TraceLevel.Error, e, "", "")
             End Try
         End If
     End Sub
@@ -465,7 +470,12 @@ Public Class DropDownLabelCheckBox
             Throw New ApplicationException("**** NOT ON GUI THREAD. ****")
         End If
         Try
+            Dim loItem As DropDownItem = moItems.Item(Key)
             moItems.Remove(Key)
+            If loItem IsNot Nothing Then
+                RemoveHandler loItem.ItemSelected, AddressOf OnItemSelected
+                RemoveHandler loItem.ItemEnabled, AddressOf OnItemEnabled
+            End If
         Catch e As Exception
             TraceException(TraceLevel.Error, e, "", "")
         End Try
@@ -548,14 +558,13 @@ Public Class DropDownLabelCheckBox
                 Dim loFont As Font
 
                 ' Font size is clamped only while AutoSize is on, and the clamped font keeps the
-                ' current family rather than the family of value. For example, 24pt with a 20pt
-                ' maximum becomes 20pt.
+                ' family of value. For example, 24pt with a 20pt maximum becomes 20pt.
                 If Me.AutoSize = True Then
                     Dim lngFontSize As Single = value.Size
                     If lngFontSize > msngMaxFontSize Then
-                        loFont = New Font(MyBase.Font.FontFamily, msngMaxFontSize)
+                        loFont = New Font(value.FontFamily, msngMaxFontSize)
                     ElseIf lngFontSize < msngMinFontSize Then
-                        loFont = New Font(MyBase.Font.FontFamily, msngMinFontSize)
+                        loFont = New Font(value.FontFamily, msngMinFontSize)
                     Else
                         loFont = value
                     End If
