@@ -559,7 +559,7 @@ Public Class DropDownTab
 					Dim loImg = loItem.GetThemeImage
 					If loImg IsNot Nothing Then
 						lblnHasimage = True
-						liHeight = Math.Max(liHeight, loItem.Width)
+						liHeight = Math.Max(liHeight, loImg.Height)
 						' Adds room for the arrow only when it is visible, matching the Count > 1
 						' rule used in Add.
 						If Me.moTabList.Count > 1 Then
@@ -615,13 +615,12 @@ Public Class DropDownTab
 				Dim loFont As Font
 				Dim lsngSize As Single = Value.Size
 				' For example, with limits 6 and 20, a 24pt value becomes 20pt and a 4pt value
-				' becomes 6pt. The clamped font keeps the current family, not the family or style
-				' of the value given.
+				' becomes 6pt. The clamped font keeps the family of the value given, not its style.
 				If lsngSize > Me.msngMaxFontSize Then
-					loFont = New Font(MyBase.Font.FontFamily, Me.msngMaxFontSize)
+					loFont = New Font(Value.FontFamily, Me.msngMaxFontSize)
 				Else
 					If lsngSize < Me.msngMinFontSize Then
-						loFont = New Font(MyBase.Font.FontFamily, Me.msngMinFontSize)
+						loFont = New Font(Value.FontFamily, Me.msngMinFontSize)
 					Else
 						loFont = Value
 					End If
