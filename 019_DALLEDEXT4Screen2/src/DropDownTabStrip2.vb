@@ -320,10 +320,19 @@ Public Class DropDownTabStrip2
 
 		Try
 			moDropDownItem = Nothing
+			moFirstItem = Nothing
 
 			mhalDropDownItems = poDropDownItems
 			mhashAllItems.Clear()
 
+			For liButtonIndex As Integer = 0 To moButtonsInOrder.Count - 1
+				Dim loButton As DropDownTab = CType(moButtonsInOrder(liButtonIndex), DropDownTab)
+				If loButton Is Nothing Then Continue For
+				RemoveTabHandlers(loButton)
+				loButton.Clear()
+				pnlContainer.Controls.Remove(loButton)
+				loButton.Dispose()
+			Next
 			pnlContainer.Controls.Clear()
 
 			moButtonsInOrder.Clear()
@@ -514,11 +523,12 @@ Public Class DropDownTabStrip2
 		' SelectItem and ForceItemVisible and call back in.
 		If mblnUpdating Then Exit Sub
 		If Not IsHandleCreated Then Exit Sub
+		If Me.InvokeRequired Then
+			Tracing.ErrorTrace("DropDownTabDisplay.UpdateTabDisplay(), **** NOT ON GUI THREAD. ****  {0}", New StackTrace)
+			Me.BeginInvoke(New MethodInvoker(AddressOf UpdateTabDisplay))
+			Exit Sub
+		End If
 		Try
-			If Me.InvokeRequired Then
-				Tracing.ErrorTrace("DropDownTabDisplay.UpdateTabDisplay(), **** NOT ON GUI THREAD. ****  {0}", New StackTrace)
-				Me.BeginInvoke(New MethodInvoker(AddressOf UpdateTabDisplay))
-			End If
 			mblnUpdating = True
 			Try
 				Dim loButtonsInOrder As New HashArrayList
@@ -970,6 +980,7 @@ Public Class DropDownTabStrip2
 			Dim loList As DropDownItemList = mhalDropDownItems(liIndex)
 			Dim loGraph As Graphics = Me.CreateGraphics()
 			Dim loSize As Size = loList.GetMaxTabSize(loGraph, Me.Font)
+			loGraph.Dispose()
 			If loSize.Width > 0 Then
 				liTotalWidth += loSize.Width
 				If liTotalWidth >= pnlContainer.Width Then
