@@ -76,10 +76,16 @@ Namespace FastBoard.Config
                     ' Existing FASTViews output is removed first so that repeated saves do not
                     ' stack duplicate nodes.
                     oNodeList = poNode.SelectNodes("descendant-or-self::FASTViews")
-                    For Each oNode As XmlNode In oNodeList
-                        poNode.RemoveChild(oNode)
+                    oParent = Nothing
+                    For Each oNode As XmlNode In oNodeList.Cast(Of XmlNode)().ToList()
+                        If oNode Is poNode Then
+                            poNode.RemoveAll()
+                            oParent = poNode
+                        ElseIf oNode.ParentNode IsNot Nothing Then
+                            oNode.ParentNode.RemoveChild(oNode)
+                        End If
                     Next
-                    oParent = poNode.OwnerDocument.CreateElement("FASTViews")
+                    If oParent Is Nothing Then oParent = poNode.OwnerDocument.CreateElement("FASTViews")
                     ConfigUtil.SaveConfigSettings(Me, oParent, False, False, ConfigContext.Default, True)
                     ' The output is taken from the shared host's FASTViews list and written in
                     ' that list's order.
@@ -97,7 +103,7 @@ Namespace FastBoard.Config
                     Next
                     ' Nothing is attached when no content was written. In that case HasSettings
                     ' finds no FASTViews node afterwards.
-                    If IsEmptyXMLElement(oParent) = False Then
+                    If IsEmptyXMLElement(oParent) = False AndAlso oParent IsNot poNode Then
                         poNode.AppendChild(oParent)
                     End If
                 End If
