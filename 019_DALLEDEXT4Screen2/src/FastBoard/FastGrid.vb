@@ -792,7 +792,9 @@ Partial Public Class FastGrid
                                                     If modOptions.TryGetTradeThruTheoViolation(bs, CDbl(Price.ToCash(rd.Market, p)), CDbl(Price.ToCash(rd.Market, rd.StrategyItem.Theo)), error_slippage) Then
                                                         Dim sConfirmMessage As String = ResourceManager.GetResourceString(Me.GetType, String.Format("TRADE THRU THEORETICAL PRICE"))
                                                         Dim sConfirmTitle As String = ResourceManager.GetResourceString(Me.GetType, String.Format("WARNING"))
-                                                        Dialogs.Confirm(Me.ParentForm, sConfirmMessage, sConfirmTitle, False, True, True, False, -1)
+                                                        If Not Dialogs.Confirm(Me.ParentForm, sConfirmMessage, sConfirmTitle, False, True, True, False, -1) Then
+                                                            Exit Sub
+                                                        End If
                                                     End If
                                                 End If
                                             End If
@@ -908,7 +910,7 @@ Partial Public Class FastGrid
 
             ' A minimum save skips only the contract list.
             If Not pblnMinimum Then
-                SaveContractFilterList(poNode)
+                SaveContractFilterList(oNode)
             End If
         End If
 
