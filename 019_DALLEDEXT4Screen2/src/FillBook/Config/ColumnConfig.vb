@@ -59,7 +59,7 @@ Namespace FillBook.Config
         <PropertyConfig("Fill Volume", "")>
         <UserLevel(UserLevelAttribute.ConfigUserLevel.Starter)>
         <DefaultValue(True)>
-        Public Property TotalFillVolume As Boolean
+        Public Property TotalFillVolume As Boolean = True
 
         <PropertyConfig("Firm", "")>
         <UserLevel(UserLevelAttribute.ConfigUserLevel.Starter)>
@@ -107,7 +107,7 @@ Namespace FillBook.Config
         <PropertyConfig("Price", "")>
         <UserLevel(UserLevelAttribute.ConfigUserLevel.Starter)>
         <DefaultValue(True)>
-        Public Property Price As Boolean
+        Public Property Price As Boolean = True
 
         <PropertyConfig("Trade Date", "")>
         <UserLevel(UserLevelAttribute.ConfigUserLevel.Beginner)>
