@@ -376,11 +376,14 @@ Namespace FillBook
         Private Sub mnuSwitchAccount_Click(ByVal sender As Object, e As EventArgs) Handles mnuSwitchAccount.Click
             Try
                 Dim loOrder As Order = Nothing
+                Dim loPosition As Position = Nothing
 
-                ' Acts only when the focused row resolves to an order. The reference check means
+                ' Acts when the focused row resolves to an order, or else to a position. The reference check means
                 ' the current account is never reassigned to itself.
-                If TryGetFocusedOrder(loOrder) AndAlso loOrder.Account IsNot GlobalCore.Account Then
-                    GlobalCore.Account = loOrder.Account
+                If TryGetFocusedOrder(loOrder) Then
+                    If loOrder.Account IsNot GlobalCore.Account Then GlobalCore.Account = loOrder.Account
+                ElseIf TryGetFocusedPosition(loPosition) AndAlso loPosition.Account IsNot GlobalCore.Account Then
+                    GlobalCore.Account = loPosition.Account
                 End If
             Catch ex As Exception
                 TraceException(TraceLevel.Error, ex, "", "")
