@@ -353,10 +353,10 @@ Partial Public Class FillBookGrid
 
     Private Function CreateFillVolume(tradeaggregate As TradeAggregate) As FillVolume
         Dim rVal As FillVolume = Nothing
-        ' Only CurrentDay and PreviousDay pick a day-specific display. Every other filter,
-        ' including CurrentDayNoPit, uses the full display.
+        ' Only CurrentDay, CurrentDayNoPit and PreviousDay pick a day-specific display. Every
+        ' other filter uses the full display.
         Select Case meGeneralFilter
-            Case DayFilterType.CurrentDay : rVal = New FillVolume(tradeaggregate.Price, tradeaggregate.DisplayCurrentDay)
+            Case DayFilterType.CurrentDay, DayFilterType.CurrentDayNoPit : rVal = New FillVolume(tradeaggregate.Price, tradeaggregate.DisplayCurrentDay)
             Case DayFilterType.PreviousDay : rVal = New FillVolume(tradeaggregate.Price, tradeaggregate.DisplayPreviousDay)
             Case Else : rVal = New FillVolume(tradeaggregate.Price, tradeaggregate.Display)
         End Select
