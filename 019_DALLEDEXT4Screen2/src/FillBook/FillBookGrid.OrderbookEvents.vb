@@ -208,9 +208,9 @@ Namespace FillBook
 
             Catch ex As Exception
                 modTrace.TraceException(TraceLevel.Error, ex, "", "")
-                ' On any exception the error is traced and Nothing is returned instead of the
-                ' partly built list.
-                Return Nothing
+                ' On any exception the error is traced and an empty list is returned instead of
+                ' the partly built list.
+                Return New List(Of Object())
             End Try
 
             Return rData
@@ -256,10 +256,11 @@ Namespace FillBook
                                 Next
                             Next
                     End Select
-                    pgFills.EndBatchUpdate()
 
                 Catch ex As Exception
                     modTrace.TraceException(TraceLevel.Error, ex, "", "")
+                Finally
+                    pgFills.EndBatchUpdate()
                 End Try
             End If
         End Sub
@@ -332,10 +333,11 @@ Namespace FillBook
                             Next
 
                     End Select
-                    pgFills.EndBatchUpdate()
 
                 Catch ex As Exception
                     modTrace.TraceException(TraceLevel.Error, ex, "", "")
+                Finally
+                    pgFills.EndBatchUpdate()
                 End Try
             End If
         End Sub
@@ -352,15 +354,17 @@ Namespace FillBook
                                 pgFills.AddRow(oData)
                             Next
                     End Select
-                    pgFills.EndBatchUpdate()
                 Catch ex As Exception
                     modTrace.TraceException(TraceLevel.Error, ex, "", "")
+                Finally
+                    pgFills.EndBatchUpdate()
                 End Try
             End If
         End Sub
 
         Private Sub OrderFill(ByVal poPosition As Position, ByVal poOrder As Order)
             pgFills.BeginBatchUpdate()
+            Try
             Select Case meFillViewType
                 Case FillViewType.FillsByPriceGrpByOrder,
                      FillViewType.FillsAndLegFillsByPriceGrpByOrder
@@ -381,7 +385,11 @@ Namespace FillBook
                         Next
                     End If
             End Select
-            pgFills.EndBatchUpdate()
+            Catch ex As Exception
+                modTrace.TraceException(TraceLevel.Error, ex, "", "")
+            Finally
+                pgFills.EndBatchUpdate()
+            End Try
         End Sub
 
         ''' <summary>
