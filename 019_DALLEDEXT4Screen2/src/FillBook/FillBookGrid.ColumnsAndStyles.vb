@@ -221,7 +221,7 @@ Namespace FillBook
                         If leSide = BuySell.Buy Then
 
                             e.Style.ForeColor = Theme.Instance.Styles.BuyOrderDisplay.FontColor
-                            e.Style.BackColor = Theme.Instance.Styles.GridDisplay.BackColor
+                            e.Style.BackColor = Color.LightGray
 
                         ElseIf leSide = BuySell.Sell Then
 
