@@ -297,7 +297,7 @@ Partial Public Class FillBookGrid
 #Region " Shared Settings for both forms "
     ''' <summary>
     ''' The filter dropdowns are shown only when Chk1 or TradeChk1 is visible; Chk2 and TradeChk2
-    ''' are not consulted here. If either column is hidden, the split button falls back to Print,
+    ''' are not consulted here. If both columns are hidden, the split button falls back to Print,
     ''' even when the last action was not a check-list action.
     ''' </summary>
     Private Sub UpdateChkListDisplay()
@@ -315,7 +315,7 @@ Partial Public Class FillBookGrid
             Else
                 lblnHasSecondChkList = False
             End If
-            If lblnHasFirstChkList = False OrElse lblnHasSecondChkList = False Then
+            If lblnHasFirstChkList = False AndAlso lblnHasSecondChkList = False Then
                 tssbTools.ImageResource = CType(1200, PngResource)
                 tssbTools.Tag = "Print"
                 tssbTools.ToolTipText = ResourceManager.GetResourceString(Me.GetType, "Print")
