@@ -47,6 +47,10 @@ Public Class Filter
         Dim loProperty As PropertyInfo = poItem.GetType().GetProperty(mstrProperty)
         If Not loProperty Is Nothing Then
             Dim loPropertyValue As Object = loProperty.GetValue(poItem, Nothing)
+            If loPropertyValue Is Nothing Then
+                If loProperty.PropertyType Is GetType(String) Then Return Me.Check(CStr(loPropertyValue))
+                Return False
+            End If
 
             'Check if contains a value
             Select Case True
