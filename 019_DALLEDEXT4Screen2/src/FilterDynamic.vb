@@ -46,25 +46,26 @@ Public Class FilterDynamic
         If Not lo1Property Is Nothing AndAlso Not lo2Property Is Nothing Then
             Dim lo1PropertyValue As Object = lo1Property.GetValue(poItem, Nothing)
             Dim lo2PropertyValue As Object = lo2Property.GetValue(poItem, Nothing)
+            Dim lo1Type As Type = If(lo1PropertyValue Is Nothing, lo1Property.PropertyType, lo1PropertyValue.GetType)
 
             'Check if contains a value
             Select Case True
                 ' The first property's type picks the comparison, and the second value is
                 ' converted to that type. A failed conversion is not caught here and reaches the
                 ' caller.
-                Case GetType(DateTime) Is lo1PropertyValue.GetType
+                Case GetType(DateTime) Is lo1Type
                     Return Me.Check(CDate(lo1PropertyValue), CDate(lo2PropertyValue))
-                Case GetType(String) Is lo1PropertyValue.GetType
+                Case GetType(String) Is lo1Type
                     Return Me.Check(CStr(lo1PropertyValue), CStr(lo2PropertyValue))
-                Case GetType(Int32) Is lo1PropertyValue.GetType
+                Case GetType(Int32) Is lo1Type
                     Return Me.Check(CInt(lo1PropertyValue), CInt(lo2PropertyValue))
-                Case GetType(Boolean) Is lo1PropertyValue.GetType
+                Case GetType(Boolean) Is lo1Type
                     Return Me.Check(CBool(lo1PropertyValue), CBool(lo2PropertyValue))
-                Case GetType(Double) Is lo1PropertyValue.GetType
+                Case GetType(Double) Is lo1Type
                     Return Me.Check(CDbl(lo1PropertyValue), CDbl(lo2PropertyValue))
                 ' Enums are compared by their Int32 value only when both sides are enums. A mix of
                 ' enum and other types falls to Case Else.
-                Case lo1PropertyValue.GetType.IsEnum AndAlso lo2PropertyValue.GetType.IsEnum
+                Case lo1Type.IsEnum AndAlso lo2PropertyValue.GetType.IsEnum
                     Return Me.Check(CInt(lo1PropertyValue), CInt(lo2PropertyValue))
                 ' Unlike Filter, an unrecognized type returns False without a trace message.
                 Case Else
