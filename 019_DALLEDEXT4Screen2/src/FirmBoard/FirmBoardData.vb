@@ -152,7 +152,7 @@ Namespace FirmBoard
 			Else
 				' Any other row type is filled by index through its own Item setter, so it must
 				' accept these exact value types.
-				For liIndex As Integer = 0 To FieldCount
+				For liIndex As Integer = 0 To FieldCount - 1
 					poDataObject(liIndex) = Me(liIndex)
 				Next
 			End If
