@@ -74,6 +74,8 @@ Partial Public Class FirmBoardGrid2
     Private moBestFitController2 As MenuControllerBestFitColumns
 
     Private mstrLoadedExpandedRows As String
+
+    Private moTabFont As Font
 #End Region
 
 #Region " DCpn Code "
@@ -389,7 +391,7 @@ Partial Public Class FirmBoardGrid2
                 If MyArray.Length = 2 Then
                     selected = CType(MyArray(1), Boolean)
                 End If
-                Dim item As DropDownItem = ddcbFirms.Item(strFirm)
+                Dim item As DropDownItem = ddcbFirms.Item(mstrFirm)
                 If Not item Is Nothing Then
                     item.SelectItem(selected)
                 End If
@@ -520,10 +522,14 @@ Partial Public Class FirmBoardGrid2
             ' The same Font instance is shared by the tabs, search panel, firm label and firm
             ' selector.
             font1 = New Font(ddTabs.Font.FontFamily, Settings.SharedSettingsHost.Instance.DisplaySettings.Styles.TabDisplay.FontSize, Settings.SharedSettingsHost.Instance.DisplaySettings.Styles.TabDisplay.FontStyle)
+            ' An equal font keeps the one in use: the tabs keep their font while it equals the new one.
+            If font1.Equals(moTabFont) Then font1.Dispose() : font1 = moTabFont
             ddTabs.Font = font1
             pnlSearch.Font = font1
             bldlFirm.Font = font1
             ddcbFirms.Font = font1
+            If moTabFont IsNot Nothing AndAlso moTabFont IsNot font1 Then moTabFont.Dispose()
+            moTabFont = font1
 
             ThemeController.ApplyThemeToTip(ttTips)
 
@@ -1672,10 +1678,10 @@ Partial Public Class FirmBoardGrid2
     End Function
 
     ''' <summary>
-    ''' moContext is Shared, so the first access from any instance builds it and every later
-    ''' instance reuses it.
+    ''' moContext is built on the first access from this instance, and every later access from
+    ''' this instance reuses it.
     ''' </summary>
-    Private Shared moContext As Configuration.ConfigContext
+    Private moContext As Configuration.ConfigContext
     Public ReadOnly Property ConfigContext As Configuration.ConfigContext Implements Configuration.IConfigHost.ConfigContext
         Get
             If moContext Is Nothing Then
