@@ -125,7 +125,8 @@ Friend Class TotalWorking
             lit = CType(obj, TotalWorking)
             Return miTotalQuantity.CompareTo(lit.TotalQuantity)
         Else
-            'obj is nothing or not a TotalWorking
+            'obj is nothing or not a TotalWorking, so this instance sorts after it
+            Return 1
         End If
     End Function
 
