@@ -99,6 +99,7 @@ Public Class FirmBoardGridDataAdapter
     ''' </summary>
     Private ReadOnly moFirmUpdateCounters As New ConcurrentDictionary(Of String, Integer)
     Private ReadOnly moPositionUpdateCounters As New ConcurrentDictionary(Of String, Integer)
+    Private ReadOnly moSync As New Object
 
     Private mbUpdated As Boolean = False
     Private ReadOnly miFirmRecordCount As Integer
@@ -162,6 +163,7 @@ Public Class FirmBoardGridDataAdapter
     ''' changed in the adapter since the last call to UpdateRowData().</returns>
     Public Overrides Function GetRowUpdateCounter(rowAddress As RowAddress) As Integer
         Try
+            SyncLock moSync
             ' Any other address length returns the default 0.
             Select Case rowAddress.Length
                 Case 1
@@ -184,6 +186,7 @@ Public Class FirmBoardGridDataAdapter
                         Return -1
                     End If
             End Select
+            End SyncLock
         Catch ex As Exception
             Tracing.ErrorTrace("FirmBoardGridDataAdapter.GetRowUpdateCounter(), RowAddress: {0}, Error: {1}", rowAddress, ex)
             ' Errors are traced with the row address, then passed back to the grid.
@@ -198,6 +201,7 @@ Public Class FirmBoardGridDataAdapter
     ''' <param name="parentRowAddress">Row address of parent row or ActiveGridAdapter.INVALID_TOP_ROW_INDEX if this is the parent level.</param>
     ''' <returns>The number of rows at the passed in row address.</returns>
     Public Overrides Function GetRowCount(parentRowAddress As RowAddress) As Integer
+        SyncLock moSync
         Select Case parentRowAddress.Length
             ' An empty address is the top level, so the count is the number of firms.
             Case 0
@@ -208,6 +212,7 @@ Public Class FirmBoardGridDataAdapter
             Case Else
                 Return 0
         End Select
+        End SyncLock
     End Function
 
     ''' <summary>
@@ -216,6 +221,7 @@ Public Class FirmBoardGridDataAdapter
     ''' <param name="rowAddress">Row address to set/get</param>
     ''' <returns>Value that determines uniqueness of this level-index pair</returns>
     Public Overrides Function GetRowID(rowAddress As RowAddress) As Object
+        SyncLock moSync
         Select Case rowAddress.Length
             Case 1
                 Return moFirmData(rowAddress(0)).Group.Firm
@@ -226,6 +232,7 @@ Public Class FirmBoardGridDataAdapter
                 ' index maps.
                 Return String.Format("{0}|{1}", loPosition.Account.AccountID, loPosition.Market.MarketID)
         End Select
+        End SyncLock
         Return Nothing
     End Function
 
@@ -237,6 +244,7 @@ Public Class FirmBoardGridDataAdapter
     ''' <param name="rowAddress">Row address to update</param>
     ''' <param name="data">Array of values to put in the row.</param>
     Public Overrides Sub UpdateRowData(rowAddress As RowAddress, data() As Object)
+        SyncLock moSync
         Select Case rowAddress.Length
             Case 1
                 Dim loFirm As FirmData = moFirmData(rowAddress(0))
@@ -265,6 +273,7 @@ Public Class FirmBoardGridDataAdapter
             Case Else
                 Tracing.ErrorTrace("FirmBoardGridDataAdapter.UpdateRowData(), Invalid rowAddress: {0}", rowAddress)
         End Select
+        End SyncLock
     End Sub
 
     Public Overrides Function NoRowText(level As Integer) As String
@@ -422,13 +431,14 @@ Public Class FirmBoardGridDataAdapter
             ' cleared and rebuilt.
             moFirms = Nothing
 
+            Dim loFirms As FirmList = GlobalCore.FirmsUnsorted
+
+            SyncLock moSync
             ' These lists are plain collections rebuilt on a thread-pool thread.
             moFirmData.Clear()
             moFirmDataIndexByID.Clear()
             moFirmUpdateCounters.Clear()
             moPositionUpdateCounters.Clear()
-
-            Dim loFirms As FirmList = GlobalCore.FirmsUnsorted
 
             If Not loFirms Is Nothing Then
                 ' Subscribing before walking the list lets the firms receive updates.
@@ -452,6 +462,7 @@ Public Class FirmBoardGridDataAdapter
                     End If
                 Next
             End If
+            End SyncLock
             ' Events are hooked only now, after the index maps are complete, so handlers find
             ' every firm loaded at start.
             moFirms = loFirms
