@@ -42,8 +42,8 @@ Public Class MarketItem
     End Function
 
     Public Overrides Function GetHashCode() As Integer
-        ' Items built from a market keep an empty ID, so they all share one hash code.
-        Return msMarketID.GetHashCode()
+        ' Equality follows the market comparison only, so all items share one hash code.
+        Return 0
     End Function
 
     Public Function CompareTo(obj As Object) As Integer Implements IComparable.CompareTo
