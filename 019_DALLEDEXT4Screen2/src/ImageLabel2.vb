@@ -237,6 +237,8 @@ Public Class ImageLabel2
   ''' SizeChanged, so this stops after one correction.
   ''' </summary>
   Protected Overrides Sub OnSizeChanged(ByVal e As System.EventArgs)
+    MyBase.OnSizeChanged(e)
+
     Using oG As System.Drawing.Graphics = CreateGraphics
       ' Adjust self size
       Size = GetMyPreferedSize(oG)
