@@ -54,8 +54,12 @@ Public Class MarketContinuation
           ' Asks for the most active market on the current trade date. The callback re-issues
           ' the request for earlier dates until one returns a market.
           moContract.BeginRequestActiveMarket(moContract.GetTradeDate, AddressOf ActiveMarketRequest_ChartDataComplete)
+        Else
+          mblnRequestPending = False
         End If
 
+      Else
+        mblnRequestPending = False
       End If
 
     End If
@@ -206,6 +210,7 @@ Public Class MarketContinuation
       mblnRequestPending = False
 
     Catch ex As Exception
+      mblnRequestPending = False
       modTrace.TraceException(TraceLevel.Error, ex)
     End Try
   End Sub
@@ -241,9 +246,9 @@ Public Class MarketContinuation
           Trace.WriteLine("MarketContinuation.ActiveMarketRequest_ChartDataComplete(), [{0}], Failed to initialize contract market... unable to determine the current active market.", moContract.Display.Description(True))
 
           Try
+            ' Cleared before the callback so the callback can start a new request.
+            mblnRequestPending = False
             If mactionMarketNotFound IsNot Nothing Then
-              ' Cleared before the callback so the callback can start a new request.
-              mblnRequestPending = False
 
               'no markets were found
               mactionMarketNotFound.Invoke(moContract, moContinuationChartProperties)
