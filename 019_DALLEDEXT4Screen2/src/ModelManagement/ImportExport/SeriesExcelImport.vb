@@ -115,7 +115,7 @@ Namespace ModelManagement.ImportExport
                                                                     Dim k As Double 'Std. Dev.
                                                                     Dim v As Double 'Volatility
 
-                                                                    If Double.TryParse(sdvstr1, k) AndAlso Double.TryParse(stkstr1, v) Then
+                                                                    If Double.TryParse(sdvstr1, Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands, us, k) AndAlso Double.TryParse(stkstr1, Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands, us, v) Then
                                                                         ' Keyed by standard deviation. A repeated standard
                                                                         ' deviation keeps the volatility from the last such
                                                                         ' row.
@@ -176,7 +176,7 @@ Namespace ModelManagement.ImportExport
                                                             If Not String.IsNullOrWhiteSpace(sdvstr1) AndAlso Not String.IsNullOrWhiteSpace(stkstr1) Then
 
                                                                 Dim vol As Double
-                                                                If Double.TryParse(stkstr1, vol) Then
+                                                                If Double.TryParse(stkstr1, Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands, us, vol) Then
                                                                     Dim strike As Double? = Convert.ToDouble(Price.ToCash(market, Price.FromDisplay(market, sdvstr1)))
                                                                     If strike IsNot Nothing Then
                                                                         Dim item As New VolatilityItem(strike, vol)
