@@ -47,7 +47,7 @@ Namespace ModelManagement
                         ElseIf moProfile.Series.IsAuto Then
                             ' An automatic series exposes only its slide and shock settings.
                             Select Case memberinfo.Name
-                                Case NameOf(SlideIntervalType), NameOf(SlideInterval), NameOf(SlideIntervalDollars), NameOf(SlideIntervalPercentage), NameOf(DeltaWeighting), NameOf(VegaWeighting), NameOf(PEShockMatrixVolatility), NameOf(PEShockMatrixVolatilityIsPercentage), NameOf(PEShockImpactUnderlyingChangePercentage), NameOf(PEShockImpactVolatility)
+                                Case NameOf(SlideIntervalType), NameOf(SlideInterval), NameOf(SlideIntervalDollars), NameOf(SlideIntervalPercentage), NameOf(DeltaWeighting), NameOf(VegaWeighting), NameOf(PEShockMatrixVolatility), NameOf(PEShockMatrixVolatilityIsPercentage), NameOf(PEShockImpactUnderlyingChangePercentage), NameOf(PEShockImpactVolatility), NameOf(PEShockImpactVolatilityIsPercentage)
                                     LeftTopConfigMemberFilter = ConfigFilter.Display
                             End Select
 
@@ -199,6 +199,7 @@ Namespace ModelManagement
                                     End If
 
                                 Case GetType(ModelBase)
+                                    LeftTopConfigMemberFilter = ConfigFilter.Display
                                     If IsSeriesReadOnly(moProfile.Series) Then
                                         LeftTopConfigMemberFilter = ConfigFilter.ReadOnly
                                     End If
