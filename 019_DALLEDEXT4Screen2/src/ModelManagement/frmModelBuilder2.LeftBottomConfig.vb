@@ -139,6 +139,8 @@ Namespace ModelManagement
 
                                         If (moProfileConfigEx.FuturesConfig.ProfileStaticFuturesPricePromptLevelsEnabled = False) Then
                                             LeftBottomConfigMemberFilter = ConfigFilter.ReadOnly
+                                        Else
+                                            LeftBottomConfigMemberFilter = ConfigFilter.Default
                                         End If
 
                                     Case Else
