@@ -443,11 +443,12 @@ Public Class MultiButton
                 RaiseEvent ItemCustomColor(loItem, leState, lbgc, lbc, lbHandled)
                 If lbHandled Then
                     loBackColor = lbgc
-                    loBorderColor = lbc
+                Else
+                    lbc = loBorderColor
                 End If
 
                 Using loBackColorBrush As New SolidBrush(loBackColor)
-                    Using loBorderColorPen As New Pen(loBorderColor)
+                    Using loBorderColorPen As New Pen(lbc)
                         Using loForeColorBrush As New SolidBrush(loForeColorNormal)
                             Dim lRect As RectangleF = loItem.GetRect()
                             e.Graphics.FillRectangle(loBackColorBrush, lRect)
@@ -574,6 +575,7 @@ Public Class MultiButton
                                     End If
                                     e.Graphics.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
                                     e.Graphics.DrawString(loItem.Text, loFont, loForeColorBrush, lRect, loStringFormat)
+                                    If loFont IsNot Me.Font Then loFont.Dispose()
                                 End Using
                             ElseIf loItem.ImageResource.Equals(CType(Nothing, PngResource)) = False Then
                                 Dim bmpImage As Image = loItem.GetThemeImage
@@ -690,7 +692,7 @@ Public Class MultiButton
                         leButtonState = ButtonState.Pushed
                         ' StartTimer is a no-op while running. After the tick handler has stopped
                         ' it, this restarts it with the count reset to zero.
-                        StartTimer()
+                        If moMouseItem IsNot Nothing AndAlso moMouseItem.Spinner Then StartTimer()
                     Else
                         leButtonState = ButtonState.Inactive
                     End If
