@@ -32,7 +32,7 @@ Public Class IndicatorColumnConfig : Inherits Properties.Config.ColumnConfigBase
    <Global.DALLEDEX.T4Grid.Configuration.PropertyConfigAttribute("Time", ""),
    UserLevel(UserLevelAttribute.ConfigUserLevel.Advanced)>
    Public Property UpdateTime() As Boolean
-   <ComponentModel.DefaultValue(True)> _
+   <ComponentModel.DefaultValue(False)> _
    <Global.DALLEDEX.T4Grid.Configuration.PropertyConfigAttribute("Country", ""),
    UserLevel(UserLevelAttribute.ConfigUserLevel.Advanced)>
    Public Property Country() As Boolean
@@ -42,7 +42,7 @@ Public Class IndicatorColumnConfig : Inherits Properties.Config.ColumnConfigBase
    UserLevel(UserLevelAttribute.ConfigUserLevel.Advanced)>
    Public Property Name() As Boolean
 
-   <ComponentModel.DefaultValue(False)> _
+   <ComponentModel.DefaultValue(True)> _
    <Global.DALLEDEX.T4Grid.Configuration.PropertyConfigAttribute("Unit", ""),
    UserLevel(UserLevelAttribute.ConfigUserLevel.Advanced)>
    Public Property Unit() As Boolean
@@ -72,7 +72,7 @@ Public Class IndicatorColumnConfig : Inherits Properties.Config.ColumnConfigBase
    UserLevel(UserLevelAttribute.ConfigUserLevel.Advanced)>
    Public Property ProjectedValue() As Boolean
 
-   <ComponentModel.DefaultValue(False)> _
+   <ComponentModel.DefaultValue(True)> _
    <Global.DALLEDEX.T4Grid.Configuration.PropertyConfigAttribute("Links", ""),
    UserLevel(UserLevelAttribute.ConfigUserLevel.Advanced)>
    Public Property Links() As Boolean
