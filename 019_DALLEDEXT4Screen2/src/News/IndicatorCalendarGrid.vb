@@ -193,6 +193,8 @@ Public Class IndicatorCalendarGrid
                 Next
             End If
 
+            InitTools()
+
             ' moNewsData must be assigned before SetView, which reads IndicatorCalendar from it.
             ' The constructor never calls SetView, so the grid stays empty until settings load.
             moNewsData = GlobalCore.Host.NewsData
@@ -521,7 +523,7 @@ Public Class IndicatorCalendarGrid
 
 #Region "Functions"
     Protected Sub InitializeScreenText()
-        Me.bbCountryFilter.Text = ResourceManager.GetResourceString(Me.GetType(), "Categories")
+        Me.bbCategoryFilter.Text = ResourceManager.GetResourceString(Me.GetType(), "Categories")
         Me.lblTimes.Text = ResourceManager.GetResourceString(Me.GetType(), "All times in CT", ResourceStringFormatType.Parentheses)
         Me.ttTips.SetToolTip(Me.lblCount, ResourceManager.GetResourceString(Me.GetType(), "Number of items displayed in this view"))
         Me.ttTips.SetToolTip(Me.bbPrint, ResourceManager.GetResourceString(Me.GetType(), "Print"))
@@ -698,7 +700,7 @@ Public Class IndicatorCalendarGrid
                 moGroupSubHeaderFont = New System.Drawing.Font(moGroupTitleFont.FontFamily, moGroupTitleFont.Size - 1.5F, moGroupTitleFont.Style)
                 Using poGrax = CreateGraphics()
                     msngGroupTitleHeight = poGrax.MeasureString("T", moGroupTitleFont).Height
-                    msngGroupSubHeaderHeight = poGrax.MeasureString("S", moGroupTitleFont).Height
+                    msngGroupSubHeaderHeight = poGrax.MeasureString("S", moGroupSubHeaderFont).Height
 
                 End Using
                 ' The row height fits two measured text lines plus 4. Lines of 15 give 34.
