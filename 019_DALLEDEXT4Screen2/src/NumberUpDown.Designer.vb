@@ -28,7 +28,7 @@ Partial Class NumPicker2
         Me.txtValue.Dock = System.Windows.Forms.DockStyle.Fill
         Me.txtValue.Location = New System.Drawing.Point(0, 0)
         Me.txtValue.Margin = New System.Windows.Forms.Padding(0)
-        Me.txtValue.MaxLength = DEF_FONTSIZE
+        Me.txtValue.MaxLength = 32767
         Me.txtValue.Multiline = True
         Me.txtValue.Name = "txtValue"
         Me.txtValue.Size = New System.Drawing.Size(282, 27)
