@@ -225,13 +225,12 @@ Public Class OrderTicketControler
     Private moOrderTicketNode As System.Xml.XmlNode
 
     ''' <summary>
-    ''' The activated ticket becomes current only when a different ticket was current and the
-    ''' activated one is not pinned. In every other case, including re-activating the current ticket
-    ''' or having no current ticket, current is cleared and every unpinned ticket goes Inactive.
+    ''' The activated ticket becomes current when it is not pinned. When a pinned ticket is
+    ''' activated, current is cleared and every unpinned ticket goes Inactive.
     ''' </summary>
     Private Sub OnOrderTicketActivated(ByVal sender As Object, ByVal e As EventArgs)
         Dim loOrderTicket = CType(sender, frmOrderTicket)
-        If moOrderTicket IsNot Nothing AndAlso Not moOrderTicket Is loOrderTicket AndAlso loOrderTicket.State <> OrderTicketState.Pinned Then
+        If loOrderTicket.State <> OrderTicketState.Pinned Then
             moOrderTicket = loOrderTicket
         Else
             moOrderTicket = Nothing
