@@ -1805,7 +1805,7 @@ Friend Class OptionBoardGrid
 
         numVol.Value = poAction.Volume
         numPrice.Market = poAction.Market
-        numPrice.Value = CType(poAction.LimitPrice.Value, Decimal)
+        numPrice.Value = CType(poAction.LimitPrice.GetValueOrDefault(), Decimal)
 
 
         ' Force the order to the correct account
