@@ -128,6 +128,9 @@ Namespace OptionBoard2
                 Dim oBidColor As Color = Color.Blue
                 Dim oOfferColor As Color = Color.Red
                 Dim oTradeColor As Color = Color.Green
+                Using oBackFill As New SolidBrush(Me.BackColor)
+                    e.Graphics.FillRectangle(oBackFill, Me.ClientRectangle)
+                End Using
                 ' The theme is read only at run time. The designer uses fixed colors and a dashed
                 ' outline so the control stays visible.
                 If DesignMode = False Then
@@ -145,8 +148,7 @@ Namespace OptionBoard2
                 End If
 
                 Using oTextBr As New SolidBrush(Me.ForeColor)
-                    Using oBidBr As New SolidBrush(oBidColor), oOfferBr As New SolidBrush(oOfferColor), oTradeBr As New SolidBrush(oTradeColor), oBackBr As New SolidBrush(Me.BackColor)
-                        e.Graphics.FillRectangle(oBackBr, Me.ClientRectangle)
+                    Using oBidBr As New SolidBrush(oBidColor), oOfferBr As New SolidBrush(oOfferColor), oTradeBr As New SolidBrush(oTradeColor)
                         e.Graphics.DrawString(mstrMarketDescription, Me.Font, oTextBr, moMktRect, moSF)
                         e.Graphics.DrawString(mstrBestBidPrice, Me.Font, oBidBr, moBBRect, moSF)
                         e.Graphics.DrawString(Me.LastTradeDisplay, Me.Font, oTradeBr, moLTRect, moSF)
@@ -179,6 +181,7 @@ Namespace OptionBoard2
                         ' The last-trade segment never gets narrower than miLTMinWidth.
                         oLTSz.Width = Math.Max(miLTMinWidth, oLTSz.Width)
                         Dim iLTMin As Integer = CInt(oLTSz.Width)
+                        miLTMinWidth = iLTMin
 
                         Dim oBBSz As SizeF = oGr.MeasureString(mstrBestBidPrice, Me.Font, 2000, moSF)
                         oBBSz = SizeF.Add(oBBSz, oMargins)
