@@ -201,7 +201,9 @@ Partial Public Class OptionBoardGrid2
 
 						Dim lsText As String = loDepth.Mode.ToString
 						Dim loTextRect As New RectangleF(e.BoundingRect.X + liSpacerWidth + 4, e.BoundingRect.Y, e.BoundingRect.Width - (liSpacerWidth + 4), e.BoundingRect.Height)
-						e.Graphics.DrawString(lsText, e.GraphicsCache.GetFont(e.Style, pgMarkets.Font), New SolidBrush(loDepth.MarketModeColor), loTextRect, e.GraphicsCache.GetStringFormat(e.Style, lsText))
+						Using loModeBrush As New SolidBrush(loDepth.MarketModeColor)
+							e.Graphics.DrawString(lsText, e.GraphicsCache.GetFont(e.Style, pgMarkets.Font), loModeBrush, loTextRect, e.GraphicsCache.GetStringFormat(e.Style, lsText))
+						End Using
 					End If
 				Catch ex As Exception
 					lbReturn = False
