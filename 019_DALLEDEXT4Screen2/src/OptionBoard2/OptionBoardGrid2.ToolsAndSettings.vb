@@ -134,6 +134,7 @@ Namespace OptionBoard2
                 tssbTools.Tag = "Print"
                 tssbTools.ToolTipText = ResourceManager.GetResourceString(Me.GetType, "Print")
                 mnu.AutoToolTip = True
+                RemoveHandler tssbTools.ButtonClick, AddressOf ToolClick
                 AddHandler tssbTools.ButtonClick, AddressOf ToolClick
             Catch ex As Exception
                 TraceException(TraceLevel.Error, ex, "", "")
