@@ -91,26 +91,27 @@ Partial Public Class OptionBoardGrid2
                 ' Rows are walked in grid order and kept only if they are in the visible set.
                 If pgMarkets.Rows.VisibleRows.Contains(row) Then
                     Dim strRowDDE As String = ""
+                    Dim blnFirstCell As Boolean = True
 
                     For Each col As T4Grid.GridColumn In Me.pgMarkets.Columns
                         If col.Visible Then
                             If DDE.IsMarketFieldSupported(GetDDEName(col.Name)) Then
                                 Dim oMarket As Market = GetMarketFromCell(row, col)
+                                Dim strCellDDE As String = ""
                                 If oMarket IsNot Nothing Then
-                                    Dim strCellDDE As String = ""
-
                                     If GlobalCore.Settings.RTDSettings.EnableRTDServer Then
                                         RTD.TryGetMarketLink(oMarket, GetDDEName(col.Name), GlobalCore.Settings.RTDSettings.PriceDisplay, strCellDDE)
                                     Else
                                         DDE.TryGetMarketLink(oMarket, GetDDEName(col.Name), strCellDDE)
                                     End If
-
-                                    If strRowDDE <> "" Then
-                                        strRowDDE = String.Format("{0}{1}{2}", strRowDDE, Chr(9), strCellDDE)
-                                    Else
-                                        strRowDDE = strCellDDE
-                                    End If
                                 End If
+
+                                If Not blnFirstCell Then
+                                    strRowDDE = String.Format("{0}{1}{2}", strRowDDE, Chr(9), strCellDDE)
+                                Else
+                                    strRowDDE = strCellDDE
+                                End If
+                                blnFirstCell = False
                             End If
                         End If
                     Next
