@@ -640,4 +640,16 @@ Public Class FrontEndOptionTests
         End Try
     End Sub
 
+    ''' <summary>A strike with a put but no call: the call/put board row carries the put's cells under the put columns.</summary>
+    <Fact>
+    Public Sub CallPutBoard_PutOnlyStrikeKeepsThePutUnderItsColumns()
+        Dim loES As Contract = Contract(FrontEndSession.Core, "CME_EqOp", "ES")
+        Dim loPut As Market = loES.Markets.Item("XCME_EqOp ES (M27) P 5000")
+        Dim loRow As New OptionBoard2.OptionGridRow2(loES, "M27", "5000", 5000, loPut.LastTradingDate, Nothing, loPut)
+        Dim laCells As Object() = FrontEndSession.OnUi(Function() loRow.ToArray())
+        Assert.Equal(OptionBoard2.OptionGridRow2.ColumnDataIndex.PutMarketID + 1, laCells.Length)
+        Assert.Equal(loPut.MarketID, CStr(laCells(OptionBoard2.OptionGridRow2.ColumnDataIndex.PutMarketID)))
+        Assert.Null(laCells(OptionBoard2.OptionGridRow2.ColumnDataIndex.CallMarketID))
+    End Sub
+
 End Class

@@ -442,7 +442,7 @@ Public Class OptionGridRow2
 #End Region
     Private Function MarketToArray(ByVal poMarket As Market) As Object()
         ' With no market, every cell in the block is left as Nothing and shows blank.
-        Dim loResult(19) As Object
+        Dim loResult(18) As Object
         If poMarket IsNot Nothing Then
             Dim loDepth As MarketDepth = poMarket.GetDepth
             Dim loTrade As MarketTrade = poMarket.GetTrade
