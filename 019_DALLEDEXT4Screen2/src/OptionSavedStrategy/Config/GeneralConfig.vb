@@ -108,16 +108,25 @@ Public Class GeneralConfig
                 Dim loList As XmlNodeList
                 Dim loNode As XmlNode
 
-                ' Earlier direct-child copies are removed first, so repeated saves do not pile up
+                ' Earlier copies are removed first, so repeated saves do not pile up
                 ' elements.
                 loList = poNode.SelectNodes("descendant-or-self::OptionSavedStrategyGeneralConfig")
-                For Each loNode In loList
-                    poNode.RemoveChild(loNode)
+                For liIndex As Integer = loList.Count - 1 To 0 Step -1
+                    loNode = loList(liIndex)
+                    If loNode Is poNode Then
+                        poNode.RemoveAll()
+                    Else
+                        loNode.ParentNode.RemoveChild(loNode)
+                    End If
                 Next
 
                 'Create and save the setting.
-                loNode = poNode.OwnerDocument.CreateElement("OptionSavedStrategyGeneralConfig")
-                poNode.AppendChild(loNode)
+                If poNode.Name = "OptionSavedStrategyGeneralConfig" Then
+                    loNode = poNode
+                Else
+                    loNode = poNode.OwnerDocument.CreateElement("OptionSavedStrategyGeneralConfig")
+                    poNode.AppendChild(loNode)
+                End If
                 Call ConfigUtil.SaveConfigSettings(Me, loNode, False, False, ConfigContext.Default, True)
             End If
         Catch ex As Exception : TraceException(TraceLevel.Error, ex, "", "")
