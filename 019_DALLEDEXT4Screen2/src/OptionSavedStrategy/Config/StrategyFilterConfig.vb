@@ -436,7 +436,7 @@ Namespace OptionSavedStrategy.Config
                     ' element would be read in its place.
                     Dim oNodes As Xml.XmlNodeList = poNode.SelectNodes("descendant-or-self::OptionSavedStrategyViewConfig")
                     For Each oNode As Xml.XmlNode In oNodes
-                        poNode.RemoveChild(oNode)
+                        If Not oNode Is poNode Then oNode.ParentNode.RemoveChild(oNode)
                     Next
 
                     ' The new element is appended as the last child of poNode, and all of this
