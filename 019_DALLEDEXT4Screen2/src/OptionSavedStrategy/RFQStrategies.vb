@@ -52,6 +52,7 @@ Namespace OptionSavedStrategy
                 mbIsDisposed = True
                 If HasInstance Then
                     RemoveHandler GlobalCore.Host.MarketData.MarketRFQ, AddressOf MarketData_MarketRFQ
+                    RemoveAll()
                     If moCalculationTimer IsNot Nothing Then
                         moCalculationTimer.Stop()
                         moCalculationTimer.Dispose()
