@@ -334,7 +334,11 @@ Namespace OptionSavedStrategy
                         ' appended a second time.
                         poNode.RemoveChild(node)
                     Next
-                    node = poNode.OwnerDocument.CreateElement("SavedStrategies")
+                    If poNode.OwnerDocument Is Nothing Then
+                        node = CType(poNode, XmlDocument).CreateElement("SavedStrategies")
+                    Else
+                        node = poNode.OwnerDocument.CreateElement("SavedStrategies")
+                    End If
 
                     For Each strategy As OptionStrategies.StrategyItem In mStrategies.Values
                         Dim stratnode As XmlNode
