@@ -652,4 +652,24 @@ Public Class FrontEndOptionTests
         Assert.Null(laCells(OptionBoard2.OptionGridRow2.ColumnDataIndex.CallMarketID))
     End Sub
 
+    ''' <summary>
+    ''' The sheets' calculation timer stopped from its Tick handler stays stopped: that tick is the last
+    ''' (the restart after a tick does not undo a Stop).
+    ''' </summary>
+    <Fact>
+    Public Sub CalculationTimer_StoppedDuringATickTicksNoMore()
+        Dim liTicks As Integer = 0
+        Using loTimer As New OptionSheet.CalculationTimer(60)
+            AddHandler loTimer.Tick, Sub()
+                                         Threading.Interlocked.Increment(liTicks)
+                                         loTimer.Stop()
+                                     End Sub
+            loTimer.Start()
+            Assert.True(FrontEndSession.WaitFor(Function() liTicks > 0), "no tick")
+            Threading.Thread.Sleep(500)
+            Assert.Equal(1, liTicks)
+            Assert.False(loTimer.IsActive)
+        End Using
+    End Sub
+
 End Class

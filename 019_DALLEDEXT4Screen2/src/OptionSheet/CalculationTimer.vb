@@ -11,6 +11,7 @@ Namespace OptionSheet
 
         Private moTimer As System.Threading.Timer
         Private mblnIsActive As Boolean
+        Private mblnStopRequested As Boolean
         Private miInterval As Integer
 
 #Region " New "
@@ -48,12 +49,13 @@ Namespace OptionSheet
 
         Private Sub moTimer_Tick(ByVal stateinfo As Object)
             Try
-                If Not mbIsDisposed Then
+                If Not mbIsDisposed AndAlso mblnIsActive Then
                     ' Stopping before raising Tick keeps a slow handler from overlapping the next
                     ' tick. Restarting in Finally measures the gap from the end of the handler.
                     ' For example, interval 200 with a 150 ms handler gives ticks about 350 ms
                     ' apart.
-                    [Stop]()
+                    mblnIsActive = False
+                    moTimer.Change(Timeout.Infinite, Timeout.Infinite)
                     RaiseEvent Tick()
                 End If
             Catch ex As Exception
@@ -61,7 +63,7 @@ Namespace OptionSheet
             Finally
                 ' The restart also runs after a handler exception, so one failing tick does not
                 ' stop the cycle.
-                If Not mbIsDisposed Then Start()
+                If Not mbIsDisposed AndAlso Not mblnStopRequested Then Start()
             End Try
         End Sub
 
@@ -72,6 +74,7 @@ Namespace OptionSheet
         Public Sub Start()
             ' Start has no effect while the timer is already active, so a pending due time is not
             ' pushed back.
+            mblnStopRequested = False
             If moTimer IsNot Nothing AndAlso Not mblnIsActive Then
                 mblnIsActive = True
                 moTimer.Change(miInterval, Timeout.Infinite)
@@ -79,6 +82,7 @@ Namespace OptionSheet
         End Sub
 
         Public Sub [Stop]()
+            mblnStopRequested = True
             If moTimer IsNot Nothing AndAlso mblnIsActive Then
                 mblnIsActive = False
                 moTimer.Change(Timeout.Infinite, Timeout.Infinite)
