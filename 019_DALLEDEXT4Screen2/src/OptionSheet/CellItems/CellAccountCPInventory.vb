@@ -37,6 +37,9 @@ Namespace OptionSheet.CellItems
                 If moPosition IsNot Nothing Then
                     RemoveHandler moPosition.PositionUpdate, AddressOf Position_PositionUpdate
                 End If
+                If moDynamicDataHandler IsNot Nothing Then
+                    RemoveHandler moDynamicDataHandler.Changed, AddressOf DynamicDataHandler_Changed
+                End If
             End If
         End Sub
 
