@@ -43,6 +43,9 @@ Namespace OptionSheet.CellItems
                 If moPosition IsNot Nothing Then
                     RemoveHandler moPosition.PositionUpdate, AddressOf Position_PositionUpdate
                 End If
+                If moDynamicDataHandler IsNot Nothing Then
+                    RemoveHandler moDynamicDataHandler.Changed, AddressOf DynamicDataHandler_Changed
+                End If
             End If
         End Sub
 
@@ -175,7 +178,7 @@ Namespace OptionSheet.CellItems
                     c1 = Color.Blue
                     c2 = Color.Red
                     Dim cDot As Color = Color.Gray
-                    Dim fontemail As Font = New Font("MS Sans Serif", SharedSettingsHost.Instance.DisplaySettings.SheetFormats.EOWorkingOrdersFormat.FontSize * SharedSettingsHost.Instance.DisplaySettings.SheetFormats.OptionSheetZoom)
+                    Using fontemail As Font = New Font("MS Sans Serif", SharedSettingsHost.Instance.DisplaySettings.SheetFormats.EOWorkingOrdersFormat.FontSize * SharedSettingsHost.Instance.DisplaySettings.SheetFormats.OptionSheetZoom)
 
                     ' At the money, the ATM background colour replaces the working-orders
                     ' background. That chosen colour is also passed to the border painting below.
@@ -220,6 +223,7 @@ Namespace OptionSheet.CellItems
                                 End Using
                             End Using
                         End Using
+                    End Using
                     End Using
                     MyBase.PaintCellBorders(e.Graphics, e.BoundingRect, loBackColor, Matrix.BorderSide.topandbottomVerticalBorders)
                 Catch ex As Exception
