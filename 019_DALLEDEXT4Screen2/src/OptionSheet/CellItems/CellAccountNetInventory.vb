@@ -37,6 +37,7 @@ Namespace OptionSheet.CellItems
                 mbIsDisposed = True
                 If moPositionCall IsNot Nothing Then RemoveHandler moPositionCall.PositionUpdate, AddressOf Position_PositionUpdate
                 If moPositionPut IsNot Nothing Then RemoveHandler moPositionPut.PositionUpdate, AddressOf Position_PositionUpdate
+                If moDynamicDataHandler IsNot Nothing Then RemoveHandler moDynamicDataHandler.Changed, AddressOf DynamicDataHandler_Changed
             End If
         End Sub
 
