@@ -145,6 +145,8 @@ Namespace OptionSheet.CellItems
                 ' current zoom.
                 If Me.mdblLastZoom <> DALLEDEX.T4Screen2.Settings.SharedSettingsHost.Instance.DisplaySettings.SheetFormats.OptionSheetZoom Then
                     Me.mdblLastZoom = DALLEDEX.T4Screen2.Settings.SharedSettingsHost.Instance.DisplaySettings.SheetFormats.OptionSheetZoom
+                    If moFont IsNot Nothing Then moFont.Dispose()
+                    If moCallPutFont IsNot Nothing Then moCallPutFont.Dispose()
                     moFont = New Font("MS Sans Serif", CSng(8 * mdblLastZoom))
                     moCallPutFont = New Font("MS Sans Serif", CSng(8 * mdblLastZoom), FontStyle.Bold)
                 End If
@@ -336,6 +338,7 @@ Namespace OptionSheet.CellItems
                                             Dim sf2 As New StringFormat(StringFormatFlags.FitBlackBox Or StringFormatFlags.NoWrap Or StringFormatFlags.NoClip)
                                             sf2.LineAlignment = StringAlignment.Center
                                             g.DrawString(Me.msCallPutText, Me.moCallPutFont, CallPutColorBrush, rectdescname, sf)
+                                            sf2.Dispose()
                                         End If
                                     End If
 
@@ -369,12 +372,14 @@ Namespace OptionSheet.CellItems
         End Sub
 
         ''' <summary>
-        ''' This only sets the flag. Afterwards PreferedSize returns 5x5 and the best-fit handlers
+        ''' This sets the flag and releases the two fonts. Afterwards PreferedSize returns 5x5 and the best-fit handlers
         ''' leave the event untouched.
         ''' </summary>
         Public Sub Dispose() Implements IDisposable.Dispose
             If Not mbIsDisposed Then
                 mbIsDisposed = True
+                If moFont IsNot Nothing Then moFont.Dispose()
+                If moCallPutFont IsNot Nothing Then moCallPutFont.Dispose()
             End If
         End Sub
     End Class
