@@ -394,7 +394,7 @@ Namespace OptionSheet.CellItems
                                     Dim mdblModelResult As Nullable(Of Double) = moDynamicDataHandler.Profile.Model.GetValue(ModelOutputType.TheoreticalPrice, menCallPut, CDbl(Price.ToCash(lsettUnderlying.Market, lsettUnderlying.DisplaySettlement)), moStrikeGroup.StrikeCash, mdblVolAtSettle, False)
                                     If mdblModelResult IsNot Nothing Then
                                         Dim pTheoATSettle As Price = Price.FromCash(moStrikeMarket, mdblModelResult.Value)
-                                        lstrText = Price.ToDisplayRounded(lsettUnderlying.Market, pTheoATSettle, Settings.SharedSettingsHost.Instance.OptionsGlobalSettings.PrecisionTheo)
+                                        lstrText = Price.ToDisplayRounded(moStrikeMarket, pTheoATSettle, Settings.SharedSettingsHost.Instance.OptionsGlobalSettings.PrecisionTheo)
                                     End If
                                 End If
 
