@@ -215,7 +215,9 @@ Public Class FilteringConfig
 
     Public ReadOnly Property Category As String Implements IConfigurable.Category
         Get
-            Return UnderlyingContract.Display.Description(True)
+            Dim oContract As Contract = UnderlyingContract
+            If oContract Is Nothing Then Return String.Empty
+            Return oContract.Display.Description(True)
         End Get
     End Property
 
