@@ -125,9 +125,17 @@ Namespace OptionSheet.Config
                     Dim loNodeList As XmlNodeList = poNode.SelectNodes("descendant-or-self::SheetViews")
                     Dim loNode As XmlNode
                     For Each loNode In loNodeList
-                        poNode.RemoveChild(loNode)
+                        If loNode Is poNode Then
+                            poNode.RemoveAll()
+                        ElseIf loNode.ParentNode IsNot Nothing Then
+                            loNode.ParentNode.RemoveChild(loNode)
+                        End If
                     Next
-                    loNode = poNode.OwnerDocument.CreateElement("SheetViews")
+                    If poNode.Name = "SheetViews" Then
+                        loNode = poNode
+                    Else
+                        loNode = poNode.OwnerDocument.CreateElement("SheetViews")
+                    End If
                     ' List-level settings are written before the views, matching the order
                     ' LoadSettings reads them.
                     ConfigUtil.SaveConfigSettings(Me, loNode)
@@ -142,9 +150,9 @@ Namespace OptionSheet.Config
                             ConfigUtil.SaveConfigSettings(loView, loViewNode)
                         End If
                     Next
-                    ' An empty SheetViews element is not kept, so the next load sees no stored
+                    ' An empty new SheetViews element is not appended, so the next load sees no stored
                     ' views and creates the standard layouts.
-                    If Not IsEmptyXMLElement(loNode) Then poNode.AppendChild(loNode)
+                    If loNode IsNot poNode AndAlso Not IsEmptyXMLElement(loNode) Then poNode.AppendChild(loNode)
                 End If
             Catch ex As Exception
                 TraceException(TraceLevel.Error, ex)
