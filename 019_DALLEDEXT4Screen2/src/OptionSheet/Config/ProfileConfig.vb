@@ -137,7 +137,7 @@ Namespace OptionSheet.Config
     ''' <summary>
     ''' Returns True only when obj is a non-null ProfileConfig.
     ''' </summary>
-    Public Shared Function TryGetFromObj(obj As Object, value As ProfileConfig) As Boolean
+    Public Shared Function TryGetFromObj(obj As Object, ByRef value As ProfileConfig) As Boolean
         Dim tbled As Boolean = False, res As ProfileConfig = Nothing
 
         If obj IsNot Nothing Then
