@@ -334,7 +334,7 @@ Namespace OptionSheet.Config
 		Public Function FilterProperty(ByVal propertyname As String) As Boolean Implements IConfigurable.FilterProperty
 			Select Case propertyname
 				' These legacy alias names return True and every other name returns False.
-				Case "StandardDevTIY", "Expiry", "BuildSkewMethod", "DrawSkew", "ThruPointsMethod", "SmoothPointsMethod"
+				Case "StandardDevTIY", "Expiry", "BuildSkewMethod", "DrawSkew", "ThruPointsMethod", "SmoothPointsMethod", "SmoothVolatilityPointsMethod"
 					Return True
 				Case Else
 					Return False
