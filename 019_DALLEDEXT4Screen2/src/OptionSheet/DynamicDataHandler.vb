@@ -69,6 +69,9 @@ Namespace OptionSheet
                 If GlobalCore IsNot Nothing AndAlso GlobalCore.Host IsNot Nothing AndAlso GlobalCore.Host.MarketData IsNot Nothing Then
                     RemoveHandler GlobalCore.Host.MarketData.Markets.MarketUserStaticPriceChange, AddressOf MarketUserStaticPriceChangeHandler
                 End If
+                If SharedSettingsHost.HasInstance() = True Then
+                    RemoveHandler SharedSettingsHost.Instance.SettingsChanged, AddressOf SharedSettingsHost_SettingsChanged
+                End If
                 ' Must run before moCalculationTimer, moUnderlyingMarket and moProfile are
                 ' replaced below, since Unsubscribe detaches from the old timer, market and skew
                 ' subscription. RemoveHandler on a handler that was never added does nothing, so
