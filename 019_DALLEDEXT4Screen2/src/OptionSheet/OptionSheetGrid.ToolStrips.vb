@@ -35,7 +35,7 @@ Partial Friend Class OptionSheetGrid
             End If
 
 
-            Dim objProfile As APIPlus.VolatilityProfileBase = moGridController.Profile
+            Dim objProfile As APIPlus.VolatilityProfileBase = If(moGridController IsNot Nothing, moGridController.Profile, Nothing)
 
 
             If objProfile IsNot Nothing AndAlso objProfile.IsConfigured Then
@@ -336,6 +336,7 @@ Partial Friend Class OptionSheetGrid
     End Sub
 
     Public Function IsSubscribe() As Boolean
+        If moGridController Is Nothing OrElse moGridController.DynamicDataHandler Is Nothing Then Return False
         Return moGridController.DynamicDataHandler.IsSubscribed
     End Function
 
@@ -405,9 +406,9 @@ Partial Friend Class OptionSheetGrid
 
                     SetFailedText()
                 End If
-            End If
 
-            SetToolStripOrder()
+                SetToolStripOrder()
+            End If
         Catch ex As Exception
             TraceException(TraceLevel.Error, ex, "", "")
         End Try
