@@ -397,8 +397,10 @@ Namespace OptionSheet
                         moDynamicDataHandler.Unsubscribe()
                         Dim loProfile As APIPlus.VolatilityProfileBase = Nothing
                         contract.TradeSeries.TryGetProfile(moContractExpiry.ExpiryDate, loProfile)
-                        System.Diagnostics.Trace.WriteLine($"Profile Set {loProfile.ToString}")
-                        moDynamicDataHandler.Init(loProfile, FuturesPriceCalculationScopeType.Expiry, moCalculationTimer)
+                        If loProfile IsNot Nothing Then
+                            System.Diagnostics.Trace.WriteLine($"Profile Set {loProfile.ToString}")
+                            moDynamicDataHandler.Init(loProfile, FuturesPriceCalculationScopeType.Expiry, moCalculationTimer)
+                        End If
                         DisplayRefresh(False)
                         moDynamicDataHandler.Subscribe()
                     End If
