@@ -291,8 +291,8 @@ Public Class frmOptionSheet
         'setup old settings to store for reuse if new sheet
         If moSheets.Count > 0 Then
             For Each loSheet In moSheets
-                Dim lonSettings As XmlNode = Nothing
-                Me.moSheets(0).SaveSettings(lonSettings)
+                Dim lonSettings As XmlNode = New XmlDocument().CreateElement("MultiSheet")
+                loSheet.SaveSettings(lonSettings)
 
                 lodSettings(loSheet.ContractExpiry.ContractExpiryID) = lonSettings
             Next
@@ -738,7 +738,7 @@ Public Class frmOptionSheet
             ' Layout touches controls, so calls from other threads are re-posted to the GUI thread
             ' with the same argument.
             If Me.InvokeRequired Then
-                GUIInvoke(Me, New OrganizeSheetsDelegate(AddressOf OrganizeSheets), New Object() {GoToSheetNumber}, True)
+                GUIInvoke(Me, New OrganizeSheetsDelegate(AddressOf OrganizeSheets), New Object() {If(GoToSheetNumber, -1)}, True)
                 Exit Sub
             End If
             Me.UpdateTitleText()
