@@ -183,7 +183,7 @@ Namespace OptionStrategies.LadderControllers
                 Dim nWidthNeeded As Integer = 0
 
                 If Not String.IsNullOrWhiteSpace(msTheo) Then
-                    Dim g As Graphics = Ladder.CreateGraphics
+                    Using g As Graphics = Ladder.CreateGraphics
                     Dim sizeF As SizeF = g.MeasureString(msTheo, Ladder.Font)
                     ' Adds 7 pixels of padding on each side. For example, text 50.4 wide gives
                     ' CInt 50 + 14 = 64.
@@ -198,6 +198,7 @@ Namespace OptionStrategies.LadderControllers
                             nWidthNeeded = Math.Max(nWidthNeeded, CInt(sizeF.Width) + 2 * 7)
                         End If
                     End If
+                    End Using
                 End If
 
                 Return nWidthNeeded
