@@ -22,7 +22,10 @@ Namespace OptionStrategies
 
         Public ReadOnly Property DescriptionShort() As String
             Get
-                ' Unlike DescriptionFull, there is no fallback when Market is Nothing.
+                ' Like DescriptionFull, falls back to "(empty)" when Market is Nothing.
+                If Market Is Nothing Then
+                    Return "(empty)"
+                End If
                 Return String.Format("{0} {1}",
                                     Market.Display.ContractID,
                                     Market.Display.ShortDescription(False))
