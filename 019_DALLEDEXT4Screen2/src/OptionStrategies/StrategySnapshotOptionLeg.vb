@@ -85,6 +85,7 @@ Namespace OptionStrategies
                                         WeightedDelta = Nothing
 
                                         Gamma = Nothing
+                                        WeightedGamma = Nothing
                                         VegaPrice = Nothing
                                         WeightedVegaPrice = Nothing
                                         ThetaPrice = Nothing
