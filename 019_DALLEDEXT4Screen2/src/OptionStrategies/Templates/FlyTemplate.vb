@@ -94,7 +94,7 @@ Namespace OptionStrategies.Templates
         Public Overrides Function IsBuySideBiased(poLegs As System.Collections.Generic.List(Of IStrategyLeg)) As Boolean
             Dim ret As Boolean = True
             Try
-                If poLegs IsNot Nothing AndAlso poLegs.Count >= 2 Then
+                If poLegs IsNot Nothing AndAlso poLegs.Count >= 3 Then
                     Dim lgs As New List(Of IStrategyLeg)
                     lgs.AddRange(poLegs)
                     lgs.Sort(New OptionStrategyLegComparer)
