@@ -488,9 +488,21 @@ Namespace OptionStrategySolver.Config
 
                     ' Existing OptionStrategySolverConfig elements are removed first so that
                     ' saving twice into the same node does not leave two copies.
+                    Dim lblnSelf As Boolean = False
                     For Each loNode In loNodeList
-                        poNode.RemoveChild(loNode)
+                        If loNode Is poNode Then
+                            lblnSelf = True
+                        Else
+                            loNode.ParentNode.RemoveChild(loNode)
+                        End If
                     Next
+
+                    ' When poNode is itself the solver element, its content is replaced in place.
+                    If lblnSelf Then
+                        poNode.RemoveAll()
+                        ConfigUtil.SaveConfigSettings(Me, poNode, False, False, ConfigContext.Default, True)
+                        Return
+                    End If
 
                     ' The new element is built from poNode's OwnerDocument, so poNode must be a
                     ' node inside a document. An XmlDocument passed in directly has no
