@@ -77,7 +77,8 @@ Partial Public Class frmOptionStrategySolver
 
             ' A disqualified strategy blanks the theo price and shows a message. A reason not
             ' listed below leaves the previous message text in place.
-            If moStrategyItem.DisqualifyingReason <> DisqualifyingReason.None Then
+            Dim bQualifying As Boolean = moStrategyItem IsNot Nothing AndAlso moStrategyItem.DisqualifyingReason = DisqualifyingReason.None
+            If moStrategyItem IsNot Nothing AndAlso moStrategyItem.DisqualifyingReason <> DisqualifyingReason.None Then
                 lblMessages.Visible = True
                 btnTheoPrice.Text = ""
 
@@ -102,32 +103,32 @@ Partial Public Class frmOptionStrategySolver
             btnStrategyTemplate2.Enabled = True
             ' Save, buy/sell and the template buttons stay usable even when disqualified; futures
             ' control and pit trade need a qualifying strategy.
-            btnControlFutures.Enabled = (moStrategyItem.DisqualifyingReason = DisqualifyingReason.None)
-            btnPitTrade.Enabled = (moStrategyItem.DisqualifyingReason = DisqualifyingReason.None)
+            btnControlFutures.Enabled = bQualifying
+            btnPitTrade.Enabled = bQualifying
 
             ' Each Greek value shows only for a qualifying strategy with its config flag set. Its
             ' label also requires ShowLabels, so a label never appears without its value.
-            btnTheoDelta.Visible = moStrategyItem.DisqualifyingReason = DisqualifyingReason.None AndAlso moConfig.ShowStrategyDelta
-            lblTheoDeltaLabel.Visible = moStrategyItem.DisqualifyingReason = DisqualifyingReason.None AndAlso moConfig.ShowLabels AndAlso moConfig.ShowStrategyDelta
-            btnTheoWeightedDelta.Visible = moStrategyItem.DisqualifyingReason = DisqualifyingReason.None AndAlso moConfig.ShowStrategyWeightedDelta
-            lblTheoWeightedDeltaLabel.Visible = moStrategyItem.DisqualifyingReason = DisqualifyingReason.None AndAlso moConfig.ShowLabels AndAlso moConfig.ShowStrategyWeightedDelta
-            lblTheoVega.Visible = moStrategyItem.DisqualifyingReason = DisqualifyingReason.None AndAlso moConfig.ShowStrategyVega
-            lblTheoVegaLabel.Visible = moStrategyItem.DisqualifyingReason = DisqualifyingReason.None AndAlso moConfig.ShowLabels AndAlso moConfig.ShowStrategyVega
-            lblTheoVegaDollars.Visible = moStrategyItem.DisqualifyingReason = DisqualifyingReason.None AndAlso moConfig.ShowStrategyVegaDollars
-            lblTheoVegaDollarsLabel.Visible = moStrategyItem.DisqualifyingReason = DisqualifyingReason.None AndAlso moConfig.ShowLabels AndAlso moConfig.ShowStrategyVegaDollars
+            btnTheoDelta.Visible = bQualifying AndAlso moConfig.ShowStrategyDelta
+            lblTheoDeltaLabel.Visible = bQualifying AndAlso moConfig.ShowLabels AndAlso moConfig.ShowStrategyDelta
+            btnTheoWeightedDelta.Visible = bQualifying AndAlso moConfig.ShowStrategyWeightedDelta
+            lblTheoWeightedDeltaLabel.Visible = bQualifying AndAlso moConfig.ShowLabels AndAlso moConfig.ShowStrategyWeightedDelta
+            lblTheoVega.Visible = bQualifying AndAlso moConfig.ShowStrategyVega
+            lblTheoVegaLabel.Visible = bQualifying AndAlso moConfig.ShowLabels AndAlso moConfig.ShowStrategyVega
+            lblTheoVegaDollars.Visible = bQualifying AndAlso moConfig.ShowStrategyVegaDollars
+            lblTheoVegaDollarsLabel.Visible = bQualifying AndAlso moConfig.ShowLabels AndAlso moConfig.ShowStrategyVegaDollars
 
-            lblTheoOEV.Visible = moStrategyItem.DisqualifyingReason = DisqualifyingReason.None AndAlso moConfig.ShowStrategyOEV
-            lblTheoOEVLabel.Visible = moStrategyItem.DisqualifyingReason = DisqualifyingReason.None AndAlso moConfig.ShowLabels AndAlso moConfig.ShowStrategyOEV
-            lblTheoGamma.Visible = moStrategyItem.DisqualifyingReason = DisqualifyingReason.None AndAlso moConfig.ShowStrategyGamma
-            lblTheoGammaLabel.Visible = moStrategyItem.DisqualifyingReason = DisqualifyingReason.None AndAlso moConfig.ShowLabels AndAlso moConfig.ShowStrategyGamma
-            lblTheoOEG.Visible = moStrategyItem.DisqualifyingReason = DisqualifyingReason.None AndAlso moConfig.ShowStrategyOEG
-            lblTheoOEGLabel.Visible = moStrategyItem.DisqualifyingReason = DisqualifyingReason.None AndAlso moConfig.ShowLabels AndAlso moConfig.ShowStrategyOEG
-            lblTheoTheta.Visible = moStrategyItem.DisqualifyingReason = DisqualifyingReason.None AndAlso moConfig.ShowStrategyTheta
-            lblTheoThetaLabel.Visible = moStrategyItem.DisqualifyingReason = DisqualifyingReason.None AndAlso moConfig.ShowLabels AndAlso moConfig.ShowStrategyTheta
-            lblTheoThetaDollars.Visible = moStrategyItem.DisqualifyingReason = DisqualifyingReason.None AndAlso moConfig.ShowStrategyThetaDollars
-            lblTheoThetaDollarsLabel.Visible = moStrategyItem.DisqualifyingReason = DisqualifyingReason.None AndAlso moConfig.ShowLabels AndAlso moConfig.ShowStrategyThetaDollars
-            lblTheoOET.Visible = moStrategyItem.DisqualifyingReason = DisqualifyingReason.None AndAlso moConfig.ShowStrategyOET
-            lblTheoOETLabel.Visible = moStrategyItem.DisqualifyingReason = DisqualifyingReason.None AndAlso moConfig.ShowLabels AndAlso moConfig.ShowStrategyOET
+            lblTheoOEV.Visible = bQualifying AndAlso moConfig.ShowStrategyOEV
+            lblTheoOEVLabel.Visible = bQualifying AndAlso moConfig.ShowLabels AndAlso moConfig.ShowStrategyOEV
+            lblTheoGamma.Visible = bQualifying AndAlso moConfig.ShowStrategyGamma
+            lblTheoGammaLabel.Visible = bQualifying AndAlso moConfig.ShowLabels AndAlso moConfig.ShowStrategyGamma
+            lblTheoOEG.Visible = bQualifying AndAlso moConfig.ShowStrategyOEG
+            lblTheoOEGLabel.Visible = bQualifying AndAlso moConfig.ShowLabels AndAlso moConfig.ShowStrategyOEG
+            lblTheoTheta.Visible = bQualifying AndAlso moConfig.ShowStrategyTheta
+            lblTheoThetaLabel.Visible = bQualifying AndAlso moConfig.ShowLabels AndAlso moConfig.ShowStrategyTheta
+            lblTheoThetaDollars.Visible = bQualifying AndAlso moConfig.ShowStrategyThetaDollars
+            lblTheoThetaDollarsLabel.Visible = bQualifying AndAlso moConfig.ShowLabels AndAlso moConfig.ShowStrategyThetaDollars
+            lblTheoOET.Visible = bQualifying AndAlso moConfig.ShowStrategyOET
+            lblTheoOETLabel.Visible = bQualifying AndAlso moConfig.ShowLabels AndAlso moConfig.ShowStrategyOET
 
         Catch oEx As Exception
             ' Errors are traced and swallowed, so a failure part way through leaves earlier labels
