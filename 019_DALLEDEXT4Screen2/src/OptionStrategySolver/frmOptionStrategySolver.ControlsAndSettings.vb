@@ -281,12 +281,12 @@ Partial Public Class frmOptionStrategySolver
                     lnBuySell = BuySell.Sell
                 ElseIf moStrategyItem.Delta < 0 Then
                     lnBuySell = BuySell.Buy
-
+                Else
+                    Exit Sub
                 End If
 
                 ' The hedge ratio is the absolute delta, capped at 100 and shown with two
-                ' decimals. A delta of -37.456 gives "37.46", 250 gives "100.00" and a null delta
-                ' gives "0.00".
+                ' decimals. A delta of -37.456 gives "37.46" and 250 gives "100.00".
                 Dim lsRatio = String.Format("{0:0.00}", Math.Min(100, Math.Abs(moStrategyItem.Delta.GetValueOrDefault())))
 
                 ' The future leg's price is the first leg's at-the-money cash value converted to a
@@ -461,11 +461,13 @@ Partial Public Class frmOptionStrategySolver
                 ' strategy item does have market
                 Dim loMarket = moStrategyItem.Market
                 Dim lbleg_equal As Boolean = True
-                ' Legs are compared by object identity and by index. The editors must number at
-                ' least as many as the market's legs; otherwise the indexing throws and is traced.
+                ' Legs are compared by object identity and by index. The editor legs with a defined
+                ' side must number at least as many as the market's legs; otherwise the indexing
+                ' throws and is traced.
+                Dim loEditorLegs = GetBuySellLegs(GetEditorLegs())
                 For i = 0 To moStrategyItem.Market.Legs.Count - 1
-                    Dim loMarket2 = moLegEditors(i).Leg.Market
-                    If moLegEditors(i).Leg.Market IsNot moStrategyItem.Market.Legs(i).Market Then
+                    Dim loMarket2 = loEditorLegs(i).Market
+                    If loEditorLegs(i).Market IsNot moStrategyItem.Market.Legs(i).Market Then
                         lbleg_equal = False
                         Exit For
                     End If
