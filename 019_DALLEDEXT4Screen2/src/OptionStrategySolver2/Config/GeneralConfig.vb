@@ -61,10 +61,16 @@ Namespace OptionStrategySolver2.Config
                     ' Removes earlier saved copies under this node before a fresh element is
                     ' appended, so repeated saves do not stack them.
                     For Each oNode As XmlNode In poNode.SelectNodes("descendant-or-self::OptionStrategySolver2GeneralConfig")
-                        poNode.RemoveChild(oNode)
+                        If oNode IsNot poNode Then oNode.ParentNode.RemoveChild(oNode)
                     Next
-                    Dim newNode As XmlNode = poNode.OwnerDocument.CreateElement("OptionStrategySolver2GeneralConfig")
-                    poNode.AppendChild(newNode)
+                    ' Saved into poNode itself when it is the config element, so it is not read back stale.
+                    Dim newNode As XmlNode = poNode
+                    If poNode.Name = "OptionStrategySolver2GeneralConfig" Then
+                        poNode.RemoveAll()
+                    Else
+                        newNode = poNode.OwnerDocument.CreateElement("OptionStrategySolver2GeneralConfig")
+                        poNode.AppendChild(newNode)
+                    End If
                     ConfigUtil.SaveConfigSettings(Me, newNode, False, False, ConfigContext.Default, True)
                 End If
             Catch ex As Exception
