@@ -40,6 +40,9 @@ Namespace OptionStrategySolver2
                   RemoveHandler moStrategyLeg.CalculationComplete, AddressOf StrategyLeg_CalculationComplete
                   moStrategyLeg.Dispose()
                End If
+               moMarket = Nothing
+               moMarkets = Nothing
+               moContract = Nothing
             End If
 
             moCalculationTimer = Nothing
@@ -268,7 +271,7 @@ Namespace OptionStrategySolver2
             ' --- First select strike prices, and then find market for every strike price
             Dim oStrikePrices = From mkt In moMarkets Where mkt.StrategyType = moMarket.StrategyType AndAlso mkt.CallPut = moMarket.CallPut AndAlso mkt.ExpiryDate = moMarket.ExpiryDate Group By mkt.CallPut, mkt.ExpiryDate, mkt.StrikePrice.GetValueOrDefault Into Group Select Group.First
 
-            Dim oMarkets = (From mkt In oStrikePrices Order By mkt.ExpiryDate).ToList
+            Dim oMarkets = (From mkt In oStrikePrices Order By mkt.StrikePriceValue.GetValueOrDefault).ToList
 
             oResult = oMarkets
 
