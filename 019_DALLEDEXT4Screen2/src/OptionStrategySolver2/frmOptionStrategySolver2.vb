@@ -1426,7 +1426,12 @@ Namespace OptionStrategySolver2
         End Sub
 
         Private Sub RemoveStrategyLegGridRow(oRow As GridRow)
-            pgStrategies.RemoveRow(oRow, False)
+            If TypeOf oRow(38) Is StrategyLegGridRow Then
+                moStrategyLegGridRows.Remove(CType(oRow(38), StrategyLegGridRow))
+                CType(oRow(38), StrategyLegGridRow).Dispose()
+                pgStrategies.RemoveRow(oRow, False)
+                UpdateStrategyItem()
+            End If
         End Sub
 
         ''' <summary>
@@ -1445,7 +1450,7 @@ Namespace OptionStrategySolver2
                                                             Return New NumPicker2 With {.Minimum = -999, .Maximum = 999, .EnableDropDown = False, .TextAlign = HorizontalAlignment.Left}
                                                         End Function)
 
-            CContext.RegisterTypeFormatter(GetType(Price?), Function(oVal) If(oVal IsNot Nothing, CType(oVal, Price?).ToString(), oVal.ToString()))
+            CContext.RegisterTypeFormatter(GetType(Price?), Function(oVal) If(oVal IsNot Nothing, CType(oVal, Price?).ToString(), String.Empty))
 
         End Sub
 
@@ -1465,7 +1470,7 @@ Namespace OptionStrategySolver2
         ''' parameter list.
         ''' </summary>
         Public Function GetConfigurationParameters() As System.Collections.Generic.IEnumerable(Of DALLEDEX.T4Grid.Configuration.ConfigParameter) Implements DALLEDEX.T4Grid.Configuration.IConfigHost.GetConfigurationParameters
-            Dim oBuilder As New DALLEDEX.T4Grid.Configuration.ConfigBuilder(Me, moCContext)
+            Dim oBuilder As New DALLEDEX.T4Grid.Configuration.ConfigBuilder(Me, CContext)
             Try
                 oBuilder.AddComponent(Me)
             Catch ex As Exception
