@@ -158,11 +158,18 @@ Namespace Options.GlobalConfig
                     loNodeList = poNode.SelectNodes("descendant-or-self::OptionsGlobalHeatMap")
 
 
-                    ' Every existing OptionsGlobalHeatMap element is removed before the new one is
+                    ' Every existing OptionsGlobalHeatMap element below the node is removed before the new one is
                     ' built, so repeated saves leave one element rather than piling up duplicates.
                     For Each loNode As XmlNode In loNodeList
-                        poNode.RemoveChild(loNode)
+                        If loNode IsNot poNode Then loNode.ParentNode.RemoveChild(loNode)
                     Next
+
+                    ' The heat map element itself is saved into in place.
+                    If poNode.Name = "OptionsGlobalHeatMap" Then
+                        poNode.RemoveAll()
+                        ConfigUtil.SaveConfigSettings(Me, poNode, False, False, ConfigContext.Default, True)
+                        Return
+                    End If
 
                     Dim loNodeOptions As XmlNode
                     loNodeOptions = poNode.OwnerDocument.CreateElement("OptionsGlobalHeatMap")
