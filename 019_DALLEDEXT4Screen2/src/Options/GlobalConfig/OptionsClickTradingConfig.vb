@@ -1,6 +1,7 @@
 Imports DALLEDEX.T4Grid.Configuration
 Imports DALLEDEX.T4Screen2.Settings
 Imports System.ComponentModel
+Imports System.Linq
 
 Namespace Options.GlobalConfig
 ''' <summary>
@@ -44,11 +45,10 @@ Friend Class OptionsClickTradingConfig
     Public Sub SaveSettings(ByVal poNode As System.Xml.XmlNode, Optional ByVal pblnMinimum As Boolean = False) Implements APIPlus.ISettings.SaveSettings
         Try
             If poNode IsNot Nothing Then
-                ' The XPath also matches poNode itself and deeper descendants, but RemoveChild
-                ' only accepts direct children of poNode. Any other match throws, the catch below
-                ' traces it, and no new element is written.
-                For Each loNode As System.Xml.XmlNode In poNode.SelectNodes("descendant-or-self::OptionsClickTrading")
-                    poNode.RemoveChild(loNode)
+                ' The XPath also matches poNode itself and deeper descendants. Each match below
+                ' poNode is removed from its own parent, and poNode itself is kept.
+                For Each loNode As System.Xml.XmlNode In poNode.SelectNodes("descendant-or-self::OptionsClickTrading").Cast(Of System.Xml.XmlNode)().ToList()
+                    If loNode IsNot poNode Then loNode.ParentNode.RemoveChild(loNode)
                 Next
                 ' The new element is created from poNode's owner document so it can be appended to
                 ' poNode. An element from another document would be rejected.
