@@ -392,6 +392,10 @@ Namespace Options.GlobalConfig
                 ' already saved stay changed if a later one fails.
                 serie.Save()
             Next
+
+            ' Raised once after every series is saved, so displays redraw the DTE with the new
+            ' adjustment.
+            GlobalCore.Settings.RaiseSettingsChanged(DefaultSettings.SettingType.Display)
         End Sub
 
         Public ReadOnly Property Category As String Implements IConfigurable.Category
