@@ -77,16 +77,16 @@ Partial Public Class OrderBookGrid
                     Dim x As Integer = e.BoundingRect.X + 2
 
                     'Draw Bars
-                    e.Graphics.FillRectangle(New SolidBrush(Color.LimeGreen), x, y - exHeight, Math.Min(width, e.BoundingRect.X + e.BoundingRect.Width - x), exHeight)
+                    e.Graphics.FillRectangle(System.Drawing.Brushes.LimeGreen, x, y - exHeight, Math.Min(width, e.BoundingRect.X + e.BoundingRect.Width - x), exHeight)
                     x += (width + 1)
 
-                    e.Graphics.FillRectangle(New SolidBrush(Color.IndianRed), x, y - actHeight, Math.Min(width, e.BoundingRect.X + e.BoundingRect.Width - x), actHeight)
+                    e.Graphics.FillRectangle(System.Drawing.Brushes.IndianRed, x, y - actHeight, Math.Min(width, e.BoundingRect.X + e.BoundingRect.Width - x), actHeight)
                     x += (width + 1)
 
-                    e.Graphics.FillRectangle(New SolidBrush(Color.DeepSkyBlue), x, y - usrHeight, Math.Min(width, e.BoundingRect.X + e.BoundingRect.Width - x), usrHeight)
+                    e.Graphics.FillRectangle(System.Drawing.Brushes.DeepSkyBlue, x, y - usrHeight, Math.Min(width, e.BoundingRect.X + e.BoundingRect.Width - x), usrHeight)
                     x += (width + 1)
 
-                    e.Graphics.FillRectangle(New SolidBrush(Color.LightGray), x, y - apiHeight, Math.Min(width, e.BoundingRect.X + e.BoundingRect.Width - x), apiHeight)
+                    e.Graphics.FillRectangle(System.Drawing.Brushes.LightGray, x, y - apiHeight, Math.Min(width, e.BoundingRect.X + e.BoundingRect.Width - x), apiHeight)
                     x += (width + 2)
 
                     Dim fnt As Font = pgOrders.Font
@@ -95,7 +95,9 @@ Partial Public Class OrderBookGrid
                     Dim yAdj As Integer = CInt((e.BoundingRect.Height - e.Graphics.MeasureString(txt, fnt).Height) / 2)
 
                     ' Draw text to the right of the current X position.
-                    e.Graphics.DrawString(txt, fnt, New SolidBrush(e.Style.ForeColor), New RectangleF(x, e.BoundingRect.Y + yAdj, e.BoundingRect.X + e.BoundingRect.Width - x, e.BoundingRect.Height - yAdj))
+                    Using textBrush As New SolidBrush(e.Style.ForeColor)
+                        e.Graphics.DrawString(txt, fnt, textBrush, New RectangleF(x, e.BoundingRect.Y + yAdj, e.BoundingRect.X + e.BoundingRect.Width - x, e.BoundingRect.Height - yAdj))
+                    End Using
                 End If
             End If
         Catch ex As Exception
@@ -214,6 +216,7 @@ Partial Public Class OrderBookGrid
     Private Sub DrawCustomMarketGroup(e As CustomDrawGroupRowEventArgs)
         Try
             Dim sf As New StringFormat()
+            e.GraphicsCache.Add(sf)
             sf.LineAlignment = StringAlignment.Center
             sf.Trimming = StringTrimming.EllipsisCharacter
             Dim fontForPos As Font
@@ -295,12 +298,20 @@ Partial Public Class OrderBookGrid
                     rect = New RectangleF(x, e.GroupTextRect.Y, rowwidths(i), e.GroupTextRect.Height)
 
                     Select Case i
-                        Case 2, 6
-                            e.Graphics.DrawString(rowtext(i), fontForPos, New SolidBrush(GetPNZColor(buyCt)), rect, sf)
+                        Case 2
+                            Using valueBrush As New SolidBrush(GetPNZColor(buyCt))
+                                e.Graphics.DrawString(rowtext(i), fontForPos, valueBrush, rect, sf)
+                            End Using
+                        Case 6
+                            Using valueBrush As New SolidBrush(GetPNZColor(buyCt - sellCt))
+                                e.Graphics.DrawString(rowtext(i), fontForPos, valueBrush, rect, sf)
+                            End Using
                         Case 4
                             ' The sell total is negated so that any non-zero sell quantity takes
                             ' the sell colour, while zero stays black.
-                            e.Graphics.DrawString(rowtext(i), fontForPos, New SolidBrush(GetPNZColor(sellCt * -1)), rect, sf)
+                            Using valueBrush As New SolidBrush(GetPNZColor(sellCt * -1))
+                                e.Graphics.DrawString(rowtext(i), fontForPos, valueBrush, rect, sf)
+                            End Using
                         Case Else
                             e.Graphics.DrawString(rowtext(i), fontForPos, System.Drawing.Brushes.Black, rect, sf)
                     End Select
@@ -325,6 +336,7 @@ Partial Public Class OrderBookGrid
     Private Sub DrawCustomExchangeGroup(e As CustomDrawGroupRowEventArgs)
         Try
             Dim sf As New StringFormat()
+            e.GraphicsCache.Add(sf)
             sf.LineAlignment = StringAlignment.Center
             sf.Trimming = StringTrimming.EllipsisCharacter
             Dim fontForPos As Font
@@ -411,9 +423,13 @@ Partial Public Class OrderBookGrid
 
                     Select Case i
                         Case 2
-                            e.Graphics.DrawString(rowtext(i), fontForPos, New SolidBrush(GetPNZColor(buyCt)), rect, sf)
+                            Using valueBrush As New SolidBrush(GetPNZColor(buyCt))
+                                e.Graphics.DrawString(rowtext(i), fontForPos, valueBrush, rect, sf)
+                            End Using
                         Case 4
-                            e.Graphics.DrawString(rowtext(i), fontForPos, New SolidBrush(GetPNZColor(sellCt * -1)), rect, sf)
+                            Using valueBrush As New SolidBrush(GetPNZColor(sellCt * -1))
+                                e.Graphics.DrawString(rowtext(i), fontForPos, valueBrush, rect, sf)
+                            End Using
                         Case Else
                             e.Graphics.DrawString(rowtext(i), fontForPos, System.Drawing.Brushes.Black, rect, sf)
                     End Select
