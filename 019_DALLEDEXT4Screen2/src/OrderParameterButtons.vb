@@ -245,9 +245,9 @@ Public Class OrderParameterButtons
                     End If
 
                     If Me.Height <> 24 Then Me.Height = 24
-                    ' Without the edit button, the control's width ends at the alert button's
-                    ' right edge.
-                    If Me.Width <> bcbAlert.Right Then Me.Width = bcbAlert.Right
+                    ' Without the edit button, the control's width ends at the right edge of
+                    ' the last laid-out button.
+                    If Me.Width <> loLeftLoc.X Then Me.Width = loLeftLoc.X
                 End If
 
             End If
@@ -482,8 +482,8 @@ Public Class OrderParameterButtons
                     bcbMX.Enabled = moConfig.IsMaxShowToolButtonEnabled()
                     bcbGTC.Enabled = moConfig.IsGTCToolButtonEnabled()
                 End If
+                mblnUpdatingOrderToolbarDisplay = False
             End If
-            mblnUpdatingOrderToolbarDisplay = False
         Catch ex As Exception
             TraceException(TraceLevel.Error, ex, "", "")
         Finally
