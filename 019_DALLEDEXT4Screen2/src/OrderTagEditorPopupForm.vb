@@ -44,6 +44,8 @@ Partial Friend Class OrderTagEditorPopupForm
             ' Empty or whitespace-only text saves as "", which clears the list.
             If Not String.IsNullOrWhiteSpace(txtValues.Text) Then
                 strNewVal = GetSafeXMLAttributeValue(txtValues.Text)
+                ' Tags are shown one per line, so line breaks become the stored separator
+                strNewVal = strNewVal.Replace(vbCr, ";").Replace(vbLf, ";")
 
                 ' Split it on ";"
                 Dim strList() As String = Split(strNewVal, ";")
