@@ -58,7 +58,7 @@ Partial Public Class frmTemplateBuilder
         MyBase.OnThemeChanged(sender, e)
 
         Try
-            If (Me.Disposing = False OrElse Me.IsDisposed = True) Then
+            If (Me.Disposing = False AndAlso Me.IsDisposed = False) Then
                 splMiddle.BackColor = Theme.Instance.Styles.SplitterDisplay.BackColor
                 moConfigEditor.Renderer = StandardRenderer.DefaultRenderer()
                 ThemeController.ApplyThemeToGrid(Me.mgrdPriceLevels)
