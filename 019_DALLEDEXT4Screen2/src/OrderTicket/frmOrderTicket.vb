@@ -138,6 +138,7 @@ Public Class frmOrderTicket
             If meMode <> 0 OrElse Not Visible Then
                 meMode = OrderTicketMode.NewOrders
                 otTicket.Init(meMode)
+                Call SetTitle()
             End If
 
             otTicket.NewOrder(poOrderSubmit)
@@ -169,6 +170,7 @@ Public Class frmOrderTicket
             If meMode <> OrderTicketMode.ReviseOrders OrElse Not Visible Then
                 meMode = OrderTicketMode.ReviseOrders
                 otTicket.Init(meMode)
+                Call SetTitle()
             End If
 
             otTicket.ReviseOrder(poOrderRevise)
