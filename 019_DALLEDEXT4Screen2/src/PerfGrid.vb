@@ -159,7 +159,7 @@ Public Class PerfGrid
             If moPerfGridLayoutList IsNot Nothing Then moPerfGridLayoutList.SaveSettings(poNode, False)
             ' Only written when a local size is set, so an absent attribute on load means the grid
             ' follows the theme.
-            If msngLocalFontSize.HasValue Then SaveAttribute(poNode, "GridFontSize", msngLocalFontSize.Value.ToString("R"))
+            If msngLocalFontSize.HasValue Then SaveAttribute(poNode, "GridFontSize", msngLocalFontSize.Value.ToString("R", Globalization.CultureInfo.InvariantCulture))
         Catch ex As Exception
             TraceException(TraceLevel.Error, ex)
         End Try
@@ -260,7 +260,7 @@ Public Class PerfGrid
                 UpdateSelectedLayout()
             Else
                 Dim t4layout As PerfGridLayout = Nothing
-                If moPerfGridLayoutList.TryGetFirstLayout(t4layout) Then
+                If lstrLayoutName = "" AndAlso moPerfGridLayoutList.TryGetFirstLayout(t4layout) Then
                     lstrLayoutName = t4layout.LayoutName
                 End If
             End If
@@ -585,8 +585,7 @@ Public Class PerfGrid
         Dim lprcCursor As System.Windows.Forms.Cursor = Nothing
         Dim owner As Form = MyBase.FindForm()
         Try
-            Dim printdoc As New Printing.PrintDocument
-            printdoc = MyBase.GetPrintDocument(T4Grid.PrintDocRows.AllRows,
+            Using printdoc As Printing.PrintDocument = MyBase.GetPrintDocument(T4Grid.PrintDocRows.AllRows,
                                                 T4Grid.PrintDocStyles.FullAppearance,
                                                 T4Grid.PrintDocFitting.FitColumnWidths,
                                                     "")
@@ -600,7 +599,7 @@ Public Class PerfGrid
             End With
             ' Without an owning form nothing is printed.
             If printdoc IsNot Nothing AndAlso owner IsNot Nothing Then
-                Dim dlgPrint As New System.Windows.Forms.PrintDialog()
+                Using dlgPrint As New System.Windows.Forms.PrintDialog()
                 ' The wait cursor stays while the dialog is open and is restored in Finally only
                 ' if it was captured.
                 lprcCursor = owner.Cursor
@@ -609,7 +608,9 @@ Public Class PerfGrid
                 If dlgPrint.ShowDialog(owner) = DialogResult.OK Then
                     printdoc.Print()
                 End If
+                End Using
             End If
+            End Using
         Catch ex As Exception
             TraceException(TraceLevel.Error, ex)
         Finally
