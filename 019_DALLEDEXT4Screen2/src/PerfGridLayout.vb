@@ -530,6 +530,9 @@ Public Class PerfGridLayout
             ElseIf coly Is Nothing Then
                 Return -1
             Else
+                If meSortDir = SortDirection.Descending Then
+                    Return (y.ToString.CompareTo(x.ToString))
+                End If
                 Return (x.ToString.CompareTo(y.ToString))
             End If
         End Function
