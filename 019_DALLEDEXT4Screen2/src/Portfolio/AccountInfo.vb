@@ -103,7 +103,7 @@ Namespace Portfolio
         Public Overloads Function Equals(other As AccountInfo) As Boolean Implements IEquatable(Of AccountInfo).Equals
             Dim res = False
             If other IsNot Nothing Then
-                If Me.AccountID.Equals(other.AccountID) Then
+                If String.Equals(Me.AccountID, other.AccountID) Then
                     res = True
                 End If
             End If
@@ -111,7 +111,7 @@ Namespace Portfolio
         End Function
 
         Public Overrides Function GetHashCode() As Integer
-            Return Me.AccountID.GetHashCode()
+            Return If(Me.AccountID Is Nothing, 0, Me.AccountID.GetHashCode())
         End Function
     End Class
 End Namespace
