@@ -391,7 +391,7 @@ Namespace Portfolio.Config
     ''' </summary>
     <PropertyConfig("Slide Increment Factor", "<h4>SLIDE INCREMENT FACTOR FOR THE WHAT IF SCENARIO</h4><hr> Slide increment multipler for  the what if scenario.  <ul><li>The amount the slide increment is multiplied by when the what if scenario is applied. </li></ul> <h5><u>Also Known As:</u></h5> <ul><li> Slide Increment Factor = SIF </li></ul>",
                DisplayDecimals:=2, MinValue:=1.0, MaxValue:=5000.0, ValueIncrement:=1.0, CustomEditor:="CommitOnlyNumSpin", CustomGroup:="What If Scenario")>
-    <DefaultValue(1)>
+    <DefaultValue(3.0)>
     Public Property WhatIfSlideIncrementFactor As Double
       Get
         Return mdblWhatIfSlideIncrementFactor
