@@ -101,9 +101,9 @@ Namespace Portfolio.Config
 
         Public Sub LoadSettings(Optional ByVal poNode As System.Xml.XmlNode = Nothing) Implements APIPlus.ISettings.LoadSettings
             Try
-                ' Only the ordered list is cleared here; views already in mdicViews stay keyed by
-                ' their ObjectId.
+                ' Both the ordered list and the id dictionary are cleared here.
                 moViews.Clear()
+                mdicViews.Clear()
                 ' With no node passed, the list is left empty and no system views are created.
                 If poNode IsNot Nothing Then
                     Dim viewscollectionnode = poNode.SelectSingleNode("descendant-or-self::PortfolioViews")
@@ -295,6 +295,12 @@ Namespace Portfolio.Config
             Dim blnret As Boolean = False
             Try
                 blnret = moViews.Remove(item)
+                If blnret AndAlso item IsNot Nothing Then
+                    Dim ov As ViewConfig = Nothing
+                    If mdicViews.TryGetValue(item.ObjectId, ov) AndAlso ov Is item Then
+                        mdicViews.Remove(item.ObjectId)
+                    End If
+                End If
                 ' The list is never left empty: removing the last view adds a "(view name)"
                 ' placeholder. The change callback runs even when the item was not found.
                 If moViews.Count = 0 Then
@@ -325,6 +331,9 @@ Namespace Portfolio.Config
         Public Sub Insert(index As Integer, item As ViewConfig) Implements IList(Of ViewConfig).Insert
             Try
                 moViews.Insert(index, item)
+                If item IsNot Nothing Then
+                    mdicViews(item.ObjectId) = item
+                End If
             Catch ex As Exception
                 TraceException(TraceLevel.Error, ex, "", "")
             End Try
@@ -343,7 +352,15 @@ Namespace Portfolio.Config
             End Get
             Set(value As ViewConfig)
                 Try
+                    Dim ov As ViewConfig = moViews(index)
                     moViews(index) = value
+                    Dim dv As ViewConfig = Nothing
+                    If ov IsNot Nothing AndAlso mdicViews.TryGetValue(ov.ObjectId, dv) AndAlso dv Is ov Then
+                        mdicViews.Remove(ov.ObjectId)
+                    End If
+                    If value IsNot Nothing Then
+                        mdicViews(value.ObjectId) = value
+                    End If
                 Catch ex As Exception
                     TraceException(TraceLevel.Error, ex, "", "")
                 End Try
@@ -352,7 +369,10 @@ Namespace Portfolio.Config
 
         Public Sub RemoveAt(index As Integer) Implements IList(Of ViewConfig).RemoveAt
             Try
+                Dim ov As ViewConfig = moViews(index)
                 moViews.RemoveAt(index)
+                Dim dv As ViewConfig = Nothing
+                If ov IsNot Nothing AndAlso mdicViews.TryGetValue(ov.ObjectId, dv) AndAlso dv Is ov Then mdicViews.Remove(ov.ObjectId)
                 ' Same placeholder rule as Remove, but no configuration-changed callback is raised
                 ' here.
                 If moViews.Count = 0 Then
