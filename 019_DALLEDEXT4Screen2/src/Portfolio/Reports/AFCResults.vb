@@ -113,11 +113,11 @@ Friend Class AFCResults
     Public Overrides Function ToString() As String
         Dim strReturn = "AFCResults = Error"
         Try
-            ' Length / 2 is floating division, and storing it in an Integer rounds half to even:
-            ' Length 5 gives 1.5, stored as 2; Length 4 gives 1.
-            Dim intMidIndex As Integer = (Length / 2) - 1
+            ' The middle position is half of Length - 1, rounded down: Length 5 gives 2, Length 7
+            ' gives 3.
+            Dim intMidIndex As Integer = (Length - 1) \ 2
             Dim dblAFC As Double? = Nothing
-            TryGetValue("AFC", intMidIndex, dblAFC)
+            TryGetValue("AFC", LowerBound + intMidIndex, dblAFC)
             strReturn = $"AFCResults = AFC: {dblAFC.GetValueOrDefault}"
         Catch ex As Exception
             TraceException(TraceLevel.Error, ex, "", "")
