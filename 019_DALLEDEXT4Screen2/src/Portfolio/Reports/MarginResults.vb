@@ -504,10 +504,9 @@ Namespace Portfolio.Reports
         Public Overrides Function ToString() As String
             Dim result As String = "DeltaResults = Error"
             Try
-                ' CInt rounds half to even, so Length 21 gives 9.5 and then interval 10, and
-                ' Length 23 gives 10.5 and also 10. The interval is used as a key as it stands,
-                ' without adding LowerBound.
-                Dim interval As Integer = CInt((Me.Length / 2) - 1)
+                ' The key is the centre interval: LowerBound plus half of Length - 1, rounded
+                ' down. Length 21 gives LowerBound + 10, and Length 23 gives LowerBound + 11.
+                Dim interval As Integer = Me.LowerBound + ((Me.Length - 1) \ 2)
                 Dim vi As Double?
                 Dim vm As Double?
                 Dim viwos As Double?
@@ -553,9 +552,9 @@ Namespace Portfolio.Reports
             Dim r As Double = 0.1
             If undmarketinfo.uContract.MarginVolScan.HasValue Then
                 If undmarketinfo.uContract.MarginVolScan.IsPercentage Then
-                    r = initalvolatlity - (initalvolatlity * Convert.ToDouble(undmarketinfo.uContract.MarginVolScan.Value))
+                    r = Math.Max(0.0, initalvolatlity - (initalvolatlity * Convert.ToDouble(undmarketinfo.uContract.MarginVolScan.Value)))
                 Else
-                    r = initalvolatlity - (Convert.ToDouble(undmarketinfo.uContract.MarginVolScan.Value))
+                    r = Math.Max(0.0, initalvolatlity - (Convert.ToDouble(undmarketinfo.uContract.MarginVolScan.Value)))
                 End If
             Else
                 r = initalvolatlity * 0.75
