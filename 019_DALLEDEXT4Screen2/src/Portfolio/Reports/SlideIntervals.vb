@@ -77,7 +77,7 @@ Friend Class SlideIntervalResults
         Return Equals(CObj(other))
     End Function
     Public Overrides Function GetHashCode() As Integer
-        Return Me.IntervalType Xor moIntervalList.GetHashCode
+        Return moIntervalList.GetHashCode
     End Function
     Public Function TryGetValue(ByVal index As Integer, ByRef value As Double?) As Boolean
         Dim lblnHasValue As Boolean = False
