@@ -378,10 +378,10 @@ Friend Class SlideReportCombined
             cols.Add(labels)
 
             ' Reading this before ClearColumns carries the previous slide column width into the
-            ' new columns. 60 applies on first init, when the grid has no non-Label column yet.
+            ' new columns. 60 applies on first init, when the grid has no slide column yet.
             Dim colwidth As Integer = 60
             For Each col As GridColumn In Grid.Columns
-                If col.Name <> "Label" Then
+                If IsNumeric(col.Tag) Then
                     colwidth = col.Width
                     Exit For
                 End If
@@ -550,7 +550,7 @@ Friend Class SlideReportCombined
 
                 perfdetails.Add($"E: {perftimer.StopMilliseconds():#,###,##0.0}ms")
 
-                ' The contract level also groups by Supported and has no Supported filter. A
+                ' The contract level also groups by Supported and drops unsupported groups. A
                 ' contract whose markets differ in Supported therefore yields one group per
                 ' distinct value.
                 Dim undcontracts = From q In un_scr_acc_join
@@ -559,6 +559,7 @@ Friend Class SlideReportCombined
                                               uContractDescription = q.Und.uContractDescription,
                                               Supported = q.Supported
                                            Into Group
+                                   Where Not Supported.IsNotSupported
                                    Select New ContractGroupRow(uExchangeID, uContractID, uContractDescription,
                                                                Group.Aggregate(New SlideResults(), Function(v, acc) SlideResults.Sum(acc.SlideResults, v)),
                                                                Group.Aggregate(New MarginResults(), Function(v, acc) MarginResults.Sum(acc.MarginResults, v)),
