@@ -19,7 +19,7 @@ Friend Class ContractMonthGroupRow
 
         UndExchangeID = undmarket.uExchangeID
         UndContractID = undmarket.uContractID
-        UndContractDescription = Me.UndContractDescription
+        UndContractDescription = undmarket.uContractDescription
         UndExpiry = undmarket.uExpiry
         UndMarketID = undmarket.uMarketID
         UndMarketDescription = undmarket.uContractDescription
