@@ -32,7 +32,7 @@ Friend Class MonthGroupRow
 
         UndExchangeID = undmarket.uExchangeID
         UndContractID = undmarket.uContractID
-        UndContractDescription = Me.UndContractDescription
+        UndContractDescription = undmarket.uContractDescription
         UndExpiry = undmarket.uExpiry
         UndMarketID = undmarket.uMarketID
         UndMarketDescription = undmarket.uContractDescription
