@@ -191,10 +191,9 @@ Public Class SlideResultList
             Dim ldblvalue As Double? = Nothing
             If Me.TryGetValue(index, ldblvalue) Then
                 If (ldblvalue IsNot Nothing) Then
-                    ' Values are fractions. Example: 0.005 shows as "0.5%". Zero needs its own
-                    ' text because "#.####" prints nothing for 0.
+                    ' Values are fractions. Example: 0.005 shows as "0.5%", and zero as "0%".
                     If ldblvalue <> 0 Then
-                        value = String.Format("{0:#.####}%", ldblvalue * 100)
+                        value = String.Format("{0:0.####}%", ldblvalue * 100)
                     Else
                         value = "0%"
                     End If
