@@ -21,6 +21,7 @@ Namespace Portfolio.Reports.TradeReport
       Private moAccount As AccountInfo
       Private moFill As TradeInfo
       Private moMarket As MarketInfo
+      Private moUndMarket As UndMarketInfo
       Private moSupported As RecordSupported
 
       Public UpdateID As String
@@ -60,6 +61,7 @@ Namespace Portfolio.Reports.TradeReport
             moAccount = account
             moFill = fill
             moMarket = market
+            moUndMarket = undmarket
             UpdateID = fill.TradeID
             ' This is the IsNotSupported flag as text ("True" or "False"), so single-column
             ' grouping splits rows by support.
@@ -83,6 +85,7 @@ Namespace Portfolio.Reports.TradeReport
             TradeDay = fill.TradeDate
             TradeTime = fill.TradeTime
             'T4 OMNET-1793 end
+            mdblTradeCash = moFill.TradeCash
             TradeDisplay = Price.ToDisplay(market.ConvDef, Price.FromCash(market.ConvDef, moFill.TradeCash))
             CallPut = market.CallPut
             Expiry = market.Expiry
@@ -137,8 +140,8 @@ Namespace Portfolio.Reports.TradeReport
       Public Overrides Function ToString() As String
          Dim str As String = ""
          Try
-            ' For option rows this reads moProfile.Series. A row built without a profile ends in
-            ' the catch and returns "".
+            ' For option rows this reads moProfile.Series. A row built without a profile shows
+            ' N/A for the series.
             If moMarket.FutureOption = OptionsMath.FutureOptionType.Options Then
                str = String.Format("TradeCash:{0}  Volume:{1}  AppliedFuturesCash:{2}" +
                               "  AppliedFuturesDisplay:{3}  TheoCash:{4}" +
@@ -150,9 +153,9 @@ Namespace Portfolio.Reports.TradeReport
                               "  FillID:{14}",
                               mdblTradeCash, Volume, mdblAFC.GetValueOrDefault, "N/A",
                               mdblTheoCash, TheoDisplay, TheoPLDisplay,
-                              moProfile.Series.Config.Name,
+                              If(moProfile Is Nothing, "N/A", moProfile.Series.Config.Name),
                               GetExpiryDateDisplay(moMarket.Expiry), moMarket.Description,
-                              moMarket.Description, moMarket.ConvDef, moMarket.ConvDef,
+                              moUndMarket.uDescription, moMarket.ConvDef, moUndMarket.uConvDef,
                               moMarket.CurrencyRate, FillID)
             Else
                str = String.Format("TradeCash:{0}  Volume:{1}  AppliedFuturesCash:{2}" +
