@@ -58,7 +58,7 @@ Partial Friend Class StringListEditorPopupForm
             strRetVal = ""
             If Not String.IsNullOrWhiteSpace(txtValues.Text) Then
 
-                strRetVal = GetSafeXMLAttributeValue(txtValues.Text)
+                strRetVal = GetSafeXMLAttributeValue(txtValues.Text.Replace(vbCrLf, ";").Replace(vbLf, ";").Replace(vbCr, ";"))
 
                 Dim strVals = Split(strRetVal, ";")
 
