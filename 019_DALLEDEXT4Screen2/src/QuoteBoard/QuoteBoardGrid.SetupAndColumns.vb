@@ -168,6 +168,7 @@ Partial Public Class QuoteBoardGrid : Inherits ctlCoreBase : Implements IConfigH
                     Dim row As MarketGridRow
                     For Each gridrow As T4Grid.GridRow In pgMarkets.Rows
                         row = gridrow(2)
+                        If row Is Nothing Then Continue For
                         ' All four row handlers are removed before row.Dispose, so nothing the row
                         ' raises afterwards reaches this control.
                         RemoveHandler row.MarketUpdate, AddressOf OnMarketUpdate
