@@ -147,7 +147,7 @@ Partial Public Class QuoteBoardGrid
                         ' make sure we have a current price and that we are in a tradable state before drawing the dots
                         If (
                             loLastTradePrice.HasValue AndAlso (
-                                (loDepth.Mode = MarketMode.Limited) OrElse (loDepth.Mode = MarketMode.Closed) OrElse (loDepth.Mode = MarketMode.Unlisted)
+                                (loDepth.Mode = MarketMode.Open) OrElse (loDepth.Mode = MarketMode.Limited)
                             )
                         ) OrElse (loDepth.Mode = MarketMode.PreOpen OrElse loDepth.Mode = MarketMode.Idle) Then
 
@@ -236,7 +236,9 @@ Partial Public Class QuoteBoardGrid
                                     ' vertically. The clip cuts them at the cell edge rather than
                                     ' letting them paint over neighbouring rows.
                                     e.Graphics.SetClip(e.BoundingRect, Drawing2D.CombineMode.Intersect)
-                                    e.Graphics.FillRectangle(New SolidBrush(lcBackColor), toBounds)
+                                    Using loBrush As New SolidBrush(lcBackColor)
+                                        e.Graphics.FillRectangle(loBrush, toBounds)
+                                    End Using
 
                                 End If
 
@@ -297,7 +299,9 @@ Partial Public Class QuoteBoardGrid
                         ' mode has no image.
                         Dim toTextBounds As New RectangleF(e.BoundingRect.X + liImageWidth + 4, e.BoundingRect.Y, CInt(e.BoundingRect.Width - (liImageWidth + 4)), CInt(e.BoundingRect.Height))
                         e.Graphics.SetClip(e.BoundingRect, Drawing2D.CombineMode.Intersect)
-                        e.Graphics.DrawString(lsText, e.GraphicsCache.GetFont(e.Style, pgMarkets.Font), New SolidBrush(loDepth.MarketModeColor), toTextBounds, e.GraphicsCache.GetStringFormat(e.Style, lsText))
+                        Using loBrush As New SolidBrush(loDepth.MarketModeColor)
+                            e.Graphics.DrawString(lsText, e.GraphicsCache.GetFont(e.Style, pgMarkets.Font), loBrush, toTextBounds, e.GraphicsCache.GetStringFormat(e.Style, lsText))
+                        End Using
                     End If
                 Catch ex As Exception
                     lbSuccess = False
