@@ -171,13 +171,8 @@ Partial Public Class QuoteBoardGrid
                                         End If
                                         moMarketNode.SetAttribute("MktDescr", loRow.Market.Display.ShortDescription)
 
-                                        If loRow.Market.ContractType = ContractType.Spread OrElse loRow.Market.ContractType = ContractType.Strategy Then
-                                            ' For spreads and strategies, the strike is formatted
-                                            ' through the underlying market when there is one,
-                                            ' otherwise through the market itself.
-                                            moMarketNode.SetAttribute("AltRestore", String.Format("OPTION,{0},{1}", loRow.Market.ContractType, Price.ToDisplay(loRow.Market.GetUnderlyingOrSelf, loRow.Market.StrikePrice)))
-                                        ElseIf loRow.Market.StrategyType <> StrategyType.None Then
-                                            moMarketNode.SetAttribute("AltRestore", String.Format("SPREAD", loRow.Market.StrategyType))
+                                        If loRow.Market.StrategyType <> StrategyType.None Then
+                                            moMarketNode.SetAttribute("AltRestore", String.Format("SPREAD,{0}", loRow.Market.StrategyType))
                                         End If
 
                                     Else
