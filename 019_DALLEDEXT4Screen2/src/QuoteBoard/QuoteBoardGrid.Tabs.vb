@@ -294,10 +294,10 @@ Namespace QuoteBoard
             Dim frm As frmCore = TryCast(Me.ParentForm, frmCore)
             If Not frm Is Nothing Then
                 If tsTabs.Items.Count > 0 Then
-                    ' Every item is cast to ToolStripBetterButton, and tsbAddTab is skipped by
+                    ' Only ToolStripBetterButton items are listed, and tsbAddTab is skipped by
                     ' reference. The list is empty when the control is not hosted in an frmCore.
-                    For Each item As APIPlus.ToolStripBetterButton In tsTabs.Items
-                        If Not item Is tsbAddTab Then
+                    For Each item As ToolStripItem In tsTabs.Items
+                        If TypeOf item Is APIPlus.ToolStripBetterButton AndAlso Not item Is tsbAddTab Then
                             l.Add(New QuoteboardTabInfo(item.Name, item.Text, frm.Text, AddressOf AddMarketToTab))
                         End If
                     Next
@@ -310,7 +310,7 @@ Namespace QuoteBoard
             Try
                 If Not tabinfo Is Nothing Then
                     If Not market Is Nothing Then
-                        For Each item As ToolStripBetterButton In tsTabs.Items
+                        For Each item As ToolStripBetterButton In tsTabs.Items.OfType(Of ToolStripBetterButton)()
                             If item.Name = tabinfo.Name Then
                                 ' Checking the tab switches the grid to it before the market is
                                 ' loaded, so the market lands in that tab's view.
