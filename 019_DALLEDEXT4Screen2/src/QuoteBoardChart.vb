@@ -82,15 +82,14 @@ Public Class QuoteBoardChart
         If ComparativeChart1.ComparisonType = ComparisonType.Current Then
             tsQuickBarCombo.Visible = False
         Else
-            ' This sets visibility from the comparison type alone, without the InRoleBasicCharting
-            ' check done in InitChart.
-            tsQuickBarCombo.Visible = True
+            ' This applies the same InRoleBasicCharting check done in InitChart.
+            tsQuickBarCombo.Visible = GlobalCore.Host.UserData.InRoleBasicCharting
         End If
     End Sub
 
     Private Sub mnuContext_Opening(sender As Object, e As System.EventArgs) Handles mnuContext.Opening
         ' The market is found from the current cursor position, not from the MouseUp location.
-        Dim Mkt As IMarket = ComparativeChart1.GetMarketAtPoint(Me.PointToClient(Cursor.Position))
+        Dim Mkt As IMarket = ComparativeChart1.GetMarketAtPoint(ComparativeChart1.PointToClient(Cursor.Position))
         Dim apiMarket As IAPIMarket
 
         ' apiMarket stays Nothing for non-API markets or empty space. Then only Chart Properties
