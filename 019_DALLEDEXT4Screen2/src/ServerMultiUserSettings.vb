@@ -55,6 +55,7 @@ Public Class ServerMultiUserSettings
             If bMasterUser Then
                 ' Subscribes before the request so that a reply raised during the call is still
                 ' handled.
+                RemoveHandler GlobalCore.Host.UserData.MasterUser.UserSettings, AddressOf MultiFileSettingsHandler
                 AddHandler GlobalCore.Host.UserData.MasterUser.UserSettings, AddressOf MultiFileSettingsHandler
                 Dim loaded As Boolean = GlobalCore.Host.UserData.MasterUser.RequestUserSettings(".ZIP", loadexuser)
                 ' On a failed request the error is traced and the failed action is called; the
@@ -115,10 +116,11 @@ Public Class ServerMultiUserSettings
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        ' After Dispose, a late reply still merges into the dictionary, but both callbacks are
+        ' After Dispose, a late reply is no longer handled, and both callbacks are
         ' Nothing, so neither is called.
         If mbIsDisposed Then Return
         mbIsDisposed = True
+        RemoveHandler GlobalCore.Host.UserData.MasterUser.UserSettings, AddressOf MultiFileSettingsHandler
         moRequestCompleteAction = Nothing
         moRequestFailedAction = Nothing
     End Sub
