@@ -80,7 +80,7 @@ Namespace Settings.Config
 
         <PropertyConfigAttribute("Flash Color",
                     "<h4>Flash Color</h4><hr><p>The default color to set for the alert flash color.</p>",
-                    CustomGroup:="Defaults"), DefaultValue(GetType(Color), "AA1415")>
+                    CustomGroup:="Defaults"), DefaultValue(GetType(Color), "#AA1415")>
         Public Property DefaultFlashColor As Color = ColorTranslator.FromHtml("#AA1415")
 
         <PropertyConfigAttribute("Action",
@@ -115,11 +115,6 @@ Namespace Settings.Config
                 Else
                     If AlarmSoundFile IsNot Nothing Then
                         If IO.File.Exists(AlarmSoundFile.FullName) Then
-                            ' The button switches to Stop before playback starts, and
-                            ' SettingChanged is raised so the page shows the new button.
-                            PlaySound = moStopSoundButton
-                            OnSettingsChanged()
-
                             ' Playback always loops, so a non-looping sound is ended by the timer.
                             ' For example, Duration 5 gives an Interval of 5000 ms. Timer.Interval
                             ' accepts only values of 1 or more.
@@ -127,6 +122,11 @@ Namespace Settings.Config
                                 moPlayTimer.Interval = 1000 * Duration
                                 moPlayTimer.Start()
                             End If
+
+                            ' The button switches to Stop before playback starts, and
+                            ' SettingChanged is raised so the page shows the new button.
+                            PlaySound = moStopSoundButton
+                            OnSettingsChanged()
 
                             moSoundPlayer = New Media.SoundPlayer
                             moSoundPlayer.SoundLocation = AlarmSoundFile.FullName
@@ -156,8 +156,10 @@ Namespace Settings.Config
 
         Private Sub moSoundPlayer_LoadCompleted(sender As Object, e As System.ComponentModel.AsyncCompletedEventArgs) Handles moSoundPlayer.LoadCompleted
             'fires after SoundLocation is set, not after playing sound.
-            moPlayTimer.Interval = 5000
-            moPlayTimer.Start()
+            If Not [Loop] Then
+                moPlayTimer.Interval = 1000 * Duration
+                moPlayTimer.Start()
+            End If
         End Sub
 
         Private Sub moPlayTimer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles moPlayTimer.Tick
