@@ -411,4 +411,36 @@ Public Class FrontEndTradingTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' A tool the properties tick off stays off when they tick it off again: Reverse Position and the
+    ''' separate Stop Limit, ticked on, off and off once more, end off.
+    ''' </summary>
+    <Fact>
+    Public Sub ContractSettings_AToolTickedOffTwiceStaysOff()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loSettings As Settings.Config.ContractSettings = loCore.Settings.ContractSettings
+        Dim leToolbar As OrderToolbarType = loSettings.OrderToolbar
+        Dim leSeparate As ScreenOrderType = loSettings.ScreenOrderType
+        Dim loHost As Object = GetType(Core).Assembly.GetType("DALLEDEX.T4Screen2.Settings.SharedSettingsHost").GetField("Instance").GetValue(Nothing)
+        Dim Tick = Sub(psName As String, pblnValue As Boolean)
+                       FrontEndSession.OnUi(Sub() CType(loHost.GetConfigurationParameters(), IEnumerable(Of DALLEDEX.T4Grid.Configuration.ConfigParameter)).
+                                                      First(Function(p) p.Owner Is loSettings AndAlso p.ParamName = psName).UpdateValue(pblnValue))
+                   End Sub
+        Try
+            For Each lsName As String In {"Reverse Position", "Stop Limit"}
+                Tick(lsName, True)
+                Tick(lsName, False)
+                Tick(lsName, False)
+            Next
+            Assert.False(loSettings.ShowReverse, "Reverse Position on after ticked off twice")
+            Assert.False(loSettings.SeparateStopLimit, "Stop Limit on after ticked off twice")
+        Finally
+            FrontEndSession.OnUi(Sub()
+                                     loSettings.OrderToolbar = leToolbar
+                                     loSettings.ScreenOrderType = leSeparate
+                                     loCore.Settings.RaiseSettingsChanged(Settings.DefaultSettings.SettingType.All)
+                                 End Sub)
+        End Try
+    End Sub
+
 End Class

@@ -88,7 +88,7 @@ Public Class ContractSettings
             If value Then
                 OrderToolbar = OrderToolbar Or OrderToolbarType.Activation
             Else
-                OrderToolbar = OrderToolbar Xor OrderToolbarType.Activation
+                OrderToolbar = OrderToolbar And Not OrderToolbarType.Activation
             End If
         End Set
     End Property
@@ -103,7 +103,7 @@ Public Class ContractSettings
             If value Then
                 OrderToolbar = OrderToolbar Or OrderToolbarType.Flatten
             Else
-                OrderToolbar = OrderToolbar Xor OrderToolbarType.Flatten
+                OrderToolbar = OrderToolbar And Not OrderToolbarType.Flatten
             End If
         End Set
     End Property
@@ -118,7 +118,7 @@ Public Class ContractSettings
             If value Then
                 OrderToolbar = OrderToolbar Or OrderToolbarType.GTCs
             Else
-                OrderToolbar = OrderToolbar Xor OrderToolbarType.GTCs
+                OrderToolbar = OrderToolbar And Not OrderToolbarType.GTCs
             End If
         End Set
     End Property
@@ -133,7 +133,7 @@ Public Class ContractSettings
             If value Then
                 OrderToolbar = OrderToolbar Or OrderToolbarType.MaxShow
             Else
-                OrderToolbar = OrderToolbar Xor OrderToolbarType.MaxShow
+                OrderToolbar = OrderToolbar And Not OrderToolbarType.MaxShow
             End If
         End Set
     End Property
@@ -148,7 +148,7 @@ Public Class ContractSettings
             If value Then
                 OrderToolbar = OrderToolbar Or OrderToolbarType.OCOs
             Else
-                OrderToolbar = OrderToolbar Xor OrderToolbarType.OCOs
+                OrderToolbar = OrderToolbar And Not OrderToolbarType.OCOs
             End If
         End Set
     End Property
@@ -173,7 +173,7 @@ Public Class ContractSettings
             If value Then
                 OrderToolbar = OrderToolbar Or OrderToolbarType.OrderTypes
             Else
-                OrderToolbar = OrderToolbar Xor OrderToolbarType.OrderTypes
+                OrderToolbar = OrderToolbar And Not OrderToolbarType.OrderTypes
             End If
         End Set
     End Property
@@ -188,7 +188,7 @@ Public Class ContractSettings
             If value Then
                 OrderToolbar = OrderToolbar Or OrderToolbarType.Reverse
             Else
-                OrderToolbar = OrderToolbar Xor OrderToolbarType.Reverse
+                OrderToolbar = OrderToolbar And Not OrderToolbarType.Reverse
             End If
         End Set
     End Property
@@ -203,7 +203,7 @@ Public Class ContractSettings
             If value Then
                 OrderToolbar = OrderToolbar Or OrderToolbarType.Trailing
             Else
-                OrderToolbar = OrderToolbar Xor OrderToolbarType.Trailing
+                OrderToolbar = OrderToolbar And Not OrderToolbarType.Trailing
             End If
         End Set
     End Property
@@ -222,7 +222,7 @@ Public Class ContractSettings
             If value Then
                 ScreenOrderType = ScreenOrderType Or ScreenOrderType.Market
             Else
-                ScreenOrderType = ScreenOrderType Xor ScreenOrderType.Market
+                ScreenOrderType = ScreenOrderType And Not ScreenOrderType.Market
             End If
         End Set
     End Property
@@ -237,7 +237,7 @@ Public Class ContractSettings
             If value Then
                 ScreenOrderType = ScreenOrderType Or ScreenOrderType.MIT
             Else
-                ScreenOrderType = ScreenOrderType Xor ScreenOrderType.MIT
+                ScreenOrderType = ScreenOrderType And Not ScreenOrderType.MIT
             End If
         End Set
     End Property
@@ -252,7 +252,7 @@ Public Class ContractSettings
             If value Then
                 ScreenOrderType = ScreenOrderType Or ScreenOrderType.SM
             Else
-                ScreenOrderType = ScreenOrderType Xor ScreenOrderType.SM
+                ScreenOrderType = ScreenOrderType And Not ScreenOrderType.SM
             End If
         End Set
     End Property
@@ -267,7 +267,7 @@ Public Class ContractSettings
             If value Then
                 ScreenOrderType = ScreenOrderType Or ScreenOrderType.SL
             Else
-                ScreenOrderType = ScreenOrderType Xor ScreenOrderType.SL
+                ScreenOrderType = ScreenOrderType And Not ScreenOrderType.SL
             End If
         End Set
     End Property
@@ -282,7 +282,7 @@ Public Class ContractSettings
             If value Then
                 ScreenOrderType = ScreenOrderType Or ScreenOrderType.SSL
             Else
-                ScreenOrderType = ScreenOrderType Xor ScreenOrderType.SSL
+                ScreenOrderType = ScreenOrderType And Not ScreenOrderType.SSL
             End If
         End Set
     End Property
