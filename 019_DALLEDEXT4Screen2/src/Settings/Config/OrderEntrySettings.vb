@@ -262,7 +262,7 @@ Namespace Settings.Config
         Public Function FilterProperty(ByVal propertyname As String) As Boolean Implements IConfigurable.FilterProperty
             Select Case propertyname
                 Case "AdvancedKeyboardShortcuts"
-                    If APIPlus.Settings.IsBeta Then
+                    If APIPlus.Settings.IsAlpha Then
                         Return False
                     Else
                         Return True
