@@ -92,16 +92,22 @@ Namespace Settings.Config
                     ' Earlier PortfolioConfig elements are removed first, so repeated saves do not
                     ' pile up copies.
                     Dim loExistingNodes As XmlNodeList = poNode.SelectNodes("descendant-or-self::PortfolioConfig")
-                    For Each loNode As XmlNode In loExistingNodes
-                        poNode.RemoveChild(loNode)
+                    Dim loSetNode As XmlNode = Nothing
+                    For Each loNode As XmlNode In loExistingNodes.Cast(Of XmlNode)().ToList()
+                        If loNode Is poNode Then
+                            poNode.RemoveAll()
+                            loSetNode = poNode
+                        Else
+                            loNode.ParentNode.RemoveChild(loNode)
+                        End If
                     Next
 
-                    Dim loSetNode As XmlNode = poNode.OwnerDocument.CreateElement("PortfolioConfig")
+                    If loSetNode Is Nothing Then loSetNode = poNode.OwnerDocument.CreateElement("PortfolioConfig")
                     ConfigUtil.SaveConfigSettings(Me, loSetNode, False, False, ConfigContext.Default, True)
 
                     ' An element with no content is not added, so no empty PortfolioConfig is
                     ' written.
-                    If Not IsEmptyXMLElement(loSetNode) Then poNode.AppendChild(loSetNode)
+                    If loSetNode IsNot poNode AndAlso Not IsEmptyXMLElement(loSetNode) Then poNode.AppendChild(loSetNode)
                 End If
             Catch ex As Exception
                 ' Errors are traced and not rethrown. If the old elements were already removed,
