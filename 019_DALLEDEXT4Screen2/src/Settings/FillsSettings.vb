@@ -35,7 +35,7 @@ Namespace Settings
                 Return False
             End Get
             Set(ByVal Value As Boolean)
-                If mblnShowFilterBar.HasValue AndAlso mblnShowFilterBar AndAlso _
+                If Value AndAlso _
                     GlobalCore.Host.UserData.InRoleAllAccounts Then
                     mblnShowFilterBar = Nothing
                 Else
