@@ -179,7 +179,7 @@ Friend Class MarketDataKeyValueBucket
                     ' A parsed value replaces the stored string, so later reads of this type skip
                     ' parsing.
                     If TryParse(strValue, tNewValue) Then
-                        mKeyValues(name) = tNewValue
+                        mKeyValues.TryUpdate(name, tNewValue, oValue)
                         value = tNewValue
                         blnFound = True
                     Else
@@ -217,7 +217,7 @@ Friend Class MarketDataKeyValueBucket
                     Dim strValue As String = DirectCast(oValue, String)
                     Dim tNewValue As T = Nothing
                     If TryParse(strValue, tNewValue) Then
-                        mKeyValues(name) = tNewValue
+                        mKeyValues.TryUpdate(name, tNewValue, oValue)
                         value = tNewValue
                         blnFound = True
                     Else
@@ -248,7 +248,7 @@ Friend Class MarketDataKeyValueBucket
                 Else
                     ' A save is flagged only when the value differs. The write still happens, so
                     ' an equal value replaces a loaded string without scheduling a save.
-                    If ValueExists(Of T)(name, value) = False Then
+                    If Not mKeyValues.ContainsKey(name) OrElse ValueExists(Of T)(name, value) = False Then
                         SetSaveRequired()
                     End If
                     mKeyValues(name) = value
@@ -352,9 +352,9 @@ Friend Class MarketDataKeyValueBucket
                     oNode.AppendChild(oNewNode)
                     Dim value As String = ""
                     If item.Value.GetType Is GetType(Double) Then
-                        value = DirectCast(item.Value, Double).ToString("r") 'Roundtrip will preserve precision
+                        value = DirectCast(item.Value, Double).ToString("r", Globalization.CultureInfo.InvariantCulture) 'Roundtrip will preserve precision
                     Else
-                        value = item.Value.ToString
+                        value = Convert.ToString(item.Value, Globalization.CultureInfo.InvariantCulture)
                     End If
                     XMLUtil.SaveAttribute(oNewNode, "key", item.Key)
                     XMLUtil.SaveAttribute(oNewNode, "value", value)
