@@ -48,10 +48,10 @@ Namespace Settings
                 Return False
             End Get
             Set(ByVal value As Boolean)
-                ' While the stored value is True and the user is in the all-accounts role, any
-                ' assignment clears it to Nothing. The getter then returns True from the role. In
+                ' While the stored value is True and the user is in the all-accounts role, assigning
+                ' True clears it to Nothing. The getter then returns True from the role. In
                 ' all other cases the assigned value is stored explicitly.
-                If mblnShowFilterBar.HasValue AndAlso mblnShowFilterBar.Value AndAlso GlobalCore.Host.UserData.InRoleAllAccounts Then
+                If value AndAlso mblnShowFilterBar.HasValue AndAlso mblnShowFilterBar.Value AndAlso GlobalCore.Host.UserData.InRoleAllAccounts Then
                     mblnShowFilterBar = Nothing
                 Else
                     mblnShowFilterBar = value
