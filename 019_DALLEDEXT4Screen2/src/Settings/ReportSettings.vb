@@ -78,7 +78,7 @@ Namespace Settings
         <PropertyConfig("From Mobile Phone", "<body><header><span><p>Logo</p></span></header><span><p>Salutation</p></span><span><p>Description</p></span><span><p>Report Data</p></span><span><p>Closing</p></span><span><p>From Name<br />From Company<br />From Address<br /><b><u>From Cell Phone Number - Your cell phone number if desired.</b></u><br />From Office Phone Number<br />From Fax Number</p></span><footer><section>Copyright<br /></section><section>Disclaimer</section></footer></body>", CustomGroup:="Email Content"),
         UserLevel(1),
         DefaultValue("From Mobile Phone")>
-        Public Property FromCellPhone() As String = "From Cell Phone"
+        Public Property FromCellPhone() As String = "From Mobile Phone"
 
         <PropertyConfig("From Company", "<body><header><span><p>Logo</p></span></header><span><p>Salutation</p></span><span><p>Description</p></span><span><p>Report Data</p></span><span><p>Closing</p></span><span><p>From Name<br /><b><u>From Company - Your company name if desired.</b></u><br />From Address<br />From Cell Phone Number<br />From Office Phone Number<br />From Fax Number</p></span><footer><section>Copyright<br /></section><section>Disclaimer</section></footer></body>", CustomGroup:="Email Content"),
         UserLevel(1),
@@ -103,7 +103,7 @@ Namespace Settings
         <PropertyConfig("From Office Address", "<body><header><span><p>Logo</p></span></header><span><p>Salutation</p></span><span><p>Description</p></span><span><p>Report Data</p></span><span><p>Closing</p></span><span><p>From Name<br />From Company<br /><b><u>From Address - Your office address if desired.</b></u><br />From Cell Phone Number<br />From Office Phone Number<br />From Fax Number</p></span><footer><section>Copyright<br /></section><section>Disclaimer</section></footer></body>", CustomGroup:="Email Content"),
         UserLevel(1),
         DefaultValue("From Office Address")>
-        Public Property FromOfficeAddress() As String = ""
+        Public Property FromOfficeAddress() As String = "From Office Address"
 
         <PropertyConfig("From Office Phone", "<body><header><span><p>Logo</p></span></header><span><p>Salutation</p></span><span><p>Description</p></span><span><p>Report Data</p></span><span><p>Closing</p></span><span><p>From Name<br />From Company<br />From Address<br />From Cell Phone Number<br /><b><u>From Office Phone Number - Your office phone number if desired.</b></u><br />From Fax Number</p></span><footer><section>Copyright<br /></section><section>Disclaimer</section></footer></body>", CustomGroup:="Email Content"),
         UserLevel(1),
