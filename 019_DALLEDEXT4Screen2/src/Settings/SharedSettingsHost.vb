@@ -760,7 +760,7 @@ Friend Class SharedSettingsHost
                     moOptionsGlobalSettings.LoadSettings(poNode)
                     moOptionsGlobalClickTradingConfig.LoadSettings(poNode)
                 End If
-                nde1 = poNode.SelectSingleNode("descendant-or-self::DisplayTheme")
+                nde1 = If(poNode Is Nothing, Nothing, poNode.SelectSingleNode("descendant-or-self::DisplayTheme"))
                 If nde1 IsNot Nothing Then
                     ndeList = nde1.SelectNodes("Display")
                     If ndeList IsNot Nothing Then
@@ -795,6 +795,7 @@ Friend Class SharedSettingsHost
                 mblnSettingsLoaded = True
             End If
 
+            If poNode Is Nothing Then Exit Sub
             ndeList = poNode.SelectNodes("descendant-or-self::ContractConfigs/Contract")
             For Each nde In ndeList
                 strExchangeID = modGlobal.GetAttribute(nde, "ExchangeID", "")
