@@ -163,7 +163,7 @@ Public Class StackedPerfGridLayoutList
         ' the layouts after it.
         Try
             For Each loLayout As StackedPerfGridLayout In Me.moLayouts
-                loLayout.SaveSettings(poNode, False)
+                loLayout.SaveSettings(poNode, pblnMinimum)
             Next
         Catch ex As Exception
             Tracing.ErrorTrace("StackedPerfGridLayoutList.SaveSettings(), Error: {0}", ex)
