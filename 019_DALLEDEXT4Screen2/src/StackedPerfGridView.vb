@@ -248,7 +248,7 @@ Public Class StackedPerfGrid
             If msngLocalFontSize.HasValue Then
                 ' Written only when a grid-specific size is set, so a grid that follows the
                 ' theme reloads with no local font.
-                SaveAttribute(poNode, "GridFontSize", msngLocalFontSize.Value.ToString("R"))
+                SaveAttribute(poNode, "GridFontSize", msngLocalFontSize.Value.ToString("R", System.Globalization.CultureInfo.InvariantCulture))
             End If
 
         Catch ex As Exception
