@@ -145,9 +145,14 @@ Public Class ToolStripContractGroupMarketFilterButton
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
         If disposing Then
             If Not mbIsDisposed Then
-                ' This only marks the control. The loader callback checks the flag to skip
-                ' setup after disposal.
+                ' This marks the control and detaches it from its contracts. The loader
+                ' callback checks the flag to skip setup after disposal.
                 mbIsDisposed = True
+                If (Me.moContracts IsNot Nothing) Then
+                    For Each oMarketList As Contract In Me.moContracts
+                        RemoveHandler oMarketList.Markets.NewMarketDetails, AddressOf OnNewMarketDetails
+                    Next
+                End If
             End If
         End If
         MyBase.Dispose(disposing)
