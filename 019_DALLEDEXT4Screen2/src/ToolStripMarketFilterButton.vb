@@ -112,6 +112,8 @@ Public Class ToolStripMarketFilterButton
                     moContractPosition.Dispose()
                 End If
                 moContractPosition = Nothing
+                tsdmDropDown.Dispose()
+                moCoveredDropDown.Dispose()
             End If
         End If
 
