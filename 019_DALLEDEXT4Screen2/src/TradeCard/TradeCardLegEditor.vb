@@ -108,6 +108,7 @@ Friend Class TradeCardLegEditor
     Private Sub bbQuantityDown_Click(sender As Object, e As EventArgs) Handles bbQuantityDown.Click
         Try
 
+            If moleg.Quantity <= 1 Then Exit Sub
             moleg.Quantity -= 1
 
             Refresh()
