@@ -108,12 +108,16 @@ Public Class UpDownIndicator
             ' Setup the graphics context
             e.Graphics.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
 
-            e.Graphics.FillRectangle(New SolidBrush(oColor), e.ClipRectangle)
-            e.Graphics.DrawRectangle(Pens.DarkGray, New Rectangle(e.ClipRectangle.X, e.ClipRectangle.Y, e.ClipRectangle.Width - 1, e.ClipRectangle.Height - 1))
+            Using oBackBrush As New SolidBrush(oColor)
+                e.Graphics.FillRectangle(oBackBrush, e.ClipRectangle)
+            End Using
+            e.Graphics.DrawRectangle(Pens.DarkGray, New Rectangle(0, 0, ClientRectangle.Width - 1, ClientRectangle.Height - 1))
 
             ' When disabled, the arrow is always drawn in DarkGray and ForeColor is ignored.
             If Enabled Then
-                e.Graphics.FillPolygon(New SolidBrush(ForeColor), oPoints)
+                Using oForeBrush As New SolidBrush(ForeColor)
+                    e.Graphics.FillPolygon(oForeBrush, oPoints)
+                End Using
             Else
                 e.Graphics.FillPolygon(Brushes.DarkGray, oPoints)
             End If
