@@ -510,7 +510,7 @@ Partial Public Class VolumeButtons
                 lblnSizeChanged = True
             End If
             If lblnSizeChanged Then
-                Me.Size = New Size(loWidth, loHeight)
+                Me.Size = New Size(Math.Max(Me.Width, loWidth), Math.Max(Me.Height, loHeight))
                 UpdateDisplay()
             End If
         Catch ex As Exception
