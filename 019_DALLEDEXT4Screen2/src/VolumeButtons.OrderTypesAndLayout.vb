@@ -476,7 +476,7 @@ Partial Public Class VolumeButtons
                 If pblnIsGTC AndAlso Not moContractPosition.Market.IsOrderTypeSupported(OrderType.GoodTillCanceled) Then
                     ' GTC is turned off where the market does not support it.
                     pblnIsGTC = False
-                ElseIf pblnIsGTC = False AndAlso moContractPosition.Market.IsOrderTypeSupported(OrderType.DayOnly) Then
+                ElseIf pblnIsGTC = False AndAlso Not moContractPosition.Market.IsOrderTypeSupported(OrderType.DayOnly) Then
                     pblnIsGTC = True
                 End If
 

@@ -368,9 +368,9 @@ Partial Public Class ClientSession
     ''' <summary>
     ''' The order types every market takes, as the client's OrderType bits (012 ServerEnums.vb):
     ''' the price types CheckOrder handles (Limit 1, Market 2, StopMarket 4, StopLimit 8), the time types
-    ''' it fills or rests (ImmediateAndCancel 128, CompleteVolume 256, GoodTillCancelled 512) and MaxShow 1024.
+    ''' it fills or rests (ImmediateAndCancel 128, CompleteVolume 256, GoodTillCancelled 512, Day 65536) and MaxShow 1024.
     ''' </summary>
-    Private Const MARKET_ORDER_TYPES As Integer = 1 Or 2 Or 4 Or 8 Or 128 Or 256 Or 512 Or 1024
+    Private Const MARKET_ORDER_TYPES As Integer = 1 Or 2 Or 4 Or 8 Or 128 Or 256 Or 512 Or 1024 Or 65536
 
     Private Function MarketDetails(poMarket As DataMarket) As MsgMarketDetails
         Dim oCon = poMarket.Contract
