@@ -279,12 +279,15 @@ Public Class WindowManagementGrid
                     e.Graphics.SetClip(e.GroupTextRect, System.Drawing.Drawing2D.CombineMode.Intersect)
 
                     Dim lDesc As String = DirectCast(e.GroupRow.Item(SWColDataIndex.WindowDescription), String)
-                    e.Graphics.DrawString(String.Format("{0}", lDesc), e.GraphicsCache.GetFont(e.Style, Me.DefaultFont), New SolidBrush(e.Style.ForeColor), e.GroupTextRect.X, CInt(e.GroupTextRect.Y), loSF)
+                    Using loBrush As New SolidBrush(e.Style.ForeColor)
+                        e.Graphics.DrawString(String.Format("{0}", lDesc), e.GraphicsCache.GetFont(e.Style, Me.DefaultFont), loBrush, e.GroupTextRect.X, CInt(e.GroupTextRect.Y), loSF)
+                    End Using
 
                 Catch ex As Exception
                     modTrace.TraceException(TraceLevel.Error, ex, "", "")
                 Finally
                     e.Graphics.Restore(loState)
+                    loSF.Dispose()
                 End Try
                 ' Only description group rows are owner-drawn. Other group rows keep the grid's
                 ' own drawing.
@@ -549,7 +552,7 @@ Public Class WindowManagementGrid
                 Try
                     e.Graphics.SetClip(e.BoundingRect, System.Drawing.Drawing2D.CombineMode.Intersect)
 
-                    Dim loSF As New StringFormat
+                    Using loSF As New StringFormat
                     With loSF
                         .Alignment = StringAlignment.Center
                         .FormatFlags = StringFormatFlags.NoClip
@@ -557,9 +560,11 @@ Public Class WindowManagementGrid
                         .Trimming = StringTrimming.None
                     End With
 
-                    Dim loFont As New Font(DefaultFont, FontStyle.Bold)
+                    Using loFont As New Font(DefaultFont, FontStyle.Bold)
                     Dim lRect As New RectangleF(e.BoundingRect.X, e.BoundingRect.Y, e.BoundingRect.Width, e.BoundingRect.Height)
                     e.Graphics.DrawString("X", loFont, Brushes.Gray, lRect, loSF)
+                    End Using
+                    End Using
 
                 Catch ex As Exception
                     modTrace.TraceException(TraceLevel.Error, ex, "", "")
