@@ -101,7 +101,7 @@ Partial Public Class ctlStatusBar
 
                 ' DrawRectangle covers width + 1 by height + 1 pixels, so one is taken off to keep
                 ' the right and bottom edges inside.
-                Dim r As New Rectangle(e.ClipRectangle.X, e.ClipRectangle.Y, e.ClipRectangle.Width - 1, e.ClipRectangle.Height - 1)
+                Dim r As New Rectangle(Me.ClientRectangle.X, Me.ClientRectangle.Y, Me.ClientRectangle.Width - 1, Me.ClientRectangle.Height - 1)
                 e.Graphics.DrawRectangle(lBorderColor, r)
 
             End Using
@@ -230,6 +230,7 @@ Partial Public Class ctlStatusBar
         pnlTickers.Controls.Remove(lctl)
         RemoveHandler lctl.ChildClick, AddressOf Tickers_Click
         moHal.Remove(index)
+        lctl.Dispose()
 
     End Sub
 
