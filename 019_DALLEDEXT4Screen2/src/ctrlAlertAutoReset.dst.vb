@@ -137,7 +137,7 @@ Public Class AlertAutoResetDistanceBar
                 End If
                 ' An empty picker is given a zero-increment price in the new market, so it always
                 ' holds a value after this.
-                If (numDist.Value Is Nothing) Then
+                If (numDist.Value Is Nothing) OrElse Not numDist.Market Is Nothing Then
                     numDist.Market = moContractPosition.Market
                     numDist.Value = Price.FromIncrements(moContractPosition.Market, liOldLimit)
                 End If
