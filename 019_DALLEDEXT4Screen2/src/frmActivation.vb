@@ -741,8 +741,9 @@ Public Class frmActivation
             Me.CancelActivationTime.ActivationTimeType = ActivationTimeType.None
             Me.CancelOrderTime.ActivationTimeType = ActivationTimeType.None
 
-            ' Switching to a price type that does not match the current activation clears the
-            ' direction and price, and keeps OK disabled until a direction is picked. Bid and
+            ' Switching to a price type that does not match the current activation, or with no
+            ' direction checked, clears the direction and price, and keeps OK disabled until a
+            ' direction is picked. Bid and
             ' Offer both map to the AtMarketPrice types, so switching between them keeps the
             ' entered values.
             If ((sender Is brbTradePrice AndAlso (moActivation Is Nothing OrElse _
@@ -750,7 +751,9 @@ Public Class frmActivation
                 (sender Is brbBidPrice AndAlso (moActivation Is Nothing OrElse _
                 Not (moActivation.Type = ActivationType.AtMarketPriceAbove OrElse moActivation.Type = ActivationType.AtMarketPriceBelow))) OrElse _
                 (sender Is brbOfferPrice AndAlso (moActivation Is Nothing OrElse _
-                Not (moActivation.Type = ActivationType.AtMarketPriceAbove OrElse moActivation.Type = ActivationType.AtMarketPriceBelow)))) Then
+                Not (moActivation.Type = ActivationType.AtMarketPriceAbove OrElse moActivation.Type = ActivationType.AtMarketPriceBelow))) OrElse _
+                ((sender Is brbTradePrice OrElse sender Is brbBidPrice OrElse sender Is brbOfferPrice) AndAlso _
+                Not brbAtAbove.Checked AndAlso Not brbAtBelow.Checked)) Then
 
                 ' Unchecking these buttons also runs their CheckedChanged handlers, which reload a
                 ' price and enable OK and the price inputs. The clearing and disabling below must

@@ -443,4 +443,37 @@ Public Class FrontEndTradingTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The activation popup on a trade-price activation being edited: switched to the bid trigger and
+    ''' back to the trade trigger, it has no direction picked, so OK stays off until one is picked.
+    ''' </summary>
+    <Fact>
+    Public Sub ActivationPopup_TriggerSwitchedAwayAndBackWaitsForADirection()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loMarket As DALLEDEX.APIPlus.Market = FrontEndSession.GetES(loCore)
+        Dim loPopup As frmActivation = Nothing
+        Dim Check = Sub(psButton As String) FrontEndSession.OnUi(Sub() CType(FrontEndSession.Member(loPopup, psButton), RadioButton).Checked = True)
+        Dim Checked = Function(psButton As String) FrontEndSession.OnUi(Function() CType(FrontEndSession.Member(loPopup, psButton), RadioButton).Checked)
+        Dim OKEnabled = Function() FrontEndSession.OnUi(Function() CType(FrontEndSession.Member(loPopup, "bbOK"), Control).Enabled)
+        FrontEndSession.OnUi(Sub() loCore.Forms.MainForm.Show())
+        Try
+            FrontEndSession.OnUi(Sub()
+                                     Dim loActivation As New DALLEDEX.APIPlus.Activation(loMarket, ActivationType.TradeAtAbove)
+                                     loActivation.Price = New Price(5300D)
+                                     loPopup = New frmActivation
+                                     loPopup.Display(loCore.Forms.MainForm, New Drawing.Point(300, 300), loMarket, loActivation)
+                                 End Sub)
+            Assert.True(Checked("brbAtAbove") AndAlso OKEnabled(), "the activation being edited not shown with its direction and OK")
+            Check("brbBidPrice")
+            Assert.False(OKEnabled(), "OK on after the switch to the bid trigger")
+            Check("brbTradePrice")
+            Assert.False(Checked("brbAtAbove") OrElse Checked("brbAtBelow"), "a direction still picked")
+            Assert.False(OKEnabled(), "OK on with no direction picked")
+            Check("brbAtBelow")
+            Assert.True(OKEnabled(), "OK off with a direction picked")
+        Finally
+            If loPopup IsNot Nothing Then FrontEndSession.OnUi(Sub() loPopup.Close())
+        End Try
+    End Sub
+
 End Class
