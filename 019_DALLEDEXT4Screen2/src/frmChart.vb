@@ -179,16 +179,16 @@ Friend Class frmChart
       'setting
       loDoc = New PrintDocument
       loDoc = Chart.ChartControl.GetPrintDocument
-      loPS = loDoc.DefaultPageSettings
-      ' Margins are in hundredths of an inch, so 50 gives half an inch on each side.
-      loPS.Landscape = True
-      loPS.Margins.Top = 50
-      loPS.Margins.Bottom = 50
-      loPS.Margins.Left = 50
-      loPS.Margins.Right = 50
-      loPS = Nothing
-
       If loDoc IsNot Nothing Then
+        loPS = loDoc.DefaultPageSettings
+        ' Margins are in hundredths of an inch, so 50 gives half an inch on each side.
+        loPS.Landscape = True
+        loPS.Margins.Top = 50
+        loPS.Margins.Bottom = 50
+        loPS.Margins.Left = 50
+        loPS.Margins.Right = 50
+        loPS = Nothing
+
         Using loPD As New PrintDialog
           loMP = Me.Cursor
           Me.Cursor = Cursors.WaitCursor
@@ -509,7 +509,7 @@ Friend Class frmChart
           lrListOrders = New List(Of PriceOrder)(loPriceOrders.Sells)
         End If
 
-        If loPriceOrders IsNot Nothing Then
+        If lrListOrders IsNot Nothing Then
 
           Dim loRevise As OrderRevise = GlobalCore.Host.AccountData.OrderRevise()
 
@@ -565,6 +565,8 @@ Friend Class frmChart
 
           Dim result As OrderSendResult = GlobalCore.ReviseOrder(Me, loRevise, e.PriceRect, T4CustomToolTip.MarketToolTipsViewType.Chart, Me.Chart.ChartControl.Font, e.Side = BuySell.Sell, True, TradeConfirm.Everybody)
 
+        Else
+          e.PostRevise.Invoke()
         End If
       Else
         ' No working orders at the dragged price, so the chart is released straight away.
