@@ -136,7 +136,7 @@ Public Class frmChartDataInspection
         Me.ExportButton.Tag = New EventHandler(AddressOf Me.exportToFileToolStripMenuItem_Click)
     End Sub
 
-    Private Sub ExportButton_ButtonClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles ExportButton.Click
+    Private Sub ExportButton_ButtonClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles ExportButton.ButtonClick
         ' The split button's main click repeats whichever export ran last, which the two export
         ' handlers store in Tag. It falls back to clipboard export if Tag holds no handler.
         Dim ehndlr As EventHandler = TryCast(Me.ExportButton.Tag, EventHandler)
@@ -353,7 +353,7 @@ Public Class frmChartDataInspection
                     ' activestudy is found only among buttons that already existed. On the first
                     ' call no buttons exist, so the code below always falls back to the first
                     ' study.
-                    If st.StudyID Is Me.GridController.CurrentStudy.StudyID Then
+                    If st.StudyID = Me.GridController.CurrentStudy.StudyID Then
                         activestudy = st
                     End If
                 Else
