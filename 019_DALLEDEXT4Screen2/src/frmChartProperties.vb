@@ -131,7 +131,9 @@ Partial Class frmChartProperties
                 If mInitialCategory <> String.Empty Then
 
                     'load a filter
-                    ddTabs.SelectItem(Me.mPropertyGridController.Categories(0).CategoryID, True)
+                    If Me.mPropertyGridController.Categories.Length > 0 Then
+                        ddTabs.SelectItem(Me.mPropertyGridController.Categories(0).CategoryID, True)
+                    End If
                     ddTabs.SelectItem(mInitialCategory, True)
                 Else
                     If Me.mPropertyGridController.Categories.Length > 0 Then
@@ -179,7 +181,7 @@ Partial Class frmChartProperties
             End If
         ElseIf loHitInfo.Row IsNot Nothing AndAlso loHitInfo.InGroupHeader Then
             'Hit on a group header
-            If e.X > grdConfigGrid.Right - 4 - 16 Then
+            If e.X > grdConfigGrid.Width - 4 - 16 Then
                 'hover over save
                 Dim loParam = TryCast(loHitInfo.Row(2), T4Grid.Configuration.ConfigParameter)
                 ' Reached only in the rightmost 20 pixels of the grid (16 for the icon plus 4).
