@@ -831,8 +831,8 @@ Public Class frmCore
 
 			If loControlBoxRect.Height < 30 OrElse loControlBoxRect.Width < 30 Then
 				Me.Location = New Point( _
-				 CType((loRect.Width - Me.Width) / 2, Integer), _
-				 CType((loRect.Height - Me.Height) / 2, Integer))
+				 loRect.X + CType((loRect.Width - Me.Width) / 2, Integer), _
+				 loRect.Y + CType((loRect.Height - Me.Height) / 2, Integer))
 				Me.BringToFront()
 				TryCenterIfOffScreen = True
 			End If
