@@ -380,8 +380,12 @@ Partial Public Class frmMarketPicker
                     mblnOutrights = False
                     tvStrategies.Visible = True
                     chkOutrights.Visible = False
-                    If Not tvStrategies.HasChildren Then
+                    If tvStrategies.Nodes.Count = 0 Then
                         moMarketFilter = moContract.Markets
+                    Else
+                        ' The tree is already loaded; keep the user's checks as they are.
+                        bbOK.Enabled = Me.GetSelectedMarkets.Count > 0
+                        Exit Sub
                     End If
                 Else
                     mblnOutrights = True
