@@ -61,6 +61,7 @@ Friend Class frmMarketProfile
                 SaveAttribute(poNode, "ExchangeID", moContractPosition.ExchangeID)
                 SaveAttribute(poNode, "ContractID", moContractPosition.ContractID)
                 SaveAttribute(poNode, "Market", moContractPosition.MarketID)
+                SaveAttribute(poNode, "MktDetail", moContractPosition.MarketDetail)
             End If
 
             Chart.SaveSettings(poNode, False)
