@@ -129,12 +129,12 @@ Public Class frmOCOOrderTicket
             Me.Text = Me.lotTicket.Description
 
             Me.Invalidate()
-            Me.ResumeLayout()
 
             ResizeTicket()
         Catch ex As Exception
             Trace.WriteLine("frmOrderTicket::NewAutoOCO Error: " & ex.ToString, "Error")
         Finally
+            Me.ResumeLayout()
             ' The form is shown and raised even when filling the ticket failed.
             If Not pblnShown Then
                 Me.Show()
@@ -171,12 +171,12 @@ Public Class frmOCOOrderTicket
             Me.Text = Me.lotTicket.Description
 
             Me.Invalidate()
-            Me.ResumeLayout()
 
             ResizeTicket()
         Catch ex As Exception
             Trace.WriteLine("frmOrderTicket::NewOCO Error: " & ex.ToString, "Error")
         Finally
+            Me.ResumeLayout()
             If Not pblnShown Then
                 Me.Show()
             End If
@@ -214,7 +214,8 @@ Public Class frmOCOOrderTicket
                 Me.Show()
             Else
                 ' The resource key names the link, e.g. "Invalid [OCO_TICKET] order".
-                Dim pstrKey As String = String.Format("Invalid [{0}] order", poOrderRevise(0).Order.OrderLink.ToString)
+                Dim penLink As OrderLink = If(poOrderRevise IsNot Nothing AndAlso poOrderRevise.Count > 0, poOrderRevise(0).Order.OrderLink, OrderLink.None)
+                Dim pstrKey As String = String.Format("Invalid [{0}] order", penLink.ToString)
                 Dialogs.Confirm(GlobalCore.Forms.MainForm, ResourceManager.GetResourceString(Me.GetType, "Cannot revise.  Please try and cancel and replace."), ResourceManager.GetResourceString(Me.GetType, pstrKey, True), False, False, True, False, -1)
 
                 Me.Close()
@@ -268,7 +269,11 @@ Public Class frmOCOOrderTicket
 
     Private Sub frmOCOOrderTicket_Closing(sender As Object, e As CancelEventArgs) Handles Me.Closing
         ' Close() in ReviseOrder also lands here, so a failed revise leaves the instance alive for
-        ' the next call.
+        ' the next call. Closing by the owner or by application shutdown is let through.
+        Dim poArgs As FormClosingEventArgs = TryCast(e, FormClosingEventArgs)
+        If poArgs IsNot Nothing AndAlso poArgs.CloseReason <> CloseReason.UserClosing AndAlso poArgs.CloseReason <> CloseReason.None Then
+            Return
+        End If
         e.Cancel = True ' Does not actually close, just hide so reset of state works
         Me.Hide()
     End Sub
