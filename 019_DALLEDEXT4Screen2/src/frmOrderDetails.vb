@@ -541,6 +541,7 @@ Partial Friend Class frmOrderDetails
     End Sub
 
     Private Sub cmdRefresh_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdRefresh.Click
+        moHistory = Nothing
         Call DisplayOrderDetails()
         ' The restarted timer redraws from whatever moHistory holds at the first tick that passes
         ' its checks.
@@ -624,7 +625,7 @@ Partial Friend Class frmOrderDetails
                 Me.Cursor = Cursors.WaitCursor
 
                 'Create the save location dialog
-                Dim loDialog As New SaveFileDialog
+                Using loDialog As New SaveFileDialog
 
                 ' Set the file type options.   The labels should correspond to the ActualType
                 loDialog.Filter = "Microsoft Excel Files (*.xlsx)|*.xlsx"
@@ -774,6 +775,7 @@ Partial Friend Class frmOrderDetails
                         End Using
                     End If
                 End If
+                End Using
 
             Catch ex As Exception
                 Call TraceException(TraceLevel.Error, ex)
