@@ -824,8 +824,8 @@ Public Class frmPriceConfirm
                     tscbStopSameLimit.Checked = True
             End Select
 
-            ' GTC is offered only where the market reports Day orders as supported.
-            If poMarket.IsOrderTypeSupported(APIPlus.OrderType.Day) Then
+            ' GTC is offered only where the market reports GTC orders as supported.
+            If poMarket.IsOrderTypeSupported(APIPlus.OrderType.GoodTillCancelled) Then
                 If peTimeType = TimeType.GoodTillCancel Then
                     tscbGTC.Checked = True
                 End If
@@ -1091,7 +1091,7 @@ Public Class frmPriceConfirm
                                 menReturn = moOrderRevise.Revise
                                 moOrderRevise.Clear()
                             Else
-                                Dim oMessage As ValidationMessage = moOrderSubmit.FirstMessage
+                                Dim oMessage As ValidationMessage = moOrderRevise.FirstMessage
                                 If Not oMessage Is Nothing Then
                                     Dialogs.Tip(Me.Owner, oMessage.Message, 1000)
                                 End If
