@@ -392,6 +392,7 @@ Friend Class frmProperties2
                         ' Adds a new option sheet layout named "(view name)" at the end of the
                         ' list.
                         SharedSettingsHost.Instance.SheetViews.Add(New T4Screen2.OptionSheet.Config.ViewConfig("(view name)"))
+                        SharedSettingsHost.Instance.RaiseConfigChanged()
                     End If
                 End If
             End If
@@ -462,6 +463,7 @@ Friend Class frmProperties2
         Dim viewName As String = ResourceManager.GetResourceString(GetType(frmProperties2), String.Format("View"))
         If optionSheetView IsNot Nothing Then viewName = optionSheetView.ViewName
         If PortfolioView IsNot Nothing Then viewName = PortfolioView.ViewName
+        If FastBoardView IsNot Nothing Then viewName = FastBoardView.ViewName
         Dim sMsgText As String = ResourceManager.GetResourceString(GetType(frmProperties2), String.Format("Remove?"))
         ' Nothing is removed unless the user confirms.
         Dim results As Boolean = Dialogs.Confirm(Me, sMsgText, viewName, False, False, False, False, -1)
