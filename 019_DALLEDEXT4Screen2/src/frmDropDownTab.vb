@@ -15,6 +15,7 @@ Partial Friend Class frmDropDownTab
     Private moUncheckItem As DropDownItem
     Private moCurrentDropDownItem As DropDownItem
     Private mbShowImages As Boolean = False
+    Private meTextAlign As ContentAlignment
 
     Private miItemCount As Integer
     Private miDisplayCount As Integer
@@ -58,6 +59,7 @@ Partial Friend Class frmDropDownTab
         miDisplayCount = piDisplayCount
 
         mblnUncheckItem = pblnUncheckItem
+        meTextAlign = poTextAlign
         mstrUncheckItemText = pstrUncheckItemText
         mbShowImages = pbShowImages
         moCurrentDropDownItem = poCurrentDropDownItem
@@ -166,7 +168,7 @@ Partial Friend Class frmDropDownTab
 
                 With loBetterLabel
                     .Text = loItem.TextDropdown
-                    .TextAlign = ContentAlignment.MiddleLeft
+                    .TextAlign = meTextAlign
                     .OverrideGlobalFlatStyle = True
                     .Tag = loItem
 
