@@ -153,6 +153,8 @@ Public Class ToolStripContractGroupMarketFilterButton
                         RemoveHandler oMarketList.Markets.NewMarketDetails, AddressOf OnNewMarketDetails
                     Next
                 End If
+                tsdmDropDown.Dispose()
+                moCoveredDropDown.Dispose()
             End If
         End If
         MyBase.Dispose(disposing)
