@@ -171,16 +171,16 @@ Friend Class frmMarketProfile
             Dim poPD As PrintDocument = New PrintDocument()
             poPD = Chart.ChartControl.GetPrintDocument()
 
-            ' Margins are in hundredths of an inch, so 50 gives half an inch on each side.
-            With poPD.DefaultPageSettings
-                .Landscape = True
-                .Margins.Top = 50
-                .Margins.Bottom = 50
-                .Margins.Left = 50
-                .Margins.Right = 50
-            End With
-
             If poPD IsNot Nothing AndAlso Me IsNot Nothing Then
+                ' Margins are in hundredths of an inch, so 50 gives half an inch on each side.
+                With poPD.DefaultPageSettings
+                    .Landscape = True
+                    .Margins.Top = 50
+                    .Margins.Bottom = 50
+                    .Margins.Left = 50
+                    .Margins.Right = 50
+                End With
+
                 Using poDialog As New PrintDialog
                     ' The cursor is captured only on this path, so the Finally block restores it
                     ' only when the wait cursor was actually set.
