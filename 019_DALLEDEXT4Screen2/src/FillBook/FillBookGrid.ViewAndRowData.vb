@@ -345,9 +345,8 @@ Partial Public Class FillBookGrid
 
         Catch ex As Exception
             TraceException(TraceLevel.Error, ex, "", "")
-            ' Callers get an empty list for a null or filtered order but Nothing after an
-            ' exception, so both cases must be handled.
-            Return Nothing
+            ' Callers get an empty list for a null or filtered order and after an exception.
+            Return New List(Of Object())
         End Try
     End Function
 
@@ -583,8 +582,8 @@ Partial Public Class FillBookGrid
         Catch ex As Exception
             TraceException(TraceLevel.Error, ex, "", "")
             ' As with GetArraysFromOrder, this returns an empty list for a null position and
-            ' Nothing on an exception.
-            Return Nothing
+            ' on an exception.
+            Return New List(Of Object())
         End Try
     End Function
 
