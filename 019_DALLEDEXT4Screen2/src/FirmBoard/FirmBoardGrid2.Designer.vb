@@ -12,6 +12,10 @@ Partial Class FirmBoardGrid2
                 moGridAdapter.Dispose()
                 moGridAdapter = Nothing
             End If
+            moGoodBrush.Dispose()
+            moThresholdBrush.Dispose()
+            moBadBrush.Dispose()
+            moRiskRegionPen.Dispose()
             If Not components Is Nothing Then
                 components.Dispose()
             End If
