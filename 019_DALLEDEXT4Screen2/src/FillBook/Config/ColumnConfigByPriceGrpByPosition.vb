@@ -63,7 +63,7 @@ Namespace FillBook.Config
         <IG.PropertyConfigAttribute("Fill Volume", "")> _
         <UserLevel(UserLevelAttribute.ConfigUserLevel.Primary)> _
         <System.ComponentModel.DefaultValue(True)> _
-        Public Property TotalFillVolume() As Boolean
+        Public Property TotalFillVolume() As Boolean = True
 
         <IG.PropertyConfigAttribute("Firm", "")> _
         <UserLevel(UserLevelAttribute.ConfigUserLevel.Primary)> _
@@ -104,7 +104,7 @@ Namespace FillBook.Config
         <IG.PropertyConfigAttribute("Price", "")> _
         <UserLevel(UserLevelAttribute.ConfigUserLevel.Primary)> _
         <System.ComponentModel.DefaultValue(True)> _
-        Public Property Price() As Boolean
+        Public Property Price() As Boolean = True
 
         <IG.PropertyConfigAttribute("Unique ID", "")> _
         <UserLevel(UserLevelAttribute.ConfigUserLevel.Secondary)> _
