@@ -138,7 +138,7 @@ Namespace Portfolio.Config
                     ' one section, not another copy beside the old one.
                     Dim nodes = poNode.SelectNodes("descendant-or-self::PortfolioViews")
                     For Each node As XmlNode In nodes
-                        poNode.RemoveChild(node)
+                        If node IsNot poNode Then node.ParentNode.RemoveChild(node)
                     Next
                     Dim viewscollectionnode = poNode.OwnerDocument.CreateElement("PortfolioViews")
 
