@@ -896,7 +896,7 @@ Friend Class SharedSettingsHost
             ' do not pile up copies.
             ndeList = poNode.SelectNodes("descendant-or-self::DisplayTheme")
             For Each nde In ndeList
-                poNode.RemoveChild(nde)
+                If nde IsNot poNode Then nde.ParentNode.RemoveChild(nde)
             Next
 
             nde1 = poNode.OwnerDocument.CreateNode(XmlNodeType.Element, "DisplayTheme", "")
