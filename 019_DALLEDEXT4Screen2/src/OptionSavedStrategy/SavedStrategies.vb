@@ -332,7 +332,7 @@ Namespace OptionSavedStrategy
                     For Each node In xmlnodes
                         ' Existing sections are removed first so the list is replaced, not
                         ' appended a second time.
-                        poNode.RemoveChild(node)
+                        If node IsNot poNode Then node.ParentNode.RemoveChild(node)
                     Next
                     If poNode.OwnerDocument Is Nothing Then
                         node = CType(poNode, XmlDocument).CreateElement("SavedStrategies")
