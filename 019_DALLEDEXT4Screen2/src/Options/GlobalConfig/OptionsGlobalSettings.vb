@@ -484,7 +484,7 @@ Namespace Options.GlobalConfig
                     ' Existing OptionsGlobalSettings elements are removed before a new one is
                     ' appended, so repeated saves leave a single block.
                     For Each poDel As XmlNode In poNodeConfig
-                        poNode.RemoveChild(poDel)
+                        If poDel IsNot poNode Then poDel.ParentNode.RemoveChild(poDel)
                     Next
                     ' The element name must match the one LoadSettings searches for.
                     Dim poNewConfig As XmlNode = poNode.OwnerDocument.CreateElement("OptionsGlobalSettings")
