@@ -880,18 +880,21 @@ Namespace OptionSheet.Config.Formats
                     Dim loChildren As System.Xml.XmlNodeList
                     Dim loChild As System.Xml.XmlNode
 
-                    ' The XPath matches poNode itself and SheetFormats elements at any depth, but
-                    ' RemoveChild accepts only direct children of poNode. If a match is poNode or
-                    ' sits deeper than one level, it raises ArgumentException, the catch logs it,
-                    ' and no new element is written.
+                    ' The XPath matches poNode itself and SheetFormats elements at any depth. Deeper
+                    ' matches are removed from their own parent; poNode itself is saved into in place.
                     loChildren = poNode.SelectNodes("descendant-or-self::SheetFormats")
 
                     ' Removing every earlier SheetFormats first keeps repeated saves from stacking
                     ' copies. LoadSettings restores only the first match in document order, so an
                     ' old copy left ahead of the appended one would be the one read back.
                     For Each loChild In loChildren
-                        poNode.RemoveChild(loChild)
+                        If loChild IsNot poNode Then loChild.ParentNode.RemoveChild(loChild)
                     Next
+                    If poNode.Name = "SheetFormats" Then
+                        poNode.RemoveAll()
+                        SaveConfigSettings(Me, poNode, False, False, ConfigContext.Default, True)
+                        Return
+                    End If
 
                     ' OwnerDocument is Nothing when poNode is the XmlDocument itself. poNode must
                     ' therefore be a node inside a document; passing the document throws here and
