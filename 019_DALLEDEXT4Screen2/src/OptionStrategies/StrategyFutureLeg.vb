@@ -33,6 +33,9 @@ Public Class StrategyFutureLeg
 
     Public ReadOnly Property DescriptionShort As String
         Get
+            If Me.Market Is Nothing Then
+                Return "(empty)"
+            End If
             Return String.Format("{0} {1}",
                                  Market.Display.ContractID,
                                  Market.Display.ShortDescription(False))
