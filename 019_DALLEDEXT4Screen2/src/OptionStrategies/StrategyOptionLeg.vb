@@ -147,6 +147,7 @@ Namespace OptionStrategies
                     Delta = Nothing
                     WeightedDelta = Nothing
                     Gamma = Nothing
+                    WeightedGamma = Nothing
                     VegaPrice = Nothing
                     WeightedVegaPrice = Nothing
                     ThetaPrice = Nothing
@@ -191,8 +192,8 @@ Namespace OptionStrategies
                         PremiumPrice = Price.FromCash(Me.Market, premiumCash.GetValueOrDefault())
 
                         ' Iterative delta reprices with the underlying shifted each way, each side
-                        ' using its own volatility. If no ATM price is found, Delta, Gamma and
-                        ' WeightedDelta stay Nothing, WeightedGamma and OEG keep earlier values,
+                        ' using its own volatility. If no ATM price is found, Delta, Gamma,
+                        ' WeightedDelta and WeightedGamma stay Nothing, OEG keeps its earlier value,
                         ' and the pass still counts as calculated.
                         If moDynamicDataHandler.Profile.Series.Config.HedgeType = HedgeDeltaType.Iterative Then
                             Dim iterativeDeltaRun As Integer = moDynamicDataHandler.Profile.Series.Config.IterativeDeltaRun
