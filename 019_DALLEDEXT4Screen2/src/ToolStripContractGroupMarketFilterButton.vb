@@ -271,7 +271,7 @@ Public Class ToolStripContractGroupMarketFilterButton
     Public Overloads Sub SaveSettings(ByVal poNode As System.Xml.XmlNode, Optional ByVal pblnMinimum As Boolean = False) Implements ISettings.SaveSettings
         If poNode IsNot Nothing Then
             For Each loNode As Xml.XmlNode In poNode.SelectNodes("descendant-or-self::MarketFilter")
-                poNode.RemoveChild(loNode)
+                If loNode IsNot poNode Then loNode.ParentNode.RemoveChild(loNode)
             Next
 
             ' A single fresh MarketFilter element holds the current state.
