@@ -295,12 +295,7 @@ Namespace Portfolio.Config
             Dim blnret As Boolean = False
             Try
                 blnret = moViews.Remove(item)
-                If blnret AndAlso item IsNot Nothing Then
-                    Dim ov As ViewConfig = Nothing
-                    If mdicViews.TryGetValue(item.ObjectId, ov) AndAlso ov Is item Then
-                        mdicViews.Remove(item.ObjectId)
-                    End If
-                End If
+                If blnret Then ForgetView(item)
                 ' The list is never left empty: removing the last view adds a "(view name)"
                 ' placeholder. The change callback runs even when the item was not found.
                 If moViews.Count = 0 Then
@@ -354,10 +349,7 @@ Namespace Portfolio.Config
                 Try
                     Dim ov As ViewConfig = moViews(index)
                     moViews(index) = value
-                    Dim dv As ViewConfig = Nothing
-                    If ov IsNot Nothing AndAlso mdicViews.TryGetValue(ov.ObjectId, dv) AndAlso dv Is ov Then
-                        mdicViews.Remove(ov.ObjectId)
-                    End If
+                    ForgetView(ov)
                     If value IsNot Nothing Then
                         mdicViews(value.ObjectId) = value
                     End If
@@ -371,8 +363,7 @@ Namespace Portfolio.Config
             Try
                 Dim ov As ViewConfig = moViews(index)
                 moViews.RemoveAt(index)
-                Dim dv As ViewConfig = Nothing
-                If ov IsNot Nothing AndAlso mdicViews.TryGetValue(ov.ObjectId, dv) AndAlso dv Is ov Then mdicViews.Remove(ov.ObjectId)
+                ForgetView(ov)
                 ' Same placeholder rule as Remove, but no configuration-changed callback is raised
                 ' here.
                 If moViews.Count = 0 Then
@@ -381,6 +372,15 @@ Namespace Portfolio.Config
             Catch ex As Exception
                 TraceException(TraceLevel.Error, ex, "", "")
             End Try
+        End Sub
+
+        ''' <summary>
+        ''' Takes a view that left the list out of the id dictionary, unless another view now
+        ''' stands under its id.
+        ''' </summary>
+        Private Sub ForgetView(poView As ViewConfig)
+            Dim loStored As ViewConfig = Nothing
+            If poView IsNot Nothing AndAlso mdicViews.TryGetValue(poView.ObjectId, loStored) AndAlso loStored Is poView Then mdicViews.Remove(poView.ObjectId)
         End Sub
 
         Public Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
