@@ -491,8 +491,7 @@ Public Class DropDownCheckBox
             Throw New ApplicationException("**** NOT ON GUI THREAD. ****")
         Else
             Try
-                Dim loItem As DropDownItem = Nothing
-                If Me.moItems.Contains(Key) Then loItem = CType(moItems.Item(Key), DropDownItem)
+                Dim loItem As DropDownItem = moItems.Item(Key)
                 Me.moItems.Remove(Key)
                 If loItem IsNot Nothing Then
                     RemoveHandler loItem.ItemSelected, AddressOf OnItemSelected
