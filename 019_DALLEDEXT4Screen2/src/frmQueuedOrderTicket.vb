@@ -104,6 +104,7 @@ Public Class frmQueuedOrderTicket
 
         Catch ex As Exception
             Trace.WriteLine("frmQueuedOrderTicket::ReviseOrder Error: " & ex.ToString, "Error")
+            ResumeLayout()
         End Try
     End Sub
 
@@ -130,6 +131,7 @@ Public Class frmQueuedOrderTicket
 
         Catch ex As Exception
             Trace.WriteLine("frmQueuedOrderTicket::BustManualFills Error: " & ex.ToString, "Error")
+            ResumeLayout()
         End Try
     End Sub
 
