@@ -2,6 +2,7 @@ Public Class frmShareChart
     Private sShareID As String = ""
     Private sLink As String = ""
     Private moDetails As ShareChartArgs
+    Private moCopyTip As ToolTip
     Public ReadOnly Property Details As ShareChartArgs
         Get
             Return moDetails
@@ -76,12 +77,18 @@ Public Class frmShareChart
     ''' </summary>
     Private Sub frmShareChart_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         UpdateShareDetails()
+        If Not moCopyTip Is Nothing Then
+            moCopyTip.Dispose()
+            moCopyTip = Nothing
+        End If
     End Sub
 
     Private Sub bbCopy_Click(sender As Object, e As EventArgs) Handles bbCopy.Click
+        If String.IsNullOrEmpty(txtLink.Text) Then Exit Sub
         Clipboard.SetText(txtLink.Text)
 
-        Dim oToolTip As ToolTip = New APIPlus.BetterTip
+        If moCopyTip Is Nothing Then moCopyTip = New APIPlus.BetterTip
+        Dim oToolTip As ToolTip = moCopyTip
         oToolTip.ShowAlways = False
         oToolTip.UseFading = True
         oToolTip.UseAnimation = True
