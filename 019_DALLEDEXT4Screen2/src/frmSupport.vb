@@ -322,8 +322,9 @@ Public Class frmSupport
         Catch ex As Exception
             TraceException(TraceLevel.Error, ex, "", "")
         Finally
-            ' The cursor is restored even when a gather throws.
+            ' The cursor and the Gather button are restored even when a gather throws.
             Me.Cursor = prevCursor
+            bbGather.Enabled = True
         End Try
     End Sub
 

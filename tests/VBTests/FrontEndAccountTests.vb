@@ -271,6 +271,23 @@ Public Class FrontEndAccountTests
         FrontEndSession.OnUi(Sub() loForm.Close())
     End Sub
 
+    ''' <summary>
+    ''' Gather is on again after the picked action fails (here Explorer, which opens the RTD
+    ''' folder, can't be started), so the user can gather again.
+    ''' </summary>
+    <Fact>
+    Public Sub Support_GatherIsOnAgainAfterAFailedAction()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim loForm As Form = OpenWindow("frmSupport", Sub() loCore.Forms.NewWindow(New WindowStartupParams(T4ClientWindow.Support), True))
+        Dim loGather As Control = Find(Of Control)(loForm, "bbGather")
+        FrontEndSession.OnUi(Sub()
+                                 Find(Of ComboBox)(loForm, "cboSupport").SelectedItem = "Open RTD Folder"
+                                 Raise(loGather, "OnClick", EventArgs.Empty)
+                             End Sub)
+        Assert.True(FrontEndSession.OnUi(Function() loGather.Enabled), "Gather off")
+        FrontEndSession.OnUi(Sub() loForm.Close())
+    End Sub
+
     ''' <summary>File > Properties opens the main properties with the groups of the program's settings.</summary>
     <Fact>
     Public Sub Properties_ListsTheGroupsOfTheSettings()
