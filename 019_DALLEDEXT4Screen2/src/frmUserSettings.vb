@@ -41,6 +41,7 @@ Public Class frmUserSettings
 
 
             enumUserSettingsMode = UserSettingsType.Undefined
+            mblnAccepted = False
 
             TopMost = True
 
@@ -55,8 +56,8 @@ Public Class frmUserSettings
 
             txtPrimary.Text = strPrimaryName
             txtSecondary.Text = strSecondaryName
-            ' Setting this text fires TextChanged, which disables OK when the name is blank. The
-            ' enable below must stay after this line.
+            ' Setting this text fires TextChanged, which disables OK when the local save choice is
+            ' checked and the name is blank. The enable below must stay after this line.
             txtLocalFile.Text = strLocalName
 
             ' Default the OK button - otherwise, this button is disabled
@@ -347,7 +348,7 @@ Public Class frmUserSettings
 
     Private Sub txtLocalFile_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtLocalFile.TextChanged
 
-        If Trim(txtLocalFile.Text) = "" Then
+        If brbLocalFileSave.Checked AndAlso Trim(txtLocalFile.Text) = "" Then
             bbOK.Enabled = False
         Else
             bbOK.Enabled = True

@@ -288,6 +288,27 @@ Public Class FrontEndAccountTests
         FrontEndSession.OnUi(Sub() loForm.Close())
     End Sub
 
+    ''' <summary>
+    ''' With a server slot picked, clearing the local file name leaves OK on: only the local save
+    ''' choice needs a name.
+    ''' </summary>
+    <Fact>
+    Public Sub UserSettings_AClearedFileNameLeavesOKOnForAServerSlot()
+        Dim loCore As Core = FrontEndSession.Core
+        Dim lbOK As Boolean = False
+        FrontEndSession.OnUi(Sub()
+                                 OnDialog("frmUserSettings", Sub(f)
+                                                                 CType(f.Controls.Find("brbPrimary", True)(0), RadioButton).Checked = True
+                                                                 f.Controls.Find("txtLocalFile", True)(0).Text = "Desk"
+                                                                 f.Controls.Find("txtLocalFile", True)(0).Text = ""
+                                                                 lbOK = f.Controls.Find("bbOK", True)(0).Enabled
+                                                                 Raise(f.Controls.Find("bbCancel", True)(0), "OnClick", EventArgs.Empty)
+                                                             End Sub)
+                                 loCore.SaveUserSettings(loCore.Forms.MainForm)
+                             End Sub)
+        Assert.True(lbOK, "OK off for Primary")
+    End Sub
+
     ''' <summary>File > Properties opens the main properties with the groups of the program's settings.</summary>
     <Fact>
     Public Sub Properties_ListsTheGroupsOfTheSettings()
