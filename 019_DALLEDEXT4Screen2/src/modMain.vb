@@ -164,8 +164,11 @@ Module modMain
             myRequest.ContentLength = data.Length
             myRequest.ContentType = "application/x-www-form-urlencoded"
             Dim newStream As System.IO.Stream = myRequest.GetRequestStream
-            newStream.Write(data, 0, data.Length)
-            newStream.Close()
+            Try
+                newStream.Write(data, 0, data.Length)
+            Finally
+                newStream.Close()
+            End Try
 
             ' The response is fetched only to complete the request, and its body is ignored. A
             ' non-success status throws and is traced below.
