@@ -116,11 +116,11 @@ Public Module modOptions
     Public Function CountWeekendDays(ByVal oStartDate As DateTime, ByVal oEndDate As DateTime) As Integer
         Dim iRetVal As Integer = 0
         Try
-            ' The result is the sum of two Weekday DateDiff counts, one with the week starting
+            ' The result is the sum of two WeekOfYear DateDiff counts, one with the week starting
             ' Saturday and one with it starting Sunday. It is negative when the end date is before
             ' the start date, and 0 if either call throws.
-            Dim iCountWedesdaystoSunday As Nullable(Of Long) = DateDiff(DateInterval.Weekday, oStartDate, oEndDate, FirstDayOfWeek.Saturday, FirstWeekOfYear.Jan1)
-            Dim iCountSundaystoWednesday As Nullable(Of Long) = DateDiff(DateInterval.Weekday, oStartDate, oEndDate, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
+            Dim iCountWedesdaystoSunday As Nullable(Of Long) = DateDiff(DateInterval.WeekOfYear, oStartDate, oEndDate, FirstDayOfWeek.Saturday, FirstWeekOfYear.Jan1)
+            Dim iCountSundaystoWednesday As Nullable(Of Long) = DateDiff(DateInterval.WeekOfYear, oStartDate, oEndDate, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
             If iCountSundaystoWednesday.HasValue AndAlso iCountWedesdaystoSunday.HasValue Then iRetVal = iCountSundaystoWednesday.Value + iCountWedesdaystoSunday.Value
         Catch ex As Exception
             TraceException(TraceLevel.Error, ex)
@@ -247,7 +247,7 @@ Public Module modOptions
             ' settlement and trade are only read when there is no static price. A null market
             ' always ends with Nothing.
             If pricescope = FuturesPriceCalculationScopeType.FuturePrice AndAlso _
-            mdepth.Market.UserStaticPrice.HasValue Then
+            Not mdepth Is Nothing AndAlso mdepth.Market.UserStaticPrice.HasValue Then
                 atmcash = Price.ToCash(market, mdepth.Market.UserStaticPrice)
             End If
             If Not atmcash.HasValue Then atmcash = modOptions.GetAtTheMoneyCash(market, mdepth, msettle, mtrade, pricemethod)
