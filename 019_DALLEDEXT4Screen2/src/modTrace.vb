@@ -242,10 +242,13 @@ Module modTrace
             loWebRequest.ContentType = "application/x-www-form-urlencoded"
             'Get the request stream.
             Dim loRequestStream As Stream = loWebRequest.GetRequestStream()
-            'Write data to the request stream.
-            loRequestStream.Write(lsBody, 0, lsBody.Length)
-            'Close the Stream object.
-            loRequestStream.Close()
+            Try
+                'Write data to the request stream.
+                loRequestStream.Write(lsBody, 0, lsBody.Length)
+            Finally
+                'Close the Stream object.
+                loRequestStream.Close()
+            End Try
             ' Get response from the Web server.
             Dim loWebResponse As WebResponse = loWebRequest.GetResponse()
             ' Close response and free resources
