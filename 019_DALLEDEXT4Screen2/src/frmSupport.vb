@@ -317,8 +317,6 @@ Public Class frmSupport
                         System.Diagnostics.Process.Start("Explorer.exe", GlobalCore.Host.GetDataPath().Substring(0, GlobalCore.Host.GetDataPath().LastIndexOf("\")) & "\RTD")
                 End Select
             End If
-
-            bbGather.Enabled = True
         Catch ex As Exception
             TraceException(TraceLevel.Error, ex, "", "")
         Finally
