@@ -241,11 +241,11 @@ Friend Class frmChart
         ' The tab gets a function that reads the chart's current API market on demand. It
         ' returns Nothing when the active chart market is not an API market.
         CT.Init(moContractPosition, Function()
-                                      Dim loFoo As Market = Nothing
+                                      Dim loMarket As Market = Nothing
                                       If TypeOf Chart.ActiveMarket Is T4Controls.Chart.Markets.IAPIMarket Then
-                                        loFoo = CType(Chart.ActiveMarket, T4Controls.Chart.Markets.IAPIMarket).ActiveMarket
+                                        loMarket = CType(Chart.ActiveMarket, T4Controls.Chart.Markets.IAPIMarket).ActiveMarket
                                       End If
-                                      Return loFoo
+                                      Return loMarket
                                     End Function)
 
         ' Spreads show the contract and add the Chart and iTrade menus. Other types get a
@@ -522,16 +522,16 @@ Friend Class frmChart
 
           End If
           For liLoop As Integer = liIndex To lrListOrders.Count - 1
-            Dim liFoo As PriceOrder = lrListOrders(liLoop)
+            Dim loPriceOrder As PriceOrder = lrListOrders(liLoop)
 
-            Dim loAction As OrderReviseAction = loRevise.Add(liFoo.Order)
+            Dim loAction As OrderReviseAction = loRevise.Add(loPriceOrder.Order)
             ' Only orders that already carry a trail price get a new one, worked out from the
             ' new price and the order's side and price type.
             If loAction.Order.TrailPrice IsNot Nothing Then
               loAction.TrailPrice = GetTrailingPrice(moContractPosition.Market, loAction.Order.BuySell, loAction.Order.PriceType, e.NewPrice)
             End If
 
-            Select Case liFoo.Order.PriceType
+            Select Case loPriceOrder.Order.PriceType
               Case PriceType.StopLimit
                 'y + (x - y)
                 'x - y
