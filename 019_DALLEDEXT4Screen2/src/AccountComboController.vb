@@ -575,7 +575,7 @@ Public Class AccountComboController
                 ' The combo is rebuilt only when the display or search setting differs from the
                 ' last one seen. The first notification always rebuilds, because both start as
                 ' Undefined/0. The current item is passed so the selection is kept.
-                If meAccountDisplay <> DefaultSettings.AccountDisplayType.Undefined AndAlso meAccountDisplay = GlobalCore.Settings.GlobalSettings.AccountDisplay AndAlso meAccountSearch <> 0 AndAlso meAccountSearch = GlobalCore.Settings.GlobalSettings.AccountSearch Then
+                If meAccountDisplay <> DefaultSettings.AccountDisplayType.Undefined AndAlso meAccountDisplay = GlobalCore.Settings.GlobalSettings.AccountDisplay AndAlso meAccountSearch <> DefaultSettings.AccountSearchType.Undefined AndAlso meAccountSearch = GlobalCore.Settings.GlobalSettings.AccountSearch Then
 
                 Else
                     meAccountDisplay = GlobalCore.Settings.GlobalSettings.AccountDisplay

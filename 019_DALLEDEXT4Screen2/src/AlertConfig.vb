@@ -168,7 +168,7 @@ Public Class AlertConfig
           End Try
 
           ' Fall back to the Default.ini sound settings
-          If meAlertViewType <> 0 Then
+          If meAlertViewType <> AlertViewType.Undefined Then
             Dim strDefaultFilePath As String = meAlertViewType.ToString()
             Dim strFilePath As String = GetAttribute(poNode, "FilePath", strDefaultFilePath)
 

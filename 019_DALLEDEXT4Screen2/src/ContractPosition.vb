@@ -75,8 +75,8 @@ Public Class ContractPosition
   Private msAttemptMarketDetail As String
   Private msAttemptExpiryMonth As String
   'used to store the attempted Depth Buffer and Levels to subscribe
-  Private menDepthLevels As DepthLevels = 0
-  Private menDepthBufferOverride As DepthBuffer = 0
+  Private menDepthLevels As DepthLevels = DepthLevels.None
+  Private menDepthBufferOverride As DepthBuffer = DepthBuffer.None
   Private mbSubscribeMBO As Boolean = False
   'Determines if we need to get first market when markets first complete
   Private mblnGetFirst As Boolean
@@ -375,10 +375,10 @@ Public Class ContractPosition
     menDepthLevels = penDepthLevels
     menDepthBufferOverride = penDepthBuffer
 
-    If moMarket Is Nothing = False AndAlso menDepthLevels <> 0 Then
+    If moMarket Is Nothing = False AndAlso menDepthLevels <> DepthLevels.None Then
       Dim lnDepthBuffer As DepthBuffer = GlobalCore.Settings.ContractSettings.DepthBuffer
       'Check if we have an override supplied (we do in RElated Markets with Tom Spreads)
-      If menDepthBufferOverride <> 0 Then lnDepthBuffer = menDepthBufferOverride
+      If menDepthBufferOverride <> DepthBuffer.None Then lnDepthBuffer = menDepthBufferOverride
 
       moMarket.DepthSubscribe(lnDepthBuffer, menDepthLevels)
     End If
@@ -493,10 +493,10 @@ Public Class ContractPosition
           moTradeVolume = poMarket.CreateTradeVolume()
 
           'Subscribe to the default buffer and custom levels view
-          If menDepthLevels <> 0 Then
+          If menDepthLevels <> DepthLevels.None Then
             Dim lnDepthBuffer As DepthBuffer = GlobalCore.Settings.ContractSettings.DepthBuffer
             'Check if we have an override supplied (we do in RElated Markets with Tom Spreads)
-            If menDepthBufferOverride <> 0 Then lnDepthBuffer = menDepthBufferOverride
+            If menDepthBufferOverride <> DepthBuffer.None Then lnDepthBuffer = menDepthBufferOverride
 
             moMarket.DepthSubscribe(lnDepthBuffer, menDepthLevels)
             ' MBO is only turned on again here if an earlier DepthSubscribe asked for it and the
@@ -670,9 +670,9 @@ Public Class ContractPosition
   Private Sub moMarket_MarketCheckSubscription(ByVal poMarket As APIPlus.Market, ByRef penDepthBuffer As DepthBuffer, ByRef penDepthLevels As DepthLevels) Handles moMarket.MarketCheckSubscription
     Dim lnDepthBuffer As DepthBuffer = GlobalCore.Settings.ContractSettings.DepthBuffer
     'Check if we have an override supplied (we do in RElated Markets with Tom Spreads)
-    If menDepthBufferOverride <> 0 Then lnDepthBuffer = menDepthBufferOverride
+    If menDepthBufferOverride <> DepthBuffer.None Then lnDepthBuffer = menDepthBufferOverride
 
-    If menDepthLevels <> 0 Then
+    If menDepthLevels <> DepthLevels.None Then
       penDepthBuffer = moMarket.DepthSubscribeAtLeast(lnDepthBuffer, penDepthBuffer)
       penDepthLevels = moMarket.DepthSubscribeAtLeast(menDepthLevels, penDepthLevels)
     End If
@@ -739,7 +739,7 @@ Public Class ContractPosition
 
             Dim lnDepthBuffer As DepthBuffer = GlobalCore.Settings.ContractSettings.DepthBuffer
             'Check if we have an override supplied (we do in RElated Markets with Tom Spreads)
-            If menDepthBufferOverride <> 0 Then lnDepthBuffer = menDepthBufferOverride
+            If menDepthBufferOverride <> DepthBuffer.None Then lnDepthBuffer = menDepthBufferOverride
 
             'Need to update the subscription since it changed
             moMarket.DepthSubscribe(lnDepthBuffer, menDepthLevels)

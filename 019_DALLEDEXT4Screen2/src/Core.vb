@@ -408,9 +408,9 @@ Partial Public Class Core
     Try
       Dim lsBuySell As String = ""
       Dim lsVolume As String = ""
-      ' A zero side and a non-positive volume are left blank. With both blank the message is "RFQ
+      ' An undefined side and a non-positive volume are left blank. With both blank the message is "RFQ
       ' desc:  ".
-      If penBuySell <> 0 Then
+      If penBuySell <> BuySell.Undefined Then
         lsBuySell = penBuySell.ToString()
       End If
       If piVolume > 0 Then

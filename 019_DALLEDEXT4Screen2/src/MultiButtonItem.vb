@@ -250,10 +250,10 @@ Public Class MultiButtonItem
         meSpecialButton = SpecialButtonType.None
         moTag = poTag
         meCheckMode = peCheckmode
-        ' Text and special buttons set both image fields to 0, the same value the image
+        ' Text and special buttons set both image fields to None, the same value the image
         ' constructor uses as the default for peImageChecked.
-        meImage = 0
-        meImageChecked = 0
+        meImage = PngResource.None
+        meImageChecked = PngResource.None
         meScaleMode = peScaleMode
         ' Only this constructor takes Bold; the other two leave it False.
         mblnBold = pblnBold
@@ -270,15 +270,15 @@ Public Class MultiButtonItem
         meSpecialButton = peSpecialButton
         moTag = poTag
         meCheckMode = peCheckmode
-        meImage = 0
-        meImageChecked = 0
+        meImage = PngResource.None
+        meImageChecked = PngResource.None
         meScaleMode = peScaleMode
         mstrName = pstrName
         mblnSpinner = pblnSpinner
         mblnRotateText = pblnRotateText
     End Sub
 
-    Public Sub New(ByVal poParent As MultiButton, ByVal pstrName As String, ByVal poRect As RectangleF, ByVal peImage As PngResource, Optional ByVal peImageChecked As PngResource = 0, Optional ByVal poTag As Object = Nothing, Optional ByVal peCheckmode As CheckModeType = CheckModeType.Undefined, Optional ByVal peScaleMode As ScaleModeType = ScaleModeType.Both, Optional ByVal pblnSpinner As Boolean = False, Optional ByVal pblnRotateText As Boolean = False, Optional ByVal peDynamicImageMode As DynamicImageMode = Nothing)
+    Public Sub New(ByVal poParent As MultiButton, ByVal pstrName As String, ByVal poRect As RectangleF, ByVal peImage As PngResource, Optional ByVal peImageChecked As PngResource = PngResource.None, Optional ByVal poTag As Object = Nothing, Optional ByVal peCheckmode As CheckModeType = CheckModeType.Undefined, Optional ByVal peScaleMode As ScaleModeType = ScaleModeType.Both, Optional ByVal pblnSpinner As Boolean = False, Optional ByVal pblnRotateText As Boolean = False, Optional ByVal peDynamicImageMode As DynamicImageMode = Nothing)
         moParent = poParent
         mstrText = ""
         moRectangle = poRect

@@ -78,7 +78,7 @@ Public Class WindowSplitButton2
         DropDownItems.Clear()
         For Each leWindow As T4ClientWindow In [Enum].GetValues(GetType(T4ClientWindow))
             ' Single window kinds only (not the menu flags nor the combinations).
-            If leWindow <= 0 OrElse (CLng(leWindow) And (CLng(leWindow) - 1)) <> 0 OrElse (leWindow And ClientWindows.AllWindows) <> leWindow Then Continue For
+            If leWindow <= T4ClientWindow.Undefined OrElse (CLng(leWindow) And (CLng(leWindow) - 1)) <> 0 OrElse (leWindow And ClientWindows.AllWindows) <> leWindow Then Continue For
             If (meWindows And leWindow) <> leWindow Then Continue For
             If DropDownItems.ContainsKey(leWindow.ToString) Then Continue For
             Dim loItem As New ToolStripMenuItem(GetResourceString(GetType(WindowSplitButton2), GetEnumDescription(leWindow.ToString))) With {

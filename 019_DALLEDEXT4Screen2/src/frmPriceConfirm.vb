@@ -58,7 +58,7 @@ Public Class frmPriceConfirm
     End Sub
 
     Private moMarket As APIPlus.Market
-    Private meBuySell As BuySell = 0
+    Private meBuySell As BuySell = BuySell.Undefined
     ''' <summary>
     ''' Screen coordinates of the price cell the ladder opens over. After Display it is at least
     ''' 20 px tall, and that height sets each row's height.
