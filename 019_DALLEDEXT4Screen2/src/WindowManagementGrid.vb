@@ -280,7 +280,7 @@ Public Class WindowManagementGrid
 
                     Dim lDesc As String = DirectCast(e.GroupRow.Item(SWColDataIndex.WindowDescription), String)
                     Using loBrush As New SolidBrush(e.Style.ForeColor)
-                        e.Graphics.DrawString(String.Format("{0}", lDesc), e.GraphicsCache.GetFont(e.Style, Me.DefaultFont), loBrush, e.GroupTextRect.X, CInt(e.GroupTextRect.Y), loSF)
+                        e.Graphics.DrawString(String.Format("{0}", lDesc), e.GraphicsCache.GetFont(e.Style, Me.DefaultFont), loBrush, e.GroupTextRect.X, e.GroupTextRect.Y, loSF)
                     End Using
 
                 Catch ex As Exception
