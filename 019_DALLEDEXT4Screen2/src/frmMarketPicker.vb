@@ -87,7 +87,7 @@ Partial Public Class frmMarketPicker
                     Dim loTreeX As TreeNode = DirectCast(x, TreeNode)
                     Dim loTreeY As TreeNode = DirectCast(y, TreeNode)
 
-                    lintCompare = loTreeX.Text.ToString.CompareTo(loTreeY.Text.ToString)
+                    lintCompare = loTreeX.Text.CompareTo(loTreeY.Text)
                 End If
             End If
 
