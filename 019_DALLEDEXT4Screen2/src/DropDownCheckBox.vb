@@ -297,13 +297,13 @@ Public Class DropDownCheckBox
 
     Default Public ReadOnly Property Item(ByVal Index As Integer) As DropDownItem
         Get
-            Return CType(moItems.Item(Index), DropDownItem)
+            Return moItems.Item(Index)
         End Get
     End Property
 
     Default Public ReadOnly Property Item(ByVal Key As String) As DropDownItem
         Get
-            Return CType(moItems.Item(Key), DropDownItem)
+            Return moItems.Item(Key)
         End Get
     End Property
 

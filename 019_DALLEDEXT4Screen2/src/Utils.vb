@@ -179,7 +179,7 @@ Public Class OrderSRAction
     Public ReadOnly Property OrderLink() As OrderLink
         Get
             ' A new order reports 0 as its link.
-            If moSubmit IsNot Nothing Then Return 0 Else Return CType(moRevise.Order.OrderLink, OrderLink)
+            If moSubmit IsNot Nothing Then Return 0 Else Return moRevise.Order.OrderLink
         End Get
     End Property
 

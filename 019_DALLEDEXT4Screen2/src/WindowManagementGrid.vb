@@ -794,7 +794,7 @@ Public Class WindowManagementGrid
         ' SettingType is a bit mask, so Display is tested with And. A Display change combined with
         ' other flags still updates the fonts.
         If (SettingType And Settings.DefaultSettings.SettingType.Display) = Settings.DefaultSettings.SettingType.Display Then
-            Dim loFont As New Font(Me.ddTabs.Font.FontFamily, Settings.SharedSettingsHost.Instance.DisplaySettings.Styles.TabDisplay.FontSize, CType(Settings.SharedSettingsHost.Instance.DisplaySettings.Styles.TabDisplay.FontStyle, System.Drawing.FontStyle))
+            Dim loFont As New Font(Me.ddTabs.Font.FontFamily, Settings.SharedSettingsHost.Instance.DisplaySettings.Styles.TabDisplay.FontSize, Settings.SharedSettingsHost.Instance.DisplaySettings.Styles.TabDisplay.FontStyle)
             Me.ddTabs.Font = loFont
             Me.bbAdd.Font = loFont
         End If

@@ -456,7 +456,7 @@ Friend Class frmChart
                                     False, _
                                     T4CustomToolTip.MarketToolTipsViewType.Chart, _
                                     Me.Chart.ChartControl.Font, _
-                                    heTradeConfirm, CBool(e.Side = BuySell.Sell))
+                                    heTradeConfirm, e.Side = BuySell.Sell)
 
       Else
         GlobalCore.NewOrderDialog(loSubmit, False)

@@ -171,7 +171,7 @@ Partial Friend Class frmOrderDetails
                 tsbExcel.ImageResource = PngResource.ExcelBlue_png
 
                 'The following code will prevent visual artifacts happening when scrolling.
-                tsTools.Renderer = DirectCast(APIPlus.StandardRenderer.DefaultRenderer(), ToolStripRenderer)
+                tsTools.Renderer = APIPlus.StandardRenderer.DefaultRenderer()
 
                 ' This runs after both grids have their columns and the tabs exist.
                 Call .LoadSettings(poCore.OrderDetailsSettings)

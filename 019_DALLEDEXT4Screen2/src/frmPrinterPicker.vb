@@ -80,8 +80,8 @@ Public Class frmPrinterPicker
     End Sub
 
     Protected Sub InitializeScreenText()
-        Me.bbOK.Text = CType(ResourceManager.GetResourceString(Me.GetType(), "OK"), String)
-        Me.bbCancel.Text = CType(ResourceManager.GetResourceString(Me.GetType(), "Cancel"), String)
+        Me.bbOK.Text = ResourceManager.GetResourceString(Me.GetType(), "OK")
+        Me.bbCancel.Text = ResourceManager.GetResourceString(Me.GetType(), "Cancel")
     End Sub
 
 End Class
