@@ -178,8 +178,8 @@ Public Class OrderSRAction
 
     Public ReadOnly Property OrderLink() As OrderLink
         Get
-            ' A new order reports 0 as its link.
-            If moSubmit IsNot Nothing Then Return 0 Else Return moRevise.Order.OrderLink
+            ' A new order reports None as its link.
+            If moSubmit IsNot Nothing Then Return OrderLink.None Else Return moRevise.Order.OrderLink
         End Get
     End Property
 
