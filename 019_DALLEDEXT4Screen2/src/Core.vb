@@ -125,7 +125,7 @@ Partial Public Class Core
                 Case cstrORDERTICKET
                   ' Invoke runs the order ticket load on the main form's thread and blocks until
                   ' it returns.
-                  CType(Forms.MainForm, Control).Invoke(New APIPlus.ISettings.LoadSettingsDelgate(AddressOf moOrderTicketControler.LoadSettings), loChildNode)
+                  Forms.MainForm.Invoke(New APIPlus.ISettings.LoadSettingsDelgate(AddressOf moOrderTicketControler.LoadSettings), loChildNode)
                 Case cstrOCOORDERTICKET
                   ' Kept until the end; the OCO ticket is initialised after the forms are shown,
                   ' with Nothing when the node is absent.

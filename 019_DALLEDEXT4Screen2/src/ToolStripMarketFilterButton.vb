@@ -15,8 +15,7 @@ Public Class ToolStripMarketFilterButton
         ' Enum descriptions are localised through the StrategyType resources.
         loContext.Localize = Function(s As String) ResourceManager.GetResourceString(GetType(DALLEDEX.StrategyType), s)
 
-        For Each lnStrategyType In CType([Enum].GetValues(GetType(DALLEDEX.StrategyType)), DALLEDEX.StrategyType()).Distinct()
-            Dim lenStrategyType As DALLEDEX.StrategyType = DirectCast(lnStrategyType, DALLEDEX.StrategyType)
+        For Each lenStrategyType As DALLEDEX.StrategyType In CType([Enum].GetValues(GetType(DALLEDEX.StrategyType)), DALLEDEX.StrategyType()).Distinct()
             Dim lbAddToList = True
             Dim lsBaseKey As String = ""
             Dim lbChecked = False
