@@ -87,7 +87,7 @@ Public Class HotKeyController
         If moForm Is Nothing OrElse moForm.Width <= 0 OrElse moForm.Height <= 0 Then Return False
         Try
             ' Taken from the screen, as File > Print Screen does: Mono's DrawToBitmap clips to the window's own
-            ' bounds and so drew nothing of a window away from the screen's corner.
+            ' bounds and so draws nothing of a window away from the screen's corner.
             CopyScreenToClipboard(moForm.Bounds)
             Return True
         Catch ex As Exception
