@@ -574,7 +574,7 @@ Partial Public Class Core
 
     ''' <summary>Closes every window but the main one before another workspace is loaded.</summary>
     Private Sub CloseWindows()
-        For Each loForm As frmCore In New ArrayList(CType(moForms, ICollection)).ToArray()
+        For Each loForm As frmCore In New ArrayList(moForms).ToArray()
             If loForm IsNot moForms.MainForm Then loForm.Close()
         Next
     End Sub
@@ -656,7 +656,7 @@ Partial Public Class Core
             loRoot.AppendChild(loMain)
         End If
         ' Bottom of the stack first, so the restore activates the top window last.
-        Dim loForms As Object() = New ArrayList(CType(moForms, ICollection)).ToArray()
+        Dim loForms As Object() = New ArrayList(moForms).ToArray()
         For liIndex As Integer = loForms.Length - 1 To 0 Step -1
             Dim loForm As frmCore = TryCast(loForms(liIndex), frmCore)
             If loForm Is Nothing OrElse loForm.IsDisposed OrElse loForm Is moForms.MainForm Then Continue For
