@@ -21,7 +21,7 @@ Namespace OptionSheet.CellItems
         Private moPosition As Position
         Private moStrikeGroup As ContractExpiryStrike
         Private moStrikeMarket As Market
-        Private menCallPut As OptionsMath.CallPutType = 0
+        Private menCallPut As OptionsMath.CallPutType = OptionsMath.CallPutType.Undefined
         Private mbIsDisposed As Boolean = False
 
         Public Sub New(ByVal grid As T4Grid.T4Grid, ByVal poAccount As Account, ByVal poDynamicDataHandler As DynamicDataHandler, ByVal poStrike As ContractExpiryStrike, ByVal penCallPut As OptionsMath.CallPutType, ByVal penDisplay As modOptions.OptionSheetCellItemDisplayType, ByVal piRow As Integer, ByVal piCol As Integer)

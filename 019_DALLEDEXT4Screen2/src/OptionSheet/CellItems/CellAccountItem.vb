@@ -23,7 +23,7 @@ Namespace OptionSheet.CellItems
         Private moPosition As Position
         Private moStrikeGroup As ContractExpiryStrike
         Private moStrikeMarket As Market
-        Private menCallPut As OptionsMath.CallPutType = 0
+        Private menCallPut As OptionsMath.CallPutType = OptionsMath.CallPutType.Undefined
         Private moConfig As OptionSheet.Config.SheetConfig
         Private mbIsDisposed As Boolean = False
         Private mblnAtTheMoney As Boolean = False

@@ -69,7 +69,7 @@ Namespace OptionSheet.CellItems
         ''' <summary>Market data cells show no model output.</summary>
         Public ReadOnly Property ModelDisplay() As ModelOutputType
             Get
-                Return CType(0, ModelOutputType)
+                Return ModelOutputType.Undefined
             End Get
         End Property
 

@@ -66,7 +66,7 @@ Namespace OptionSheet.CellItems
 
                 ' A call/put value of 0 leaves the label empty; any value other than 0 or Call_
                 ' gets the "P" resource text.
-                If Me.meCallPut = 0 Then
+                If Me.meCallPut = DALLEDEX.OptionsMath.CallPutType.Undefined Then
 
                 ElseIf Me.meCallPut = DALLEDEX.OptionsMath.CallPutType.Call_ Then
                     msCallPutText = ResourceManager.GetResourceString(Me.GetType, "C")

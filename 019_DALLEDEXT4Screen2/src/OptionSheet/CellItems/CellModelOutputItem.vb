@@ -18,12 +18,12 @@ Namespace OptionSheet.CellItems
 
 #Region " Private Members "
         Private menDisplay As OptionSheetCellItemDisplayType = OptionSheetCellItemDisplayType.Undefined
-        Private menModelOutput As ModelOutputType = CType(0, ModelOutputType)
+        Private menModelOutput As ModelOutputType = ModelOutputType.Undefined
         Private msTag As String
         Private moStrikeGroup As ContractExpiryStrike
         Private moStrikeMarket As APIPlus.Market
         Private moDynamicDataHandler As DynamicDataHandler
-        Private menCallPut As CallPutType = CType(0, CallPutType)
+        Private menCallPut As CallPutType = CallPutType.Undefined
         Private moConfig As Config.SheetConfig
         Private mbIsDisposed As Boolean = False
         Private mstrDisplayText As String = ""
@@ -86,7 +86,7 @@ Namespace OptionSheet.CellItems
             MyBase.New(grid, piRow, piCol)
             ' For the non-model display types. The model output is left at its zero value, and
             ' only menDisplay drives the text.
-            Init(poDynamicDataHandler, poStrikeGroup, penCallPut, poConfig, penDisplay, CType(0, ModelOutputType), pbDisplayInCash, False)
+            Init(poDynamicDataHandler, poStrikeGroup, penCallPut, poConfig, penDisplay, ModelOutputType.Undefined, pbDisplayInCash, False)
         End Sub
 #End Region ' Constructors
 #Region " IDisposable Members "
