@@ -148,7 +148,7 @@ Partial Public Class OptionBoardGrid2
                 RemoveHandler moUnderlyingFutureMarket.MarketCheckSubscription, AddressOf moUnderlyingFutureMarket_MarketCheckSubscription
                 RemoveHandler moUnderlyingFutureMarket.MarketDepthUpdate, AddressOf moUnderlyingFutureMarket_MarketDepthUpdate
                 RemoveHandler moUnderlyingFutureMarket.MarketDetails, AddressOf moUnderlyingFutureMarket_MarketDetails
-                moUnderlyingFutureMarket.DepthSubscribe(CType(0, DepthBuffer), CType(1, DepthLevels))
+                moUnderlyingFutureMarket.DepthSubscribe(DepthBuffer.None, DepthLevels.Level1)
                 moUnderlyingFutureMarket = Nothing
             End If
             Dim lExpiry As ContractExpiry = moContract.Expiries(expirydate)
@@ -159,7 +159,7 @@ Partial Public Class OptionBoardGrid2
                     AddHandler moUnderlyingFutureMarket.MarketCheckSubscription, AddressOf moUnderlyingFutureMarket_MarketCheckSubscription
                     AddHandler moUnderlyingFutureMarket.MarketDetails, AddressOf moUnderlyingFutureMarket_MarketDetails
                     AddHandler moUnderlyingFutureMarket.MarketDepthUpdate, AddressOf moUnderlyingFutureMarket_MarketDepthUpdate
-                    moUnderlyingFutureMarket.DepthSubscribe(CType(3, DepthBuffer), CType(1, DepthLevels))
+                    moUnderlyingFutureMarket.DepthSubscribe(CType(3, DepthBuffer), DepthLevels.Level1)
                     ' The current snapshot is pushed at once, so the summary fills without waiting
                     ' for the next market event.
                     OnUnderlyingFutureMarketDepthUpdate(loMarket.Display.Description(True), loMarket.GetDepth(), loMarket.GetTrade())
@@ -238,7 +238,7 @@ Partial Public Class OptionBoardGrid2
     Private Sub moUnderlyingFutureMarket_MarketCheckSubscription(ByVal poMarket As Market, ByRef penDepthBuffer As DepthBuffer, ByRef penDepthLevels As DepthLevels)
         If mbIsDisposing = False Then
             penDepthBuffer = poMarket.DepthSubscribeAtLeast(CType(2, DepthBuffer), penDepthBuffer)
-            penDepthLevels = poMarket.DepthSubscribeAtLeast(CType(1, DepthLevels), penDepthLevels)
+            penDepthLevels = poMarket.DepthSubscribeAtLeast(DepthLevels.Level1, penDepthLevels)
         End If
     End Sub
 
