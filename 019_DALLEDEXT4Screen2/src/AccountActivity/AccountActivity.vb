@@ -132,7 +132,7 @@ Namespace AccountActivity
                             If .Trades.Trades.Count > 0 Then
                                 mstrActivity &= ", " & ResourceManager.GetResourceString(Me.GetType(), "Fills") & ":" & .Display.Fills
                             End If
-                            If .Activation.Type <> 0 Then
+                            If .Activation.Type <> ActivationType.Immediate Then
                                 mstrActivity &= ", " & ResourceManager.GetResourceString(Me.GetType(), "Act") & ": " & .Display.Summary_Activation
                             End If
                         End If

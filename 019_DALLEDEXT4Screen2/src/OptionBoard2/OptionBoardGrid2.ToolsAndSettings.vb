@@ -407,7 +407,7 @@ Namespace OptionBoard2
         Private Sub SetTicketColor(pBuySell As BuySell)
             ' In bid/offer mode the panel takes the bid or offer background, and text is forced to
             ' black against it.
-            If pBuySell <> 0 AndAlso Theme.Instance.Styles.TicketsUseBidOffer Then
+            If pBuySell <> BuySell.Undefined AndAlso Theme.Instance.Styles.TicketsUseBidOffer Then
                 lblMarket.ForeColor = Color.Black
                 cbkGTC.ForeColor = Color.Black
                 lblTktLimitPrice.ForeColor = Color.Black
@@ -522,7 +522,7 @@ Namespace OptionBoard2
                 Me.BackColor = Theme.Instance.Styles.FormDisplay.BackColor
                 ' The ticket color follows the side of the first ticket action, or 0 when no
                 ' ticket is open.
-                Dim lBuySell As BuySell = 0
+                Dim lBuySell As BuySell = BuySell.Undefined
                 If (Not moOrderTicketSubmit Is Nothing) AndAlso (moOrderTicketSubmit.Count > 0) Then
                     Dim loAction As OrderSubmitAction = moOrderTicketSubmit(0)
                     lBuySell = loAction.BuySell

@@ -702,7 +702,7 @@ Namespace OptionStrategies
                 ' sides zero, is invalid.
                 If Me.moLegs.Count <> 0 Then
                     For Each leg As StrategyLegBase In Me.moLegs
-                        If leg.BuySell <> 0 Then
+                        If leg.BuySell <> BuySell.Undefined Then
                             blnIsValid = True
                             Exit For
                         End If

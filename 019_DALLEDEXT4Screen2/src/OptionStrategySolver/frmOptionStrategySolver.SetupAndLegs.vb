@@ -252,7 +252,7 @@ Partial Public Class frmOptionStrategySolver
     ''' <summary>
     ''' buysell defaults to 0 when the caller gives no side.
     ''' </summary>
-    Friend Sub AddLeg(ByVal market As Market, legprice As Price?, Optional legdelta As String = "", Optional buysell As BuySell = 0)
+    Friend Sub AddLeg(ByVal market As Market, legprice As Price?, Optional legdelta As String = "", Optional buysell As BuySell = BuySell.Undefined)
         Try
             ' Adding a leg always shows the window and brings it to the front.
             Me.Show()

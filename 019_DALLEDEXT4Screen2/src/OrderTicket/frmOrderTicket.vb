@@ -135,7 +135,7 @@ Public Class frmOrderTicket
         Try
             SuspendLayout()
 
-            If meMode <> 0 OrElse Not Visible Then
+            If meMode <> OrderTicketMode.NewOrders OrElse Not Visible Then
                 meMode = OrderTicketMode.NewOrders
                 otTicket.Init(meMode)
                 Call SetTitle()

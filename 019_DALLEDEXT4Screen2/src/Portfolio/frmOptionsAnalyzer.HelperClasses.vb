@@ -226,7 +226,7 @@ Namespace Portfolio
                         ' Only current-day trades are split into long and short ledgers;
                         ' previous-day trades never touch them. A BuySell value other than 1 or -1
                         ' still updates the current-day totals but neither ledger.
-                        If tradeinfo.BuySell = 1 Then
+                        If tradeinfo.BuySell = BuySell.Buy Then
                             'Handle the long side of the ledger for theoretical P&L
                             'Modify NetCurrentDayLong and AvgCashCurrentDayLong values
                             iNet = Me.miNetCurrentDayLong + iSignedVolume
@@ -238,7 +238,7 @@ Namespace Portfolio
                             Me.miNetCurrentDayLong = iNet
                             Me.mdblAvgCashCurrentDayLong = dblAvgCash
 
-                        ElseIf tradeinfo.BuySell = -1 Then
+                        ElseIf tradeinfo.BuySell = BuySell.Sell Then
                             'Handle the short side of the ledger for theoretical P&L
                             'Modify NetCurrentDayShort and AvgCashCurrentDayShort values
                             iNet = Me.miNetCurrentDayShort + iSignedVolume
