@@ -41,7 +41,7 @@ Namespace QuoteBoard
         Public Property Volume As Integer
         Public Property TabID As String
 
-        ''' <summary>A market by its IDs; pfAlternate picks a stand-in when the ID is no longer listed.</summary>
+        ''' <summary>A market by its IDs; pfAlternate picks another market of the contract when the ID is no longer listed.</summary>
         Public Sub New(ByVal psExchangeID As String, ByVal psContractID As String, ByVal psMarketID As String, ByVal psDescription As String, ByVal psDetails As String,
                        ByVal piGroupIndex As Integer, ByVal piIndex As Integer, ByVal piVolume As Integer, ByVal psTabID As String, ByVal pfAlternate As Func(Of Market, Boolean), ByVal poAccount As Account)
             msExchangeID = psExchangeID
