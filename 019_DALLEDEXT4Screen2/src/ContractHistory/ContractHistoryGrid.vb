@@ -1777,16 +1777,15 @@ Namespace ContractHistory
                     mnuFaSTBoard.Visible = False
                 Else
                     mnuTrade.Visible = True
-                    ' True for option markets despite the name. Solver, save, option board and
-                    ' FaST board entries are shown only for options.
-                    Dim l_fFuture As Boolean = OptionsMath.Util.Modeling.GetFutureOption(moSelectedMarket.ContractType) = OptionsMath.FutureOptionType.Option
-                    mnuSendToSolver.Visible = l_fFuture
-                    mnuSave.Visible = l_fFuture
+                    ' Solver, save, option board and FaST board entries are shown only for options.
+                    Dim blnOption As Boolean = OptionsMath.Util.Modeling.GetFutureOption(moSelectedMarket.ContractType) = OptionsMath.FutureOptionType.Option
+                    mnuSendToSolver.Visible = blnOption
+                    mnuSave.Visible = blnOption
                     mnuContractHistory.Visible = True
-                    mnuOptionBoard.Visible = l_fFuture
-                    mnuFaSTBoard.Visible = l_fFuture
+                    mnuOptionBoard.Visible = blnOption
+                    mnuFaSTBoard.Visible = blnOption
 
-                    If l_fFuture Then
+                    If blnOption Then
                         GlobalCore.SetupSendToSolverMenuitem(mnuSendToSolver, moSelectedMarket)
                         GlobalCore.SetupSaveStrategyMenuitem(mnuSave)
                     End If
