@@ -1237,10 +1237,10 @@ Namespace ContractHistory
                             End If
                         End If
 
-                        ' Despite the name this is signed: trade minus theo. A trade at 800
+                        ' Signed: trade minus theo. A trade at 800
                         ' against a theo of 1,000 gives FromCash(-200).
-                        Dim netEdgeAbs As Nullable(Of Price) = Nothing
-                        netEdgeAbs = Price.FromCash(poTrade.Market, tradeVolCash - theoCash)
+                        Dim netEdgeSigned As Nullable(Of Price) = Nothing
+                        netEdgeSigned = Price.FromCash(poTrade.Market, tradeVolCash - theoCash)
 
                         Dim vegaAbs As Double = Math.Abs(vegaCash)
 
@@ -1301,7 +1301,7 @@ Namespace ContractHistory
                                                     String.Format("${0:###,###,###}", Price.ToCash(poStrategyItem.IMarketConversion, poStrategyItem.Theta)),
                                                     String.Format(Settings.SharedSettingsHost.Instance.OptionsGlobalSettings.OEPrecisionFullFormat, poStrategyItem.OET),
                                                     If(netEdge.HasValue, Price.ToDisplayRounded(poStrategyItem.IMarketConversion, netEdge, Settings.SharedSettingsHost.Instance.OptionsGlobalSettings.PrecisionTheo), ""),
-                                                    Price.ToDisplayRounded(poStrategyItem.IMarketConversion, netEdgeAbs, Settings.SharedSettingsHost.Instance.OptionsGlobalSettings.PrecisionTheo),
+                                                    Price.ToDisplayRounded(poStrategyItem.IMarketConversion, netEdgeSigned, Settings.SharedSettingsHost.Instance.OptionsGlobalSettings.PrecisionTheo),
                                                     poStrategyItem.DescriptionUnderlyingPrice,
                                                     poStrategyItem.DescriptionCruxVol,
                                                     String.Format(Settings.SharedSettingsHost.Instance.OptionsGlobalSettings.VolatilityPrecisionFullFormat, volatilityDifference),
