@@ -136,8 +136,7 @@ Namespace OptionStrategies
 
         Public ReadOnly Property DisplayTheo As String
             Get
-                Dim theo = TheoPrice
-                Return Price.ToDisplay(moMarket, theo)
+                Return Price.ToDisplay(moMarket, TheoPrice)
             End Get
         End Property
 
