@@ -223,12 +223,12 @@ Namespace Automation
 
         Private Sub UpdateFormSize()
             ' CALCULATE THE DESIRED HEIGHT
-            Dim loBottomOff As Integer = Me.Height - (ButtonPanel.Top + ButtonPanel.Height) + 2
-            ' Form Height includes the title bar and borders, so loBottomOff is that extra height
+            Dim liBottomOff As Integer = Me.Height - (ButtonPanel.Top + ButtonPanel.Height) + 2
+            ' Form Height includes the title bar and borders, so liBottomOff is that extra height
             ' below the button panel, plus 2, and never less than 0. Example: Height 400 with the
             ' panel ending at 364 gives 38; a grid display height of 250 then gives 250 + 0 + 46 +
             ' 38 = 334.
-            Me.Height = SettingsGrid.TotalDisplayHeight + SettingsGrid.Top + ButtonPanel.Height + Math.Max(0, loBottomOff)
+            Me.Height = SettingsGrid.TotalDisplayHeight + SettingsGrid.Top + ButtonPanel.Height + Math.Max(0, liBottomOff)
         End Sub
     End Class
 End Namespace

@@ -26,16 +26,16 @@ Partial Public Class frmOptionStrategySolver
                     ' The absolute-value view shows theta and vega as whole numbers. CInt rounds
                     ' the displayed string half-to-even, so "12.5" becomes 12 and "-3.6" becomes 4
                     ' after Abs.
-                    Dim oTheta As Integer = CInt(Price.ToDisplayRounded(moStrategyItem.IMarketConversion, moStrategyItem.Theta, Settings.SharedSettingsHost.Instance.OptionsGlobalSettings.PrecisionTheta))
-                    Dim oVega As Integer = CInt(Price.ToDisplayRounded(moStrategyItem.IMarketConversion, moStrategyItem.Vega, Settings.SharedSettingsHost.Instance.OptionsGlobalSettings.PrecisionVega))
-                    oTheta = Math.Abs(oTheta)
-                    oVega = Math.Abs(oVega)
+                    Dim iTheta As Integer = CInt(Price.ToDisplayRounded(moStrategyItem.IMarketConversion, moStrategyItem.Theta, Settings.SharedSettingsHost.Instance.OptionsGlobalSettings.PrecisionTheta))
+                    Dim iVega As Integer = CInt(Price.ToDisplayRounded(moStrategyItem.IMarketConversion, moStrategyItem.Vega, Settings.SharedSettingsHost.Instance.OptionsGlobalSettings.PrecisionVega))
+                    iTheta = Math.Abs(iTheta)
+                    iVega = Math.Abs(iVega)
 
-                    lblTheoTheta.Text = oTheta.ToString
+                    lblTheoTheta.Text = iTheta.ToString
                     ' Every digit placeholder is optional and there are no decimals, so cents are
                     ' rounded away and a zero amount renders as "$" alone.
                     lblTheoThetaDollars.Text = String.Format("${0:###,###,###}", Math.Abs(Price.ToCash(moStrategyItem.IMarketConversion, moStrategyItem.Theta).GetValueOrDefault()))
-                    lblTheoVega.Text = oVega.ToString
+                    lblTheoVega.Text = iVega.ToString
                     lblTheoVegaDollars.Text = String.Format("${0:###,###,###}", Math.Abs(Price.ToCash(moStrategyItem.IMarketConversion, moStrategyItem.Vega).GetValueOrDefault()))
 
                     ' A missing Greek shows as 0 here through GetValueOrDefault, while the non-ABS

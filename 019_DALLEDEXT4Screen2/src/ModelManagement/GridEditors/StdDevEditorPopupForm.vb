@@ -899,8 +899,8 @@ Namespace ModelManagement.GridEditors
             If strItemName = "crux" Then
                 Select Case e.Column.DataIndex
                     Case GridData.Volatility
-                        Dim dblVolatility As String = CStr(e.Value)
-                        If String.IsNullOrEmpty(dblVolatility) = True Then
+                        Dim strVolatility As String = CStr(e.Value)
+                        If String.IsNullOrEmpty(strVolatility) = True Then
                             e.FormattedValue = ResourceManager.GetResourceString(Me.GetType(), "Click to edit...")
                         End If
                     Case GridData.StdDev
