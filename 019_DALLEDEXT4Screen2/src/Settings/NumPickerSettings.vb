@@ -231,7 +231,7 @@ Namespace Settings
                 ' Only values that differ from the defaults are written. LoadSettings supplies the
                 ' same defaults when an attribute is absent, and both sides must keep them
                 ' matched.
-                If Pad <> 0 Then
+                If Pad <> PadType.First_Tab_Values Then
                     SaveAttribute(poNode, "PadType", CStr(Pad))
                 End If
                 If PadInstructionToString(mePadInstruction) <> "0,1,1" Then

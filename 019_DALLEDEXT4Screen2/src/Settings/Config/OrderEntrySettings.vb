@@ -41,14 +41,14 @@ Namespace Settings.Config
             mblnMouseDownTrading = False
             ' Sets the field, not the property, so the master user and role rules in the setter
             ' are not run here; the getter still applies the role rule on every read.
-            meAutoPull = 0
+            meAutoPull = AutoPullType.None
             ' -1 starts with auto quantity reset off, so AutoVolumeEnabled reads False and
             ' AutoVolumeDisplay reads 0.
             miAutoVolume = -1
 
             Me.ForceDelayMarketConfirmation = True
             Me.OneClickStop = False
-            meTradeConfirmations = 0
+            meTradeConfirmations = TradeConfirm.None
 
             Me.TradeConfirmThenPull = False
             Me.ResetOrderType = False
