@@ -40,9 +40,9 @@ Public Class frmFirmBoard2
         ' A bad saved layout is only traced, so the form still opens with default settings.
         Try
             LoadSettings(Me.StartupParams.Settings)
-            ' Applied after LoadSettings, so a nonzero startup view overrides the saved one; zero
-            ' keeps whatever the settings gave.
-            If Me.StartupParams.FirmView <> 0 Then FirmBoardGrid.View = CType(Me.StartupParams.FirmView, FirmViewType)
+            ' Applied after LoadSettings, so a startup view other than Undefined overrides the
+            ' saved one; Undefined keeps whatever the settings gave.
+            If Me.StartupParams.FirmView <> FirmViewType.Undefined Then FirmBoardGrid.View = CType(Me.StartupParams.FirmView, FirmViewType)
 
         Catch ex As Exception
             Trace.WriteLine("frmAccount::Display Error: " & ex.ToString, "Error")

@@ -952,7 +952,7 @@ Namespace OptionSheet
 				'------------------------------------------------------------------------------------------------------------------------------- 
 				' Show/hide the header row -- Depending on the header row type
 				'-------------------------------------------------------------------------------------------------------------------------------
-				If Settings.SharedSettingsHost.Instance.DisplaySettings.SheetFormats.Header.Descriptions <> 0 Then
+				If Settings.SharedSettingsHost.Instance.DisplaySettings.SheetFormats.Header.Descriptions <> SheetHeadersDescriptionType.Undefined Then
 					moGrid.Columns(2).Visible = True
 				Else
 					moGrid.Columns(2).Visible = False
