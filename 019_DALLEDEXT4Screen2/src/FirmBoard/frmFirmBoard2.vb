@@ -42,7 +42,7 @@ Public Class frmFirmBoard2
             LoadSettings(Me.StartupParams.Settings)
             ' Applied after LoadSettings, so a startup view other than Undefined overrides the
             ' saved one; Undefined keeps whatever the settings gave.
-            If Me.StartupParams.FirmView <> FirmViewType.Undefined Then FirmBoardGrid.View = CType(Me.StartupParams.FirmView, FirmViewType)
+            If Me.StartupParams.FirmView <> FirmViewType.Undefined Then FirmBoardGrid.View = Me.StartupParams.FirmView
 
         Catch ex As Exception
             Trace.WriteLine("frmAccount::Display Error: " & ex.ToString, "Error")
