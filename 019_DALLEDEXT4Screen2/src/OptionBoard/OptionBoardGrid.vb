@@ -1155,12 +1155,12 @@ Friend Class OptionBoardGrid
             numPrice.EditorBackColor = Color.FromKnownColor(KnownColor.Window)
             numPrice.EditorForeColor = Color.FromKnownColor(KnownColor.WindowText)
             numPrice.DropDownForeColor = Color.FromKnownColor(KnownColor.WindowText)
-            numPrice.DropDownBackColor = CType(pnlTicket.BackColor, Color)
+            numPrice.DropDownBackColor = pnlTicket.BackColor
 
             numVol.EditorBackColor = Color.FromKnownColor(KnownColor.Window)
             numVol.EditorForeColor = Color.FromKnownColor(KnownColor.WindowText)
             numVol.DropDownForeColor = Color.FromKnownColor(KnownColor.WindowText)
-            numVol.DropDownBackColor = CType(pnlTicket.BackColor, Color)
+            numVol.DropDownBackColor = pnlTicket.BackColor
 
         Else
             lblTktLimitPrice.OverrideGlobalFlatStyle = False
