@@ -103,10 +103,10 @@ Namespace ContractHistory
         End Enum
 
         Private miVolFilter As Integer = 1
-        Private mdHighlightFilter As Integer = 0
+        Private miHighlightFilter As Integer = 0
         Private miTradeVolumeSound As Integer = 0
         Private mdHighlightNetEdgeFilter As Decimal = 0
-        Private miNetEdgeFilter As Decimal = 0
+        Private mdNetEdgeFilter As Decimal = 0
 
         Private msLoaded_TabName As String = ""
         Private mbUpdatingTabs As Boolean = False
@@ -244,11 +244,11 @@ Namespace ContractHistory
 
         Public Property HighlightFilter As Integer
             Get
-                Return mdHighlightFilter
+                Return miHighlightFilter
             End Get
             Set(ByVal value As Integer)
-                If mdHighlightFilter <> value Then
-                    mdHighlightFilter = value
+                If miHighlightFilter <> value Then
+                    miHighlightFilter = value
                     pgMarket.SetRowFilter(Nothing)
                 End If
             End Set
@@ -298,11 +298,11 @@ Namespace ContractHistory
 
         Public Property NetEdgeFilter As Decimal
             Get
-                Return miNetEdgeFilter
+                Return mdNetEdgeFilter
             End Get
             Set(ByVal value As Decimal)
-                If miNetEdgeFilter <> value Then
-                    miNetEdgeFilter = value
+                If mdNetEdgeFilter <> value Then
+                    mdNetEdgeFilter = value
                     pgMarket.SetRowFilter(Nothing)
                 End If
             End Set
