@@ -3,8 +3,7 @@ using System.Windows.Forms;
 namespace DALLEDEX.T4Chart
 {
     /// <summary>
-    /// The chart's mouse cursors. The product's own cursor files are not to be had; the standard
-    /// cursors of the same shape stand in for them.
+    /// The chart's mouse cursors, taken from the standard Windows Forms cursors.
     /// </summary>
     internal static class ChartCursors
     {

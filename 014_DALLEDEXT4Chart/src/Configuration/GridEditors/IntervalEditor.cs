@@ -52,7 +52,7 @@ namespace DALLEDEX.T4Chart.Configuration.GridEditors
             // The period's typed text is parsed here: Mono's NumericUpDown parses its text into
             // Value only after a change it counts as the user's, and a parse that leaves the text
             // as it was makes it count the next change as its own, so the period typed after a
-            // typed one was lost. Out of range is clamped, as Mono does (a typed 0 gives 1).
+            // typed one would be lost. Out of range is clamped, as Mono does (a typed 0 gives 1).
             decimal typed;
             if (decimal.TryParse(mPeriod.Text, out typed))
                 mPeriod.Value = Math.Max(mPeriod.Minimum, Math.Min(mPeriod.Maximum, typed));
