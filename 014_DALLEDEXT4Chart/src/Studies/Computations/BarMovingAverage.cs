@@ -689,7 +689,7 @@ namespace DALLEDEX.T4Chart.Studies.Computations
             {
                 // Half period, truncated before the cast. A period of 9 gives 4.5, which is
                 // truncated to 4; a period of 10 gives 5.
-                int sqrtP = (int)Convert.ChangeType(Math.Truncate(mPeriods / 2.0), typeof(int));
+                int halfP = (int)Convert.ChangeType(Math.Truncate(mPeriods / 2.0), typeof(int));
                 
                 // The cached LWMA pair is reused only when resuming. A full compute creates a
                 // fresh pair.
@@ -701,19 +701,19 @@ namespace DALLEDEX.T4Chart.Studies.Computations
                 {
                     // Create new MA cache
                     BarMovingAverage maP = new BarMovingAverage(this.mProvider, MAType.LWMA, this.mPriceType, this.mPeriods);
-                    BarMovingAverage maSqrtP = new BarMovingAverage(this.mProvider, MAType.LWMA, this.mPriceType, sqrtP);
-                    mState = new BarMovingAverage[] { maP, maSqrtP };
+                    BarMovingAverage maHalfP = new BarMovingAverage(this.mProvider, MAType.LWMA, this.mPriceType, halfP);
+                    mState = new BarMovingAverage[] { maP, maHalfP };
                 }
 
                 BarMovingAverage P = ((BarMovingAverage[])mState)[0];
-                BarMovingAverage SqrtP = ((BarMovingAverage[])mState)[1];
+                BarMovingAverage HalfP = ((BarMovingAverage[])mState)[1];
 
                 // Compute LWMA (period P, full length) and LWMA (period P, half length)
                 P.Update();
-                SqrtP.Update();
+                HalfP.Update();
 
                 int shiftP = mPeriods - 1;
-                int shiftSqrtP = mPeriods - sqrtP - 1;
+                int shiftHalfP = mPeriods - halfP - 1;
 
                 // Length of the final weighting; the square root of the period is passed to
                 // ChangeType. A period of 16 gives n = 4 and a denominator of 10.
@@ -734,18 +734,18 @@ namespace DALLEDEX.T4Chart.Studies.Computations
                     // same distance from their own ends, which lines them up by most recent bar.
                     int dtIdx = mProvider.Data.Count - i;
                     // Bars without n aligned points in both LWMA series are skipped.
-                    if (P.Data.Count < dtIdx + n - 1 || SqrtP.Data.Count < dtIdx + n - 1) continue;
+                    if (P.Data.Count < dtIdx + n - 1 || HalfP.Data.Count < dtIdx + n - 1) continue;
 
                     double cumnum = 0;
                     double lastWmaP = 0;
                     for (int j = 0; j < n; j++)
                     {
                         lastWmaP = ((MAValue)P.Data[P.Data.Count - dtIdx - j]).Value;
-                        double lastWmaSqrtP = ((MAValue)SqrtP.Data[SqrtP.Data.Count - dtIdx - j]).Value;
+                        double lastWmaHalfP = ((MAValue)HalfP.Data[HalfP.Data.Count - dtIdx - j]).Value;
 
                         // Doubles the half-period LWMA and subtracts the full-period one at each
                         // of the last n positions. These values are then weighted n down to 1.
-                        double v = 2 * lastWmaSqrtP - lastWmaP;
+                        double v = 2 * lastWmaHalfP - lastWmaP;
                         cumnum += v * (n - j);
                     }                    
                     double lwma = cumnum / denom;
