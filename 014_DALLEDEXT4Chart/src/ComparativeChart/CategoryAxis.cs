@@ -539,7 +539,7 @@ namespace DALLEDEX.T4Chart.ComparativeChart
                         {
                             // In bar mode labels are anchored at the middle of their interval; in
                             // point mode at the tick.
-                            float x = (GetCategoryPosition(i)) + ((int)this.mCategoryMode == (int)AxisCategoryMode.Bars ? mIntervalSize / 2 : 0);
+                            float x = (GetCategoryPosition(i)) + (this.mCategoryMode == AxisCategoryMode.Bars ? mIntervalSize / 2 : 0);
                             float y = datarect.Top + mTickHeight + mMargin;
                             PointF pt = new PointF(x, y);
                             TextElement txt = mLabels[i];
