@@ -178,7 +178,7 @@ Public ReadOnly Property DueToSpread As Boolean
 End Property
 Public ReadOnly Property AtBidOrOffer As BidOffer
   Get
-    Return CType(moTrade.AtBidOrOffer, BidOffer)
+    Return moTrade.AtBidOrOffer
   End Get
 End Property
 

@@ -161,7 +161,7 @@ Public Class PositionImplImplied
       For leg As Integer = 0 To moLegPositions.Count - 1
         ' Example: leg volumes +1 and -1 with leg nets +2 and -3 give whole units 2 and 3. The
         ' minimum is 2, from leg 0.
-        Dim iLegAbsNet As Integer = CType(Math.Abs(moLegPositions(leg).Net \ moLegs(leg).Volume), Integer)
+        Dim iLegAbsNet As Integer = Math.Abs(moLegPositions(leg).Net \ moLegs(leg).Volume)
         If iLegAbsNet < iImpliedMin Then
           iImpliedMin = iLegAbsNet
           iImpliedIndex = leg
@@ -209,7 +209,7 @@ Public Class PositionImplImplied
       Dim iImpliedIndex As Integer = -1
 
       For leg As Integer = 0 To moLegPositions.Count - 1
-        Dim iLegAbsNet As Integer = CType(Math.Abs(moLegPositions(leg).DayNet \ moLegs(leg).Volume), Integer)
+        Dim iLegAbsNet As Integer = Math.Abs(moLegPositions(leg).DayNet \ moLegs(leg).Volume)
         If iLegAbsNet < iImpliedMin Then
           iImpliedMin = iLegAbsNet
           iImpliedIndex = leg

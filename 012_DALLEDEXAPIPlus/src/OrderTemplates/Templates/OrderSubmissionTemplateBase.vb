@@ -438,7 +438,7 @@ Namespace OrderTemplates.Templates
                                 ' set by both the side and reverse. A buy stop of 100.00 with
                                 ' StopLimitLevel 2 and increment 0.25 gives a limit of 100.50, and
                                 ' a sell gives 99.50.
-                                limit = CType([stop].Value.AddIncrements(market, leg.StopLimitLevel * reverseint * leg.BuySell), Price)
+                                limit = [stop].Value.AddIncrements(market, leg.StopLimitLevel * reverseint * leg.BuySell)
 
                                 If leg.IsTrailing Then
                                     If leg.BuySell * reverseint = BuySell.Buy Then
