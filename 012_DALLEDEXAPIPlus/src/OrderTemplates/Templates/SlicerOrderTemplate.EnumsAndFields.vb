@@ -1,7 +1,6 @@
 Namespace OrderTemplates.Templates
-    ' The part of the slicer template that stands only in SlicerOrderTemplate.Older.vb (kept
-    ' out, as its properties are repeated in SlicerOrderTemplate.vb): its two enums and the
-    ' fields behind those properties, and the most slices one template makes.
+    ' The slicer template's two enums, the fields behind its properties, and the most slices
+    ' one template makes.
     Partial Public Class SlicerOrderTemplate
 
         ''' <summary>The most slices one template makes (the Slices editor's MaxValue).</summary>
