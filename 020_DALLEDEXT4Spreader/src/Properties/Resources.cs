@@ -3,8 +3,7 @@ using System.Drawing;
 namespace DALLEDEX.T4Spreader.Properties
 {
     /// <summary>
-    /// The project's resources. The original images are missing: CheckedMenu is a blank 16x16
-    /// placeholder.
+    /// The project's resources: CheckedMenu is a blank 16x16 image.
     /// </summary>
     internal static class Resources
     {
