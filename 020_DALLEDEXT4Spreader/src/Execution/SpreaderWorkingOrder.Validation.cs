@@ -383,11 +383,11 @@ namespace DALLEDEX.T4Spreader.Execution
                         {
                             // The strategy clip size is the smallest whole number of spreads that
                             // keeps every leg within the leg clip. For example, a clip of 10 with
-                            // ratios 1 and 3 gives min(10, 3) = 3. The integer division has
-                            // already truncated before the conversion.
+                            // ratios 1 and 3 gives min(10, 3) = 3; the integer division
+                            // truncates.
                             retVal = System.Math.Min(retVal,
-                                System.Convert.ToInt32(iMaxLegClipSize /
-                                                       mSpreaderMarket.LegMarkets[i].LegDefinition.TradeRatio));
+                                iMaxLegClipSize /
+                                mSpreaderMarket.LegMarkets[i].LegDefinition.TradeRatio);
                         }
                     }
                 }

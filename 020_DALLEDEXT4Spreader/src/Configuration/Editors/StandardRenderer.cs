@@ -352,14 +352,14 @@ namespace DALLEDEX.T4Spreader.Configuration.Editors
 
                         Image image = Properties.Resources.CheckedMenu;
 
-                        // Centres the check image in the image rectangle. Integer division is done
-                        // before Convert.ToInt32, so an odd difference rounds toward zero: for a
+                        // Centres the check image in the image rectangle. The integer division
+                        // rounds an odd difference toward zero: for a
                         // 20-pixel box and a 16-pixel image, the offset is 2. If the image is
                         // larger than the box, the offset is negative and the image overflows to
                         // the top left.
                         Point imagePoint = new Point(
-                            e.ImageRectangle.Left + Convert.ToInt32((e.ImageRectangle.Width - image.Width) / 2),
-                            e.ImageRectangle.Top + Convert.ToInt32((e.ImageRectangle.Height - image.Height) / 2));
+                            e.ImageRectangle.Left + (e.ImageRectangle.Width - image.Width) / 2,
+                            e.ImageRectangle.Top + (e.ImageRectangle.Height - image.Height) / 2);
 
                         // Drawn unscaled, so the resource's pixel size is kept whatever size the
                         // image rectangle has.
