@@ -961,7 +961,7 @@ Public Class OrderReal
 
     ' Invoked last, so the callback sees a fully populated order.
     If poAction.OrderCreated IsNot Nothing Then
-      Trace.WriteLine("Invoking order created " & UniqueID.ToString)
+      Trace.WriteLine("Invoking order created " & UniqueID)
       poAction.OrderCreated.Invoke(Me)
     End If
 

@@ -59,7 +59,7 @@ Namespace Automation.Local.Tasks
 
         Private Sub OnFlattenOrderUpdate(ByVal poOrder As Order)
             If Not IsDisposed Then
-                Trace.WriteLine("Flatten Order Update raising order update " & poOrder.UniqueID.ToString)
+                Trace.WriteLine("Flatten Order Update raising order update " & poOrder.UniqueID)
                 RaiseEvent OrderUpdate(Me)
             End If
         End Sub
