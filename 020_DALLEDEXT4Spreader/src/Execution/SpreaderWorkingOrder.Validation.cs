@@ -648,7 +648,7 @@ namespace DALLEDEX.T4Spreader.Execution
                         // completing event is logged as "Reject".
                         SpreaderExecution.Label(mOrder.Market.MarketID + " - OrdId (" + mOrder.UniqueID +
                                                  ") LegOrdId (" +
-                                                 poOrder.UniqueID.ToString() + ") - Backout plan exclusion on " +
+                                                 poOrder.UniqueID + ") - Backout plan exclusion on " +
                                                  ((poOrder.Change == OrderChange.Drop)
                                                      ? "Trade completed"
                                                      : "Reject"));
@@ -716,9 +716,9 @@ namespace DALLEDEX.T4Spreader.Execution
 
                                                     Spreader.SpreaderHost.Host().SendMessage(msgPull);
 
-                                                    SpreaderExecution.Label(mOrder.Market.MarketID + ":" + poOrder.Market.MarketID + " - OrderId (" + this.mOrder.UniqueID.ToString() + ") LegOrderId (" + legOrder.Value.UniqueID.ToString() + " ) - Attempted cancel of working backout order.");
+                                                    SpreaderExecution.Label(mOrder.Market.MarketID + ":" + poOrder.Market.MarketID + " - OrderId (" + this.mOrder.UniqueID + ") LegOrderId (" + legOrder.Value.UniqueID + " ) - Attempted cancel of working backout order.");
 
-                                                    Spreader.SpreaderHost.PostMessage(SpreaderNotification.LabelWithNotification(this.mOrder.UniqueID + " - Attempted cancel of working reverse strategy order. LegOrdID ["+ legOrder.Value.UniqueID.ToString() + "]", "", false, ""),
+                                                    Spreader.SpreaderHost.PostMessage(SpreaderNotification.LabelWithNotification(this.mOrder.UniqueID + " - Attempted cancel of working reverse strategy order. LegOrdID ["+ legOrder.Value.UniqueID + "]", "", false, ""),
 #pragma warning disable 612
                                                         MessagePost.Asynchronous);
 #pragma warning restore 612
