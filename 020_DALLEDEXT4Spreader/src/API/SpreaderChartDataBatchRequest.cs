@@ -447,7 +447,7 @@ namespace DALLEDEX.T4Spreader.API
                                         //write the trades
                                         writer.SaveTrade(mMarket.MarketID,
                                                                 trade.Time.Ticks,
-                                                                (int)trade.Volume,
+                                                                trade.Volume,
                                                                 trade.Price, trade.TTV,
                                                                 mMarket.MinPriceIncrement,
                                                                 mMarket.Decimals,

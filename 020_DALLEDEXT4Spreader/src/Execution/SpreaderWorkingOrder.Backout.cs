@@ -324,7 +324,7 @@ namespace DALLEDEX.T4Spreader.Execution
                                     // Appended with a null market and QuoteType.None. The volume
                                     // is the sum of all fills on the leg, so the whole filled
                                     // amount is closed.
-                                    loReverseExecPlan[liLegMarket].Add(new PriceQuote(null, (Price)loPrice, liTotalVolume, loSide, QuoteType.None));
+                                    loReverseExecPlan[liLegMarket].Add(new PriceQuote(null, loPrice, liTotalVolume, loSide, QuoteType.None));
                                     SpreaderExecution.Label(this.mOrder.Market.MarketID + " - Custom Strategies Order Backout: Leg Order for fully filled Leg: OrdId (" + this.mOrder.UniqueID + ") " + loSide.ToString() + " " + liTotalVolume.ToString() + " @ " + loPrice.ToString());
                                 }
                             }

@@ -496,7 +496,7 @@ namespace DALLEDEX.T4Spreader.Quoting
 							poTradesByLeg[i].PopTrade();
 						}
 						// Add this leg's price to the pricing matrix
-						pxComponents.Add(new PriceQuote((Market)toptrade.Market, toptrade.Price, toptrade.Volume, poSpreaderMarket.LegMarkets[i].LegDefinition.LegSide, QuoteType.None));
+						pxComponents.Add(new PriceQuote(toptrade.Market, toptrade.Price, toptrade.Volume, poSpreaderMarket.LegMarkets[i].LegDefinition.LegSide, QuoteType.None));
 						// Now we need to set our new temporary pointer; whichever is further in the future -- if any.
 						if ((poTradesByLeg[i].TopTrade != null) && (poTradesByLeg[i].TopTrade.Time > pTemporaryPoint2))
 							pTemporaryPoint2 = poTradesByLeg[i].TopTrade.Time;
