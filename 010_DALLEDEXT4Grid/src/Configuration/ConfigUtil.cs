@@ -1128,7 +1128,7 @@ namespace DALLEDEX.T4Grid.Configuration
                 {
                     try
                     {
-                        ConfigFilter f = (ConfigFilter)((Func<MemberInfo, FilterReason, ConfigFilter>)d).Invoke(mi, r);
+                        ConfigFilter f = ((Func<MemberInfo, FilterReason, ConfigFilter>)d).Invoke(mi, r);
                         if(f == ConfigFilter.NotAllowed)
                             return f;
                         ufilter = Math.Max(ufilter, (int)f);

@@ -70,7 +70,7 @@ namespace DALLEDEX.T4Grid.Performance
         {
             get 
             {
-                int displayvalue = (int)mValue;
+                int displayvalue = mValue;
 
                 return displayvalue.ToString();
             }

@@ -409,7 +409,7 @@ namespace DALLEDEX.T4Grid.ScrollManagment
                     ? (Int32)((Int64)m.WParam << 32 >> 32)               // is set to 0 because it contains garbage, and Util.HiWord doesn't handle masking properly.
                     : (Int32)m.WParam));
 
-            switch ((int)m.Msg)
+            switch (m.Msg)
             {
                 case Messages.WM_MOUSEWHEEL:
                     {

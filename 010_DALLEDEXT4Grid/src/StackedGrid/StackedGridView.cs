@@ -1432,7 +1432,7 @@ namespace DALLEDEX.T4Grid.StackedGrid
                                             this.OnCustomCellStyle(new StackedGridCustomCellStyleEventArgs(new StackedGridViewRow(rowInfo.Row, this), col, cellstyle, focused, isSelectedRow));
 
                                             var rowcellrect = new Rectangle(rendercol.XBounds.Start, drawRect.Top + rowInfo.RowSpan.Start - offset, rendercol.XBounds.Diff(), rowheight);
-                                            CellFlags flags = (CellFlags)(isSelectedRow ? CellFlags.Selected : CellFlags.None);
+                                            CellFlags flags = isSelectedRow ? CellFlags.Selected : CellFlags.None;
                                             StackedGridCustomDrawGridCellEventArgs customargs = new StackedGridCustomDrawGridCellEventArgs(this, new StackedGridViewRow(rowInfo.Row, this), col, cellvalue, flags, cellstyle, g, gc, rowcellrect, paintArgs.Tag, false);
                                             OnCustomDrawGridCell(customargs);
                                             if (!customargs.Handled)
