@@ -1010,7 +1010,7 @@ namespace DALLEDEX.T4Grid
                 // The device context is taken from the Graphics object and handed back after the
                 // raw GDI calls. While it is held, the Graphics object must not be used.
                 IntPtr dc = g.GetHdc();
-                int rop = Gdi32.SetROP2(dc, 6);
+                int rop = Gdi32.SetROP2(dc, Gdi32.R2_NOT);
                 Gdi32.Rectangle(dc, rc.Left, rc.Top, rc.Right, rc.Bottom);
                 Gdi32.SetROP2(dc, rop);
                 g.ReleaseHdc(dc);
@@ -1030,7 +1030,7 @@ namespace DALLEDEX.T4Grid
                 pos.Offset(-1, 0);
                 Rectangle rc = new Rectangle(pos, new Size(2, ClientRectangle.Height));
                 IntPtr dc = g.GetHdc();
-                int rop = Gdi32.SetROP2(dc, 6);
+                int rop = Gdi32.SetROP2(dc, Gdi32.R2_NOT);
                 Gdi32.Rectangle(dc, rc.Left, rc.Top, rc.Right, rc.Bottom);
                 Gdi32.SetROP2(dc, rop);
                 g.ReleaseHdc(dc);
@@ -1143,7 +1143,7 @@ namespace DALLEDEX.T4Grid
                 endpos.Offset(1, 0);
                 Rectangle rc = new Rectangle(pos, new Size(2, ClientRectangle.Height));
                 IntPtr dc = g.GetHdc();
-                int rop = Gdi32.SetROP2(dc, 6);
+                int rop = Gdi32.SetROP2(dc, Gdi32.R2_NOT);
                 Gdi32.Rectangle(dc, rc.Left, rc.Top, rc.Right, rc.Bottom);
                 Gdi32.SetROP2(dc, rop);
                 g.ReleaseHdc(dc);
@@ -1158,7 +1158,7 @@ namespace DALLEDEX.T4Grid
                 endpos.Offset(1, 0);
                 Rectangle rc = new Rectangle(pos, new Size(2, ClientRectangle.Height));
                 IntPtr dc = g.GetHdc();
-                int rop = Gdi32.SetROP2(dc, 6);
+                int rop = Gdi32.SetROP2(dc, Gdi32.R2_NOT);
                 Gdi32.Rectangle(dc, rc.Left, rc.Top, rc.Right, rc.Bottom);
                 Gdi32.SetROP2(dc, rop);
                 g.ReleaseHdc(dc);
