@@ -234,9 +234,9 @@ namespace DALLEDEX.T4Grid.UserEdit.Editors
         }
         protected override void WndProc(ref Message m)
         {
-            // 0x20a is the mouse wheel message. Only the sign of the delta in the high word of
-            // wParam matters, so each message gives a single step. The message is consumed and
-            // never passed to the base class.
+            // Only the sign of the wheel delta in the high word of wParam matters, so each
+            // message gives a single step. The message is consumed and never passed to the
+            // base class.
             if (m.Msg == global::DALLEDEX.T4Grid.WinAPI.Messages.WM_MOUSEWHEEL)
             {
                 if (global::DALLEDEX.T4Grid.WinAPI.Util.HiWord(unchecked((int)m.WParam.ToInt64())) <= 0)
