@@ -19,9 +19,9 @@ namespace DALLEDEX.T4Controls
 
         static Tracing()
         {
-            int tmp;
-            if (int.TryParse(ConfigurationManager.AppSettings["TraceLevel"], out tmp))
-                mLevel = (Level)tmp;
+            int level;
+            if (int.TryParse(ConfigurationManager.AppSettings["TraceLevel"], out level))
+                mLevel = (Level)level;
         }
 
         public static bool TraceError { get { return Switch1.TraceError || mLevel >= Level.Error; } }
