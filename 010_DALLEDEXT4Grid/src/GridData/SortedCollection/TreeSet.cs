@@ -457,15 +457,15 @@ namespace DALLEDEX.T4Grid.GridData.SortedCollection
 
       Node CurrentNode = RootNode;
       Stack PathFromRoot = new Stack();
-      int tmp;
+      int cmpval;
 
       // Only left turns are pushed. Exactly those ancestors come after the start row in order.
       while (CurrentNode != null)
       {
-        tmp = CompareItems(row, CurrentNode.Item);
-        if (tmp == 0)
+        cmpval = CompareItems(row, CurrentNode.Item);
+        if (cmpval == 0)
           break;
-        else if (tmp < 0)
+        else if (cmpval < 0)
         {
           PathFromRoot.Push(CurrentNode);
           CurrentNode = CurrentNode.Left;
