@@ -5,7 +5,7 @@ Imports System.Net.Sockets
 ''' The internet providers the servers can be reached through, best (fastest to connect) first.
 ''' Every provider reaches the server list web server at the base URL of the appSettings key
 ''' "ServerListURL" (a key "ServerListURL.&lt;provider&gt;" overrides it for one provider);
-''' without a setting it is the loopback stand-in server.
+''' without a setting it is DefaultServerListURL, on the loopback address.
 ''' </summary>
 Public NotInheritable Class BestInternetProvider
 
