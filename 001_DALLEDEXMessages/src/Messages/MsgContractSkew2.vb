@@ -38,8 +38,8 @@ Public Class MsgContractSkew2
       Write7BitInt(w, ExpiryType)
       Write7BitDatetime(w, TradeDate)
       Write7BitDatetime(w, Time)
-      w.Write(CDbl(TimeInYears))
-      w.Write(CDbl(UnderlyingCash))
+      w.Write(TimeInYears)
+      w.Write(UnderlyingCash)
       BaseKnots.Write(w)
     End Sub
 

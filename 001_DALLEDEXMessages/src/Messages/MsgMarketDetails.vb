@@ -238,7 +238,7 @@ Public Class MsgMarketDetails
     WriteShortString(w, UnderlyingMarketID)
     Write7BitInt(w, VolumeIncrement)
     Write7BitInt(w, OrderTypes)
-    w.Write(CDbl(StrategyRatio))
+    w.Write(StrategyRatio)
     Write7BitDecimal(w, MaintMargin)
     Write7BitDecimal(w, MaintIntraMargin)
     Write7BitDecimal(w, MaintVolScan)

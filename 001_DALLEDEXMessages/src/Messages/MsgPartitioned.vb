@@ -38,8 +38,8 @@ Public Class MsgPartitioned
     WriteShortString(w, PartitionID)
     Write7BitInt(w, PartIndex)
     Write7BitInt(w, PartCount)
-    w.Write(CShort(InnerType))
-    w.Write(CShort(InnerVersion))
+    w.Write(InnerType)
+    w.Write(InnerVersion)
     WriteByteArray(w, Data)
   End Sub
 

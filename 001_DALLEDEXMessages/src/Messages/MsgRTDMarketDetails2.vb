@@ -149,11 +149,11 @@ Public Class MsgRTDMarketDetails2
     WritePrice(w, StrikePrice)
     Write7BitPrice(w, MinPriceIncrement)
     Write7BitInt(w, YieldYears)
-    w.Write(CDbl(YieldParValue))
-    w.Write(CDbl(YieldRate))
+    w.Write(YieldParValue)
+    w.Write(YieldRate)
     Write7BitInt(w, YieldValueDenominator)
-    w.Write(CDbl(YieldRedemption))
-    w.Write(CDbl(YieldPaymentsPerYear))
+    w.Write(YieldRedemption)
+    w.Write(YieldPaymentsPerYear)
     Write7BitInt(w, YieldBasis)
   End Sub
 
