@@ -47,7 +47,7 @@ Public Class SSLConnection
             Dim loWriter As New System.IO.BinaryWriter(loStream)
             loWriter.Write(Me.miSeqSend)
             loWriter.Write(CShort(poMessage.MessageType))
-            loWriter.Write(CShort(poMessage.MessageVersion))
+            loWriter.Write(poMessage.MessageVersion)
             loWriter.Write(lbMsgBody.Length)
             loWriter.Write(lbMsgBody)
             loWriter.Write(CalcChecksum(lbMsgBody))

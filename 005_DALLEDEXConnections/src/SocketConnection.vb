@@ -52,7 +52,7 @@ Public Class SocketConnection
             loWriter.Write(Me.mbBeginString)
             loWriter.Write(Me.mlSeqSend)
             loWriter.Write(CShort(poMessage.MessageType))
-            loWriter.Write(CShort(poMessage.MessageVersion))
+            loWriter.Write(poMessage.MessageVersion)
             loWriter.Write(lbMsgBody.Length)
             loWriter.Write(lbMsgBody)
             loWriter.Write(CalcChecksum(lbMsgBody))
