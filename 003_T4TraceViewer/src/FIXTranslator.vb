@@ -607,7 +607,7 @@ Public Class FixTranslator
 				' open.
 				If mlTranslatedDialogs.Count > 0 Then moParentForm.Focus()
 				For Each lsTranslatedLine As String In llTranslatedLines
-					loChartMatic.Append(lsTranslatedLine.ToString)
+					loChartMatic.Append(lsTranslatedLine)
 				Next
 				' Clipboard.SetText rejects an empty string, hence the length check.
 				If loChartMatic.Length > 0 Then System.Windows.Forms.Clipboard.SetText(loChartMatic.ToString)
@@ -1014,7 +1014,7 @@ Public Class FixTranslator
 			For Each lsTranslatedLine As String In llTranslatedLines
 				loAllBooks.Append(vbCrLf)
 				loAllBooks.Append(vbCrLf)
-				loAllBooks.Append(lsTranslatedLine.ToString)
+				loAllBooks.Append(lsTranslatedLine)
 			Next
 			' Clipboard.SetText rejects an empty string, hence the length check.
 			If loAllBooks.Length > 0 Then System.Windows.Forms.Clipboard.SetText(loAllBooks.ToString)
