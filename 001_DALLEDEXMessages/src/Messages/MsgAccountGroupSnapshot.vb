@@ -35,7 +35,7 @@ Public Class MsgAccountGroupSnapshot
   Protected Overrides Sub InitMessageData()
     AccountID = ""
     AccountList = New List(Of String)
-    Status = CType(0, AccountStatus)
+    Status = AccountStatus.NoStatus
     Balance = 0D
     Margin = 0D
     AvailableCash = 0D

@@ -41,7 +41,7 @@ Public Class MsgAccountUpdate2
 
   Protected Overrides Sub InitMessageData()
     AccountID = ""
-    Status = CType(0, AccountStatus)
+    Status = AccountStatus.NoStatus
     Balance = 0D
     Margin = 0D
     AlertingMargin = 0D

@@ -27,7 +27,7 @@ Public Class MsgAutomationControl
     UserID = ""
     AutomationID = ""
     Time = Date.MinValue
-    Control = CType(0, AutomationControl)
+    Control = AutomationControl.None
   End Sub
 
   Protected Overridable Sub WriteFields(ByVal w As BinaryWriter)

@@ -42,7 +42,7 @@ Public Class MsgChangePassword
     NewPassword = ""
     FirstLogin = False
     AdditionalUser = False
-    APISystem = CType(0, APISystem)
+    APISystem = APISystem.None
   End Sub
 
   Protected Overridable Sub WriteFields(ByVal w As BinaryWriter)

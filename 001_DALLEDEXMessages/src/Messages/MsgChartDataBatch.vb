@@ -74,7 +74,7 @@ Public Class MsgChartDataBatch
     ExchangeID = ""
     ContractID = ""
     MarketID = ""
-    DataType = CType(0, ChartDataType)
+    DataType = ChartDataType.None
     TradeDateStart = Date.MinValue
     TradeDateEnd = Date.MinValue
     SessionStartTime = Date.MinValue

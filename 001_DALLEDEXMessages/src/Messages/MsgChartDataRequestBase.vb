@@ -36,7 +36,7 @@ Public MustInherit Class MsgChartDataRequestBase
     ExchangeID = ""
     ContractID = ""
     MarketID = ""
-    DataType = CType(0, ChartDataType)
+    DataType = ChartDataType.None
     RequestingApplication = CType(0, ChartDataRequestApplication)
     TradeDate = Date.MinValue
     TradeDateStart = Date.MinValue

@@ -55,7 +55,7 @@ Public Class MsgContractDetails2
     Public Priority As Integer = 0
     Public ExchangeID As String = ""
     Public ContractID As String = ""
-    Public ContractType As ContractType = CType(0, ContractType)
+    Public ContractType As ContractType = ContractType.Undefined
     Public StartDate As Date = Date.MinValue
     Public EndDate As Date = Date.MinValue
     Public Details As String = ""
@@ -96,8 +96,8 @@ Public Class MsgContractDetails2
   Protected Overrides Sub InitMessageData()
     ExchangeID = ""
     ContractID = ""
-    ContractType = CType(0, ContractType)
-    Category = CType(0, CategoryType)
+    ContractType = ContractType.Undefined
+    Category = CategoryType.Undefined
     Description = ""
     Currency = ""
     ClearingCode = ""
@@ -105,7 +105,7 @@ Public Class MsgContractDetails2
     ClearingExchange = ""
     Disabled = False
     UDS = False
-    MarketDataType = CType(0, MarketDataType)
+    MarketDataType = MarketDataType.None
     DetailsJSON = ""
     TradingSchedule = ""
     DayChangeTime = Date.MinValue

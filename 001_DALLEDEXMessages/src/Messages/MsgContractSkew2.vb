@@ -105,7 +105,7 @@ Public Class MsgContractSkew2
     ExchangeID = ""
     ContractID = ""
     Delayed = False
-    Mode = CType(0, MarketMode)
+    Mode = MarketMode.Unknown
     Expiries = New List(Of MsgContractSkew2.Expiry)
   End Sub
 

@@ -34,9 +34,9 @@ Public Class MsgContractSnapshotRequest
     RequestID = ""
     Group = ""
     ExpiryDate = 0
-    StrategyType = CType(0, StrategyType)
-    Include = CType(0, SnapshotInclude)
-    Mode = CType(0, MarketMode)
+    StrategyType = StrategyType.None
+    Include = SnapshotInclude.None
+    Mode = MarketMode.Unknown
     Markets = New List(Of String)
   End Sub
 

@@ -36,7 +36,7 @@ Public Class MsgContractSnapshotResponseD
     Public Type As Integer = 0
     Public MarketID As String = ""
     Public Time As Date = Date.MinValue
-    Public Mode As MarketMode = CType(0, MarketMode)
+    Public Mode As MarketMode = MarketMode.Unknown
     Public Flags As Integer = 0
     Public BidPrice As Price? = Nothing
     Public BidVolume As Integer = 0
@@ -258,9 +258,9 @@ Public Class MsgContractSnapshotResponseD
     RequestID = ""
     Group = ""
     ExpiryDate = 0
-    StrategyType = CType(0, StrategyType)
-    Include = CType(0, SnapshotInclude)
-    Mode = CType(0, MarketMode)
+    StrategyType = StrategyType.None
+    Include = SnapshotInclude.None
+    Mode = MarketMode.Unknown
     Delayed = False
     Sequence = 0
     Result = 0

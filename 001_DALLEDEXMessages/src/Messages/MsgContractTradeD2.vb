@@ -143,9 +143,9 @@ Public Class MsgContractTradeD2
     Public LastTradeVolume As Integer = 0
     Public TotalTradedVolume As Integer = 0
     Public TotalTradeCount As Integer = 0
-    Public AtBidOrOffer As BidOffer = CType(0, BidOffer)
+    Public AtBidOrOffer As BidOffer = BidOffer.None
     Public DueToSpread As Boolean = False
-    Public Mode As MarketMode = CType(0, MarketMode)
+    Public Mode As MarketMode = MarketMode.Unknown
     Public OrderVolumes As Integer() = New Integer() {}
 
         Public Sub New()
@@ -207,7 +207,7 @@ Public Class MsgContractTradeD2
 
   Public Class ExpiryMode
     Inherits Item
-    Public Mode As MarketMode = CType(0, MarketMode)
+    Public Mode As MarketMode = MarketMode.Unknown
     Public Flags As Integer = 0
     Public ExpiryDate As Integer = 0
     Public SecurityGroup As String = ""
@@ -421,9 +421,9 @@ Public Class MsgContractTradeD2
     RequestID = ""
     Group = ""
     ExpiryDate = 0
-    StrategyType = CType(0, StrategyType)
-    Include = CType(0, SnapshotInclude)
-    Mode = CType(0, MarketMode)
+    StrategyType = StrategyType.None
+    Include = SnapshotInclude.None
+    Mode = MarketMode.Unknown
     Delayed = False
     Sequence = 0
     Items = New MsgContractTradeD2.ItemList

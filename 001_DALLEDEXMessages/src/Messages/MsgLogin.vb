@@ -99,7 +99,7 @@ Public Class MsgLogin
     NewPassword = ""
     FirstLogin = False
     AdditionalUser = False
-    APISystem = CType(0, APISystem)
+    APISystem = APISystem.None
   End Sub
 
   Protected Overridable Sub WriteFields(ByVal w As BinaryWriter)

@@ -41,10 +41,10 @@ Public Class MsgLoginResponse2
     Public ExchangeID As String = ""
     Public Description As String = ""
     Public Disabled As Boolean = False
-    Public ContractType As ContractType = CType(0, ContractType)
+    Public ContractType As ContractType = ContractType.Undefined
     Public UDS As Boolean = False
     Public ClearingExchange As String = ""
-    Public MarketDataType As MarketDataType = CType(0, MarketDataType)
+    Public MarketDataType As MarketDataType = MarketDataType.None
 
     Public Overridable Sub Write(ByVal w As BinaryWriter)
       WriteShortString(w, ExchangeID)

@@ -326,8 +326,8 @@ Public Class MsgMarketDepthD
     MarketIdent = 0
     Time = Date.MinValue
     TradeDate = Date.MinValue
-    menChangeBuffer = CType(0, DepthBuffer)
-    menChangeLevel = CType(0, DepthLevels)
+    menChangeBuffer = DepthBuffer.None
+    menChangeLevel = DepthLevels.None
     moDepth = New DepthData
     moMode = New ModeData
     moTrade = New TradeData

@@ -32,8 +32,8 @@ Public Class MsgMarketDepthSubscribe
     MarketID = ""
     Group = ""
     Subscribe = False
-    DepthBuffer = CType(0, DepthBuffer)
-    DepthLevels = CType(0, DepthLevels)
+    DepthBuffer = DepthBuffer.None
+    DepthLevels = DepthLevels.None
   End Sub
 
   Protected Overridable Sub WriteFields(ByVal w As BinaryWriter)

@@ -38,7 +38,7 @@ Public Class MsgMarketDepthTradeD
     LastTradeVolume = 0
     TotalTradedVolume = 0
     TotalTradeCount = 0
-    AtBidOrOffer = CType(0, BidOffer)
+    AtBidOrOffer = BidOffer.None
     DueToSpread = False
     Delayed = False
     OrderVolumes = New Integer() {}

@@ -167,8 +167,8 @@ Public Class MsgMarketDetails
     MarketIdent = 0
     ExchangeID = ""
     ContractID = ""
-    ContractType = CType(0, ContractType)
-    StrategyType = CType(0, StrategyType)
+    ContractType = ContractType.Undefined
+    StrategyType = StrategyType.None
     MarketRef = ""
     Description = ""
     Group = ""

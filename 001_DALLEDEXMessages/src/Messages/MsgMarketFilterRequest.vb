@@ -30,8 +30,8 @@ Public Class MsgMarketFilterRequest
     FilterID = ""
     ExchangeID = ""
     ContractID = ""
-    ContractType = CType(0, ContractType)
-    StrategyType = CType(0, StrategyType)
+    ContractType = ContractType.Undefined
+    StrategyType = StrategyType.None
     ExpiryDate = 0
     IncludeExpired = False
   End Sub

@@ -27,7 +27,7 @@ Public Class MsgMarketIdent
     MarketIdent = 0
     ExchangeID = ""
     ContractID = ""
-    ContractType = CType(0, ContractType)
+    ContractType = ContractType.Undefined
   End Sub
 
   Protected Overridable Sub WriteFields(ByVal w As BinaryWriter)

@@ -27,7 +27,7 @@ Public Class MsgMarketRFQ
     MarketID = ""
     MarketIdent = 0
     RFQID = ""
-    BuySell = CType(0, BuySell)
+    BuySell = BuySell.Undefined
     Volume = 0
     Time = Date.MinValue
   End Sub

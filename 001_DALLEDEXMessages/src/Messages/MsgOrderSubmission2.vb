@@ -59,10 +59,10 @@ Public Class MsgOrderSubmission2
 
   Public Class Order
     Public UniqueID As String = ""
-    Public BuySell As BuySell = CType(0, BuySell)
+    Public BuySell As BuySell = BuySell.Undefined
     Public PriceType As PriceType = CType(0, PriceType)
     Public TimeType As TimeType = CType(0, TimeType)
-    Public OpenClose As OpenClose = CType(0, OpenClose)
+    Public OpenClose As OpenClose = OpenClose.Undefined
     Public Volume As Integer = 0
     Public MaxVolume As Integer = 0
     Public MaxShow As Integer = 0
@@ -177,7 +177,7 @@ Public Class MsgOrderSubmission2
     SessionID = ""
     AppID = ""
     AppName = ""
-    AppType = CType(0, ApplicationType)
+    AppType = ApplicationType.Unassigned
     ExchangeLoginID = ""
     ExecutingLoginID = ""
     ExchangeLocation = ""
@@ -187,23 +187,23 @@ Public Class MsgOrderSubmission2
     ATSRegulatoryID = ""
     HasDecimalPrices = False
     AccountNumber = ""
-    AccountCode = CType(0, AccountCode)
-    BillingFee = CType(0, BillingFee)
-    CTI = CType(0, CTI)
-    Origin = CType(0, Origin)
-    CustOrderHandlingInst = CType(0, CustOrderHandlingInstType)
-    AvgPriceIndicator = CType(0, AvgPriceIndicatorType)
+    AccountCode = AccountCode.NotDefined
+    BillingFee = BillingFee.None
+    CTI = CTI.NotSet
+    Origin = Origin.None
+    CustOrderHandlingInst = CustOrderHandlingInstType.None
+    AvgPriceIndicator = AvgPriceIndicatorType.None
     AvgPriceGroupID = ""
-    ClearingTradePriceType = CType(0, ClearingTradePriceType)
+    ClearingTradePriceType = ClearingTradePriceType.NotDefined
     CustomerReference = ""
     MemberAllocation = ""
     TraderAllocation = ""
     OmnibusAccount = ""
     InstructionExtra = New Dictionary(Of String, String)
-    OrderLink = CType(0, OrderLink)
+    OrderLink = OrderLink.None
     OrdersLinked = ""
-    OrderSource = CType(0, OrderSource)
-    OrderSourceMethod = CType(0, OrderSourceMethod)
+    OrderSource = OrderSource.Unknown
+    OrderSourceMethod = OrderSourceMethod.Unknown
     Orders = New List(Of MsgOrderSubmission2.Order)
   End Sub
 

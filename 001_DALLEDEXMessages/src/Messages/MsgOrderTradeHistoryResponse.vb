@@ -91,8 +91,8 @@ Public Class MsgOrderTradeHistoryResponse
     Public ExpiryDate As Integer = 0
     Public Details As String = ""
     Public DelistDate As Date = Date.MinValue
-    Public ContractType As ContractType = CType(0, ContractType)
-    Public StrategyType As StrategyType = CType(0, StrategyType)
+    Public ContractType As ContractType = ContractType.Undefined
+    Public StrategyType As StrategyType = StrategyType.None
     Public OrderTypes As Integer = 0
     Public Denominator As Integer = 0
     Public Numerator As Integer = 0
@@ -180,7 +180,7 @@ Public Class MsgOrderTradeHistoryResponse
     Public AccountID As String = ""
     Public MarketID As String = ""
     Public UserID As String = ""
-    Public BuySell As BuySell = CType(0, BuySell)
+    Public BuySell As BuySell = BuySell.Undefined
     Public Volume As Integer = 0
     Public Price As Price? = Nothing
     Public SequenceOrder As Integer = 0

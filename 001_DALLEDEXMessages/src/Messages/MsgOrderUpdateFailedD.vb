@@ -30,9 +30,9 @@ Public Class MsgOrderUpdateFailedD
 
   Protected Overrides Sub InitMessageData()
     MyBase.InitMessageData()
-    Change = CType(0, OrderChange)
+    Change = OrderChange.None
     StatusDetail = ""
-    ResponsePending = CType(0, ResponsePending)
+    ResponsePending = ResponsePending.None
     Time = Date.MinValue
     ExchangeTime = Date.MinValue
     ExchangeSvr = ""

@@ -67,10 +67,10 @@ Public Class MsgOrderUpdateStatusD
 
   Protected Overrides Sub InitMessageData()
     MyBase.InitMessageData()
-    Change = CType(0, OrderChange)
-    Status = CType(0, OrderStatus)
+    Change = OrderChange.None
+    Status = OrderStatus.None
     StatusDetail = ""
-    ResponsePending = CType(0, ResponsePending)
+    ResponsePending = ResponsePending.None
     Time = Date.MinValue
     ExchangeTime = Date.MinValue
     CurrentVolume = 0
@@ -99,7 +99,7 @@ Public Class MsgOrderUpdateStatusD
     SessionID = ""
     AppID = ""
     AppName = ""
-    AppType = CType(0, ApplicationType)
+    AppType = ApplicationType.Unassigned
     ExchangeSvr = ""
     AccountSvr = ""
     UserSvr = ""

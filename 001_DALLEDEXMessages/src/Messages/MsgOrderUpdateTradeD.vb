@@ -40,10 +40,10 @@ Public Class MsgOrderUpdateTradeD
 
   Protected Overrides Sub InitMessageData()
     MyBase.InitMessageData()
-    Change = CType(0, OrderChange)
-    Status = CType(0, OrderStatus)
+    Change = OrderChange.None
+    Status = OrderStatus.None
     StatusDetail = ""
-    ResponsePending = CType(0, ResponsePending)
+    ResponsePending = ResponsePending.None
     Time = Date.MinValue
     ExchangeTime = Date.MinValue
     TradeDate = Date.MinValue

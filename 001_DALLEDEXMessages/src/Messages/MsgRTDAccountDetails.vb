@@ -50,7 +50,7 @@ Public Class MsgRTDAccountDetails
     WarningThresholdPL = 0
     WarningThresholdLossLimit = 0
     WarningThresholdWorst = 0
-    Mode = CType(0, AccountMode)
+    Mode = AccountMode.Unknown
     MaxPosition = 0
   End Sub
 

@@ -121,9 +121,9 @@ Public Class MsgRTDMarketDepth
     MarketID = ""
     MarketIdent = 0
     Time = Date.MinValue
-    DepthLevels = CType(0, DepthLevels)
-    menChangeBuffer = CType(0, DepthBuffer)
-    menChangeLevel = CType(0, DepthLevels)
+    DepthLevels = DepthLevels.None
+    menChangeBuffer = DepthBuffer.None
+    menChangeLevel = DepthLevels.None
     moDepth = New DepthData
     moMode = New ModeData
     moTrade = New TradeData

@@ -38,8 +38,8 @@ Public Class MsgRTDMarketDepthSubscribe
     ExchangeID = ""
     ContractID = ""
     MarketID = ""
-    DepthBuffer = CType(0, DepthBuffer)
-    DepthLevels = CType(0, DepthLevels)
+    DepthBuffer = DepthBuffer.None
+    DepthLevels = DepthLevels.None
     Text = ""
   End Sub
 

@@ -103,8 +103,8 @@ Public Class MsgRTDMarketDetails
     PointValue = 0D
     PriceCode = ""
     OrderTypes = 0
-    ContractType = CType(0, ContractType)
-    StrategyType = CType(0, StrategyType)
+    ContractType = ContractType.Undefined
+    StrategyType = StrategyType.None
     Decimals = 0
     RealDecimals = 0
     DisplayDecimals = 0

@@ -52,7 +52,7 @@ Public Class MsgRTDMarketList
   Protected Overrides Sub InitMessageData()
     ExchangeID = ""
     ContractID = ""
-    StrategyType = CType(0, StrategyType)
+    StrategyType = StrategyType.None
     Items = New List(Of MsgRTDMarketList.Item)
   End Sub
 

@@ -29,7 +29,7 @@ Public Class MsgRTDMarketListRequest
   Protected Overrides Sub InitMessageData()
     ExchangeID = ""
     ContractID = ""
-    StrategyType = CType(0, StrategyType)
+    StrategyType = StrategyType.None
   End Sub
 
   Protected Overridable Sub WriteFields(ByVal w As BinaryWriter)

@@ -35,7 +35,7 @@ Public Class MsgTracePortStatus
     PortName = ""
     Group = ""
     Time = Date.MinValue
-    PortStatus = CType(0, PortStatus)
+    PortStatus = PortStatus.Unknown
     InOctetsPerSecond = 0
     OutOctetsPerSecond = 0
     InUPacketsPerSecond = 0
