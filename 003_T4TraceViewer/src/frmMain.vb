@@ -62,7 +62,7 @@ Public Class frmMain
         DALLEDEX.T4Grid.Scroll.ThemeScrollControl.DefaultScrollbarStyle.ThumbGhostAlpha = 220
 
         ' Set up the grid columns
-        T4Grid1.DefaultRowHeight = CInt(T4Grid1.Font.Height + 6)
+        T4Grid1.DefaultRowHeight = T4Grid1.Font.Height + 6
         T4Grid1.DefaultGridStyles.Row.BackColor = Color.White
         T4Grid1.Rows.Clear()
         ' A file opened with Prev or Next builds the columns again.
