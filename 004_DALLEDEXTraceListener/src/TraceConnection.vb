@@ -788,7 +788,7 @@ Friend Class TraceConnection
 
     lbChar = 0
     For liLoop = 0 To pbBytes.GetUpperBound(0) - 1
-      lbChar = CByte(lbChar Xor pbBytes(liLoop))
+      lbChar = lbChar Xor pbBytes(liLoop)
     Next liLoop
 
     Return Convert.ToInt32(lbChar)
