@@ -73,7 +73,7 @@ Public Class frmMain
         T4Grid1.AsyncMode = AsyncMode.None
 
         With T4Grid1.AddColumn("Time", "Time")
-            .DataIndex = 0
+            .DataIndex = GridCols.Time
             .Width = 165
             .FormatType = FormatType.DateTime
             .FormatString = "{0:dd MMM yyyy HH:mm:ss.fffffff}"
@@ -82,7 +82,7 @@ Public Class frmMain
             .Style.MarginLeft = 5
         End With
         With T4Grid1.AddColumn("Sequence", "Seq")
-            .DataIndex = 4
+            .DataIndex = GridCols.Sequence
             .FormatType = FormatType.Float
             .Width = 34
             .Visible = True
@@ -94,7 +94,7 @@ Public Class frmMain
         ' "Category".
         If moLog.Type = Log.FileType.Connection Then
             With T4Grid1.AddColumn("DirThread", "Dir")
-                .DataIndex = 1
+                .DataIndex = GridCols.DirThread
                 .Width = 44
                 .Style.AllMargins = CELL_PADV
                 .Style.MarginRight = CELL_PAD
@@ -102,7 +102,7 @@ Public Class frmMain
             End With
         Else
             With T4Grid1.AddColumn("DirThread", "Thread")
-                .DataIndex = 1
+                .DataIndex = GridCols.DirThread
                 .Width = 44
                 .Style.AllMargins = CELL_PADV
                 .Style.MarginRight = CELL_PAD
@@ -111,7 +111,7 @@ Public Class frmMain
         End If
         If moLog.Type = Log.FileType.Connection Then
             With T4Grid1.AddColumn("Category", "Type")
-                .DataIndex = 2
+                .DataIndex = GridCols.Category
                 .Width = 154
                 .Style.AllMargins = CELL_PADV
                 .Style.MarginRight = CELL_PAD
@@ -119,7 +119,7 @@ Public Class frmMain
             End With
         Else
             With T4Grid1.AddColumn("Category", "Category")
-                .DataIndex = 2
+                .DataIndex = GridCols.Category
                 .Width = 100
                 .Style.AllMargins = CELL_PADV
                 .Style.MarginRight = CELL_PAD
@@ -127,7 +127,7 @@ Public Class frmMain
             End With
         End If
         With T4Grid1.AddColumn("Message", "Message")
-            .DataIndex = 3
+            .DataIndex = GridCols.Message
             .Width = 400
             .MaxWidth = Integer.MaxValue
             .Style.WordWrap = False
@@ -138,7 +138,7 @@ Public Class frmMain
             .Style.MarginLeft = 5
         End With
         With T4Grid1.AddColumn("Length", "Len.")
-            .DataIndex = 6
+            .DataIndex = GridCols.Length
             .FormatType = FormatType.Float
             .Width = 68
             .FormatString = "{0:#,###,##0}"
@@ -147,7 +147,7 @@ Public Class frmMain
             .Style.MarginLeft = 5
         End With
         With T4Grid1.AddColumn("Compressed", "Comp.")
-            .DataIndex = 11
+            .DataIndex = GridCols.Compressed
             .FormatType = FormatType.Float
             .FormatString = "{0:#,###,##0}"
             .Width = 68
@@ -160,7 +160,7 @@ Public Class frmMain
         ' These columns stay hidden, but their values are still in each row for CustomFilterRow to
         ' test.
         With T4Grid1.AddColumn("SocketConnect", "SocketConnect")
-            .DataIndex = 7
+            .DataIndex = GridCols.SocketConnect
             .Width = 68
             .Visible = False
             .Style.AllMargins = CELL_PADV
@@ -168,7 +168,7 @@ Public Class frmMain
             .Style.MarginLeft = 5
         End With
         With T4Grid1.AddColumn("Duration", "Duration")
-            .DataIndex = 8
+            .DataIndex = GridCols.Duration
             .Width = 68
             .Visible = False
             .Style.AllMargins = CELL_PADV
@@ -176,7 +176,7 @@ Public Class frmMain
             .Style.MarginLeft = 5
         End With
         With T4Grid1.AddColumn("SyncController", "SyncController")
-            .DataIndex = 9
+            .DataIndex = GridCols.SyncController
             .Width = 68
             .Visible = False
             .Style.AllMargins = CELL_PADV
@@ -184,7 +184,7 @@ Public Class frmMain
             .Style.MarginLeft = 5
         End With
         With T4Grid1.AddColumn("TimeDiff", "TimeDiff")
-            .DataIndex = 10
+            .DataIndex = GridCols.TimeDiff
             .Width = 68
             .FormatType = FormatType.Float
             .FormatString = "{0:#,###,##0.0}"
