@@ -281,15 +281,16 @@ Friend Class HostConnectionReal
     End Sub
 
     Private Sub moConnection_Verify(ByVal psRemoteName As String, ByVal psDomainName As String, ByRef pbValid As Boolean) Handles moConnection.Verify
-        If psRemoteName.StartsWith("CN=*.hostauth.example") = False AndAlso _
-            psRemoteName.StartsWith("CN=*.sim.hostauth.example") = False AndAlso _
-            psRemoteName Like "*.hostauth.example" = False AndAlso _
-            psDomainName Like "*.hostauth.example" = False Then
+        ' The subject's first part, up to its first comma, is its CN: "CN=*.hostauth.example, O=...".
+        Dim lsCN As String = psRemoteName.Split(","c)(0)
+        If lsCN <> "CN=*.hostauth.example" AndAlso _
+            lsCN <> "CN=*.sim.hostauth.example" AndAlso _
+            lsCN Like "CN=*.hostauth.example" = False Then
 
             Exit Sub
         End If
-        ' pbValid is only ever set to True here. When no name matches, it is left as the
-        ' caller passed it.
+        ' pbValid is only ever set to True here. When the CN names no host of the domain, it is
+        ' left as the caller passed it, whatever the target domain is.
         pbValid = True
     End Sub
 

@@ -167,6 +167,23 @@ Public Class APIPlusTests
         End Using
     End Sub
 
+    ''' <summary>A TLS peer's certificate: its CN is one of the host's names, not a longer name that starts with one, and the target's domain alone accepts nothing.</summary>
+    <Fact>
+    Public Sub HostConnectionReal_VerifyMatchesTheCertificatesWholeCN()
+        Dim oType As Type = GetType(Host).Assembly.GetType("DALLEDEX.APIPlus.HostConnectionReal")
+        Dim oConnection As Object = Runtime.Serialization.FormatterServices.GetUninitializedObject(oType)
+        Dim oVerify As Reflection.MethodInfo = oType.GetMethod("moConnection_Verify", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Dim Verify = Function(sRemote As String) As Boolean
+                         Dim aArgs As Object() = {sRemote, "live.hostauth.example", False}
+                         oVerify.Invoke(oConnection, aArgs)
+                         Return CBool(aArgs(2))
+                     End Function
+        Assert.True(Verify("CN=*.hostauth.example, O=Host Auth, C=US"))
+        Assert.True(Verify("CN=live.hostauth.example"))
+        Assert.False(Verify("CN=*.hostauth.example.other.test, O=Other"))
+        Assert.False(Verify("CN=other.test, O=Other"))
+    End Sub
+
 #If APIPLUS_HOST Then
     ' The Host login tests against the stand-in trading server (APIPLUS_HOST is defined in
     ' VBTests.vbproj).
