@@ -1076,8 +1076,8 @@ Public MustInherit Class Account
     End Sub
 
     Friend Sub DeInitialiseConnectionData()
-        mbComplete = False
         RaiseAccountUpdate(False)
+        mbComplete = False
     End Sub
 
 

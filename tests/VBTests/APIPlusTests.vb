@@ -377,6 +377,29 @@ Public Class APIPlusTests
         End Try
     End Sub
 
+    ''' <summary>When the server goes away, an account's listeners get one more update as it goes incomplete.</summary>
+    <Fact>
+    Public Sub Host_ServerGone_AccountListenersHearOfTheDisconnect()
+        Dim oServer = StartStandInServer()
+        Dim oHost As Host = Nothing
+        Try
+            oHost = New Host(APIServerType.Simulator, "APIPlusTests", Guid.NewGuid().ToString(), "STANDIN", "trader", "trade123")
+            Assert.True(WaitFor(Function() oHost.AccountData.Accounts("00000000-0000-0000-0000-000000001001") IsNot Nothing AndAlso oHost.AccountData.Accounts("00000000-0000-0000-0000-000000001001").Complete), "account not complete")
+            Dim oAccount As Account = oHost.AccountData.Accounts("00000000-0000-0000-0000-000000001001")
+            Dim bDisconnected As Boolean = False
+            Dim bHeard As Boolean = False
+            AddHandler oHost.LoginFailure, Sub(r) bDisconnected = bDisconnected OrElse r = LoginResult.Disconnected
+            AddHandler oAccount.AccountUpdate, Sub(a, p) bHeard = bHeard OrElse bDisconnected
+            oServer.Dispose()
+            Assert.True(WaitFor(Function() bDisconnected), "no disconnect")
+            Assert.True(WaitFor(Function() bHeard), "no account update")
+            Assert.False(oAccount.Complete)
+        Finally
+            If oHost IsNot Nothing Then oHost.Dispose()
+            oServer.Dispose()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub Host_TwoFactorReplySentBeforeLogin_CompletesTheLogin()
         Dim oServer = StartStandInServer()
