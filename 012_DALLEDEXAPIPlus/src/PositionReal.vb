@@ -31,6 +31,7 @@ Public Class PositionReal
        End Property
        Public Overrides ReadOnly Property AverageOpenPrice() As Price?
            Get
+               If NeedsInit Then Init()
                Return moPositionImpl.AverageOpenPrice
            End Get
        End Property

@@ -268,6 +268,10 @@ Public Class APIPlusTests
             oRevise.Revise()
             Assert.True(WaitFor(Function() bFilled), "no fill")
             Assert.True(WaitFor(Function() oAccount.Positions(oMarket) IsNot Nothing AndAlso oAccount.Positions(oMarket).Net = 1), "position not long one")
+
+            ' A new position reads its average open price before any other figure.
+            Dim oFresh As Position = CType(Activator.CreateInstance(GetType(PositionReal), Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance, Nothing, {oHost, oAccount, oMarket}, Nothing), Position)
+            Assert.Equal(Price.Zero, oFresh.AverageOpenPrice.Value)
         Finally
             If oHost IsNot Nothing Then oHost.Dispose()
             oServer.Dispose()
