@@ -27,6 +27,8 @@ Public Class TradeItem
     miResidualVolume = piResidualVolume
     mdTime = pdTime
     msExchangeTradeID = psExchangeTradeID
+    ' Numbered by its place among the order's fills, from 1, as a fill's sequence order is.
+    msTradeID = Trade.BuildTradeID(poOrder.UniqueID, poOrder.Trades.Trades.Count + 1)
     mdExchangeTime = pdExchangeTime
     msContraTrader = psContraTrader
     msContraBroker = psContraBroker

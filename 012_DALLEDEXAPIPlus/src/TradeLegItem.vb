@@ -33,6 +33,8 @@ Public Class TradeLegItem
     moPrice = poPrice
     mdTime = pdTime
     msExchangeTradeID = psExchangeTradeID
+    ' Numbered by its place among the order's leg fills, from 1, as a fill's sequence order is.
+    msTradeID = TradeLeg.BuildTradeID(poOrder.UniqueID, poOrder.Trades.TradeLegs.Count + 1)
     mdExchangeTime = pdExchangeTime
     msContraTrader = psContraTrader
     msContraBroker = psContraBroker

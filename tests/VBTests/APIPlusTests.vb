@@ -272,6 +272,10 @@ Public Class APIPlusTests
             ' A new position reads its average open price before any other figure.
             Dim oFresh As Position = CType(Activator.CreateInstance(GetType(PositionReal), Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance, Nothing, {oHost, oAccount, oMarket}, Nothing), Position)
             Assert.Equal(Price.Zero, oFresh.AverageOpenPrice.Value)
+            ' A fill built locally has a trade ID of its own, as the order's fill aggregates key them by it.
+            Dim oLocal As Trade = CType(GetType(TradeData).GetMethod("Add", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(oOrder.Trades, {1, oOffer, 0, Date.Now, "L-1", Date.Now, "", "", Date.Today}), Trade)
+            Assert.Equal($"{oOrder.UniqueID}_{oOrder.Trades.Trades.Count}_T", oLocal.TradeID)
+            oOrder.Trades.Update()
         Finally
             If oHost IsNot Nothing Then oHost.Dispose()
             oServer.Dispose()
