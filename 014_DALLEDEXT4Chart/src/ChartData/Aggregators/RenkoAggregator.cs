@@ -317,17 +317,7 @@ namespace DALLEDEX.T4Chart.ChartData.Aggregators
 							nexttime = mPreviousBar.Time.AddMilliseconds(1);
 						}
 						
-						// This brick is handed to the series here and again by AddDataPoint just
-						// below.
 						mPreviousBar = new LiveBarDataPoint(nexttime, time, nextopen, nexthigh, nextlow, nextclose, 0, 0, 0, 0, 0, 0, tradedate, tag, islive);
-						if (queueing == Queueing.Queued)
-						{
-							mSeries.QueueDataPoint(mPreviousBar);
-						}
-						else
-						{
-							mSeries.AddDataPoint(mPreviousBar);
-						}
 						AddDataPoint(mPreviousBar, queueing);
 						
 					} 
