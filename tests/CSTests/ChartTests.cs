@@ -947,6 +947,15 @@ public class ChartTests
         // bars that carry no market have no values of one
         foreach (var script in new[] { "T = TICKVALUE;", "T = CASH(CLOSE);", "T = NUMERATOR;" })
             Assert.Equal(new double?[] { null, null }, Values(new ScriptInterpreter(MinuteBars(10, 11), script), 2));
+
+        // the settlement of a bar is the last one before its close, also when it is the only one
+        // or a later one follows; the first settlement after a time is the later one
+        var settled = MinuteBars(10);
+        settled.AddSettlement(new Settlement(Day.AddDays(-1), T0.AddDays(-1), 5));
+        Assert.Equal(new double?[] { 5 }, Values(new ScriptInterpreter(settled, "S = SETTLE;"), 1));
+        settled.AddSettlement(new Settlement(Day.AddDays(1), T0.AddDays(1), 7));
+        Assert.Equal(new double?[] { 5 }, Values(new ScriptInterpreter(settled, "S = SETTLE;"), 1));
+        Assert.Equal(7, settled.Settlements.GetClosestGreaterItem(T0).Value);
     }
 
     [Fact]

@@ -68,12 +68,12 @@ namespace DALLEDEX.T4Chart.ChartData
             else if (!range.IsEmpty)
             {
                 // Returns nothing when no item earlier than the key exists.
-                if (range.End == 0) return default(T);
+                if (tree[range.Start].Time > key) return default(T);
 
                 T n1 = tree[range.Start];
                 T n2 = tree[range.End];
 
-                return tree[range.End];
+                return tree[range.Start];
             }
             else
             {
@@ -101,12 +101,12 @@ namespace DALLEDEX.T4Chart.ChartData
             else if (!range.IsEmpty)
             {
                 // Returns nothing when no item later than the key exists.
-                if (range.Start == tree.Count - 1) return default(T);
+                if (tree[range.End].Time < key) return default(T);
 
                 T n1 = tree[range.Start];
                 T n2 = tree[range.End];
 
-                return tree[range.Start];
+                return tree[range.End];
             }
             else
             {
