@@ -100,6 +100,11 @@ public class ChartTests
         var total = interp.Functions.Single(f => f.ID == "TOTAL");
         Assert.Equal(new double?[] { 1, 0, 1 }, Enumerable.Range(1, 3).Select(i => total.GetValue(i)).ToArray());
         Assert.Equal(new[] { "TOTAL" }, interp.PlotFunctions.Single().Fields);
+
+        // a wave crest takes its oversold level before its overbought one
+        var wave = new ScriptInterpreter(bars, "PLOT_WAVECREST(CLOSE, 50, 20, 80);\r\n").PlotFunctions.Single();
+        Assert.Equal(new double?[] { 20, 80 }, new[] { "OverSoldLevel", "OverBoughtLevel" }
+            .Select(o => ((NumValueRef)wave.GetOption(o)).GetNumValue(0)).ToArray());
     }
 
     static PPContext Pivot(BarDataSeries daily, int bar, Func<PPContext, double?> pp = null)

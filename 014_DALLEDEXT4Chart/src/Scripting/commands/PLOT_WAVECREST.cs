@@ -17,10 +17,8 @@ namespace DALLEDEX.T4Chart.Scripting.commands
             mVal = func;
             mPlotConfig = new PlotConfig(ChartPlotType.Wavecrest);
             mPlotConfig.AddOption("CenterValue", cent);
-            // The ovrs argument is stored as OverBoughtLevel and ovrb as OverSoldLevel; the levels
-            // go by argument position, not by name.
-            mPlotConfig.AddOption("OverBoughtLevel", ovrs);
-            mPlotConfig.AddOption("OverSoldLevel", ovrb);
+            mPlotConfig.AddOption("OverBoughtLevel", ovrb);
+            mPlotConfig.AddOption("OverSoldLevel", ovrs);
         }
 
         public PLOT_WAVECREST(NumValueRef func, NumValueRef cent, NumValueRef ovrs, NumValueRef ovrb, NumValueRef lineweight, ColorValueRef linecolor, ColorValueRef crestcolor)
@@ -28,8 +26,8 @@ namespace DALLEDEX.T4Chart.Scripting.commands
             mVal = func;
             mPlotConfig = new PlotConfig(ChartPlotType.Wavecrest);
             mPlotConfig.AddOption("CenterValue", cent);
-            mPlotConfig.AddOption("OverBoughtLevel", ovrs);
-            mPlotConfig.AddOption("OverSoldLevel", ovrb);
+            mPlotConfig.AddOption("OverBoughtLevel", ovrb);
+            mPlotConfig.AddOption("OverSoldLevel", ovrs);
             mPlotConfig.LineWeight = lineweight;
             mPlotConfig.Colors.Clear();
             mPlotConfig.Colors.Add(linecolor);
