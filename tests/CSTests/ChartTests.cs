@@ -808,6 +808,12 @@ public class ChartTests
             var last = provider.Data.GetLastItem();
             Assert.Equal(bars.GetLastBar().Time, last.Time);
             Assert.Equal(flow / window.Sum(b => b.Volume), (double)provider.DataDefinition["CMF"].GetFieldValue(last), 9);
+
+            // a volume bar is hit where it is drawn, halfway up
+            var vol = chart.AddStudy("VOL").Study;
+            chart.GetImage().Dispose();
+            var bar = bars[bars.Count - 2];
+            Assert.True(vol.HitTest(vol.Panel.GetAnchorPointPosition(StudyMarket.Primary, new AnchorPoint(bar.Time, 0f, bar.Volume / 2.0))));
             form.Close();
         }
     }

@@ -9,6 +9,7 @@ namespace DALLEDEX.T4Chart.Studies
     using DALLEDEX.T4Chart.DataProvider;
     using DALLEDEX.T4Chart.MarketData;
     using DALLEDEX.T4Chart.Scales;
+    using DALLEDEX.T4Chart.Util;
     using DALLEDEX.T4Grid.Configuration;
     using DALLEDEX.T4Grid.Types;
 
@@ -378,7 +379,7 @@ namespace DALLEDEX.T4Chart.Studies
         private void DrawChartPlot(PaintArgs p)
         {
             // Hit data is rebuilt only on the buffered pass, since that pass covers all the cached
-            // bars. The unbuffered pass keeps whatever the buffered pass cached.
+            // bars. The unbuffered pass adds the last bar to whatever the buffered pass cached.
             if (p.IsBuffered)
             {
                 this.ClearHitCache();
@@ -449,6 +450,7 @@ namespace DALLEDEX.T4Chart.Studies
                             float barBottom = p.ValueScale.ValuePosition(0);
 
                             RectangleF box = new RectangleF(barLeft, barY, barWidth, barBottom - barY);
+                            RegisterObjectRegion(new RectFRegion(box));
 
                             // If the width allows, create a rectangle and draw a histogram-like volume bar.
                             if (barWidth >= 1)
@@ -495,6 +497,7 @@ namespace DALLEDEX.T4Chart.Studies
                             float barBottom = p.ValueScale.ValuePosition(0);
 
                             RectangleF box = new RectangleF(barLeft, barY, barWidth, barBottom - barY);
+                            RegisterObjectRegion(new RectFRegion(box));
 
                             // If the width allows, create a rectangle and draw a histogram-like volume bar.
                             if (barWidth >= 1)
