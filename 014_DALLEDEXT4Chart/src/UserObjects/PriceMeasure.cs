@@ -170,7 +170,7 @@ namespace DALLEDEX.T4Chart.UserObjects
 						double diff = ap2.Value - ap1.Value;
 
 						// Format the price difference.
-						string difstr = Panel.Chart.GetFormattedPrice(StudyMarket.Primary, diff);
+						string difstr = Panel.Chart.GetFormattedPrice(Market, diff);
 
 						// Render the measures.
 						p.Graphics.DrawString(string.Format("Dp: {0}", difstr), f, b, ptbc);
