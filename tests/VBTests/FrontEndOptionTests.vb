@@ -197,6 +197,33 @@ Public Class FrontEndOptionTests
         End Try
     End Sub
 
+    ''' <summary>The FaST board's snapshot manager raises no row as updated after the row's contract was removed in the same batch.</summary>
+    <Fact>
+    Public Sub FastBoardSnapshot_RaisesNoUpdateForARowRemovedInTheSameBatch()
+        Dim loES As Contract = Contract(FrontEndSession.Core, "CME_EqOp", "ES")
+        Const Hidden As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        Dim loType As Type = GetType(Core).Assembly.GetType("DALLEDEX.T4Screen2.FastBoard.Snapshot.SnapshotManager")
+        Dim loManager As IDisposable = CType(Activator.CreateInstance(loType, True), IDisposable)
+        ' Its queue thread is stopped, so the batch below is the only one it runs.
+        CType(loType.GetField("moSnapshotQueue", Hidden).GetValue(loManager), IDisposable).Dispose()
+        Dim loUpdated As New List(Of Object), loRemoved As New List(Of Object)
+        Dim lfUpdated As Action(Of IList) = Sub(l) loUpdated.AddRange(l.Cast(Of Object))
+        Dim lfRemoved As Action(Of IList) = Sub(l) loRemoved.AddRange(l.Cast(Of Object))
+        loType.GetEvent("DataUpdate").AddEventHandler(loManager, [Delegate].CreateDelegate(loType.GetEvent("DataUpdate").EventHandlerType, lfUpdated.Target, lfUpdated.Method))
+        loType.GetEvent("DataRemoved").AddEventHandler(loManager, [Delegate].CreateDelegate(loType.GetEvent("DataRemoved").EventHandlerType, lfRemoved.Target, lfRemoved.Method))
+        ' The contract is added, an RFQ for one of its markets makes a row, and the contract is removed.
+        Dim loBatch As New List(Of Object) From {Activator.CreateInstance(loType.GetNestedType("SnapshotAddContract", Reflection.BindingFlags.NonPublic), loES),
+                                                 Activator.CreateInstance(loType.GetNestedType("SnapshotRFQ", Reflection.BindingFlags.NonPublic), loES.Markets.Cast(Of Market).First(), Date.Now),
+                                                 Activator.CreateInstance(loType.GetNestedType("SnapshotRemoveContract", Reflection.BindingFlags.NonPublic), loES)}
+        Try
+            loType.GetMethod("OnSnapshotQueue", Hidden).Invoke(loManager, {loBatch})
+            Assert.Equal(1, loRemoved.Count)
+            Assert.Empty(loUpdated)
+        Finally
+            loManager.Dispose()
+        End Try
+    End Sub
+
     ''' <summary>
     ''' Model Management fits the expiry's skew to the implied volatilities (007's model) of the live option prices:
     ''' "Fit All - Live" puts a knot at each strike, Apply keeps it in the contract's trade series, and the FaST

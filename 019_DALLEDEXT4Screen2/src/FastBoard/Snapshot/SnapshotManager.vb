@@ -230,7 +230,7 @@ Friend Class SnapshotManager
 					ProcessAddContract(loMsg)
 
 				ElseIf TypeOf loMsg Is SnapshotRemoveContract Then
-					ProcessRemoveContract(loMsg)
+					ProcessRemoveContract(loMsg, loChangedRows)
 
 				ElseIf TypeOf loMsg Is SnapshotRFQ Then
 					ProcessRFQ(loMsg, loChangedRows)
@@ -444,7 +444,7 @@ Friend Class SnapshotManager
 		End Try
 	End Sub
 
-	Private Sub ProcessRemoveContract(ByVal poRC As SnapshotRemoveContract)
+	Private Sub ProcessRemoveContract(ByVal poRC As SnapshotRemoveContract, ByVal poChangedRows As Dictionary(Of String, SnapshotRowData))
 		Try
 			If moContracts.Contains(poRC.Contract) = False Then
 				Exit Sub
@@ -476,8 +476,10 @@ Friend Class SnapshotManager
 				End If
 			Next
 
+			' They leave this batch's changed rows too, so DataUpdate does not raise them after DataRemoved.
 			For Each loData In loGone
 				moSnapshotRowData.Remove(loData.MarketID)
+				poChangedRows.Remove(loData.MarketID)
 			Next
 			If loGone.Count > 0 Then
 				' Listeners receive the removed rows before they are passed to DelayedDispose.
