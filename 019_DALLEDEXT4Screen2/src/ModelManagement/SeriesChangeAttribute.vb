@@ -345,15 +345,16 @@ Namespace ModelManagement
                 Dim mdlseries2 As ModelSeriesBase = CType(destination, ModelSeriesBase)
 
                 ' Each matching profile gets its own multiplier from the two markets, in place of
-                ' the series-level one. For example, with PointValue 50 and 25, and
-                ' MinPriceIncrement 0.25 and 0.5: 25/50 = 0.5, then 0.25 × 0.5 / 0.5 = 0.25.
+                ' the series-level one, which stays when either market is not found. For example,
+                ' with PointValue 50 and 25, and MinPriceIncrement 0.25 and 0.5: 25/50 = 0.5, then
+                ' 0.25 × 0.5 / 0.5 = 0.25.
                 For Each mdlprofile1 As VolatilityProfileBase In mdlseries1
 
                     Dim mdlprofile2 As VolatilityProfileBase = Nothing
                     If mdlseries2.TryGetProfile(mdlprofile1.ExpiryDate, mdlprofile2) Then
                         Dim market1 As Market = Nothing
                         Dim market2 As Market = Nothing
-                        Dim profileMultiplier As Double
+                        Dim profileMultiplier As Double = multiplier
 
                         If mdlprofile1.TryGetUnderlyingMarket(market1) AndAlso mdlprofile2.TryGetUnderlyingMarket(market2) Then
                             Dim multiplier2 As Decimal = market2.PointValue / market1.PointValue
