@@ -164,6 +164,9 @@ Module OpenXMLUtil
 
                             ' save workbook
                             loWorkbookPart.Workbook.Save()
+                            ' The package is disposed (written out) before Excel or Explorer
+                            ' starts, so the file is whole and unlocked when it is opened.
+                            myDoc.Dispose()
 
                             ' A failure to start Excel or Explorer is only traced. The workbook
                             ' has already been saved by this point.
@@ -293,6 +296,7 @@ Module OpenXMLUtil
 
                             ' save workbook
                             loWorkbookPart.Workbook.Save()
+                            myDoc.Dispose()
 
                             Try
                                 If (GlobalCore.Settings.ReportSettings.AutoOpenExcelReport) Then
