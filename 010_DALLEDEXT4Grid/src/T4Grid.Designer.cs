@@ -124,9 +124,9 @@ namespace DALLEDEX.T4Grid
         private void BeginEditCell()
         {
             EndEditCell(false);
-            Rectangle cellrect = GetCellRectangle(mFocusedRow, mFocusedColumn);
             if (mFocusedRow != null && mFocusedColumn != null && mFocusedColumn.Editable)
             {
+                Rectangle cellrect = GetCellRectangle(mFocusedRow, mFocusedColumn);
                 UserEdit.IGridEditor editor = mEditors.GetEditor(mFocusedColumn);
 
                 // Give User an opportunity to change/choose the editor being used for the cell.

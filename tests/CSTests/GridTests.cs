@@ -348,6 +348,11 @@ public class GridTests
             Rectangle cell = grid.GetCellRect(second, grid.Columns["Contract"]);
             grid.Click(new Point(cell.Left + 5, cell.Top + 5));
             Assert.Equal(new[] { "ESZ6" }, grid.SelectedRows().Select(r => (string)r[0]).ToArray());
+            // A click on the row past the last column focuses no column: no edit begins.
+            grid.EditMode = EditMode.EditOnInput;
+            grid.Click(new Point(cell.Left + 400, cell.Top + 5));
+            Assert.False(grid.IsEditing);
+            grid.EditMode = EditMode.EditOff;
 
             Rectangle contract = grid.GetCellRect(second, grid.Columns["Contract"]);
             grid.Drag(new Point(contract.Right - 1, 5), new Point(contract.Right + 39, 5));
