@@ -227,9 +227,12 @@ Public Class ConnectionSvrConfiguration
             moHash.Add(psTag, poValue)
         End Sub
 
+        ''' <summary>
+        ''' The value at that position in the order GetEnumerator yields them.
+        ''' </summary>
         Default Public ReadOnly Property Item(index As Integer) As String
             Get
-                Return CStr(moHash(index))
+                Return CStr((New ArrayList(moHash.Values))(index))
             End Get
         End Property
 

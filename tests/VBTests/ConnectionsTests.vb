@@ -140,6 +140,16 @@ Public Class ConnectionsTests
     End Sub
 
     <Fact>
+    Public Sub ServerSettingReadByPositionIsTheOneEnumeratedThere()
+        Dim loConfig As New ConnectionSvrConfiguration.ConnectionServer(New Hashtable From {{"HostAddress", "127.0.0.1:1"}})
+        Dim liIndex As Integer = 0
+        For Each lsValue As String In loConfig
+            Assert.Equal(lsValue, loConfig(liIndex))
+            liIndex += 1
+        Next
+    End Sub
+
+    <Fact>
     Public Sub HeartbeatsKeepAnIdleLinkUp()
         Dim loServer As New Side, loClient As New Side
         StartLink(loServer, loClient)
