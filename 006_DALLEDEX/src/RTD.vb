@@ -139,7 +139,7 @@ Public Class RTD
                         Tracing.ErrorTrace(String.Format("RTDServer::OnReceiveQueue Message [{0}] Delayed: {1:0.0}ms, BatchIndex: {2}, disconnecting.", poMsg.MessageType, dMessageAge, iBatchIndex))
                         mlRTDMessageBacklogFailedCount += 1
                         If mlRTDMessageBacklogFailedCount > 5 Then
-                            Dim omsgNotify As New Messages.MsgNotification
+                            Dim omsgNotify As New Messages.MsgRTDNotification
                             omsgNotify.Text = "RTDServer::OnReceiveQueue Message backlog."
                             Dim rtdNotify As UpdateData = Nothing
                             If TryProcessNotification(omsgNotify, rtdNotify) Then
