@@ -8,7 +8,7 @@ namespace DALLEDEX.Automation.TaskDef.Actions
 	{
 		public string ActionID { get; set; }
 
-		public ActionType ActionType => ActionType.EmailAlert;
+		public ActionType ActionType => ActionType.Sound;
 
 		public string Message { get; set; }
 
