@@ -26,7 +26,7 @@ namespace DALLEDEX.Plugin.Chart
       Closing,
 
       /// <summary>
-      /// The average of the bar's open and close price.
+      /// The average of the bar's high and low price.
       /// </summary>
       Average,
 
