@@ -754,8 +754,9 @@ Partial Friend Class frmOrderDetails
                             Next
 
                             ' The workbook part is saved here; the package itself is completed
-                            ' when the Using block disposes loSpreadSheet.
+                            ' when loSpreadSheet is disposed, before Excel or Explorer starts.
                             loWorkbookPart.Workbook.Save()
+                            loSpreadSheet.Dispose()
 
                             Try
                                 ' Launch failures are caught and traced on their own, so they

@@ -589,6 +589,7 @@ Namespace ModelManagement.ImportExport
                                 Next
 
                                 workbookPart.Workbook.Save()
+                                spreadSheetDocument.Dispose()
 
                                 'Open the file in Excel or show it in Explorer
                                 Try
