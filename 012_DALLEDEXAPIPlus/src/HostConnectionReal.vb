@@ -282,10 +282,10 @@ Friend Class HostConnectionReal
 
     Private Sub moConnection_Verify(ByVal psRemoteName As String, ByVal psDomainName As String, ByRef pbValid As Boolean) Handles moConnection.Verify
         ' The subject's first part, up to its first comma, is its CN: "CN=*.hostauth.example, O=...".
+        ' The pattern takes the wildcard names (*.hostauth.example, *.sim.hostauth.example) and any
+        ' host of the domain.
         Dim lsCN As String = psRemoteName.Split(","c)(0)
-        If lsCN <> "CN=*.hostauth.example" AndAlso _
-            lsCN <> "CN=*.sim.hostauth.example" AndAlso _
-            lsCN Like "CN=*.hostauth.example" = False Then
+        If lsCN Like "CN=*.hostauth.example" = False Then
 
             Exit Sub
         End If
