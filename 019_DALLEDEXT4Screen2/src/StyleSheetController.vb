@@ -342,7 +342,7 @@ End Sub
                                      .FillId = CUInt(liFillIndex),
                                      .ApplyFill = True,
                                      .ApplyBorder = True}).AppendChild(Of Alignment)(
-                                      New Alignment() With {.Horizontal = HorizontalAlignmentValues.Center})
+                                      New Alignment() With {.Horizontal = HorizontalAlignmentValues.Right})
             moCellStyleIndexByColors(loColors) = CellFormatsInitCount + moCellStyleIndexByColors.Count
 
             loColors = New Tuple(Of Integer, Integer, TextAlignment)(lifg.ToArgb, libg.ToArgb, TextAlignment.Center)
@@ -353,7 +353,7 @@ End Sub
                                      .FillId = CUInt(liFillIndex),
                                      .ApplyFill = True,
                                      .ApplyBorder = True}).AppendChild(Of Alignment)(
-                                      New Alignment() With {.Horizontal = HorizontalAlignmentValues.Right})
+                                      New Alignment() With {.Horizontal = HorizontalAlignmentValues.Center})
             moCellStyleIndexByColors(loColors) = CellFormatsInitCount + moCellStyleIndexByColors.Count
 
             ' Relies on Count having been set to CellFormatsInitCount and raised by exactly
@@ -425,7 +425,7 @@ End Sub
                                        .FillId = CUInt(liFillIndex),
                                        .ApplyFill = True,
                                        .ApplyBorder = True}).AppendChild(Of Alignment)(
-                                        New Alignment() With {.Horizontal = HorizontalAlignmentValues.Center})
+                                        New Alignment() With {.Horizontal = HorizontalAlignmentValues.Right})
               moCellStyleIndexByColors(loColors) = CellFormatsInitCount + moCellStyleIndexByColors.Count
 
               loColors = New Tuple(Of Integer, Integer, TextAlignment)(lifg.ToArgb, libg.ToArgb, TextAlignment.Center)
@@ -436,7 +436,7 @@ End Sub
                                        .FillId = CUInt(liFillIndex),
                                        .ApplyFill = True,
                                        .ApplyBorder = True}).AppendChild(Of Alignment)(
-                                        New Alignment() With {.Horizontal = HorizontalAlignmentValues.Right})
+                                        New Alignment() With {.Horizontal = HorizontalAlignmentValues.Center})
               moCellStyleIndexByColors(loColors) = CellFormatsInitCount + moCellStyleIndexByColors.Count
 
               poStylesheet.CellFormats.Count = CUInt(poStylesheet.CellFormats.Count.Value + 3)

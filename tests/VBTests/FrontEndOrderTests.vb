@@ -487,6 +487,16 @@ Public Class FrontEndOrderTests
                     Dim lsSheet As String = loReader.ReadToEnd()
                     Assert.Contains(">Fill Volume<", lsSheet)
                     Assert.Contains(">SI-1002<", lsSheet)
+                    ' The fills' cells in the right-aligned Fill Volume column are right-aligned in the workbook too.
+                    Dim loNs As XNamespace = "http://schemas.openxmlformats.org/spreadsheetml/2006/main"
+                    Dim loSheetRows = XDocument.Parse(lsSheet).Descendants(loNs + "row").Select(Function(r) r.Elements(loNs + "c").ToList()).ToList()
+                    Dim liColumn As Integer = loSheetRows(0).FindIndex(Function(c) c.Value = "Fill Volume")
+                    Using loStyles As New IO.StreamReader(loZip.GetEntry("xl/styles.xml").Open())
+                        Dim loFormats = XDocument.Parse(loStyles.ReadToEnd()).Descendants(loNs + "cellXfs").Elements(loNs + "xf").ToList()
+                        Dim loCells = loSheetRows.Skip(1).Where(Function(r) r.Count = loSheetRows(0).Count AndAlso r(liColumn).Value <> "").Select(Function(r) r(liColumn)).ToList()
+                        Assert.NotEmpty(loCells)
+                        Assert.All(loCells, Sub(c) Assert.Equal("right", CStr(loFormats(CInt(c.Attribute("s"))).Element(loNs + "alignment").Attribute("horizontal"))))
+                    End Using
                 End Using
             End Using
         Finally
