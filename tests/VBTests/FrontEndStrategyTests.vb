@@ -415,6 +415,8 @@ Public Class FrontEndStrategyTests
         Assert.NotEqual(lsPL(liLow).StartsWith("-"), lsPL(liHigh).StartsWith("-"))
         Assert.Equal(0, FrontEndSession.OnUi(Function() loExclusions.RowCount))
         FrontEndSession.OnUi(Sub() loForm.Close())
+        ' A previous value whose market lookup fails is no value, not a previous price of 0.
+        Assert.Null(Portfolio.PreviousValueCalculator.GetPreviousCashValue(CStr(Nothing)))
     End Sub
 
     ''' <summary>

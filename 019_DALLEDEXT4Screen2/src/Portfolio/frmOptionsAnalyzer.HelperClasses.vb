@@ -523,9 +523,9 @@ Namespace Portfolio
     Public Class PreviousValueCalculator
 
         Public Shared Function GetPreviousCashValue(ByVal marketid As String) As Double?
-            ' This starts at 0.0, not Nothing. A failed market lookup therefore returns 0.0, and
-            ' callers treat it as a real previous value.
-            Dim dblPrevCash As Double? = 0.0
+            ' A failed market lookup returns Nothing, as a missing market does, so callers add no
+            ' previous-day value.
+            Dim dblPrevCash As Double? = Nothing
             Try
                 dblPrevCash = GetPreviousCashValue(GlobalCore.Host.MarketData.Markets(marketid))
             Catch ex As Exception
