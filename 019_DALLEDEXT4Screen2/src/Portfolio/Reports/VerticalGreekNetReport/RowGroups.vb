@@ -127,7 +127,7 @@ Namespace Portfolio.Reports.VerticalGreekNetReport
         End Function
 
         Private Function GetSortValue() As String
-            Return String.Format("0_{0}_{1}_{2}_{3}_{4}", CType(OptionsMath.FutureOptionType.Future, OptionsMath.FutureOptionType), Me.UndExchangeID, Me.UndContractID, Me.UndStrategyType, 0)
+            Return String.Format("0_{0}_{1}_{2}_{3}_{4}", CType(OptionsMath.FutureOptionType.Future, OptionsMath.FutureOptionType), Me.UndExchangeID, Me.UndContractID, Me.UndStrategyType, Me.UndExpiry.ToString("00000000"))
         End Function
 
         Private Function GetGroupID() As String
