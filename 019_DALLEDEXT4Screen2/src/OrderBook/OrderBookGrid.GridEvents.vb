@@ -267,9 +267,9 @@ Partial Public Class OrderBookGrid : Inherits ctlCoreBase : Implements ISettings
             oOrders = oOrders.Where(Function(x) x.Market.MarketID = poMarket.MarketID).ToList
             For Each oOrder As Order In oOrders
                 Dim oPosition As New OrderPosition(oOrder, poMBO)
-                ' Only orders whose position in the market-by-order data is non-empty are added as
-                ' rows.
-                If Not oPosition.IsEmpty Then
+                ' Only orders whose position in the market-by-order data is non-empty and that the
+                ' view selects are added (or updated) as rows.
+                If Not oPosition.IsEmpty AndAlso IsOrderInView(oOrder) Then
                     Dim data As Object() = GetArrayFromOrder(oOrder)
                     pgOrders.AddRow(data)
                 End If
