@@ -46,7 +46,7 @@ Public Class RTD
     Private Sub AddTraceListener()
         ' CodeBase gives the URI of this assembly, so the settings file read is the one beside
         ' this assembly, not the host process's configuration.
-        Dim sExePath As String = New Uri(System.Reflection.Assembly.GetExecutingAssembly.CodeBase).AbsolutePath
+        Dim sExePath As String = New Uri(System.Reflection.Assembly.GetExecutingAssembly.CodeBase).LocalPath
         Dim oConfig As System.Configuration.Configuration = System.Configuration.ConfigurationManager.OpenExeConfiguration(sExePath)
         Dim sConfigPath As String = oConfig.FilePath
 
