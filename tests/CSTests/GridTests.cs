@@ -582,6 +582,14 @@ public class GridTests
         Assert.Equal(clear.ToArgb(), ((Color)XmlUtil.DecodeXmlValue(typeof(Color), XmlUtil.EncodeXmlValue(clear))).ToArgb());
     }
 
+    [Fact]
+    public void EmptyNullableSettingIsWrittenEmptyAndLoadsBackEmpty()
+    {
+        double? none = null;
+        Assert.Equal("", XmlUtil.EncodeXmlValue(none));
+        Assert.Null(XmlUtil.DecodeXmlValue(typeof(double?), XmlUtil.EncodeXmlValue(none)));
+    }
+
     [Configurable("Line", "A drawn line.", UserDefaults = true)]
     public sealed class LineSettings : IConfigurable
     {

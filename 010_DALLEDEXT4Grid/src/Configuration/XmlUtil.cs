@@ -37,7 +37,7 @@ namespace DALLEDEX.T4Grid.Configuration
         /// <returns>String representation of the value</returns>
         public static string EncodeXmlValue(Object val)
         {
-            // Unhandled types fall back to ToString; a null val throws in that fallback.
+            // Unhandled types fall back to ToString; a null val, such as an empty nullable, gives "".
             string strval = "";
             if (val is Color)
             {
@@ -73,8 +73,8 @@ namespace DALLEDEX.T4Grid.Configuration
             else if (val is int?)
             {
                 // A boxed nullable with a value boxes as its underlying type, so int values are
-                // normally caught by this branch, and an empty nullable is null and reaches the
-                // ToString fallback instead.
+                // normally caught by this branch, and an empty nullable is null and passes
+                // every branch, leaving "".
                 if (((int?)val).HasValue)
                 {
                     strval = ((int?)val).Value.ToString(CultureInfo.InvariantCulture);
@@ -132,7 +132,7 @@ namespace DALLEDEX.T4Grid.Configuration
                 strval = sb.ToString();
 
             }
-            else
+            else if (val != null)
             {
                 strval = val.ToString();
             }
