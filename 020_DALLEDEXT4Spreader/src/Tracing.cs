@@ -229,22 +229,21 @@ namespace DALLEDEX.T4Spreader
         internal class ComponentTrace
         {
             /// <summary>
-            /// Members are ordered Error &lt; Warning &lt; Information &lt; Verbose &lt; None, and
-            /// the filters test for a level at or above each one. None is therefore the most
-            /// permissive value and passes every call, and Error passes everything too. This is the
-            /// reverse of System.Diagnostics.TraceLevel, so reordering the members changes every
-            /// filter.
+            /// Members are ordered None &lt; Error &lt; Warning &lt; Information &lt; Verbose, as in
+            /// System.Diagnostics.TraceLevel, and the filters test for a level at or above each one.
+            /// None therefore passes no call, Error passes errors only and Verbose passes every call.
+            /// Reordering the members changes every filter.
             /// </summary>
             public enum TraceLevel
             {
+                None,
                 Error,
                 Warning,
                 Information,
-                Verbose,
-                None
+                Verbose
             }
             /// <summary>
-            /// Because of the ordering above, this default lets every message through to the global
+            /// Because of the ordering above, this default lets no message through to the global
             /// gates.
             /// </summary>
             TraceLevel mTraceLevel = TraceLevel.None;

@@ -163,6 +163,42 @@ namespace CSTests
             def.QuotationMethod = QuotationMethod.Price;
             Assert.Equal(new Price(-40m), pricer.ComputeImpliedPrice(BuySell.Buy, quotes, false));
         }
+
+        /// <summary>
+        /// A component's trace filter (internal, so made by reflection), with the spreader's
+        /// tracing forced on: None silences the component, Error lets errors alone through.
+        /// </summary>
+        [Fact]
+        public void ComponentTraceAtNoneWritesNothing()
+        {
+            Type tracing = typeof(Spreader).Assembly.GetType("DALLEDEX.T4Spreader.Tracing");
+            Type component = tracing.GetNestedType("ComponentTrace", BindingFlags.NonPublic);
+            Type level = component.GetNestedType("TraceLevel");
+            PropertyInfo force = tracing.GetProperty("ForceTraceInfo");
+            StringWriter written = new StringWriter();
+            System.Diagnostics.TextWriterTraceListener listener = new System.Diagnostics.TextWriterTraceListener(written);
+            bool forced = (bool)force.GetValue(null);
+            force.SetValue(null, true);
+            System.Diagnostics.Trace.Listeners.Add(listener);
+            try
+            {
+                foreach (string name in new[] { "None", "Error" })
+                {
+                    object trace = Activator.CreateInstance(component, Enum.Parse(level, name));
+                    component.GetMethod("ErrorTrace", new[] { typeof(string) }).Invoke(trace, new object[] { "component error at " + name });
+                    component.GetMethod("WarnTrace", new[] { typeof(string) }).Invoke(trace, new object[] { "component warning at " + name });
+                }
+            }
+            finally
+            {
+                System.Diagnostics.Trace.Listeners.Remove(listener);
+                force.SetValue(null, forced);
+            }
+            string text = written.ToString();
+            Assert.DoesNotContain("at None", text);
+            Assert.Contains("component error at Error", text);
+            Assert.DoesNotContain("component warning at Error", text);
+        }
     }
 
     /// <summary>
