@@ -24,10 +24,11 @@ namespace DALLEDEX.T4Spreader.Position
         public SpreaderOrder(Host host, Account acct, Market mkt, SpreaderOrder order, bool neworderid = false)
             : base(host, acct, mkt, OrderType.Real)
         {
-            // This keeps the message object returned by the source order's Update. The TimeType
-            // and ActivationType resets below are applied to that object, and so is a new UniqueID
-            // when one is requested.
-            mOrderUpdateMessage = order.Update;
+            // A copy of the source order's message, built from its current fields, so the TimeType
+            // and ActivationType resets below, and a new UniqueID when one is requested, leave the
+            // source order as it was.
+            order.Update.Unprepared();
+            mOrderUpdateMessage = new MsgOrderUpdateD(order.Update.LatestMessageVersion, order.Update.Bytes);
 
             if (neworderid)
             {
@@ -47,7 +48,8 @@ namespace DALLEDEX.T4Spreader.Position
         public SpreaderOrder(Host host, Account acct, Market mkt, SpreaderOrder order, string sneworderid = null)
             : base(host, acct, mkt, OrderType.Real)
         {
-            mOrderUpdateMessage = order.Update;
+            order.Update.Unprepared();
+            mOrderUpdateMessage = new MsgOrderUpdateD(order.Update.LatestMessageVersion, order.Update.Bytes);
 
             if (sneworderid != null)
             {
