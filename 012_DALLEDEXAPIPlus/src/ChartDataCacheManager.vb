@@ -680,7 +680,7 @@ Public Class ChartDataCacheManager
   Public Function RetrieveActiveMarketData(poContract As Contract, penDataType As ChartDataType, pdtStartDate As Date, pdtEndDate As Date) As ICollection(Of ActiveMarket)
 
     Dim dt2001 As New DateTime(2001, 1, 1, 0, 0, 0)
-    ' Start and end times are the same value; only their HH:mm part, 00:00, reaches the query.
+    ' Start and end times are the same value, so the query matches data cached with no session.
     Return RetrieveActiveMarketData(poContract, penDataType, dt2001, dt2001, pdtStartDate, pdtEndDate)
 
   End Function
@@ -705,11 +705,10 @@ Public Class ChartDataCacheManager
         'exchange_id STRING, contract_id STRING, trade_date STRING, market_id STRING, record_date STRING
         sCmd = String.Format("SELECT a.market_id, a.trade_date, b.data_type FROM active_market a LEFT OUTER JOIN ( " &
                              "SELECT a.market_id market_id, a.trade_date trade_date, max(b.data_type) data_type " &
-                             "FROM active_market a LEFT OUTER JOIN chart_data b " &
+                             "FROM active_market a LEFT OUTER JOIN chart_batch_data b " &
                              "ON a.market_id = b.market_id AND a.trade_date = b.trade_date " &
                              "WHERE b.data_type = {4} " &
-                             "AND b.start_time = '{5:HH:mm}' " &
-                             "AND b.end_time = '{6:HH:mm}' " &
+                             "AND b.session = @session " &
                              "GROUP BY a.market_id, a.trade_date " &
                              "HAVING a.exchange_id = @exchange_id AND a.contract_id = @contract_id AND a.trade_date >= '{2:yyyy-MM-dd}' AND a.trade_date <= '{3:yyyy-MM-dd}' " &
                              ") b ON b.market_id = a.market_id AND b.trade_date = a.trade_date " &
@@ -720,6 +719,7 @@ Public Class ChartDataCacheManager
           Using da As New SQLiteDataAdapter(sCmd, _cn)
             da.SelectCommand.Parameters.AddWithValue("@exchange_id", poContract.ExchangeID)
             da.SelectCommand.Parameters.AddWithValue("@contract_id", poContract.ContractID)
+            da.SelectCommand.Parameters.AddWithValue("@session", If(pdtStartTime <> Date.MinValue AndAlso pdtStartTime <> pdtEndTime, String.Format("{0:HH:mm}.{1:HH:mm}", pdtStartTime, pdtEndTime), ""))
             da.Fill(dt)
           End Using
 
@@ -727,7 +727,7 @@ Public Class ChartDataCacheManager
             Try
               Dim sMarketID As String = CStr(r(0))
               Dim sDate As String = CStr(r(1))
-              ' The data type is -1 when no chart_data row matched the type and session times.
+              ' The data type is -1 when no chart_batch_data row matched the type and session.
               Dim iDataFormat As Integer = CInt(IIf(r(2) Is DBNull.Value, -1, r(2)))
               Dim dtDate As Date = Date.ParseExact(sDate, "yyyy-MM-dd", CultureInfo.InvariantCulture)
               dtDate = New DateTime(dtDate.Year, dtDate.Month, dtDate.Day, 0, 0, 0) ' Remove time part so that it's a simple Date

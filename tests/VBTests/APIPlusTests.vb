@@ -276,6 +276,22 @@ Public Class APIPlusTests
             Dim oLocal As Trade = CType(GetType(TradeData).GetMethod("Add", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(oOrder.Trades, {1, oOffer, 0, Date.Now, "L-1", Date.Now, "", "", Date.Today}), Trade)
             Assert.Equal($"{oOrder.UniqueID}_{oOrder.Trades.Trades.Count}_T", oLocal.TradeID)
             oOrder.Trades.Update()
+
+            ' The chart cache gives back the active market of a past trade date with the type of the data cached for it.
+            Dim oES As Contract = oHost.MarketData.GetContract("CME_Eq", "ES")
+            Dim dtPast As Date = oES.GetTradeDate().AddDays(-1)
+            Dim sCacheFile As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString() & ".db")
+            Try
+                Dim oCache As New ChartDataCacheManager(sCacheFile, ChartDataCacheManager.CacheMode.Enabled)
+                oCache.CacheActiveMarketData({New ChartDataCacheManager.ActiveMarket(dtPast, oES, "XCME_Eq ES (M27)", -1)})
+                oCache.CacheChartBatchData("CME_Eq", "ES", "", ChartDataType.Trade, Date.MinValue, Date.MinValue, New DALLEDEX.T4Chart.DateRange(dtPast, dtPast),
+                                           {New MsgChartDataBatch.MarketData With {.MarketID = "XCME_Eq ES (M27)", .TradeDate = dtPast, .DataFormat = ChartDataFormat.Bin}}, Date.Now)
+                Dim oActive As ChartDataCacheManager.ActiveMarket = oCache.RetrieveActiveMarketData(oES, ChartDataType.Trade, dtPast.AddDays(-7), dtPast).Single()
+                Assert.Equal("XCME_Eq ES (M27)", oActive.MarketID)
+                Assert.Equal(CInt(ChartDataType.Trade), oActive.DataType)
+            Finally
+                IO.File.Delete(sCacheFile)
+            End Try
         Finally
             If oHost IsNot Nothing Then oHost.Dispose()
             oServer.Dispose()
