@@ -44,7 +44,7 @@ Public Class PositionReal
        Public Overrides ReadOnly Property DayBuys() As Integer
            Get
                If NeedsInit Then Init()
-               Return moMessage.DayBuys
+               Return moPositionImpl.DayBuys
            End Get
        End Property
        Public Overrides ReadOnly Property FeesAndCommissions() As Decimal
@@ -128,7 +128,7 @@ Public Class PositionReal
        Public Overrides ReadOnly Property TotalSellFillPrice() As Price?
            Get
                If NeedsInit Then Init()
-               Return moMessage.TotalSellFillPrice(Market)
+               Return moPositionImpl.TotalSellFillPrice
            End Get
        End Property
        Public Overrides ReadOnly Property DayTotalBuyFillPrice() As Price?

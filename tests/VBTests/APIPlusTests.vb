@@ -277,6 +277,16 @@ Public Class APIPlusTests
             Assert.Equal($"{oOrder.UniqueID}_{oOrder.Trades.Trades.Count}_T", oLocal.TradeID)
             oOrder.Trades.Update()
 
+            ' On an account that is not a test account, a calendar spread's position, implied from its legs, counts its day
+            ' buys from them as it does its day sells.
+            CType(GetType(AccountReal).GetField("moDetails", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(oAccount), MsgAccountDetails).Mode = AccountMode.Clearing
+            Dim oSpreadLoader As MarketLoader = oHost.MarketData.GetMarket("NYMEX", "CL", "XNYMEX CL (N27-Q27)", False)
+            Assert.True(WaitFor(Function() oSpreadLoader.Complete AndAlso oSpreadLoader.Market IsNot Nothing), "spread not loaded")
+            Dim oSpread As PositionReal = CType(Activator.CreateInstance(GetType(PositionReal), Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance, Nothing, {oHost, oAccount, oSpreadLoader.Market}, Nothing), PositionReal)
+            GetType(PositionReal).GetMethod("ProcessPosition", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(oSpread, {New MsgAccountPosition2 With {.DayBuys = 2, .DaySells = 2}})
+            Assert.True(oSpread.IsImplied)
+            Assert.Equal(0, oSpread.DayNet)
+
             ' The chart cache gives back the active market of a past trade date with the type of the data cached for it.
             Dim oES As Contract = oHost.MarketData.GetContract("CME_Eq", "ES")
             Dim dtPast As Date = oES.GetTradeDate().AddDays(-1)
