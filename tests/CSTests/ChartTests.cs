@@ -458,6 +458,16 @@ public class ChartTests
     public void MarketProfileChartComputesAndDrawsTheProfilesOfItsMarket()
     {
         var market = new DummyMarket("XCME_PROFILE", "Profile Mar26", new Price(1m), 1, 50m);
+
+        // the volatility is the mean height of the letters: A spans 100 to 102, B only 100
+        var session = new SessionTimeRange(new SessionTime(9, 0), new SessionTime(16, 0));
+        var data = new DALLEDEX.T4Chart.MarketProfile.ProfileData(new DALLEDEX.T4Chart.MarketProfile.TPOInterval(30),
+            new DALLEDEX.T4Chart.MarketProfile.ProfileSession(Day, session), market, 1);
+        foreach (var (minutes, price) in new[] { (0, 100m), (5, 102m), (30, 100m) })
+            data.AddTPO(new DALLEDEX.T4Chart.MarketProfile.TPO(Day, T0.AddMinutes(minutes), new Price(price), 1, 0, 0, false, false));
+        data.ComputeProfile(new DALLEDEX.T4Chart.MarketProfile.ProfileProperties());
+        Assert.Equal(2, data.Letters.Count());
+        Assert.Equal(1m, data.VLT.DecimalValue);
         using (var form = new Form { Width = 800, Height = 600 })
         {
             var chart = new DALLEDEX.T4Chart.MarketProfile.ProfileChart { Dock = DockStyle.Fill };

@@ -300,7 +300,7 @@ namespace DALLEDEX.T4Chart.MarketProfile
             {
                 if(mLetters.Count == 0) return Price.Zero;
                 decimal vlt = 0;
-                for(int i = 1; i < mLetters.Count; ++i)
+                for(int i = 0; i < mLetters.Count; ++i)
                 {
                     TPOLetterData pm0   = mLetters[i];
                     vlt += pm0.PriceRange.End.DecimalValue - pm0.PriceRange.Start.DecimalValue;
