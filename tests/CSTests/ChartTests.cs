@@ -900,6 +900,10 @@ public class ChartTests
     [Fact]
     public void PrintedChartFillsThePageMargins()
     {
+        // a rect grown to fit keeps its shape and stays inside the bounds
+        Assert.Equal(new Rectangle(5, 5, 100, 50), DALLEDEX.T4Chart.Util.Geometry.ScaleRect(new Rectangle(5, 5, 50, 25),
+            new Rectangle(0, 0, 100, 100), DALLEDEX.T4Chart.Util.Geometry.ScaleFlags.ExpandToFit));
+
         // a chart twice as wide as the margins (400 x 300 at 50, 40) is printed at half size
         // from the margins' corner, across their whole width
         var chart = new TradeChart { Size = new Size(800, 400) };

@@ -61,10 +61,10 @@ namespace DALLEDEX.T4Chart.Util
                 {
                     float ratio_width = (float)bounds.Width / (float)rect.Width;
                     float ratio_height = (float)bounds.Height / (float)rect.Height;
-                    // The larger ratio makes the result cover bounds, so one side can overshoot.
-                    // For example, 50x25 into 100x100 gives ratios 2 and 4, so the scale is 4 and
-                    // the result is 200x100.
-                    float scale = Math.Max(ratio_width, ratio_height);
+                    // The smaller ratio makes the result fit inside bounds. For example, 50x25
+                    // into 100x100 gives ratios 2 and 4, so the scale is 2 and the result is
+                    // 100x50.
+                    float scale = Math.Min(ratio_width, ratio_height);
                     return new Rectangle(rect.X, rect.Y, 
                         (int)(scale * rect.Width), (int)(scale * rect.Height));
                 }
