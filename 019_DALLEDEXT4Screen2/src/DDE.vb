@@ -1478,14 +1478,14 @@ Public Class DDE
 
             msSTRIKE_PRICE = GetNewData("STRIKE_PRICE")
             msNET_CHANGE_PERCENT = GetNewData("NET_CHANGE_PERCENT")
-            msSESSION_CHANGE_PRICE = GetNewData("SESSION_CHANGE_PRICE")
-            msSESSION_CHANGE_DECIMAL = GetNewData("SESSION_CHANGE_DECIMAL")
-            msSESSION_CHANGE_REALDECIMAL = GetNewData("SESSION_CHANGE_REALDECIMAL")
-            msSESSION_CHANGE_PERCENT = GetNewData("SESSION_CHANGE_PERCENT")
+            msSESSION_CHANGE_PRICE = GetNewData("NET_CHANGE_SESSION_PRICE")
+            msSESSION_CHANGE_DECIMAL = GetNewData("NET_CHANGE_SESSION_DECIMAL")
+            msSESSION_CHANGE_REALDECIMAL = GetNewData("NET_CHANGE_SESSION_REALDECIMAL")
+            msSESSION_CHANGE_PERCENT = GetNewData("NET_CHANGE_SESSION_PERCENT")
 
-            msSESSIONSETTLEMENT_PRICE = GetNewData("SESSIONSETTLEMENT_PRICE")
-            msSESSIONSETTLEMENT_DECIMAL = GetNewData("SESSIONSETTLEMENT_DECIMAL")
-            msSESSIONSETTLEMENT_REALDECIMAL = GetNewData("SESSIONSETTLEMENT_REALDECIMAL")
+            msSESSIONSETTLEMENT_PRICE = GetNewData("SESSION_SETTLEMENT_PRICE")
+            msSESSIONSETTLEMENT_DECIMAL = GetNewData("SESSION_SETTLEMENT_DECIMAL")
+            msSESSIONSETTLEMENT_REALDECIMAL = GetNewData("SESSION_SETTLEMENT_REALDECIMAL")
 
             msEXPIRY_DATE = GetNewData("EXPIRY_DATE")
             msLAST_TRADING_DATE = GetNewData("LAST_TRADING_DATE")
@@ -1609,10 +1609,10 @@ Public Class DDE
                         UpdateIfChanged("NET_CHANGE_TICKS", msNET_CHANGE_TICKS, oChanges)
 
                         UpdateIfChanged("NET_CHANGE_PERCENT", msNET_CHANGE_PERCENT, oChanges)
-                        UpdateIfChanged("SESSION_CHANGE_PRICE", msSESSION_CHANGE_PRICE, oChanges)
-                        UpdateIfChanged("SESSION_CHANGE_DECIMAL", msSESSION_CHANGE_DECIMAL, oChanges)
-                        UpdateIfChanged("SESSION_CHANGE_REALDECIMAL", msSESSION_CHANGE_REALDECIMAL, oChanges)
-                        UpdateIfChanged("SESSION_CHANGE_PERCENT", msSESSION_CHANGE_PERCENT, oChanges)
+                        UpdateIfChanged("NET_CHANGE_SESSION_PRICE", msSESSION_CHANGE_PRICE, oChanges)
+                        UpdateIfChanged("NET_CHANGE_SESSION_DECIMAL", msSESSION_CHANGE_DECIMAL, oChanges)
+                        UpdateIfChanged("NET_CHANGE_SESSION_REALDECIMAL", msSESSION_CHANGE_REALDECIMAL, oChanges)
+                        UpdateIfChanged("NET_CHANGE_SESSION_PERCENT", msSESSION_CHANGE_PERCENT, oChanges)
 
                         'expiry dates might change
                         UpdateIfChanged("EXPIRY_DATE", msEXPIRY_DATE, oChanges)
@@ -1697,9 +1697,9 @@ Public Class DDE
 
                     UpdateIfChanged("OPEN_INTEREST", msOPEN_INTEREST, oChanges)
 
-                    UpdateIfChanged("SESSIONSETTLEMENT_PRICE", msSESSIONSETTLEMENT_PRICE, oChanges)
-                    UpdateIfChanged("SESSIONSETTLEMENT_DECIMAL", msSESSIONSETTLEMENT_DECIMAL, oChanges)
-                    UpdateIfChanged("SESSIONSETTLEMENT_REALDECIMAL", msSESSIONSETTLEMENT_REALDECIMAL, oChanges)
+                    UpdateIfChanged("SESSION_SETTLEMENT_PRICE", msSESSIONSETTLEMENT_PRICE, oChanges)
+                    UpdateIfChanged("SESSION_SETTLEMENT_DECIMAL", msSESSIONSETTLEMENT_DECIMAL, oChanges)
+                    UpdateIfChanged("SESSION_SETTLEMENT_REALDECIMAL", msSESSIONSETTLEMENT_REALDECIMAL, oChanges)
 
                     If oChanges.Count > 0 Then
                         RaiseEvent ItemChanged(Me, oChanges)
@@ -1894,20 +1894,20 @@ Public Class DDE
                     If moMarket.StrikePrice.HasValue Then sData = Price.ToStrikeDisplay(moMarket.GetUnderlyingOrSelf, moMarket.StrikePrice)
                 Case "NET_CHANGE_PERCENT"
                     sData = moMarket.GetTrade.NetChangePercent.ToString()
-                Case "SESSION_CHANGE_PRICE"
+                Case "NET_CHANGE_SESSION_PRICE"
                     If moMarket.GetTrade.NetChangeSession.HasValue Then sData = Price.ToDisplay(moMarket, moMarket.GetTrade.NetChangeSession)
-                Case "SESSION_CHANGE_DECIMAL"
+                Case "NET_CHANGE_SESSION_DECIMAL"
                     If moMarket.GetTrade.NetChangeSession.HasValue Then sData = moMarket.GetTrade.NetChangeSession.ToString()
-                Case "SESSION_CHANGE_REALDECIMAL"
+                Case "NET_CHANGE_SESSION_REALDECIMAL"
                     If moMarket.GetTrade.NetChangeSession.HasValue Then sData = moMarket.GetTrade.NetChangeSession.Value.ToRealDecimal(moMarket).ToString()
-                Case "SESSION_CHANGE_PERCENT"
+                Case "NET_CHANGE_SESSION_PERCENT"
                     sData = moMarket.GetTrade.NetChangeSessionPercent.ToString()
 
-                Case "SESSIONSETTLEMENT_PRICE"
+                Case "SESSION_SETTLEMENT_PRICE"
                     If moMarket.GetSettlement().DisplaySessionSettlement.HasValue Then sData = moMarket.GetSettlement.DisplaySessionSettlement.Value.ToTicks(moMarket).ToString()
-                Case "SESSIONSETTLEMENT_DECIMAL"
+                Case "SESSION_SETTLEMENT_DECIMAL"
                     If moMarket.GetSettlement().DisplaySessionSettlement.HasValue Then sData = moMarket.GetSettlement.DisplaySessionSettlement.ToString()
-                Case "SESSIONSETTLEMENT_REALDECIMAL"
+                Case "SESSION_SETTLEMENT_REALDECIMAL"
                     If moMarket.GetSettlement().DisplaySessionSettlement.HasValue Then sData = moMarket.GetSettlement.DisplaySessionSettlement.Value.ToRealDecimal(moMarket).ToString()
 
                 Case "EXPIRY_DATE"

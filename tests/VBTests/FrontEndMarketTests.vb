@@ -387,6 +387,13 @@ Public Class FrontEndMarketTests
                                                         Return loPushed.Distinct().Count() >= 2
                                                     End SyncLock
                                                 End Function), "DDE pushed " & String.Join(",", loPushed))
+            ' The session net change is pushed under the item its link names as trades move it.
+            Assert.True(DDE.TryGetMarketLink(loMarket, "NetChangeSession", lsLink))
+            Dim lsSessionItem As String = lsLink.Substring(lsLink.IndexOf("!"c) + 1)
+            Dim liSessionPushes As Integer = 0
+            AddHandler loClient.Advise, Sub(sender, e) If e.Item = lsSessionItem Then Threading.Interlocked.Increment(liSessionPushes)
+            loClient.StartAdvise(lsSessionItem, 1, True, 5000)
+            Assert.True(FrontEndSession.WaitFor(Function() liSessionPushes > 0), "no session net change pushed")
         End Using
         ' An account's link names the account by its ID in the topic, and reads the same way.
         Dim loAccount As Account = loCore.Host.AccountData.Accounts("00000000-0000-0000-0000-000000001001")
