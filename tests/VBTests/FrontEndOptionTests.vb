@@ -333,6 +333,45 @@ Public Class FrontEndOptionTests
                                                     Dim loStrikes = loBid.Keys.Where(Function(k) k <> "1" AndAlso IsPrice(loBid(k))).ToList()
                                                     Return loStrikes.Count = 2 AndAlso loStrikes.All(Function(k) IsPrice(loTheo(k)) AndAlso Math.Abs(CDec(loTheo(k)) - CDec(loBid(k))) <= CDec(loBid(k)) * 0.2D + 1)
                                                 End Function), "the sheet's put theos: " & String.Join(" ", SheetLine(loSheetGrid, "theo_p")) & " / bids " & String.Join(" ", SheetLine(loSheetGrid, "bidprice_p")))
+
+            ' Export to Excel of a curve made by the crux method (its month given a float rate, so it is configured): its
+            ' sheet keeps the futures price (which the import reads back) as well as the crux price.
+            Dim lsFile As String = IO.Path.Combine(IO.Path.GetTempPath(), "FrontEndOptionTests_" & Guid.NewGuid().ToString("N") & ".xlsx")
+            Dim Descendants As Func(Of Control, IEnumerable(Of Control)) = Nothing
+            Descendants = Function(c) c.Controls.Cast(Of Control).SelectMany(Function(x) {x}.Concat(Descendants(x)))
+            FrontEndSession.OnUi(Sub()
+                                     Dim loConfig As ProfileConfig = CType(FrontEndSession.Member(loBuilder, "moProfile"), VolatilityProfileBase).Config
+                                     loConfig.FloatRate = 0.05D
+                                     loConfig.KnotCreateMethod = KnotCreateMethodType.Crux
+                                     CType(FrontEndSession.Member(loBuilder, "btnExportSeriesToExcel"), ToolStripItem).PerformClick()
+                                 End Sub)
+            Dim loDialog As Form = Nothing
+            Assert.True(FrontEndSession.WaitFor(Function()
+                                                    loDialog = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Visible AndAlso f.Modal)
+                                                    Return loDialog IsNot Nothing
+                                                End Function), "no save dialog")
+            ' As in the fill book's save: Save once the dialog has listed its folder.
+            Dim loView As Control = FrontEndSession.OnUi(Function() Descendants(loDialog).First(Function(c) c.GetType().Name = "MWFFileView"))
+            Assert.True(CType(FrontEndSession.Member(FrontEndSession.Member(loView, "vfs"), "worker"), Threading.Thread).Join(20000), "the save dialog did not list its folder")
+            FrontEndSession.OnUi(Sub()
+                                     Descendants(loDialog).First(Function(c) TypeOf c Is ComboBox AndAlso c.Text.StartsWith("[")).Text = lsFile
+                                     Descendants(loDialog).OfType(Of Button).First(Function(b) b.Text.Replace("&", "") = "Save").PerformClick()
+                                 End Sub)
+            ' The export ends with a message (Excel or Explorer cannot start here): closed once the workbook is written.
+            Assert.True(FrontEndSession.WaitFor(Function()
+                                                    Dim loOpen = Application.OpenForms.Cast(Of Form).Where(Function(f) f.Visible AndAlso f.Modal AndAlso f IsNot loDialog).ToList()
+                                                    loOpen.ForEach(Sub(f) f.Close())
+                                                    Return IO.File.Exists(lsFile) AndAlso loOpen.Count = 0 AndAlso Not loDialog.Visible
+                                                End Function), "no workbook written")
+            Try
+                Using loZip As New IO.Compression.ZipArchive(IO.File.OpenRead(lsFile))
+                    Dim loCrux = loZip.Entries.Where(Function(e) e.FullName.StartsWith("xl/worksheets/")).Select(Function(e) New IO.StreamReader(e.Open()).ReadToEnd()).Where(Function(s) s.Contains(">Crux Price<")).ToList()
+                    Assert.NotEmpty(loCrux)
+                    Assert.All(loCrux, Sub(s) Assert.Contains(">Futures Price (Imported)<", s))
+                End Using
+            Finally
+                IO.File.Delete(lsFile)
+            End Try
         Finally
             loES.SetTradeSeries(loES.AutoSeries)
             If loSeries IsNot Nothing Then loES.SeriesList.RemoveSeries(loSeries.SeriesID)

@@ -474,9 +474,11 @@ Namespace ModelManagement.ImportExport
                                                         Next volItem
                                                     Case KnotCreateMethodType.Crux
 
-                                                        OpenXMLUtil.InsertCellValueInWorksheet(2, 1, profileWorksheetPart, "Crux Price")
+                                                        ' The crux goes in row 5, below the curve, so the
+                                                        ' futures price in row 2 that the import reads stays.
+                                                        OpenXMLUtil.InsertCellValueInWorksheet(5, 1, profileWorksheetPart, "Crux Price")
                                                         Dim cruxValueDisplay As String = Price.ToDisplay(underlyingMarket, Price.FromCash(underlyingMarket, profile.Config.CruxCash.GetValueOrDefault))
-                                                        OpenXMLUtil.InsertCellValueInWorksheet(2, 2, profileWorksheetPart, cruxValueDisplay)
+                                                        OpenXMLUtil.InsertCellValueInWorksheet(5, 2, profileWorksheetPart, cruxValueDisplay)
                                                         OpenXMLUtil.InsertCellValueInWorksheet(3, runningRow, profileWorksheetPart, "Strike (Imported)")
                                                         OpenXMLUtil.InsertCellValueInWorksheet(4, runningRow, profileWorksheetPart, "Volatility (Imported)")
 
