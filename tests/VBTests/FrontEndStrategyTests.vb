@@ -276,6 +276,16 @@ Public Class FrontEndStrategyTests
             Assert.True(FrontEndSession.WaitFor(Function() Shown()(0) = Shown()(1)), "summary and theos " & Shown()(1) & ", expected " & Shown()(0))
             Assert.DoesNotContain("noneselected", Shown()(1))
 
+            ' A leg whose month has lost its trade series disqualifies the strategy, though the last leg qualifies.
+            Dim loStrategyItem As Object = FrontEndSession.OnUi(Function() Member(Member(loSolver, "moStrategyItemGridRow"), "StrategyItem"))
+            Dim loFirstLeg As Object = FrontEndSession.OnUi(Function() CType(Member(loStrategyItem, "Legs"), IList)(0))
+            Dim loReason As Reflection.PropertyInfo = loFirstLeg.GetType().GetProperty("LegDisqualifyingReason")
+            Assert.True(FrontEndSession.WaitFor(Function()
+                                                    loReason.SetValue(loFirstLeg, [Enum].Parse(loReason.PropertyType, "NoTradeSeries"))
+                                                    CType(Member(loStrategyItem, "CalculateStrategyBasedOnBuySell"), Reflection.MethodInfo).Invoke(loStrategyItem, Nothing)
+                                                    Return Member(loStrategyItem, "DisqualifyingReason").ToString() = "NoTradeSeries"
+                                                End Function), "the strategy stays qualified")
+
             Dim loSides = FrontEndSession.OnUi(Function() New DALLEDEX.T4Grid.UserEdit.Editors.EnumEditor(Of BuySell)().Items.Cast(Of DALLEDEX.T4Grid.Configuration.EnumValue).Select(Function(v) CType(v.Value, BuySell)).ToArray())
             Assert.Equal({BuySell.Undefined, BuySell.Buy, BuySell.Sell}, loSides)
         Finally

@@ -933,13 +933,12 @@ Namespace OptionStrategies
 
                 Dim blnAllLegsCalculated As Boolean = True
 
-                ' Each leg overwrites the reason. After the loop it holds the reason of the last
-                ' leg visited, or of the leg that stopped the loop, and an earlier leg's reason
-                ' does not survive.
+                ' Only a leg with a reason sets it, so a later qualified leg does not clear an
+                ' earlier leg's reason; the last flagged leg visited decides it.
                 For Each leg As StrategyLegBase In Me.moLegs
                     'We can be unloaded if the market doesnt have details or expiry
                     'so set a disqualifying reason here...
-                    menDisqualifyingReason = leg.LegDisqualifyingReason
+                    If leg.LegDisqualifyingReason <> modOptions.DisqualifyingReason.None Then menDisqualifyingReason = leg.LegDisqualifyingReason
 
                     ' A leg counts as calculated if it has either an at-the-money cash value or
                     ' calculated results. One leg with neither skips all totals for this pass, but
