@@ -429,6 +429,7 @@ Public Class AccountBoardGridDataAdapter : Inherits StackedGridDataAdapter : Imp
             ' positions. List indices are stored because rows are addressed by their place in
             ' the list. Entries are removed only when InitializeAsync clears everything, so
             ' stored indices stay valid.
+            SyncLock moSync
             If Not moAccountDataIndexByID.TryGetValue(poAccount.AccountID, liAccountIndex) Then
                 Dim loAccountData As New AccountData(poAccount)
                 moAccountData.Add(loAccountData)
@@ -442,6 +443,7 @@ Public Class AccountBoardGridDataAdapter : Inherits StackedGridDataAdapter : Imp
                     moPositionUpdateCounters(lsPositionID) = -1
                 Next
             End If
+            End SyncLock
 
 
             ' Only an account that already has a counter is bumped.
@@ -504,6 +506,7 @@ Public Class AccountBoardGridDataAdapter : Inherits StackedGridDataAdapter : Imp
                 Dim lsPositionID As String = String.Format("{0}|{1}", loPosition.Account.AccountID, loPosition.Market.MarketID)
 
                 Dim liAccountIndex As Integer
+                SyncLock moSync
                 If moAccountDataIndexByID.TryGetValue(loPosition.Account.AccountID, liAccountIndex) Then
                     Dim loAccountData = moAccountData(liAccountIndex)
                     Dim liPositionIndex As Integer
@@ -518,6 +521,7 @@ Public Class AccountBoardGridDataAdapter : Inherits StackedGridDataAdapter : Imp
                     ' added.
                     Tracing.ErrorTrace("AccountBoardGridDataAdapter.PositionUpdate(), Account [{0}] not found in the adapter account collection.", loPosition.Account.AccountID)
                 End If
+                End SyncLock
 
                 Dim liPositionUpdateCounter As Integer
                 If moPositionUpdateCounters.TryGetValue(lsPositionID, liPositionUpdateCounter) Then
