@@ -1904,7 +1904,7 @@ Public Class DDE
                     sData = moMarket.GetTrade.NetChangeSessionPercent.ToString()
 
                 Case "SESSION_SETTLEMENT_PRICE"
-                    If moMarket.GetSettlement().DisplaySessionSettlement.HasValue Then sData = moMarket.GetSettlement.DisplaySessionSettlement.Value.ToTicks(moMarket).ToString()
+                    If moMarket.GetSettlement().DisplaySessionSettlement.HasValue Then sData = Price.ToDisplay(moMarket, moMarket.GetSettlement.DisplaySessionSettlement)
                 Case "SESSION_SETTLEMENT_DECIMAL"
                     If moMarket.GetSettlement().DisplaySessionSettlement.HasValue Then sData = moMarket.GetSettlement.DisplaySessionSettlement.ToString()
                 Case "SESSION_SETTLEMENT_REALDECIMAL"

@@ -394,6 +394,9 @@ Public Class FrontEndMarketTests
             AddHandler loClient.Advise, Sub(sender, e) If e.Item = lsSessionItem Then Threading.Interlocked.Increment(liSessionPushes)
             loClient.StartAdvise(lsSessionItem, 1, True, 5000)
             Assert.True(FrontEndSession.WaitFor(Function() liSessionPushes > 0), "no session net change pushed")
+            ' The session settlement's link gives the price as the market shows it.
+            Assert.True(DDE.TryGetMarketLink(loMarket, "SessionSettlement", lsLink))
+            Assert.Equal(Price.ToDisplay(loMarket, loMarket.GetSettlement().DisplaySessionSettlement), loClient.Request(lsLink.Substring(lsLink.IndexOf("!"c) + 1), 5000))
         End Using
         ' An account's link names the account by its ID in the topic, and reads the same way.
         Dim loAccount As Account = loCore.Host.AccountData.Accounts("00000000-0000-0000-0000-000000001001")
