@@ -280,11 +280,11 @@ Public Class FrontEndStrategyTests
             Dim loStrategyItem As Object = FrontEndSession.OnUi(Function() Member(Member(loSolver, "moStrategyItemGridRow"), "StrategyItem"))
             Dim loFirstLeg As Object = FrontEndSession.OnUi(Function() CType(Member(loStrategyItem, "Legs"), IList)(0))
             Dim loReason As Reflection.PropertyInfo = loFirstLeg.GetType().GetProperty("LegDisqualifyingReason")
-            Assert.True(FrontEndSession.WaitFor(Function()
-                                                    loReason.SetValue(loFirstLeg, [Enum].Parse(loReason.PropertyType, "NoTradeSeries"))
-                                                    CType(Member(loStrategyItem, "CalculateStrategyBasedOnBuySell"), Reflection.MethodInfo).Invoke(loStrategyItem, Nothing)
-                                                    Return Member(loStrategyItem, "DisqualifyingReason").ToString() = "NoTradeSeries"
-                                                End Function), "the strategy stays qualified")
+            Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.OnUi(Function()
+                                                                                     loReason.SetValue(loFirstLeg, [Enum].Parse(loReason.PropertyType, "NoTradeSeries"))
+                                                                                     CType(Member(loStrategyItem, "CalculateStrategyBasedOnBuySell"), Reflection.MethodInfo).Invoke(loStrategyItem, Nothing)
+                                                                                     Return Member(loStrategyItem, "DisqualifyingReason").ToString() = "NoTradeSeries"
+                                                                                 End Function)), "the strategy stays qualified")
 
             Dim loSides = FrontEndSession.OnUi(Function() New DALLEDEX.T4Grid.UserEdit.Editors.EnumEditor(Of BuySell)().Items.Cast(Of DALLEDEX.T4Grid.Configuration.EnumValue).Select(Function(v) CType(v.Value, BuySell)).ToArray())
             Assert.Equal({BuySell.Undefined, BuySell.Buy, BuySell.Sell}, loSides)
