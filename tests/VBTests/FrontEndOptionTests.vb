@@ -337,8 +337,6 @@ Public Class FrontEndOptionTests
             ' Export to Excel of a curve made by the crux method (its month given a float rate, so it is configured): its
             ' sheet keeps the futures price (which the import reads back) as well as the crux price.
             Dim lsFile As String = IO.Path.Combine(IO.Path.GetTempPath(), "FrontEndOptionTests_" & Guid.NewGuid().ToString("N") & ".xlsx")
-            Dim Descendants As Func(Of Control, IEnumerable(Of Control)) = Nothing
-            Descendants = Function(c) c.Controls.Cast(Of Control).SelectMany(Function(x) {x}.Concat(Descendants(x)))
             FrontEndSession.OnUi(Sub()
                                      Dim loConfig As ProfileConfig = CType(FrontEndSession.Member(loBuilder, "moProfile"), VolatilityProfileBase).Config
                                      loConfig.FloatRate = 0.05D
@@ -351,11 +349,11 @@ Public Class FrontEndOptionTests
                                                     Return loDialog IsNot Nothing
                                                 End Function), "no save dialog")
             ' As in the fill book's save: Save once the dialog has listed its folder.
-            Dim loView As Control = FrontEndSession.OnUi(Function() Descendants(loDialog).First(Function(c) c.GetType().Name = "MWFFileView"))
+            Dim loView As Control = FrontEndSession.OnUi(Function() FrontEndOrderTests.AllControls(loDialog).First(Function(c) c.GetType().Name = "MWFFileView"))
             Assert.True(CType(FrontEndSession.Member(FrontEndSession.Member(loView, "vfs"), "worker"), Threading.Thread).Join(20000), "the save dialog did not list its folder")
             FrontEndSession.OnUi(Sub()
-                                     Descendants(loDialog).First(Function(c) TypeOf c Is ComboBox AndAlso c.Text.StartsWith("[")).Text = lsFile
-                                     Descendants(loDialog).OfType(Of Button).First(Function(b) b.Text.Replace("&", "") = "Save").PerformClick()
+                                     FrontEndOrderTests.AllControls(loDialog).First(Function(c) TypeOf c Is ComboBox AndAlso c.Text.StartsWith("[")).Text = lsFile
+                                     FrontEndOrderTests.AllControls(loDialog).OfType(Of Button).First(Function(b) b.Text.Replace("&", "") = "Save").PerformClick()
                                  End Sub)
             ' The export ends with a message (Excel or Explorer cannot start here): closed once the workbook is written.
             Assert.True(FrontEndSession.WaitFor(Function()

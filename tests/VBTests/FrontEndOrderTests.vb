@@ -505,7 +505,7 @@ Public Class FrontEndOrderTests
         End Try
     End Sub
 
-    Private Shared Function AllControls(ByVal poParent As Control) As IEnumerable(Of Control)
+    Friend Shared Function AllControls(ByVal poParent As Control) As IEnumerable(Of Control)
         Return poParent.Controls.Cast(Of Control).SelectMany(Function(c) {c}.Concat(AllControls(c)))
     End Function
 
