@@ -920,7 +920,7 @@ Public MustInherit Class OrderAction
         If bolHasReviseToMarketPrice <> mblnHasReviseToMarketPrice Then
             mblnHasReviseToMarketPrice = bolHasReviseToMarketPrice
             mbChanged = True
-            RaiseEvent InstantTriggerChanged(Me)
+            RaiseEvent ReviseToMarketPriceChanged(Me)
         End If
     End Sub
 #End Region

@@ -263,6 +263,16 @@ Public Class APIPlusTests
             Assert.True(oSubmit.IsValid(), "order not valid: " & oSubmit(0).ValidationMessages.FirstMessageText)
             Assert.Equal(OrderSendResult.Success, oSubmit.Submit())
             Assert.True(WaitFor(Function() oOrder IsNot Nothing AndAlso oOrder.Status = OrderStatus.Working), "order not working")
+            ' Revise-to-market turned on with offers in the book tells its listeners the market price is there, and
+            ' gives no instant-trigger notice.
+            Dim oToMarket As OrderReviseAction = oHost.AccountData.OrderRevise().Add(oOrder)
+            Dim iToMarketNotices As Integer = 0
+            Dim iTriggerNotices As Integer = 0
+            AddHandler oToMarket.ReviseToMarketPriceChanged, Sub(a) Threading.Interlocked.Increment(iToMarketNotices)
+            AddHandler oToMarket.InstantTriggerChanged, Sub(a) Threading.Interlocked.Increment(iTriggerNotices)
+            oToMarket.ReviseToMarket = True
+            Assert.True(iToMarketNotices > 0, "no revise-to-market notice")
+            Assert.Equal(0, iTriggerNotices)
             Dim oRevise As OrderRevise = oHost.AccountData.OrderRevise()
             oRevise.Add(oOrder, 1, oOffer, Nothing, Nothing, oOrder.Activation, 0, 0)
             oRevise.Revise()
