@@ -226,6 +226,7 @@ Public Class TradeAggregate
         ' A non-matching trade is ignored and the function returns False.
         If (poTrade IsNot Nothing AndAlso loUnique.Equals(moUnique)) Then
             moOrderList(poTrade.Order.UniqueID) = poTrade.Order
+            Dim liVolume As Int32 = If(moTradeList.ContainsKey(poTrade.TradeID), 0, poTrade.Volume)
             moTradeList(poTrade.TradeID) = poTrade
             ' An empty FirstTime and LastTime means nothing has been added yet. The first accepted
             ' trade sets both.
@@ -235,15 +236,14 @@ Public Class TradeAggregate
             If LastTime.IsEmpty OrElse poTrade.Time > LastTime.SystemDate Then
                 mdLastTime = DateTimeDisplay.Create(poTrade.Time)
             End If
-            ' Volume is added on every accepted call, including when the TradeID is already in the
-            ' list.
-            miVolume += poTrade.Volume
+            ' Volume is added once per TradeID, so adding a trade again does not count it twice.
+            miVolume += liVolume
             ' Every unit goes to exactly one of the current-day or previous-day totals, so
             ' together they equal Volume.
             If poTrade.IsCurrentDayTrade Then
-                miVolumeCurrentDay += poTrade.Volume
+                miVolumeCurrentDay += liVolume
             Else
-                miVolumePreviousDay += poTrade.Volume
+                miVolumePreviousDay += liVolume
             End If
             ' All three display strings are rebuilt after every add, so they stay in step with the
             ' totals.
@@ -264,6 +264,7 @@ Public Class TradeAggregate
             Dim loUnique = (poTradeLeg.Order.Account, loMarket, poTradeLeg.Price, poTradeLeg.Display.BuySellValue)
             If (loUnique.Equals(moUnique)) Then
                 moOrderList(poTradeLeg.Order.UniqueID) = poTradeLeg.Order
+                Dim liVolume As Int32 = If(moTradeLegList.ContainsKey(poTradeLeg.TradeID), 0, poTradeLeg.Volume)
                 moTradeLegList(poTradeLeg.TradeID) = poTradeLeg
                 If FirstTime.IsEmpty OrElse poTradeLeg.Time < FirstTime.SystemDate Then
                     mdFirstTime = DateTimeDisplay.Create(poTradeLeg.Time)
@@ -271,11 +272,11 @@ Public Class TradeAggregate
                 If LastTime.IsEmpty OrElse poTradeLeg.Time > LastTime.SystemDate Then
                     mdLastTime = DateTimeDisplay.Create(poTradeLeg.Time)
                 End If
-                miVolume += poTradeLeg.Volume
+                miVolume += liVolume
                 If poTradeLeg.IsCurrentDayTrade Then
-                    miVolumeCurrentDay += poTradeLeg.Volume
+                    miVolumeCurrentDay += liVolume
                 Else
-                    miVolumePreviousDay += poTradeLeg.Volume
+                    miVolumePreviousDay += liVolume
                 End If
 
                 msDisplay = Util.GetVolumePriceDisplay(Me.Volume, mstrPriceDisplay)

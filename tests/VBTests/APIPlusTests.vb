@@ -278,6 +278,13 @@ Public Class APIPlusTests
             oRevise.Revise()
             Assert.True(WaitFor(Function() bFilled), "no fill")
             Assert.True(WaitFor(Function() oAccount.Positions(oMarket) IsNot Nothing AndAlso oAccount.Positions(oMarket).Net = 1), "position not long one")
+            ' The order's fills at a price, merged twice into one aggregate (as overlapping lists may be), count once.
+            Dim oFills As TradeAggregate = oOrder.Trades.AggregateList.Values(0)
+            Dim oMerged As New TradeAggregate(oAccount, oMarket, oFills.Price, oOrder.BuySell, 0)
+            oMerged.TryAdd(oFills)
+            oMerged.TryAdd(oFills)
+            Assert.Equal(1, oMerged.Volume)
+            Assert.Equal(oFills.VolumeCurrentDay, oMerged.VolumeCurrentDay)
 
             ' A new position reads its average open price before any other figure.
             Dim oFresh As Position = CType(Activator.CreateInstance(GetType(PositionReal), Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance, Nothing, {oHost, oAccount, oMarket}, Nothing), Position)
