@@ -189,8 +189,8 @@ Friend Class HostConnectionReplay
       Trace.WriteLine(String.Format("HostConnectionReplay::SendMessage {0} No Connection to send message: {1}", menMode, poMessage.MessageType.ToString), "T4APIPlus")
       Return False
     End If
-    ' Before login, only heartbeat, login, user-settings and None messages may pass.
-    If mbLoggedIn OrElse poMessage.MessageType = MessageType.Heartbeat OrElse poMessage.MessageType = MessageType.Login OrElse poMessage.MessageType = MessageType.UserSettings OrElse poMessage.MessageType = MessageType.None Then
+    ' Before login, only heartbeat, login, replay-command, user-settings and None messages may pass.
+    If mbLoggedIn OrElse poMessage.MessageType = MessageType.Heartbeat OrElse poMessage.MessageType = MessageType.Login OrElse poMessage.MessageType = MessageType.ReplayCommand OrElse poMessage.MessageType = MessageType.UserSettings OrElse poMessage.MessageType = MessageType.None Then
       Return moConnection.SendMessage(poMessage)
     Else
       Trace.WriteLine(String.Format("HostConnectionReplay::SendMessage [{0}] {1} Not logged in so cannot send message: {2}", moConnection.HostAddress, menMode, poMessage.MessageType.ToString), "T4APIPlus")

@@ -475,6 +475,57 @@ Public Class APIPlusTests
             oServer.Dispose()
         End Try
     End Sub
+
+    ''' <summary>The replay command a client sends to start a recorded session's playback.</summary>
+    Private Class MsgReplayCommand
+        Inherits Message
+        Public Sub New()
+            MyBase.New(MessageType.ReplayCommand, MessageCategory.Misc)
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' A recorded session replayed: the client's replay command, sent before any login reply (which only the playback
+    ''' brings), starts the playback, and the recorded login reply reaches the connection's listeners.
+    ''' </summary>
+    <Fact>
+    Public Sub HostConnectionReplay_ReplayCommandBeforeTheLoginReply_PlaysTheRecording()
+        Dim oServer = StartStandInServer()
+        Dim oHost As Host = Nothing
+        Dim oReplay As HostConnection = Nothing
+        Dim sDir As String = IO.Path.Combine(IO.Path.GetTempPath(), "t4replay_" & Guid.NewGuid().ToString("N"))
+        Try
+            Dim bLoggedIn As Boolean = False
+            oHost = New Host(APIServerType.Simulator, "APIPlusTests", Guid.NewGuid().ToString(), "STANDIN", "trader", "trade123")
+            AddHandler oHost.LoginSuccess, Sub() bLoggedIn = True
+            Assert.True(WaitFor(Function() bLoggedIn), "no login")
+
+            ' A recording that holds the server's login reply.
+            IO.Directory.CreateDirectory(sDir)
+            Dim oReply As New MsgLoginResponse2 With {.Result = LoginResult.Success}
+            Using oWriter As New IO.BinaryWriter(IO.File.Create(IO.Path.Combine(sDir, "session.T4ConnectionLog")))
+                Dim oRecord As New DALLEDEX.Connections.ConnectionLogRecord With {.Time = Date.UtcNow, .Type = DALLEDEX.Connections.LogMessageType.Receive,
+                    .MessageType = CShort(oReply.MessageType), .MessageVersion = oReply.MessageVersion, .Data = oReply.Bytes}
+                oRecord.Write(oWriter)
+            End Using
+
+            oReplay = CType(Activator.CreateInstance(GetType(HostConnection).Assembly.GetType("DALLEDEX.APIPlus.HostConnectionReplay"), Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance, Nothing, {oHost, DriverMode.Replay, sDir}, Nothing), HostConnection)
+            Dim bConnected As Boolean = False
+            Dim oPlayed As MsgLoginResponse2 = Nothing
+            AddHandler oReplay.Connected, Sub(c) bConnected = True
+            AddHandler oReplay.LoginMasterSuccess, Sub(c, m) oPlayed = m
+            oReplay.Start()
+            Assert.True(WaitFor(Function() bConnected), "replay not connected")
+            oReplay.SendMessage(New MsgReplayCommand)
+            Assert.True(WaitFor(Function() oPlayed IsNot Nothing), "the recorded login reply was not played")
+            Assert.Equal(LoginResult.Success, oPlayed.Result)
+        Finally
+            If oReplay IsNot Nothing Then oReplay.Dispose()
+            If oHost IsNot Nothing Then oHost.Dispose()
+            oServer.Dispose()
+            If IO.Directory.Exists(sDir) Then IO.Directory.Delete(sDir, True)
+        End Try
+    End Sub
 #End If
 
 End Class
