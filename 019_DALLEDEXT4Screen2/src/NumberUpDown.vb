@@ -159,10 +159,12 @@ Public Class NumPicker2
 
     Private Sub txtValue_KeyPress(sender As Object, e As KeyPressEventArgs) Handles txtValue.KeyPress
 
-        ' A key is kept only if IsNumeric accepts the character, it is Backspace, or it is the
-        ' decimal separator in a picker with decimals (a price picker); everything else is swallowed.
+        ' A key is kept only if IsNumeric accepts the character, it is Backspace, it is the
+        ' decimal separator in a picker with decimals (a price picker), or it is the minus sign in a
+        ' picker whose Minimum is below zero; everything else is swallowed.
         If Not IsNumeric(e.KeyChar) AndAlso e.KeyChar <> Chr(Keys.Back) AndAlso
-            Not (miDecimals > 0 AndAlso e.KeyChar.ToString() = Globalization.NumberFormatInfo.CurrentInfo.NumberDecimalSeparator) Then
+            Not (miDecimals > 0 AndAlso e.KeyChar.ToString() = Globalization.NumberFormatInfo.CurrentInfo.NumberDecimalSeparator) AndAlso
+            Not (mdMinimum < 0 AndAlso e.KeyChar.ToString() = Globalization.NumberFormatInfo.CurrentInfo.NegativeSign) Then
             e.Handled = True
         End If
 

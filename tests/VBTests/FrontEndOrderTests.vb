@@ -15,9 +15,9 @@ Public Class FrontEndOrderTests
     Private Const ES As String = "XCME_Eq ES (M27)"
     Private Const Hidden As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance
 
-    ''' <summary>The ES Jun27 market, loaded, with a book on both sides.</summary>
-    Private Shared Function GetES(ByVal poCore As Core) As Market
-        Dim loLoader As MarketLoader = FrontEndSession.OnUi(Function() poCore.Host.MarketData.GetMarket("CME_Eq", "ES", ES, False))
+    ''' <summary>The ES Jun27 market (or the ES market named), loaded, with a book on both sides.</summary>
+    Private Shared Function GetES(ByVal poCore As Core, Optional ByVal psMarketID As String = ES) As Market
+        Dim loLoader As MarketLoader = FrontEndSession.OnUi(Function() poCore.Host.MarketData.GetMarket("CME_Eq", "ES", psMarketID, False))
         Assert.True(FrontEndSession.WaitFor(Function() loLoader.Complete AndAlso loLoader.Market IsNot Nothing), "ES not loaded")
         Dim loMarket As Market = loLoader.Market
         ' Held as the program's windows hold a book: each later re-check of the subscription keeps it.
@@ -111,7 +111,7 @@ Public Class FrontEndOrderTests
     ''' The order book, opened as the main window's menu opens it (no view asked for: the All view),
     ''' lists the working ES order SI-1001 has; its context menu offers details, revise and pull; its
     ''' revise ticket, opened on the focused row, revises the volume and to the price typed (its
-    ''' picker takes the decimal separator); in the Working view, Pull on
+    ''' picker takes the decimal separator, and the minus sign of a spread priced below zero); in the Working view, Pull on
     ''' the toolbar pulls what the view shows and the order leaves the view.
     ''' </summary>
     <Fact>
@@ -120,6 +120,7 @@ Public Class FrontEndOrderTests
         Dim loAccount As Account = GetAccount(loCore, "00000000-0000-0000-0000-000000001001")
         Dim loMarket As Market = GetES(loCore)
         Dim loOrder As Order = SendES(loCore, loAccount, loMarket, 3, 30)
+        Dim loSpreadOrder As Order = Nothing
         Dim loForm As Form = OpenWindow("frmOrderBook", Sub() loCore.NewOrderbookWindow(Nothing, "", T4Screen2.OrderBook.OrderBookGrid.OrderViewType.Undefined))
         Dim loGrid As Object = Member(loForm, "obOrderBookGrid")
         Dim loRows As T4Grid.T4Grid = CType(Member(loGrid, "pgOrders"), T4Grid.T4Grid)
@@ -141,6 +142,18 @@ Public Class FrontEndOrderTests
             Assert.True(FrontEndSession.WaitFor(Function() loOrder.CurrentVolume = 5), "volume not revised")
             Assert.Equal(CType(loTyped, Price?), loOrder.CurrentLimitPrice)
 
+            ' The ES Jun27-Sep27 spread is priced below zero (near - far): a price typed with its minus sign is the price sent.
+            Dim loSpread As Market = GetES(loCore, "XCME_Eq ES (M27-U27)")
+            loSpreadOrder = SendES(loCore, loAccount, loSpread, 1, 30)
+            Assert.True(FrontEndSession.WaitFor(Function() loRows.FindRow(loSpreadOrder.UniqueID) IsNot Nothing), "working spread order not listed")
+            FrontEndSession.OnUi(Sub() loRows.FocusRow(loRows.FindRow(loSpreadOrder.UniqueID)))
+            Invoke(loGrid, "OpenReviseTicket")
+            Dim loBelowZero As Price = loSpreadOrder.CurrentLimitPrice.Value.AddIncrements(loSpread, -1)
+            Assert.True(loBelowZero.Value < 0, "the spread is not priced below zero: " & loBelowZero.ToString())
+            FrontEndSession.TypeInto(CType(Member(Member(loGrid, "numPrice"), "txtValue"), TextBoxBase), loBelowZero.Value.ToString("F" & loSpread.Decimals))
+            Invoke(loGrid, "ReviseFromTicket")
+            Assert.True(FrontEndSession.WaitFor(Function() loSpreadOrder.CurrentLimitPrice.Equals(CType(loBelowZero, Price?))), "spread order not revised to the typed price: " & loSpreadOrder.CurrentLimitPrice.ToString())
+
             FrontEndSession.OnUi(Sub() loGrid.GetType().GetProperty("OrderView").SetValue(loGrid, T4Screen2.OrderBook.OrderBookGrid.OrderViewType.Working))
             Assert.True(FrontEndSession.WaitFor(Function() loRows.FindRow(loOrder.UniqueID) IsNot Nothing), "working order not in the Working view")
             Click(Member(loGrid, "tsbPull"))
@@ -148,6 +161,7 @@ Public Class FrontEndOrderTests
             Assert.True(FrontEndSession.WaitFor(Function() loRows.FindRow(loOrder.UniqueID) Is Nothing), "pulled order still in the Working view")
         Finally
             PullIfWorking(loCore, loOrder)
+            PullIfWorking(loCore, loSpreadOrder)
             FrontEndSession.OnUi(Sub() loForm.Close())
         End Try
     End Sub
