@@ -315,9 +315,6 @@ Public Class NumPicker2
         End Get
         Set(value As Decimal)
             mdInterval = value
-            ' The step size is also written into Value, so it is clamped and shown as the current
-            ' number.
-            Me.Value = value
         End Set
     End Property
     Public Property Text() As String
