@@ -423,16 +423,18 @@ Module OpenXMLUtil
         Dim loValueType As CellValues = CellValues.String
 
         ' Integer is tried first. Values outside the Int32 range or with a fraction fall through
-        ' to Double. Anything else stays a String cell.
+        ' to Double. Anything else stays a String cell. A number is read in the current culture,
+        ' as the grid shows it, and written in the file's invariant form: "5250,5" shown with
+        ' German settings is written 5250.5.
         If Integer.TryParse(lstrValue, lnIValue) Then
 
-            lstrValue = lnIValue.ToString()
+            lstrValue = lnIValue.ToString(System.Globalization.CultureInfo.InvariantCulture)
 
             loValueType = CellValues.Number
 
         ElseIf Double.TryParse(lstrValue, lnDValue) Then
 
-            lstrValue = lnDValue.ToString()
+            lstrValue = lnDValue.ToString(System.Globalization.CultureInfo.InvariantCulture)
 
             loValueType = CellValues.Number
 

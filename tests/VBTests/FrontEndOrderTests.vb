@@ -459,7 +459,8 @@ Public Class FrontEndOrderTests
 
     ''' <summary>
     ''' The fill book's Save to Excel writes the fills it shows into the workbook the save dialog
-    ''' names (the header row, then each order's group row and its fill row).
+    ''' names (the header row, then each order's group row and its fill row). Saved under German
+    ''' settings (comma decimals), as a user there saves.
     ''' </summary>
     <Fact>
     Public Sub FillBook_SaveToExcelWritesTheFills()
@@ -471,11 +472,13 @@ Public Class FrontEndOrderTests
         Dim loGrid As Object = Member(loForm, "obFillBookGrid")
         Dim loRows As T4Grid.T4Grid = CType(Member(loGrid, "pgFills"), T4Grid.T4Grid)
         Dim lsFile As String = IO.Path.Combine(IO.Path.GetTempPath(), "FrontEndOrderTests_" & Guid.NewGuid().ToString("N") & ".xlsx")
+        Dim loCulture As Globalization.CultureInfo = FrontEndSession.OnUi(Function() Threading.Thread.CurrentThread.CurrentCulture)
         Try
             Assert.True(FrontEndSession.WaitFor(Function() RowValues(loRows, 15).Contains(loOrder.UniqueID)), "fill not listed")
             Dim loTools As ToolStripItem = CType(Member(loGrid, "tssbTools"), ToolStripItem)
             FrontEndSession.OnUi(Sub()
                                      loTools.Tag = "Excel"
+                                     Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
                                      ' The save dialog is modal: started after this call returns.
                                      loForm.BeginInvoke(New Action(Sub() loGrid.GetType().GetMethod("ToolClick", Hidden).Invoke(loGrid, New Object() {loTools, EventArgs.Empty})))
                                  End Sub)
@@ -511,9 +514,18 @@ Public Class FrontEndOrderTests
                         Assert.NotEmpty(loCells)
                         Assert.All(loCells, Sub(c) Assert.Equal("right", CStr(loFormats(CInt(c.Attribute("s"))).Element(loNs + "alignment").Attribute("horizontal"))))
                     End Using
+                    ' The prices, shown with a decimal comma, are numbers in the file's own form (a decimal point).
+                    Dim liPrice As Integer = loSheetRows(0).FindIndex(Function(c) c.Value = "Price")
+                    Dim loPrices = loSheetRows.Skip(1).Where(Function(r) r.Count = loSheetRows(0).Count AndAlso r(liPrice).Value <> "").Select(Function(r) r(liPrice)).ToList()
+                    Assert.NotEmpty(loPrices)
+                    Assert.All(loPrices, Sub(c)
+                                             Assert.Equal("n", CStr(c.Attribute("t")))
+                                             Assert.Matches("^[0-9]+(\.[0-9]+)?$", c.Value)
+                                         End Sub)
                 End Using
             End Using
         Finally
+            FrontEndSession.OnUi(Sub() Threading.Thread.CurrentThread.CurrentCulture = loCulture)
             FrontEndSession.OnUi(Sub() loForm.Close())
             If IO.File.Exists(lsFile) Then IO.File.Delete(lsFile)
         End Try
