@@ -409,9 +409,9 @@ Module OpenXMLUtil
 
         Dim lstrValue As String = value
 
-        ' The current culture's currency symbol and group separator are removed even when the
-        ' value ends up as text. For example, with "$" and ",", "$1,234" becomes the number 1234
-        ' and "1,234.50" becomes 1234.5. The value must not be Nothing.
+        ' The current culture's currency symbol and group separator are removed to read a number.
+        ' For example, with "$" and ",", "$1,234" becomes the number 1234 and "1,234.50" becomes
+        ' 1234.5. A value that is no number keeps them as text. The value must not be Nothing.
         lstrValue = lstrValue.Replace(lstrCurrencySymbol, "")
 
         lstrValue = lstrValue.Replace(lstrGroupSeparator, "")
@@ -437,6 +437,10 @@ Module OpenXMLUtil
             lstrValue = lnDValue.ToString(System.Globalization.CultureInfo.InvariantCulture)
 
             loValueType = CellValues.Number
+
+        Else
+
+            lstrValue = value
 
         End If
 

@@ -522,6 +522,9 @@ Public Class FrontEndOrderTests
                                              Assert.Equal("n", CStr(c.Attribute("t")))
                                              Assert.Matches("^[0-9]+(\.[0-9]+)?$", c.Value)
                                          End Sub)
+                    ' The fill times are text and keep the point before their milliseconds (the German group separator).
+                    Dim liTime As Integer = loSheetRows(0).FindIndex(Function(c) c.Value = "First Fill")
+                    Assert.All(loSheetRows.Skip(1).Where(Function(r) r.Count = loSheetRows(0).Count AndAlso r(liPrice).Value <> ""), Sub(r) Assert.Matches("^[0-9]{1,2}:[0-9]{2}:[0-9]{2}\.[0-9]{3}", r(liTime).Value))
                 End Using
             End Using
         Finally
