@@ -544,7 +544,8 @@ Module OpenXMLUtil
 
         Dim lstrValue As String = value
 
-        ' Uses the same stripping and Integer-then-Double parsing as CreateCellFromString.
+        ' Uses the same stripping, Integer-then-Double parsing and invariant number form as
+        ' CreateCellFromString.
         lstrValue = lstrValue.Replace(lstrCurrencySymbol, "")
 
         lstrValue = lstrValue.Replace(lstrGroupSeparator, "")
@@ -557,13 +558,13 @@ Module OpenXMLUtil
 
         If Integer.TryParse(lstrValue, lnIValue) Then
 
-            lstrValue = lnIValue.ToString()
+            lstrValue = lnIValue.ToString(System.Globalization.CultureInfo.InvariantCulture)
 
             loValueType = CellValues.Number
 
         ElseIf Double.TryParse(lstrValue, lnDValue) Then
 
-            lstrValue = lnDValue.ToString()
+            lstrValue = lnDValue.ToString(System.Globalization.CultureInfo.InvariantCulture)
 
             loValueType = CellValues.Number
 

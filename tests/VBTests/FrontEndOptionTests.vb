@@ -305,6 +305,8 @@ Public Class FrontEndOptionTests
         Dim loSheetGrid = OpenedSheet(loCore, loForm)
         Dim loController As Object = FrontEndSession.Member(FrontEndSession.OnUi(Function() loSheetGrid.Parent), "moGridController")
         Dim loSeries As ModelSeriesBase = Nothing
+        Dim loCulture As Globalization.CultureInfo = FrontEndSession.OnUi(Function() Threading.Thread.CurrentThread.CurrentCulture)
+        Dim loDefaultCulture As Globalization.CultureInfo = Globalization.CultureInfo.DefaultThreadCurrentCulture
         Try
             Assert.True(FrontEndSession.WaitFor(Function() SheetLine(loSheetGrid, "bidprice_c").Where(Function(v) IsPrice(v)).Count() = 3 AndAlso
                                                            loES.Expiries.First().UnderlyingMarket.GetDepth.DisplayBestBid.Price.HasValue), "no quotes")
@@ -335,9 +337,13 @@ Public Class FrontEndOptionTests
                                                 End Function), "the sheet's put theos: " & String.Join(" ", SheetLine(loSheetGrid, "theo_p")) & " / bids " & String.Join(" ", SheetLine(loSheetGrid, "bidprice_p")))
 
             ' Export to Excel of a curve made by the crux method (its month given a float rate, so it is configured): its
-            ' sheet keeps the futures price (which the import reads back) as well as the crux price.
+            ' sheet keeps the futures price (which the import reads back) as well as the crux price. Exported under German
+            ' settings (comma decimals), as a user there exports: on every thread, as the file is written on the UI thread
+            ' after the snapshot comes in on another.
             Dim lsFile As String = IO.Path.Combine(IO.Path.GetTempPath(), "FrontEndOptionTests_" & Guid.NewGuid().ToString("N") & ".xlsx")
+            Globalization.CultureInfo.DefaultThreadCurrentCulture = New Globalization.CultureInfo("de-DE")
             FrontEndSession.OnUi(Sub()
+                                     Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
                                      Dim loConfig As ProfileConfig = CType(FrontEndSession.Member(loBuilder, "moProfile"), VolatilityProfileBase).Config
                                      loConfig.FloatRate = 0.05D
                                      loConfig.KnotCreateMethod = KnotCreateMethodType.Crux
@@ -366,11 +372,18 @@ Public Class FrontEndOptionTests
                     Dim loCrux = loZip.Entries.Where(Function(e) e.FullName.StartsWith("xl/worksheets/")).Select(Function(e) New IO.StreamReader(e.Open()).ReadToEnd()).Where(Function(s) s.Contains(">Crux Price<")).ToList()
                     Assert.NotEmpty(loCrux)
                     Assert.All(loCrux, Sub(s) Assert.Contains(">Futures Price (Imported)<", s))
+                    ' The prices, volatilities and greeks are numbers in the file's own form (a decimal point).
+                    Dim loNs As XNamespace = "http://schemas.openxmlformats.org/spreadsheetml/2006/main"
+                    Dim loNumbers = loCrux.SelectMany(Function(s) XDocument.Parse(s).Descendants(loNs + "c").Where(Function(c) CStr(c.Attribute("t")) = "n")).ToList()
+                    Assert.Contains(loNumbers, Function(c) c.Value.Contains("."))
+                    Assert.All(loNumbers, Sub(c) Assert.Matches("^-?[0-9]+(\.[0-9]+)?(E[-+][0-9]+)?$", c.Value))
                 End Using
             Finally
                 IO.File.Delete(lsFile)
             End Try
         Finally
+            Globalization.CultureInfo.DefaultThreadCurrentCulture = loDefaultCulture
+            FrontEndSession.OnUi(Sub() Threading.Thread.CurrentThread.CurrentCulture = loCulture)
             loES.SetTradeSeries(loES.AutoSeries)
             If loSeries IsNot Nothing Then loES.SeriesList.RemoveSeries(loSeries.SeriesID)
             CloseAll("frmModelBuilder2")

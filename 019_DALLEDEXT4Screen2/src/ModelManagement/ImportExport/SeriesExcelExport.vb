@@ -575,8 +575,9 @@ Namespace ModelManagement.ImportExport
                                                     End If
 
                                                     ' GetValueOrDefault turns a missing model output
-                                                    ' into 0. ToString uses the current culture, so the
-                                                    ' decimal separator follows the machine's settings.
+                                                    ' into 0. ToString uses the current culture, as
+                                                    ' InsertCellValueInWorksheet reads it, and that
+                                                    ' writes the number in the file's invariant form.
                                                     OpenXMLUtil.InsertCellValueInWorksheet(15, runningRow, profileWorksheetPart, System.Math.Round(callDeltaValue, 8).ToString)
                                                     OpenXMLUtil.InsertCellValueInWorksheet(16, runningRow, profileWorksheetPart, System.Math.Round(putDeltaValue, 8).ToString)
                                                     OpenXMLUtil.InsertCellValueInWorksheet(17, runningRow, profileWorksheetPart, System.Math.Round(profile.Model.GetValue(ModelOutputType.Vega, cp, refCash, fitem.StrikeCash, fitem.Volatility, False).GetValueOrDefault, 8).ToString)
