@@ -545,7 +545,7 @@ Module OpenXMLUtil
         Dim lstrValue As String = value
 
         ' Uses the same stripping, Integer-then-Double parsing and invariant number form as
-        ' CreateCellFromString.
+        ' CreateCellFromString, and likewise keeps a value that is no number whole as text.
         lstrValue = lstrValue.Replace(lstrCurrencySymbol, "")
 
         lstrValue = lstrValue.Replace(lstrGroupSeparator, "")
@@ -567,6 +567,10 @@ Module OpenXMLUtil
             lstrValue = lnDValue.ToString(System.Globalization.CultureInfo.InvariantCulture)
 
             loValueType = CellValues.Number
+
+        Else
+
+            lstrValue = value
 
         End If
 

@@ -339,7 +339,7 @@ Public Class FrontEndOptionTests
             ' Export to Excel of a curve made by the crux method (its month given a float rate, so it is configured): its
             ' sheet keeps the futures price (which the import reads back) as well as the crux price. Exported under German
             ' settings (comma decimals), as a user there exports: on every thread, as the file is written on the UI thread
-            ' after the snapshot comes in on another.
+            ' after the snapshot comes in on another. The series' name, with a point and a comma, stays as the user gave it.
             Dim lsFile As String = IO.Path.Combine(IO.Path.GetTempPath(), "FrontEndOptionTests_" & Guid.NewGuid().ToString("N") & ".xlsx")
             Globalization.CultureInfo.DefaultThreadCurrentCulture = New Globalization.CultureInfo("de-DE")
             FrontEndSession.OnUi(Sub()
@@ -347,6 +347,7 @@ Public Class FrontEndOptionTests
                                      Dim loConfig As ProfileConfig = CType(FrontEndSession.Member(loBuilder, "moProfile"), VolatilityProfileBase).Config
                                      loConfig.FloatRate = 0.05D
                                      loConfig.KnotCreateMethod = KnotCreateMethodType.Crux
+                                     loBuilder.GetType().GetProperty("SeriesName").SetValue(loBuilder, "Skew, Jun. 27")
                                      CType(FrontEndSession.Member(loBuilder, "btnExportSeriesToExcel"), ToolStripItem).PerformClick()
                                  End Sub)
             Dim loDialog As Form = Nothing
@@ -377,6 +378,7 @@ Public Class FrontEndOptionTests
                     Dim loNumbers = loCrux.SelectMany(Function(s) XDocument.Parse(s).Descendants(loNs + "c").Where(Function(c) CStr(c.Attribute("t")) = "n")).ToList()
                     Assert.Contains(loNumbers, Function(c) c.Value.Contains("."))
                     Assert.All(loNumbers, Sub(c) Assert.Matches("^-?[0-9]+(\.[0-9]+)?(E[-+][0-9]+)?$", c.Value))
+                    Assert.Contains(loZip.Entries.Where(Function(e) e.FullName.StartsWith("xl/worksheets/")).Select(Function(e) New IO.StreamReader(e.Open()).ReadToEnd()), Function(s) s.Contains(">Series Details<") AndAlso s.Contains(">Skew, Jun. 27<"))
                 End Using
             Finally
                 IO.File.Delete(lsFile)
