@@ -482,9 +482,10 @@ Module OpenXMLUtil
 
             loRow = New Row() With {.RowIndex = CUInt(rowIndex)}
 
-            ' New rows are always appended at the end of SheetData. Rows must therefore be
-            ' requested in ascending index order, or SheetData ends up out of order.
-            loSheetData.Append(loRow)
+            ' A new row goes before the first row with a greater index, or at the end when there is
+            ' none, so SheetData stays in ascending row order (as Excel needs) in whatever order
+            ' rows are requested.
+            loSheetData.InsertBefore(loRow, loSheetData.Elements(Of Row)().FirstOrDefault(Function(r) r.RowIndex.Value > rowIndex))
 
         End If
 

@@ -373,8 +373,13 @@ Public Class FrontEndOptionTests
                     Dim loCrux = loZip.Entries.Where(Function(e) e.FullName.StartsWith("xl/worksheets/")).Select(Function(e) New IO.StreamReader(e.Open()).ReadToEnd()).Where(Function(s) s.Contains(">Crux Price<")).ToList()
                     Assert.NotEmpty(loCrux)
                     Assert.All(loCrux, Sub(s) Assert.Contains(">Futures Price (Imported)<", s))
-                    ' The prices, volatilities and greeks are numbers in the file's own form (a decimal point).
+                    ' Its rows (the crux's row 5 is written before the curve's rows 3 and 4) are in ascending order, as Excel reads them.
                     Dim loNs As XNamespace = "http://schemas.openxmlformats.org/spreadsheetml/2006/main"
+                    Assert.All(loCrux, Sub(s)
+                                           Dim loRowNumbers = XDocument.Parse(s).Descendants(loNs + "row").Select(Function(r) CInt(r.Attribute("r"))).ToList()
+                                           Assert.Equal(loRowNumbers.OrderBy(Function(n) n), loRowNumbers)
+                                       End Sub)
+                    ' The prices, volatilities and greeks are numbers in the file's own form (a decimal point).
                     Dim loNumbers = loCrux.SelectMany(Function(s) XDocument.Parse(s).Descendants(loNs + "c").Where(Function(c) CStr(c.Attribute("t")) = "n")).ToList()
                     Assert.Contains(loNumbers, Function(c) c.Value.Contains("."))
                     Assert.All(loNumbers, Sub(c) Assert.Matches("^-?[0-9]+(\.[0-9]+)?(E[-+][0-9]+)?$", c.Value))
