@@ -286,6 +286,17 @@ Public Class FrontEndStrategyTests
                                                                                      Return Member(loStrategyItem, "DisqualifyingReason").ToString() = "NoTradeSeries"
                                                                                  End Function)), "the strategy stays qualified")
 
+            ' Its legs replaced (the same two ES calls, one contract) and loaded again, it listens again for a new market of
+            ' that contract that is the strategy.
+            Dim Listens = Function() FrontEndSession.OnUi(Function() If(CType(Member(loCall.Contract.Markets, "NewMarketDetailsEvent"), [Delegate])?.GetInvocationList(), New [Delegate]() {}).Any(Function(d) d.Target Is loStrategyItem))
+            Assert.True(Listens())
+            FrontEndSession.OnUi(Sub()
+                                     Dim loLegs = CType(Member(loStrategyItem, "Legs"), IList)
+                                     CType(Member(loStrategyItem, "AddLegs"), Reflection.MethodInfo).Invoke(loStrategyItem, {Activator.CreateInstance(loLegs.GetType(), loLegs)})
+                                     CType(Member(loStrategyItem, "Init"), Reflection.MethodInfo).Invoke(loStrategyItem, {Member(loSolver, "moCalculationTimer"), False})
+                                 End Sub)
+            Assert.True(FrontEndSession.WaitFor(Function() CBool(Member(loStrategyItem, "IsLoaded")) AndAlso Listens()), "loaded again, it no longer listens for the contract's new markets")
+
             Dim loSides = FrontEndSession.OnUi(Function() New DALLEDEX.T4Grid.UserEdit.Editors.EnumEditor(Of BuySell)().Items.Cast(Of DALLEDEX.T4Grid.Configuration.EnumValue).Select(Function(v) CType(v.Value, BuySell)).ToArray())
             Assert.Equal({BuySell.Undefined, BuySell.Buy, BuySell.Sell}, loSides)
         Finally

@@ -736,14 +736,16 @@ Namespace OptionStrategies
         '''</summary>
         Private Sub Clear()
             Try
-                ' This does nothing after disposal. Depth is unsubscribed, legs are disposed, both
-                ' lists are emptied, and the bias cache is reset because it depends on the legs.
+                ' This does nothing after disposal. Depth is unsubscribed, the contracts' handlers
+                ' come off and their list is emptied, legs are disposed, both leg lists are emptied,
+                ' and the bias cache is reset because it depends on the legs.
                 If Not Me.mbIsDisposed Then
                     Unsubscribe()
                     If Me.moUniqueOptionsContracts IsNot Nothing Then
                         For Each objContract As DALLEDEX.APIPlus.Contract In Me.moUniqueOptionsContracts.Values
                             RemoveHandler objContract.Markets.NewMarketDetails, AddressOf LegContractMarketList_NewMarketDetails
                         Next
+                        Me.moUniqueOptionsContracts.Clear()
                     End If
 
                     If Me.moLegs IsNot Nothing Then
