@@ -225,6 +225,41 @@ Public Class FrontEndOptionTests
     End Sub
 
     ''' <summary>
+    ''' Disposed while a contract is still queued to be added, the FaST board's snapshot manager leaves no contract
+    ''' subscribed to it: the one added during the dispose is removed too.
+    ''' </summary>
+    <Fact>
+    Public Sub FastBoardSnapshot_DisposeRemovesAContractStillQueuedToBeAdded()
+        Dim loES As Contract = Contract(FrontEndSession.Core, "CME_EqOp", "ES")
+        Dim loCL As Contract = Contract(FrontEndSession.Core, "NYMEX", "CL")
+        Const Hidden As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        Dim loType As Type = GetType(Core).Assembly.GetType("DALLEDEX.T4Screen2.FastBoard.Snapshot.SnapshotManager")
+        Dim loManager As IDisposable = CType(Activator.CreateInstance(loType, True), IDisposable)
+        Dim loQueue = CType(loType.GetField("moSnapshotQueue", Hidden).GetValue(loManager), DALLEDEX.EventQueueLockFreeThread(Of Object))
+        ' The queue thread's first update (CL's) waits there until the dispose has begun to end the queue, so the
+        ' ES options' add is still queued when the dispose starts.
+        Dim loBusy As New Threading.ManualResetEventSlim(False)
+        Dim lfUpdated As Action(Of IList) = Sub(l)
+                                                If loBusy.IsSet Then Exit Sub
+                                                loBusy.Set()
+                                                Dim ldEnd As Date = Date.UtcNow.AddSeconds(20)
+                                                Do Until CBool(Member(loQueue, "mbQuit")) OrElse Date.UtcNow > ldEnd
+                                                    Threading.Thread.Sleep(10)
+                                                Loop
+                                            End Sub
+        loType.GetEvent("DataUpdate").AddEventHandler(loManager, [Delegate].CreateDelegate(loType.GetEvent("DataUpdate").EventHandlerType, lfUpdated.Target, lfUpdated.Method))
+        loType.GetMethod("AddContract").Invoke(loManager, {loCL})
+        loQueue.Enqueue(Activator.CreateInstance(loType.GetNestedType("SnapshotRFQ", Reflection.BindingFlags.NonPublic), loCL.Markets.Cast(Of Market).First(), Date.Now))
+        Assert.True(loBusy.Wait(20000), "no update")
+        loType.GetMethod("AddContract").Invoke(loManager, {loES})
+        loManager.Dispose()
+        For Each loContract As Contract In {loCL, loES}
+            Dim loHandlers = CType(Member(loContract, "ContractQuoteEvent"), [Delegate])
+            Assert.False(loHandlers IsNot Nothing AndAlso loHandlers.GetInvocationList().Any(Function(d) d.Target Is loManager), loContract.ContractID & " is still subscribed")
+        Next
+    End Sub
+
+    ''' <summary>
     ''' Model Management fits the expiry's skew to the implied volatilities (007's model) of the live option prices:
     ''' "Fit All - Live" puts a knot at each strike, Apply keeps it in the contract's trade series, and the FaST
     ''' board prices each option from it. The underlying future's price comes from the call/put board open on the contract.

@@ -32,6 +32,14 @@ Friend Class SnapshotManager
 		End Sub
 	End Class
 
+	''' <summary>
+	''' This is the marker message Dispose posts. OnSnapshotQueue removes every contract it holds
+	''' then, after the adds queued before it.
+	''' </summary>
+	Private Class SnapshotRemoveAllContracts
+
+	End Class
+
 	Private Class SnapshotRFQ
 		Public ReadOnly Market As Market
 		Public ReadOnly RFQTime As Date
@@ -131,12 +139,10 @@ Friend Class SnapshotManager
 				' The timer is stopped first so no more roll-ups are queued during shutdown.
 				moSnapshotQueue.StopTimer()
 
-				For Each loContract As Contract In moContracts
-					' Removals are queued rather than run here, so handlers are detached and
-					' contracts unsubscribed on the queue thread. mbDisposed is still False while
-					' JoinAndDispose runs, so these messages are not skipped.
-					moSnapshotQueue.Enqueue(New SnapshotRemoveContract(loContract))
-				Next
+				' The removal is queued rather than run here, so the contracts, those still queued to
+				' be added too, are read, detached and unsubscribed on the queue thread. mbDisposed is
+				' still False while JoinAndDispose runs, so this message is not skipped.
+				moSnapshotQueue.Enqueue(New SnapshotRemoveAllContracts())
 
 				Call moSnapshotQueue.JoinAndDispose()
 
@@ -231,6 +237,11 @@ Friend Class SnapshotManager
 
 				ElseIf TypeOf loMsg Is SnapshotRemoveContract Then
 					ProcessRemoveContract(loMsg, loChangedRows)
+
+				ElseIf TypeOf loMsg Is SnapshotRemoveAllContracts Then
+					For Each loContract As Contract In moContracts.ToList()
+						ProcessRemoveContract(New SnapshotRemoveContract(loContract), loChangedRows)
+					Next
 
 				ElseIf TypeOf loMsg Is SnapshotRFQ Then
 					ProcessRFQ(loMsg, loChangedRows)
