@@ -417,6 +417,8 @@ Public Class WindowManagementGrid
                                 GlobalCore.NewFastBoardWindow(loSW.Node, Nothing)
                             Case T4ClientWindow.AccountReport
                                 GlobalCore.NewAccountReport(loSW.Node, Nothing)
+                            Case T4ClientWindow.PortfolioAnalyzer
+                                GlobalCore.NewPortfolioAnalyzerWindow(loSW.Node, Nothing)
                             Case T4ClientWindow.FillBook
                                 GlobalCore.NewFillbookWindow(loSW.Node, "")
                             Case T4ClientWindow.News

@@ -265,7 +265,8 @@ Public Class FrontEndTests
 
     ''' <summary>
     ''' The Window Manager's Add Window, on its Saved tab: the open window picked in the picker and described
-    ''' there is kept as a saved template, listed, written with the workspace, and Open New opens one of its kind.
+    ''' there is kept as a saved template, listed, written with the workspace, and Open New opens one of its kind (a
+    ''' saved portfolio analyzer's too).
     ''' </summary>
     <Fact>
     Public Sub WindowManager_AddWindowKeepsThePickedWindowAsASavedTemplateThatOpensAgain()
@@ -279,6 +280,7 @@ Public Class FrontEndTests
         Dim loGrid As Object = FrontEndSession.Member(loManager, "DW")
         Dim loWindows = CType(FrontEndSession.Member(loGrid, "pgWindows"), DALLEDEX.T4Grid.T4Grid)
         Dim loSaved As SavedWindow = Nothing
+        Dim loAnalyzerSaved As SavedWindow = Nothing
         Try
             FrontEndSession.OnUi(Sub()
                                      FrontEndSession.Member(loGrid, "ddTabs").SelectItem("Saved", True)
@@ -311,11 +313,22 @@ Public Class FrontEndTests
             Dim liBoards As Integer = FrontEndSession.OpenForms("frmQuoteBoard").Count
             FrontEndSession.OnUi(Sub() CType(FrontEndSession.Member(loGrid, "pgWindows_MouseAction"), Reflection.MethodInfo).Invoke(loGrid, {loRow, loWindows.Columns("New"), True, MouseButtons.Left, Nothing}))
             Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.OpenForms("frmQuoteBoard").Count = liBoards + 1), "Open New opened no quote board")
+            ' A saved portfolio analyzer (its row's New cell shows the analyzer's icon) opens one too.
+            Dim loAnalyzer As Form = FrontEndSession.OpenWindow("frmOptionsAnalyzer", Sub() loCore.NewPortfolioAnalyzerWindow(Nothing, loCore.Account))
+            loAnalyzerSaved = FrontEndSession.OnUi(Function()
+                                                       loCore.Settings.SavedWindows.AddSaved(CType(loAnalyzer, frmCore), "ES Analyzer", Nothing)
+                                                       Return loCore.Settings.SavedWindows.First(Function(w) w.Text = "ES Analyzer")
+                                                   End Function)
+            Dim loAnalyzerRow As DALLEDEX.T4Grid.GridRow = FrontEndSession.OnUi(Function() loWindows.Rows.Cast(Of DALLEDEX.T4Grid.GridRow).First(Function(r) r.Item(5) Is loAnalyzerSaved))
+            FrontEndSession.OnUi(Sub() CType(FrontEndSession.Member(loGrid, "pgWindows_MouseAction"), Reflection.MethodInfo).Invoke(loGrid, {loAnalyzerRow, loWindows.Columns("New"), True, MouseButtons.Left, Nothing}))
+            Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.OpenForms("frmOptionsAnalyzer").Count = 2), "Open New opened no portfolio analyzer")
         Finally
             If loSaved IsNot Nothing Then FrontEndSession.OnUi(Sub() loCore.Settings.SavedWindows.Remove(loSaved.UniqueID))
+            If loAnalyzerSaved IsNot Nothing Then FrontEndSession.OnUi(Sub() loCore.Settings.SavedWindows.Remove(loAnalyzerSaved.UniqueID))
             FrontEndSession.OnUi(Sub()
                                      loManager.Close()
                                      FrontEndSession.OpenForms("frmQuoteBoard").ForEach(Sub(f) f.Close())
+                                     FrontEndSession.OpenForms("frmOptionsAnalyzer").ForEach(Sub(f) f.Close())
                                  End Sub)
         End Try
     End Sub
