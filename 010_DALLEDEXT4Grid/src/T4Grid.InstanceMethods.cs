@@ -309,7 +309,7 @@ namespace DALLEDEX.T4Grid
         public void SetManualSort()
         {
             // Freezes the current GridRows order into ManualSortIndex, then sorts by a hidden
-            // column that uses the reserved DataIndex -500.
+            // column that reads it through GridDataIndex.ManualSortIndex.
             int msort = 0;
             foreach (IDataRow row in mDataMgr.GridRows)
             {
@@ -318,7 +318,7 @@ namespace DALLEDEX.T4Grid
             }
 
             var newsortcol = new GridColumn(this, "");
-            newsortcol.DataIndex = -500;
+            newsortcol.DataIndex = GridDataIndex.ManualSortIndex;
             newsortcol.Visible = false;
 
             mDataMgr.SetSortColumns(new GridColumn[] { newsortcol });
@@ -330,8 +330,8 @@ namespace DALLEDEX.T4Grid
             get
             {
                 var scols = mDataMgr.SortedColumns;
-                // Manual sort is detected by the reserved DataIndex -500 on the first sort column.
-                if (scols.Length > 0 && scols[0].DataIndex == -500)
+                // Manual sort is detected by GridDataIndex.ManualSortIndex on the first sort column.
+                if (scols.Length > 0 && scols[0].DataIndex == GridDataIndex.ManualSortIndex)
                 {
                     return true;
                 }
@@ -354,7 +354,7 @@ namespace DALLEDEX.T4Grid
                     }
 
                     var newsortcol = new GridColumn(this, "");
-                    newsortcol.DataIndex = -500;
+                    newsortcol.DataIndex = GridDataIndex.ManualSortIndex;
                     newsortcol.SortDirection = SortDirection.Ascending;
                     newsortcol.Visible = false;
 

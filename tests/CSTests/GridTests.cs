@@ -377,6 +377,35 @@ public class GridTests
         }
     }
 
+    [Fact]
+    public void DragSortMovesARowByItsHeader()
+    {
+        var form = new Form { Width = 500, Height = 300 };
+        var grid = new ClickGrid { Dock = DockStyle.Fill, AsyncMode = AsyncMode.Syncronous, RowHeaderVisisble = true };
+        form.Controls.Add(grid);
+        grid.AddColumn(new GridColumn("Contract", "Contract", 0, FormatType.None, "", true, 100));
+        form.Show();
+        try
+        {
+            foreach (var contract in new[] { "ESZ6", "NQZ6", "CLF7", "GCG7", "ZBH7" })
+                grid.AddRow(new object[] { contract });
+            var drag = new DALLEDEX.T4Grid.Controllers.DragSort.DragSortController(grid);
+            drag.CanSwapRows += (s, e) => { if ((string)e.SwapRow[0] == "NQZ6" || (string)e.SwapRow[0] == "CLF7") e.CanSwap = false; };
+            grid.RegisterController(drag);
+            Func<int, Point> header = i => new Point(5, grid.GetCellRect(grid.Rows.VisibleRows[i], grid.Columns["Contract"]).Top + 5);
+
+            // the last row dragged by its header onto the row above takes that row's place and
+            // keeps it
+            grid.Drag(header(4), header(3));
+            Assert.Equal(new[] { "ESZ6", "NQZ6", "CLF7", "ZBH7", "GCG7" }, Shown(grid));
+            Assert.True(grid.ManualSort);
+        }
+        finally
+        {
+            form.Close();
+        }
+    }
+
     private sealed class BoardHost : IConfigHost
     {
         public readonly BoardSettings Settings = new BoardSettings { RowLimit = 75 };

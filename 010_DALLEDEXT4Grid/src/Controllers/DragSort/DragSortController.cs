@@ -139,10 +139,10 @@ namespace DALLEDEX.T4Grid.Controllers.DragSort
 				mRowOffsets.Clear();
 				mDragRow = hit.Row;
             	// The row id column keys mRowOffsets and matches rows across collections; a
-            	// negative index from the grid is replaced by -100 and used as given.
+            	// negative index from the grid means the row's own RowId.
             	mRowIDDataIndex = Grid.RowIDDataIndex;	
             	if (mRowIDDataIndex < 0) {
-            		mRowIDDataIndex = -100;
+            		mRowIDDataIndex = GridDataIndex.RowId;
             	}
             	// Start pointer and scroll positions are both kept so that scrolling during the
             	// drag is counted as part of the row's movement.
