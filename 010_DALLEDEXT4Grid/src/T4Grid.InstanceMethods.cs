@@ -341,9 +341,9 @@ namespace DALLEDEX.T4Grid
 
             set
             {
-                // Assigning the current value does nothing. Either value otherwise numbers the
-                // DisplayRows in their current order and sorts by the hidden -500 column, so false
-                // does not turn manual sort off here.
+                // Assigning the current value does nothing. Otherwise the DisplayRows are numbered
+                // in their current order; true then sorts by the hidden manual sort column and
+                // false drops it, leaving no sort.
                 if (ManualSort != value)
                 {
                     int msort = 0;
@@ -358,7 +358,7 @@ namespace DALLEDEX.T4Grid
                     newsortcol.SortDirection = SortDirection.Ascending;
                     newsortcol.Visible = false;
 
-                    mDataMgr.SetSortColumns(new GridColumn[] { newsortcol });
+                    mDataMgr.SetSortColumns(value ? new GridColumn[] { newsortcol } : new GridColumn[0]);
                     DoRefresh(false);
                 }
             }

@@ -399,6 +399,11 @@ public class GridTests
             grid.Drag(header(4), header(3));
             Assert.Equal(new[] { "ESZ6", "NQZ6", "CLF7", "ZBH7", "GCG7" }, Shown(grid));
             Assert.True(grid.ManualSort);
+
+            // manual sort turned off gives the rows back in the order they were added
+            grid.ManualSort = false;
+            Assert.False(grid.ManualSort);
+            Assert.Equal(new[] { "ESZ6", "NQZ6", "CLF7", "GCG7", "ZBH7" }, Shown(grid));
         }
         finally
         {
