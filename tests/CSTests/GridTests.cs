@@ -404,6 +404,11 @@ public class GridTests
             grid.ManualSort = false;
             Assert.False(grid.ManualSort);
             Assert.Equal(new[] { "ESZ6", "NQZ6", "CLF7", "GCG7", "ZBH7" }, Shown(grid));
+
+            // dragged to the top, the last row stops below CLF7, the nearer of the two rows it may
+            // not pass
+            grid.Drag(header(4), header(0));
+            Assert.Equal(new[] { "ESZ6", "NQZ6", "CLF7", "ZBH7", "GCG7" }, Shown(grid));
         }
         finally
         {

@@ -463,10 +463,9 @@ namespace DALLEDEX.T4Grid.Controllers.DragSort
 							// cannot swap, then don't allow to drag beyond the row.
 							if (ea.CanSwap == false) {
 								// A refused swap stops the dragged row at the bottom edge of the
-								// blocking row; the first blocking row found in visible order
-								// wins.
+								// blocking row; rows are visited top down, so the last blocking
+								// row found, the nearest above the dragged row, wins.
 								offset = (rowStartPos + rowHeight) - dragRowStarPos;
-								return offset;
 							}
 						}
 						// dragging down
