@@ -74,6 +74,14 @@ public class GridTests
             grid.SetRowFilter(new PriceAbove(3000m));
             Assert.Equal(new[] { "NQZ6", "ESZ6", "GCG7" }, Shown(grid));
             Assert.Equal(4, grid.RowCount);
+
+            // two updates of one row's different columns, taken in the same flush, both land
+            GridRow es = grid.Rows.VisibleRows.First(r => (string)r[0] == "ESZ6");
+            grid.UpdateRow(es, new[] { 1 }, new object[] { 4510.5m });
+            grid.UpdateRow(es, new[] { 2 }, new object[] { "CBOT" });
+            Pump(() => (string)es[2] == "CBOT");
+            Assert.Equal("CBOT", es[2]);
+            Assert.Equal(4510.5m, es[1]);
         }
         finally
         {

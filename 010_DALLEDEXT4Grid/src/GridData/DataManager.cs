@@ -717,9 +717,13 @@ namespace DALLEDEX.T4Grid.GridData {
 				if (bi is UpdateBufferItem) {
 					IBufferItem item;
 					if (updatevoids.TryGetValue(bi.RowId, out item)) {
-						item.VoidItem();
-						if (mGrid.Metrics.Tracking) mGrid.Metrics.BufferedUpdateVoids.Increment();
-						// The newest item takes the key, so a fourth update would void this one in
+						// A partial update sets only its own columns, so the earlier update still
+						// runs.
+						if (!((UpdateBufferItem)bi).Partial) {
+							item.VoidItem();
+							if (mGrid.Metrics.Tracking) mGrid.Metrics.BufferedUpdateVoids.Increment();
+						}
+						// The newest item takes the key, so a later full update voids this one in
 						// turn.
 						updatevoids[bi.RowId] = bi;
 					} else {

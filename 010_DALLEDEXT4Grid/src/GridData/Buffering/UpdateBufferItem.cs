@@ -181,5 +181,10 @@ namespace DALLEDEX.T4Grid.GridData.Buffering
 		// Voided
 		//---------------------
 		public bool Voided { get { return mVoided; } }
+
+		//---------------------
+		// Partial
+		//---------------------
+		public bool Partial { get { return mRowIndicies != null; } }
 	}
 }
