@@ -824,6 +824,32 @@ public class ChartTests
             chart.GetImage().Dispose();
             var bar = bars[bars.Count - 2];
             Assert.True(vol.HitTest(vol.Panel.GetAnchorPointPosition(StudyMarket.Primary, new AnchorPoint(bar.Time, 0f, bar.Volume / 2.0))));
+
+            // a histogram of the bars' volumes, painted on the volume panel with the buffered
+            // bars, has a column at each bar on screen but the last (the live pass paints that
+            // one), the leftmost one too: its colour shows halfway up the column
+            var timescale = chart.GetTimeScale();
+            var range = timescale.GetPlotTimeRange();
+            var scale = vol.Panel.ValueScale;
+            using (var image = new Bitmap(chart.Width, chart.Height))
+            using (var g = Graphics.FromImage(image))
+            using (var gc = new DALLEDEX.T4Grid.Util.GraphicsCache())
+            {
+                g.Clear(Color.White);
+                var args = new PaintArgs(vol.Panel, g, gc, vol.Panel.PlotRectangle, range, timescale, null, scale, true, chart.BarInterval, bars.GetLastBar().Time, null);
+                var volume = new DALLEDEX.T4Chart.DataProvider.DataField<IBarDataPoint, double>("Volume", b => b.Volume);
+                IStudyExtensions.DrawHistogramPlot(vol, args, Pens.Black, Brushes.Lime, bars, volume, 1f);
+                var shown = ((DALLEDEX.T4Chart.DataProvider.IDataSource)bars).GetPointsBetween(range, DALLEDEX.T4Grid.Types.RangeType.Enclosed).Cast<IBarDataPoint>()
+                                .Where(b => b.Time != bars.GetLastBar().Time).ToList();
+                Assert.True(shown.Count >= 10, "bars on screen: " + shown.Count);
+                foreach (var b in shown)
+                {
+                    int x = (int)Math.Round(timescale.GetTimePosition(b.Time));
+                    int y = (int)Math.Round((scale.ValuePosition(b.Volume) + scale.ValuePosition(0)) / 2);
+                    Assert.True(image.GetPixel(x, y).ToArgb() == Color.Lime.ToArgb(),
+                                string.Format("no column at {0:dd HH:mm} ({1}, {2}); bars on screen from {3:dd HH:mm}", b.Time, x, y, shown[0].Time));
+                }
+            }
             form.Close();
         }
     }

@@ -982,14 +982,13 @@ namespace DALLEDEX.T4Chart.Studies
 						IDataSourceValue lastitem = data.GetLastItem();
 						foreach (IDataSourceValue dp2 in data.GetPointsBetween(p.PlotRange))
 						{
-							// The first visible item only seeds dp1 and gets no bar here; the last
-							// item is left to the unbuffered pass.
+							// The first visible item seeds dp1 and gets its bar like the rest; the
+							// last item is left to the unbuffered pass.
 							if (dp2.Time == lastitem.Time)
 								break;
 							if (dp1 == null)
 							{
 								dp1 = dp2;
-								continue;
 							}
 
 							float xtmp1 = (int)Math.Round(p.TimeScale.GetTimePosition(dp1.Time), 0);
