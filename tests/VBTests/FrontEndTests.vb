@@ -319,9 +319,10 @@ Public Class FrontEndTests
                                                        loCore.Settings.SavedWindows.AddSaved(CType(loAnalyzer, frmCore), "ES Analyzer", Nothing)
                                                        Return loCore.Settings.SavedWindows.First(Function(w) w.Text = "ES Analyzer")
                                                    End Function)
+            Dim liAnalyzers As Integer = FrontEndSession.OpenForms("frmOptionsAnalyzer").Count
             Dim loAnalyzerRow As DALLEDEX.T4Grid.GridRow = FrontEndSession.OnUi(Function() loWindows.Rows.Cast(Of DALLEDEX.T4Grid.GridRow).First(Function(r) r.Item(5) Is loAnalyzerSaved))
             FrontEndSession.OnUi(Sub() CType(FrontEndSession.Member(loGrid, "pgWindows_MouseAction"), Reflection.MethodInfo).Invoke(loGrid, {loAnalyzerRow, loWindows.Columns("New"), True, MouseButtons.Left, Nothing}))
-            Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.OpenForms("frmOptionsAnalyzer").Count = 2), "Open New opened no portfolio analyzer")
+            Assert.True(FrontEndSession.WaitFor(Function() FrontEndSession.OpenForms("frmOptionsAnalyzer").Count = liAnalyzers + 1), "Open New opened no portfolio analyzer")
         Finally
             If loSaved IsNot Nothing Then FrontEndSession.OnUi(Sub() loCore.Settings.SavedWindows.Remove(loSaved.UniqueID))
             If loAnalyzerSaved IsNot Nothing Then FrontEndSession.OnUi(Sub() loCore.Settings.SavedWindows.Remove(loAnalyzerSaved.UniqueID))
