@@ -516,7 +516,8 @@ Public Class FrontEndOrderTests
                     End Using
                     ' The prices, shown with a decimal comma, are numbers in the file's own form (a decimal point).
                     Dim liPrice As Integer = loSheetRows(0).FindIndex(Function(c) c.Value = "Price")
-                    Dim loPrices = loSheetRows.Skip(1).Where(Function(r) r.Count = loSheetRows(0).Count AndAlso r(liPrice).Value <> "").Select(Function(r) r(liPrice)).ToList()
+                    Dim loPricedRows = loSheetRows.Skip(1).Where(Function(r) r.Count = loSheetRows(0).Count AndAlso r(liPrice).Value <> "").ToList()
+                    Dim loPrices = loPricedRows.Select(Function(r) r(liPrice)).ToList()
                     Assert.NotEmpty(loPrices)
                     Assert.All(loPrices, Sub(c)
                                              Assert.Equal("n", CStr(c.Attribute("t")))
@@ -524,7 +525,7 @@ Public Class FrontEndOrderTests
                                          End Sub)
                     ' The fill times are text and keep the point before their milliseconds (the German group separator).
                     Dim liTime As Integer = loSheetRows(0).FindIndex(Function(c) c.Value = "First Fill")
-                    Assert.All(loSheetRows.Skip(1).Where(Function(r) r.Count = loSheetRows(0).Count AndAlso r(liPrice).Value <> ""), Sub(r) Assert.Matches("^[0-9]{1,2}:[0-9]{2}:[0-9]{2}\.[0-9]{3}", r(liTime).Value))
+                    Assert.All(loPricedRows, Sub(r) Assert.Matches("^[0-9]{1,2}:[0-9]{2}:[0-9]{2}\.[0-9]{3}", r(liTime).Value))
                 End Using
             End Using
         Finally
