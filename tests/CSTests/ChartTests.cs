@@ -900,8 +900,17 @@ public class ChartTests
             form.Controls.Add(chart);
             form.Show();
             chart.LoadMarket(market);
+            // the trade handlers on the loaded days' host profiles: each profile's data takes its days' trades
+            var newTrade = typeof(DALLEDEX.T4Chart.MarketProfile.ProfileData).GetField("NewTrade", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance);
+            Func<List<Delegate>> handlers = () =>
+            {
+                var days = chart.HostData.TradeDatesLoaded;
+                return Enumerable.Range(0, (days.EndDate - days.StartDate).Days + 1)
+                    .Select(i => chart.HostData.GetProfileData(days.StartDate.AddDays(i))).Where(d => d != null)
+                    .SelectMany(d => (newTrade.GetValue(d) as Delegate)?.GetInvocationList() ?? new Delegate[0]).ToList();
+            };
             var until = DateTime.Now.AddSeconds(20);
-            while (DateTime.Now < until && (chart.ChartState != ChartState.DisplayingData || chart.ProfileCollection.Count == 0))
+            while (DateTime.Now < until && (chart.ChartState != ChartState.DisplayingData || chart.ProfileCollection.Count == 0 || handlers().Count == 0))
             {
                 Application.DoEvents();
                 System.Threading.Thread.Sleep(20);
@@ -910,6 +919,13 @@ public class ChartTests
                 .Cast<DALLEDEX.T4Chart.MarketProfile.Profile>().Select(p => p.DateRange));
             var profiles = shown();
             Assert.NotEmpty(profiles);
+            Assert.NotEmpty(handlers());
+
+            // a new TPO interval builds the profiles again: the ones before take no more trades,
+            // the loaded days feed only the data of the profiles shown now
+            chart.ProfileProperties.MinutesPerSymbol = 15;
+            var shownData = chart.ProfileCollection.Cast<DALLEDEX.T4Chart.MarketProfile.Profile>().Select(p => p.Data).ToList();
+            Assert.All(handlers(), h => Assert.Contains(shownData, d => ReferenceEquals(d, h.Target)));
 
             // settings read while the profiles are shown (a saved layout applied) keep them shown;
             // the chart goes on loading earlier days until its view is full and builds the profiles

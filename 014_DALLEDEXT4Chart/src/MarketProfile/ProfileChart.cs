@@ -738,7 +738,11 @@ namespace DALLEDEX.T4Chart.MarketProfile
 				XmlNode node7 = xmlChartSettings.SelectSingleNode("child::TPOSummary");
 				RestoreConfigSettings(mTPOSummarySettings, node7);
 
-				// Restore Profiles
+				// Restore Profiles. The old profiles' data is disposed, so it stops taking host trades.
+				foreach (Profile old in mProfileCollection.ToArray())
+				{
+					old.Data?.Dispose();
+				}
 				mProfileCollection.Clear();
 				XmlNode profilesnode = xmlChartSettings.SelectSingleNode("child::Profiles");
 
@@ -1535,7 +1539,11 @@ namespace DALLEDEX.T4Chart.MarketProfile
 			// Build trade date collection to process
 			DateTime d = range.EndDate;
 			// Cleared before the loop. From here until the profiles are added back, the collection
-			// is empty.
+			// is empty. The old profiles' data is disposed first, so it stops taking host trades.
+			foreach (Profile old in mProfileCollection.ToArray())
+			{
+				old.Data?.Dispose();
+			}
 			mProfileCollection.Clear();
 
 			// Get current date stamps
@@ -2272,8 +2280,10 @@ namespace DALLEDEX.T4Chart.MarketProfile
                 // Remove both profiles from the reserved list and the collection.
                 mReservedProfiles.Remove(profile.Settings);
                 mProfileCollection.Remove(profile);
+                profile.Data?.Dispose();
                 mReservedProfiles.Remove(nextProfile.Settings);
                 mProfileCollection.Remove(nextProfile);
+                nextProfile.Data?.Dispose();
 
                 // Build a custom profile combining the two.
                 List<ProfileSession> l = new List<ProfileSession>();

@@ -97,6 +97,20 @@ namespace DALLEDEX.T4Chart.MarketProfile
 
         public  void            Dispose()
         {
+            // Takes this profile's handler off the per-date host profiles that UpdateToBase
+            // subscribed it to, so a discarded profile no longer receives their trades.
+            if(HostData == null)
+            {
+                return;
+            }
+            for(DateTime date = mTradeDates.StartDate; date <= mTradeDates.EndDate; date = date.AddDays(1))
+            {
+                ProfileData pdata   = HostData.GetProfileData(date);
+                if(pdata != null)
+                {
+                    pdata.NewTrade -= new EventHandler<NewTradeEventArgs>(mHostData_NewTrade);
+                }
+            }
         }
 
 

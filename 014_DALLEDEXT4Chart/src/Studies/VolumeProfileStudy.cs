@@ -426,10 +426,11 @@ namespace DALLEDEX.T4Chart.Studies
                 if( currentProfile != null )
                 {
                     mProfiles.Remove( currentProfile );
+                    currentProfile.Dispose();
                 }
                 else
                 {
-                    mProfiles.Clear();
+                    OnResetStudy();
                 }
             }
 
@@ -873,6 +874,11 @@ namespace DALLEDEX.T4Chart.Studies
         {
             if (mProfiles != null)
             {
+                // Each dropped profile is disposed, so it stops taking its host's trades.
+                foreach (ProfileData pd in mProfiles)
+                {
+                    pd.Dispose();
+                }
                 mProfiles.Clear();
             }
         }
