@@ -1292,8 +1292,11 @@ Namespace OptionStrategies
 
                     ' The order of these steps matters. GetStrategyMarket sorts legs with the CME
                     ' template set above. The calculation converts prices with the market found
-                    ' here and reads the bias from that template. Subscribe needs the market.
-                    moStrategyMarket = Me.GetStrategyMarket()
+                    ' here and reads the bias from that template. Subscribe needs the market, and
+                    ' a market subscribed before a reload is unsubscribed when another replaces it.
+                    Dim objStrategyMarket As APIPlus.Market = Me.GetStrategyMarket()
+                    If mbIsSubscribed AndAlso objStrategyMarket IsNot moStrategyMarket Then Unsubscribe()
+                    moStrategyMarket = objStrategyMarket
                     CalculateStrategyBasedOnBuySell()
 
                     If Not Me.mbPreventInitialStrategyMarketSubscription Then Subscribe()
